@@ -1,0 +1,34 @@
+using System;
+
+namespace Cyreren.Integrador.DataModel {
+    /// <summary>
+    /// Equality and hash use only Nome, so two instances with different IDs but the same name count
+    /// as equal.
+    /// </summary>
+    public class Grupo : Entidade<Grupo>, IEquatable<Grupo> {
+        protected override string NomeTabela { get => "Grupo"; }
+        protected override string[] NomeCampos { get => new[] { "ID", "Nome" }; }
+        protected override string[] NomeCamposUnicos { get => new[] { "Nome" }; }
+
+        public Grupo() { }
+        public Grupo(string nome) {
+            ID = null;
+            Nome = nome;
+        }
+
+        public Grupo(int id, string nome) {
+            ID = id;
+            Nome = nome;
+        }
+        public bool Equals(Grupo other) {
+            // A null other throws here, since Nome is read from it.
+            return Nome == other.Nome;
+        }
+
+
+        public override int GetHashCode() {
+            return Nome.GetHashCode();
+        }
+
+    }
+}

@@ -1,0 +1,34 @@
+using System;
+
+namespace Cyreren.Integrador.DataModel {
+    /// <summary>
+    /// Equality and hash use only Nome, so two instances with different IDs but the same name count
+    /// as equal.
+    /// </summary>
+    public class Linha : Entidade<Linha>, IEquatable<Linha> {
+        protected override string NomeTabela { get => "Linha"; }
+        protected override string[] NomeCampos { get => new[] { "ID", "Nome" }; }
+        protected override string[] NomeCamposUnicos { get => new[] { "Nome" }; }
+
+        public Linha() { }
+        public Linha(string nome) {
+            ID = null;
+            Nome = nome;
+        }
+
+        public Linha(int id, string nome) {
+            ID = id;
+            Nome = nome;
+        }
+        public bool Equals(Linha other) {
+            // A null other throws here, since Nome is read from it.
+            return Nome == other.Nome;
+        }
+
+
+        public override int GetHashCode() {
+            return Nome.GetHashCode();
+        }
+    }
+
+}

@@ -1,0 +1,35 @@
+using System;
+
+namespace Cyreren.Integrador.DataModel {
+    /// <summary>
+    /// Equality and hash use only Nome, so two instances with different IDs but the same name count
+    /// as equal.
+    /// </summary>
+    public class Regiao : Entidade<Regiao>, IEquatable<Regiao> {
+        protected override string NomeTabela { get => "Regiao"; }
+        protected override string[] NomeCampos { get => new[] { "ID", "Nome" }; }
+        protected override string[] NomeCamposUnicos { get => new[] { "Nome" }; }
+
+        public Regiao() { }
+        public Regiao(string nome) {
+            ID = null;
+            Nome = nome;
+        }
+
+        public Regiao(int id, string nome) {
+            ID = id;
+            Nome = nome;
+        }
+        public bool Equals(Regiao other) {
+            // A null other throws here, since Nome is read from it.
+            return Nome == other.Nome;
+        }
+
+
+        public override int GetHashCode() {
+            return Nome.GetHashCode();
+        }
+
+    }
+
+}

@@ -1,0 +1,30 @@
+Partial Class frmMovimentosFiltro
+    Inherits System.Windows.Forms.Form
+
+    Public WithEvents btnCidade As System.Windows.Forms.Button
+    Public WithEvents btnRegiao As System.Windows.Forms.Button
+    Public WithEvents btnGerente As System.Windows.Forms.Button
+    Public WithEvents btnCanal As System.Windows.Forms.Button
+    Public WithEvents btnRepresentante As System.Windows.Forms.Button
+    Public WithEvents btnSegmento As System.Windows.Forms.Button
+    Public WithEvents btnMarca As System.Windows.Forms.Button
+    Public WithEvents btnLinha As System.Windows.forms.button
+    Public WithEvents btnGrupo As System.Windows.Forms.Button
+    Public WithEvents btnProduto As System.Windows.Forms.Button
+    Public WithEvents btnCliente As System.Windows.Forms.Button
+    Public WithEvents btnCoringa As System.Windows.Forms.Button
+    Public WithEvents btnTudo As System.Windows.Forms.Button
+    Public WithEvents btnUnidade As System.Windows.Forms.Button
+    Public WithEvents txtPesquisa As System.Windows.Forms.TextBox
+    Public WithEvents Barra1 As System.Windows.Forms.ProgressBar
+    Public WithEvents NetControl1 As System.Windows.Forms.WebBrowser
+    Public WithEvents imgSetaAcima2 As System.Windows.Forms.Label
+    Public WithEvents imgSetaAbaixo1 As System.Windows.Forms.Label
+    Public WithEvents imgSetaAcima1 As System.Windows.Forms.Label
+    Public WithEvents imgSetaEsquerda1 As System.Windows.Forms.Label
+    Public WithEvents setaPeriodo As System.Windows.Forms.Label
+    Public WithEvents setaFoco As System.Windows.Forms.Label
+    Public WithEvents Label1 As System.Windows.Forms.Label
+    Public WithEvents lblinicial As System.Windows.Forms.Label
+    Public WithEvents Label2 As System.Windows.Forms.Label
+End Class

@@ -1,0 +1,64 @@
+using ValraRen.Resources.Icones.Elementos;
+using ValraRen.Services;
+using ValraRen.ViewModel;
+using ValraRen.VirtualDatabase.DataModel;
+using ValraRen.Views.Controls;
+using Cyreren.Services.Model;
+using System.Collections.Generic;
+using System.Windows.Media;
+
+namespace ValraRen.Model.Elemento
+{
+    /// <summary>
+    /// Order extra field 4 as an element. It differs from the other VendaCampo classes only in its
+    /// database type, selection type, resource keys and tables.
+    /// </summary>
+    public class VendaCampo4 : VendaCampo
+    {
+        public VendaCampo4(Database virtualDatabase) : base(virtualDatabase)
+        {
+        }
+
+        public override eTipo? TipoBanco
+        {
+            // This must stay paired with VendaCampo4 in TipoElemento and with the Campos4 tables
+            // below.
+            get { return eTipo.PedidoAdicional4; }
+        }
+
+        public override PopupSelecao.eTipoSelecao TipoElemento
+        {
+            get { return PopupSelecao.eTipoSelecao.VendaCampo4; }
+        }
+
+        public override ImageSource Icone
+        {
+            // FindResource throws if the key is missing from the application resources, so the
+            // icon and colour keys must exist for field 4.
+            get { return (ImageSource)App.Current.FindResource("IconePedidoAdicional4"); }
+        }
+
+        public override SolidColorBrush Cor
+        {
+            get { return (SolidColorBrush)App.Current.FindResource("CorIconePedidoAdicional4"); }
+        }
+
+        /// <summary>
+        /// GetTabela reads rows in the period, GetTabelaTotal reads all rows, and
+        /// GetTabelaForaPeriodo reads rows outside the period.
+        /// </summary>
+        public override IEnumerable<Entidade> GetTabela(Database database)
+        {
+            return database.VendasCampos4;
+        }
+
+        public override IEnumerable<Entidade> GetTabelaTotal(Database database)
+        {
+            return database.TodasVendasCampos4;
+        }
+        public override IEnumerable<Entidade> GetTabelaForaPeriodo(Database database)
+        {
+            return database.VendasCampos4ForaPeriodo;
+        }
+    }
+}

@@ -1,0 +1,10 @@
+namespace ValraRen.Services;
+
+/// <summary>
+/// The light or dark theme in use.
+/// </summary>
+public enum eCorTema
+{
+    Light,
+    Dark
+}

@@ -1,0 +1,11 @@
+namespace ValraRen.Services;
+
+/// <summary>
+/// Forecast mode, or no forecast at all.
+/// </summary>
+public enum eTipoPrevisao
+{
+    Inteligente,
+    Simples,
+    SemPrevisao
+}

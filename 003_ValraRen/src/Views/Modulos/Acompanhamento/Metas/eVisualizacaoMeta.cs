@@ -1,0 +1,12 @@
+namespace ValraRen.Views.Modulos.Acompanhamento.Metas
+{
+    /// <summary>
+    /// Layout used to display goals.
+    /// </summary>
+    public enum eVisualizacaoMeta
+    {
+        Completa,
+        Compacta,
+        Tabela
+    }
+}

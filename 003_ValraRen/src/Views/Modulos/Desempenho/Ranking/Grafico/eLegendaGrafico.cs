@@ -1,0 +1,11 @@
+namespace ValraRen.Views.Modulos.Desempenho.Ranking.Grafico
+{
+    /// <summary>
+    /// What the chart legend shows.
+    /// </summary>
+    public enum eLegendaGrafico{
+        Total,
+        Percentual,
+        SemLegenda
+    }
+}

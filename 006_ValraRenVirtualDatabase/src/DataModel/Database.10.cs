@@ -1,0 +1,7 @@
+using System;
+
+namespace ValraRen.VirtualDatabase.DataModel;
+
+public partial class Database : IDisposable
+{
+}

@@ -1,0 +1,6 @@
+namespace Cyreren.Services.Model;
+
+public class ConjuntoFiltro : List<Filtro>
+{
+
+}

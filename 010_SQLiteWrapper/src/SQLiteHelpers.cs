@@ -1,0 +1,24 @@
+using System.Data;
+using System.Data.SQLite;
+
+namespace SQLiteWrapper
+{
+    /// <summary>
+    /// Builds the connection without opening it or checking the password.
+    /// </summary>
+    public static class SQLiteHelpers
+    {
+        public static IDbConnection GetConnection(string caminhoBanco, string senha)
+        {
+            var strconAttached = new SQLiteConnectionStringBuilder
+            {
+                DataSource = caminhoBanco,
+                Version = 3,
+                Password = senha,
+            }.ToString();
+
+            var sqliteConnection = new SQLiteConnection(strconAttached);
+            return sqliteConnection;
+        }
+    }
+}
