@@ -1,0 +1,7 @@
+#!/usr/bin/env bash
+# Builds everything and runs every test (C# on .NET 10, Visual Basic net48 under Mono).
+set -euo pipefail
+cd "$(dirname "$0")"
+export MONO_IOMAP=all
+dotnet build Cyreren.sln
+dotnet test Cyreren.sln --no-build

@@ -1,0 +1,31 @@
+using System.Data.SQLite;
+using SQLiteWrapper.Helpers;
+using Xunit;
+
+namespace Cyreren.Core.Tests;
+
+public class SQLiteWrapperTests
+{
+    [Fact]
+    public void PlainSalesDatabaseOpensWithoutPasswordAndOnlyWithX_VERSAO()
+    {
+        var path = Path.Combine(Path.GetTempPath(), Guid.NewGuid() + ".db");
+        using (var connection = new SQLiteConnection("Data Source=" + path))
+        {
+            connection.Open();
+            using var command = new SQLiteCommand("CREATE TABLE T (A INTEGER);", connection);
+            command.ExecuteNonQuery();
+        }
+        // No X_VERSAO table: the probe counts it as a failed connection.
+        Assert.Throws<Exception>(() => DatabaseHelpers.GetConnectionString(path));
+
+        using (var connection = new SQLiteConnection("Data Source=" + path))
+        {
+            connection.Open();
+            using var command = new SQLiteCommand("CREATE TABLE X_VERSAO (VERSAO INTEGER); INSERT INTO X_VERSAO VALUES (5);", connection);
+            command.ExecuteNonQuery();
+        }
+        // The hashed password fails here (no codec), the plain string is taken.
+        Assert.DoesNotContain("Password", DatabaseHelpers.GetConnectionString(path, "CHAVE-TESTE"));
+    }
+}
