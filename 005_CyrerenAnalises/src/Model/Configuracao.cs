@@ -233,8 +233,7 @@ namespace Cyreren.Analises.Model
         /// </summary>
         public void SetaBancoDemonstracao()
         {
-            string pasta = Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) + @"\Cyreren\";
-            CaminhoBanco = $"{pasta}Demonstracao.db";
+            CaminhoBanco = Path.Combine(PastasPadrao.GetPastaCyreren(), "Demonstracao.db");
             BancoDemo = true;
         }
     }

@@ -44,9 +44,7 @@ namespace Cyreren.Analises.Services
         /// </summary>
         public static async Task<Licenca> SetNovaLicencaAsyc(string caminhoNovaLicenca)
         {
-            // Paths are formed by plain concatenation, so the folder must end with a separator,
-            // unlike the Path.Combine used above.
-            string pasta = PastasPadrao.GetPastaAnalises();
+            string pasta = PastasPadrao.GetPastaAnalises() + Path.DirectorySeparatorChar;
 
             // Se existir backup da licença anterior, remove
             if (File.Exists(pasta + "idCliente_antiga.lcs"))

@@ -1,5 +1,6 @@
 using Cyreren.Core.Helpers;
 using Cyreren.Core.Telemetria;
+using System.Reflection;
 using System.Threading.Tasks;
 
 namespace Cyreren.Analises.Services
@@ -11,29 +12,30 @@ namespace Cyreren.Analises.Services
     public static class TelemetriaStorage
     {
         static Telemetria _telemetria;
+        static readonly string _versao = (Assembly.GetEntryAssembly() ?? Assembly.GetExecutingAssembly()).GetName().Version.ToString();
 
         public static async Task RegistrarEventoAsync(string descricao)
         {
             Telemetria telemetria = await GetTelemetriaAsync();
-            telemetria.RegistrarEvento(descricao);
+            telemetria.RegistrarEvento(descricao, _versao);
         }
 
         public static async Task RegistrarErroAsync(string descricao)
         {
             Telemetria telemetria = await GetTelemetriaAsync();
-            telemetria.RegistrarErro(descricao);
+            telemetria.RegistrarErro(descricao, _versao);
         }
 
         public static async Task RegistrarAberturaAsync()
         {
             var telemetria = await GetTelemetriaAsync();
-            telemetria.RegistrarInicio();
+            telemetria.RegistrarInicio(_versao);
         }
 
         public static async Task RegistrarEncerramentoAsync()
         {
             var telemetria = await GetTelemetriaAsync();
-            telemetria.RegistrarEncerramento();
+            telemetria.RegistrarEncerramento(_versao);
         }
 
         public static async Task<Telemetria> GetTelemetriaAsync()

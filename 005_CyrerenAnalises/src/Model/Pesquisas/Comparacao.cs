@@ -93,7 +93,7 @@ namespace Cyreren.Analises.Model.Pesquisas
             var produto = filtros.Exists(f => f.Tipo == eTipoColuna.Produto);
             var linha = filtros.Exists(f => f.Tipo == eTipoColuna.Linha);
             var grupo = filtros.Exists(f => f.Tipo == eTipoColuna.Grupo);
-            var subgrupo = filtros.Exists(f => f.Tipo == eTipoColuna.SubGrupo);
+            var subgrupo = filtros.Exists(f => f.Tipo == eTipoColuna.Subgrupo);
             var marca = filtros.Exists(f => f.Tipo == eTipoColuna.Marca);
 
             // Estado is only reachable through Cidade, so both tables are joined when either
@@ -248,7 +248,7 @@ namespace Cyreren.Analises.Model.Pesquisas
 
                 if (subgrupo)
                 {
-                    strQuery.AppendLine("AND Subgrupo.ID IN (" + string.Join(",", filtros.Where(u => u.Tipo == eTipoColuna.SubGrupo).Select(s => s.Id).ToArray()) + ")");
+                    strQuery.AppendLine("AND Subgrupo.ID IN (" + string.Join(",", filtros.Where(u => u.Tipo == eTipoColuna.Subgrupo).Select(s => s.Id).ToArray()) + ")");
                 }
 
                 if (marca)

@@ -91,7 +91,7 @@ namespace Cyreren.Analises.Model.Pesquisas
             bool consideraLinha = filtros.Exists(f => f.Tipo == eTipoColuna.Linha);
             bool consideraGrupo = filtros.Exists(f => f.Tipo == eTipoColuna.Grupo);
             bool consideraSubgrupo = filtros.Exists(f => f.Tipo == eTipoColuna.Subgrupo);
-            bool consideraFabricante = filtros.Exists(f => f.Tipo == eTipoColuna.Fabricante);
+            bool consideraFabricante = filtros.Exists(f => f.Tipo == eTipoColuna.Marca);
 
             // Estado is reached only through Cidade, so a filter on either one needs both joins.
             if (consideraEstado || consideraCidade)
@@ -258,7 +258,7 @@ namespace Cyreren.Analises.Model.Pesquisas
                 if (consideraFabricante)
                 {
                     sql.AppendLine("AND Marca.ID IN @Marcas");
-                    parametros.Add("Marcas", filtros.Where(u => u.Tipo == eTipoColuna.Fabricante).Select(s => s.Id).ToArray());
+                    parametros.Add("Marcas", filtros.Where(u => u.Tipo == eTipoColuna.Marca).Select(s => s.Id).ToArray());
                 }
 
                 if (consideraRegiao)
