@@ -1,24 +1,22 @@
+Namespace My.Resources
+
 '''<summary>
 '''  A strongly-typed resource class, for looking up localized strings, etc.
 '''</summary>
 <Global.System.CodeDom.Compiler.GeneratedCodeAttribute("System.Resources.Tools.StronglyTypedResourceBuilder", "17.0.0.0"),  _
  Global.System.Diagnostics.DebuggerNonUserCodeAttribute()>  _
-Friend Class Resources
+<Global.Microsoft.VisualBasic.HideModuleNameAttribute()>  _
+Friend Module Resources
 
-    Private Shared resourceMan As Global.System.Resources.ResourceManager
+    Private resourceMan As Global.System.Resources.ResourceManager
 
-    Private Shared resourceCulture As Global.System.Globalization.CultureInfo
-
-    <Global.System.Diagnostics.CodeAnalysis.SuppressMessageAttribute("Microsoft.Performance", "CA1811:AvoidUncalledPrivateCode")>  _
-    Friend Sub New()
-        MyBase.New
-    End Sub
+    Private resourceCulture As Global.System.Globalization.CultureInfo
 
     '''<summary>
     '''  Returns the cached ResourceManager instance used by this class.
     '''</summary>
     <Global.System.ComponentModel.EditorBrowsableAttribute(Global.System.ComponentModel.EditorBrowsableState.Advanced)>  _
-    Friend Shared ReadOnly Property ResourceManager() As Global.System.Resources.ResourceManager
+    Friend ReadOnly Property ResourceManager() As Global.System.Resources.ResourceManager
         Get
             If Object.ReferenceEquals(resourceMan, Nothing) Then
                 Dim temp As Global.System.Resources.ResourceManager = New Global.System.Resources.ResourceManager("Analises.Resources", GetType(Resources).Assembly)
@@ -33,7 +31,7 @@ Friend Class Resources
     '''  resource lookups using this strongly typed resource class.
     '''</summary>
     <Global.System.ComponentModel.EditorBrowsableAttribute(Global.System.ComponentModel.EditorBrowsableState.Advanced)>  _
-    Friend Shared Property Culture() As Global.System.Globalization.CultureInfo
+    Friend Property Culture() As Global.System.Globalization.CultureInfo
         Get
             Return resourceCulture
         End Get
@@ -45,7 +43,7 @@ Friend Class Resources
     '''<summary>
     '''  Looks up a localized resource of type System.Drawing.Bitmap.
     '''</summary>
-    Friend Shared ReadOnly Property config_hover() As System.Drawing.Bitmap
+    Friend ReadOnly Property config_hover() As System.Drawing.Bitmap
         Get
             Dim obj As Object = ResourceManager.GetObject("config_hover", resourceCulture)
             Return CType(obj,System.Drawing.Bitmap)
@@ -55,7 +53,7 @@ Friend Class Resources
     '''<summary>
     '''  Looks up a localized resource of type System.Drawing.Bitmap.
     '''</summary>
-    Friend Shared ReadOnly Property config_normal() As System.Drawing.Bitmap
+    Friend ReadOnly Property config_normal() As System.Drawing.Bitmap
         Get
             Dim obj As Object = ResourceManager.GetObject("config_normal", resourceCulture)
             Return CType(obj,System.Drawing.Bitmap)
@@ -65,7 +63,7 @@ Friend Class Resources
     '''<summary>
     '''  Looks up a localized resource of type System.Drawing.Bitmap.
     '''</summary>
-    Friend Shared ReadOnly Property Icone() As System.Drawing.Bitmap
+    Friend ReadOnly Property Icone() As System.Drawing.Bitmap
         Get
             Dim obj As Object = ResourceManager.GetObject("Icone", resourceCulture)
             Return CType(obj,System.Drawing.Bitmap)
@@ -75,7 +73,7 @@ Friend Class Resources
     '''<summary>
     '''  Looks up a localized resource of type System.Drawing.Bitmap.
     '''</summary>
-    Friend Shared ReadOnly Property icone_abc_1() As System.Drawing.Bitmap
+    Friend ReadOnly Property icone_abc_1() As System.Drawing.Bitmap
         Get
             Dim obj As Object = ResourceManager.GetObject("icone-abc-1", resourceCulture)
             Return CType(obj,System.Drawing.Bitmap)
@@ -85,7 +83,7 @@ Friend Class Resources
     '''<summary>
     '''  Looks up a localized resource of type System.Drawing.Bitmap.
     '''</summary>
-    Friend Shared ReadOnly Property icone_calendario_1() As System.Drawing.Bitmap
+    Friend ReadOnly Property icone_calendario_1() As System.Drawing.Bitmap
         Get
             Dim obj As Object = ResourceManager.GetObject("icone-calendario-1", resourceCulture)
             Return CType(obj,System.Drawing.Bitmap)
@@ -95,7 +93,7 @@ Friend Class Resources
     '''<summary>
     '''  Looks up a localized resource of type System.Drawing.Bitmap.
     '''</summary>
-    Friend Shared ReadOnly Property icone_calendario_2() As System.Drawing.Bitmap
+    Friend ReadOnly Property icone_calendario_2() As System.Drawing.Bitmap
         Get
             Dim obj As Object = ResourceManager.GetObject("icone-calendario-2", resourceCulture)
             Return CType(obj,System.Drawing.Bitmap)
@@ -105,7 +103,7 @@ Friend Class Resources
     '''<summary>
     '''  Looks up a localized resource of type System.Drawing.Bitmap.
     '''</summary>
-    Friend Shared ReadOnly Property icone_calendario_a() As System.Drawing.Bitmap
+    Friend ReadOnly Property icone_calendario_a() As System.Drawing.Bitmap
         Get
             Dim obj As Object = ResourceManager.GetObject("icone-calendario-a", resourceCulture)
             Return CType(obj,System.Drawing.Bitmap)
@@ -115,7 +113,7 @@ Friend Class Resources
     '''<summary>
     '''  Looks up a localized resource of type System.Drawing.Bitmap.
     '''</summary>
-    Friend Shared ReadOnly Property icone_calendario_b() As System.Drawing.Bitmap
+    Friend ReadOnly Property icone_calendario_b() As System.Drawing.Bitmap
         Get
             Dim obj As Object = ResourceManager.GetObject("icone-calendario-b", resourceCulture)
             Return CType(obj,System.Drawing.Bitmap)
@@ -125,7 +123,7 @@ Friend Class Resources
     '''<summary>
     '''  Looks up a localized resource of type System.Drawing.Bitmap.
     '''</summary>
-    Friend Shared ReadOnly Property icone_calendario_foco() As System.Drawing.Bitmap
+    Friend ReadOnly Property icone_calendario_foco() As System.Drawing.Bitmap
         Get
             Dim obj As Object = ResourceManager.GetObject("icone-calendario-foco", resourceCulture)
             Return CType(obj,System.Drawing.Bitmap)
@@ -135,7 +133,7 @@ Friend Class Resources
     '''<summary>
     '''  Looks up a localized resource of type System.Drawing.Bitmap.
     '''</summary>
-    Friend Shared ReadOnly Property icone_candario() As System.Drawing.Bitmap
+    Friend ReadOnly Property icone_candario() As System.Drawing.Bitmap
         Get
             Dim obj As Object = ResourceManager.GetObject("icone-candario", resourceCulture)
             Return CType(obj,System.Drawing.Bitmap)
@@ -145,7 +143,7 @@ Friend Class Resources
     '''<summary>
     '''  Looks up a localized resource of type System.Drawing.Bitmap.
     '''</summary>
-    Friend Shared ReadOnly Property icone_candario1() As System.Drawing.Bitmap
+    Friend ReadOnly Property icone_candario1() As System.Drawing.Bitmap
         Get
             Dim obj As Object = ResourceManager.GetObject("icone-candario1", resourceCulture)
             Return CType(obj,System.Drawing.Bitmap)
@@ -155,7 +153,7 @@ Friend Class Resources
     '''<summary>
     '''  Looks up a localized resource of type System.Drawing.Bitmap.
     '''</summary>
-    Friend Shared ReadOnly Property icone_exportar_hover() As System.Drawing.Bitmap
+    Friend ReadOnly Property icone_exportar_hover() As System.Drawing.Bitmap
         Get
             Dim obj As Object = ResourceManager.GetObject("icone-exportar-hover", resourceCulture)
             Return CType(obj,System.Drawing.Bitmap)
@@ -165,7 +163,7 @@ Friend Class Resources
     '''<summary>
     '''  Looks up a localized resource of type System.Drawing.Bitmap.
     '''</summary>
-    Friend Shared ReadOnly Property icone_exportar_normal() As System.Drawing.Bitmap
+    Friend ReadOnly Property icone_exportar_normal() As System.Drawing.Bitmap
         Get
             Dim obj As Object = ResourceManager.GetObject("icone-exportar-normal", resourceCulture)
             Return CType(obj,System.Drawing.Bitmap)
@@ -175,7 +173,7 @@ Friend Class Resources
     '''<summary>
     '''  Looks up a localized resource of type System.Drawing.Bitmap.
     '''</summary>
-    Friend Shared ReadOnly Property icone_limpar_hover() As System.Drawing.Bitmap
+    Friend ReadOnly Property icone_limpar_hover() As System.Drawing.Bitmap
         Get
             Dim obj As Object = ResourceManager.GetObject("icone-limpar-hover", resourceCulture)
             Return CType(obj,System.Drawing.Bitmap)
@@ -185,7 +183,7 @@ Friend Class Resources
     '''<summary>
     '''  Looks up a localized resource of type System.Drawing.Bitmap.
     '''</summary>
-    Friend Shared ReadOnly Property icone_limpar_hover1() As System.Drawing.Bitmap
+    Friend ReadOnly Property icone_limpar_hover1() As System.Drawing.Bitmap
         Get
             Dim obj As Object = ResourceManager.GetObject("icone-limpar-hover1", resourceCulture)
             Return CType(obj,System.Drawing.Bitmap)
@@ -195,7 +193,7 @@ Friend Class Resources
     '''<summary>
     '''  Looks up a localized resource of type System.Drawing.Bitmap.
     '''</summary>
-    Friend Shared ReadOnly Property icone_limpar_normal() As System.Drawing.Bitmap
+    Friend ReadOnly Property icone_limpar_normal() As System.Drawing.Bitmap
         Get
             Dim obj As Object = ResourceManager.GetObject("icone-limpar-normal", resourceCulture)
             Return CType(obj,System.Drawing.Bitmap)
@@ -205,7 +203,7 @@ Friend Class Resources
     '''<summary>
     '''  Looks up a localized resource of type System.Drawing.Bitmap.
     '''</summary>
-    Friend Shared ReadOnly Property icone_limpar_normal1() As System.Drawing.Bitmap
+    Friend ReadOnly Property icone_limpar_normal1() As System.Drawing.Bitmap
         Get
             Dim obj As Object = ResourceManager.GetObject("icone-limpar-normal1", resourceCulture)
             Return CType(obj,System.Drawing.Bitmap)
@@ -215,7 +213,7 @@ Friend Class Resources
     '''<summary>
     '''  Looks up a localized resource of type System.Drawing.Bitmap.
     '''</summary>
-    Friend Shared ReadOnly Property voltar() As System.Drawing.Bitmap
+    Friend ReadOnly Property voltar() As System.Drawing.Bitmap
         Get
             Dim obj As Object = ResourceManager.GetObject("voltar", resourceCulture)
             Return CType(obj,System.Drawing.Bitmap)
@@ -225,7 +223,7 @@ Friend Class Resources
     '''<summary>
     '''  Looks up a localized resource of type System.Drawing.Bitmap.
     '''</summary>
-    Friend Shared ReadOnly Property voltar_hover() As System.Drawing.Bitmap
+    Friend ReadOnly Property voltar_hover() As System.Drawing.Bitmap
         Get
             Dim obj As Object = ResourceManager.GetObject("voltar_hover", resourceCulture)
             Return CType(obj,System.Drawing.Bitmap)
@@ -235,7 +233,7 @@ Friend Class Resources
     '''<summary>
     '''  Looks up a localized resource of type System.Drawing.Bitmap.
     '''</summary>
-    Friend Shared ReadOnly Property wait2() As System.Drawing.Bitmap
+    Friend ReadOnly Property wait2() As System.Drawing.Bitmap
         Get
             Dim obj As Object = ResourceManager.GetObject("wait2", resourceCulture)
             Return CType(obj,System.Drawing.Bitmap)
@@ -245,10 +243,11 @@ Friend Class Resources
     '''<summary>
     '''  Looks up a localized resource of type System.Drawing.Bitmap.
     '''</summary>
-    Friend Shared ReadOnly Property warning() As System.Drawing.Bitmap
+    Friend ReadOnly Property warning() As System.Drawing.Bitmap
         Get
             Dim obj As Object = ResourceManager.GetObject("warning", resourceCulture)
             Return CType(obj,System.Drawing.Bitmap)
         End Get
     End Property
-End Class
+End Module
+End Namespace
