@@ -1,15 +1,6 @@
 Option Compare Text
 
-Imports Cyreren.Analises.Infra.CrossCutting.Tools.Extensions
-Imports Cyreren.Analises.Infra.CrossCutting.Tools.Objects
-Imports Cyreren.Analises.Infra.CrossCutting.Tools.Threading
-Imports Cyreren.Analises.Infra.CrossCutting.Tools.Util
-Imports Cyreren.Analises.Infra.Data.Context
-Imports Cyreren.Analises.Infra.View
 Imports Cyreren.Analises.Model
-Imports Cyreren.Analises.Model.Atributos
-Imports Cyreren.Analises.Model.BD.Produtos
-Imports Cyreren.Core.Infra.CrossCutting.Tools.Utils
 
 Friend Partial Class frmComparacaoFiltro
     Inherits Form

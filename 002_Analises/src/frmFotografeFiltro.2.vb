@@ -15,13 +15,13 @@ Partial Friend Class frmFotografeFiltro
     Private Sub btnNenhum2_Click(ByVal eventSender As Object, ByVal eventArgs As EventArgs) Handles btnTodos.Click
         LimpaLista()
         ' For the customer dimension the user chooses: Yes groups branches under
-        ' eTipoColuna.Matriz, No keeps eTipoColuna.Cliente.
+        ' eTipoColuna.ClienteFilial, No keeps eTipoColuna.Cliente.
         If FotografeUltimoFiltro = eTipoColuna.Cliente Then
             If MessageBox.Show("Deseja visualizar os clientes agrupando suas filiais?",
                                "Agrupar filiais",
                                MessageBoxButtons.YesNo,
                                MessageBoxIcon.Question) = DialogResult.Yes Then
-                FotografeTipo = eTipoColuna.Matriz
+                FotografeTipo = eTipoColuna.ClienteFilial
             Else
                 FotografeTipo = eTipoColuna.Cliente
             End If
@@ -72,7 +72,7 @@ Partial Friend Class frmFotografeFiltro
         ' 0.
         yDetecta_Prossegue = 0
         Consiste_Parametros()
-        If yParticipa_Prossegue = 0 Then
+        If yDetecta_Prossegue = 0 Then
             dtPeriodoAInicial.Enabled = False
             dtPeriodoAFinal.Enabled = False
             dtPeriodoBInicial.Enabled = False
@@ -93,7 +93,7 @@ Partial Friend Class frmFotografeFiltro
     Private Sub btnRegiao2_Click(ByVal eventSender As Object, ByVal eventArgs As EventArgs) Handles btnRegiao2.Click
         yDetecta_Prossegue = 0
         Consiste_Parametros()
-        If yParticipa_Prossegue = 0 Then
+        If yDetecta_Prossegue = 0 Then
             dtPeriodoAInicial.Enabled = False
             dtPeriodoAFinal.Enabled = False
             dtPeriodoBInicial.Enabled = False
@@ -114,7 +114,7 @@ Partial Friend Class frmFotografeFiltro
     Private Sub btnRepres2_Click(ByVal eventSender As Object, ByVal eventArgs As EventArgs) Handles btnRepresentante2.Click
         yDetecta_Prossegue = 0
         Consiste_Parametros()
-        If yParticipa_Prossegue = 0 Then
+        If yDetecta_Prossegue = 0 Then
             dtPeriodoAInicial.Enabled = False
             dtPeriodoAFinal.Enabled = False
             dtPeriodoBInicial.Enabled = False
@@ -135,7 +135,7 @@ Partial Friend Class frmFotografeFiltro
     Private Sub btnSegmento2_Click(ByVal eventSender As Object, ByVal eventArgs As EventArgs) Handles btnSegmento2.Click
         yDetecta_Prossegue = 0
         Consiste_Parametros()
-        If yParticipa_Prossegue = 0 Then
+        If yDetecta_Prossegue = 0 Then
             dtPeriodoAInicial.Enabled = False
             dtPeriodoAFinal.Enabled = False
             dtPeriodoBInicial.Enabled = False
@@ -150,13 +150,13 @@ Partial Friend Class frmFotografeFiltro
     End Sub
 
     Private Sub btnUnidade_Click(ByVal eventSender As Object, ByVal eventArgs As EventArgs) Handles btnUnidade.Click
-        FotografeUltimoFiltro = eTipoColuna.Unidade
-        preencheListaAsync(eTipoColuna.Unidade)
+        FotografeUltimoFiltro = eTipoColuna.Filial
+        preencheListaAsync(eTipoColuna.Filial)
     End Sub
     Private Sub btnUnidade2_Click(ByVal eventSender As Object, ByVal eventArgs As EventArgs) Handles btnUnidade2.Click
         yDetecta_Prossegue = 0
         Consiste_Parametros()
-        If yParticipa_Prossegue = 0 Then
+        If yDetecta_Prossegue = 0 Then
             dtPeriodoAInicial.Enabled = False
             dtPeriodoAFinal.Enabled = False
             dtPeriodoBInicial.Enabled = False
@@ -165,7 +165,7 @@ Partial Friend Class frmFotografeFiltro
         End If
         LimpaLista()
         botaoGerar.Ativo = True
-        FotografeTipo = eTipoColuna.Unidade
+        FotografeTipo = eTipoColuna.Filial
         Help_Fotografe(Filtros, dtPeriodoAInicial.Value, dtPeriodoAFinal.Value)
         Desabilita_Botoes()
     End Sub
@@ -174,7 +174,7 @@ Partial Friend Class frmFotografeFiltro
     ''' Pairs each dimension with its first- and second-level button.
     ''' </summary>
     Private Sub carregaBotoes()
-        PreparaBotao(Tipos, eTipoColuna.Unidade, btnUnidade, btnUnidade2)
+        PreparaBotao(Tipos, eTipoColuna.Filial, btnUnidade, btnUnidade2)
         PreparaBotao(Tipos, eTipoColuna.Estado, btnEstado, btnEstado2)
         PreparaBotao(Tipos, eTipoColuna.Cidade, btnCidade, btnCidade2)
         PreparaBotao(Tipos, eTipoColuna.Regiao, btnRegiao, btnRegiao2)

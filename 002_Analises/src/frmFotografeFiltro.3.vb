@@ -1,3 +1,4 @@
+Imports Cyreren.Analises.Model.Pesquisas
 Imports Cyreren.Analises.Utils
 
 Partial Friend Class frmFotografeFiltro
@@ -79,7 +80,7 @@ Partial Friend Class frmFotografeFiltro
         ' Every item needs a Nome that is not Nothing, because ToUpper on Nothing throws. ToList
         ' binds a separate copy, so later changes to ListaValores show only after the text changes
         ' again.
-        List1.DataSource = ListaValores.Where(Function(valor) valor.Nome.ToUpper.Contains(textoPesquisa)).ToList()
+        List1.DataSource = ListaValores.Where(Function(valor) valor.Valor.ToUpper.Contains(textoPesquisa)).ToList()
 
     End Sub
 
@@ -357,5 +358,37 @@ Partial Friend Class frmFotografeFiltro
         yDetecta_AntFinal2 = RetornaMesDeNumero(dtPeriodoBFinal.Value.Month)
 
     End Sub
+
+
+    ''' <summary>
+    ''' Lists the values of the dimension chosen in the first row, sold in either period under the
+    ''' filters chosen so far; the periods are locked from then on. The model is Tendências's loader.
+    ''' </summary>
+    Private Async Function PreencheListaAsync(ByVal coluna As eTipoColuna) As Task
+        LimpaLista()
+        txtPesquisa.Text = ""
+        txtPesquisa.Enabled = True
+        List1.Enabled = True
+
+        yDetecta_Prossegue = 0 : Consiste_Parametros()
+        If yDetecta_Prossegue = 0 Then
+            dtPeriodoAInicial.Enabled = False
+            dtPeriodoAFinal.Enabled = False
+            dtPeriodoBInicial.Enabled = False
+            dtPeriodoBFinal.Enabled = False
+            MontaData()
+
+            imgSetaEsquerda1.Visible = False
+            imgSetaAbaixo1.Visible = True
+            imagemAguarde.Visible = True
+            Dim inicio As Date = If(dtPeriodoAInicial.Value < dtPeriodoBInicial.Value, dtPeriodoAInicial.Value, dtPeriodoBInicial.Value)
+            Dim fim As Date = If(dtPeriodoAFinal.Value > dtPeriodoBFinal.Value, dtPeriodoAFinal.Value, dtPeriodoBFinal.Value)
+            ListaValores = Await Pesquisa.RetornaListaAsync(Banco, Filtros, coluna, Tipos, inicio, fim, Nothing, Nothing)
+            List1.DataSource = ListaValores
+            imagemAguarde.Visible = False
+
+            Help_Fotografe(Filtros, dtPeriodoAInicial.Value, dtPeriodoAFinal.Value)
+        End If
+    End Function
 
 End Class

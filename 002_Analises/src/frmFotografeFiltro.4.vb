@@ -33,7 +33,7 @@ Partial Class frmFotografeFiltro
 
         Dim tipoString = Tipos.First(Function(t) t.TipoColuna = FotografeTipo.Value).DescricaoPlural
         If Filtros.Count > 0 Then
-            Dim str = TextoDeFiltros(Filtros, Tipos)
+            Dim str = Cyreren.Analises.Model.Help.TextoDeFiltros(Filtros, Tipos)
             xDescricaoGrafico66a = $"Fotografia de {tipoString} em {str} "
         Else
             xDescricaoGrafico66a = $"Fotografia de {tipoString} "

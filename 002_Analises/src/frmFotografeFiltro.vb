@@ -1,8 +1,7 @@
-Imports SalesScope.Analises
+Imports Cyreren.Analises
 Imports Cyreren.Analises.Model
 Imports Cyreren.Analises.Model.Pesquisas
-Imports SalesScope.Core.Model
-Imports Cyreren.Analises.WpfControls
+Imports Cyreren.Core.Model
 
 Partial Friend Class frmFotografeFiltro
     Inherits System.Windows.Forms.Form
@@ -178,7 +177,7 @@ Partial Friend Class frmFotografeFiltro
 
         ' When the check passes, both periods are locked so the dates cannot change after the
         ' grouping is chosen. MontaData then builds the dates from the pickers.
-        If yParticipa_Prossegue = 0 Then
+        If yDetecta_Prossegue = 0 Then
 
             dtPeriodoAInicial.Enabled = False
             dtPeriodoAFinal.Enabled = False
@@ -222,7 +221,7 @@ Partial Friend Class frmFotografeFiltro
 
         Consiste_Parametros()
 
-        If yParticipa_Prossegue = 0 Then
+        If yDetecta_Prossegue = 0 Then
 
             dtPeriodoAInicial.Enabled = False
             dtPeriodoAFinal.Enabled = False
@@ -259,7 +258,7 @@ Partial Friend Class frmFotografeFiltro
 
         Consiste_Parametros()
 
-        If yParticipa_Prossegue = 0 Then
+        If yDetecta_Prossegue = 0 Then
 
             dtPeriodoAInicial.Enabled = False
             dtPeriodoAFinal.Enabled = False
@@ -283,7 +282,7 @@ Partial Friend Class frmFotografeFiltro
         ' Yes groups the client's branches under one entry (GrupoClientes). No, or closing the
         ' box, analyses each client on its own.
         If MessageBox.Show("Deseja analisar os clientes agrupando suas filiais?", "Agrupar clientes", MessageBoxButtons.YesNo, MessageBoxIcon.Question) = System.Windows.Forms.DialogResult.Yes Then
-            FotografeTipo = eTipoColuna.GrupoCliente
+            FotografeTipo = eTipoColuna.ClienteFilial
         Else
             FotografeTipo = eTipoColuna.Cliente
         End If
@@ -306,13 +305,13 @@ Partial Friend Class frmFotografeFiltro
     Private Sub Help_Fotografe(filtros1 As List(Of Filtro), dataInicial As Date, dataFinal As Date)
         Dim ePasso As Fotografe.PassoAjudaFotografe
         If Not FotografeUltimoFiltro.HasValue Then
-            ePasso = Fotografe.PassoAjudaFotografe.SelecioneFiltro
+            ePasso = Fotografe.PassoAjudaFotografe.TelaInicial
         ElseIf Filtros.Count = 0 And Not FotografeTipo.HasValue Then
-            ePasso = Fotografe.PassoAjudaFotografe.SelecioneValores
+            ePasso = Fotografe.PassoAjudaFotografe.DataBloqueadas
         ElseIf Not FotografeTipo.HasValue Then
-            ePasso = Fotografe.PassoAjudaFotografe.SelecioneProximoFiltro
+            ePasso = Fotografe.PassoAjudaFotografe.FiltrosPrimariosSelecionados
         Else
-            ePasso = Fotografe.PassoAjudaFotografe.ObtenhaDadosFotografe
+            ePasso = Fotografe.PassoAjudaFotografe.TipoSelecionado
         End If
 
         Dim HtmlHelp = Fotografe.RetornaHtmlHelp(ePasso, dataInicial, dataFinal, filtros1, FotografeTipo, Tipos)
@@ -331,7 +330,7 @@ Partial Friend Class frmFotografeFiltro
 
         Consiste_Parametros()
 
-        If yParticipa_Prossegue = 0 Then
+        If yDetecta_Prossegue = 0 Then
 
             dtPeriodoAInicial.Enabled = False
             dtPeriodoAFinal.Enabled = False
@@ -361,8 +360,8 @@ Partial Friend Class frmFotografeFiltro
     ''' The Grupo button lists NomeDivisao values, despite the handler's name.
     ''' </summary>
     Private Sub btnDisponivel_Click(sender As Object, e As EventArgs) Handles btnGrupo.Click
-        FotografeUltimoFiltro = eTipoColuna.NomeDivisao
-        preencheListaAsync(eTipoColuna.NomeDivisao)
+        FotografeUltimoFiltro = eTipoColuna.Grupo
+        preencheListaAsync(eTipoColuna.Grupo)
     End Sub
 
     Private Sub btnDisponivel2_Click(sender As Object, e As EventArgs) Handles btnGrupo2.Click
@@ -371,7 +370,7 @@ Partial Friend Class frmFotografeFiltro
 
         Consiste_Parametros()
 
-        If yParticipa_Prossegue = 0 Then
+        If yDetecta_Prossegue = 0 Then
 
             dtPeriodoAInicial.Enabled = False
             dtPeriodoAFinal.Enabled = False
@@ -388,7 +387,7 @@ Partial Friend Class frmFotografeFiltro
         LimpaLista()
         botaoGerar.Ativo = True
 
-        FotografeTipo = eTipoColuna.NomeDivisao
+        FotografeTipo = eTipoColuna.Grupo
 
         Help_Fotografe(Filtros, dtPeriodoAInicial.Value, dtPeriodoAFinal.Value)
 
@@ -406,7 +405,7 @@ Partial Friend Class frmFotografeFiltro
 
         Consiste_Parametros()
 
-        If yParticipa_Prossegue = 0 Then
+        If yDetecta_Prossegue = 0 Then
 
             dtPeriodoAInicial.Enabled = False
             dtPeriodoAFinal.Enabled = False
@@ -441,7 +440,7 @@ Partial Friend Class frmFotografeFiltro
 
         Consiste_Parametros()
 
-        If yParticipa_Prossegue = 0 Then
+        If yDetecta_Prossegue = 0 Then
 
             dtPeriodoAInicial.Enabled = False
             dtPeriodoAFinal.Enabled = False
@@ -469,8 +468,8 @@ Partial Friend Class frmFotografeFiltro
     ''' The Linha button filters on GrupoProduto1.
     ''' </summary>
     Private Sub btnLinhaProduto1_Click(sender As Object, e As EventArgs) Handles btnLinha.Click
-        FotografeUltimoFiltro = eTipoColuna.GrupoProduto1
-        preencheListaAsync(eTipoColuna.GrupoProduto1)
+        FotografeUltimoFiltro = eTipoColuna.Linha
+        preencheListaAsync(eTipoColuna.Linha)
     End Sub
 
     Private Sub btnLinhaProduto2_Click(sender As Object, e As EventArgs) Handles btnLinha2.Click
@@ -480,7 +479,7 @@ Partial Friend Class frmFotografeFiltro
 
         Consiste_Parametros()
 
-        If yParticipa_Prossegue = 0 Then
+        If yDetecta_Prossegue = 0 Then
 
             dtPeriodoAInicial.Enabled = False
             dtPeriodoAFinal.Enabled = False
@@ -498,7 +497,7 @@ Partial Friend Class frmFotografeFiltro
 
         botaoGerar.Ativo = True
 
-        FotografeTipo = eTipoColuna.GrupoProduto1
+        FotografeTipo = eTipoColuna.Linha
 
         Help_Fotografe(Filtros, dtPeriodoAInicial.Value, dtPeriodoAFinal.Value)
 
@@ -506,11 +505,11 @@ Partial Friend Class frmFotografeFiltro
     End Sub
 
     ''' <summary>
-    ''' The Marca button filters on eTipoColuna.Fornecedor. The values listed are of that column.
+    ''' The Marca button filters on eTipoColuna.Marca. The values listed are of that column.
     ''' </summary>
     Private Sub btnMarca_Click(sender As Object, e As EventArgs) Handles btnMarca.Click
-        FotografeUltimoFiltro = eTipoColuna.Fornecedor
-        preencheListaAsync(eTipoColuna.Fornecedor)
+        FotografeUltimoFiltro = eTipoColuna.Marca
+        preencheListaAsync(eTipoColuna.Marca)
     End Sub
 
     Private Sub btnMarca2_Click(sender As Object, e As EventArgs) Handles btnMarca2.Click
@@ -518,7 +517,7 @@ Partial Friend Class frmFotografeFiltro
 
         Consiste_Parametros()
 
-        If yParticipa_Prossegue = 0 Then
+        If yDetecta_Prossegue = 0 Then
 
             dtPeriodoAInicial.Enabled = False
             dtPeriodoAFinal.Enabled = False
@@ -533,12 +532,19 @@ Partial Friend Class frmFotografeFiltro
         End If
         LimpaLista()
         botaoGerar.Ativo = True
-        FotografeTipo = eTipoColuna.Fornecedor
+        FotografeTipo = eTipoColuna.Marca
 
 
         Help_Fotografe(Filtros, dtPeriodoAInicial.Value, dtPeriodoAFinal.Value)
 
         Desabilita_Botoes()
+    End Sub
+
+
+    ''' <summary>
+    ''' The filter screen's controls follow the window through their anchors and panels.
+    ''' </summary>
+    Public Sub RedimensionaForm() Implements iFormFilho.RedimensionaForm
     End Sub
 
 End Class

@@ -1,8 +1,6 @@
 Imports System.Text
 Imports System.IO
-Imports Cyreren.Analises.Base.Ferramentas
 Imports System.Linq
-Imports Interop
 Imports Cyreren.Core
 Imports Cyreren.Core.Model
 

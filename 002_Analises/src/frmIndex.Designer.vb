@@ -63,14 +63,18 @@ Partial Class frmIndex
         'menuEvolucao .. menuTendencias
         '
         Me.menuEvolucao.Name = "menuEvolucao"
+        Me.menuEvolucao.Visible = False
         Me.menuEvolucao.Texto = "Evolução"
         Me.menuRanking.Name = "menuRanking"
+        Me.menuRanking.Visible = False
         Me.menuRanking.Texto = "Ranking"
         Me.menuParticipacao.Name = "menuParticipacao"
         Me.menuParticipacao.Texto = "Participação"
         Me.menuComparacao.Name = "menuComparacao"
+        Me.menuComparacao.Visible = False
         Me.menuComparacao.Texto = "Comparação"
         Me.menuFotografe.Name = "menuFotografe"
+        Me.menuFotografe.Visible = False
         Me.menuFotografe.Texto = "Fotografe"
         Me.menuMovimentos.Name = "menuMovimentos"
         Me.menuMovimentos.Texto = "Movimentos"

@@ -40,6 +40,18 @@ Public Class frmIndex
         CType(formulario, iFormFilho).IniciaTela()
     End Sub
 
+    Private Sub menuParticipacao_ClickBotao(sender As Object, e As EventArgs) Handles menuParticipacao.ClickBotao
+        AbreAnalise(menuParticipacao, frmParticipacaoFiltro)
+    End Sub
+
+    Private Sub menuMovimentos_ClickBotao(sender As Object, e As EventArgs) Handles menuMovimentos.ClickBotao
+        AbreAnalise(menuMovimentos, frmMovimentosFiltro)
+    End Sub
+
+    Private Sub menuTendencias_ClickBotao(sender As Object, e As EventArgs) Handles menuTendencias.ClickBotao
+        AbreAnalise(menuTendencias, frmTendenciasFiltro)
+    End Sub
+
     Private Sub menuVoltar_Click(sender As Object, e As EventArgs) Handles menuVoltar.Click
         If anteriores.Count = 0 Then Return
         formularioAberto.Hide()

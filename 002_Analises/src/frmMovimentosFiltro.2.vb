@@ -56,13 +56,13 @@ Partial Class frmMovimentosFiltro
         ' Checks run in order. Zero means no first breakdown has been picked yet, which is the
         ' start step.
         If MovimentosUltimoFiltro = 0 Then
-            passo = PassoAjudaMovimentos.Comeco
+            passo = PassoAjudaMovimentos.TelaInicial
         ElseIf Filtros.Count = 0 And MovimentosTipo = 0 Then
-            passo = PassoAjudaMovimentos.FiltroInicial
+            passo = PassoAjudaMovimentos.DataBloqueadas
         ElseIf MovimentosTipo = 0 Then
-            passo = PassoAjudaMovimentos.ListandoFiltros
+            passo = PassoAjudaMovimentos.FiltrosPrimariosSelecionados
         Else
-            passo = PassoAjudaMovimentos.EscolheuFiltroDetalhamento
+            passo = PassoAjudaMovimentos.TipoSelecionado
         End If
 
         ' The help is rendered from the step, the period, the filters and the chosen column, then
@@ -155,7 +155,7 @@ Partial Class frmMovimentosFiltro
     End Sub
     Private Sub btnCanais2_Click(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles btnCanal2.Click
         ' A non-zero MovimentosTipo moves the help to the detail-chosen step.
-        MovimentosTipo = eTipoColuna.Representante
+        MovimentosTipo = eTipoColuna.Canal
         Desabilita_Botoes()
         Help_Movimentos(Filtros, MovimentosTipo, dtPeriodoInicial.Value, dtPeriodoFinal.Value)
     End Sub
@@ -176,7 +176,7 @@ Partial Class frmMovimentosFiltro
         ' Yes groups customer branches under RazaoSocial. No keeps one row per customer.
         Dim resp As DialogResult = MessageBox.Show("Deseja agrupar as filiais dos clientes?", "Agrupar filiais", MessageBoxButtons.YesNo, MessageBoxIcon.Question)
         If resp = DialogResult.Yes Then
-            MovimentosTipo = eTipoColuna.RazaoSocial
+            MovimentosTipo = eTipoColuna.ClienteFilial
         Else
             MovimentosTipo = eTipoColuna.Cliente
         End If
@@ -220,11 +220,11 @@ Partial Class frmMovimentosFiltro
         Help_Movimentos(Filtros, MovimentosTipo, dtPeriodoInicial.Value, dtPeriodoFinal.Value)
     End Sub
     Private Sub btnLinhaProduto1_Click(eventSender As Object, eventArgs As EventArgs) Handles btnLinha.Click
-        MovimentosUltimoFiltro = eTipoColuna.LinhaProduto
-        preencheListaAsync(eTipoColuna.LinhaProduto)
+        MovimentosUltimoFiltro = eTipoColuna.Linha
+        preencheListaAsync(eTipoColuna.Linha)
     End Sub
     Private Sub btnLinhaProduto2_Click(eventSender As Object, eventArgs As EventArgs) Handles btnLinha2.Click
-        MovimentosTipo = eTipoColuna.LinhaProduto
+        MovimentosTipo = eTipoColuna.Linha
         Desabilita_Botoes()
         Help_Movimentos(Filtros, MovimentosTipo, dtPeriodoInicial.Value, dtPeriodoFinal.Value)
     End Sub
@@ -248,7 +248,7 @@ Partial Class frmMovimentosFiltro
             Dim res As DialogResult = MessageBox.Show("Deseja visualizar os clientes agrupando-os por filiais?", "Agrupar clientes", MessageBoxButtons.YesNo, MessageBoxIcon.Question)
             ' The grouping choice overwrites MovimentosUltimoFiltro too, so later reads see
             ' RazaoSocial rather than Cliente.
-            If res = DialogResult.Yes Then MovimentosUltimoFiltro = eTipoColuna.RazaoSocial
+            If res = DialogResult.Yes Then MovimentosUltimoFiltro = eTipoColuna.ClienteFilial
         End If
 
         MovimentosTipo = MovimentosUltimoFiltro
@@ -332,16 +332,16 @@ Partial Class frmMovimentosFiltro
         preencheListaAsync(eTipoColuna.Segmento)
     End Sub
     Private Sub btnSegmento2_Click(eventSender As Object, eventArgs As EventArgs) Handles btnSegmento2.Click
-        MovimentosTipo = eTipoColuna.Coringa
+        MovimentosTipo = eTipoColuna.Segmento
         Desabilita_Botoes()
         Help_Movimentos(Filtros, MovimentosTipo, dtPeriodoInicial.Value, dtPeriodoFinal.Value)
     End Sub
     Private Sub btnUnidade_Click(eventSender As Object, eventArgs As EventArgs) Handles btnUnidade.Click
-        MovimentosUltimoFiltro = eTipoColuna.Unidade
-        preencheListaAsync(eTipoColuna.Unidade)
+        MovimentosUltimoFiltro = eTipoColuna.Filial
+        preencheListaAsync(eTipoColuna.Filial)
     End Sub
     Private Sub btnUnidade2_Click(eventSender As Object, eventArgs As EventArgs) Handles btnUnidade2.Click
-        MovimentosTipo = eTipoColuna.Canal
+        MovimentosTipo = eTipoColuna.Filial
         Desabilita_Botoes()
         Help_Movimentos(Filtros, MovimentosTipo, dtPeriodoInicial.Value, dtPeriodoFinal.Value)
     End Sub
@@ -351,4 +351,15 @@ Partial Class frmMovimentosFiltro
         ' month becomes 0.
         yMovimentos_FocoMes = cmbFocoMes.SelectedIndex + 1
     End Sub
+
+    ''' <summary>
+    ''' The filter screen's controls follow the window through their anchors and panels.
+    ''' </summary>
+    Public Sub RedimensionaForm() Implements iFormFilho.RedimensionaForm
+    End Sub
+
+    Public Sub IniciaTela() Implements iFormFilho.IniciaTela
+        IniciaTela(yMovimentos_FocoMes, yMovimentos_FocoAno)
+    End Sub
+
 End Class

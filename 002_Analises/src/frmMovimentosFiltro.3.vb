@@ -1,3 +1,6 @@
+Imports Cyreren.Analises.Model
+Imports Cyreren.Analises.Services
+Imports Cyreren.Analises.Model.Pesquisas
 Imports Cyreren.Core.Model
 Imports Cyreren.Analises
 
@@ -9,7 +12,7 @@ Partial Friend Class frmMovimentosFiltro
     Private Sub CarregaBotoes()
 
         ' Each call pairs a grouping type with its first-level and second-level button.
-        Utils.PreparaBotao(Tipos, eTipoColuna.Unidade, btnUnidade, btnUnidade2)
+        Utils.PreparaBotao(Tipos, eTipoColuna.Filial, btnUnidade, btnUnidade2)
         Utils.PreparaBotao(Tipos, eTipoColuna.UF, btnEstado, btnEstado2)
         Utils.PreparaBotao(Tipos, eTipoColuna.Cidade, btnCidade, btnCidade2)
         Utils.PreparaBotao(Tipos, eTipoColuna.Regiao, btnRegiao, btnRegiao2)
@@ -20,7 +23,7 @@ Partial Friend Class frmMovimentosFiltro
         Utils.PreparaBotao(Tipos, eTipoColuna.Marca, btnMarca, btnMarca2)
         Utils.PreparaBotao(Tipos, eTipoColuna.Linha, btnLinha, btnLinha2)
         Utils.PreparaBotao(Tipos, eTipoColuna.Grupo, btnGrupo, btnGrupo2)
-        Utils.PreparaBotao(Tipos, eTipoColuna.SubGrupo, btnSubgrupo, btnSubgrupo2)
+        Utils.PreparaBotao(Tipos, eTipoColuna.Subgrupo, btnSubgrupo, btnSubgrupo2)
         Utils.PreparaBotao(Tipos, eTipoColuna.Coringa, btnCoringa, btnCoringa2)
 
     End Sub
@@ -32,6 +35,7 @@ Partial Friend Class frmMovimentosFiltro
     Public Sub frmGrafico7()
 
         LimpaLista()
+        Filtros = New List(Of Filtro)
 
         ModuloGlobal.yConquista_Inativos = 3
         ' Setting Value raises the ValueChanged handlers below whenever the date actually changes.
@@ -272,7 +276,7 @@ Partial Friend Class frmMovimentosFiltro
             List1.CurrentCell = Nothing
             ' ToList builds a new list on each keystroke, so the grid shows only a filtered
             ' snapshot. Clearing the search text rebinds to ListaValores.
-            List1.DataSource = ListaValores.Where(Function(x) x.Texto.Trim.ToUpper.Contains(agr)).ToList
+            List1.DataSource = ListaValores.Where(Function(x) x.Valor.Trim.ToUpper.Contains(agr)).ToList
 
 
         End If
@@ -325,5 +329,93 @@ Partial Friend Class frmMovimentosFiltro
 
 
 #End Region
+
+
+    ''' <summary>
+    ''' Lists the values of the dimension chosen in the first row, sold in the period under the
+    ''' filters chosen so far; the period is locked from then on. The model is Tendências's loader.
+    ''' </summary>
+    Private Async Function PreencheListaAsync(ByVal coluna As eTipoColuna) As Task
+        LimpaLista()
+        txtPesquisa.Text = ""
+        txtPesquisa.Enabled = True
+        List1.Enabled = True
+
+        yConquista_Prossegue = 0 : Consiste_Parametros()
+        If yConquista_Prossegue = 0 Then
+            dtPeriodoInicial.Enabled = False
+            dtPeriodoFinal.Enabled = False
+            cmbFocoMes.Enabled = False
+            cmbFocoAno1.Enabled = False
+            MontaData()
+
+            btnTudo.Enabled = Filtros.Count = 0
+            imgSetaEsquerda1.Visible = False
+            imgSetaAbaixo1.Visible = True
+            imagemAguarde.Visible = True
+            ListaValores = Await Pesquisa.RetornaListaAsync(Banco, Filtros, coluna, Tipos, dtPeriodoInicial.Value, dtPeriodoFinal.Value, Nothing, Nothing)
+            List1.DataSource = ListaValores
+            imagemAguarde.Visible = False
+
+            Help_Movimentos(Filtros, MovimentosTipo, dtPeriodoInicial.Value, dtPeriodoFinal.Value)
+        End If
+    End Function
+
+
+    ''' <summary>
+    ''' Clicking a value in the list checks it and adds it to the filters (clicking again takes it out); once a value is
+    ''' chosen the second row of buttons opens.
+    ''' </summary>
+    Private Sub List1_CellClick(sender As Object, e As DataGridViewCellEventArgs) Handles List1.CellClick
+        If e.RowIndex < 0 Then Return
+        Dim item As ItemLista = CType(List1.Rows(e.RowIndex).DataBoundItem, ItemLista)
+        item.Check = Not item.Check
+        List1.InvalidateRow(e.RowIndex)
+        Dim filtro As New Filtro(MovimentosUltimoFiltro, item.Id, item.Valor)
+        If item.Check Then
+            If Not Filtros.Contains(filtro) Then Filtros.Add(filtro)
+        Else
+            Filtros.Remove(filtro)
+        End If
+        For Each botao As Control In FlowLayoutPanel2.Controls
+            botao.Enabled = Filtros.Count > 0
+        Next
+        imgSetaAcima2.Visible = Filtros.Count > 0
+        Help_Movimentos(Filtros, Nothing, dtPeriodoInicial.Value, dtPeriodoFinal.Value)
+    End Sub
+
+
+    Private Async Sub frmGrafico7_Load(sender As Object, e As EventArgs) Handles MyBase.Load
+        Try
+            CarregaBotoes()
+            frmGrafico7()
+            IniciaTela(yMovimentos_FocoMes, yMovimentos_FocoAno)
+
+            List1.Columns("colunaQuantidade").HeaderCell.Style.Alignment = DataGridViewContentAlignment.MiddleRight
+            List1.Columns("colunaValor").HeaderCell.Style.Alignment = DataGridViewContentAlignment.MiddleRight
+            If Seguranca.SegurancaHabilitada Then List1.Columns("colunaValor").Visible = PermiteVisualizarValor
+
+            Await TelemetriaStorage.RegistrarEventoAsync("Movimentos - Filtro")
+        Catch ex As Exception
+            MessageBox.Show("Ocorre um problema ao carregar este módulo." & vbNewLine & vbNewLine & "Detalhes: " & ex.Message)
+        End Try
+    End Sub
+
+    Private Sub btnTudo_EnabledChanged(sender As Object, e As EventArgs) Handles btnTudo.EnabledChanged
+        imgSetaAcima1.Visible = btnTudo.Enabled
+    End Sub
+
+    Private Sub cmbFocoAno1_SelectedIndexChanged(sender As Object, e As EventArgs) Handles cmbFocoAno1.SelectedIndexChanged
+        imgSetaEsquerda1.Visible = True
+        yMovimentos_FocoAno = CInt(cmbFocoAno1.Text)
+    End Sub
+
+    Private Sub cmbFocoMes_EnabledChanged(sender As Object, e As EventArgs) Handles cmbFocoMes.EnabledChanged
+        setaFoco.Visible = cmbFocoMes.Enabled
+    End Sub
+
+    Private Sub dtPeriodoInicial_EnabledChanged(sender As Object, e As EventArgs) Handles dtPeriodoInicial.EnabledChanged
+        setaPeriodo.Visible = dtPeriodoInicial.Enabled
+    End Sub
 
 End Class

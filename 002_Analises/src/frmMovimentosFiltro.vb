@@ -1,6 +1,5 @@
 Imports System.ComponentModel
 Imports Cyreren.Analises.Model
-Imports Cyreren.Analises.WpfControls
 Imports Cyreren.Core
 Imports Cyreren.Core.Model
 
@@ -75,8 +74,5 @@ Partial Friend Class frmMovimentosFiltro
     ''' These properties have no initializer, so each stays Nothing until assigned and must be
     ''' checked or set before use.
     ''' </summary>
-    Private Property ListaValores As List(Of ItemLista)
-    Private Property Filtros As List(Of Filtro)
-    Private Property Filtros2 As List(Of Filtro)
 
 End Class

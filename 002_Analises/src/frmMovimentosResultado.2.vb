@@ -1,10 +1,5 @@
-Imports System.Windows.Controls
-Imports System.Windows.Threading
 Imports System.Windows.Forms
-Imports Cyreren.Analises.loja.BK
 Imports Cyreren.Core.Model
-Imports Cyreren.Core.Repositories
-Imports Cyreren.Analises.WpfControls
 Imports System.Text
 Imports ChartDirector
 

@@ -24,7 +24,6 @@ Partial Class frmMovimentosResultado
         Me.Chart1 = New ChartDirector.WinChartViewer()
         Me.Chart2 = New ChartDirector.WinChartViewer()
         Me.PictureBox1 = New PictureBox()
-        Me.PrintForm1 = New Microsoft.VisualBasic.PowerPacks.Printing.PrintForm(components)
         Me.TableLayoutPanel1 = New TableLayoutPanel()
         Me.PrintDocument1 = New Printing.PrintDocument()
         Me.menuExportar = New ContextMenuStrip(components)
@@ -209,13 +208,6 @@ Partial Class frmMovimentosResultado
         Me.PictureBox1.TabIndex = 50
         Me.PictureBox1.TabStop = False
         '
-        'PrintForm1
-        '
-        Me.PrintForm1.DocumentName = "document"
-        Me.PrintForm1.Form = Me
-        Me.PrintForm1.PrintAction = Drawing.Printing.PrintAction.PrintToPrinter
-        Me.PrintForm1.PrinterSettings = CType(resources.GetObject("PrintForm1.PrinterSettings"), Drawing.Printing.PrinterSettings)
-        Me.PrintForm1.PrintFileName = Nothing
         '
         'TableLayoutPanel1
         '
@@ -357,7 +349,6 @@ Partial Class frmMovimentosResultado
     Friend WithEvents Chart2 As ChartDirector.WinChartViewer
     Friend WithEvents PictureBox1 As PictureBox
     Public WithEvents cmbFocoAno1 As ComboBox
-    Friend WithEvents PrintForm1 As Microsoft.VisualBasic.PowerPacks.Printing.PrintForm
     Friend WithEvents TableLayoutPanel1 As TableLayoutPanel
     Friend WithEvents PrintDocument1 As Printing.PrintDocument
     Friend WithEvents botaoExportar As PictureBox
@@ -372,6 +363,4 @@ Partial Class frmMovimentosResultado
     Friend WithEvents imgLista As Menu
     Friend WithEvents imgGrafico As Menu
 
-    Public Property MesBase As Integer
-    Public Property AnoBase As Integer
 End Class

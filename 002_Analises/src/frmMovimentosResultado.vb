@@ -1,6 +1,5 @@
 Imports System.Drawing.Printing
 Imports ChartDirector
-Imports Cyreren.Analises.WpfControls
 Imports Cyreren.Core.Model
 
 <Global.Microsoft.VisualBasic.CompilerServices.DesignerGenerated()> _

@@ -1,9 +1,10 @@
+Imports Cyreren.Core.Model
+Imports Cyreren.Analises.Model.Pesquisas
 Imports Cyreren.Analises
 Partial Friend Class frmParticipacaoFiltro
 	Inherits System.Windows.Forms.Form
 #Region "Interface"
 
-    Private ListaValores As List(Of Model.ItemLista)
 #End Region
 
 #Region "Fechamento do Formulário"
@@ -55,7 +56,7 @@ Partial Friend Class frmParticipacaoFiltro
             List1.CurrentCell = Nothing
             ' ToList binds a snapshot, so later changes to ListaValores appear only after the next
             ' edit.
-            List1.DataSource = ListaValores.Where(Function(i) i.Descricao.Contains(busca)).ToList()
+            List1.DataSource = ListaValores.Where(Function(i) i.Valor.Contains(busca)).ToList()
         End If
 	End Sub
 
@@ -172,5 +173,52 @@ Partial Friend Class frmParticipacaoFiltro
 		yParticipa_AnoFinal1 = dtPeriodoFinal.Value.Year
 	End Sub
 #End Region
+
+
+    ''' <summary>
+    ''' Lists the values of the chosen dimension sold in the period, under the base filters and, in
+    ''' the second row, the extra ones; the period is locked from then on.
+    ''' </summary>
+    Private Async Function PreencheListaAsync(ByVal coluna As eTipoColuna) As Task
+        LimpaLista()
+        txtPesquisa.Text = ""
+        txtPesquisa.Enabled = True
+        List1.Enabled = True
+
+        yParticipa_Prossegue = 0 : Consiste_Parametros()
+        If yParticipa_Prossegue = 0 Then
+            dtPeriodoInicial.Enabled = False
+            dtPeriodoFinal.Enabled = False
+            MontaData()
+
+            imgSetaEsquerda1.Visible = False
+            imgSetaAbaixo1.Visible = True
+            imagemAguarde.Visible = True
+            ListaValores = Await Pesquisa.RetornaListaAsync(Banco, Filtros, coluna, Tipos, dtPeriodoInicial.Value, dtPeriodoFinal.Value, Filtros2, Nothing)
+            List1.DataSource = ListaValores
+            imagemAguarde.Visible = False
+
+            Help_Participa(Filtros, Filtros2, dtPeriodoInicial.Value, dtPeriodoFinal.Value)
+        End If
+    End Function
+
+    ''' <summary>
+    ''' Shows the help step that matches the screen's state, as Help_Movimentos does.
+    ''' </summary>
+    Private Sub Help_Participa(filtros1 As List(Of Filtro), filtros2 As List(Of Filtro), dataInicial As Date, dataFinal As Date)
+        Dim passo As Participacao.PassoAjudaParticipacao
+        If ParticipacaoUltimoFiltro1 = 0 Then
+            passo = Participacao.PassoAjudaParticipacao.TelaInicial
+        ElseIf filtros1.Count = 0 And ParticipacaoUltimoFiltro2 = 0 Then
+            passo = Participacao.PassoAjudaParticipacao.DataBloqueadas
+        ElseIf ParticipacaoUltimoFiltro2 = 0 Then
+            passo = Participacao.PassoAjudaParticipacao.FiltrosPrimariosSelecionados
+        ElseIf filtros2.Count = 0 Then
+            passo = Participacao.PassoAjudaParticipacao.FiltrosSecundariosIniciados
+        Else
+            passo = Participacao.PassoAjudaParticipacao.FiltrosSecundariosSelecionados
+        End If
+        NetControl1.Navigate(Participacao.RetornaHtmlHelp(passo, dataInicial, dataFinal, filtros1, If(filtros2, New List(Of Filtro)), ModuloGlobal.Tipos))
+    End Sub
 
 End Class

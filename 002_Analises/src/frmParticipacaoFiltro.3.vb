@@ -329,10 +329,69 @@ Partial Friend Class frmParticipacaoFiltro
 
     Private Sub btnDisponivela_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnSubgrupo.Click
         ' The last filter type is stored before the list is filled.
-        ParticipacaoUltimoFiltro1 = eTipoColuna.Grupo
-        PreencheListaAsync(eTipoColuna.Grupo)
+        ParticipacaoUltimoFiltro1 = eTipoColuna.Subgrupo
+        PreencheListaAsync(eTipoColuna.Subgrupo)
     End Sub
 
 #End Region
+
+
+    ''' <summary>
+    ''' The filter screen's controls follow the window through their anchors and panels.
+    ''' </summary>
+    Public Sub RedimensionaForm() Implements iFormFilho.RedimensionaForm
+    End Sub
+
+    Public Sub IniciaTela() Implements iFormFilho.IniciaTela
+        frmGrafico3()
+    End Sub
+
+    Private Sub btnSubgrupo2_Click(sender As Object, e As EventArgs) Handles btnSubgrupo2.Click
+        ParticipacaoUltimoFiltro2 = eTipoColuna.Subgrupo
+        PreencheListaAsync(eTipoColuna.Subgrupo)
+    End Sub
+
+    ''' <summary>
+    ''' Clicking a value in the list checks it and adds it to the base filters, or in the second row to the extra
+    ''' ones (clicking again takes it out); once a base value is chosen the second row opens.
+    ''' </summary>
+    Private Sub List1_CellClick(sender As Object, e As DataGridViewCellEventArgs) Handles List1.CellClick
+        If e.RowIndex < 0 Then Return
+        Dim item As Cyreren.Analises.Model.ItemLista = CType(List1.Rows(e.RowIndex).DataBoundItem, Cyreren.Analises.Model.ItemLista)
+        item.Check = Not item.Check
+        List1.InvalidateRow(e.RowIndex)
+        Dim segunda As Boolean = ParticipacaoUltimoFiltro2 <> 0
+        Dim lista As List(Of Filtro) = If(segunda, Filtros2, Filtros)
+        Dim filtro As New Filtro(If(segunda, ParticipacaoUltimoFiltro2, ParticipacaoUltimoFiltro1), item.Id, item.Valor)
+        If item.Check Then
+            If Not lista.Contains(filtro) Then lista.Add(filtro)
+        Else
+            lista.Remove(filtro)
+        End If
+        If Not segunda Then
+            For Each botao As Control In FlowLayoutPanel2.Controls
+                botao.Enabled = Filtros.Count > 0
+            Next
+        End If
+        botaoGerar.Ativo = Filtros2.Count > 0
+        Help_Participa(Filtros, Filtros2, dtPeriodoInicial.Value, dtPeriodoFinal.Value)
+    End Sub
+
+    Private Async Sub frmGrafico3_Load(sender As Object, e As EventArgs) Handles MyBase.Load
+        Try
+            carregaBotoes()
+            frmGrafico3()
+            List1.Columns("colunaQuantidade").HeaderCell.Style.Alignment = DataGridViewContentAlignment.MiddleRight
+            List1.Columns("colunaValor").HeaderCell.Style.Alignment = DataGridViewContentAlignment.MiddleRight
+            If Seguranca.SegurancaHabilitada Then List1.Columns("colunaValor").Visible = PermiteVisualizarValor
+            Await Cyreren.Analises.Services.TelemetriaStorage.RegistrarEventoAsync("Participação - Filtro")
+        Catch ex As Exception
+            MessageBox.Show("Ocorre um problema ao carregar este módulo." & vbNewLine & vbNewLine & "Detalhes: " & ex.Message)
+        End Try
+    End Sub
+
+    Private Sub dtPeriodoInicial_EnabledChanged(sender As Object, e As EventArgs) Handles dtPeriodoInicial.EnabledChanged
+        setaPeriodo.Visible = dtPeriodoInicial.Enabled
+    End Sub
 
 End Class

@@ -47,11 +47,6 @@ Partial Friend Class frmParticipacaoFiltro
     ''' The rows shown in List1. LimpaLista replaces this list as a whole.
     ''' </summary>
     Private Property ListaValores As List(Of Cyreren.Analises.Model.ItemLista)
-    ''' <summary>
-    ''' Passed to Help_Participa together with Filtros2 when the total is chosen.
-    ''' </summary>
-    Public Property Filtros As List(Of Filtro)
-    Public Property Filtros2 As List(Of Filtro)
 
     ''' <summary>
     ''' Lays the visible breakdown buttons out in two rows of equal count. An odd count is rounded
@@ -93,46 +88,46 @@ Partial Friend Class frmParticipacaoFiltro
     ''' Both fill the same list.
     ''' </summary>
     Private Sub btnCanais_Click(eventSender As Object, eventArgs As EventArgs) Handles btnCanal.Click
-        ParticipacaoUltimoFiltro1 = eTipoColuna.tCanal
-        PreencheListaAsync(eTipoColuna.tCanal)
+        ParticipacaoUltimoFiltro1 = eTipoColuna.Canal
+        PreencheListaAsync(eTipoColuna.Canal)
     End Sub
 
     Private Sub btnCanais2_Click(eventSender As Object, eventArgs As EventArgs) Handles btnCanal2.Click
-        ParticipacaoUltimoFiltro2 = eTipoColuna.tCanal
-        PreencheListaAsync(eTipoColuna.tCanal)
+        ParticipacaoUltimoFiltro2 = eTipoColuna.Canal
+        PreencheListaAsync(eTipoColuna.Canal)
     End Sub
 
     Private Sub btnCidade_Click(eventSender As Object, eventArgs As EventArgs) Handles btnCidade.Click
-        ParticipacaoUltimoFiltro1 = eTipoColuna.tNomeCidade
-        PreencheListaAsync(eTipoColuna.tNomeCidade)
+        ParticipacaoUltimoFiltro1 = eTipoColuna.Cidade
+        PreencheListaAsync(eTipoColuna.Cidade)
     End Sub
 
     Private Sub btnCidade2_Click(eventSender As Object, eventArgs As EventArgs) Handles btnCidade2.Click
-        ParticipacaoUltimoFiltro2 = eTipoColuna.tNomeCidade
-        PreencheListaAsync(eTipoColuna.tNomeCidade)
+        ParticipacaoUltimoFiltro2 = eTipoColuna.Cidade
+        PreencheListaAsync(eTipoColuna.Cidade)
     End Sub
 
     Private Sub btnCliente_Click(eventSender As Object, eventArgs As EventArgs) Handles btnCliente.Click
-        ParticipacaoUltimoFiltro1 = eTipoColuna.tCliente
-        PreencheListaAsync(eTipoColuna.tCliente)
+        ParticipacaoUltimoFiltro1 = eTipoColuna.Cliente
+        PreencheListaAsync(eTipoColuna.Cliente)
     End Sub
 
     Private Sub btnCliente2_Click(eventSender As Object, eventArgs As EventArgs) Handles btnCliente2.Click
-        ParticipacaoUltimoFiltro2 = eTipoColuna.tCliente
-        PreencheListaAsync(eTipoColuna.tCliente)
+        ParticipacaoUltimoFiltro2 = eTipoColuna.Cliente
+        PreencheListaAsync(eTipoColuna.Cliente)
     End Sub
 
     ''' <summary>
     ''' btnCoringa maps to tNomeColuna1.
     ''' </summary>
     Private Sub btnCoringa_Click(eventSender As Object, eventArgs As EventArgs) Handles btnCoringa.Click
-        ParticipacaoUltimoFiltro1 = eTipoColuna.tNomeColuna1
-        PreencheListaAsync(eTipoColuna.tNomeColuna1)
+        ParticipacaoUltimoFiltro1 = eTipoColuna.Coringa
+        PreencheListaAsync(eTipoColuna.Coringa)
     End Sub
 
     Private Sub btnCoringa2_Click(eventSender As Object, eventArgs As EventArgs) Handles btnCoringa2.Click
-        ParticipacaoUltimoFiltro2 = eTipoColuna.tNomeColuna1
-        PreencheListaAsync(eTipoColuna.tNomeColuna1)
+        ParticipacaoUltimoFiltro2 = eTipoColuna.Coringa
+        PreencheListaAsync(eTipoColuna.Coringa)
     End Sub
 
     ''' <summary>
@@ -140,95 +135,95 @@ Partial Friend Class frmParticipacaoFiltro
     ''' which maps to tNomeDisponivel.
     ''' </summary>
     Private Sub btnDisponivel_Click(eventSender As Object, eventArgs As EventArgs) Handles btnGrupo.Click
-        ParticipacaoUltimoFiltro1 = eTipoColuna.tNomeDisponivel
-        PreencheListaAsync(eTipoColuna.tNomeDisponivel)
+        ParticipacaoUltimoFiltro1 = eTipoColuna.Grupo
+        PreencheListaAsync(eTipoColuna.Grupo)
     End Sub
 
     ''' <summary>
     ''' Second-row counterpart, tied to btnGrupo2.
     ''' </summary>
     Private Sub btnDisponivel2_Click(eventSender As Object, eventArgs As EventArgs) Handles btnGrupo2.Click
-        ParticipacaoUltimoFiltro2 = eTipoColuna.tNomeDisponivel
-        PreencheListaAsync(eTipoColuna.tNomeDisponivel)
+        ParticipacaoUltimoFiltro2 = eTipoColuna.Grupo
+        PreencheListaAsync(eTipoColuna.Grupo)
     End Sub
     Private Sub btnEstado_Click(eventSender As Object, eventArgs As EventArgs) Handles btnEstado.Click
-        ParticipacaoUltimoFiltro1 = eTipoColuna.tEstado
-        PreencheListaAsync(eTipoColuna.tEstado)
+        ParticipacaoUltimoFiltro1 = eTipoColuna.Estado
+        PreencheListaAsync(eTipoColuna.Estado)
     End Sub
 
     Private Sub btnEstado2_Click(eventSender As Object, eventArgs As EventArgs) Handles btnEstado2.Click
-        ParticipacaoUltimoFiltro2 = eTipoColuna.tEstado
-        PreencheListaAsync(eTipoColuna.tEstado)
+        ParticipacaoUltimoFiltro2 = eTipoColuna.Estado
+        PreencheListaAsync(eTipoColuna.Estado)
     End Sub
 
     Private Sub btnGerente_Click(eventSender As Object, eventArgs As EventArgs) Handles btnGerente.Click
-        ParticipacaoUltimoFiltro1 = eTipoColuna.tGerente
-        PreencheListaAsync(eTipoColuna.tGerente)
+        ParticipacaoUltimoFiltro1 = eTipoColuna.Gerente
+        PreencheListaAsync(eTipoColuna.Gerente)
     End Sub
 
     Private Sub btnGerente2_Click(eventSender As Object, eventArgs As EventArgs) Handles btnGerente2.Click
-        ParticipacaoUltimoFiltro2 = eTipoColuna.tGerente
-        PreencheListaAsync(eTipoColuna.tGerente)
+        ParticipacaoUltimoFiltro2 = eTipoColuna.Gerente
+        PreencheListaAsync(eTipoColuna.Gerente)
     End Sub
 
     Private Sub btnLinhaProduto1_Click(eventSender As Object, eventArgs As EventArgs) Handles btnLinha.Click
-        ParticipacaoUltimoFiltro1 = eTipoColuna.tLinhaProduto
-        PreencheListaAsync(eTipoColuna.tLinhaProduto)
+        ParticipacaoUltimoFiltro1 = eTipoColuna.Linha
+        PreencheListaAsync(eTipoColuna.Linha)
     End Sub
 
     Private Sub btnLinhaProduto2_Click(eventSender As Object, eventArgs As EventArgs) Handles btnLinha2.Click
-        ParticipacaoUltimoFiltro2 = eTipoColuna.tLinhaProduto
-        PreencheListaAsync(eTipoColuna.tLinhaProduto)
+        ParticipacaoUltimoFiltro2 = eTipoColuna.Linha
+        PreencheListaAsync(eTipoColuna.Linha)
     End Sub
 
     Private Sub btnMarca_Click(eventSender As Object, eventArgs As EventArgs) Handles btnMarca.Click
-        ParticipacaoUltimoFiltro1 = eTipoColuna.tMarca
-        PreencheListaAsync(eTipoColuna.tMarca)
+        ParticipacaoUltimoFiltro1 = eTipoColuna.Marca
+        PreencheListaAsync(eTipoColuna.Marca)
     End Sub
 
     Private Sub btnMarca2_Click(eventSender As Object, eventArgs As EventArgs) Handles btnMarca2.Click
-        ParticipacaoUltimoFiltro2 = eTipoColuna.tMarca
-        PreencheListaAsync(eTipoColuna.tMarca)
+        ParticipacaoUltimoFiltro2 = eTipoColuna.Marca
+        PreencheListaAsync(eTipoColuna.Marca)
     End Sub
 
     Private Sub btnProduto_Click(eventSender As Object, eventArgs As EventArgs) Handles btnProduto.Click
-        ParticipacaoUltimoFiltro1 = eTipoColuna.tProduto
-        PreencheListaAsync(eTipoColuna.tProduto)
+        ParticipacaoUltimoFiltro1 = eTipoColuna.Produto
+        PreencheListaAsync(eTipoColuna.Produto)
     End Sub
 
     Private Sub btnProduto2_Click(eventSender As Object, eventArgs As EventArgs) Handles btnProduto2.Click
-        ParticipacaoUltimoFiltro2 = eTipoColuna.tProduto
-        PreencheListaAsync(eTipoColuna.tProduto)
+        ParticipacaoUltimoFiltro2 = eTipoColuna.Produto
+        PreencheListaAsync(eTipoColuna.Produto)
     End Sub
 
     Private Sub btnRegiao_Click(eventSender As Object, eventArgs As EventArgs) Handles btnRegiao.Click
-        ParticipacaoUltimoFiltro1 = eTipoColuna.tRegiao
-        PreencheListaAsync(eTipoColuna.tRegiao)
+        ParticipacaoUltimoFiltro1 = eTipoColuna.Regiao
+        PreencheListaAsync(eTipoColuna.Regiao)
     End Sub
 
     Private Sub btnRegiao2_Click(eventSender As Object, eventArgs As EventArgs) Handles btnRegiao2.Click
-        ParticipacaoUltimoFiltro2 = eTipoColuna.tRegiao
-        PreencheListaAsync(eTipoColuna.tRegiao)
+        ParticipacaoUltimoFiltro2 = eTipoColuna.Regiao
+        PreencheListaAsync(eTipoColuna.Regiao)
     End Sub
 
     Private Sub btnRepres_Click(eventSender As Object, eventArgs As EventArgs) Handles btnRepresentante.Click
-        ParticipacaoUltimoFiltro1 = eTipoColuna.tRepresentante
-        PreencheListaAsync(eTipoColuna.tRepresentante)
+        ParticipacaoUltimoFiltro1 = eTipoColuna.Representante
+        PreencheListaAsync(eTipoColuna.Representante)
     End Sub
 
     Private Sub btnRepres2_Click(eventSender As Object, eventArgs As EventArgs) Handles btnRepresentante2.Click
-        ParticipacaoUltimoFiltro2 = eTipoColuna.tRepresentante
-        PreencheListaAsync(eTipoColuna.tRepresentante)
+        ParticipacaoUltimoFiltro2 = eTipoColuna.Representante
+        PreencheListaAsync(eTipoColuna.Representante)
     End Sub
 
     Private Sub btnSegmento_Click(eventSender As Object, eventArgs As EventArgs) Handles btnSegmento.Click
-        ParticipacaoUltimoFiltro1 = eTipoColuna.tSegmento
-        PreencheListaAsync(eTipoColuna.tSegmento)
+        ParticipacaoUltimoFiltro1 = eTipoColuna.Segmento
+        PreencheListaAsync(eTipoColuna.Segmento)
     End Sub
 
     Private Sub btnSegmento2_Click(eventSender As Object, eventArgs As EventArgs) Handles btnSegmento2.Click
-        ParticipacaoUltimoFiltro2 = eTipoColuna.tSegmento
-        PreencheListaAsync(eTipoColuna.tSegmento)
+        ParticipacaoUltimoFiltro2 = eTipoColuna.Segmento
+        PreencheListaAsync(eTipoColuna.Segmento)
     End Sub
 
     ''' <summary>
@@ -250,7 +245,7 @@ Partial Friend Class frmParticipacaoFiltro
             dtPeriodoFinal.Enabled = False
 
             ' TESTE00 as the first breakdown is paired here with the caption "Todas as vendas".
-            ParticipacaoUltimoFiltro1 = eTipoColuna.TESTE00
+            ParticipacaoUltimoFiltro1 = 0
             yParticipa_ListHelpCampo = "Todas as vendas"
             btnTotal.Enabled = False
             ' First-row buttons are disabled and second-row ones enabled, so a second breakdown
@@ -296,14 +291,14 @@ Partial Friend Class frmParticipacaoFiltro
     End Sub
 
     Private Sub btnUnidade_Click(eventSender As Object, eventArgs As EventArgs) Handles btnUnidade.Click
-        ParticipacaoUltimoFiltro1 = eTipoColuna.tUnidade
-        PreencheListaAsync(eTipoColuna.tUnidade)
+        ParticipacaoUltimoFiltro1 = eTipoColuna.Filial
+        PreencheListaAsync(eTipoColuna.Filial)
     End Sub
 
 
     Private Sub btnUnidade2_Click(eventSender As Object, eventArgs As EventArgs) Handles btnUnidade2.Click
-        ParticipacaoUltimoFiltro2 = eTipoColuna.tUnidade
-        PreencheListaAsync(eTipoColuna.tUnidade)
+        ParticipacaoUltimoFiltro2 = eTipoColuna.Filial
+        PreencheListaAsync(eTipoColuna.Filial)
     End Sub
 
     ''' <summary>
@@ -311,19 +306,19 @@ Partial Friend Class frmParticipacaoFiltro
     ''' btnSubgrupo2 take tNomeDisponivel2.
     ''' </summary>
     Private Sub carregaBotoes()
-        PreparaBotao(Tipos, eTipoColuna.tUnidade, btnUnidade, btnUnidade2)
-        PreparaBotao(Tipos, eTipoColuna.tEstado, btnEstado, btnEstado2)
-        PreparaBotao(Tipos, eTipoColuna.tNomeCidade, btnCidade, btnCidade2)
-        PreparaBotao(Tipos, eTipoColuna.tRegiao, btnRegiao, btnRegiao2)
-        PreparaBotao(Tipos, eTipoColuna.tGerente, btnGerente, btnGerente2)
-        PreparaBotao(Tipos, eTipoColuna.tRepresentante, btnRepresentante, btnRepresentante2)
-        PreparaBotao(Tipos, eTipoColuna.tCanal, btnCanal, btnCanal2)
-        PreparaBotao(Tipos, eTipoColuna.tSegmento, btnSegmento, btnSegmento2)
-        PreparaBotao(Tipos, eTipoColuna.tMarca, btnMarca, btnMarca2)
-        PreparaBotao(Tipos, eTipoColuna.tLinhaProduto, btnLinha, btnLinha2)
-        PreparaBotao(Tipos, eTipoColuna.tNomeDisponivel, btnGrupo, btnGrupo2)
-        PreparaBotao(Tipos, eTipoColuna.tNomeDisponivel2, btnSubgrupo, btnSubgrupo2)
-        PreparaBotao(Tipos, eTipoColuna.tNomeColuna1, btnCoringa, btnCoringa2)
+        PreparaBotao(Tipos, eTipoColuna.Filial, btnUnidade, btnUnidade2)
+        PreparaBotao(Tipos, eTipoColuna.Estado, btnEstado, btnEstado2)
+        PreparaBotao(Tipos, eTipoColuna.Cidade, btnCidade, btnCidade2)
+        PreparaBotao(Tipos, eTipoColuna.Regiao, btnRegiao, btnRegiao2)
+        PreparaBotao(Tipos, eTipoColuna.Gerente, btnGerente, btnGerente2)
+        PreparaBotao(Tipos, eTipoColuna.Representante, btnRepresentante, btnRepresentante2)
+        PreparaBotao(Tipos, eTipoColuna.Canal, btnCanal, btnCanal2)
+        PreparaBotao(Tipos, eTipoColuna.Segmento, btnSegmento, btnSegmento2)
+        PreparaBotao(Tipos, eTipoColuna.Marca, btnMarca, btnMarca2)
+        PreparaBotao(Tipos, eTipoColuna.Linha, btnLinha, btnLinha2)
+        PreparaBotao(Tipos, eTipoColuna.Grupo, btnGrupo, btnGrupo2)
+        PreparaBotao(Tipos, eTipoColuna.Subgrupo, btnSubgrupo, btnSubgrupo2)
+        PreparaBotao(Tipos, eTipoColuna.Coringa, btnCoringa, btnCoringa2)
     End Sub
 
     ''' <summary>
@@ -397,12 +392,15 @@ Partial Friend Class frmParticipacaoFiltro
         yParticipa_AnoFinal1 = dtPeriodoFinal.Value.Year
         Barra1.Visible = False
 
-        ParticipacaoUltimoFiltro1 = eTipoColuna.TESTE00
-        ParticipacaoUltimoFiltro2 = eTipoColuna.TESTE00
+        ParticipacaoUltimoFiltro1 = 0
+        ParticipacaoUltimoFiltro2 = 0
 
         yParticipa_xUltimo = ""
         yParticipa_xUltimo1 = ""
         LimpaLista()
+        Filtros = New List(Of Filtro)
+        Filtros2 = New List(Of Filtro)
+        Help_Participa(Filtros, Filtros2, dtPeriodoInicial.Value, dtPeriodoFinal.Value)
         ' The first row is enabled and the second disabled, matching the cleared breakdowns above.
         btnTotal.Enabled = True
         btnUnidade.Enabled = True

@@ -77,7 +77,7 @@ Partial Class frmRankingResultado
 
             ' First throws when no type's DescricaoPlural matches the combo text.
             RankingTipoDetalhe = Tipos.First(Function(t) t.DescricaoPlural = comboDetalhe2.Text).TipoColuna
-            Dim id As Integer = Tipo.RetornaIdDeValor(Tipos, comboDetalhe1.Text, RankingTipo.Value, StringConexao)
+            Dim id As Integer = Cyreren.Core.Model.Tipo.RetornaIdDeValor(Tipos, comboDetalhe1.Text, RankingTipo.Value, StringConexao)
             Dim fv As Filtro = New Filtro(RankingTipo.Value, id, comboDetalhe1.Text)
             Dim lst As New List(Of Filtro)
             ' Copies the main filters into a new list, so the detail filter never ends up in
@@ -100,6 +100,14 @@ Partial Class frmRankingResultado
         ' Export visibility is changed only while security is enabled.
         If Seguranca.SegurancaHabilitada Then botaoExportar.Visible = PermiteExportar
         Await TelemetriaStorage.RegistrarEventoAsync("Ranking - Resultado")
+    End Sub
+
+
+    ''' <summary>
+    ''' Redraws the chart at the form's new size, as the type combo does.
+    ''' </summary>
+    Public Sub RedimensionaForm() Implements iFormFilho.RedimensionaForm
+        FazGrafico_QuemeQuem1(Me.Width - 50, Me.Height - 100)
     End Sub
 
 End Class

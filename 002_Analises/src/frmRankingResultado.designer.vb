@@ -3,7 +3,6 @@ Partial Class frmRankingResultado
     Implements iFormFilho
 
     Friend WithEvents PictureBox1 As System.Windows.Forms.PictureBox
-    Friend WithEvents PrintForm1 As Microsoft.VisualBasic.PowerPacks.Printing.PrintForm
     Friend WithEvents PrintDocument1 As System.Drawing.Printing.PrintDocument
     Friend WithEvents botaoExportar As System.Windows.Forms.PictureBox
     Friend WithEvents menuExportar As System.Windows.Forms.ContextMenuStrip

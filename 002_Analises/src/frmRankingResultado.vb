@@ -62,7 +62,6 @@ Partial Class frmRankingResultado
         Me.Barra1 = New System.Windows.Forms.ProgressBar()
         Me.Chart1 = New ChartDirector.WinChartViewer()
         Me.PictureBox1 = New System.Windows.Forms.PictureBox()
-        Me.PrintForm1 = New Microsoft.VisualBasic.PowerPacks.Printing.PrintForm(Me.components)
         Me.PrintDocument1 = New System.Drawing.Printing.PrintDocument()
         Me.menuExportar = New System.Windows.Forms.ContextMenuStrip(Me.components)
         Me.menuEmail = New System.Windows.Forms.ToolStripMenuItem()
@@ -159,13 +158,6 @@ Partial Class frmRankingResultado
         Me.PictureBox1.TabIndex = 50
         Me.PictureBox1.TabStop = False
         '
-        'PrintForm1
-        '
-        Me.PrintForm1.DocumentName = "document"
-        Me.PrintForm1.Form = Me
-        Me.PrintForm1.PrintAction = System.Drawing.Printing.PrintAction.PrintToPrinter
-        Me.PrintForm1.PrinterSettings = CType(resources.GetObject("PrintForm1.PrinterSettings"), System.Drawing.Printing.PrinterSettings)
-        Me.PrintForm1.PrintFileName = Nothing
         '
         'menuExportar
         '

@@ -98,13 +98,13 @@ Partial Friend Class frmTendenciasFiltro
         ' from the filtros1 and tipo arguments. Those arguments only feed the HTML. With no last
         ' filter the help always starts at the initial step, whatever else is set.
         If Not TendenciasUltimoFiltro.HasValue Then
-            passo = PassoAjudaTendencias.Inicial
+            passo = PassoAjudaTendencias.TelaInicial
         ElseIf Filtros.Count = 0 And Not TendenciasTipo.HasValue Then
-            passo = PassoAjudaTendencias.AposSelecaoFiltroColuna
+            passo = PassoAjudaTendencias.DataBloqueadas
         ElseIf Not TendenciasTipo.HasValue Then
-            passo = PassoAjudaTendencias.AposSelecaoFiltroLinha
+            passo = PassoAjudaTendencias.FiltrosPrimariosSelecionados
         Else
-            passo = PassoAjudaTendencias.AposSelecaoTipoLinha
+            passo = PassoAjudaTendencias.TipoSelecionado
         End If
 
         Dim mensagem = Cyreren.Analises.Model.Pesquisas.Tendencias.RetornaHtmlHelp(passo, dataInicial, dataFinal, filtros1, tipo, Tipos)
@@ -134,7 +134,7 @@ Partial Friend Class frmTendenciasFiltro
             ' Yes groups the branches under CnpjRaiz. No, or closing the box, analyses each client
             ' separately.
             If MessageBox.Show("Deseja analisar os clientes agrupando suas filiais?", "Agrupar clientes", MessageBoxButtons.YesNo, MessageBoxIcon.Question) = System.Windows.Forms.DialogResult.Yes Then
-                TendenciasTipo = eTipoColuna.CnpjRaiz
+                TendenciasTipo = eTipoColuna.ClienteFilial
             Else
                 TendenciasTipo = eTipoColuna.Cliente
             End If
@@ -174,7 +174,7 @@ Partial Friend Class frmTendenciasFiltro
         If yFrequencia_Prossegue = 0 Then
             LimpaLista()
             botaoGerar.Ativo = True
-            TendenciasTipo = eTipoColuna.PastaClientes
+            TendenciasTipo = eTipoColuna.Grupo
             Help_Tendencias(Filtros, TendenciasTipo, dtPeriodoInicial.Value, dtPeriodoFinal.Value)
             Desabilita_Botoes()
         End If
@@ -226,7 +226,7 @@ Partial Friend Class frmTendenciasFiltro
         If yFrequencia_Prossegue = 0 Then
             LimpaLista()
             botaoGerar.Ativo = True
-            TendenciasTipo = eTipoColuna.GrupoProduto
+            TendenciasTipo = eTipoColuna.Linha
             Help_Tendencias(Filtros, TendenciasTipo, dtPeriodoInicial.Value, dtPeriodoFinal.Value)
             Desabilita_Botoes()
         End If
@@ -258,7 +258,7 @@ Partial Friend Class frmTendenciasFiltro
             imgSetaAcima1.Visible = False
 
             If MessageBox.Show("Deseja analisar os clientes agrupando suas filiais?", "Agrupar clientes", MessageBoxButtons.YesNo, MessageBoxIcon.Question) = System.Windows.Forms.DialogResult.Yes Then
-                TendenciasTipo = eTipoColuna.CnpjRaiz
+                TendenciasTipo = eTipoColuna.ClienteFilial
             Else
                 TendenciasTipo = eTipoColuna.Cliente
             End If
@@ -389,7 +389,7 @@ Partial Friend Class frmTendenciasFiltro
         If yFrequencia_Prossegue = 0 Then
             LimpaLista()
             botaoGerar.Ativo = True
-            TendenciasTipo = eTipoColuna.Unidade
+            TendenciasTipo = eTipoColuna.Filial
             Help_Tendencias(Filtros, TendenciasTipo, dtPeriodoInicial.Value, dtPeriodoFinal.Value)
             Desabilita_Botoes()
         End If
@@ -401,7 +401,7 @@ Partial Friend Class frmTendenciasFiltro
     ''' are not prepared here, so this method leaves their buttons untouched.
     ''' </summary>
     Private Sub carregaBotoes()
-        Cyreren.Analises.Utils.PreparaBotao(Tipos, eTipoColuna.Unidade, btnUnidade, btnUnidade2)
+        Cyreren.Analises.Utils.PreparaBotao(Tipos, eTipoColuna.Filial, btnUnidade, btnUnidade2)
         Cyreren.Analises.Utils.PreparaBotao(Tipos, eTipoColuna.Estado, btnEstado, btnEstado2)
         Cyreren.Analises.Utils.PreparaBotao(Tipos, eTipoColuna.Cidade, btnCidade, btnCidade2)
         Cyreren.Analises.Utils.PreparaBotao(Tipos, eTipoColuna.Regiao, btnRegiao, btnRegiao2)
@@ -410,8 +410,8 @@ Partial Friend Class frmTendenciasFiltro
         Cyreren.Analises.Utils.PreparaBotao(Tipos, eTipoColuna.Canal, btnCanal, btnCanal2)
         Cyreren.Analises.Utils.PreparaBotao(Tipos, eTipoColuna.Segmento, btnSegmento, btnSegmento2)
         Cyreren.Analises.Utils.PreparaBotao(Tipos, eTipoColuna.Marca, btnMarca, btnMarca2)
-        Cyreren.Analises.Utils.PreparaBotao(Tipos, eTipoColuna.GrupoProduto, btnLinha, btnLinha2)
-        Cyreren.Analises.Utils.PreparaBotao(Tipos, eTipoColuna.PastaClientes, btnGrupo, btnGrupo2)
+        Cyreren.Analises.Utils.PreparaBotao(Tipos, eTipoColuna.Linha, btnLinha, btnLinha2)
+        Cyreren.Analises.Utils.PreparaBotao(Tipos, eTipoColuna.Grupo, btnGrupo, btnGrupo2)
         Cyreren.Analises.Utils.PreparaBotao(Tipos, eTipoColuna.Subgrupo, btnSubgrupo, btnSubgrupo2)
         Cyreren.Analises.Utils.PreparaBotao(Tipos, eTipoColuna.Coringa, btnCoringa, btnCoringa2)
     End Sub

@@ -1,18 +1,11 @@
 Option Compare Text
 Imports Cyreren.Analises.Model
-Imports Cyreren.Analises.Biblioteca
 Imports Cyreren.Core.Model
-Imports Cyreren.Analises.PP
 
 Partial Class frmTendenciasFiltro
     Inherits System.Windows.Forms.Form
     Implements iFormFilho
 
-    ''' <summary>
-    ''' Full unfiltered value list. The grid may be bound to a filtered copy of it.
-    ''' </summary>
-    Private ListaValores As List(Of ItemLista)
-    Public Property Filtros As List(Of Filtro)
 
     ''' <summary>
     ''' Puts the form into its default state: whole-month period, first-level dimension buttons on,
@@ -21,6 +14,7 @@ Partial Class frmTendenciasFiltro
     Public Sub frmGrafico8()
 
         LimpaLista()
+        Filtros = New List(Of Filtro)
 
         'MONTA DATAS***************************************************************************************************************
         Me.dtPeriodoInicial.Value = xDataInicio
@@ -201,7 +195,7 @@ Partial Class frmTendenciasFiltro
             ' restores every item. String.Contains is case-sensitive, so the upper-cased text only
             ' matches names held in upper case. Where throws if ListaValores is Nothing, and a
             ' Nothing Nome throws too.
-            List1.DataSource = ListaValores.Where(Function(i) i.Nome.Contains(txt)).ToList
+            List1.DataSource = ListaValores.Where(Function(i) i.Valor.Contains(txt)).ToList
         End If
     End Sub
 
@@ -326,5 +320,16 @@ Partial Class frmTendenciasFiltro
 
     End Sub
 
+
+
+    ''' <summary>
+    ''' The filter screen's controls follow the window through their anchors and panels.
+    ''' </summary>
+    Public Sub RedimensionaForm() Implements iFormFilho.RedimensionaForm
+    End Sub
+
+    Public Sub IniciaTela() Implements iFormFilho.IniciaTela
+        frmGrafico8()
+    End Sub
 
 End Class

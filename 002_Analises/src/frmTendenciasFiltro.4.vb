@@ -1,14 +1,10 @@
 Option Compare Text
 
 Imports System.Drawing.Drawing2D
-Imports Cyreren.Analises.Dados
-Imports Cyreren.Analises.Excecoes
-Imports Cyreren.Analises.Log
-Imports Cyreren.Analises.Model.Geradores
+Imports Cyreren.Analises.Model
 Imports Cyreren.Analises.Model.Pesquisas
 Imports Cyreren.Analises.Services
 Imports Cyreren.Core.Model
-Imports Cyreren.Core.Model.Pesquisas
 
 Partial Friend Class frmTendenciasFiltro
     Inherits System.Windows.Forms.Form
@@ -42,9 +38,9 @@ Partial Friend Class frmTendenciasFiltro
 
     Private Async Sub btnUnidade_Click(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles btnUnidade.Click
 
-        TendenciasUltimoFiltro = eTipoColuna.Unidade
+        TendenciasUltimoFiltro = eTipoColuna.Filial
 
-        Await preencheListaAsync(eTipoColuna.Unidade)
+        Await preencheListaAsync(eTipoColuna.Filial)
 
     End Sub
 
@@ -154,6 +150,38 @@ Partial Friend Class frmTendenciasFiltro
 
         Await preencheListaAsync(eTipoColuna.Subgrupo)
 
+    End Sub
+
+
+    ''' <summary>
+    ''' Clicking a value in the list checks it and adds it to the filters (clicking again takes it out); once a value is
+    ''' chosen the second row of buttons opens.
+    ''' </summary>
+    Private Sub List1_CellClick(sender As Object, e As DataGridViewCellEventArgs) Handles List1.CellClick
+        If e.RowIndex < 0 Then Return
+        Dim item As ItemLista = CType(List1.Rows(e.RowIndex).DataBoundItem, ItemLista)
+        item.Check = Not item.Check
+        List1.InvalidateRow(e.RowIndex)
+        Dim filtro As New Filtro(TendenciasUltimoFiltro.Value, item.Id, item.Valor)
+        If item.Check Then
+            If Not Filtros.Contains(filtro) Then Filtros.Add(filtro)
+        Else
+            Filtros.Remove(filtro)
+        End If
+        For Each botao As Control In FlowLayoutPanel2.Controls
+            botao.Enabled = Filtros.Count > 0
+        Next
+        imgSetaAcima2.Visible = Filtros.Count > 0
+        Help_Tendencias(Filtros, TendenciasTipo, dtPeriodoInicial.Value, dtPeriodoFinal.Value)
+    End Sub
+
+
+    Private Sub btnTudo_EnabledChanged(sender As Object, e As EventArgs) Handles btnTudo.EnabledChanged
+        imgSetaAcima1.Visible = btnTudo.Enabled
+    End Sub
+
+    Private Sub dtPeriodoInicial_EnabledChanged(sender As Object, e As EventArgs) Handles dtPeriodoInicial.EnabledChanged
+        setaPeriodo.Visible = dtPeriodoInicial.Enabled
     End Sub
 
 End Class

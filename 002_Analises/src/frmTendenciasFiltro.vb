@@ -1,6 +1,5 @@
 Imports Cyreren.Analises.Model
 Imports Cyreren.Core.Model
-Imports Cyreren.Analises.WpfControls
 
 <Global.Microsoft.VisualBasic.CompilerServices.DesignerGenerated()>
 Partial Friend Class frmTendenciasFiltro
@@ -47,18 +46,6 @@ Partial Friend Class frmTendenciasFiltro
     Friend WithEvents FlowLayoutPanel1 As System.Windows.Forms.FlowLayoutPanel
     Friend WithEvents FlowLayoutPanel2 As System.Windows.Forms.FlowLayoutPanel
     Friend WithEvents Label4 As System.Windows.Forms.Label
-
-    ''' <summary>
-    ''' A ReadOnly auto-property can be assigned only in a constructor or initializer of this class.
-    ''' Callers still get the list itself and can add or remove items.
-    ''' </summary>
-    Public ReadOnly Property ListaValores As List(Of ItemLista)
-
-    ''' <summary>
-    ''' Same rule as ListaValores: the reference is fixed after construction, but its contents are
-    ''' not.
-    ''' </summary>
-    Public ReadOnly Property Filtros As List(Of Filtro)
 
     ''' <summary>
     ''' InitializeComponent must run before any control field is used, because every WithEvents

@@ -49,7 +49,6 @@ Partial Class frmTendenciasResultado
         Me.lblMenos = New System.Windows.Forms.Label()
         Me.Chart1 = New ChartDirector.WinChartViewer()
         Me.PictureBox1 = New System.Windows.Forms.PictureBox()
-        Me.PrintForm1 = New Microsoft.VisualBasic.PowerPacks.Printing.PrintForm(Me.components)
         Me.imgLista = New Analises.Menu()
         Me.imgGrafico = New Analises.Menu()
         Me.PrintDocument1 = New System.Drawing.Printing.PrintDocument()
@@ -200,13 +199,6 @@ Partial Class frmTendenciasResultado
         Me.PictureBox1.TabIndex = 50
         Me.PictureBox1.TabStop = False
         '
-        'PrintForm1
-        '
-        Me.PrintForm1.DocumentName = "document"
-        Me.PrintForm1.Form = Me
-        Me.PrintForm1.PrintAction = System.Drawing.Printing.PrintAction.PrintToPrinter
-        Me.PrintForm1.PrinterSettings = CType(resources.GetObject("PrintForm1.PrinterSettings"), System.Drawing.Printing.PrinterSettings)
-        Me.PrintForm1.PrintFileName = Nothing
         '
         'imgLista
         '
@@ -341,7 +333,6 @@ Partial Class frmTendenciasResultado
     Friend WithEvents imgLista As Analises.Menu
     Friend WithEvents imgGrafico As Analises.Menu
     Friend WithEvents PictureBox1 As System.Windows.Forms.PictureBox
-    Friend WithEvents PrintForm1 As Microsoft.VisualBasic.PowerPacks.Printing.PrintForm
     Friend WithEvents PrintDocument1 As System.Drawing.Printing.PrintDocument
     Friend WithEvents botaoExportar As System.Windows.Forms.PictureBox
     Friend WithEvents menuExportar As System.Windows.Forms.ContextMenuStrip

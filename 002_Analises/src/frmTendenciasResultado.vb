@@ -97,7 +97,7 @@ Partial Friend Class frmTendenciasResultado
             ' yFrequencia_SomaArray2. A row lands here when its variation is below minus
             ' TendenciaToleraMenos and is not zero. With TendenciaToleraMenos = 10, -10.5 is below
             ' and -10 is not.
-            If (TendenciaTipoGrafico = Model.eTipoValor.Dinheiro And TendenciaValores(yFrequencia_Somando) < TendenciaToleraMenos * -1 And TendenciaValores(yFrequencia_Somando) <> 0 Or TendenciaTipoGrafico = Model.eTipoValor.Rentabilidade And TendenciaRentabilidades(yFrequencia_Somando) < TendenciaToleraMenos * -1 And TendenciaRentabilidades(yFrequencia_Somando) <> 0 Or TendenciaTipoGrafico = Model.eTipoValor.Unidades And TendenciaQuantidades(yFrequencia_Somando) < TendenciaToleraMenos * -1 And TendenciaQuantidades(yFrequencia_Somando) <> 0 Or TendenciaTipoGrafico = Model.eTipoValor.Litros And TendenciaLitros(yFrequencia_Somando) < TendenciaToleraMenos * -1 And TendenciaLitros(yFrequencia_Somando) <> 0 Or TendenciaTipoGrafico = Model.eTipoValor.Quilos And TendenciaQuilos(yFrequencia_Somando) < TendenciaToleraMenos * -1 And TendenciaQuilos(yFrequencia_Somando) <> 0 Or TendenciaTipoGrafico = Model.eTipoValor.Metros And TendenciaMetros(yFrequencia_Somando) < TendenciaToleraMenos * -1 And TendenciaMetros(yFrequencia_Somando) <> 0) And Frq3_NumCompras(yFrequencia_Somando) >= 3 Then
+            If (TendenciaTipoGrafico = Model.eTipoValor.Valor And TendenciaValores(yFrequencia_Somando) < TendenciaToleraMenos * -1 And TendenciaValores(yFrequencia_Somando) <> 0 Or TendenciaTipoGrafico = Model.eTipoValor.Rentabilidade And TendenciaRentabilidades(yFrequencia_Somando) < TendenciaToleraMenos * -1 And TendenciaRentabilidades(yFrequencia_Somando) <> 0 Or TendenciaTipoGrafico = Model.eTipoValor.Quantidade And TendenciaQuantidades(yFrequencia_Somando) < TendenciaToleraMenos * -1 And TendenciaQuantidades(yFrequencia_Somando) <> 0 Or TendenciaTipoGrafico = Model.eTipoValor.Litros And TendenciaLitros(yFrequencia_Somando) < TendenciaToleraMenos * -1 And TendenciaLitros(yFrequencia_Somando) <> 0 Or TendenciaTipoGrafico = Model.eTipoValor.Quilos And TendenciaQuilos(yFrequencia_Somando) < TendenciaToleraMenos * -1 And TendenciaQuilos(yFrequencia_Somando) <> 0 Or TendenciaTipoGrafico = Model.eTipoValor.Metros And TendenciaMetros(yFrequencia_Somando) < TendenciaToleraMenos * -1 And TendenciaMetros(yFrequencia_Somando) <> 0) And Frq3_NumCompras(yFrequencia_Somando) >= 3 Then
 
                 i = i + 1
                 If i = 1 Then
@@ -175,7 +175,7 @@ Partial Friend Class frmTendenciasResultado
                 ' term in all four conditions and a branch in all four passes. Without them a
                 ' customer of that type with 3 or more purchases matches no section and is left
                 ' out of the report.
-                If TendenciaTipoGrafico = Model.eTipoValor.Dinheiro Then
+                If TendenciaTipoGrafico = Model.eTipoValor.Valor Then
 
                     ' "###,###,###" rounds to whole units and uses the current culture's group
                     ' separator: 1234567.8 prints as "1.234.568" under pt-BR and "1,234,568" under
@@ -228,7 +228,7 @@ Partial Friend Class frmTendenciasResultado
                     PrintLine(2, "<td><font size='1' face='verdana'>R$ " & Format(Frq3_UltimaVendaRentab(yFrequencia_Somando), "###,###,###") & " em " & _
                         Frq3_UltimaData(yFrequencia_Somando) & "</font></td>")
 
-                ElseIf TendenciaTipoGrafico = Model.eTipoValor.Unidades Then
+                ElseIf TendenciaTipoGrafico = Model.eTipoValor.Quantidade Then
 
                     ' Units use the whole-number pattern with no "R$" prefix.
                     sb.AppendLine("<tr><td></td><td></td><td><p align=Left>" & Format(Frq3_PadraoIntervaloQuant(yFrequencia_Somando), "###,###,###") & "</p></td>")
@@ -339,7 +339,7 @@ Partial Friend Class frmTendenciasResultado
             ' Both limits are inclusive. With TendenciaToleraMenos = 10 and yFrequencia_ToleraMais
             ' = 15 the band runs from -10 to 15. Zero is excluded because it belongs to the
             ' no-history section.
-            If (TendenciaTipoGrafico = Model.eTipoValor.Dinheiro And TendenciaValores(yFrequencia_Somando) >= TendenciaToleraMenos * -1 And TendenciaValores(yFrequencia_Somando) <= yFrequencia_ToleraMais And TendenciaValores(yFrequencia_Somando) <> 0 Or TendenciaTipoGrafico = Model.eTipoValor.Rentabilidade And TendenciaRentabilidades(yFrequencia_Somando) >= TendenciaToleraMenos * -1 And TendenciaRentabilidades(yFrequencia_Somando) <= yFrequencia_ToleraMais And TendenciaRentabilidades(yFrequencia_Somando) <> 0 Or TendenciaTipoGrafico = Model.eTipoValor.Unidades And TendenciaQuantidades(yFrequencia_Somando) >= TendenciaToleraMenos * -1 And TendenciaQuantidades(yFrequencia_Somando) <= yFrequencia_ToleraMais And TendenciaQuantidades(yFrequencia_Somando) <> 0 Or TendenciaTipoGrafico = Model.eTipoValor.Litros And TendenciaLitros(yFrequencia_Somando) >= TendenciaToleraMenos * -1 And TendenciaLitros(yFrequencia_Somando) <= yFrequencia_ToleraMais And TendenciaLitros(yFrequencia_Somando) <> 0 Or TendenciaTipoGrafico = Model.eTipoValor.Quilos And TendenciaQuilos(yFrequencia_Somando) >= TendenciaToleraMenos * -1 And TendenciaQuilos(yFrequencia_Somando) <= yFrequencia_ToleraMais And TendenciaQuilos(yFrequencia_Somando) <> 0 Or TendenciaTipoGrafico = Model.eTipoValor.Metros And TendenciaMetros(yFrequencia_Somando) >= TendenciaToleraMenos * -1 And TendenciaMetros(yFrequencia_Somando) <= yFrequencia_ToleraMais And TendenciaMetros(yFrequencia_Somando) <> 0) And Frq3_NumCompras(yFrequencia_Somando) >= 3 Then
+            If (TendenciaTipoGrafico = Model.eTipoValor.Valor And TendenciaValores(yFrequencia_Somando) >= TendenciaToleraMenos * -1 And TendenciaValores(yFrequencia_Somando) <= yFrequencia_ToleraMais And TendenciaValores(yFrequencia_Somando) <> 0 Or TendenciaTipoGrafico = Model.eTipoValor.Rentabilidade And TendenciaRentabilidades(yFrequencia_Somando) >= TendenciaToleraMenos * -1 And TendenciaRentabilidades(yFrequencia_Somando) <= yFrequencia_ToleraMais And TendenciaRentabilidades(yFrequencia_Somando) <> 0 Or TendenciaTipoGrafico = Model.eTipoValor.Quantidade And TendenciaQuantidades(yFrequencia_Somando) >= TendenciaToleraMenos * -1 And TendenciaQuantidades(yFrequencia_Somando) <= yFrequencia_ToleraMais And TendenciaQuantidades(yFrequencia_Somando) <> 0 Or TendenciaTipoGrafico = Model.eTipoValor.Litros And TendenciaLitros(yFrequencia_Somando) >= TendenciaToleraMenos * -1 And TendenciaLitros(yFrequencia_Somando) <= yFrequencia_ToleraMais And TendenciaLitros(yFrequencia_Somando) <> 0 Or TendenciaTipoGrafico = Model.eTipoValor.Quilos And TendenciaQuilos(yFrequencia_Somando) >= TendenciaToleraMenos * -1 And TendenciaQuilos(yFrequencia_Somando) <= yFrequencia_ToleraMais And TendenciaQuilos(yFrequencia_Somando) <> 0 Or TendenciaTipoGrafico = Model.eTipoValor.Metros And TendenciaMetros(yFrequencia_Somando) >= TendenciaToleraMenos * -1 And TendenciaMetros(yFrequencia_Somando) <= yFrequencia_ToleraMais And TendenciaMetros(yFrequencia_Somando) <> 0) And Frq3_NumCompras(yFrequencia_Somando) >= 3 Then
 
                 i = i + 1
 
@@ -397,7 +397,7 @@ Partial Friend Class frmTendenciasResultado
                 PrintLine(2, "<td><font size='1' face='verdana'>a cada " & Format(Frq3_PadraoIntervaloDias(yFrequencia_Somando), "###0") & " dias compra</font></td>")
                 PrintLine(2, "<td><font size='1' face='verdana'>" & Format(Frq3_UltimaVendaNumDias(yFrequencia_Somando), "####0") & " dias atrás comprou ")
 
-                If TendenciaTipoGrafico = Model.eTipoValor.Dinheiro Then
+                If TendenciaTipoGrafico = Model.eTipoValor.Valor Then
                     sb.AppendLine("<tr><td></td><td></td><td><p align=Left>R$ " & Format(Frq3_PadraoIntervaloValor(yFrequencia_Somando), "###,###,###") & "</p></td>")
 
                     sb.AppendLine("<td>R$ " & Format(Frq3_UltimaVendaValor(yFrequencia_Somando), "###,###,###") & "em " & Frq3_UltimaData(yFrequencia_Somando) & "</td>")
@@ -437,7 +437,7 @@ Partial Friend Class frmTendenciasResultado
                     PrintLine(2, "<td><font size='1' face='verdana'>R$ " & Format(Frq3_PadraoIntervaloRentab(yFrequencia_Somando), "###,###,###") & "</font></td>")
                     PrintLine(2, "<td><font size='1' face='verdana'>R$ " & Format(Frq3_UltimaVendaRentab(yFrequencia_Somando), "###,###,###") & " em " & Frq3_UltimaData(yFrequencia_Somando) & "</font></td>")
 
-                ElseIf TendenciaTipoGrafico = Model.eTipoValor.Unidades Then
+                ElseIf TendenciaTipoGrafico = Model.eTipoValor.Quantidade Then
 
                     sb.AppendLine("<tr><td></td><td></td><td><p align=Left>" & Format(Frq3_PadraoIntervaloQuant(yFrequencia_Somando), "###,###,###") & "</p></td>")
 
@@ -533,7 +533,7 @@ Partial Friend Class frmTendenciasResultado
             ' this band only because zero is not greater than yFrequencia_ToleraMais while that
             ' tolerance is zero or positive. A value equal to the tolerance counts as within: with
             ' 15, a variation of 15.0 stays in the previous section and 15.05 comes here.
-            If (TendenciaTipoGrafico = Model.eTipoValor.Dinheiro And TendenciaValores(yFrequencia_Somando) > yFrequencia_ToleraMais Or TendenciaTipoGrafico = Model.eTipoValor.Rentabilidade And TendenciaRentabilidades(yFrequencia_Somando) > yFrequencia_ToleraMais Or TendenciaTipoGrafico = Model.eTipoValor.Unidades And TendenciaQuantidades(yFrequencia_Somando) > yFrequencia_ToleraMais Or TendenciaTipoGrafico = Model.eTipoValor.Litros And TendenciaLitros(yFrequencia_Somando) > yFrequencia_ToleraMais Or TendenciaTipoGrafico = Model.eTipoValor.Quilos And TendenciaQuilos(yFrequencia_Somando) > yFrequencia_ToleraMais Or TendenciaTipoGrafico = Model.eTipoValor.Metros And TendenciaMetros(yFrequencia_Somando) > yFrequencia_ToleraMais) And Frq3_NumCompras(yFrequencia_Somando) >= 3 Then
+            If (TendenciaTipoGrafico = Model.eTipoValor.Valor And TendenciaValores(yFrequencia_Somando) > yFrequencia_ToleraMais Or TendenciaTipoGrafico = Model.eTipoValor.Rentabilidade And TendenciaRentabilidades(yFrequencia_Somando) > yFrequencia_ToleraMais Or TendenciaTipoGrafico = Model.eTipoValor.Quantidade And TendenciaQuantidades(yFrequencia_Somando) > yFrequencia_ToleraMais Or TendenciaTipoGrafico = Model.eTipoValor.Litros And TendenciaLitros(yFrequencia_Somando) > yFrequencia_ToleraMais Or TendenciaTipoGrafico = Model.eTipoValor.Quilos And TendenciaQuilos(yFrequencia_Somando) > yFrequencia_ToleraMais Or TendenciaTipoGrafico = Model.eTipoValor.Metros And TendenciaMetros(yFrequencia_Somando) > yFrequencia_ToleraMais) And Frq3_NumCompras(yFrequencia_Somando) >= 3 Then
 
                 i = i + 1
 
@@ -583,7 +583,7 @@ Partial Friend Class frmTendenciasResultado
                 PrintLine(2, "<td><font size='1' face='verdana'>a cada " & Format(Frq3_PadraoIntervaloDias(yFrequencia_Somando), "###0") & " dias compra</font></td>")
                 PrintLine(2, "<td><font size='1' face='verdana'>" & Format(Frq3_UltimaVendaNumDias(yFrequencia_Somando), "####0") & " dias atrás comprou ")
 
-                If TendenciaTipoGrafico = Model.eTipoValor.Dinheiro Then
+                If TendenciaTipoGrafico = Model.eTipoValor.Valor Then
 
                     sb.AppendLine("<tr><td></td><td></td><td><p align=Left>R$  " & Format(Frq3_PadraoIntervaloValor(yFrequencia_Somando), "###,###,###") & "</p></td>")
 
@@ -623,7 +623,7 @@ Partial Friend Class frmTendenciasResultado
                     PrintLine(2, "<td><font size='1' face='verdana'>R$ " & Format(Frq3_PadraoIntervaloRentab(yFrequencia_Somando), "###,###,###") & "</font></td>")
                     PrintLine(2, "<td><font size='1' face='verdana'>R$ " & Format(Frq3_UltimaVendaRentab(yFrequencia_Somando), "###,###,###") & " em " & Frq3_UltimaData(yFrequencia_Somando) & "</font></td>")
 
-                ElseIf TendenciaTipoGrafico = Model.eTipoValor.Unidades Then
+                ElseIf TendenciaTipoGrafico = Model.eTipoValor.Quantidade Then
 
                     sb.AppendLine("<tr><td></td><td></td><td><p align=Left>" & Format(Frq3_PadraoIntervaloQuant(yFrequencia_Somando), "###,###,###") & "</p></td>")
 
@@ -719,7 +719,7 @@ Partial Friend Class frmTendenciasResultado
             ' in exactly one section when both tolerances are zero or positive. With tolerances 10
             ' and 15 and 5 purchases: -12 goes below, -10 within, 15 within, 15.1 above and 0
             ' here. With 2 purchases every value lands here.
-            If TendenciaTipoGrafico = Model.eTipoValor.Dinheiro And TendenciaValores(yFrequencia_Somando) = 0 Or TendenciaTipoGrafico = Model.eTipoValor.Rentabilidade And TendenciaRentabilidades(yFrequencia_Somando) = 0 Or TendenciaTipoGrafico = Model.eTipoValor.Unidades And TendenciaQuantidades(yFrequencia_Somando) = 0 Or TendenciaTipoGrafico = Model.eTipoValor.Litros And TendenciaLitros(yFrequencia_Somando) = 0 Or TendenciaTipoGrafico = Model.eTipoValor.Quilos And TendenciaQuilos(yFrequencia_Somando) = 0 Or TendenciaTipoGrafico = Model.eTipoValor.Metros And TendenciaMetros(yFrequencia_Somando) = 0 Or Frq3_NumCompras(yFrequencia_Somando) < 3 Then
+            If TendenciaTipoGrafico = Model.eTipoValor.Valor And TendenciaValores(yFrequencia_Somando) = 0 Or TendenciaTipoGrafico = Model.eTipoValor.Rentabilidade And TendenciaRentabilidades(yFrequencia_Somando) = 0 Or TendenciaTipoGrafico = Model.eTipoValor.Quantidade And TendenciaQuantidades(yFrequencia_Somando) = 0 Or TendenciaTipoGrafico = Model.eTipoValor.Litros And TendenciaLitros(yFrequencia_Somando) = 0 Or TendenciaTipoGrafico = Model.eTipoValor.Quilos And TendenciaQuilos(yFrequencia_Somando) = 0 Or TendenciaTipoGrafico = Model.eTipoValor.Metros And TendenciaMetros(yFrequencia_Somando) = 0 Or Frq3_NumCompras(yFrequencia_Somando) < 3 Then
 
                 i = i + 1
 
@@ -770,7 +770,7 @@ Partial Friend Class frmTendenciasResultado
                 PrintLine(2, "<td><font size='1' face='verdana'></font></td>")
                 PrintLine(2, "<td><font size='1' face='verdana'>" & Format(Frq3_UltimaVendaNumDias(yFrequencia_Somando), "####0") & " dias atrás comprou ")
 
-                If TendenciaTipoGrafico = Model.eTipoValor.Dinheiro Then
+                If TendenciaTipoGrafico = Model.eTipoValor.Valor Then
 
                     ' Three empty cells put the last amount and date under "Última compra". The
                     ' variation column stays empty for this section.
@@ -808,7 +808,7 @@ Partial Friend Class frmTendenciasResultado
                     PrintLine(2, "<td><font size='1' face='verdana'>R$ " & Format(Frq3_UltimaVendaRentab(yFrequencia_Somando), "###,###,###") & " em " &
                         Frq3_UltimaData(yFrequencia_Somando) & "</font></td>")
 
-                ElseIf TendenciaTipoGrafico = Model.eTipoValor.Unidades Then
+                ElseIf TendenciaTipoGrafico = Model.eTipoValor.Quantidade Then
 
                     sb.AppendLine("<tr><td></td><td></td><td></td><td>" & Format(Frq3_UltimaVendaQuant(yFrequencia_Somando), "###,###,###") & " em " & Frq3_UltimaData(yFrequencia_Somando) & "   </td></tr>")
                     PrintLine(1, "<td><font size='1' face='verdana'></font></td></tr>")
@@ -927,6 +927,13 @@ Partial Friend Class frmTendenciasResultado
         file.Close()
         file.Dispose()
 
+    End Sub
+
+
+    Public Sub RedimensionaForm() Implements iFormFilho.RedimensionaForm
+    End Sub
+
+    Public Sub IniciaTela() Implements iFormFilho.IniciaTela
     End Sub
 
 End Class

@@ -233,7 +233,8 @@ namespace Cyreren.Analises.Model
         /// </summary>
         public void SetaBancoDemonstracao()
         {
-            CaminhoBanco = Path.Combine(PastasPadrao.GetPastaCyreren(), "Demonstracao.db");
+            string pasta = Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) + @"\Cyreren\";
+            CaminhoBanco = $"{pasta}Demonstracao.db";
             BancoDemo = true;
         }
     }

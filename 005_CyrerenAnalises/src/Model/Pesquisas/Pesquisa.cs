@@ -1,0 +1,105 @@
+using Cyreren.Core.Data;
+using Cyreren.Core.Model;
+using Dapper;
+using System;
+using System.Collections.Generic;
+using System.Data.SQLite;
+using System.Linq;
+using System.Text;
+using System.Threading.Tasks;
+
+namespace Cyreren.Analises.Model.Pesquisas
+{
+    /// <summary>
+    /// The values of one dimension that the filter screens list: each element sold in the period
+    /// under the chosen filters, with its number of customers (Itens) and its sales total (Vendas).
+    /// </summary>
+    public static class Pesquisa
+    {
+        /// <summary>
+        /// filtros2 adds a second set of filters on top of filtros; pesquisa keeps only the names
+        /// that contain it. Both may be null.
+        /// </summary>
+        public static Task<List<ItemLista>> RetornaListaAsync(iConexao banco, List<Filtro> filtros, eTipoColuna coluna, List<Tipo> tipos,
+            DateTime periodoInicial, DateTime periodoFinal, List<Filtro> filtros2, string pesquisa)
+        {
+            return Task.Run(() =>
+            {
+                var todos = (filtros ?? new List<Filtro>()).Concat(filtros2 ?? new List<Filtro>()).ToList();
+                var parametros = new DynamicParameters();
+                parametros.Add("inicio", Utils.RetornaStringDeData(periodoInicial));
+                parametros.Add("fim", Utils.RetornaStringDeData(periodoFinal));
+
+                var sql = new StringBuilder();
+                sql.AppendLine($"SELECT {Id(coluna)} AS Id, {Nome(coluna)} AS Valor, {Cnpj(coluna)} AS Cnpj,");
+                sql.AppendLine("       COUNT(DISTINCT Venda.ClienteID) AS Itens, IFNULL(SUM(VendaProduto.Valor), 0) AS Vendas");
+                sql.AppendLine("FROM Venda");
+                sql.AppendLine("INNER JOIN VendaProduto ON Venda.ID = VendaProduto.VendaID");
+                sql.AppendLine("INNER JOIN Cliente ON Venda.ClienteID = Cliente.ID");
+                sql.AppendLine("INNER JOIN Produto ON VendaProduto.ProdutoID = Produto.ID");
+                sql.AppendLine("LEFT JOIN Cidade ON Cliente.CidadeID = Cidade.ID");
+                sql.AppendLine("LEFT JOIN Estado ON Cidade.EstadoID = Estado.ID");
+                foreach (var t in new[] { "Filial", "Regiao", "Gerente", "Representante", "Canal", "Segmento", "Coringa" })
+                    sql.AppendLine($"LEFT JOIN {t} ON Venda.{t}ID = {t}.ID");
+                foreach (var t in new[] { "Marca", "Linha", "Grupo", "Subgrupo" })
+                    sql.AppendLine($"LEFT JOIN {t} ON Produto.{t}ID = {t}.ID");
+                sql.AppendLine("WHERE date(Venda.Emissao) BETWEEN @inicio AND @fim");
+
+                foreach (var tipo in todos.Select(f => f.Tipo).Distinct())
+                {
+                    string nome = "f" + (int)tipo;
+                    parametros.Add(nome, todos.Where(f => f.Tipo == tipo).Select(f => f.Id).Distinct().ToArray());
+                    if (tipo == eTipoColuna.ClienteFilial)
+                        sql.AppendLine($"AND Cliente.CnpjInicio IN (SELECT CnpjInicio FROM Cliente WHERE ID IN @{nome})");
+                    else
+                        sql.AppendLine($"AND {Id(tipo)} IN @{nome}");
+                }
+
+                if (!string.IsNullOrEmpty(pesquisa))
+                {
+                    sql.AppendLine($"AND {Nome(coluna)} LIKE @pesquisa");
+                    parametros.Add("pesquisa", "%" + pesquisa + "%");
+                }
+
+                sql.AppendLine($"GROUP BY {(coluna == eTipoColuna.ClienteFilial ? "Cliente.CnpjInicio" : Id(coluna))}");
+                sql.AppendLine("ORDER BY Vendas DESC");
+
+                using (var conexao = new SQLiteConnection(banco.StringConexao))
+                {
+                    return conexao.Query<ItemLista>(sql.ToString(), parametros).ToList();
+                }
+            });
+        }
+
+        private static string Id(eTipoColuna coluna)
+        {
+            return coluna == eTipoColuna.ClienteFilial ? "MIN(Cliente.ID)" : $"{Tabela(coluna)}.ID";
+        }
+
+        private static string Nome(eTipoColuna coluna)
+        {
+            return coluna == eTipoColuna.ClienteFilial ? "MIN(Cliente.Nome)" : $"{Tabela(coluna)}.Nome";
+        }
+
+        private static string Cnpj(eTipoColuna coluna)
+        {
+            if (coluna == eTipoColuna.Cliente) return "Cliente.CnpjTotal";
+            if (coluna == eTipoColuna.ClienteFilial) return "Cliente.CnpjInicio";
+            return "NULL";
+        }
+
+        private static string Tabela(eTipoColuna coluna)
+        {
+            switch (coluna)
+            {
+                case eTipoColuna.Filial: case eTipoColuna.Estado: case eTipoColuna.Cidade: case eTipoColuna.Regiao:
+                case eTipoColuna.Gerente: case eTipoColuna.Representante: case eTipoColuna.Canal: case eTipoColuna.Segmento:
+                case eTipoColuna.Coringa: case eTipoColuna.Marca: case eTipoColuna.Linha: case eTipoColuna.Grupo:
+                case eTipoColuna.Subgrupo: case eTipoColuna.Produto: case eTipoColuna.Cliente:
+                    return coluna.ToString();
+                default:
+                    throw new ArgumentException($"Sem lista para {coluna}.", nameof(coluna));
+            }
+        }
+    }
+}
