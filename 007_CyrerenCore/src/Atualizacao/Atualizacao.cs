@@ -87,7 +87,7 @@ namespace Cyreren.Core.Atualizacao
             using (var http = new HttpClient())
             {
                 ServicePointManager.SecurityProtocol |= SecurityProtocolType.Tls11 | SecurityProtocolType.Tls12;
-                var url = "https://crm-api.example/atualizacao/verifica/" + versaoAtual.ToString();
+                var url = Helpers.Enderecos.Resolve("https://crm-api.example/atualizacao/verifica/" + versaoAtual.ToString());
                 var resposta = await http.GetAsync(url);
                 if (!resposta.IsSuccessStatusCode)
                     return null;

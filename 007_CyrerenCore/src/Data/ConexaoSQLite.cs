@@ -1,6 +1,7 @@
 using Cyreren.Core.Helpers;
 using Cyreren.Core.Model;
 using Cyreren.Core.Seguranca;
+using SQLiteWrapper.Model;
 using System;
 using System.Collections.Generic;
 using System.Data;

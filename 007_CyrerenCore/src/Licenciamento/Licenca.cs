@@ -13,7 +13,7 @@ namespace Cyreren.Core.Licenciamento
     /// </summary>
     public class Licenca
     {
-        private const string URL_LICENCA = @"https://crm-api.example/clientes/*guidCliente*/licenca/*sistema*";
+        private static readonly string URL_LICENCA = Helpers.Enderecos.Resolve(@"https://crm-api.example/clientes/*guidCliente*/licenca/*sistema*");
 
         public string RazaoSocial { get; private set; }
         public eStatusLicenca StatusLicenca { get; private set; }

@@ -5,6 +5,10 @@ namespace Cyreren.Core.Model {
     public enum eUsuarioClientePerfil {
         Usuario = 1,
         Supervisor = 2,
-        Administrador = 3
+        Administrador = 3,
+        /// <summary>The name the Integrador uses for the plain user profile.</summary>
+        Comum = Usuario,
+        /// <summary>Profiles not restricted by sales permissions.</summary>
+        OutrosPerfis = 4
     }
 }

@@ -12,7 +12,7 @@ namespace Cyreren.Core.Services
     public static class CRMServices
     {
 
-        private static string URL_API_PREFIX = "https://crm-api.example/";
+        private static string URL_API_PREFIX = Helpers.Enderecos.Resolve("https://crm-api.example/");
 
         private static void SegurancaDoAzure()
         {
@@ -188,7 +188,7 @@ namespace Cyreren.Core.Services
                 ServicePointManager.SecurityProtocol |= SecurityProtocolType.Tls11 | SecurityProtocolType.Tls12;
                 http.DefaultRequestHeaders.Add("Authorization", "Bearer " + token);
 
-                var url = "https://crm-api.example/clientes/SolicitarOrcamentoPlanoIndustria";
+                var url = Helpers.Enderecos.Resolve("https://crm-api.example/clientes/SolicitarOrcamentoPlanoIndustria");
                 HttpResponseMessage response = await http.GetAsync(url);
 
                 if (!response.IsSuccessStatusCode)
@@ -205,7 +205,7 @@ namespace Cyreren.Core.Services
                 throw new ArgumentNullException(nameof(token));
             }
 
-            string url = $"https://crm-api.example/clientes/usuarios/contratar/{usuarios}";
+            string url = Helpers.Enderecos.Resolve($"https://crm-api.example/clientes/usuarios/contratar/{usuarios}");
 
             using (HttpClient http = new HttpClient())
             {

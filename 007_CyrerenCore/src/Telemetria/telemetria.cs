@@ -17,7 +17,7 @@ namespace Cyreren.Core.Telemetria
 
         public Telemetria(string pastaTemporaria)
         {
-            _urlApiTelemetria = "https://crm-api.example/v2/telemetrias";
+            _urlApiTelemetria = Helpers.Enderecos.Resolve("https://crm-api.example/v2/telemetrias");
         }
 
         public void RegistrarInicio(string versao)
