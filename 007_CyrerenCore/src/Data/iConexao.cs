@@ -8,6 +8,7 @@ namespace Cyreren.Core.Data
     /// </summary>
     public interface iConexao
     {
+        string StringConexao { get; }
         void AbrirConexao();
         void FecharConexao();
         void IniciarTransacao();
@@ -20,5 +21,6 @@ namespace Cyreren.Core.Data
         IDataReader RetornarLeitor(string strComando);
         Task<IDataReader> RetornarLeitorAsync(string strComando);
         object RetornarValor(string strComando);
+        Task RestringePermissoesUsuarioAsync(Seguranca.Usuario usuario);
     }
 }

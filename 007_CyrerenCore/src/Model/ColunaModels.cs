@@ -25,7 +25,17 @@ namespace Cyreren.Core.Model {
 
         Valor1, Valor2, Valor3, Valor4, Valor5, VendaCampo1, VendaCampo2, VendaCampo3, VendaCampo4, VendaCampo5,
         ProdutoCampo1, ProdutoCampo2, ProdutoCampo3, ProdutoCampo4, ProdutoCampo5,
-        ClienteCampo1, ClienteCampo2, ClienteCampo3, ClienteCampo4, ClienteCampo5, CnpjInicio, CnpjFim
+        ClienteCampo1, ClienteCampo2, ClienteCampo3, ClienteCampo4, ClienteCampo5, CnpjInicio, CnpjFim,
+
+        /// <summary>
+        /// The names the Integrador gives the same columns (same numbers).
+        /// </summary>
+        UF = Estado, Pedido = NF, Venda = NF, CoringaPedido = Coringa, CNPJParcial = CnpjInicio, TextoCNPJ4 = CnpjFim,
+        ItemPedidoValorExtra1 = Valor1,
+        ColunaOpcional1 = Valor1, ColunaOpcional2 = Valor2, ColunaOpcional3 = Valor3, ColunaOpcional4 = Valor4, ColunaOpcional5 = Valor5,
+        CampoVenda1 = VendaCampo1, CampoVenda2 = VendaCampo2, CampoVenda3 = VendaCampo3, CampoVenda4 = VendaCampo4, CampoVenda5 = VendaCampo5,
+        CampoTextoProduto1 = ProdutoCampo1, CampoTextoProduto2 = ProdutoCampo2, CampoTextoProduto3 = ProdutoCampo3, CampoTextoProduto4 = ProdutoCampo4, CampoTextoProduto5 = ProdutoCampo5,
+        CampoTextoCliente1 = ClienteCampo1, CampoTextoCliente2 = ClienteCampo2, CampoTextoCliente3 = ClienteCampo3, CampoTextoCliente4 = ClienteCampo4, CampoTextoCliente5 = ClienteCampo5
     }
     /// <summary>
     /// Implicit values from 0; order fixes each category's number.

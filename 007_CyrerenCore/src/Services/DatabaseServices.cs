@@ -300,7 +300,7 @@ namespace Cyreren.Core.Services
                             Update [X_Usuario] Set Permite_Visualizar_Valor_5 = Permite_Visualizar_Valor;
                             Update [X_Usuario] Set Bloqueio_Vendas_Antigas = 1;";
 
-                using (IDbConnection connection = DatabaseHelpers.GetConnection(caminhoBancoTemporario))
+                using (IDbConnection connection = DatabaseHelpers.GetConnection(connString))
                 {
                     connection.Execute(sql);
                 }
@@ -377,7 +377,7 @@ namespace Cyreren.Core.Services
                         Insert Into X_Tipos(ID, Nome, Descricao_Singular, Descricao_Plural, Genero, Habilitado, Tabela, Categoria)
                         Values(42, 'ClienteCampo5', 'Informação de cliente 5', 'Informações de clientes 5', 1, 0, 'ClienteCampo5', 3);";
 
-                using (IDbConnection connection = DatabaseHelpers.GetConnection(caminhoBancoTemporario))
+                using (IDbConnection connection = DatabaseHelpers.GetConnection(connString))
                 {
                     connection.Execute(sbSql);
                 }
@@ -395,7 +395,7 @@ namespace Cyreren.Core.Services
                         Insert Into PrecisaoLocalizacao(ID, Nome) Values(4, 'NaoLocalizacao');
                       ";
 
-                using (IDbConnection connection = DatabaseHelpers.GetConnection(caminhoBancoTemporario))
+                using (IDbConnection connection = DatabaseHelpers.GetConnection(connString))
                 {
                     connection.Execute(sql);
                 }
@@ -412,7 +412,7 @@ namespace Cyreren.Core.Services
                     ALTER TABLE VendaProduto ADD COLUMN Valor5 REAL;
                 ";
 
-                using (IDbConnection connection = DatabaseHelpers.GetConnection(caminhoBancoTemporario))
+                using (IDbConnection connection = DatabaseHelpers.GetConnection(connString))
                 {
                     connection.Execute(sql);
                 }
@@ -439,7 +439,7 @@ namespace Cyreren.Core.Services
                             ON [VendaCampo{i}]([ID]);
                         ";
 
-                        using (IDbConnection connection = DatabaseHelpers.GetConnection(caminhoBancoTemporario))
+                        using (IDbConnection connection = DatabaseHelpers.GetConnection(connString))
                         {
                             connection.Execute(sql);
                         }
@@ -507,7 +507,7 @@ namespace Cyreren.Core.Services
                         PRAGMA [main].legacy_alter_table = 'off';
                         ";
 
-                    using (IDbConnection connection = DatabaseHelpers.GetConnection(caminhoBancoTemporario))
+                    using (IDbConnection connection = DatabaseHelpers.GetConnection(connString))
                     {
                         connection.Execute(sql);
                     }
@@ -532,7 +532,7 @@ namespace Cyreren.Core.Services
                             Campo4ID = 1,
                             Campo5ID = 1;";
 
-                    using (IDbConnection connection = DatabaseHelpers.GetConnection(caminhoBancoTemporario))
+                    using (IDbConnection connection = DatabaseHelpers.GetConnection(connString))
                     {
                         connection.Execute(sql);
                     }
@@ -562,7 +562,7 @@ namespace Cyreren.Core.Services
                             ON [ClienteCampo{i}]([ID]);
                         ";
 
-                        using (IDbConnection connection = DatabaseHelpers.GetConnection(caminhoBancoTemporario))
+                        using (IDbConnection connection = DatabaseHelpers.GetConnection(connString))
                         {
                             connection.Execute(sql);
                         }
@@ -623,7 +623,7 @@ namespace Cyreren.Core.Services
                         PRAGMA [main].foreign_keys = 'on';
                         PRAGMA [main].legacy_alter_table = 'off';";
 
-                    using (IDbConnection connection = DatabaseHelpers.GetConnection(caminhoBancoTemporario))
+                    using (IDbConnection connection = DatabaseHelpers.GetConnection(connString))
                     {
                         connection.Execute(sql);
                     }
@@ -645,7 +645,7 @@ namespace Cyreren.Core.Services
                             Campo4ID = 1,
                             Campo5ID = 1;";
 
-                    using (IDbConnection connection = DatabaseHelpers.GetConnection(caminhoBancoTemporario))
+                    using (IDbConnection connection = DatabaseHelpers.GetConnection(connString))
                     {
                         connection.Execute(sql);
                     }
@@ -672,7 +672,7 @@ namespace Cyreren.Core.Services
                             ON [ProdutoCampo{i}]([ID]);
                         ";
 
-                        using (IDbConnection connection = DatabaseHelpers.GetConnection(caminhoBancoTemporario))
+                        using (IDbConnection connection = DatabaseHelpers.GetConnection(connString))
                         {
                             connection.Execute(sql);
                         }
@@ -725,7 +725,7 @@ namespace Cyreren.Core.Services
                             PRAGMA [main].foreign_keys = 'on';
                             PRAGMA [main].legacy_alter_table = 'off';";
 
-                    using (IDbConnection connection = DatabaseHelpers.GetConnection(caminhoBancoTemporario))
+                    using (IDbConnection connection = DatabaseHelpers.GetConnection(connString))
                     {
                         connection.Execute(sql);
                     }
@@ -747,7 +747,7 @@ namespace Cyreren.Core.Services
                             Campo4ID = 1,
                             Campo5ID = 1;";
 
-                    using (IDbConnection connection = DatabaseHelpers.GetConnection(caminhoBancoTemporario))
+                    using (IDbConnection connection = DatabaseHelpers.GetConnection(connString))
                     {
                         connection.Execute(sql);
                     }
@@ -766,7 +766,7 @@ namespace Cyreren.Core.Services
                 // every earlier step run.
                 var sql = $"Update [X_Versao] Set Versao = {VERSAO_ESPERADA_BANCO};";
 
-                using (IDbConnection connection = DatabaseHelpers.GetConnection(caminhoBancoTemporario))
+                using (IDbConnection connection = DatabaseHelpers.GetConnection(connString))
                 {
                     connection.Execute(sql);
                 }
