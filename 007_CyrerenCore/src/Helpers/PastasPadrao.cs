@@ -50,8 +50,8 @@ namespace Cyreren.Core.Helpers
 
         public static string GetPastaTemporaria()
         {
-            // Under the system temp folder, not the roaming profile.
-            return Path.Combine(Path.GetTempPath(), "Cyreren");
+            // Under the system temp folder, not the roaming profile; created when missing.
+            return Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "Cyreren")).FullName;
         }
 
         public static string GetArquivoTemporario()
