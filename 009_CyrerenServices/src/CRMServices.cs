@@ -7,7 +7,7 @@ namespace Cyreren.Services;
 
 public static class CRMServices
 {
-    private static readonly string URL_API_PREFIX = "https://crm-api.example/";
+    private static readonly string URL_API_PREFIX = Helpers.Enderecos.Resolve("https://crm-api.example/");
 
     static void SegurancaDoAzure()
     {

@@ -1,7 +1,6 @@
 using System.Data;
 using Dapper;
 using Newtonsoft.Json;
-using Cyreren.Helpers.ConnectionFactory.Postgresql;
 using Cyreren.Services.Data;
 using Cyreren.Services.Helpers;
 using static Cyreren.Helpers.Polyfills;

@@ -64,7 +64,7 @@ namespace Cyreren.Services.Licenciamento
         {
             // The key is escaped because it is read from a file and could contain characters that
             // break the URL path.
-            var url = $"https://crm-api.example/clientes/{Uri.EscapeDataString(chaveLicenca)}/licenca/{(int)sistema}";
+            var url = Enderecos.Resolve($"https://crm-api.example/clientes/{Uri.EscapeDataString(chaveLicenca)}/licenca/{(int)sistema}");
             var http = new HttpClient();
             HttpResponseMessage response;
             try

@@ -194,6 +194,70 @@ namespace Cyreren.Services.Model
             }
         }
 
+        #region Tipos das tabelas do banco
+        // The table types as X_TIPOS describes them (ID = eTipo, Tabela = Nome, values in "Nome"),
+        // for loaders that need the table before reading X_TIPOS. Each call gives a new instance.
+        public static Tipo VendasProduto => new Tipo
+        {
+            Ativo = true,
+            NomeColunaId = "ID",
+            NomeColunaValor = "ID",
+            DescricaoOriginal = "Item do pedido",
+            DescricaoSingular = "Item do pedido",
+            DescricaoPlural = "Itens dos pedidos",
+            Tabela = "VendaProduto",
+            Genero = eGenero.Feminino,
+            TipoColuna = eTipo.VendaProduto,
+            PermiteFiltro = getPermiteFiltro(eTipo.VendaProduto)
+        };
+        public static Tipo Filial => DaTabela(eTipo.Filial, nameof(Filial));
+        public static Tipo Estado => DaTabela(eTipo.Estado, nameof(Estado));
+        public static Tipo Cidade => DaTabela(eTipo.Cidade, nameof(Cidade));
+        public static Tipo Regiao => DaTabela(eTipo.Regiao, nameof(Regiao));
+        public static Tipo Gerente => DaTabela(eTipo.Gerente, nameof(Gerente));
+        public static Tipo Representante => DaTabela(eTipo.Representante, nameof(Representante));
+        public static Tipo Canal => DaTabela(eTipo.Canal, nameof(Canal));
+        public static Tipo Segmento => DaTabela(eTipo.Segmento, nameof(Segmento));
+        public static Tipo Marca => DaTabela(eTipo.Marca, nameof(Marca));
+        public static Tipo Linha => DaTabela(eTipo.Linha, nameof(Linha));
+        public static Tipo Grupo => DaTabela(eTipo.Grupo, nameof(Grupo));
+        public static Tipo Subgrupo => DaTabela(eTipo.Subgrupo, nameof(Subgrupo));
+        public static Tipo Produto => DaTabela(eTipo.Produto, nameof(Produto));
+        public static Tipo Cliente => DaTabela(eTipo.Cliente, nameof(Cliente));
+        public static Tipo Coringa => DaTabela(eTipo.Coringa, nameof(Coringa));
+        public static Tipo VendaCampo1 => DaTabela(eTipo.VendaCampo1, nameof(VendaCampo1));
+        public static Tipo VendaCampo2 => DaTabela(eTipo.VendaCampo2, nameof(VendaCampo2));
+        public static Tipo VendaCampo3 => DaTabela(eTipo.VendaCampo3, nameof(VendaCampo3));
+        public static Tipo VendaCampo4 => DaTabela(eTipo.VendaCampo4, nameof(VendaCampo4));
+        public static Tipo VendaCampo5 => DaTabela(eTipo.VendaCampo5, nameof(VendaCampo5));
+        public static Tipo ProdutoCampo1 => DaTabela(eTipo.ProdutoCampo1, nameof(ProdutoCampo1));
+        public static Tipo ProdutoCampo2 => DaTabela(eTipo.ProdutoCampo2, nameof(ProdutoCampo2));
+        public static Tipo ProdutoCampo3 => DaTabela(eTipo.ProdutoCampo3, nameof(ProdutoCampo3));
+        public static Tipo ProdutoCampo4 => DaTabela(eTipo.ProdutoCampo4, nameof(ProdutoCampo4));
+        public static Tipo ProdutoCampo5 => DaTabela(eTipo.ProdutoCampo5, nameof(ProdutoCampo5));
+        public static Tipo ClienteCampo1 => DaTabela(eTipo.ClienteCampo1, nameof(ClienteCampo1));
+        public static Tipo ClienteCampo2 => DaTabela(eTipo.ClienteCampo2, nameof(ClienteCampo2));
+        public static Tipo ClienteCampo3 => DaTabela(eTipo.ClienteCampo3, nameof(ClienteCampo3));
+        public static Tipo ClienteCampo4 => DaTabela(eTipo.ClienteCampo4, nameof(ClienteCampo4));
+        public static Tipo ClienteCampo5 => DaTabela(eTipo.ClienteCampo5, nameof(ClienteCampo5));
+
+        private static Tipo DaTabela(eTipo tipo, string tabela)
+        {
+            return new Tipo
+            {
+                Ativo = true,
+                NomeColunaId = "ID",
+                NomeColunaValor = "Nome",
+                DescricaoOriginal = tabela,
+                DescricaoSingular = tabela,
+                DescricaoPlural = tabela,
+                Tabela = tabela,
+                TipoColuna = tipo,
+                PermiteFiltro = getPermiteFiltro(tipo)
+            };
+        }
+        #endregion
+
         /// <summary>
         /// Retorna os tipos que não ficam na tabela X_TIPOS
         /// </summary>

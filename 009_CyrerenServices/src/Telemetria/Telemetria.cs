@@ -11,7 +11,7 @@ public class Telemetria : IDisposable
     private List<TelemetriaEvento> _eventos = new();
     public Telemetria(string pastaTemporaria)
     {
-        _urlApiTelemetria = "https://crm-api.example/v2/telemetrias";
+        _urlApiTelemetria = Helpers.Enderecos.Resolve("https://crm-api.example/v2/telemetrias");
     }
 
     /// <summary>

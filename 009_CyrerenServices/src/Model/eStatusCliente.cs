@@ -1,0 +1,8 @@
+namespace Cyreren.Services.Model;
+
+public enum eStatusCliente
+{
+    Ativo,
+    Inativo,
+    Implantacao
+}
