@@ -187,6 +187,8 @@ public static class CRMServices
             throw new Exception("Erro ao baixar o banco de dados");
         }
 
+        // The temporary folder may not exist yet on a first run.
+        Directory.CreateDirectory(PastasPadrao.GetPastaTemporaria());
         var tempFilePath = Path.Combine(PastasPadrao.GetPastaTemporaria(), Guid.NewGuid().ToString() + ".zip");
 
         // FileMode.CreateNew throws if the file exists, so any leftover with this name is removed
