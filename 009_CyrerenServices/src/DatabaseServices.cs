@@ -104,8 +104,8 @@ namespace Cyreren.Services
 
         /// <summary>
         /// A database whose version is already current is returned as is, with nothing copied and
-        /// nothing changed. Otherwise a copy is taken to a new temporary file before the in-place
-        /// upgrade. The return value depends on substituiAtual.
+        /// nothing changed. Otherwise a copy is taken to a new temporary file; with substituiAtual the
+        /// file itself is upgraded (the copy stays as a backup), without it the copy is.
         /// </summary>
         public static async Task<string> MigraVersaoBanco(string caminhoBanco, string chaveLicenca, bool substituiAtual)
         {
@@ -119,11 +119,12 @@ namespace Cyreren.Services
             var novoCaminho = Path.GetTempFileName() + ".db";
             File.Copy(caminhoBanco, novoCaminho, true);
 
-            //Realiza a atualização no banco atual
-            await AtualizaVersaoBancoAsync(caminhoBanco, chaveLicenca, false);
+            // Upgrades the current file when it is to be replaced, otherwise the copy, and returns
+            // the upgraded one.
+            var caminhoAtualizado = substituiAtual ? caminhoBanco : novoCaminho;
+            await AtualizaVersaoBancoAsync(caminhoAtualizado, chaveLicenca, false);
 
-            //substitui o atual
-            return substituiAtual ? novoCaminho : caminhoBanco;
+            return caminhoAtualizado;
         }
         private const int VERSAO_ESPERADA_BANCO = 5;
         /// <summary>

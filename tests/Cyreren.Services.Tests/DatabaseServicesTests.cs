@@ -94,4 +94,44 @@ public class DatabaseServicesTests : IDisposable
         var ontem = DateOnly.FromDateTime(DateTime.UtcNow).AddDays(-1);
         Assert.Equal(new[] { ontem.AddDays(-5), ontem }, datas);
     }
+    [Fact]
+    public async Task MigraVersaoBanco_Versao4ParaVersao5()
+    {
+        // The tables a version-4 database has before the upgrade, as the upgrade expects them.
+        var caminho = Path.Combine(_pasta, "Banco.db");
+        using (var conexao = new SQLiteConnection(new SQLiteConnectionStringBuilder { DataSource = caminho }.ToString()))
+        {
+            conexao.Open();
+            using var comando = conexao.CreateCommand();
+            comando.CommandText = @"
+                CREATE TABLE X_Versao(Versao INTEGER); INSERT INTO X_Versao VALUES(4);
+                CREATE TABLE X_Usuario(ID INTEGER PRIMARY KEY, Permite_Visualizar_Valor BOOLEAN); INSERT INTO X_Usuario VALUES(1, 1);
+                CREATE TABLE X_Tipos(ID INTEGER PRIMARY KEY, Nome TEXT, Descricao_Singular TEXT, Descricao_Plural TEXT, Genero SMALLINT, Habilitado BOOLEAN);
+                INSERT INTO X_Tipos VALUES(1, 'Filial', 'Filial', 'Filiais', 1, 1);
+                CREATE TABLE PrecisaoLocalizacao(ID INTEGER PRIMARY KEY, Nome TEXT);
+                CREATE TABLE Venda(ID INTEGER PRIMARY KEY, FilialID INT, RegiaoID INT, GerenteID INT, RepresentanteID INT, CanalID INT, SegmentoID INT, ClienteID INT NOT NULL, CoringaID INT, Emissao DATE NOT NULL, Nota VARCHAR(50));
+                CREATE INDEX Cliente_p ON Venda(ClienteID); CREATE INDEX Segmento_p ON Venda(SegmentoID); CREATE INDEX Regiao_p ON Venda(RegiaoID);
+                CREATE UNIQUE INDEX Id_Pedido_Venda ON Venda(ID); CREATE INDEX Unidade_p ON Venda(FilialID); CREATE INDEX Coringa_p ON Venda(CoringaID);
+                CREATE INDEX Canal_p ON Venda(CanalID); CREATE INDEX Gerente_p ON Venda(GerenteID); CREATE INDEX Representante_p ON Venda(RepresentanteID);
+                INSERT INTO Venda VALUES(1, 1, 1, 1, 1, 1, 1, 1, 1, '2024-01-05 00:00:00', 'N1');
+                CREATE TABLE Cliente(ID INTEGER PRIMARY KEY, Nome TEXT NOT NULL, CnpjInicio CHAR(9) NOT NULL, CnpjTotal CHAR(13) NOT NULL, CidadeID INT NOT NULL, Endereco TEXT, Numero TEXT, Cep TEXT, Latitude TEXT, Longitude TEXT, Telefone TEXT, Email TEXT, Observacoes TEXT, StatusLocalizacaoID INT NOT NULL DEFAULT 1, PrecisaoLocalizacaoID INT);
+                CREATE UNIQUE INDEX PK_T_Cliente ON Cliente(ID);
+                INSERT INTO Cliente(ID, Nome, CnpjInicio, CnpjTotal, CidadeID) VALUES(1, 'Cliente', '123456789', '1234567890123', 1);
+                CREATE TABLE Produto(ID INTEGER PRIMARY KEY, Nome TEXT NOT NULL, GrupoID INT, LinhaID INT, MarcaID INT, SubgrupoID INT);
+                CREATE INDEX idx_Grupo ON Produto(GrupoID); CREATE INDEX idx_linha ON Produto(LinhaID); CREATE INDEX idc_Subgrupo ON Produto(SubgrupoID);
+                CREATE INDEX idx_Marca ON Produto(MarcaID); CREATE UNIQUE INDEX Id_Produto ON Produto(ID);
+                CREATE TABLE VendaProduto(ID INTEGER PRIMARY KEY, VendaID INT, ProdutoID INT, Quantidade REAL, Valor REAL);";
+            comando.ExecuteNonQuery();
+        }
+
+        // As 003 calls it: the file itself is upgraded and its path is what gets loaded.
+        var migrado = await DatabaseServices.MigraVersaoBanco(caminho, "CHAVE-1", true);
+
+        Assert.Equal(caminho, migrado);
+        Assert.Equal(eStatusBancoCompleto.Valido, DatabaseServices.ValidaBancoCompleto(migrado, "CHAVE-1"));
+        var stringConexao = DatabaseServices.GetConnectionString(migrado, "CHAVE-1");
+        var tipos = Cyreren.Services.Model.Tipo.RetornaTipos(stringConexao, "CHAVE-1").ToList();
+        Assert.Contains(tipos, t => t.TipoColuna == Cyreren.Services.Model.eTipo.ClienteCampo5 && t.Tabela == "ClienteCampo5");
+        Assert.Equal(1L, (await DatabaseServices.QueryAsync<long>(stringConexao, "SELECT Campo5ID FROM Venda", "CHAVE-1")).Single());
+    }
 }
