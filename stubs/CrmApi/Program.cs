@@ -145,7 +145,9 @@ app.MapGet("/v3/clientes/usuarios/{login}/{senha}", (string login, string senha)
             store.Write(store.UsersPath(key), usuarios);
             var token = Convert.ToHexString(RandomNumberGenerator.GetBytes(24));
             tokens[token] = (key, (int)u["ID"]!);
-            var resposta = Store.Publico(u, true);
+            // The sign-in answer lists the permissions flat; the user routes keep them in sets.
+            var resposta = Store.Publico(u, false);
+            resposta["Permissoes"] = new JsonArray((u["Permissoes"] as JsonArray ?? []).SelectMany(p => p is JsonArray conjunto ? conjunto : [p]).Select(p => p?.DeepClone()).ToArray());
             resposta["Token"] = token;
             resposta["Usuario"] = Store.Publico(u, false);
             resposta["Cliente"] = store.Cliente(key);
@@ -174,7 +176,8 @@ app.MapGet("/v3/clientes/usuarios/{id:int}", (int id, HttpRequest r) =>
     var u = usuarios.FirstOrDefault(u => (int?)u["ID"] == id);
     return u == null ? Results.NotFound() : Results.Json(Store.Completo(u, usuarios));
 });
-app.MapGet("/v3/clientes/usuarios/{id:int}/ultimoacesso", (int id, HttpRequest r) =>
+foreach (var versao in new[] { "v2", "v3" })
+app.MapGet($"/{versao}/clientes/usuarios/{{id:int}}/ultimoacesso", (int id, HttpRequest r) =>
 {
     var a = Auth(r);
     if (a == null) return Results.Unauthorized();
