@@ -43,6 +43,7 @@ internal partial class Program
         catch (Exception ex)
         {
             Log.Error(ex, "[SelriVik]: Não foi possível fazer o download do banco de dados.");
+            Environment.ExitCode = 1;
         }
         finally
         {

@@ -1,3 +1,4 @@
+using Cyreren.Core.Helpers;
 using SelriVik.Models;
 using System.Net.Http;
 using System.Text.Json;
@@ -6,7 +7,8 @@ namespace SelriVik.Services;
 
 public static class CrmApi
 {
-    const string URL_BASE = "https://crm-api.example";
+    // The default address, unless the CYREREN_CRM_API setting points it elsewhere.
+    static readonly string URL_BASE = Enderecos.Resolve("https://crm-api.example");
 
     public static async Task<Cliente?> GetCustomer(string key)
     {
