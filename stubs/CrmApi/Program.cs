@@ -145,9 +145,7 @@ app.MapGet("/v3/clientes/usuarios/{login}/{senha}", (string login, string senha)
             store.Write(store.UsersPath(key), usuarios);
             var token = Convert.ToHexString(RandomNumberGenerator.GetBytes(24));
             tokens[token] = (key, (int)u["ID"]!);
-            // The sign-in answer lists the permissions flat; the user routes keep them in sets.
-            var resposta = Store.Publico(u, false);
-            resposta["Permissoes"] = new JsonArray((u["Permissoes"] as JsonArray ?? []).SelectMany(p => p is JsonArray conjunto ? conjunto : [p]).Select(p => p?.DeepClone()).ToArray());
+            var resposta = Store.Publico(u, true);
             resposta["Token"] = token;
             resposta["Usuario"] = Store.Publico(u, false);
             resposta["Cliente"] = store.Cliente(key);
