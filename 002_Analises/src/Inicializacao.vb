@@ -24,7 +24,6 @@ Public Module Inicializacao
         Cyreren.Core.Instalacao.Instalacao.CopiaArquivosPrimeiraUtilizacao(versaoInstalada, GetType(Inicializacao).Assembly.GetName().Version)
         Directory.CreateDirectory(Path.Combine(pastaPadrao, "html"))
         Directory.CreateDirectory(Path.Combine(pastaPadrao, "help"))
-        Directory.CreateDirectory(PastasPadrao.GetPastaTemporaria())
 
         objConfiguracao = New Configuracao(caminhoConfiguracao)
 
