@@ -199,6 +199,7 @@ Partial Friend Class frmFotografeFiltro
     ''' </summary>
     Public Sub frmGrafico6()
         LimpaLista()
+        Filtros = New List(Of Filtro)
         btnTodos.Visible = False
         btnUnidade2.Enabled = False
         btnCoringa2.Enabled = False

@@ -1,3 +1,5 @@
+Imports Cyreren.Core.Model
+Imports Cyreren.Analises.Model
 Imports Cyreren.Analises.Model.Pesquisas
 Imports Cyreren.Analises.Utils
 
@@ -364,7 +366,7 @@ Partial Friend Class frmFotografeFiltro
     ''' Lists the values of the dimension chosen in the first row, sold in either period under the
     ''' filters chosen so far; the periods are locked from then on. The model is Tendências's loader.
     ''' </summary>
-    Private Async Function PreencheListaAsync(ByVal coluna As eTipoColuna) As Task
+    Private Async Function PreencheListaAsync(ByVal coluna As Cyreren.Core.Model.eTipoColuna) As Task
         LimpaLista()
         txtPesquisa.Text = ""
         txtPesquisa.Enabled = True
@@ -390,5 +392,90 @@ Partial Friend Class frmFotografeFiltro
             Help_Fotografe(Filtros, dtPeriodoAInicial.Value, dtPeriodoAFinal.Value)
         End If
     End Function
+
+    ''' <summary>
+    ''' Clicking a value in the list checks it and adds it to the filters (clicking again takes it
+    ''' out); once a value is chosen the second row of buttons opens.
+    ''' </summary>
+    Private Sub List1_CellClick(sender As Object, e As DataGridViewCellEventArgs) Handles List1.CellClick
+        If e.RowIndex < 0 Then Return
+        Dim item As ItemLista = CType(List1.Rows(e.RowIndex).DataBoundItem, ItemLista)
+        item.Check = Not item.Check
+        List1.InvalidateRow(e.RowIndex)
+        Dim filtro As New Filtro(FotografeUltimoFiltro.Value, item.Id, item.Valor)
+        If item.Check Then
+            If Not Filtros.Contains(filtro) Then Filtros.Add(filtro)
+        Else
+            Filtros.Remove(filtro)
+        End If
+        For Each botao As Control In FlowLayoutPanel2.Controls
+            botao.Enabled = Filtros.Count > 0
+        Next
+        imgSetaAcima2.Visible = Filtros.Count > 0
+        Help_Fotografe(Filtros, dtPeriodoAInicial.Value, dtPeriodoAFinal.Value)
+    End Sub
+
+    Private Async Sub frmGrafico6_Load(sender As Object, e As EventArgs) Handles MyBase.Load
+        Try
+            carregaBotoes()
+            frmGrafico6()
+            IniciaTela()
+            List1.Columns("colunaQuantidade").HeaderCell.Style.Alignment = DataGridViewContentAlignment.MiddleRight
+            List1.Columns("colunaValor").HeaderCell.Style.Alignment = DataGridViewContentAlignment.MiddleRight
+            If Seguranca.SegurancaHabilitada Then List1.Columns("colunaValor").Visible = PermiteVisualizarValor
+            Await Cyreren.Analises.Services.TelemetriaStorage.RegistrarEventoAsync("Fotografe - Filtro")
+        Catch ex As Exception
+            MessageBox.Show("Ocorre um problema ao carregar este módulo." & vbNewLine & vbNewLine & "Detalhes: " & ex.Message)
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' Two rows of equal-width buttons, as in the other filter screens.
+    ''' </summary>
+    Private Sub FlowLayoutPanel2_Resize(sender As Object, e As EventArgs) Handles FlowLayoutPanel2.Resize
+        Dim buttons = From botao As Button In FlowLayoutPanel2.Controls.OfType(Of Button) Where botao.Visible = True
+        Dim c As Integer = buttons.Count
+        If (c Mod 2) = 1 Then c = c + 1
+        If c > 0 Then
+            Dim tamanhoBotao As Integer = Convert.ToInt32(FlowLayoutPanel2.Width / c * 2 - 1)
+            For Each botao As Button In buttons
+                botao.Width = tamanhoBotao
+            Next
+        End If
+    End Sub
+
+    Private Sub btnSubgrupo_Click(sender As Object, e As EventArgs) Handles btnSubgrupo.Click
+        FotografeUltimoFiltro = Cyreren.Core.Model.eTipoColuna.Subgrupo
+        PreencheListaAsync(Cyreren.Core.Model.eTipoColuna.Subgrupo)
+    End Sub
+
+    Private Sub btnSubgrupo2_Click(sender As Object, e As EventArgs) Handles btnSubgrupo2.Click
+        yDetecta_Prossegue = 0
+        Consiste_Parametros()
+        If yDetecta_Prossegue = 0 Then
+            dtPeriodoAInicial.Enabled = False
+            dtPeriodoAFinal.Enabled = False
+            dtPeriodoBInicial.Enabled = False
+            dtPeriodoBFinal.Enabled = False
+            MontaData()
+        End If
+        LimpaLista()
+        botaoGerar.Ativo = True
+        FotografeTipo = Cyreren.Core.Model.eTipoColuna.Subgrupo
+        Help_Fotografe(Filtros, dtPeriodoAInicial.Value, dtPeriodoAFinal.Value)
+        Desabilita_Botoes()
+    End Sub
+
+    Private Sub btnTodos_EnabledChanged(sender As Object, e As EventArgs) Handles btnTodos.EnabledChanged
+        setaTodos.Visible = btnTodos.Enabled
+    End Sub
+
+    Private Sub dtPeriodoAInicial_EnabledChanged(sender As Object, e As EventArgs) Handles dtPeriodoAInicial.EnabledChanged
+        setaPeriodoA.Visible = dtPeriodoAInicial.Enabled
+    End Sub
+
+    Private Sub dtPeriodoBInicial_EnabledChanged(sender As Object, e As EventArgs) Handles dtPeriodoBInicial.EnabledChanged
+        setaPeriodoB.Visible = dtPeriodoBInicial.Enabled
+    End Sub
 
 End Class

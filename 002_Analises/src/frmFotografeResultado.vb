@@ -3,6 +3,9 @@ Imports System.IO
 Imports System.Linq
 Imports Cyreren.Core
 Imports Cyreren.Core.Model
+Imports Cyreren.Core.Data
+Imports Cyreren.Analises.Model.Pesquisas
+Imports Dapper
 
 Partial Friend Class frmFotografeResultado
     Inherits System.Windows.Forms.Form
@@ -934,6 +937,61 @@ Partial Friend Class frmFotografeResultado
 
         barraProgresso.Visible = False
 
+    End Sub
+
+
+    ''' <summary>
+    ''' The query of the Fotografe reading: per element of the dimension tipo (key elementoQuebra,
+    ''' name elemento), the sums of period A (periodo 1) and of period B (periodo 2), ordered by key.
+    ''' The rows are put in a temporary table of the open connection with the values as
+    ''' parameters; the returned SQL reads them back.
+    ''' </summary>
+    Public Function LiteFotografe1(tipo As eTipoColuna?, filtros As List(Of Filtro), periodoAInicial As Date, periodoAFinal As Date, periodoBInicial As Date, periodoBFinal As Date) As String
+        Dim coluna As eTipoColuna = tipo.Value
+        Dim parametros As New DynamicParameters()
+        parametros.Add("aInicio", Cyreren.Analises.Utils.RetornaStringDeData(periodoAInicial))
+        parametros.Add("aFim", Cyreren.Analises.Utils.RetornaStringDeData(periodoAFinal))
+        parametros.Add("bInicio", Cyreren.Analises.Utils.RetornaStringDeData(periodoBInicial))
+        parametros.Add("bFim", Cyreren.Analises.Utils.RetornaStringDeData(periodoBFinal))
+        Dim origem As String = Pesquisa.OrigemVendas(filtros, parametros)
+        Dim colunas As String = Pesquisa.Nome(coluna) & " AS elemento, " & Pesquisa.Chave(coluna) & " AS elementoQuebra, SUM(VendaProduto.Valor) AS valor, SUM(VendaProduto.Rentabilidade) AS rentab, " &
+            "SUM(VendaProduto.Quantidade) AS quant, SUM(VendaProduto.Litros) AS litros, SUM(VendaProduto.Quilos) AS quilos, SUM(VendaProduto.Metros) AS metros"
+        Dim sql As String = "DROP TABLE IF EXISTS temp.FotografeElementos;" & vbLf &
+            "CREATE TEMP TABLE FotografeElementos AS" & vbLf &
+            "SELECT " & colunas & ", 1 AS periodo " & origem & " AND date(Venda.Emissao) BETWEEN @aInicio AND @aFim GROUP BY " & Pesquisa.Chave(coluna) & vbLf &
+            "UNION ALL" & vbLf &
+            "SELECT " & colunas & ", 2 AS periodo " & origem & " AND date(Venda.Emissao) BETWEEN @bInicio AND @bFim GROUP BY " & Pesquisa.Chave(coluna) & ";"
+        Dim conexao As ConexaoSQLite = CType(Banco, ConexaoSQLite)
+        If conexao.SqlConexao.State <> ConnectionState.Open Then conexao.AbrirConexao()
+        conexao.SqlConexao.Execute(sql, parametros)
+        Return "SELECT * FROM temp.FotografeElementos ORDER BY elementoQuebra, periodo"
+    End Function
+
+    Private Sub cmbTipo_SelectedIndexChanged(sender As Object, e As EventArgs) Handles cmbTipo.SelectedIndexChanged
+        If Visible Then GeraGrafico(Width, Height)
+    End Sub
+
+    Private Sub imgGrafico_ClickBotao(sender As Object, e As EventArgs) Handles imgGrafico.ClickBotao
+        xGrfLst6 = "1"
+        Chart1.Visible = True
+        netControl1.Visible = False
+        imgGrafico.Enabled = False
+        imgLista.Enabled = True
+    End Sub
+
+    Private Sub imgLista_ClickBotao(sender As Object, e As EventArgs) Handles imgLista.ClickBotao
+        xGrfLst6 = "2"
+        Chart1.Visible = False
+        netControl1.Visible = True
+        imgGrafico.Enabled = True
+        imgLista.Enabled = False
+    End Sub
+
+    Public Sub RedimensionaForm() Implements iFormFilho.RedimensionaForm
+        If cmbTipo.Items.Count > 0 Then GeraGrafico(Width, Height)
+    End Sub
+
+    Public Sub IniciaTela() Implements iFormFilho.IniciaTela
     End Sub
 
 End Class

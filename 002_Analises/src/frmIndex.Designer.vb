@@ -74,7 +74,6 @@ Partial Class frmIndex
         Me.menuComparacao.Visible = False
         Me.menuComparacao.Texto = "Comparação"
         Me.menuFotografe.Name = "menuFotografe"
-        Me.menuFotografe.Visible = False
         Me.menuFotografe.Texto = "Fotografe"
         Me.menuMovimentos.Name = "menuMovimentos"
         Me.menuMovimentos.Texto = "Movimentos"

@@ -44,6 +44,10 @@ Public Class frmIndex
         AbreAnalise(menuParticipacao, frmParticipacaoFiltro)
     End Sub
 
+    Private Sub menuFotografe_ClickBotao(sender As Object, e As EventArgs) Handles menuFotografe.ClickBotao
+        AbreAnalise(menuFotografe, frmFotografeFiltro)
+    End Sub
+
     Private Sub menuMovimentos_ClickBotao(sender As Object, e As EventArgs) Handles menuMovimentos.ClickBotao
         AbreAnalise(menuMovimentos, frmMovimentosFiltro)
     End Sub

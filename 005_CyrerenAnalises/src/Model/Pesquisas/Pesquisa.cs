@@ -33,35 +33,15 @@ namespace Cyreren.Analises.Model.Pesquisas
                 var sql = new StringBuilder();
                 sql.AppendLine($"SELECT {Id(coluna)} AS Id, {Nome(coluna)} AS Valor, {Cnpj(coluna)} AS Cnpj,");
                 sql.AppendLine("       COUNT(DISTINCT Venda.ClienteID) AS Itens, IFNULL(SUM(VendaProduto.Valor), 0) AS Vendas");
-                sql.AppendLine("FROM Venda");
-                sql.AppendLine("INNER JOIN VendaProduto ON Venda.ID = VendaProduto.VendaID");
-                sql.AppendLine("INNER JOIN Cliente ON Venda.ClienteID = Cliente.ID");
-                sql.AppendLine("INNER JOIN Produto ON VendaProduto.ProdutoID = Produto.ID");
-                sql.AppendLine("LEFT JOIN Cidade ON Cliente.CidadeID = Cidade.ID");
-                sql.AppendLine("LEFT JOIN Estado ON Cidade.EstadoID = Estado.ID");
-                foreach (var t in new[] { "Filial", "Regiao", "Gerente", "Representante", "Canal", "Segmento", "Coringa" })
-                    sql.AppendLine($"LEFT JOIN {t} ON Venda.{t}ID = {t}.ID");
-                foreach (var t in new[] { "Marca", "Linha", "Grupo", "Subgrupo" })
-                    sql.AppendLine($"LEFT JOIN {t} ON Produto.{t}ID = {t}.ID");
-                sql.AppendLine("WHERE date(Venda.Emissao) BETWEEN @inicio AND @fim");
+                sql.AppendLine(OrigemVendas(todos, parametros));
+                sql.AppendLine("AND date(Venda.Emissao) BETWEEN @inicio AND @fim");
 
-                foreach (var tipo in todos.Select(f => f.Tipo).Distinct())
-                {
-                    string nome = "f" + (int)tipo;
-                    parametros.Add(nome, todos.Where(f => f.Tipo == tipo).Select(f => f.Id).Distinct().ToArray());
-                    if (tipo == eTipoColuna.ClienteFilial)
-                        sql.AppendLine($"AND Cliente.CnpjInicio IN (SELECT CnpjInicio FROM Cliente WHERE ID IN @{nome})");
-                    else
-                        sql.AppendLine($"AND {Id(tipo)} IN @{nome}");
-                }
-
+                sql.AppendLine($"GROUP BY {Chave(coluna)}");
                 if (!string.IsNullOrEmpty(pesquisa))
                 {
-                    sql.AppendLine($"AND {Nome(coluna)} LIKE @pesquisa");
+                    sql.AppendLine("HAVING Valor LIKE @pesquisa");
                     parametros.Add("pesquisa", "%" + pesquisa + "%");
                 }
-
-                sql.AppendLine($"GROUP BY {(coluna == eTipoColuna.ClienteFilial ? "Cliente.CnpjInicio" : Id(coluna))}");
                 sql.AppendLine("ORDER BY Vendas DESC");
 
                 using (var conexao = new SQLiteConnection(banco.StringConexao))
@@ -71,14 +51,52 @@ namespace Cyreren.Analises.Model.Pesquisas
             });
         }
 
+        /// <summary>
+        /// The sales items joined to every dimension, restricted by the filters (their ids go into
+        /// parametros); the caller appends its own AND conditions.
+        /// </summary>
+        public static string OrigemVendas(List<Filtro> filtros, DynamicParameters parametros)
+        {
+            var sql = new StringBuilder();
+            sql.AppendLine("FROM Venda");
+            sql.AppendLine("INNER JOIN VendaProduto ON Venda.ID = VendaProduto.VendaID");
+            sql.AppendLine("INNER JOIN Cliente ON Venda.ClienteID = Cliente.ID");
+            sql.AppendLine("INNER JOIN Produto ON VendaProduto.ProdutoID = Produto.ID");
+            sql.AppendLine("LEFT JOIN Cidade ON Cliente.CidadeID = Cidade.ID");
+            sql.AppendLine("LEFT JOIN Estado ON Cidade.EstadoID = Estado.ID");
+            foreach (var t in new[] { "Filial", "Regiao", "Gerente", "Representante", "Canal", "Segmento", "Coringa" })
+                sql.AppendLine($"LEFT JOIN {t} ON Venda.{t}ID = {t}.ID");
+            foreach (var t in new[] { "Marca", "Linha", "Grupo", "Subgrupo" })
+                sql.AppendLine($"LEFT JOIN {t} ON Produto.{t}ID = {t}.ID");
+            sql.AppendLine("WHERE 1 = 1");
+
+            foreach (var tipo in filtros.Select(f => f.Tipo).Distinct())
+            {
+                string nome = "f" + (int)tipo;
+                parametros.Add(nome, filtros.Where(f => f.Tipo == tipo).Select(f => f.Id).Distinct().ToArray());
+                if (tipo == eTipoColuna.ClienteFilial)
+                    sql.AppendLine($"AND Cliente.CnpjInicio IN (SELECT CnpjInicio FROM Cliente WHERE ID IN @{nome})");
+                else
+                    sql.AppendLine($"AND {Tabela(tipo)}.ID IN @{nome}");
+            }
+            return sql.ToString();
+        }
+
+        /// <summary>The expression that groups the sales by one element of the dimension.</summary>
+        public static string Chave(eTipoColuna coluna)
+        {
+            return coluna == eTipoColuna.ClienteFilial ? "Cliente.CnpjInicio" : $"{Tabela(coluna)}.ID";
+        }
+
+        /// <summary>The element's name, inside a query grouped by Chave.</summary>
+        public static string Nome(eTipoColuna coluna)
+        {
+            return coluna == eTipoColuna.ClienteFilial ? "MIN(Cliente.Nome)" : $"{Tabela(coluna)}.Nome";
+        }
+
         private static string Id(eTipoColuna coluna)
         {
             return coluna == eTipoColuna.ClienteFilial ? "MIN(Cliente.ID)" : $"{Tabela(coluna)}.ID";
-        }
-
-        private static string Nome(eTipoColuna coluna)
-        {
-            return coluna == eTipoColuna.ClienteFilial ? "MIN(Cliente.Nome)" : $"{Tabela(coluna)}.Nome";
         }
 
         private static string Cnpj(eTipoColuna coluna)
