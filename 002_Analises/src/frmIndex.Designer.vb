@@ -71,7 +71,6 @@ Partial Class frmIndex
         Me.menuParticipacao.Name = "menuParticipacao"
         Me.menuParticipacao.Texto = "Participação"
         Me.menuComparacao.Name = "menuComparacao"
-        Me.menuComparacao.Visible = False
         Me.menuComparacao.Texto = "Comparação"
         Me.menuFotografe.Name = "menuFotografe"
         Me.menuFotografe.Texto = "Fotografe"

@@ -40,6 +40,10 @@ Public Class frmIndex
         CType(formulario, iFormFilho).IniciaTela()
     End Sub
 
+    Private Sub menuComparacao_ClickBotao(sender As Object, e As EventArgs) Handles menuComparacao.ClickBotao
+        AbreAnalise(menuComparacao, frmComparacaoFiltro)
+    End Sub
+
     Private Sub menuParticipacao_ClickBotao(sender As Object, e As EventArgs) Handles menuParticipacao.ClickBotao
         AbreAnalise(menuParticipacao, frmParticipacaoFiltro)
     End Sub

@@ -1,0 +1,103 @@
+Imports System.IO
+Imports System.Text
+Imports ChartDirector
+
+''' <summary>
+''' Result of Comparação: per day or month, the first filter set (ComparacaoPrimeiro*) against the
+''' second (ComparacaoSegundo*) for the measure chosen in cmbTipo, as a chart (TelaGrafico4.png) and
+''' as a listing (temp4.htm).
+''' </summary>
+Public Class frmComparacaoResultado
+    Implements iFormFilho
+
+    Private Shared Function Medida(tipo As String, valor() As Double, rentab() As Double, quant() As Double, litros() As Double, quilos() As Double, metros() As Double) As Double()
+        Select Case tipo
+            Case "Rentabilidade" : Return rentab
+            Case "Quantidades" : Return quant
+            Case "Litros" : Return litros
+            Case "Quilos" : Return quilos
+            Case "Metros" : Return metros
+            Case Else : Return valor
+        End Select
+    End Function
+
+    Public Sub GeraGrafico(ByVal largura As Integer, ByVal altura As Integer)
+        ' The periods of both series, in order, each once.
+        Dim periodos As New SortedDictionary(Of Integer, String)
+        For i As Integer = 1 To yCompara_Contador
+            periodos(ComparacaoPrimeiroDataNumerico(i)) = ComparacaoPrimeiroDataTexto(i)
+        Next
+        For i As Integer = 1 To yCompara_Contador2
+            periodos(ComparacaoSegundoDataNumerico(i)) = ComparacaoSegundoDataTexto(i)
+        Next
+        If periodos.Count = 0 Then Return
+        Dim primeiro As Double() = Medida(cmbTipo.Text, ComparacaoPrimeiroValorTotal, ComparacaoPrimeiroRentabilidadeTotal, ComparacaoPrimeiroQuantidadeTotal, ComparacaoPrimeiroLitrosTotal, ComparacaoPrimeiroQuilosTotal, ComparacaoPrimeiroMetrosTotal)
+        Dim segundo As Double() = Medida(cmbTipo.Text, ComparacaoSegundoValorTotal, ComparacaoSegundoRentabilidadeTotal, ComparacaoSegundoQuantidadeTotal, ComparacaoSegundoLitrosTotal, ComparacaoSegundoQuilosTotal, ComparacaoSegundoMetrosTotal)
+
+        Dim labels As String() = periodos.Values.ToArray()
+        Dim chaves As Integer() = periodos.Keys.ToArray()
+        Dim dados1(labels.Length - 1) As Double
+        Dim dados2(labels.Length - 1) As Double
+        For i As Integer = 1 To yCompara_Contador
+            dados1(Array.IndexOf(chaves, ComparacaoPrimeiroDataNumerico(i))) += primeiro(i)
+        Next
+        For i As Integer = 1 To yCompara_Contador2
+            dados2(Array.IndexOf(chaves, ComparacaoSegundoDataNumerico(i))) += segundo(i)
+        Next
+
+        Dim lista As New StringBuilder()
+        lista.AppendLine("<html><head><meta charset='utf-8'></head><body><font face='arial' size='2'>")
+        lista.AppendLine("<b>Comparação em " & cmbTipo.Text.ToLower() & "</b><br>" & xDescricaoGrafico44b & "<br>")
+        lista.AppendLine("1: " & Cyreren.Analises.Model.Help.TextoDeFiltros(frmComparacaoFiltro.Filtros, Tipos) & "<br>2: " & Cyreren.Analises.Model.Help.TextoDeFiltros(frmComparacaoFiltro.Filtros2, Tipos) & "<br><br>")
+        lista.AppendLine("<table border='1' cellspacing='0' cellpadding='3'><tr><th>Período</th><th>1</th><th>2</th><th>Diferença</th></tr>")
+        For i As Integer = 0 To labels.Length - 1
+            lista.AppendLine("<tr><td>" & labels(i) & "</td><td align='right'>" & Format(dados1(i), "#,##0.00") & "</td><td align='right'>" & Format(dados2(i), "#,##0.00") & "</td><td align='right'>" & Format(dados2(i) - dados1(i), "#,##0.00") & "</td></tr>")
+        Next
+        lista.AppendLine("</table></font></body></html>")
+        File.WriteAllText(Path.Combine(pastaPadrao, "html", "temp4.htm"), lista.ToString(), Encoding.UTF8)
+
+        Dim grafico As New XYChart(Math.Max(largura, 200), Math.Max(altura, 200))
+        grafico.addTitle("Comparação em " & cmbTipo.Text.ToLower() & vbLf & xDescricaoGrafico44b, "arial.ttf", 9)
+        grafico.setPlotArea(70, 60, largura - 100, altura - 160)
+        grafico.addLegend(0, altura - 60, False, "arial.ttf", 9).setBackground(Chart.Transparent)
+        grafico.xAxis().setLabels(labels)
+        Dim camada As BarLayer = grafico.addBarLayer2(Chart.Side, 0)
+        camada.addDataSet(dados1, COR_GRAFICO_AZUL, "1")
+        camada.addDataSet(dados2, COR_GRAFICO_AMARELO, "2")
+        Chart1.Chart = grafico
+        grafico.makeChart(Path.Combine(pastaPadrao, "html", "TelaGrafico4.png"))
+        Chart1.ImageMap = grafico.getHTMLImageMap("clickable", "", "title='{dataSetName} {xLabel}: {value}'")
+
+        netControl1.Navigate(New Uri(Path.Combine(pastaPadrao, "html", "temp4.htm")))
+        Chart1.Visible = xGrfLst4 <> "2"
+        netControl1.Visible = xGrfLst4 = "2"
+    End Sub
+
+    Private Sub cmbTipo_SelectedIndexChanged(sender As Object, e As EventArgs) Handles cmbTipo.SelectedIndexChanged
+        If Visible Then GeraGrafico(Width - 50, Height - 100)
+    End Sub
+
+    Private Sub imgGrafico_ClickBotao(sender As Object, e As EventArgs) Handles imgGrafico.ClickBotao
+        xGrfLst4 = "1"
+        Chart1.Visible = True
+        netControl1.Visible = False
+        imgGrafico.Enabled = False
+        imgLista.Enabled = True
+    End Sub
+
+    Private Sub imgLista_ClickBotao(sender As Object, e As EventArgs) Handles imgLista.ClickBotao
+        xGrfLst4 = "2"
+        Chart1.Visible = False
+        netControl1.Visible = True
+        imgGrafico.Enabled = True
+        imgLista.Enabled = False
+    End Sub
+
+    Public Sub RedimensionaForm() Implements iFormFilho.RedimensionaForm
+        If cmbTipo.Items.Count > 0 Then GeraGrafico(Width - 50, Height - 100)
+    End Sub
+
+    Public Sub IniciaTela() Implements iFormFilho.IniciaTela
+    End Sub
+
+End Class
