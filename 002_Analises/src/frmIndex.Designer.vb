@@ -66,7 +66,6 @@ Partial Class frmIndex
         Me.menuEvolucao.Visible = False
         Me.menuEvolucao.Texto = "Evolução"
         Me.menuRanking.Name = "menuRanking"
-        Me.menuRanking.Visible = False
         Me.menuRanking.Texto = "Ranking"
         Me.menuParticipacao.Name = "menuParticipacao"
         Me.menuParticipacao.Texto = "Participação"

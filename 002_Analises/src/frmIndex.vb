@@ -40,6 +40,10 @@ Public Class frmIndex
         CType(formulario, iFormFilho).IniciaTela()
     End Sub
 
+    Private Sub menuRanking_ClickBotao(sender As Object, e As EventArgs) Handles menuRanking.ClickBotao
+        AbreAnalise(menuRanking, frmRankingFiltro)
+    End Sub
+
     Private Sub menuComparacao_ClickBotao(sender As Object, e As EventArgs) Handles menuComparacao.ClickBotao
         AbreAnalise(menuComparacao, frmComparacaoFiltro)
     End Sub
