@@ -12,7 +12,7 @@ Partial Friend Class frmEvolucaoResultado
     Public WithEvents barraProgresso As ProgressBar
     Friend WithEvents Chart1 As ChartDirector.WinChartViewer
 
-    Private Sub cmbTipo_SelectedIndexChanged(eventSender As Object, eventArgs As EventArgs)
+    Private Sub cmbTipo_SelectedIndexChanged(eventSender As Object, eventArgs As EventArgs) Handles cmbTipo.SelectedIndexChanged
 
         ' The first change event after loading only arms this flag. The chart is redrawn from the
         ' second selection on, sized 50 by 100 pixels smaller than the form.
@@ -305,7 +305,7 @@ Partial Friend Class frmEvolucaoResultado
     End Sub
 
 
-    Private Sub comboDetalhes_SelectedIndexChanged(eventSender As Object, eventArgs As EventArgs)
+    Private Sub comboDetalhes_SelectedIndexChanged(eventSender As Object, eventArgs As EventArgs) Handles comboDetalhes.SelectedIndexChanged
         ' The first change event, raised while the combo is being filled, is ignored so the
         ' database is not read before the user picks a detail.
         If yInvestiga_PrimeiroCombo <> "" Then AtualizaGridDetalhado()
@@ -313,7 +313,7 @@ Partial Friend Class frmEvolucaoResultado
         Return
     End Sub
 
-    Private Sub frmGrafico1G_FormClosed(eventSender As Object, eventArgs As FormClosedEventArgs)
+    Private Sub frmGrafico1G_FormClosed(eventSender As Object, eventArgs As FormClosedEventArgs) Handles Me.FormClosed
 
         ' Closing this form ends the whole application, not just the screen.
         Application.Exit()

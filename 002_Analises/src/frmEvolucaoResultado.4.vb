@@ -164,7 +164,7 @@ Partial Friend Class frmEvolucaoResultado
         Next k
     End Sub
 
-    Private Sub imgGrafico_Click(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs)
+    Private Sub imgGrafico_Click(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles imgGrafico.ClickBotao
         ' The grid is hidden before the guard, so leaving the detailed view always hides it, even
         ' when chart mode was already active.
         gridDetalhes.Visible = False
@@ -181,7 +181,7 @@ Partial Friend Class frmEvolucaoResultado
         imgDetalhado.Enabled = True
     End Sub
 
-    Private Sub imgLista_Click(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs)
+    Private Sub imgLista_Click(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles imgLista.ClickBotao
         gridDetalhes.Visible = False
         If xGrfLst1 = 2 Then Exit Sub
         xGrfLst1 = 2
@@ -201,7 +201,7 @@ Partial Friend Class frmEvolucaoResultado
         GeraGrafico(Me.Width - 50, Me.Height - 100)
     End Sub
 
-    Private Sub PrintDocument1_PrintPage(ByVal sender As System.Object, ByVal e As System.Drawing.Printing.PrintPageEventArgs)
+    Private Sub PrintDocument1_PrintPage(ByVal sender As System.Object, ByVal e As System.Drawing.Printing.PrintPageEventArgs) Handles PrintDocument1.PrintPage
         Dim AppCaminho As String
         AppCaminho = Environ$("AppData") & "\Cyreren\Análises\html\TelaGrafico1.png"
         ' The chart image must already be on disk, or FromFile throws and nothing prints.
@@ -223,15 +223,15 @@ Partial Friend Class frmEvolucaoResultado
         e.Graphics.DrawImage(img, e.MarginBounds.Left, e.MarginBounds.Y, w, h)
     End Sub
 
-    Private Sub botaoExportar_MouseEnter(sender As Object, e As EventArgs)
+    Private Sub botaoExportar_MouseEnter(sender As Object, e As EventArgs) Handles botaoExportar.MouseEnter
         botaoExportar.Image = My.Resources.icone_exportar_hover
     End Sub
 
-    Private Sub botaoExportar_MouseLeave(sender As Object, e As EventArgs)
+    Private Sub botaoExportar_MouseLeave(sender As Object, e As EventArgs) Handles botaoExportar.MouseLeave
         botaoExportar.Image = My.Resources.icone_exportar_normal
     End Sub
 
-    Private Sub botaoExportar_Click(sender As Object, e As EventArgs)
+    Private Sub botaoExportar_Click(sender As Object, e As EventArgs) Handles botaoExportar.Click
         ' The menu opens where the cursor is, in coordinates relative to the button.
         menuExportar.Show(botaoExportar, botaoExportar.PointToClient(Windows.Forms.Cursor.Position))
     End Sub
@@ -346,7 +346,7 @@ Partial Friend Class frmEvolucaoResultado
     Public Sub IniciaTela() Implements iFormFilho.IniciaTela
     End Sub
 
-    Private Async Sub frmGrafico1G_Load(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs)
+    Private Async Sub frmGrafico1G_Load(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles MyBase.Load
 
         gridDetalhes.Visible = False
         barraProgresso.Visible = False

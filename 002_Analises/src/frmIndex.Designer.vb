@@ -63,7 +63,6 @@ Partial Class frmIndex
         'menuEvolucao .. menuTendencias
         '
         Me.menuEvolucao.Name = "menuEvolucao"
-        Me.menuEvolucao.Visible = False
         Me.menuEvolucao.Texto = "Evolução"
         Me.menuRanking.Name = "menuRanking"
         Me.menuRanking.Texto = "Ranking"

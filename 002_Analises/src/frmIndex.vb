@@ -40,6 +40,10 @@ Public Class frmIndex
         CType(formulario, iFormFilho).IniciaTela()
     End Sub
 
+    Private Sub menuEvolucao_ClickBotao(sender As Object, e As EventArgs) Handles menuEvolucao.ClickBotao
+        AbreAnalise(menuEvolucao, frmEvolucaoFiltro)
+    End Sub
+
     Private Sub menuRanking_ClickBotao(sender As Object, e As EventArgs) Handles menuRanking.ClickBotao
         AbreAnalise(menuRanking, frmRankingFiltro)
     End Sub

@@ -1,0 +1,64 @@
+Imports Cyreren.Analises.Model.Pesquisas
+Imports Cyreren.Core.Model
+Imports Dapper
+
+''' <summary>
+''' The detail reading of the Evolução result: the selected period broken down by one dimension.
+''' </summary>
+Partial Friend Class frmEvolucaoResultado
+
+    ''' <summary>
+    ''' The label of a day ("05/mar") or of a month ("mar/2025") in the Evolução chart and grid.
+    ''' </summary>
+    Public Shared Function RotuloPeriodo(data As Date, diario As Boolean) As String
+        Dim mes As String = Cyreren.Analises.Utils.RetornaMesDeNumero(data.Month).Substring(0, 3).ToLower()
+        Return If(diario, data.Day.ToString("00") & "/" & mes, mes & "/" & data.Year)
+    End Function
+
+    ''' <summary>
+    ''' Reads the sales of the selected period per element of campo and per day or month, under the
+    ''' filters, into the Inv2_* arrays (from index 1, ordered by element then period); the periods
+    ''' are labelled as the chart's (Inv_Escala21).
+    ''' </summary>
+    Private Sub FazLiteInvestiga2(campo As eTipoColuna, filtros As List(Of Filtro))
+        Dim diario As Boolean = PeriodoInicial.Year = PeriodoFinal.Year AndAlso PeriodoInicial.Month = PeriodoFinal.Month
+        Dim parametros As New DynamicParameters()
+        parametros.Add("inicio", Cyreren.Analises.Utils.RetornaStringDeData(PeriodoInicial))
+        parametros.Add("fim", Cyreren.Analises.Utils.RetornaStringDeData(PeriodoFinal))
+        Dim periodo As String = If(diario, "date(Venda.Emissao)", "date(Venda.Emissao, 'start of month')")
+        Dim sql As String = "SELECT " & Pesquisa.Nome(campo) & " AS Elemento, " & periodo & " AS Periodo, IFNULL(SUM(VendaProduto.Valor), 0) AS Valor, IFNULL(SUM(VendaProduto.Rentabilidade), 0) AS Rentab, " &
+            "IFNULL(SUM(VendaProduto.Quantidade), 0) AS Quant, IFNULL(SUM(VendaProduto.Litros), 0) AS Litros, IFNULL(SUM(VendaProduto.Quilos), 0) AS Quilos, IFNULL(SUM(VendaProduto.Metros), 0) AS Metros " &
+            Pesquisa.OrigemVendas(If(filtros, New List(Of Filtro)), parametros) & " AND date(Venda.Emissao) BETWEEN @inicio AND @fim GROUP BY " & Pesquisa.Chave(campo) & ", " & periodo & " ORDER BY Elemento, Periodo"
+        Dim linhas As List(Of LinhaDetalhe)
+        Using conexao As New System.Data.SQLite.SQLiteConnection(StringConexao)
+            linhas = conexao.Query(Of LinhaDetalhe)(sql, parametros).ToList()
+        End Using
+        Dim n As Integer = linhas.Count
+        ReDim Inv2_Elemento(n) : ReDim Inv2_Descricao(n) : ReDim Inv2_Escala2(n) : ReDim Inv2_Escala21(n)
+        ReDim Inv2_Valor2(n) : ReDim Inv2_Valor22(n) : ReDim Inv2_Quant2(n) : ReDim Inv2_QuantLT2(n) : ReDim Inv2_QuantKG2(n) : ReDim Inv2_QuantMT2(n)
+        For i As Integer = 1 To n
+            Dim linha As LinhaDetalhe = linhas(i - 1)
+            Dim data As Date = Date.ParseExact(linha.Periodo, "yyyy-MM-dd", Globalization.CultureInfo.InvariantCulture)
+            Inv2_Elemento(i) = linha.Elemento
+            Inv2_Descricao(i) = linha.Elemento
+            Inv2_Escala2(i) = CInt(data.ToString(If(diario, "yyyyMMdd", "yyyyMM")))
+            Inv2_Escala21(i) = RotuloPeriodo(data, diario)
+            Inv2_Valor2(i) = linha.Valor : Inv2_Valor22(i) = linha.Rentab : Inv2_Quant2(i) = linha.Quant
+            Inv2_QuantLT2(i) = linha.Litros : Inv2_QuantKG2(i) = linha.Quilos : Inv2_QuantMT2(i) = linha.Metros
+        Next
+        yInvestiga_Contador1 = yInvestiga_Contador
+        yInvestiga_Contador2 = n
+    End Sub
+
+    Private Class LinhaDetalhe
+        Public Property Elemento As String
+        Public Property Periodo As String
+        Public Property Valor As Double
+        Public Property Rentab As Double
+        Public Property Quant As Double
+        Public Property Litros As Double
+        Public Property Quilos As Double
+        Public Property Metros As Double
+    End Class
+
+End Class
