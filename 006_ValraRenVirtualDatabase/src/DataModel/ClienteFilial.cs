@@ -12,7 +12,7 @@ namespace ValraRen.VirtualDatabase.DataModel
         public (int ClienteID, string ClienteNome)[] Clientes { get; set; }
         public int Filiais { get; set; }
         public override eTipo Tipo => eTipo.ClienteFilial;
-        public override (int ClienteID, string ClienteNome)[] Filtros => Clientes;
+        public override (int, string)[] Filtros => Clientes;
         public string CnpjInicio { get; set; } = string.Empty;
 
         public ClienteFilial()

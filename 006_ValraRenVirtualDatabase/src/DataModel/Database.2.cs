@@ -7,17 +7,6 @@ using System.Linq;
 using Cyreren.Helpers.Datas;
 using Cyreren.Services;
 using ValraRen.VirtualDatabase.Helpers;
-using Cyreren.Helpers.Formulas.Expressions;
-using Cyreren.Helpers.Copyright;
-using Cyreren.Services.Flex;
-using Cyreren.PreCompute;
-using Cyreren.Calculations;
-using Cyreren.Services.Flex.Model;
-using Cyreren.Calculations.PositivacaoCliente;
-using Cyreren.Helpers.Formulas;
-using Cyreren.Helpers.Interfaces.KeyPerformanceIndicator;
-using ValraRen.VirtualDatabase.VendasExtended;
-using Cyreren.Services.Enuns;
 
 namespace ValraRen.VirtualDatabase.DataModel
 {

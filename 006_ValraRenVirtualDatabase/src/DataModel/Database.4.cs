@@ -1,6 +1,5 @@
 using Dapper;
 using Cyreren.Helpers;
-using Cyreren.Services.Collection;
 using Cyreren.Services.Model;
 using System.Collections.Concurrent;
 using System.Data;

@@ -232,16 +232,83 @@ public partial class Database : IDisposable
 
         // This step has to wait for WhenAll, because the sales are built from the sales-product
         // rows loaded above.
-        _vendas = await CriaVendasAsync(_vendasProduto);
+        _vendas = await CriaVendasAsync(_vendasProduto, filtrosPadrao);
         // The result replaces _vendasProduto, so any code that reads that field must not run
         // before this assignment.
-        _vendasProduto = CriaVendasProdutoEVendasEEntidadesAssociadas(_vendas, _vendasProduto);
-        _tiposOperacoes = CriaTiposOperacoes();
+        _vendasProduto = CriaVendasProduto(_vendas, _vendasProduto);
+        _tiposOperacoes = CriaSaidasDevolucoes();
+
+        // Masking runs after CriaVendasAsync. The return flag depends only on Quantidade, so
+        // zeroing monetary fields here cannot change it. It applies only when a user was given;
+        // with no user every figure stays visible.
+        if (usuario != null)
+        {
+            foreach (var vendaProd in _vendasProduto)
+            {
+                if (!usuario.PermiteVisualizarValor)
+                    vendaProd.Valor = 0;
+                if (!usuario.PermiteVisualizarRentabilidade)
+                    vendaProd.Rentabilidade = 0;
+                if (!usuario.PermiteVisualizarValor1)
+                    vendaProd.Valor1 = 0;
+                if (!usuario.PermiteVisualizarValor2)
+                    vendaProd.Valor2 = 0;
+                if (!usuario.PermiteVisualizarValor3)
+                    vendaProd.Valor3 = 0;
+                if (!usuario.PermiteVisualizarValor4)
+                    vendaProd.Valor4 = 0;
+                if (!usuario.PermiteVisualizarValor5)
+                    vendaProd.Valor5 = 0;
+            }
+        }
 
         progresso?.Report(1);
 
         // This runs after progress reports 1, so the final indexing setup takes place after the
         // caller has already seen the load as complete.
         ConfguraIndexadoresEtabelasComConjuntoDePermissoesBloqueado();
+    }
+
+    /// <summary>
+    /// Loads the sales under the same permission sets as the other tables and keeps those with
+    /// at least one of the given lines. A sale counts as a return when at least one line has a
+    /// negative quantity and none has a positive one.
+    /// </summary>
+    private async Task<HashSet<Venda>> CriaVendasAsync(HashSet<VendaProduto> vendasProdutos, IEnumerable<ConjuntoPermissao> permissoes)
+    {
+        // Every Venda column is mapped, whatever types are active, so each optional dimension
+        // gets its slot in Campos before any Venda is read.
+        Venda.IniciaCamposVenda(new Dictionary<eTipo, int>
+        {
+            [eTipo.Regiao] = 0,
+            [eTipo.Gerente] = 1,
+            [eTipo.Canal] = 2,
+            [eTipo.Segmento] = 3,
+            [eTipo.Coringa] = 4,
+            [eTipo.Campo1] = 5,
+            [eTipo.Campo2] = 6,
+            [eTipo.Campo3] = 7,
+            [eTipo.Campo4] = 8,
+            [eTipo.Campo5] = 9,
+        });
+
+        HashSet<Venda> vendas = await GetHashset<Venda>(Tipos.First(t => t.TipoColuna == eTipo.Venda), permissoes);
+
+        return vendas.Join(vendasProdutos, v => v.ID, vp => vp.VendaID, (venda, vendaProduto) => (venda, vendaProduto))
+            .GroupBy(a => a.venda, a => a.vendaProduto)
+            .Select(g =>
+            {
+                g.Key.Devolucao = g.Any(v => v.Quantidade < 0) && !g.Any(v => v.Quantidade > 0);
+                return g.Key;
+            })
+            .ToHashSet();
+    }
+
+    /// <summary>
+    /// Every query over the loaded sets is a LINQ join, so there is no index or blocked table to
+    /// prepare after the load.
+    /// </summary>
+    private void ConfguraIndexadoresEtabelasComConjuntoDePermissoesBloqueado()
+    {
     }
 }

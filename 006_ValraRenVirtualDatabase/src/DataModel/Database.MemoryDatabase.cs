@@ -1,12 +1,10 @@
 using Dapper;
-using Cyreren.Services.Class;
 using Cyreren.Services.Model;
 using System;
 using System.Collections.Concurrent;
 using System.Collections.Generic;
 using System.Data.Common;
 using System.Linq;
-using static Cyreren.Services.Model.eModeloConsulta;
 
 namespace ValraRen.VirtualDatabase.DataModel
 {
@@ -16,8 +14,8 @@ namespace ValraRen.VirtualDatabase.DataModel
         /// Returns the sales item lines that pass every kind of criterion present in filtros.
         /// Different kinds combine as AND, and several values of the same kind combine as OR. For
         /// example, Filial 1, Filial 2 and Gerente 5 keep lines from branch 1 or 2 whose manager is
-        /// 5. With an empty list, no branch runs and every line in VendasProduto is returned
-        /// unfiltered. The result is a deferred LINQ query, so it runs only when the caller
+        /// 5. It starts from every loaded line, so the global filters and the selected period are
+        /// left aside. With an empty list, no branch runs and every line is returned unfiltered. The result is a deferred LINQ query, so it runs only when the caller
         /// enumerates it.
         /// </summary>
         public IEnumerable<VendaProduto> GetVendasProdutoFromFiltros(List<Filtro> filtros)
@@ -68,7 +66,7 @@ namespace ValraRen.VirtualDatabase.DataModel
 
             // The query starts with every line. Each active kind wraps it in another inner Join,
             // so it can only shrink or repeat lines, never add new ones.
-            var query = VendasProduto.AsEnumerable();
+            var query = _vendasProduto.AsEnumerable();
 
             // An inner Join yields one result per matching pair. If the same Id appears twice for
             // one kind, each matching line comes out twice. The same applies to every join below.
@@ -120,7 +118,7 @@ namespace ValraRen.VirtualDatabase.DataModel
                 // ToArray runs the join right away, during this call, so the set of CnpjInicio
                 // values is fixed before the returned query is enumerated.
                 var cnpjs = _clientes.Join(
-                                        _filtros.Where(x => x.Tipo == eTipo.CnpjAbertura),
+                                        filtros.Where(x => x.Tipo == eTipo.CnpjAbertura),
                                         cliente => cliente.ID,           // chave do Cliente
                                         filtro => filtro.Id,             // chave do filtro
                                         (cliente, filtro) => cliente.CnpjInicio

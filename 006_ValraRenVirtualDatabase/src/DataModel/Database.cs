@@ -1,5 +1,3 @@
-using ValraRen.VirtualDatabase.Core.Models;
-using ValraRen.VirtualDatabase.Core.Models.Filtros;
 using ValraRen.VirtualDatabase.Model;
 using Cyreren.Helpers.Datas;
 using Cyreren.Services.Model;

@@ -83,6 +83,33 @@ namespace ValraRen.VirtualDatabase.DataModel
         }
 
         /// <summary>
+        /// Each line is paired with itself.
+        /// </summary>
+        public override async Task<IEnumerable<EntidadeVendaProduto>> GetVendasProdutosAsync(Database virtualDatabase, bool apenasFiltrados) =>
+            await Task.Run(() =>
+                (apenasFiltrados ? virtualDatabase.VendasProduto : (IEnumerable<VendaProduto>)virtualDatabase.TodasVendasProduto)
+                .Select(vendaProduto => new EntidadeVendaProduto { Entidade = vendaProduto, VendaProduto = vendaProduto }));
+
+        /// <summary>
+        /// Each line is paired with itself, kept when its sale was issued between inicio and fim,
+        /// both inclusive.
+        /// </summary>
+        public override async Task<IEnumerable<EntidadeVendaProduto>> GetVendasProdutosAsync(Database virtualDatabase, bool apenasFiltrados, DateOnly inicio, DateOnly fim) =>
+            await Task.Run(() =>
+                (apenasFiltrados ? virtualDatabase.VendasProduto : (IEnumerable<VendaProduto>)virtualDatabase.TodasVendasProduto).Join(
+                    apenasFiltrados ? virtualDatabase.Vendas : (IEnumerable<Venda>)virtualDatabase.TodasVendas,
+                    vp => vp.VendaID, v => v.ID, (vendaProduto, venda) => new { vendaProduto, venda })
+                .Where(a => a.venda.Emissao >= inicio && a.venda.Emissao <= fim)
+                .Select(a => new EntidadeVendaProduto { Entidade = a.vendaProduto, VendaProduto = a.vendaProduto }));
+
+        /// <summary>
+        /// The given lines whose sale is among vendas, each paired with itself.
+        /// </summary>
+        public override IEnumerable<EntidadeVendaProduto> GetVendasProdutos(Database virtualDatabase, List<Venda> vendas, List<VendaProduto> vendasProdutos, bool apenasFiltrados) =>
+            vendasProdutos.Join(vendas, vendaProduto => vendaProduto.VendaID, venda => venda.ID,
+                (vendaProduto, venda) => new EntidadeVendaProduto { Entidade = vendaProduto, VendaProduto = vendaProduto });
+
+        /// <summary>
         /// Returns the given line items as they are; vendas is not read.
         /// </summary>
         public override IEnumerable<Entidade> Lista(Database virtualDatabase, List<VendaProduto> vendasProduto, List<Venda> vendas)
