@@ -13,7 +13,7 @@ namespace ValraRen.VirtualDatabase.DataModel
     {
         public int VendaID { get; init; }
         public int ProdutoID { get; init; }
-        public int Quantidade { get; init; }
+        public double Quantidade { get; init; }
         public double Litros { get; init; }
         public double Quilos { get; init; }
         public double Metros { get; init; }
