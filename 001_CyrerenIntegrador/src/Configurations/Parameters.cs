@@ -1,3 +1,5 @@
+using Cyreren.Core.Helpers;
+
 namespace Cyreren.Integrador.Configurations
 {
     /// <summary>
@@ -14,12 +16,12 @@ namespace Cyreren.Integrador.Configurations
         #endregion
 
         #region APIs
-        public static string CRM_API_BASE_URL = "https://api-one.example";
+        public static string CRM_API_BASE_URL = Enderecos.Resolve("https://api-one.example");
 
-        public static string MOBILE_API_BASE_URL = "https://api-two.example";
+        public static string MOBILE_API_BASE_URL = Enderecos.Resolve("https://api-two.example");
         public static string NOME_BANCO_CACHE_GEOLOCALIZACOES = "Geolocalizacoes.backup";
 
-        public static string MOBILE_API_OLD_BASE_URL = "https://api-three.example";
+        public static string MOBILE_API_OLD_BASE_URL = Enderecos.Resolve("https://api-three.example");
         #endregion
     }
 }

@@ -60,4 +60,29 @@ namespace Cyreren.Integrador.Helpers
         }
         #endregion
     }
+
+    /// <summary>
+    /// ICommand whose execute delegate receives the command parameter as T.
+    /// </summary>
+    public class Command<T> : ICommand
+    {
+        public event EventHandler CanExecuteChanged;
+
+        private readonly Action<T> _TargetExecuteMethod;
+
+        public Command(Action<T> executeMethod)
+        {
+            _TargetExecuteMethod = executeMethod;
+        }
+
+        public bool CanExecute(object parameter)
+        {
+            return _TargetExecuteMethod != null;
+        }
+
+        public void Execute(object parameter)
+        {
+            _TargetExecuteMethod?.Invoke((T)parameter);
+        }
+    }
 }

@@ -40,7 +40,8 @@ namespace Cyreren.Integrador.Model
     {
         Sincronizado,
         NaoSincronizado,
-        Erro
+        Erro,
+        Falha
     }
 
     /// <summary>

@@ -2,7 +2,7 @@ using System;
 using Cyreren.Core.Model;
 using Cyreren.Integrador.Model;
 using Cyreren.Integrador.Services;
-using static Cyreren.Integrador.Model.ColunaDestino;
+using Cyreren.Integrador.Model.ColunaDestino;
 
 namespace Cyreren.Integrador.Repositories
 {

@@ -29,7 +29,7 @@ namespace Cyreren.Integrador.Services
             public string Conteudo { get; set; }
         }
 
-        private static string URL_API_ONLINEMAPS = "https://online-maps-api.example";
+        private static string URL_API_ONLINEMAPS = Cyreren.Core.Helpers.Enderecos.Resolve("https://online-maps-api.example");
 
         /// <summary>
         /// Adds TLS 1.1 and 1.2 to the protocols enabled for the whole process, on top of the

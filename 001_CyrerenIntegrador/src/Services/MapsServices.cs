@@ -4,7 +4,7 @@ namespace Cyreren.Integrador.Services
 {
     public static class MapsServices
     {
-        private const string URL_GOOGLE_MAPS = "https://maps.googleapis.com/maps/api/staticmap";
+        private static readonly string URL_GOOGLE_MAPS = Cyreren.Core.Helpers.Enderecos.Resolve("https://maps.googleapis.com/maps/api/staticmap");
         public enum eDistanciaMapa { Estado, Rua }
         public static string GetMapUrlFromCoordinates(string latitude, string longitude, double width, double height, eDistanciaMapa distancia)
         {

@@ -1,6 +1,8 @@
 using System;
+using System.Globalization;
 using System.Linq;
 using System.Net.Mail;
+using System.Text;
 
 namespace Cyreren.Integrador.Helpers.Extensions
 {
@@ -60,6 +62,19 @@ namespace Cyreren.Integrador.Helpers.Extensions
             // Uses char.IsDigit, which also accepts Unicode digits from other scripts; a null
             // value throws.
             return new string(value.Where(char.IsDigit).ToArray());
+        }
+    
+        /// <summary>
+        /// Removes accents and other combining marks: "Ação São" becomes "Acao Sao".
+        /// </summary>
+        public static string RemoveAcentos(this string value)
+        {
+            if (string.IsNullOrEmpty(value))
+                return value;
+
+            var decomposto = value.Normalize(NormalizationForm.FormD);
+            var semAcentos = new string(decomposto.Where(c => CharUnicodeInfo.GetUnicodeCategory(c) != UnicodeCategory.NonSpacingMark).ToArray());
+            return semAcentos.Normalize(NormalizationForm.FormC);
         }
     }
 }

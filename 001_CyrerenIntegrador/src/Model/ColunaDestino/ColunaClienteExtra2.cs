@@ -52,7 +52,7 @@ namespace Cyreren.Integrador.Model.ColunaDestino
         {
             get
             {
-                return eTipoColuna.CampoTextoCliente2;
+                return eTipoColuna.ClienteCampo2;
             }
         }
 

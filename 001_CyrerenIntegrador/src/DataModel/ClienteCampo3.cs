@@ -1,0 +1,35 @@
+using System;
+
+namespace Cyreren.Integrador.DataModel {
+    /// <summary>
+    /// Equality and hash use only Nome, so two instances with different IDs but the same name count
+    /// as equal.
+    /// </summary>
+    public class ClienteCampo3 : Entidade<ClienteCampo3>, IEquatable<ClienteCampo3> {
+        protected override string NomeTabela { get => "ClienteCampo3"; }
+        protected override string[] NomeCampos { get => new[] { "ID", "Nome" }; }
+        protected override string[] NomeCamposUnicos { get => new[] { "Nome" }; }
+
+        public ClienteCampo3() { }
+        public ClienteCampo3(string nome) {
+            ID = null;
+            Nome = nome;
+        }
+
+        public ClienteCampo3(int id, string nome) {
+            ID = id;
+            Nome = nome;
+        }
+
+        public bool Equals(ClienteCampo3 other) {
+            // A null other throws here, since Nome is read from it.
+            return Nome == other.Nome;
+        }
+
+
+        public override int GetHashCode() {
+            return Nome.GetHashCode();
+        }
+
+    }
+}

@@ -1,0 +1,35 @@
+using System;
+
+namespace Cyreren.Integrador.DataModel {
+    /// <summary>
+    /// Equality and hash use only Nome, so two instances with different IDs but the same name count
+    /// as equal.
+    /// </summary>
+    public class ClienteCampo5 : Entidade<ClienteCampo5>, IEquatable<ClienteCampo5> {
+        protected override string NomeTabela { get => "ClienteCampo5"; }
+        protected override string[] NomeCampos { get => new[] { "ID", "Nome" }; }
+        protected override string[] NomeCamposUnicos { get => new[] { "Nome" }; }
+
+        public ClienteCampo5() { }
+        public ClienteCampo5(string nome) {
+            ID = null;
+            Nome = nome;
+        }
+
+        public ClienteCampo5(int id, string nome) {
+            ID = id;
+            Nome = nome;
+        }
+
+        public bool Equals(ClienteCampo5 other) {
+            // A null other throws here, since Nome is read from it.
+            return Nome == other.Nome;
+        }
+
+
+        public override int GetHashCode() {
+            return Nome.GetHashCode();
+        }
+
+    }
+}

@@ -1,0 +1,35 @@
+using System;
+
+namespace Cyreren.Integrador.DataModel {
+    /// <summary>
+    /// Equality and hash use only Nome, so two instances with different IDs but the same name count
+    /// as equal.
+    /// </summary>
+    public class VendaCampo2 : Entidade<VendaCampo2>, IEquatable<VendaCampo2> {
+        protected override string NomeTabela { get => "VendaCampo2"; }
+        protected override string[] NomeCampos { get => new[] { "ID", "Nome" }; }
+        protected override string[] NomeCamposUnicos { get => new[] { "Nome" }; }
+
+        public VendaCampo2() { }
+        public VendaCampo2(string nome) {
+            ID = null;
+            Nome = nome;
+        }
+
+        public VendaCampo2(int id, string nome) {
+            ID = id;
+            Nome = nome;
+        }
+
+        public bool Equals(VendaCampo2 other) {
+            // A null other throws here, since Nome is read from it.
+            return Nome == other.Nome;
+        }
+
+
+        public override int GetHashCode() {
+            return Nome.GetHashCode();
+        }
+
+    }
+}

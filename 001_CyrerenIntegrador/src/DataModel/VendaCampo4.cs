@@ -1,0 +1,35 @@
+using System;
+
+namespace Cyreren.Integrador.DataModel {
+    /// <summary>
+    /// Equality and hash use only Nome, so two instances with different IDs but the same name count
+    /// as equal.
+    /// </summary>
+    public class VendaCampo4 : Entidade<VendaCampo4>, IEquatable<VendaCampo4> {
+        protected override string NomeTabela { get => "VendaCampo4"; }
+        protected override string[] NomeCampos { get => new[] { "ID", "Nome" }; }
+        protected override string[] NomeCamposUnicos { get => new[] { "Nome" }; }
+
+        public VendaCampo4() { }
+        public VendaCampo4(string nome) {
+            ID = null;
+            Nome = nome;
+        }
+
+        public VendaCampo4(int id, string nome) {
+            ID = id;
+            Nome = nome;
+        }
+
+        public bool Equals(VendaCampo4 other) {
+            // A null other throws here, since Nome is read from it.
+            return Nome == other.Nome;
+        }
+
+
+        public override int GetHashCode() {
+            return Nome.GetHashCode();
+        }
+
+    }
+}
