@@ -77,8 +77,7 @@ namespace Cyreren.Integrador.DataModel
 
         /// <summary>
         /// Column names and count must match the table; the entry count must stay equal to the
-        /// array size. CEPLocalizado differs in case from the property, which still binds because
-        /// SQLite column names and Dapper mapping ignore case.
+        /// array size. Each name is also the parameter name, so it must match its property's case.
         /// </summary>
         protected override string[] NomeCampos => new string[28]
         {
@@ -108,7 +107,7 @@ namespace Cyreren.Integrador.DataModel
       "RuaLocalizada",
       "BairroLocalizado",
       "NumeroLocalizado",
-      "CEPLocalizado",
+      "CepLocalizado",
       "CidadeLocalizadaID"
         };
 

@@ -1,6 +1,7 @@
 -- Schema of the sales database (version 5), the file the Integrador writes and 002, 003/006 and 007 read.
 -- Run by BancoServices.CriaBancoSeNaoExistir on a new (missing or empty) database file.
 -- Tables and columns follow the version-5 rebuilds in 007 DatabaseServices; X_TIPOS.ID equals eTipoColuna.
+-- No foreign-key constraints: the import and its clean-up delete parents before their orphans.
 
 CREATE TABLE [X_VERSAO]([Versao] INTEGER NOT NULL, [Ultima_Integracao] DATETIME);
 INSERT INTO [X_VERSAO]([Versao]) VALUES(5);
@@ -102,7 +103,7 @@ CREATE TABLE [ClienteCampo5]([ID] INTEGER CONSTRAINT [PK_T_ClienteCampo5] PRIMAR
 CREATE TABLE [Cidade](
   [ID] INTEGER CONSTRAINT [PK_T_Cidade] PRIMARY KEY NOT NULL UNIQUE,
   [Nome] VARCHAR(50) NOT NULL,
-  [EstadoID] INTEGER NOT NULL CONSTRAINT [FK_T_Cidade_T_Estado] REFERENCES [Estado]([ID]));
+  [EstadoID] INTEGER NOT NULL);
 CREATE INDEX [idx_Estado] ON [Cidade]([EstadoID]);
 
 CREATE TABLE [Cliente](
@@ -110,44 +111,44 @@ CREATE TABLE [Cliente](
   [Nome] VARCHAR(100) NOT NULL,
   [CnpjInicio] CHAR(9) NOT NULL,
   [CnpjTotal] CHAR(13) NOT NULL UNIQUE,
-  [CidadeID] INTEGER NOT NULL CONSTRAINT [FK_T_Cliente_T_Cidade] REFERENCES [Cidade]([ID]),
+  [CidadeID] INTEGER NOT NULL,
   [Endereco] VARCHAR(150),
   [Cep] CHAR(9),
   [Telefone] VARCHAR(100),
   [Email] VARCHAR(100),
   [Observacoes] VARCHAR(500),
-  [Campo1ID] INTEGER REFERENCES [ClienteCampo1]([ID]),
-  [Campo2ID] INTEGER REFERENCES [ClienteCampo2]([ID]),
-  [Campo3ID] INTEGER REFERENCES [ClienteCampo3]([ID]),
-  [Campo4ID] INTEGER REFERENCES [ClienteCampo4]([ID]),
-  [Campo5ID] INTEGER REFERENCES [ClienteCampo5]([ID]),
+  [Campo1ID] INTEGER,
+  [Campo2ID] INTEGER,
+  [Campo3ID] INTEGER,
+  [Campo4ID] INTEGER,
+  [Campo5ID] INTEGER,
   [Latitude] VARCHAR(30) DEFAULT 0,
   [Longitude] VARCHAR(30) DEFAULT 0,
-  [StatusLocalizacaoID] TINYINT NOT NULL DEFAULT 1 REFERENCES [StatusLocalizacao]([ID]),
-  [PrecisaoLocalizacaoID] TINYINT REFERENCES [PrecisaoLocalizacao]([ID]),
+  [StatusLocalizacaoID] TINYINT NOT NULL DEFAULT 1,
+  [PrecisaoLocalizacaoID] TINYINT,
   [DataUltimaLocalizacao] DATETIME,
   [DataUltimaTentativa] DATETIME,
-  [StatusUltimaTentativaID] TINYINT NOT NULL DEFAULT 1 REFERENCES [StatusLocalizacao]([ID]),
+  [StatusUltimaTentativaID] TINYINT NOT NULL DEFAULT 1,
   [GooglePlaceID] VARCHAR(20),
   [RuaLocalizada] VARCHAR(500),
   [NumeroLocalizado] VARCHAR(30),
   [BairroLocalizado] VARCHAR(500),
   [CepLocalizado] VARCHAR(20),
-  [CidadeLocalizadaID] INTEGER REFERENCES [Cidade]([ID]));
+  [CidadeLocalizadaID] INTEGER);
 CREATE UNIQUE INDEX [PK_T_Cliente] ON [Cliente]([ID]);
 
 CREATE TABLE [Produto](
   [ID] INTEGER CONSTRAINT [PK_T_Produto] PRIMARY KEY NOT NULL UNIQUE,
   [Nome] VARCHAR(50) NOT NULL,
-  [GrupoID] INTEGER CONSTRAINT [FK_T_Produto_T_Grupo] REFERENCES [Grupo]([ID]),
-  [LinhaID] INTEGER CONSTRAINT [FK_T_Produto_T_Linha] REFERENCES [Linha]([ID]),
-  [MarcaID] INTEGER CONSTRAINT [FK_T_Produto_T_Marca] REFERENCES [Marca]([ID]),
-  [SubgrupoID] INTEGER CONSTRAINT [FK_T_Produto_T_Grupo2] REFERENCES [Subgrupo]([ID]),
-  [Campo1ID] INTEGER REFERENCES [ProdutoCampo1]([ID]),
-  [Campo2ID] INTEGER REFERENCES [ProdutoCampo2]([ID]),
-  [Campo3ID] INTEGER REFERENCES [ProdutoCampo3]([ID]),
-  [Campo4ID] INTEGER REFERENCES [ProdutoCampo4]([ID]),
-  [Campo5ID] INTEGER REFERENCES [ProdutoCampo5]([ID]));
+  [GrupoID] INTEGER,
+  [LinhaID] INTEGER,
+  [MarcaID] INTEGER,
+  [SubgrupoID] INTEGER,
+  [Campo1ID] INTEGER,
+  [Campo2ID] INTEGER,
+  [Campo3ID] INTEGER,
+  [Campo4ID] INTEGER,
+  [Campo5ID] INTEGER);
 CREATE INDEX [idx_Grupo] ON [Produto]([GrupoID]);
 CREATE INDEX [idx_linha] ON [Produto]([LinhaID]);
 CREATE INDEX [idc_Subgrupo] ON [Produto]([SubgrupoID]);
@@ -156,21 +157,21 @@ CREATE UNIQUE INDEX [Id_Produto] ON [Produto]([ID]);
 
 CREATE TABLE [Venda](
   [ID] INTEGER CONSTRAINT [PK_T_Pedido_Venda] PRIMARY KEY NOT NULL UNIQUE,
-  [FilialID] INTEGER CONSTRAINT [FK_T_Pedido_Venda_T_Unidade] REFERENCES [Filial]([ID]),
-  [RegiaoID] INTEGER CONSTRAINT [FK_T_Pedido_Venda_T_Regiao] REFERENCES [Regiao]([ID]),
-  [GerenteID] INTEGER CONSTRAINT [FK_T_Pedido_Venda_T_Gerente] REFERENCES [Gerente]([ID]),
-  [RepresentanteID] INTEGER CONSTRAINT [FK_T_Pedido_Venda_T_Representante] REFERENCES [Representante]([ID]),
-  [CanalID] INTEGER CONSTRAINT [FK_T_Pedido_Venda_T_Canal] REFERENCES [Canal]([ID]),
-  [SegmentoID] INTEGER CONSTRAINT [FK_T_Pedido_Venda_T_Segmento] REFERENCES [Segmento]([ID]),
-  [ClienteID] INTEGER NOT NULL CONSTRAINT [FK_T_Pedido_Venda_T_Cliente] REFERENCES [Cliente]([ID]),
-  [CoringaID] INTEGER CONSTRAINT [FK_T_Pedido_Venda_T_Coringa] REFERENCES [Coringa]([ID]),
+  [FilialID] INTEGER,
+  [RegiaoID] INTEGER,
+  [GerenteID] INTEGER,
+  [RepresentanteID] INTEGER,
+  [CanalID] INTEGER,
+  [SegmentoID] INTEGER,
+  [ClienteID] INTEGER NOT NULL,
+  [CoringaID] INTEGER,
   [Emissao] DATE NOT NULL,
   [Nota] VARCHAR(50),
-  [Campo1ID] INTEGER REFERENCES [VendaCampo1]([ID]),
-  [Campo2ID] INTEGER REFERENCES [VendaCampo2]([ID]),
-  [Campo3ID] INTEGER REFERENCES [VendaCampo3]([ID]),
-  [Campo4ID] INTEGER REFERENCES [VendaCampo4]([ID]),
-  [Campo5ID] INTEGER REFERENCES [VendaCampo5]([ID]));
+  [Campo1ID] INTEGER,
+  [Campo2ID] INTEGER,
+  [Campo3ID] INTEGER,
+  [Campo4ID] INTEGER,
+  [Campo5ID] INTEGER);
 CREATE INDEX [Cliente_p] ON [Venda]([ClienteID]);
 CREATE INDEX [Segmento_p] ON [Venda]([SegmentoID]);
 CREATE INDEX [Regiao_p] ON [Venda]([RegiaoID]);
@@ -183,8 +184,8 @@ CREATE INDEX [Representante_p] ON [Venda]([RepresentanteID]);
 
 CREATE TABLE [VendaProduto](
   [ID] INTEGER CONSTRAINT [PK_T_VendaProduto] PRIMARY KEY NOT NULL UNIQUE,
-  [VendaID] INTEGER NOT NULL CONSTRAINT [FK_T_VendaProduto_T_Venda] REFERENCES [Venda]([ID]),
-  [ProdutoID] INTEGER NOT NULL CONSTRAINT [FK_T_VendaProduto_T_Produto] REFERENCES [Produto]([ID]),
+  [VendaID] INTEGER NOT NULL,
+  [ProdutoID] INTEGER NOT NULL,
   [Quantidade] REAL,
   [Litros] REAL,
   [Quilos] REAL,

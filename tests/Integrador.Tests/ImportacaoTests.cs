@@ -1,0 +1,151 @@
+using System.Data.SQLite;
+using Cyreren.Core.API;
+using Cyreren.Integrador.Exceptions;
+using Cyreren.Integrador.Model;
+using Cyreren.Integrador.Services;
+using Dapper;
+using static Integrador.Tests.Vendas;
+
+namespace Integrador.Tests;
+
+[Collection("Integrador")]
+public class ImportacaoTests(Ambiente ambiente)
+{
+    private string Pasta => ambiente.Pasta;
+
+    private static string Historico => Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData), "Cyreren", "Integrador", "historico.db");
+
+    [Theory]
+    [InlineData("csv", true)]
+    [InlineData("txt", false)]
+    [InlineData("xlsx", true)]
+    public async Task Arquivo_EmBancoNovo_GravaVendasItensEDimensoes(string formato, bool cabecalho)
+    {
+        var banco = NovoBanco(Pasta);
+        var fonte = FonteDadosFactory.GetFonteDadosFromArquivo(Escreve(Pasta, formato, Marco()));
+
+        var resultado = await Importa(fonte, banco, Opcoes(cabecalho));
+
+        Assert.Equal(new DateTime(2024, 3, 5), resultado.PeriodoImportado.Inicial);
+        Assert.Equal(2, Valor<int>(banco, "SELECT COUNT(*) FROM Venda"));
+        Assert.Equal(3, Valor<int>(banco, "SELECT COUNT(*) FROM VendaProduto"));
+        Assert.Equal(350.5, Valor<double>(banco, "SELECT SUM(Valor) FROM VendaProduto"));
+        Assert.Equal(2, Valor<int>(banco, "SELECT COUNT(*) FROM Produto"));
+        Assert.Equal("123456780001", Valor<string>(banco, "SELECT CnpjTotal FROM Cliente ORDER BY ID LIMIT 1"));
+        Assert.Equal(200.0, Valor<double>(banco, "SELECT SUM(vp.Valor) FROM VendaProduto vp JOIN Venda v ON v.ID = vp.VendaID JOIN Filial f ON f.ID = v.FilialID WHERE f.Nome = 'Filial Sul'"));
+        Assert.NotNull(Valor<string>(banco, "SELECT Ultima_Integracao FROM X_VERSAO"));
+        // Two branches split the data, one representative does not.
+        Assert.True(Valor<bool>(banco, "SELECT Habilitado FROM X_TIPOS WHERE Nome = 'Filial'"));
+        Assert.False(Valor<bool>(banco, "SELECT Habilitado FROM X_TIPOS WHERE Nome = 'Representante'"));
+    }
+
+    [Fact]
+    public async Task Query_PostgreSql_PelaLinhaDeComando_GravaVendasEHistorico()
+    {
+        const string conexao = "Host=127.0.0.1;Username=cyreren;Password=cyreren;Database=cyreren";
+        using (var pg = new Npgsql.NpgsqlConnection(conexao))
+        {
+            pg.Execute("DROP TABLE IF EXISTS vendas_integrador; CREATE TABLE vendas_integrador(" + string.Join(", ", Cabecalho.Select(c => c + " text")) + ")");
+            foreach (var linha in Marco())
+                pg.Execute("INSERT INTO vendas_integrador VALUES(" + string.Join(", ", linha.Select((_, i) => "@p" + i)) + ")",
+                    new DynamicParameters(linha.Select((v, i) => ("p" + i, v)).ToDictionary(x => x.Item1, x => (object)x.v)));
+        }
+        var query = Path.Combine(Pasta, "vendas.sql");
+        File.WriteAllText(query, "SELECT " + string.Join(", ", Cabecalho) + " FROM vendas_integrador");
+        var banco = NovoBanco(Pasta);
+        string[] args = ["importar-query", "-banco", banco, "-string-conexao", conexao, "-query", query, "-tipo-banco", "7"];
+
+        var parametros = ParametersServices.GetParametrosImportacaoQuery(args);
+        var fonte = FonteDadosFactory.GetFonteDadosFromParametros(args);
+        var opcoes = Opcoes();
+        opcoes.Automatico = true;
+        await Importa(fonte, parametros.Banco, opcoes);
+
+        Assert.Equal(3, Valor<int>(banco, "SELECT COUNT(*) FROM VendaProduto"));
+        Assert.Equal(350.5, Valor<double>(banco, "SELECT SUM(Valor) FROM VendaProduto"));
+        using var h = new SQLiteConnection($"Data Source={Historico};Version=3;");
+        var registro = h.QuerySingle("SELECT * FROM Historico WHERE CaminhoCompleto = @banco", new { banco });
+        Assert.Equal("Adicionar vendas", (string)registro.Operacao);
+        Assert.Equal(query, (string)registro.CaminhoArquivo);
+        Assert.True(registro.Sucesso && registro.Automatico);
+        // The local backup of the run is named after its history record.
+        Assert.True(File.Exists(Path.Combine(Path.GetDirectoryName(Historico), "backups", $"{registro.ID}.zip")));
+    }
+
+    [Fact]
+    public async Task LinhaInvalida_DevolveOsErrosEDeixaOBancoIntacto()
+    {
+        var banco = NovoBanco(Pasta);
+        await Importa(FonteDadosFactory.GetFonteDadosFromArquivo(Escreve(Pasta, "csv", Marco())), banco, Opcoes());
+        var antes = File.ReadAllBytes(banco);
+        var linhas = new List<string[]> { Linha("2001", "10/04/2024", "Matriz", "abc", "", "12.345.678/0001-90", "Pão"), Linha("2002", "31/02/2024", "Matriz", "1,00", "Loja", "1", "Pão") };
+        var arquivo = Escreve(Pasta, "csv", linhas);
+
+        var erro = await Assert.ThrowsAsync<ValidacaoArquivoImportacaoException>(() => Importa(FonteDadosFactory.GetFonteDadosFromArquivo(arquivo), banco, Opcoes()));
+
+        Assert.Equal([(2, eTipoErro.ValorNaoNumerico), (2, eTipoErro.ClienteObrigatorio), (3, eTipoErro.DataInvalida)],
+            erro.Erros.Select(e => (e.NumeroLinha, e.TipoErro)));
+        Assert.Equal(antes, File.ReadAllBytes(banco));
+
+        // The command-line runner records the rejected rows in the history.
+        HistoricoServices.IncluiHistoricoErroValidacao(banco, "Adicionar vendas", arquivo, true, erro.Erros);
+        using var h = new SQLiteConnection($"Data Source={Historico};Version=3;");
+        Assert.Equal(3, h.ExecuteScalar<int>("SELECT COUNT(*) FROM HistoricoErroLinha e JOIN Historico r ON r.ID = e.HistoricoID WHERE r.CaminhoCompleto = @banco AND NOT r.Sucesso", new { banco }));
+    }
+
+    [Fact]
+    public async Task DatasExistentes_RecusadasAdicionadasOuSubstituidas()
+    {
+        var banco = NovoBanco(Pasta);
+        await Importa(FonteDadosFactory.GetFonteDadosFromArquivo(Escreve(Pasta, "csv", Marco())), banco, Opcoes());
+        var novas = Escreve(Pasta, "csv", [Linha("1003", "06/03/2024", "Matriz", "10,00", "Mercado Sul", "98.765.432/0001-10", "Café")]);
+
+        var erro = await Assert.ThrowsAsync<ValidacaoArquivoImportacaoException>(() => Importa(FonteDadosFactory.GetFonteDadosFromArquivo(novas), banco, Opcoes()));
+        Assert.Equal(eTipoErro.DataJaExistente, Assert.Single(erro.Erros).TipoErro);
+
+        var adiciona = Opcoes();
+        adiciona.AdicionaDataExistente = true;
+        await Importa(FonteDadosFactory.GetFonteDadosFromArquivo(novas), banco, adiciona);
+        Assert.Equal(3, Valor<int>(banco, "SELECT COUNT(*) FROM Venda"));
+        Assert.Equal(360.5, Valor<double>(banco, "SELECT SUM(Valor) FROM VendaProduto"));
+
+        var substitui = Opcoes();
+        substitui.ApagarVendasExistentes = true;
+        await Importa(FonteDadosFactory.GetFonteDadosFromArquivo(novas), banco, substitui);
+        Assert.Equal(1, Valor<int>(banco, "SELECT COUNT(*) FROM Venda"));
+        Assert.Equal("Café", Valor<string>(banco, "SELECT Nome FROM Produto"));
+        Assert.Equal(1, Valor<int>(banco, "SELECT COUNT(*) FROM Cliente"));
+    }
+
+    [Fact]
+    public async Task ExcluirPeriodo_PelaLinhaDeComando_ApagaAsVendasEOQueFicouSemUso()
+    {
+        var banco = NovoBanco(Pasta);
+        await Importa(FonteDadosFactory.GetFonteDadosFromArquivo(Escreve(Pasta, "csv", Marco())), banco, Opcoes());
+
+        var p = ParametersServices.GetParametrosExclusao(["excluir", "-banco", banco, "-data-inicial", "06/03/2024", "-data-final", "06/03/2024"]);
+        await IntegracaoServices.ExcluirVendasAsync(p.Banco, Ambiente.Chave, p.DataInicial, p.DataFinal);
+
+        Assert.Equal("1001", Valor<string>(banco, "SELECT Nota FROM Venda"));
+        Assert.Equal(2, Valor<int>(banco, "SELECT COUNT(*) FROM VendaProduto"));
+        Assert.Equal(1, Valor<int>(banco, "SELECT COUNT(*) FROM Cliente"));
+        Assert.Equal("Matriz", Valor<string>(banco, "SELECT Nome FROM Filial"));
+        await Assert.ThrowsAsync<Exception>(() => IntegracaoServices.ExcluirVendasAsync(banco, Ambiente.Chave, p.DataFinal, p.DataInicial.AddDays(-1)));
+    }
+
+    [Fact]
+    public async Task EnvioMobile_SobeOBancoComPermissoesParaOServidor()
+    {
+        var login = await UsuarioCliente.LoginAsync("adm@teste.example", "s");
+        var banco = NovoBanco(Pasta);
+        var opcoes = Opcoes();
+        opcoes.EnviarParaMobile = true;
+
+        var resultado = await Importa(FonteDadosFactory.GetFonteDadosFromArquivo(Escreve(Pasta, "csv", Marco())), banco, opcoes, login.Token);
+
+        Assert.Equal(eSincronizacaoBanco.Sincronizado, resultado.Mobile);
+        var enviado = Assert.Single(Directory.GetFiles(Path.Combine(ambiente.DadosCrm, "mobile", Ambiente.Chave)));
+        Assert.True(new FileInfo(enviado).Length > 0);
+        Assert.Contains("UltimaAtualizacaoMobile", File.ReadAllText(Path.Combine(ambiente.DadosCrm, "clientes", Ambiente.Chave, "cliente.json")));
+    }
+}
