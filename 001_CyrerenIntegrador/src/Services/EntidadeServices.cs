@@ -94,7 +94,7 @@ namespace Cyreren.Integrador.Services
                     return Getvalores("Select Valor4 From VendaProduto Group By Valor4 Order By Valor4", connectionString);
                 case eTipoColuna.Valor5:
                     return Getvalores("Select Valor5 From VendaProduto Group By Valor5 Order By Valor5", connectionString);
-                case eTipoColuna.NF:
+                case eTipoColuna.Venda:
                     // Sales are the one entity listed by invoice number through a static call,
                     // instead of by name through an instance.
                     return Venda.GetAll(connectionString).Select(x => x.Nota);

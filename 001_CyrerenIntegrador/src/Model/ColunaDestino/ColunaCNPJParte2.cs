@@ -17,7 +17,7 @@ namespace Cyreren.Integrador.Model.ColunaDestino
 
         public string Exemplo => $"\"0001\"";
 
-        public eTipoColuna? TipoColunaBanco => eTipoColuna.CnpjFim;
+        public eTipoColuna? TipoColunaBanco => eTipoColuna.TextoCNPJ4;
 
         /// <summary>
         /// CNPJFinal comes from the part 2 column or, when part 1 is blank, from the split full

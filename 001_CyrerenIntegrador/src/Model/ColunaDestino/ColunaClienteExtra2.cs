@@ -52,7 +52,7 @@ namespace Cyreren.Integrador.Model.ColunaDestino
         {
             get
             {
-                return eTipoColuna.ClienteCampo2;
+                return eTipoColuna.CampoTextoCliente2;
             }
         }
 

@@ -52,7 +52,7 @@ namespace Cyreren.Integrador.Model.ColunaDestino
         {
             get
             {
-                return eTipoColuna.ClienteCampo3;
+                return eTipoColuna.CampoTextoCliente3;
             }
         }
         

@@ -52,7 +52,7 @@ namespace Cyreren.Integrador.Model.ColunaDestino
         {
             get
             {
-                return eTipoColuna.Estado;
+                return eTipoColuna.UF;
             }
         }
 

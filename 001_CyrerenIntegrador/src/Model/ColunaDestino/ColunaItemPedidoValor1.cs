@@ -5,7 +5,7 @@ using Cyreren.Library.Utilities;
 namespace Cyreren.Integrador.Model.ColunaDestino
 {
     /// <summary>
-    /// First extra money column of the order item, stored as eTipoColuna.Valor1.
+    /// First extra money column of the order item, stored as eTipoColuna.ItemPedidoValorExtra1.
     /// </summary>
     public class ColunaItemPedidoValor1 : IColunaDestino
     {
@@ -14,7 +14,7 @@ namespace Cyreren.Integrador.Model.ColunaDestino
         public string Nome => "Campo extra 1";
         public string Descricao => "Campo monetário adicional, como Desconto, Comissão, Impostos etc";
         public string Exemplo => "15,99";
-        public eTipoColuna? TipoColunaBanco => eTipoColuna.Valor1;
+        public eTipoColuna? TipoColunaBanco => eTipoColuna.ItemPedidoValorExtra1;
 
         /// <summary>
         /// C adds the current culture's currency symbol, so under pt-BR 15.99 shows as "R$ 15,99",

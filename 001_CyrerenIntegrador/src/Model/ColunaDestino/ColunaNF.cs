@@ -5,7 +5,7 @@ using Cyreren.Library.Utilities;
 namespace Cyreren.Integrador.Model.ColunaDestino
 {
     /// <summary>
-    /// Order identifier column, stored as eTipoColuna.NF; Exemplo is quoted because the
+    /// Order identifier column, stored as eTipoColuna.Pedido; Exemplo is quoted because the
     /// identifier is text.
     /// </summary>
     public class ColunaNF : IColunaDestino
@@ -15,7 +15,7 @@ namespace Cyreren.Integrador.Model.ColunaDestino
         public string Nome => "NF ou Pedido";
         public string Descricao => "Número da NF, Pedido ou outro identificador de venda";
         public string Exemplo => "\"4030-1\"";
-        public eTipoColuna? TipoColunaBanco => eTipoColuna.NF;
+        public eTipoColuna? TipoColunaBanco => eTipoColuna.Pedido;
 
         public string ValorFromFonte(LinhaFonteDados linhaFonteDados)
         {

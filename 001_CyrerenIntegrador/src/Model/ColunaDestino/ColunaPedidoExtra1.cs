@@ -5,7 +5,7 @@ using Cyreren.Library.Utilities;
 namespace Cyreren.Integrador.Model.ColunaDestino
 {
     /// <summary>
-    /// First free-text order field; reads CampoVenda1 and is stored as eTipoColuna.VendaCampo1.
+    /// First free-text order field; reads CampoVenda1 and is stored as eTipoColuna.CampoVenda1.
     /// </summary>
     public class ColunaPedidoExtra1 : IColunaDestino
     {
@@ -14,7 +14,7 @@ namespace Cyreren.Integrador.Model.ColunaDestino
         public string Nome => "Campo extra 1";
         public string Descricao => "Campo de texto adicional do pedido, como Status, Responsável, Transportadora, dentre outros";
         public string Exemplo => "\"Pedido em aberto\"";
-        public eTipoColuna? TipoColunaBanco => eTipoColuna.VendaCampo1;
+        public eTipoColuna? TipoColunaBanco => eTipoColuna.CampoVenda1;
 
         /// <summary>
         /// Passed through unformatted: a null CampoVenda1 yields null, not an empty string, and

@@ -5,7 +5,7 @@ using Cyreren.Library.Utilities;
 namespace Cyreren.Integrador.Model.ColunaDestino
 {
     /// <summary>
-    /// Second free-text order field; reads CampoVenda2 and is stored as eTipoColuna.VendaCampo2.
+    /// Second free-text order field; reads CampoVenda2 and is stored as eTipoColuna.CampoVenda2.
     /// </summary>
     public class ColunaPedidoExtra2 : IColunaDestino
     {
@@ -14,7 +14,7 @@ namespace Cyreren.Integrador.Model.ColunaDestino
         public string Nome => "Campo extra 2";
         public string Descricao => "Campo de texto adicional do pedido, como Status, Responsável, Transportadora, dentre outros";
         public string Exemplo => "\"Pedido em aberto\"";
-        public eTipoColuna? TipoColunaBanco => eTipoColuna.VendaCampo2;
+        public eTipoColuna? TipoColunaBanco => eTipoColuna.CampoVenda2;
 
         /// <summary>
         /// Passed through unformatted: a null CampoVenda2 yields null, not an empty string, and

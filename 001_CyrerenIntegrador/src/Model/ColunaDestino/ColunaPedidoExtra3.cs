@@ -5,7 +5,7 @@ using Cyreren.Library.Utilities;
 namespace Cyreren.Integrador.Model.ColunaDestino
 {
     /// <summary>
-    /// Third free-text order field; reads CampoVenda3 and is stored as eTipoColuna.VendaCampo3.
+    /// Third free-text order field; reads CampoVenda3 and is stored as eTipoColuna.CampoVenda3.
     /// </summary>
     public class ColunaPedidoExtra3 : IColunaDestino
     {
@@ -14,7 +14,7 @@ namespace Cyreren.Integrador.Model.ColunaDestino
         public string Nome => "Campo extra 3";
         public string Descricao => "Campo de texto adicional do pedido, como Status, Responsável, Transportadora, dentre outros";
         public string Exemplo => "\"Pedido em aberto\"";
-        public eTipoColuna? TipoColunaBanco => eTipoColuna.VendaCampo3;
+        public eTipoColuna? TipoColunaBanco => eTipoColuna.CampoVenda3;
 
         /// <summary>
         /// Passed through unformatted: a null CampoVenda3 yields null, not an empty string, and

@@ -5,7 +5,7 @@ using Cyreren.Library.Utilities;
 namespace Cyreren.Integrador.Model.ColunaDestino
 {
     /// <summary>
-    /// Fourth free-text order field; reads CampoVenda4 and is stored as eTipoColuna.VendaCampo4.
+    /// Fourth free-text order field; reads CampoVenda4 and is stored as eTipoColuna.CampoVenda4.
     /// </summary>
     public class ColunaPedidoExtra4 : IColunaDestino
     {
@@ -14,7 +14,7 @@ namespace Cyreren.Integrador.Model.ColunaDestino
         public string Nome => "Campo extra 4";
         public string Descricao => "Campo de texto adicional do pedido, como Status, Responsável, Transportadora, dentre outros";
         public string Exemplo => "\"Pedido em aberto\"";
-        public eTipoColuna? TipoColunaBanco => eTipoColuna.VendaCampo4;
+        public eTipoColuna? TipoColunaBanco => eTipoColuna.CampoVenda4;
 
         /// <summary>
         /// Passed through unformatted: a null CampoVenda4 yields null, not an empty string, and

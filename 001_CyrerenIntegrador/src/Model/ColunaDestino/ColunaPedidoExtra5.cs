@@ -5,7 +5,7 @@ using Cyreren.Library.Utilities;
 namespace Cyreren.Integrador.Model.ColunaDestino
 {
     /// <summary>
-    /// Fifth free-text order field; reads CampoVenda5 and is stored as eTipoColuna.VendaCampo5.
+    /// Fifth free-text order field; reads CampoVenda5 and is stored as eTipoColuna.CampoVenda5.
     /// </summary>
     public class ColunaPedidoExtra5 : IColunaDestino
     {
@@ -15,7 +15,7 @@ namespace Cyreren.Integrador.Model.ColunaDestino
         public string Descricao => "Campo de texto adicional do pedido, como Status, Responsável, Transportadora, dentre outros";
 
         public string Exemplo => "\"Pedido em aberto\"";
-        public eTipoColuna? TipoColunaBanco => eTipoColuna.VendaCampo5;
+        public eTipoColuna? TipoColunaBanco => eTipoColuna.CampoVenda5;
 
         /// <summary>
         /// Passed through unformatted: a null CampoVenda5 yields null, not an empty string, and

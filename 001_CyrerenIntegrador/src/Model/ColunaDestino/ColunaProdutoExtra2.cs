@@ -52,7 +52,7 @@ namespace Cyreren.Integrador.Model.ColunaDestino
         {
             get
             {
-                return eTipoColuna.ProdutoCampo2;
+                return eTipoColuna.CampoTextoProduto2;
             }
         }
 

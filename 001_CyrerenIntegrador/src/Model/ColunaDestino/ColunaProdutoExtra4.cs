@@ -52,7 +52,7 @@ namespace Cyreren.Integrador.Model.ColunaDestino
         {
             get
             {
-                return eTipoColuna.ProdutoCampo4;
+                return eTipoColuna.CampoTextoProduto4;
             }
         }
 

@@ -52,7 +52,7 @@ namespace Cyreren.Integrador.Model.ColunaDestino
         {
             get
             {
-                return eTipoColuna.ProdutoCampo5;
+                return eTipoColuna.CampoTextoProduto5;
             }
         }
 

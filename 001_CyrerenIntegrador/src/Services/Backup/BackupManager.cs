@@ -33,7 +33,7 @@ namespace Cyreren.Integrador.Services.Backup
             }
 
             // Compacta e retorna o caminho ZIP
-            string zipPath = CompactHelpers.CompactZipFile(originalFilePath, false);
+            string zipPath = CompactHelpers.CompactZipFile(originalFilePath, deleteFile: false);
 
             // Move para pasta definitiva com o nome esperado
             string destPath = Path.Combine(_directory, $"{id}.zip");
