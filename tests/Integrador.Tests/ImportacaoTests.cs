@@ -145,7 +145,10 @@ public class ImportacaoTests(Ambiente ambiente)
 
         Assert.Equal(eSincronizacaoBanco.Sincronizado, resultado.Mobile);
         var enviado = Assert.Single(Directory.GetFiles(Path.Combine(ambiente.DadosCrm, "mobile", Ambiente.Chave)));
-        Assert.True(new FileInfo(enviado).Length > 0);
+        var mobile = Path.Combine(Pasta, "mobile.db");
+        Cyreren.Core.Helpers.CompactHelpers.DescompactLZMAFile(enviado, mobile);
+        // The representative (user 2) may see only the branch of his permission set.
+        Assert.Equal("Matriz", Valor<string>(mobile, "SELECT group_concat(f.Nome) FROM FilialUsuario fu JOIN Filial f ON f.ID = fu.FilialID WHERE fu.UsuarioID = 2"));
         Assert.Contains("UltimaAtualizacaoMobile", File.ReadAllText(Path.Combine(ambiente.DadosCrm, "clientes", Ambiente.Chave, "cliente.json")));
     }
 }
