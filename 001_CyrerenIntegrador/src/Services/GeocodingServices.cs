@@ -40,7 +40,7 @@ namespace Cyreren.Integrador.Services
             if (resultados == null)
                 return null;
 
-            return resultados.Where(x => x.address_components != null && x.EhBrasil())
+            return resultados.Where(x => x.address_components != null && x.address_components.Any(a => a.types.Contains("country")) && x.EhBrasil())
                              .OrderBy(x => x.geometry?.location_type == "ROOFTOP" ? 0 : 1)
                              .FirstOrDefault();
         }
