@@ -208,7 +208,7 @@ namespace Cyreren.Integrador.Views
         }
 
         /// <summary>
-        /// Sorted by display name for the combo box. The XAML binds Tipo as the selected value, so
+        /// Sorted by display name for the combo box. The XAML binds TipoBanco as the selected value, so
         /// the order does not affect TipoBanco.
         /// </summary>
         private void CarregaTiposBancos()

@@ -11,7 +11,7 @@ using Cyreren.Integrador.Helpers.Extensions;
 namespace Cyreren.Integrador.Views
 {
     [AddINotifyPropertyChangedInterface]
-    public partial class frmConfiguracoes : Window
+    public partial class frmConfiguracoes : Window, INotifyPropertyChanged
     {
         private ClienteCRM _cliente;
         private Usuario _usuario;
@@ -94,7 +94,7 @@ namespace Cyreren.Integrador.Views
 
         private void Button_Click_1(object sender, RoutedEventArgs e)
         {
-            System.Diagnostics.Process.Start("https://www.exemplo.example/");
+            System.Diagnostics.Process.Start(new System.Diagnostics.ProcessStartInfo("https://www.exemplo.example/") { UseShellExecute = true });
         }
 
         private void BotaoAumentarLimites_Click(
@@ -110,7 +110,7 @@ namespace Cyreren.Integrador.Views
                 MessageBoxImage.Asterisk
             );
 
-            System.Diagnostics.Process.Start("https://www.exemplo.example/contato");
+            System.Diagnostics.Process.Start(new System.Diagnostics.ProcessStartInfo("https://www.exemplo.example/contato") { UseShellExecute = true });
         }
 
         private void BotaoContratarIndustria_Click(
@@ -125,7 +125,7 @@ namespace Cyreren.Integrador.Views
                 MessageBoxImage.Asterisk
             );
 
-            System.Diagnostics.Process.Start("https://www.exemplo.example/contato");
+            System.Diagnostics.Process.Start(new System.Diagnostics.ProcessStartInfo("https://www.exemplo.example/contato") { UseShellExecute = true });
         }
 
         private void VersaoIndustria_Click(

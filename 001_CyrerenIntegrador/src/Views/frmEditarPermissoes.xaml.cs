@@ -18,7 +18,7 @@ namespace Cyreren.Integrador.Views
     /// Interaction logic for frmEditarPermissoes.xaml
     /// </summary>
     [AddINotifyPropertyChangedInterface]
-    public partial class frmEditarPermissoes : Window
+    public partial class frmEditarPermissoes : Window, INotifyPropertyChanged
     {
         private ObservableCollection<PermissaoItemLista> _valores;
 

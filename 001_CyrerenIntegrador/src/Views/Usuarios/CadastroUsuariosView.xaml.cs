@@ -628,17 +628,17 @@ namespace Cyreren.Integrador.Views.Usuarios
         {
             var tipos = Tipo.RetornaTipos(_stringConexao);
 
-            NomeValor1 = tipos.FirstOrDefault(x => x.TipoColuna == eTipoColuna.ColunaOpcional1).DescricaoPlural;
-            NomeValor2 = tipos.FirstOrDefault(x => x.TipoColuna == eTipoColuna.ColunaOpcional2).DescricaoPlural;
-            NomeValor3 = tipos.FirstOrDefault(x => x.TipoColuna == eTipoColuna.ColunaOpcional3).DescricaoPlural;
-            NomeValor4 = tipos.FirstOrDefault(x => x.TipoColuna == eTipoColuna.ColunaOpcional4).DescricaoPlural;
-            NomeValor5 = tipos.FirstOrDefault(x => x.TipoColuna == eTipoColuna.ColunaOpcional5).DescricaoPlural;
+            NomeValor1 = tipos.FirstOrDefault(x => x.TipoColuna == eTipoColuna.Valor1).DescricaoPlural;
+            NomeValor2 = tipos.FirstOrDefault(x => x.TipoColuna == eTipoColuna.Valor2).DescricaoPlural;
+            NomeValor3 = tipos.FirstOrDefault(x => x.TipoColuna == eTipoColuna.Valor3).DescricaoPlural;
+            NomeValor4 = tipos.FirstOrDefault(x => x.TipoColuna == eTipoColuna.Valor4).DescricaoPlural;
+            NomeValor5 = tipos.FirstOrDefault(x => x.TipoColuna == eTipoColuna.Valor5).DescricaoPlural;
 
-            Valor1Visivel = tipos.FirstOrDefault(x => x.TipoColuna == eTipoColuna.ColunaOpcional1).Ativo;
-            Valor2Visivel = tipos.FirstOrDefault(x => x.TipoColuna == eTipoColuna.ColunaOpcional2).Ativo;
-            Valor3Visivel = tipos.FirstOrDefault(x => x.TipoColuna == eTipoColuna.ColunaOpcional3).Ativo;
-            Valor4Visivel = tipos.FirstOrDefault(x => x.TipoColuna == eTipoColuna.ColunaOpcional4).Ativo;
-            Valor5Visivel = tipos.FirstOrDefault(x => x.TipoColuna == eTipoColuna.ColunaOpcional5).Ativo;
+            Valor1Visivel = tipos.FirstOrDefault(x => x.TipoColuna == eTipoColuna.Valor1).Ativo;
+            Valor2Visivel = tipos.FirstOrDefault(x => x.TipoColuna == eTipoColuna.Valor2).Ativo;
+            Valor3Visivel = tipos.FirstOrDefault(x => x.TipoColuna == eTipoColuna.Valor3).Ativo;
+            Valor4Visivel = tipos.FirstOrDefault(x => x.TipoColuna == eTipoColuna.Valor4).Ativo;
+            Valor5Visivel = tipos.FirstOrDefault(x => x.TipoColuna == eTipoColuna.Valor5).Ativo;
         }
 
         private void LinkEditarPermissoes_Click(object sender, RoutedEventArgs e)
