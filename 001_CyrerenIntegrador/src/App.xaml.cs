@@ -1,11 +1,9 @@
 using System;
-using System.IO;
 using System.Text;
 using System.Threading.Tasks;
 using System.Windows;
 using System.Windows.Markup;
 using System.Windows.Threading;
-using Cyreren.Core.Helpers;
 using Cyreren.Core.Licenciamento;
 using Cyreren.Integrador.Services;
 using Cyreren.Integrador.Views;
@@ -29,7 +27,6 @@ namespace Cyreren.Integrador
             // ExcelDataReader needs the legacy code pages (windows-1252) to read .xls files.
             Encoding.RegisterProvider(CodePagesEncodingProvider.Instance);
 
-            Directory.CreateDirectory(PastasPadrao.GetPastaIntegrador());
             ExecucaoAutomatica.ConfiguraLog();
 
             if (e.Args.Length > 0)

@@ -150,6 +150,8 @@ namespace Cyreren.Integrador
         /// </summary>
         public static void PreparaPreferencias()
         {
+            Directory.CreateDirectory(PastasPadrao.GetPastaIntegrador());
+
             var primeiraAbertura = !File.Exists(FileHelpers.GetIntegradorFile("preferencias.json"))
                 && string.IsNullOrEmpty(Settings.Default.caminhoBanco);
 
