@@ -1,3 +1,4 @@
+using ValraRen.Views.Controls.PopupSelecao;
 using ValraRen.Services;
 using ValraRen.VirtualDatabase.DataModel;
 using ValraRen.Views.Controls;
@@ -51,13 +52,13 @@ namespace ValraRen.Model
         public decimal ValorUltimaVenda { get; set; }
         public DateOnly DataUltimaVenda { get; set; }
         public string Representantes { get; set; }
-        public PopupSelecao.eTipoSelecao Tipo { get; set; }
+        public eTipoSelecao Tipo { get; set; }
 
         /// <summary>
         /// Inner joins keep only customers that have at least one sale with items, a city with a
         /// state, a classification and a rep on each sale; anyone else is left out of the list.
         /// </summary>
-        public static async Task<List<MapaCurvaABCCliente>> ListaAsync(Database database, PopupSelecao.eTipoSelecao classificarPor, int classeA, int classeB, int classeC)
+        public static async Task<List<MapaCurvaABCCliente>> ListaAsync(Database database, eTipoSelecao classificarPor, int classeA, int classeB, int classeC)
         {
             var clientesTotal = database.Clientes.Count();
 

@@ -2,7 +2,6 @@ using System.Runtime.CompilerServices;
 using System.Text.Json.Serialization;
 using System.Windows;
 using System.Windows.Controls;
-using ValraRen.Model.Base;
 
 namespace ValraRen.Model;
 

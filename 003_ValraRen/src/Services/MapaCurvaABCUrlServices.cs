@@ -51,14 +51,14 @@ namespace ValraRen.Services
                 // label them; the keys must match what the page reads.
                 Dictionary<string, string> parametrosNomes = new Dictionary<string, string> 
                 {
-                    { "nomeQuilos", database.DescricaoTipoPlural(eTipo.QuilosTotal) },
-                    { "nomeLitros", database.DescricaoTipoPlural(eTipo.LitersTotal) },
-                    { "nomeMetros", database.DescricaoTipoPlural(eTipo.MetersTotal) },
-                    { "nomeValor1", database.DescricaoTipoPlural(eTipo.ValueTotal1) },
-                    { "nomeValor2", database.DescricaoTipoPlural(eTipo.ValueTotal2) },
-                    { "nomeValor3", database.DescricaoTipoPlural(eTipo.ValueTotal3) },
-                    { "nomeValor4", database.DescricaoTipoPlural(eTipo.ValueTotal4) },
-                    { "nomeValor5", database.DescricaoTipoPlural(eTipo.ValueTotal5) },
+                    { "nomeQuilos", database.DescricaoTipoPlural(eTipo.Quilos) },
+                    { "nomeLitros", database.DescricaoTipoPlural(eTipo.Litros) },
+                    { "nomeMetros", database.DescricaoTipoPlural(eTipo.Metros) },
+                    { "nomeValor1", database.DescricaoTipoPlural(eTipo.Valor1) },
+                    { "nomeValor2", database.DescricaoTipoPlural(eTipo.Valor2) },
+                    { "nomeValor3", database.DescricaoTipoPlural(eTipo.Valor3) },
+                    { "nomeValor4", database.DescricaoTipoPlural(eTipo.Valor4) },
+                    { "nomeValor5", database.DescricaoTipoPlural(eTipo.Valor5) },
                 };
 
                 UrlFactory urlFactory = new UrlFactory(new Uri(caminhoArquivoMapaCurvaABC));

@@ -1,3 +1,4 @@
+using ValraRen.Views.Controls.PopupSelecao;
 using ValraRen.Model.Elemento;
 using ValraRen.VirtualDatabase.DataModel;
 using Cyreren.Helpers.Datas;

@@ -1,5 +1,4 @@
 using ValraRen.VirtualDatabase.DataModel;
-using ValraRen.VirtualDatabase.DataModel.Extensions;
 using ValraRen.Views.Controls.PopupSelecao;
 
 namespace ValraRen.Services;

@@ -1,3 +1,4 @@
+using ValraRen.Views.Controls.PopupSelecao;
 namespace ValraRen.Services;
 
 /// <summary>

@@ -1,7 +1,7 @@
 using ValraRen.Helpers.Extensions;
 using ValraRen.Model.Elemento;
 using ValraRen.VirtualDatabase.DataModel;
-using static ValraRen.Views.Controls.PopupSelecao;
+using ValraRen.Views.Controls.PopupSelecao;
 
 namespace ValraRen.Services
 {

@@ -1,4 +1,4 @@
-using static ValraRen.Views.Controls.PopupSelecao;
+using ValraRen.Views.Controls.PopupSelecao;
 
 namespace ValraRen.Services
 {

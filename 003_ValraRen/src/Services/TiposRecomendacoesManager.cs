@@ -1,5 +1,5 @@
 using Serilog;
-using static ValraRen.Views.Controls.PopupSelecao;
+using ValraRen.Views.Controls.PopupSelecao;
 
 namespace ValraRen.Services
 {

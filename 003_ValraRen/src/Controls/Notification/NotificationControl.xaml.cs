@@ -1,4 +1,3 @@
-using ValraRen.Services.Notification;
 using System.ComponentModel;
 using System.Runtime.CompilerServices;
 using System.Windows;

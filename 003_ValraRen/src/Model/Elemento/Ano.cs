@@ -5,7 +5,6 @@ using System.Windows;
 using System.Windows.Media;
 using ValraRen.VirtualDatabase.DataModel;
 using ValraRen.Model;
-using ValraRen.Model.Base;
 using ValraRen.Views.Controls.PopupSelecao;
 using Cyreren.Helpers.Datas;
 using Cyreren.Services.Model;
@@ -124,15 +123,15 @@ namespace ValraRen.Model.Elemento
 
         public Dictionary<Entidade, IEnumerable<Venda>> GetVendasPorEntidade(ConsultaBancoOptions options) => null;
 
-        public Dictionary<Entidade, IEnumerable<Cliente>> GetClientesPorEntidade() => null;
+        public Dictionary<Entidade, IEnumerable<VirtualDatabase.DataModel.Cliente>> GetClientesPorEntidade() => null;
 
-        public Dictionary<Entidade, IEnumerable<Cliente>> GetClientesPorEntidade(bool todasAsVendas) => null;
+        public Dictionary<Entidade, IEnumerable<VirtualDatabase.DataModel.Cliente>> GetClientesPorEntidade(bool todasAsVendas) => null;
 
-        public Dictionary<Entidade, IEnumerable<Cliente>> GetClientesPorEntidade(DateOnly dataInicial, DateOnly dataFinal) => null;
+        public Dictionary<Entidade, IEnumerable<VirtualDatabase.DataModel.Cliente>> GetClientesPorEntidade(DateOnly dataInicial, DateOnly dataFinal) => null;
 
-        public Dictionary<Entidade, IEnumerable<Cliente>> GetClientesPorEntidade(DateOnly dataInicial, DateOnly dataFinal, bool todasAsVendas) => null;
+        public Dictionary<Entidade, IEnumerable<VirtualDatabase.DataModel.Cliente>> GetClientesPorEntidade(DateOnly dataInicial, DateOnly dataFinal, bool todasAsVendas) => null;
 
-        public Dictionary<Entidade, IEnumerable<Cliente>> GetClientesPorEntidade(IEnumerable<Venda> vendas, IEnumerable<VendaProduto> vendasProdutos) => null;
+        public Dictionary<Entidade, IEnumerable<VirtualDatabase.DataModel.Cliente>> GetClientesPorEntidade(IEnumerable<Venda> vendas, IEnumerable<VendaProduto> vendasProdutos) => null;
 
         public Dictionary<Entidade, object> GetTotalPorEntidade(IElementoFiltro elemento) => null;
 
@@ -147,15 +146,15 @@ namespace ValraRen.Model.Elemento
         /// <summary>
         /// Null rather than an empty sequence; enumerating without a check throws.
         /// </summary>
-        public IEnumerable<(Entidade entidade, Cliente cliente)> GetQueryClientes() => null;
+        public IEnumerable<(Entidade entidade, VirtualDatabase.DataModel.Cliente cliente)> GetQueryClientes() => null;
 
-        public IEnumerable<(Entidade entidade, Cliente cliente)> GetQueryClientes(bool todasAsVendas) => null;
+        public IEnumerable<(Entidade entidade, VirtualDatabase.DataModel.Cliente cliente)> GetQueryClientes(bool todasAsVendas) => null;
 
-        public IEnumerable<(Entidade entidade, Cliente cliente)> GetQueryClientes(DateOnly dataInicial, DateOnly dataFinal) => null;
+        public IEnumerable<(Entidade entidade, VirtualDatabase.DataModel.Cliente cliente)> GetQueryClientes(DateOnly dataInicial, DateOnly dataFinal) => null;
 
-        public IEnumerable<(Entidade entidade, Cliente cliente)> GetQueryClientes(DateOnly dataInicial, DateOnly dataFinal, bool todasAsVendas) => null;
+        public IEnumerable<(Entidade entidade, VirtualDatabase.DataModel.Cliente cliente)> GetQueryClientes(DateOnly dataInicial, DateOnly dataFinal, bool todasAsVendas) => null;
 
-        public IEnumerable<(Entidade entidade, Cliente cliente)> GetQueryClientes(IEnumerable<Venda> vendas, IEnumerable<VendaProduto> vendasProdutos) => null;
+        public IEnumerable<(Entidade entidade, VirtualDatabase.DataModel.Cliente cliente)> GetQueryClientes(IEnumerable<Venda> vendas, IEnumerable<VendaProduto> vendasProdutos) => null;
 
         public IEnumerable<(Entidade entidade, VendaProduto vendaProduto)> GetQueryVendasProdutos() => null;
 

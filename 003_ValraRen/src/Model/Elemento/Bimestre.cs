@@ -78,9 +78,9 @@ namespace ValraRen.Model.Elemento
         public Dictionary<Entidade, IEnumerable<Venda>>? GetVendasPorEntidade() => null;
         public Dictionary<Entidade, IEnumerable<Venda>>? GetVendasPorEntidade(DateOnly dataInicial, DateOnly dataFinal) => null;
         public Dictionary<Entidade, IEnumerable<Venda>>? GetVendasPorEntidade(DateOnly dataInicial, DateOnly dataFinal, bool todasAsVendas) => null;
-        public Dictionary<Entidade, IEnumerable<Cliente>>? GetClientesPorEntidade() => null;
-        public Dictionary<Entidade, IEnumerable<Cliente>>? GetClientesPorEntidade(DateOnly dataInicial, DateOnly dataFinal) => null;
-        public Dictionary<Entidade, IEnumerable<Cliente>>? GetClientesPorEntidade(DateOnly dataInicial, DateOnly dataFinal, bool todasAsVendas) => null;
+        public Dictionary<Entidade, IEnumerable<VirtualDatabase.DataModel.Cliente>>? GetClientesPorEntidade() => null;
+        public Dictionary<Entidade, IEnumerable<VirtualDatabase.DataModel.Cliente>>? GetClientesPorEntidade(DateOnly dataInicial, DateOnly dataFinal) => null;
+        public Dictionary<Entidade, IEnumerable<VirtualDatabase.DataModel.Cliente>>? GetClientesPorEntidade(DateOnly dataInicial, DateOnly dataFinal, bool todasAsVendas) => null;
         public Dictionary<Entidade, object>? GetTotalPorEntidade(IElementoFiltro elemento) => null;
         public Dictionary<Entidade, object>? GetTotalPorEntidade(IElementoFiltro elemento, DateOnly dataInicial, DateOnly dataFinal) => null;
         public Dictionary<Entidade, object>? GetTotalPorEntidade(IElementoFiltro elemento, DateOnly dataInicial, DateOnly dataFinal, bool todasAsVendas) => null;
@@ -88,9 +88,9 @@ namespace ValraRen.Model.Elemento
         public IEnumerable<(Entidade entidade, VendaProduto vendaProduto)> GetQueryVendasProdutos() => null;
         public IEnumerable<(Entidade entidade, VendaProduto vendaProduto)> GetQueryVendasProdutos(DateOnly dataInicial, DateOnly dataFinal) => null;
         public IEnumerable<(Entidade entidade, VendaProduto vendaProduto)> GetQueryVendasProdutos(DateOnly dataInicial, DateOnly dataFinal, bool todasAsVendas) => null;
-        public IEnumerable<(Entidade entidade, Cliente cliente)> GetQueryClientes() => null;
-        public IEnumerable<(Entidade entidade, Cliente cliente)> GetQueryClientes(DateOnly dataInicial, DateOnly dataFinal) => null;
-        public IEnumerable<(Entidade entidade, Cliente cliente)> GetQueryClientes(DateOnly dataInicial, DateOnly dataFinal, bool todasAsVendas) => null;
+        public IEnumerable<(Entidade entidade, VirtualDatabase.DataModel.Cliente cliente)> GetQueryClientes() => null;
+        public IEnumerable<(Entidade entidade, VirtualDatabase.DataModel.Cliente cliente)> GetQueryClientes(DateOnly dataInicial, DateOnly dataFinal) => null;
+        public IEnumerable<(Entidade entidade, VirtualDatabase.DataModel.Cliente cliente)> GetQueryClientes(DateOnly dataInicial, DateOnly dataFinal, bool todasAsVendas) => null;
         public Dictionary<Periodo, object>? GetTotalPorPeriodo(Func<DateOnly, Periodo> getPeriodo) => null;
         public Dictionary<Periodo, object>? GetTotalPorPeriodo(Func<DateOnly, Periodo> getPeriodo, DateOnly dataInicial, DateOnly dataFinal) => null;
         public Dictionary<Periodo, object>? GetTotalPorPeriodo(Func<DateOnly, Periodo> getPeriodo, List<Venda> vendas, List<VendaProduto> vendasProdutos) => null;

@@ -351,12 +351,12 @@ namespace ValraRen.Model.Elemento
             return vendasPorEntidade;
         }
 
-        public Dictionary<Entidade, IEnumerable<Cliente>> GetClientesPorEntidade()
+        public Dictionary<Entidade, IEnumerable<VirtualDatabase.DataModel.Cliente>> GetClientesPorEntidade()
         {
             return GetClientesPorEntidade(false);
         }
 
-        public Dictionary<Entidade, IEnumerable<Cliente>> GetClientesPorEntidade(bool todasAsVendas)
+        public Dictionary<Entidade, IEnumerable<VirtualDatabase.DataModel.Cliente>> GetClientesPorEntidade(bool todasAsVendas)
         {
             IEnumerable<CanalBanco> canais = todasAsVendas ? _virtualDatabase.TodosCanais : _virtualDatabase.Canais;
             IEnumerable<Venda> vendas = todasAsVendas ? _virtualDatabase.TodasVendas : _virtualDatabase.Vendas;
@@ -367,7 +367,7 @@ namespace ValraRen.Model.Elemento
                  venda => venda.CanalID,
                  (canal, venda) => new { canal, venda });
 
-            IEnumerable<Cliente> clientes = todasAsVendas ? _virtualDatabase.TodosClientes : _virtualDatabase.Clientes;
+            IEnumerable<VirtualDatabase.DataModel.Cliente> clientes = todasAsVendas ? _virtualDatabase.TodosClientes : _virtualDatabase.Clientes;
 
             // Joins each sale to its customer. A customer with three sales on one channel appears
             // three times in that channel's list, so callers must remove repeats before counting
@@ -386,12 +386,12 @@ namespace ValraRen.Model.Elemento
             return clientesPorEntidade;
         }
 
-        public Dictionary<Entidade, IEnumerable<Cliente>> GetClientesPorEntidade(DateOnly dataInicial, DateOnly dataFinal)
+        public Dictionary<Entidade, IEnumerable<VirtualDatabase.DataModel.Cliente>> GetClientesPorEntidade(DateOnly dataInicial, DateOnly dataFinal)
         {
             return GetClientesPorEntidade(dataInicial, dataFinal, false);
         }
 
-        public Dictionary<Entidade, IEnumerable<Cliente>> GetClientesPorEntidade(DateOnly dataInicial, DateOnly dataFinal, bool todasAsVendas)
+        public Dictionary<Entidade, IEnumerable<VirtualDatabase.DataModel.Cliente>> GetClientesPorEntidade(DateOnly dataInicial, DateOnly dataFinal, bool todasAsVendas)
         {
             IEnumerable<CanalBanco> canais = todasAsVendas ? _virtualDatabase.TodosCanais : _virtualDatabase.CanaisForaPeriodo;
             IEnumerable<Venda> vendas = todasAsVendas ? _virtualDatabase.TodasVendas : _virtualDatabase.VendasForaPeriodo;
@@ -404,7 +404,7 @@ namespace ValraRen.Model.Elemento
 
             // Customers come from ClientesForaPeriodo when todasAsVendas is false. A sale whose
             // customer is not in that table is dropped before the date filter.
-            IEnumerable<Cliente> clientesForaPeriodo = todasAsVendas ? _virtualDatabase.TodosClientes : _virtualDatabase.ClientesForaPeriodo;
+            IEnumerable<VirtualDatabase.DataModel.Cliente> clientesForaPeriodo = todasAsVendas ? _virtualDatabase.TodosClientes : _virtualDatabase.ClientesForaPeriodo;
 
             var clientesJoin = vendasJoin
                 .Join(clientesForaPeriodo,
@@ -421,7 +421,7 @@ namespace ValraRen.Model.Elemento
             return clientesPorEntidade;
         }
 
-        public Dictionary<Entidade, IEnumerable<Cliente>> GetClientesPorEntidade(IEnumerable<Venda> vendas, IEnumerable<VendaProduto> vendasProdutos)
+        public Dictionary<Entidade, IEnumerable<VirtualDatabase.DataModel.Cliente>> GetClientesPorEntidade(IEnumerable<Venda> vendas, IEnumerable<VendaProduto> vendasProdutos)
         {
             // Uses the ForaPeriodo channel and customer tables whatever the caller's sales are.
             // Sales whose channel or customer is missing from those tables are dropped.
@@ -505,12 +505,12 @@ namespace ValraRen.Model.Elemento
             return dic;
         }
 
-        public IEnumerable<(Entidade Entidade, VendaProduto VendaProduto)> GetQueryVendasProdutos()
+        public IEnumerable<(Entidade entidade, VendaProduto vendaProduto)> GetQueryVendasProdutos()
         {
             return GetQueryVendasProdutos(false);
         }
 
-        public IEnumerable<(Entidade Entidade, VendaProduto VendaProduto)> GetQueryVendasProdutos(bool todasAsVendas)
+        public IEnumerable<(Entidade entidade, VendaProduto vendaProduto)> GetQueryVendasProdutos(bool todasAsVendas)
         {
             IEnumerable<CanalBanco> canais = todasAsVendas ? _virtualDatabase.TodosCanais : _virtualDatabase.Canais;
             IEnumerable<Venda> vendas = todasAsVendas ? _virtualDatabase.TodasVendas : _virtualDatabase.Vendas;
@@ -534,12 +534,12 @@ namespace ValraRen.Model.Elemento
             return vendasProdutosQuery;
         }
 
-        public IEnumerable<(Entidade Entidade, VendaProduto VendaProduto)> GetQueryVendasProdutos(DateOnly dataInicial, DateOnly dataFinal)
+        public IEnumerable<(Entidade entidade, VendaProduto vendaProduto)> GetQueryVendasProdutos(DateOnly dataInicial, DateOnly dataFinal)
         {
             return GetQueryVendasProdutos(dataInicial, dataFinal, false);
         }
 
-        public IEnumerable<(Entidade Entidade, VendaProduto VendaProduto)> GetQueryVendasProdutos(DateOnly dataInicial, DateOnly dataFinal, bool todasAsVendas)
+        public IEnumerable<(Entidade entidade, VendaProduto vendaProduto)> GetQueryVendasProdutos(DateOnly dataInicial, DateOnly dataFinal, bool todasAsVendas)
         {
             IEnumerable<CanalBanco> canais = todasAsVendas ? _virtualDatabase.TodosCanais : _virtualDatabase.CanaisForaPeriodo;
             IEnumerable<Venda> vendas = todasAsVendas ? _virtualDatabase.TodasVendas : _virtualDatabase.VendasForaPeriodo;
@@ -563,7 +563,7 @@ namespace ValraRen.Model.Elemento
             return vendasProdutosQuery;
         }
 
-        public IEnumerable<(Entidade Entidade, VendaProduto VendaProduto)> GetQueryVendasProdutos(IEnumerable<Venda> vendas, IEnumerable<VendaProduto> vendasProdutos)
+        public IEnumerable<(Entidade entidade, VendaProduto vendaProduto)> GetQueryVendasProdutos(IEnumerable<Venda> vendas, IEnumerable<VendaProduto> vendasProdutos)
         {
             var vendasJoin = _virtualDatabase.CanaisForaPeriodo
                  .Join(vendas,
@@ -580,12 +580,12 @@ namespace ValraRen.Model.Elemento
             return vendasProdutosQuery;
         }
 
-        public IEnumerable<(Entidade Entidade, Cliente Cliente)> GetQueryClientes()
+        public IEnumerable<(Entidade entidade, VirtualDatabase.DataModel.Cliente cliente)> GetQueryClientes()
         {
             return GetQueryClientes(false);
         }
 
-        public IEnumerable<(Entidade Entidade, Cliente Cliente)> GetQueryClientes(bool todasAsVendas)
+        public IEnumerable<(Entidade entidade, VirtualDatabase.DataModel.Cliente cliente)> GetQueryClientes(bool todasAsVendas)
         {
             IEnumerable<CanalBanco> canais = todasAsVendas ? _virtualDatabase.TodosCanais : _virtualDatabase.Canais;
             IEnumerable<Venda> vendas = todasAsVendas ? _virtualDatabase.TodasVendas : _virtualDatabase.Vendas;
@@ -596,7 +596,7 @@ namespace ValraRen.Model.Elemento
                  venda => venda.CanalID,
                  (canal, venda) => new { canal, venda });
 
-            IEnumerable<Cliente> clientes = todasAsVendas ? _virtualDatabase.TodosClientes : _virtualDatabase.Clientes;
+            IEnumerable<VirtualDatabase.DataModel.Cliente> clientes = todasAsVendas ? _virtualDatabase.TodosClientes : _virtualDatabase.Clientes;
 
             var clientesJoin = vendasJoin
                 .Join(clientes,
@@ -613,12 +613,12 @@ namespace ValraRen.Model.Elemento
             return clientesQuery;
         }
 
-        public IEnumerable<(Entidade Entidade, Cliente Cliente)> GetQueryClientes(DateOnly dataInicial, DateOnly dataFinal)
+        public IEnumerable<(Entidade entidade, VirtualDatabase.DataModel.Cliente cliente)> GetQueryClientes(DateOnly dataInicial, DateOnly dataFinal)
         {
             return GetQueryClientes(dataInicial, dataFinal, false);
         }
 
-        public IEnumerable<(Entidade Entidade, Cliente Cliente)> GetQueryClientes(DateOnly dataInicial, DateOnly dataFinal, bool todasAsVendas)
+        public IEnumerable<(Entidade entidade, VirtualDatabase.DataModel.Cliente cliente)> GetQueryClientes(DateOnly dataInicial, DateOnly dataFinal, bool todasAsVendas)
         {
             IEnumerable<CanalBanco> canais = todasAsVendas ? _virtualDatabase.TodosCanais : _virtualDatabase.CanaisForaPeriodo;
             IEnumerable<Venda> vendas = todasAsVendas ? _virtualDatabase.TodasVendas : _virtualDatabase.VendasForaPeriodo;
@@ -629,7 +629,7 @@ namespace ValraRen.Model.Elemento
                  venda => venda.CanalID,
                  (canal, venda) => new { canal, venda });
 
-            IEnumerable<Cliente> clientesForaPeriodo = todasAsVendas ? _virtualDatabase.TodosClientes : _virtualDatabase.ClientesForaPeriodo;
+            IEnumerable<VirtualDatabase.DataModel.Cliente> clientesForaPeriodo = todasAsVendas ? _virtualDatabase.TodosClientes : _virtualDatabase.ClientesForaPeriodo;
 
             var clientesJoin = vendasJoin
                 .Join(clientesForaPeriodo,
@@ -646,7 +646,7 @@ namespace ValraRen.Model.Elemento
             return clientesQuery;
         }
 
-        public IEnumerable<(Entidade Entidade, Cliente Cliente)> GetQueryClientes(IEnumerable<Venda> vendas, IEnumerable<VendaProduto> vendasProdutos)
+        public IEnumerable<(Entidade entidade, VirtualDatabase.DataModel.Cliente cliente)> GetQueryClientes(IEnumerable<Venda> vendas, IEnumerable<VendaProduto> vendasProdutos)
         {
             var vendasJoin = _virtualDatabase.CanaisForaPeriodo
                  .Join(vendas,

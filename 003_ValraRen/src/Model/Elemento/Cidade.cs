@@ -1,9 +1,6 @@
+using ValraRen.Views.Controls.PopupSelecao;
 using ValraRen.Helpers;
-using ValraRen.Model.Analises.ProdutosQueMaisConvergem;
-using ValraRen.Model.Filtro;
 using ValraRen.VirtualDatabase.DataModel;
-using ValraRen.VirtualDatabase.DataModel.Extensions;
-using ValraRen.Views.Controls.PopupSelecao.Model;
 using Cyreren.Helpers.Datas;
 using Cyreren.Services.Model;
 using System;
@@ -86,7 +83,7 @@ namespace ValraRen.Model.Elemento
         /// </summary>
         public double GetTotal(DateOnly dataInicial, DateOnly dataFinal, bool todasAsVendas)
         {
-            IEnumerable<Cliente> clientes = !todasAsVendas ? _virtualDatabase.ClientesForaPeriodo : _virtualDatabase.TodosClientes;
+            IEnumerable<VirtualDatabase.DataModel.Cliente> clientes = !todasAsVendas ? _virtualDatabase.ClientesForaPeriodo : _virtualDatabase.TodosClientes;
             IEnumerable<Venda> vendas = !todasAsVendas ? _virtualDatabase.VendasForaPeriodo : _virtualDatabase.TodasVendas;
 
             // Counts distinct CidadeID values among customers who have at least one sale whose
@@ -128,7 +125,7 @@ namespace ValraRen.Model.Elemento
             // collections are used. The dated overloads use the ForaPeriodo collections instead,
             // so the two families can draw on different sources.
             IEnumerable<VirtualDatabase.DataModel.Cidade> cidades = !todasAsVendas ? _virtualDatabase.Cidades : _virtualDatabase.TodasCidades;
-            IEnumerable<Cliente> clientes = !todasAsVendas ? _virtualDatabase.Clientes : _virtualDatabase.TodosClientes;
+            IEnumerable<VirtualDatabase.DataModel.Cliente> clientes = !todasAsVendas ? _virtualDatabase.Clientes : _virtualDatabase.TodosClientes;
             IEnumerable<Venda> vendas = !todasAsVendas ? _virtualDatabase.Vendas : _virtualDatabase.TodasVendas;
             IEnumerable<VendaProduto> vendasProdutos = !todasAsVendas ? _virtualDatabase.VendasProduto : _virtualDatabase.TodasVendasProduto;
 
@@ -156,7 +153,7 @@ namespace ValraRen.Model.Elemento
         {
 
             IEnumerable<VirtualDatabase.DataModel.Cidade> cidades = !todasAsVendas ? _virtualDatabase.CidadesForaPeriodo : _virtualDatabase.TodasCidades;
-            IEnumerable<Cliente> clientes = !todasAsVendas ? _virtualDatabase.ClientesForaPeriodo : _virtualDatabase.TodosClientes;
+            IEnumerable<VirtualDatabase.DataModel.Cliente> clientes = !todasAsVendas ? _virtualDatabase.ClientesForaPeriodo : _virtualDatabase.TodosClientes;
             IEnumerable<Venda> vendas = !todasAsVendas ? _virtualDatabase.VendasForaPeriodo : _virtualDatabase.TodasVendas;
             IEnumerable<VendaProduto> vendasProdutos = !todasAsVendas ? _virtualDatabase.VendasProdutoForaPeriodo : _virtualDatabase.TodasVendasProduto;
 
@@ -198,7 +195,7 @@ namespace ValraRen.Model.Elemento
         {
             IEnumerable<Venda> vendas = options.GetTabelaVendas(_virtualDatabase);
             IEnumerable<VirtualDatabase.DataModel.Cidade> cidades = options.GetTabela<VirtualDatabase.DataModel.Cidade>(_virtualDatabase);
-            IEnumerable<Cliente> clientes = options.GetTabela<Cliente>(_virtualDatabase);
+            IEnumerable<VirtualDatabase.DataModel.Cliente> clientes = options.GetTabela<VirtualDatabase.DataModel.Cliente>(_virtualDatabase);
 
             // Each sale appears once per matching customer. With unique customer IDs, every city's
             // list holds the sales of all its customers.
@@ -216,7 +213,7 @@ namespace ValraRen.Model.Elemento
         public Dictionary<Entidade, IEnumerable<Venda>> GetVendasPorEntidade(bool todasAsVendas)
         {
             IEnumerable<VirtualDatabase.DataModel.Cidade> cidades = !todasAsVendas ? _virtualDatabase.Cidades : _virtualDatabase.TodasCidades;
-            IEnumerable<Cliente> clientes = !todasAsVendas ? _virtualDatabase.Clientes : _virtualDatabase.TodosClientes;
+            IEnumerable<VirtualDatabase.DataModel.Cliente> clientes = !todasAsVendas ? _virtualDatabase.Clientes : _virtualDatabase.TodosClientes;
             IEnumerable<Venda> vendas = !todasAsVendas ? _virtualDatabase.Vendas : _virtualDatabase.TodasVendas;
 
             return
@@ -237,7 +234,7 @@ namespace ValraRen.Model.Elemento
         public Dictionary<Entidade, IEnumerable<Venda>> GetVendasPorEntidade(DateOnly dataInicial, DateOnly dataFinal, bool todasAsVendas)
         {
             IEnumerable<VirtualDatabase.DataModel.Cidade> cidades = !todasAsVendas ? _virtualDatabase.CidadesForaPeriodo : _virtualDatabase.TodasCidades;
-            IEnumerable<Cliente> clientes = !todasAsVendas ? _virtualDatabase.ClientesForaPeriodo : _virtualDatabase.TodosClientes;
+            IEnumerable<VirtualDatabase.DataModel.Cliente> clientes = !todasAsVendas ? _virtualDatabase.ClientesForaPeriodo : _virtualDatabase.TodosClientes;
             IEnumerable<Venda> vendas = !todasAsVendas ? _virtualDatabase.VendasForaPeriodo : _virtualDatabase.TodasVendas;
 
             return
@@ -264,14 +261,14 @@ namespace ValraRen.Model.Elemento
                 .ToDictionary(x => (Entidade)x.Cidade, x => x.Vendas);
         }
 
-        public Dictionary<Entidade, IEnumerable<Cliente>> GetClientesPorEntidade()
+        public Dictionary<Entidade, IEnumerable<VirtualDatabase.DataModel.Cliente>> GetClientesPorEntidade()
         {
             return GetClientesPorEntidade(false);
         }
-        public Dictionary<Entidade, IEnumerable<Cliente>> GetClientesPorEntidade(bool todasAsVendas)
+        public Dictionary<Entidade, IEnumerable<VirtualDatabase.DataModel.Cliente>> GetClientesPorEntidade(bool todasAsVendas)
         {
             IEnumerable<VirtualDatabase.DataModel.Cidade> cidades = !todasAsVendas ? _virtualDatabase.Cidades : _virtualDatabase.TodasCidades;
-            IEnumerable<Cliente> clientes = !todasAsVendas ? _virtualDatabase.Clientes : _virtualDatabase.TodosClientes;
+            IEnumerable<VirtualDatabase.DataModel.Cliente> clientes = !todasAsVendas ? _virtualDatabase.Clientes : _virtualDatabase.TodosClientes;
 
             // This grouping has no sale join, so a customer belongs to its city's list whether or
             // not it has any sale.
@@ -285,14 +282,14 @@ namespace ValraRen.Model.Elemento
                 .ToDictionary(x => (Entidade)x.Cidade, x => x.Clientes);
         }
 
-        public Dictionary<Entidade, IEnumerable<Cliente>> GetClientesPorEntidade(DateOnly dataInicial, DateOnly dataFinal)
+        public Dictionary<Entidade, IEnumerable<VirtualDatabase.DataModel.Cliente>> GetClientesPorEntidade(DateOnly dataInicial, DateOnly dataFinal)
         {
             return GetClientesPorEntidade(dataInicial, dataFinal, false);
         }
-        public Dictionary<Entidade, IEnumerable<Cliente>> GetClientesPorEntidade(DateOnly dataInicial, DateOnly dataFinal, bool todasAsVendas)
+        public Dictionary<Entidade, IEnumerable<VirtualDatabase.DataModel.Cliente>> GetClientesPorEntidade(DateOnly dataInicial, DateOnly dataFinal, bool todasAsVendas)
         {
             IEnumerable<VirtualDatabase.DataModel.Cidade> cidades = !todasAsVendas ? _virtualDatabase.CidadesForaPeriodo : _virtualDatabase.TodasCidades;
-            IEnumerable<Cliente> clientes = !todasAsVendas ? _virtualDatabase.ClientesForaPeriodo : _virtualDatabase.TodosClientes;
+            IEnumerable<VirtualDatabase.DataModel.Cliente> clientes = !todasAsVendas ? _virtualDatabase.ClientesForaPeriodo : _virtualDatabase.TodosClientes;
             IEnumerable<Venda> vendas = !todasAsVendas ? _virtualDatabase.VendasForaPeriodo : _virtualDatabase.TodasVendas;
 
             // Joining through vendas yields one row per sale, so a customer with three sales in
@@ -310,7 +307,7 @@ namespace ValraRen.Model.Elemento
                 .ToDictionary(x => (Entidade)x.Cidade, x => x.Clientes);
         }
 
-        public Dictionary<Entidade, IEnumerable<Cliente>> GetClientesPorEntidade(IEnumerable<Venda> vendas, IEnumerable<VendaProduto> vendasProdutos)
+        public Dictionary<Entidade, IEnumerable<VirtualDatabase.DataModel.Cliente>> GetClientesPorEntidade(IEnumerable<Venda> vendas, IEnumerable<VendaProduto> vendasProdutos)
         {
             // Unlike the vendas overloads of the sales methods, this one joins against
             // CidadesForaPeriodo and ClientesForaPeriodo rather than the Todas collections. As
@@ -368,14 +365,14 @@ namespace ValraRen.Model.Elemento
                 .ToDictionary(x => x.Key, x => (object)x.Cidades);
         }
 
-        public IEnumerable<(Entidade Entidade, VendaProduto VendaProduto)> GetQueryVendasProdutos()
+        public IEnumerable<(Entidade entidade, VendaProduto vendaProduto)> GetQueryVendasProdutos()
         {
             return GetQueryVendasProdutos(false);
         }
-        public IEnumerable<(Entidade Entidade, VendaProduto VendaProduto)> GetQueryVendasProdutos(bool todasAsVendas)
+        public IEnumerable<(Entidade entidade, VendaProduto vendaProduto)> GetQueryVendasProdutos(bool todasAsVendas)
         {
             IEnumerable<VirtualDatabase.DataModel.Cidade> cidades = !todasAsVendas ? _virtualDatabase.Cidades : _virtualDatabase.TodasCidades;
-            IEnumerable<Cliente> clientes = !todasAsVendas ? _virtualDatabase.Clientes : _virtualDatabase.TodosClientes;
+            IEnumerable<VirtualDatabase.DataModel.Cliente> clientes = !todasAsVendas ? _virtualDatabase.Clientes : _virtualDatabase.TodosClientes;
             IEnumerable<Venda> vendas = !todasAsVendas ? _virtualDatabase.Vendas : _virtualDatabase.TodasVendas;
             IEnumerable<VendaProduto> vendasProdutos = !todasAsVendas ? _virtualDatabase.VendasProduto : _virtualDatabase.TodasVendasProduto;
 
@@ -386,14 +383,14 @@ namespace ValraRen.Model.Elemento
                 .Join(vendasProdutos, a => a.venda.ID, vendaProduto => vendaProduto.VendaID, (a, vendaProduto) => ((Entidade)a.cidade, vendaProduto));
         }
 
-        public IEnumerable<(Entidade Entidade, VendaProduto VendaProduto)> GetQueryVendasProdutos(DateOnly dataInicial, DateOnly dataFinal)
+        public IEnumerable<(Entidade entidade, VendaProduto vendaProduto)> GetQueryVendasProdutos(DateOnly dataInicial, DateOnly dataFinal)
         {
             return GetQueryVendasProdutos(dataInicial, dataFinal, false);
         }
-        public IEnumerable<(Entidade Entidade, VendaProduto VendaProduto)> GetQueryVendasProdutos(DateOnly dataInicial, DateOnly dataFinal, bool todasAsVendas)
+        public IEnumerable<(Entidade entidade, VendaProduto vendaProduto)> GetQueryVendasProdutos(DateOnly dataInicial, DateOnly dataFinal, bool todasAsVendas)
         {
             IEnumerable<VirtualDatabase.DataModel.Cidade> cidades = !todasAsVendas ? _virtualDatabase.CidadesForaPeriodo : _virtualDatabase.TodasCidades;
-            IEnumerable<Cliente> clientes = !todasAsVendas ? _virtualDatabase.ClientesForaPeriodo : _virtualDatabase.TodosClientes;
+            IEnumerable<VirtualDatabase.DataModel.Cliente> clientes = !todasAsVendas ? _virtualDatabase.ClientesForaPeriodo : _virtualDatabase.TodosClientes;
             IEnumerable<Venda> vendas = !todasAsVendas ? _virtualDatabase.VendasForaPeriodo : _virtualDatabase.TodasVendas;
             IEnumerable<VendaProduto> vendasProdutos = !todasAsVendas ? _virtualDatabase.VendasProdutoForaPeriodo : _virtualDatabase.TodasVendasProduto;
 
@@ -407,7 +404,7 @@ namespace ValraRen.Model.Elemento
                 .Select(a => ((Entidade)a.cidade, a.vendaProduto));
         }
 
-        public IEnumerable<(Entidade Entidade, VendaProduto VendaProduto)> GetQueryVendasProdutos(IEnumerable<Venda> vendas, IEnumerable<VendaProduto> vendasProdutos)
+        public IEnumerable<(Entidade entidade, VendaProduto vendaProduto)> GetQueryVendasProdutos(IEnumerable<Venda> vendas, IEnumerable<VendaProduto> vendasProdutos)
         {
             return
                 _virtualDatabase.CidadesForaPeriodo
@@ -416,25 +413,25 @@ namespace ValraRen.Model.Elemento
                 .Join(vendasProdutos, a => a.venda.ID, vendaProduto => vendaProduto.VendaID, (a, vendaProduto) => ((Entidade)a.cidade, vendaProduto));
         }
 
-        public IEnumerable<(Entidade Entidade, Cliente Cliente)> GetQueryClientes()
+        public IEnumerable<(Entidade entidade, VirtualDatabase.DataModel.Cliente cliente)> GetQueryClientes()
         {
             return GetQueryClientes(false);
         }
-        public IEnumerable<(Entidade Entidade, Cliente Cliente)> GetQueryClientes(bool todasAsVendas)
+        public IEnumerable<(Entidade entidade, VirtualDatabase.DataModel.Cliente cliente)> GetQueryClientes(bool todasAsVendas)
         {
             IEnumerable<VirtualDatabase.DataModel.Cidade> cidades = !todasAsVendas ? _virtualDatabase.Cidades : _virtualDatabase.TodasCidades;
-            IEnumerable<Cliente> clientes = !todasAsVendas ? _virtualDatabase.Clientes : _virtualDatabase.TodosClientes;
+            IEnumerable<VirtualDatabase.DataModel.Cliente> clientes = !todasAsVendas ? _virtualDatabase.Clientes : _virtualDatabase.TodosClientes;
 
             return
                 cidades
                 .Join(clientes, cidade => cidade.ID, cliente => cliente.CidadeID, (cidade, cliente) => ((Entidade)cidade, cliente));
         }
 
-        public IEnumerable<(Entidade Entidade, Cliente Cliente)> GetQueryClientes(DateOnly dataInicial, DateOnly dataFinal)
+        public IEnumerable<(Entidade entidade, VirtualDatabase.DataModel.Cliente cliente)> GetQueryClientes(DateOnly dataInicial, DateOnly dataFinal)
         {
             return GetQueryClientes(dataInicial, dataFinal, false);
         }
-        public IEnumerable<(Entidade Entidade, Cliente Cliente)> GetQueryClientes(DateOnly dataInicial, DateOnly dataFinal, bool todasAsVendas)
+        public IEnumerable<(Entidade entidade, VirtualDatabase.DataModel.Cliente cliente)> GetQueryClientes(DateOnly dataInicial, DateOnly dataFinal, bool todasAsVendas)
         {
             // Customer IDs that have a sale in the inclusive range are collected first and
             // deduplicated. Because of this, the later join emits each customer only once, however
@@ -449,7 +446,7 @@ namespace ValraRen.Model.Elemento
             // The cities and customers come from the same ForaPeriodo or Todas source as the sales
             // above, so the ID filter matches customers drawn from the same set.
             IEnumerable<VirtualDatabase.DataModel.Cidade> cidades = !todasAsVendas ? _virtualDatabase.CidadesForaPeriodo : _virtualDatabase.TodasCidades;
-            IEnumerable<Cliente> clientes = !todasAsVendas ? _virtualDatabase.ClientesForaPeriodo : _virtualDatabase.TodosClientes;
+            IEnumerable<VirtualDatabase.DataModel.Cliente> clientes = !todasAsVendas ? _virtualDatabase.ClientesForaPeriodo : _virtualDatabase.TodosClientes;
 
             return
                 cidades
@@ -458,7 +455,7 @@ namespace ValraRen.Model.Elemento
                 .Join(clientesIds, a => a.cliente.ID, clienteID => clienteID, (a, clienteID) => ((Entidade)a.cidade, a.cliente));
         }
 
-        public IEnumerable<(Entidade Entidade, Cliente Cliente)> GetQueryClientes(IEnumerable<Venda> vendas, IEnumerable<VendaProduto> vendasProdutos)
+        public IEnumerable<(Entidade entidade, VirtualDatabase.DataModel.Cliente cliente)> GetQueryClientes(IEnumerable<Venda> vendas, IEnumerable<VendaProduto> vendasProdutos)
         {
             // Distinct keeps a customer with many passed-in sales from producing duplicate (city,
             // customer) pairs in the join below. vendasProdutos is not read here.

@@ -417,12 +417,12 @@ public class Cliente : IElemento, IElementoFiltro
                         .ToDictionary(x => x.Elemento, x => (Object)x.Clientes);
     }
 
-    public IEnumerable<(Entidade cliente, VendaProduto vendaProduto)> GetQueryVendasProdutos()
+    public IEnumerable<(Entidade entidade, VendaProduto vendaProduto)> GetQueryVendasProdutos()
     {
         return GetQueryVendasProdutos(false);
     }
 
-    public IEnumerable<(Entidade cliente, VendaProduto vendaProduto)> GetQueryVendasProdutos(Boolean todasAsVendas)
+    public IEnumerable<(Entidade entidade, VendaProduto vendaProduto)> GetQueryVendasProdutos(Boolean todasAsVendas)
     {
         IEnumerable<ClienteBanco> clientes;
         if (todasAsVendas)
@@ -457,12 +457,12 @@ public class Cliente : IElemento, IElementoFiltro
                 (a, vendaProduto) => (cliente : (Entidade)a.cliente, vendaProduto));
     }
 
-    public IEnumerable<(Entidade cliente, VendaProduto vendaProduto)> GetQueryVendasProdutos(DateOnly dataInicial, DateOnly dataFinal)
+    public IEnumerable<(Entidade entidade, VendaProduto vendaProduto)> GetQueryVendasProdutos(DateOnly dataInicial, DateOnly dataFinal)
     {
         return GetQueryVendasProdutos(dataInicial, dataFinal, false);
     }
 
-    public IEnumerable<(Entidade cliente, VendaProduto vendaProduto)> GetQueryVendasProdutos(DateOnly dataInicial, DateOnly dataFinal, Boolean todasAsVendas)
+    public IEnumerable<(Entidade entidade, VendaProduto vendaProduto)> GetQueryVendasProdutos(DateOnly dataInicial, DateOnly dataFinal, Boolean todasAsVendas)
     {
         IEnumerable<ClienteBanco> clientes;
         if (todasAsVendas)
@@ -498,7 +498,7 @@ public class Cliente : IElemento, IElementoFiltro
                     .Select(a => (cliente : (Entidade)a.a.cliente, vendaProduto: a.vendaProduto));
     }
 
-    public IEnumerable<(Entidade cliente, VendaProduto vendaProduto)> GetQueryVendasProdutos(IEnumerable<Venda> vendas, IEnumerable<VendaProduto> vendasProdutos)
+    public IEnumerable<(Entidade entidade, VendaProduto vendaProduto)> GetQueryVendasProdutos(IEnumerable<Venda> vendas, IEnumerable<VendaProduto> vendasProdutos)
     {
         // Customers come from ClientesForaPeriodo, so a given sale is kept only if its customer is
         // in that table.
@@ -515,12 +515,12 @@ public class Cliente : IElemento, IElementoFiltro
                 (a, vendaProduto) => (cliente : (Entidade)a.cliente, vendaProduto));
     }
 
-    public IEnumerable<(Entidade cliente, ClienteBanco venda)> GetQueryClientes()
+    public IEnumerable<(Entidade entidade, ClienteBanco cliente)> GetQueryClientes()
     {
         return GetQueryClientes(false);
     }
 
-    public IEnumerable<(Entidade cliente, ClienteBanco venda)> GetQueryClientes(Boolean todasAsVendas)
+    public IEnumerable<(Entidade entidade, ClienteBanco cliente)> GetQueryClientes(Boolean todasAsVendas)
     {
         IEnumerable<ClienteBanco> clientes;
         if (todasAsVendas)
@@ -533,12 +533,12 @@ public class Cliente : IElemento, IElementoFiltro
         return clientes.Select(cliente => (cliente : (Entidade)cliente, cliente));
     }
 
-    public IEnumerable<(Entidade cliente, ClienteBanco venda)> GetQueryClientes(DateOnly dataInicial, DateOnly dataFinal)
+    public IEnumerable<(Entidade entidade, ClienteBanco cliente)> GetQueryClientes(DateOnly dataInicial, DateOnly dataFinal)
     {
         return GetQueryClientes(dataInicial, dataFinal, false);
     }
 
-    public IEnumerable<(Entidade cliente, ClienteBanco venda)> GetQueryClientes(DateOnly dataInicial, DateOnly dataFinal, Boolean todasAsVendas)
+    public IEnumerable<(Entidade entidade, ClienteBanco cliente)> GetQueryClientes(DateOnly dataInicial, DateOnly dataFinal, Boolean todasAsVendas)
     {
         IEnumerable<Venda> vendas;
         if (todasAsVendas)
@@ -563,7 +563,7 @@ public class Cliente : IElemento, IElementoFiltro
                 (cliente, clienteID) => (cliente : (Entidade)cliente, cliente));
     }
 
-    public IEnumerable<(Entidade cliente, ClienteBanco venda)> GetQueryClientes(IEnumerable<Venda> vendas, IEnumerable<VendaProduto> vendasProdutos)
+    public IEnumerable<(Entidade entidade, ClienteBanco cliente)> GetQueryClientes(IEnumerable<Venda> vendas, IEnumerable<VendaProduto> vendasProdutos)
     {
         var clientesIDs = vendas.Select(x => x.ClienteID).Distinct().ToArray();
 

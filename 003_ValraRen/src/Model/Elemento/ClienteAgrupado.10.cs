@@ -1,11 +1,5 @@
-using Core.Utility;
-using ValraRen.Util;
-using ValraRen.ViewModel;
 using ValraRen.VirtualDatabase.DataModel;
-using Cyreren.Helpers.Dados;
 using Cyreren.Helpers.Datas;
-using Cyreren.Models.Elemento;
-using Cyreren.Services.Analytics.Vendas;
 using System;
 using System.Collections.Generic;
 using System.Linq;

@@ -13,7 +13,7 @@ namespace ValraRen.Model.Elemento
         /// </summary>
         public Dictionary<Entidade, IEnumerable<Venda>> GetVendasPorEntidade(ConsultaBancoOptions options)
         {
-            var clientes = options.GetTabela<Cliente>(_virtualDatabase);
+            var clientes = options.GetTabela<VirtualDatabase.DataModel.Cliente>(_virtualDatabase);
             var vendas = options.GetTabelaVendas(_virtualDatabase);
             // The distinct (ID, Nome) pairs become the branch list and count; the group's display
             // name comes from whichever joined row is first. Sales stay lazy and are re-enumerated

@@ -9,7 +9,7 @@ public partial class ClienteAgrupado : IElemento, IElementoFiltro
     {
         // When todasAsVendas is false, customers and sales come from the ForaPeriodo sets instead
         // of the full sets.
-        IEnumerable<Cliente> clientes = todasAsVendas ? _virtualDatabase.TodosClientes : _virtualDatabase.ClientesForaPeriodo;
+        IEnumerable<VirtualDatabase.DataModel.Cliente> clientes = todasAsVendas ? _virtualDatabase.TodosClientes : _virtualDatabase.ClientesForaPeriodo;
         IEnumerable<Venda> vendas = todasAsVendas ? _virtualDatabase.TodasVendas : _virtualDatabase.VendasForaPeriodo;
 
         // The inner join drops customers with no sales in the range. Both date bounds are
@@ -75,11 +75,11 @@ public partial class ClienteAgrupado : IElemento, IElementoFiltro
 
     }
     
-    public Dictionary<Entidade, IEnumerable<Cliente>> GetClientesPorEntidade() => GetClientesPorEntidade(false);
+    public Dictionary<Entidade, IEnumerable<VirtualDatabase.DataModel.Cliente>> GetClientesPorEntidade() => GetClientesPorEntidade(false);
 
-    public Dictionary<Entidade, IEnumerable<Cliente>> GetClientesPorEntidade(bool todasAsVendas)
+    public Dictionary<Entidade, IEnumerable<VirtualDatabase.DataModel.Cliente>> GetClientesPorEntidade(bool todasAsVendas)
     {
-        IEnumerable<Cliente> clientes = todasAsVendas 
+        IEnumerable<VirtualDatabase.DataModel.Cliente> clientes = todasAsVendas 
             ? _virtualDatabase.TodosClientes 
             : _virtualDatabase.Clientes;
         return
@@ -94,5 +94,5 @@ public partial class ClienteAgrupado : IElemento, IElementoFiltro
             .ToDictionary(x => x.ClienteFilial as Entidade, x => x.Clientes);
     }
 
-    public Dictionary<Entidade, IEnumerable<Cliente>> GetClientesPorEntidade(DateOnly dataInicial, DateOnly dataFinal) => GetClientesPorEntidade(dataInicial, dataFinal, false);
+    public Dictionary<Entidade, IEnumerable<VirtualDatabase.DataModel.Cliente>> GetClientesPorEntidade(DateOnly dataInicial, DateOnly dataFinal) => GetClientesPorEntidade(dataInicial, dataFinal, false);
 }

@@ -4,7 +4,7 @@ namespace ValraRen.Model.Elemento;
 
 public partial class ClienteAgrupado : IElemento, IElementoFiltro
 {
-	public Dictionary<Entidade, IEnumerable<Cliente>> GetClientesPorEntidade(DateOnly dataInicial, DateOnly dataFinal, bool todasAsVendas)
+	public Dictionary<Entidade, IEnumerable<VirtualDatabase.DataModel.Cliente>> GetClientesPorEntidade(DateOnly dataInicial, DateOnly dataFinal, bool todasAsVendas)
 	{
 		// Without todasAsVendas, only the out-of-period customer and sale collections are
 		// searched.
@@ -28,7 +28,7 @@ public partial class ClienteAgrupado : IElemento, IElementoFiltro
 	/// Dates are not filtered here; the given sales decide the range, and vendasProdutos is not
 	/// used.
 	/// </summary>
-	public Dictionary<Entidade, IEnumerable<Cliente>> GetClientesPorEntidade(IEnumerable<Venda> vendas, IEnumerable<VendaProduto> vendasProdutos) =>
+	public Dictionary<Entidade, IEnumerable<VirtualDatabase.DataModel.Cliente>> GetClientesPorEntidade(IEnumerable<Venda> vendas, IEnumerable<VendaProduto> vendasProdutos) =>
 		 _virtualDatabase.ClientesForaPeriodo
 		 .Join(vendas, cliente => cliente.ID, venda => venda.ClienteID, (cliente, venda) => new { cliente, venda })
 		 .GroupBy(a => a.cliente.CnpjInicio, a => a.cliente)
@@ -76,5 +76,5 @@ public partial class ClienteAgrupado : IElemento, IElementoFiltro
 		 })
 		 .ToDictionary(x => x.Elemento, x => (object)x.ClientesAgrupados);
 
-	public IEnumerable<(Entidade Filtro, VendaProduto VendaProduto)> GetQueryVendasProdutos() => GetQueryVendasProdutos(false);
+	public IEnumerable<(Entidade entidade, VendaProduto vendaProduto)> GetQueryVendasProdutos() => GetQueryVendasProdutos(false);
 }

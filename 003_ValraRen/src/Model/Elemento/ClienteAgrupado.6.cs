@@ -12,7 +12,7 @@ public partial class ClienteAgrupado : IElemento, IElementoFiltro
     /// so branches of one company count as one customer. todasAsVendas chooses the full customer
     /// and sales sets over the current selection.
     /// </summary>
-    public IEnumerable<(Entidade clienteAgrupado, VendaProduto vendaProduto)> GetQueryVendasProdutos(bool todasAsVendas)
+    public IEnumerable<(Entidade entidade, VendaProduto vendaProduto)> GetQueryVendasProdutos(bool todasAsVendas)
     {
         var query = todasAsVendas
                 ? _virtualDatabase.TodosClientes
@@ -75,7 +75,7 @@ public partial class ClienteAgrupado : IElemento, IElementoFiltro
     /// <summary>
     /// The date-range form always uses the current selection, never all sales.
     /// </summary>
-    public IEnumerable<(Entidade clienteAgrupado, VendaProduto vendaProduto)> GetQueryVendasProdutos(DateOnly dataInicial, DateOnly dataFinal)
+    public IEnumerable<(Entidade entidade, VendaProduto vendaProduto)> GetQueryVendasProdutos(DateOnly dataInicial, DateOnly dataFinal)
     {
         return GetQueryVendasProdutos(dataInicial, dataFinal, false);
     }

@@ -7,7 +7,7 @@ public partial class ClienteAgrupado : IElemento, IElementoFiltro
     /// <summary>
     /// The group's name is the name of the first customer enumerated with that CnpjInicio.
     /// </summary>
-    public IEnumerable<(Entidade cliente, VendaProduto vendaProduto)> GetQueryVendasProdutos(IEnumerable<Venda> vendas, IEnumerable<VendaProduto> vendasProdutos)
+    public IEnumerable<(Entidade entidade, VendaProduto vendaProduto)> GetQueryVendasProdutos(IEnumerable<Venda> vendas, IEnumerable<VendaProduto> vendasProdutos)
     {
         // Distinct keeps one ID per customer so a customer with many sales is not repeated inside
         // its group.
@@ -30,12 +30,12 @@ public partial class ClienteAgrupado : IElemento, IElementoFiltro
             .Distinct();
     }
 
-    public IEnumerable<(Entidade clienteAgrupado, Cliente cliente)> GetQueryClientes()
+    public IEnumerable<(Entidade entidade, VirtualDatabase.DataModel.Cliente cliente)> GetQueryClientes()
     {
         return GetQueryClientes(false);
     }
 
-    public IEnumerable<(Entidade clienteAgrupado, Cliente cliente)> GetQueryClientes(bool todasAsVendas)
+    public IEnumerable<(Entidade entidade, VirtualDatabase.DataModel.Cliente cliente)> GetQueryClientes(bool todasAsVendas)
     {
         // The same source is used for grouping and for the join back, so every customer is paired
         // with exactly one group, the one keyed by its own CnpjInicio.
@@ -49,7 +49,7 @@ public partial class ClienteAgrupado : IElemento, IElementoFiltro
             ;
     }
 
-    public IEnumerable<(Entidade clienteAgrupado, Cliente cliente)> GetQueryClientes(DateOnly dataInicial, DateOnly dataFinal)
+    public IEnumerable<(Entidade entidade, VirtualDatabase.DataModel.Cliente cliente)> GetQueryClientes(DateOnly dataInicial, DateOnly dataFinal)
     {
         return GetQueryClientes(dataInicial, dataFinal, false);
     }

@@ -6,11 +6,10 @@ namespace ValraRen.Model.Elemento;
 /// Groups customer branches by the root of their tax number (CnpjInicio) and exposes the grouped
 /// rows as filter entries and per-period counts.
 /// </summary>
-public class ClienteAgrupado(Database virtualDatabase) : IElemento, IElementoFiltro
+public partial class ClienteAgrupado : IElemento, IElementoFiltro
 {
-    private readonly Database _virtualDatabase = virtualDatabase;
 
-    public IEnumerable<(Entidade entidade, Cliente cliente)> GetQueryClientes(DateOnly dataInicial, DateOnly dataFinal, bool todasAsVendas)
+    public IEnumerable<(Entidade entidade, VirtualDatabase.DataModel.Cliente cliente)> GetQueryClientes(DateOnly dataInicial, DateOnly dataFinal, bool todasAsVendas)
     {
         var clientes = todasAsVendas ? _virtualDatabase.TodosClientes : _virtualDatabase.ClientesForaPeriodo;
         var vendas = todasAsVendas ? _virtualDatabase.TodasVendas : _virtualDatabase.VendasForaPeriodo;
@@ -34,7 +33,7 @@ public class ClienteAgrupado(Database virtualDatabase) : IElemento, IElementoFil
                select ((Entidade)clienteAgrupado, cliente);
     }
 
-    public IEnumerable<(Entidade entidade, Cliente cliente)> GetQueryClientes(IEnumerable<Venda> vendas, IEnumerable<VendaProduto> vendasProdutos)
+    public IEnumerable<(Entidade entidade, VirtualDatabase.DataModel.Cliente cliente)> GetQueryClientes(IEnumerable<Venda> vendas, IEnumerable<VendaProduto> vendasProdutos)
     {
         // The given sales are joined only against ClientesForaPeriodo, so sales whose customer is
         // absent from that set drop out; vendasProdutos is not read.

@@ -3,7 +3,7 @@ using System.Windows.Media;
 using ValraRen.VirtualDatabase.DataModel;
 using ValraRen.Views.Controls;
 using Cyreren.Services.Model;
-using static ValraRen.Views.Controls.PopupSelecao;
+using ValraRen.Views.Controls.PopupSelecao;
 
 namespace ValraRen.Model.Elemento;
 
@@ -29,7 +29,7 @@ public partial class ClienteAgrupado : IElemento, IElementoFiltro
     public SolidColorBrush Cor => (SolidColorBrush)Application.Current.FindResource("CorIconeClientesAgrupados");
     public bool PermiteHistorico => true;
     public bool PermiteFiltroDados => true;
-    public eTipo? TipoBanco => eTipo.ClienteFilialAgrupada;
+    public eTipo? TipoBanco => eTipo.ClienteFilial;
     // Necessário para que a PopupSelecao carregue corretamente
     public eTipoSelecao TipoElemento => eTipoSelecao.ClienteFiliaisAgrupadas;
     /// <summary>

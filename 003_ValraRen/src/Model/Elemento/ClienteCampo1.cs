@@ -1,5 +1,4 @@
 using ValraRen.Helpers;
-using ValraRen.Model.Elemento.Base;
 using ValraRen.VirtualDatabase.DataModel;
 using ValraRen.Views.Controls.PopupSelecao;
 using Cyreren.Helpers.Datas;
@@ -88,7 +87,7 @@ namespace ValraRen.Model.Elemento
         {
             get
             {
-                return eTipo.Cliente_Campo1;
+                return eTipo.ClienteCampo1;
             }
         }
 
@@ -119,7 +118,7 @@ namespace ValraRen.Model.Elemento
         /// First throws if Tipos has no entry for Cliente_Campo1, so that entry must exist before
         /// this property is read.
         /// </summary>
-        public bool PossuiAcesso => _virtualDatabase.Tipos.First(x => x.TipoColuna == eTipo.Cliente_Campo1).Ativo;
+        public bool PossuiAcesso => _virtualDatabase.Tipos.First(x => x.TipoColuna == eTipo.ClienteCampo1).Ativo;
 
         public bool RankingInvertido => false;
 
@@ -304,7 +303,7 @@ namespace ValraRen.Model.Elemento
         public Dictionary<Entidade, IEnumerable<Venda>> GetVendasPorEntidade(ConsultaBancoOptions options)
         {
             var vendas = options.GetTabelaVendas(_virtualDatabase);
-            var clientes = options.GetTabela<Cliente>(_virtualDatabase);
+            var clientes = options.GetTabela<VirtualDatabase.DataModel.Cliente>(_virtualDatabase);
 
             // The type is fully qualified because this class shares the name ClienteCampo1 with
             // the data-model entity.
@@ -406,13 +405,13 @@ namespace ValraRen.Model.Elemento
         #region Obsoletos da interface IElementoFiltro
 
         [Obsolete("Esse método retorna apenas as chaves de clientes, ignorando as vendas. Recomenda-se utilizar o GetEntidades.")]
-        public Dictionary<Entidade, IEnumerable<Cliente>> GetClientesPorEntidade()
+        public Dictionary<Entidade, IEnumerable<VirtualDatabase.DataModel.Cliente>> GetClientesPorEntidade()
         {
             return GetClientesPorEntidade(false);
         }
 
         [Obsolete("Esse método retorna apenas as chaves de clientes, ignorando as vendas. Recomenda-se utilizar o GetEntidades.")]
-        public Dictionary<Entidade, IEnumerable<Cliente>> GetClientesPorEntidade(bool todasAsVendas)
+        public Dictionary<Entidade, IEnumerable<VirtualDatabase.DataModel.Cliente>> GetClientesPorEntidade(bool todasAsVendas)
         {
             return (todasAsVendas ? _virtualDatabase.TodosClientesCampos1 : _virtualDatabase.ClientesCampos1).Join
             (
@@ -426,13 +425,13 @@ namespace ValraRen.Model.Elemento
         }
 
         [Obsolete("Esse método retorna apenas as chaves de clientes, ignorando as vendas e vendasProdutos. Recomenda-se utilizar o GwtEntidades.")]
-        public Dictionary<Entidade, IEnumerable<Cliente>> GetClientesPorEntidade(DateOnly dataInicial, DateOnly dataFinal)
+        public Dictionary<Entidade, IEnumerable<VirtualDatabase.DataModel.Cliente>> GetClientesPorEntidade(DateOnly dataInicial, DateOnly dataFinal)
         {
             return GetClientesPorEntidade(dataInicial, dataFinal, false);
         }
 
         [Obsolete("Esse método retorna apenas as chaves de clientes, ignorando as vendas e vendasProdutos. Recomenda-se utilizar o GwtEntidades.")]
-        public Dictionary<Entidade, IEnumerable<Cliente>> GetClientesPorEntidade(DateOnly dataInicial, DateOnly dataFinal, bool todasAsVendas)
+        public Dictionary<Entidade, IEnumerable<VirtualDatabase.DataModel.Cliente>> GetClientesPorEntidade(DateOnly dataInicial, DateOnly dataFinal, bool todasAsVendas)
         {
             // A customer appears once per matching sale, so the lists can repeat customers.
             // Callers that count must apply Distinct.
@@ -460,7 +459,7 @@ namespace ValraRen.Model.Elemento
         /// The grouped customers repeat once per sale in vendas. vendasProdutos is not used, and
         /// values and customers come from the "ForaPeriodo" tables.
         /// </summary>
-        public Dictionary<Entidade, IEnumerable<Cliente>> GetClientesPorEntidade(IEnumerable<Venda> vendas, IEnumerable<VendaProduto> vendasProdutos)
+        public Dictionary<Entidade, IEnumerable<VirtualDatabase.DataModel.Cliente>> GetClientesPorEntidade(IEnumerable<Venda> vendas, IEnumerable<VendaProduto> vendasProdutos)
         {
             // Customers outside ClientesForaPeriodo are dropped even if they appear in vendas.
             return _virtualDatabase.ClientesCampos1ForaPeriodo.Join
@@ -520,13 +519,13 @@ namespace ValraRen.Model.Elemento
         #region Obsoletos da interface IElementoFiltro
 
         [Obsolete("Recomenda-se o uso do GetVendasProdutosPorEntidade(todasAsVendas).")]
-        public IEnumerable<(Entidade elemento, VendaProduto vendaProduto)> GetQueryVendasProdutos()
+        public IEnumerable<(Entidade entidade, VendaProduto vendaProduto)> GetQueryVendasProdutos()
         {
             return GetQueryVendasProdutos(false);
         }
 
         [Obsolete("Esse método não conta quantidades e e filtra por venda sem produtos corretamente. Esse método mantém o bug, então deve ser usado apenas por métodos antigos. Recomenda-se usar o GetVendasProdutosPorEntidade.")]
-        public IEnumerable<(Entidade elemento, VendaProduto vendaProduto)> GetQueryVendasProdutos(bool todasAsVendas)
+        public IEnumerable<(Entidade entidade, VendaProduto vendaProduto)> GetQueryVendasProdutos(bool todasAsVendas)
         {
             return (todasAsVendas ? _virtualDatabase.TodosClientesCampos1 : _virtualDatabase.ClientesCampos1).Join
             (
@@ -550,13 +549,13 @@ namespace ValraRen.Model.Elemento
         }
 
         [Obsolete("Esse método não conta quantidades e filtra por Produto, o que retorna o valor por produto incorreto. Recomenda-se usar o GetVendasProdutosPorEntidade(dataInicial, dataFinal, todasAsVendas) ou o GetForaPeriodo.")]
-        public IEnumerable<(Entidade elemento, VendaProduto vendaProduto)> GetQueryVendasProdutos(DateOnly dataInicial, DateOnly dataFinal)
+        public IEnumerable<(Entidade entidade, VendaProduto vendaProduto)> GetQueryVendasProdutos(DateOnly dataInicial, DateOnly dataFinal)
         {
             return GetQueryVendasProdutos(dataInicial, dataFinal, false);
         }
 
         [Obsolete("Esse método não conta quantidades e e filtra por venda sem produtos corretamente. Esse método mantém o bug, então deve ser usado apenas por métodos antigos. Recomenda-se usar o GetVendasProdutosPorEntidade.")]
-        public IEnumerable<(Entidade elemento, VendaProduto vendaProduto)> GetQueryVendasProdutos(DateOnly dataInicial, DateOnly dataFinal, bool todasAsVendas)
+        public IEnumerable<(Entidade entidade, VendaProduto vendaProduto)> GetQueryVendasProdutos(DateOnly dataInicial, DateOnly dataFinal, bool todasAsVendas)
         {
             return (todasAsVendas ? _virtualDatabase.TodosClientesCampos1 : _virtualDatabase.ClientesCampos1ForaPeriodo).Join
             (
@@ -582,7 +581,7 @@ namespace ValraRen.Model.Elemento
 
         #endregion
 
-        public IEnumerable<(Entidade elemento, VendaProduto vendaProduto)> GetQueryVendasProdutos(IEnumerable<Venda> vendas, IEnumerable<VendaProduto> vendasProdutos)
+        public IEnumerable<(Entidade entidade, VendaProduto vendaProduto)> GetQueryVendasProdutos(IEnumerable<Venda> vendas, IEnumerable<VendaProduto> vendasProdutos)
         {
             // Returns one pair per sale item, so a value shows up once for each item sold to its
             // customers.
@@ -607,12 +606,12 @@ namespace ValraRen.Model.Elemento
             ).Select(a => ((Entidade)a.clienteCampo1, a.vendaProduto));
         }
 
-        public IEnumerable<(Entidade elemento, Cliente cliente)> GetQueryClientes()
+        public IEnumerable<(Entidade entidade, VirtualDatabase.DataModel.Cliente cliente)> GetQueryClientes()
         {
             return GetQueryClientes(false);
         }
 
-        public IEnumerable<(Entidade elemento, Cliente cliente)> GetQueryClientes(bool todasAsVendas)
+        public IEnumerable<(Entidade entidade, VirtualDatabase.DataModel.Cliente cliente)> GetQueryClientes(bool todasAsVendas)
         {
             // Customers are listed without regard to sales. A customer whose Campo1ID matches no
             // value row is left out.
@@ -626,13 +625,13 @@ namespace ValraRen.Model.Elemento
         }
 
         [Obsolete("Recomenda-se o uso do GetQueryVendasProdutosTeste(dataInicial, dataFinal, todasAsVendas)")]
-        public IEnumerable<(Entidade elemento, Cliente cliente)> GetQueryClientes(DateOnly dataInicial, DateOnly dataFinal)
+        public IEnumerable<(Entidade entidade, VirtualDatabase.DataModel.Cliente cliente)> GetQueryClientes(DateOnly dataInicial, DateOnly dataFinal)
         {
             return GetQueryClientes(dataInicial, dataFinal, false);
         }
 
         [Obsolete("Esse método retorna apenas as chaves de clientes, ignorando as vendas e vendasProdutos. Recomenda-se utilizar o GwtEntidades.")]
-        public IEnumerable<(Entidade elemento, Cliente cliente)> GetQueryClientes(DateOnly dataInicial, DateOnly dataFinal, bool todasAsVendas)
+        public IEnumerable<(Entidade entidade, VirtualDatabase.DataModel.Cliente cliente)> GetQueryClientes(DateOnly dataInicial, DateOnly dataFinal, bool todasAsVendas)
         {
             // Buyer IDs are materialized once with ToArray, so the later join neither re-runs the
             // date filter nor repeats a customer for each of their sales.
@@ -656,7 +655,7 @@ namespace ValraRen.Model.Elemento
             );
         }
 
-        public IEnumerable<(Entidade elemento, Cliente cliente)> GetQueryClientes(IEnumerable<Venda> vendas, IEnumerable<VendaProduto> vendasProdutos)
+        public IEnumerable<(Entidade entidade, VirtualDatabase.DataModel.Cliente cliente)> GetQueryClientes(IEnumerable<Venda> vendas, IEnumerable<VendaProduto> vendasProdutos)
         {
             // Distinct buyer IDs keep each customer to a single pair, however many sales they have
             // in vendas. vendasProdutos is not used.

@@ -1,5 +1,4 @@
 using ValraRen.Helpers;
-using ValraRen.Model.Formatador;
 using ValraRen.VirtualDatabase.DataModel;
 using Cyreren.Services.Model;
 using Cyreren.Helpers.Datas;
@@ -258,7 +257,7 @@ namespace ValraRen.Model.Elemento
         public Dictionary<Entidade, IEnumerable<Venda>> GetVendasPorEntidade(ConsultaBancoOptions options)
         {
             var vendas = options.GetTabelaVendas(_virtualDatabase);
-            var clientes = options.GetTabela<Cliente>(_virtualDatabase);
+            var clientes = options.GetTabela<VirtualDatabase.DataModel.Cliente>(_virtualDatabase);
 
             return options.GetTabela<VirtualDatabase.DataModel.ClienteCampo2>(_virtualDatabase)
                 .Join(
@@ -365,7 +364,7 @@ namespace ValraRen.Model.Elemento
                 .ToDictionary(x => (Entidade)x.ClienteCampo2, x => x.Vendas);
         }
 
-        public Dictionary<Entidade, IEnumerable<Cliente>> GetClientesPorEntidade()
+        public Dictionary<Entidade, IEnumerable<VirtualDatabase.DataModel.Cliente>> GetClientesPorEntidade()
         {
             return GetClientesPorEntidade(false);
         }
@@ -374,7 +373,7 @@ namespace ValraRen.Model.Elemento
         /// Groups customers by their Campo2 without looking at sales. With todasAsVendas false, it
         /// is the in-period customer table that limits membership.
         /// </summary>
-        public Dictionary<Entidade, IEnumerable<Cliente>> GetClientesPorEntidade(bool todasAsVendas)
+        public Dictionary<Entidade, IEnumerable<VirtualDatabase.DataModel.Cliente>> GetClientesPorEntidade(bool todasAsVendas)
         {
             var clientesCampos2 = !todasAsVendas ? _virtualDatabase.ClientesCampos2 : _virtualDatabase.TodosClientesCampos2;
             var clientes = !todasAsVendas ? _virtualDatabase.Clientes : _virtualDatabase.TodosClientes;
@@ -391,7 +390,7 @@ namespace ValraRen.Model.Elemento
                 .ToDictionary(x => (Entidade)x.ClienteCampo2, x => x.Clientes);
         }
 
-        public Dictionary<Entidade, IEnumerable<Cliente>> GetClientesPorEntidade(DateOnly dataInicial, DateOnly dataFinal)
+        public Dictionary<Entidade, IEnumerable<VirtualDatabase.DataModel.Cliente>> GetClientesPorEntidade(DateOnly dataInicial, DateOnly dataFinal)
         {
             return GetClientesPorEntidade(dataInicial, dataFinal, false);
         }
@@ -401,7 +400,7 @@ namespace ValraRen.Model.Elemento
         /// range appears 3 times in its group. Callers that need customers must apply Distinct, as
         /// GetTotalPorEntidade does on Campo2ID.
         /// </summary>
-        public Dictionary<Entidade, IEnumerable<Cliente>> GetClientesPorEntidade(DateOnly dataInicial, DateOnly dataFinal, bool todasAsVendas)
+        public Dictionary<Entidade, IEnumerable<VirtualDatabase.DataModel.Cliente>> GetClientesPorEntidade(DateOnly dataInicial, DateOnly dataFinal, bool todasAsVendas)
         {
             var clientesCampos2 = !todasAsVendas ? _virtualDatabase.ClientesCampos2ForaPeriodo : _virtualDatabase.TodosClientesCampos2;
             var clientes = !todasAsVendas ? _virtualDatabase.ClientesForaPeriodo : _virtualDatabase.TodosClientes;
@@ -431,7 +430,7 @@ namespace ValraRen.Model.Elemento
         /// use the full tables. A supplied sale whose customer is missing there is dropped. A
         /// customer repeats once per supplied sale.
         /// </summary>
-        public Dictionary<Entidade, IEnumerable<Cliente>> GetClientesPorEntidade(IEnumerable<Venda> vendas, IEnumerable<VendaProduto> vendasProdutos)
+        public Dictionary<Entidade, IEnumerable<VirtualDatabase.DataModel.Cliente>> GetClientesPorEntidade(IEnumerable<Venda> vendas, IEnumerable<VendaProduto> vendasProdutos)
         {
             return _virtualDatabase.ClientesCampos2ForaPeriodo
                 .Join(
@@ -506,7 +505,7 @@ namespace ValraRen.Model.Elemento
                 .ToDictionary(x => x.Elemento, x => x.ClientesCampos2 as object);
         }
 
-        public IEnumerable<(Entidade, VendaProduto)> GetQueryVendasProdutos()
+        public IEnumerable<(Entidade entidade, VendaProduto vendaProduto)> GetQueryVendasProdutos()
         {
             return GetQueryVendasProdutos(false);
         }
@@ -515,7 +514,7 @@ namespace ValraRen.Model.Elemento
         /// Returns a deferred query, so it is re-evaluated against the tables each time it is
         /// enumerated. Callers that enumerate it more than once should materialize it.
         /// </summary>
-        public IEnumerable<(Entidade, VendaProduto)> GetQueryVendasProdutos(bool todasAsVendas)
+        public IEnumerable<(Entidade entidade, VendaProduto vendaProduto)> GetQueryVendasProdutos(bool todasAsVendas)
         {
             var clientesCampos2 = !todasAsVendas ? _virtualDatabase.ClientesCampos2 : _virtualDatabase.TodosClientesCampos2;
             var clientes = !todasAsVendas ? _virtualDatabase.Clientes : _virtualDatabase.TodosClientes;
@@ -543,7 +542,7 @@ namespace ValraRen.Model.Elemento
                 );
         }
 
-        public IEnumerable<(Entidade, VendaProduto)> GetQueryVendasProdutos(DateOnly dataInicial, DateOnly dataFinal)
+        public IEnumerable<(Entidade entidade, VendaProduto vendaProduto)> GetQueryVendasProdutos(DateOnly dataInicial, DateOnly dataFinal)
         {
             return GetQueryVendasProdutos(dataInicial, dataFinal, false);
         }
@@ -552,7 +551,7 @@ namespace ValraRen.Model.Elemento
         /// The date filter is applied inside the deferred query and uses the dates captured at call
         /// time. The table choice, however, is fixed when this method runs.
         /// </summary>
-        public IEnumerable<(Entidade, VendaProduto)> GetQueryVendasProdutos(DateOnly dataInicial, DateOnly dataFinal, bool todasAsVendas)
+        public IEnumerable<(Entidade entidade, VendaProduto vendaProduto)> GetQueryVendasProdutos(DateOnly dataInicial, DateOnly dataFinal, bool todasAsVendas)
         {
             var clientesCampos2 = !todasAsVendas ? _virtualDatabase.ClientesCampos2ForaPeriodo : _virtualDatabase.TodosClientesCampos2;
             var clientes = !todasAsVendas ? _virtualDatabase.ClientesForaPeriodo : _virtualDatabase.TodosClientes;
@@ -586,7 +585,7 @@ namespace ValraRen.Model.Elemento
         /// Uses the ForaPeriodo customer tables with the supplied sales and items. An item is
         /// emitted only if its sale and that sale's customer both match.
         /// </summary>
-        public IEnumerable<(Entidade, VendaProduto)> GetQueryVendasProdutos(IEnumerable<Venda> vendas, IEnumerable<VendaProduto> vendasProdutos)
+        public IEnumerable<(Entidade entidade, VendaProduto vendaProduto)> GetQueryVendasProdutos(IEnumerable<Venda> vendas, IEnumerable<VendaProduto> vendasProdutos)
         {
             return _virtualDatabase.ClientesCampos2ForaPeriodo
                 .Join(
@@ -609,7 +608,7 @@ namespace ValraRen.Model.Elemento
                 );
         }
 
-        public IEnumerable<(Entidade, Cliente)> GetQueryClientes()
+        public IEnumerable<(Entidade entidade, VirtualDatabase.DataModel.Cliente cliente)> GetQueryClientes()
         {
             return GetQueryClientes(false);
         }
@@ -617,7 +616,7 @@ namespace ValraRen.Model.Elemento
         /// <summary>
         /// Pairs every customer with its Campo2 value, including customers with no sales.
         /// </summary>
-        public IEnumerable<(Entidade, Cliente)> GetQueryClientes(bool todasAsVendas)
+        public IEnumerable<(Entidade entidade, VirtualDatabase.DataModel.Cliente cliente)> GetQueryClientes(bool todasAsVendas)
         {
             var clientesCampos2 = !todasAsVendas ? _virtualDatabase.ClientesCampos2 : _virtualDatabase.TodosClientesCampos2;
             var clientes = !todasAsVendas ? _virtualDatabase.Clientes : _virtualDatabase.TodosClientes;
@@ -631,7 +630,7 @@ namespace ValraRen.Model.Elemento
                 );
         }
 
-        public IEnumerable<(Entidade, Cliente)> GetQueryClientes(DateOnly dataInicial, DateOnly dataFinal)
+        public IEnumerable<(Entidade entidade, VirtualDatabase.DataModel.Cliente cliente)> GetQueryClientes(DateOnly dataInicial, DateOnly dataFinal)
         {
             return GetQueryClientes(dataInicial, dataFinal, false);
         }
@@ -641,7 +640,7 @@ namespace ValraRen.Model.Elemento
         /// once instead of once per sale. ToArray runs that filter eagerly here, while the join
         /// below stays deferred.
         /// </summary>
-        public IEnumerable<(Entidade, Cliente)> GetQueryClientes(DateOnly dataInicial, DateOnly dataFinal, bool todasAsVendas)
+        public IEnumerable<(Entidade entidade, VirtualDatabase.DataModel.Cliente cliente)> GetQueryClientes(DateOnly dataInicial, DateOnly dataFinal, bool todasAsVendas)
         {
             var clientesIds = (!todasAsVendas ? _virtualDatabase.VendasForaPeriodo : _virtualDatabase.TodasVendas)
                 .Where(x => x.Emissao >= dataInicial && x.Emissao <= dataFinal)
@@ -671,7 +670,7 @@ namespace ValraRen.Model.Elemento
         /// Distinct customer IDs from the supplied sales keep each customer to a single row. An
         /// empty sale list yields an empty sequence.
         /// </summary>
-        public IEnumerable<(Entidade, Cliente)> GetQueryClientes(IEnumerable<Venda> vendas, IEnumerable<VendaProduto> vendasProdutos)
+        public IEnumerable<(Entidade entidade, VirtualDatabase.DataModel.Cliente cliente)> GetQueryClientes(IEnumerable<Venda> vendas, IEnumerable<VendaProduto> vendasProdutos)
         {
             var clientesIDs = vendas.Select(x => x.ClienteID).Distinct().ToArray();
             

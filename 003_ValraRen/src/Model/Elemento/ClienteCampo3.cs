@@ -1,3 +1,4 @@
+using ValraRen.Views.Controls.PopupSelecao;
 using System.Windows;
 using System.Windows.Media;
 using Autofac;
@@ -23,8 +24,8 @@ namespace ValraRen.Model.Elemento
         public SolidColorBrush Cor => (SolidColorBrush)Application.Current.FindResource("CorIconeCampoCliente3");
         public bool PermiteHistorico => true;
         public bool PermiteFiltroDados => true;
-        public eTipo? TipoBanco => eTipo.Campo3Cliente;
-        public PopupSelecao.eTipoSelecao TipoElemento => PopupSelecao.eTipoSelecao.ClienteCampo3;
+        public eTipo? TipoBanco => eTipo.ClienteCampo3;
+        public eTipoSelecao TipoElemento => eTipoSelecao.ClienteCampo3;
         public Func<double, string> FormatoTotal => (valor) => $"{valor:N0}";
         public Func<double, string> FormatoMedia => (valor) => $"{valor:N2}";
         public Type Type => typeof(int);
@@ -35,7 +36,7 @@ namespace ValraRen.Model.Elemento
         /// registered before this is read.
         /// </summary>
         public bool PossuiAcesso => _virtualDatabase!.Tipos
-            .First(x => x.TipoColuna == eTipo.Campo3Cliente)
+            .First(x => x.TipoColuna == eTipo.ClienteCampo3)
             .Ativo;
         public bool RankingInvertido => false;
         public string Descricao => "Informação atrelada ao cliente";
@@ -140,7 +141,7 @@ namespace ValraRen.Model.Elemento
         /// follows whichever data set the caller configured.
         /// </summary>
         public Dictionary<Entidade, IEnumerable<Venda>> GetVendasPorEntidade(ConsultaBancoOptions options) => (from clienteCampo3 in options.GetTabela<ValraRen.VirtualDatabase.DataModel.ClienteCampo3>(_virtualDatabase!)
-                                                                                                                   join cliente in options.GetTabela<Cliente>(_virtualDatabase!)
+                                                                                                                   join cliente in options.GetTabela<VirtualDatabase.DataModel.Cliente>(_virtualDatabase!)
                                                                                                                        on clienteCampo3.ID equals cliente.Campo3ID
                                                                                                                    join venda in options.GetTabelaVendas(_virtualDatabase!)
                                                                                                                        on cliente.ID equals venda.ClienteID
@@ -224,12 +225,12 @@ namespace ValraRen.Model.Elemento
             return dict;
         }
 
-        public Dictionary<Entidade, IEnumerable<Cliente>> GetClientesPorEntidade() => GetClientesPorEntidade(false);
+        public Dictionary<Entidade, IEnumerable<VirtualDatabase.DataModel.Cliente>> GetClientesPorEntidade() => GetClientesPorEntidade(false);
         /// <summary>
         /// Groups customers only, with no sales involved, so a customer with no sales still counts
         /// under its field value.
         /// </summary>
-        public Dictionary<Entidade, IEnumerable<Cliente>> GetClientesPorEntidade(bool todasAsVendas) => (from clienteCampo3 in todasAsVendas
+        public Dictionary<Entidade, IEnumerable<VirtualDatabase.DataModel.Cliente>> GetClientesPorEntidade(bool todasAsVendas) => (from clienteCampo3 in todasAsVendas
                                                                                                                               ? _virtualDatabase!.TodosClientesCampos3
                                                                                                                               : _virtualDatabase!.ClientesCampos3
                                                                                                          join cliente in todasAsVendas
@@ -240,14 +241,14 @@ namespace ValraRen.Model.Elemento
                                                                                                         .GroupBy(a => a.clienteCampo3)
                                                                                                         .Select(g => new { ClienteCampo3 = g.Key, Clientes = g.Select(x => x.cliente) })
                                                                                                         .ToDictionary(x => x.ClienteCampo3 as Entidade, x => x.Clientes);
-        public Dictionary<Entidade, IEnumerable<Cliente>> GetClientesPorEntidade(DateOnly dataInicial, DateOnly dataFinal) => GetClientesPorEntidade(dataInicial, dataFinal, false);
+        public Dictionary<Entidade, IEnumerable<VirtualDatabase.DataModel.Cliente>> GetClientesPorEntidade(DateOnly dataInicial, DateOnly dataFinal) => GetClientesPorEntidade(dataInicial, dataFinal, false);
         /// <summary>
         /// Joins customers to their in-range sales and keeps the customer side of each row. A
         /// customer with four qualifying sales therefore appears four times in its group. Code that
         /// counts rows here counts sales, not customers, so use Distinct on the customer or its ID
         /// when people are meant.
         /// </summary>
-        public Dictionary<Entidade, IEnumerable<Cliente>> GetClientesPorEntidade(DateOnly dataInicial, DateOnly dataFinal, bool todasAsVendas) => (from clienteCampo3 in todasAsVendas
+        public Dictionary<Entidade, IEnumerable<VirtualDatabase.DataModel.Cliente>> GetClientesPorEntidade(DateOnly dataInicial, DateOnly dataFinal, bool todasAsVendas) => (from clienteCampo3 in todasAsVendas
                                                                                                                                                ? _virtualDatabase!.TodosClientesCampos3
                                                                                                                                                : _virtualDatabase!.ClientesCampos3ForaPeriodo
                                                                                                                                        join cliente in todasAsVendas
@@ -269,7 +270,7 @@ namespace ValraRen.Model.Elemento
         /// holds. Field values with no matching sale get no key. The vendasProdutos argument is
         /// ignored.
         /// </summary>
-        public Dictionary<Entidade, IEnumerable<Cliente>> GetClientesPorEntidade(IEnumerable<Venda> vendas, IEnumerable<VendaProduto> vendasProdutos)
+        public Dictionary<Entidade, IEnumerable<VirtualDatabase.DataModel.Cliente>> GetClientesPorEntidade(IEnumerable<Venda> vendas, IEnumerable<VendaProduto> vendasProdutos)
         {
             var query = (from clienteCampo3 in _virtualDatabase.ClientesCampos3ForaPeriodo
                          join cliente in _virtualDatabase.ClientesForaPeriodo
@@ -321,12 +322,12 @@ namespace ValraRen.Model.Elemento
                                                                                                                                                                       Total = x.Value.Select(cliente => cliente.Campo3ID).Distinct().Count()
                                                                                                                                                                   })
                                                                                                                                                                   .ToDictionary(x => x.Key, x => x.Total as object);
-        public IEnumerable<(Entidade Entidade, VendaProduto VendaProduto)> GetQueryVendasProdutos() => GetQueryVendasProdutos(false);
+        public IEnumerable<(Entidade entidade, VendaProduto vendaProduto)> GetQueryVendasProdutos() => GetQueryVendasProdutos(false);
         /// <summary>
         /// Flat pairs rather than groups, so callers can aggregate sale items by field value
         /// themselves. There is one pair per sale item.
         /// </summary>
-        public IEnumerable<(Entidade Entidade, VendaProduto VendaProduto)> GetQueryVendasProdutos(bool todasAsVendas) => (from clienteCampo3 in todasAsVendas
+        public IEnumerable<(Entidade entidade, VendaProduto vendaProduto)> GetQueryVendasProdutos(bool todasAsVendas) => (from clienteCampo3 in todasAsVendas
                                                                                                                                           ? _virtualDatabase!.TodosClientesCampos3
                                                                                                                                           : _virtualDatabase!.ClientesCampos3
                                                                                                                           join cliente in todasAsVendas
@@ -343,12 +344,12 @@ namespace ValraRen.Model.Elemento
                                                                                                                               on venda.ID equals vendaProduto.VendaID
                                                                                                                           select new { clienteCampo3, venda, vendaProduto })
                                                                                                                              .Select(crm => (crm.clienteCampo3 as Entidade, crm.vendaProduto));
-        public IEnumerable<(Entidade Entidade, VendaProduto VendaProduto)> GetQueryVendasProdutos(DateOnly dataInicial, DateOnly dataFinal) => GetQueryVendasProdutos(dataInicial, dataFinal, false);
+        public IEnumerable<(Entidade entidade, VendaProduto vendaProduto)> GetQueryVendasProdutos(DateOnly dataInicial, DateOnly dataFinal) => GetQueryVendasProdutos(dataInicial, dataFinal, false);
         /// <summary>
         /// Same flat pairs restricted to sales in the inclusive date range, taken from the
         /// ForaPeriodo tables unless todasAsVendas is true.
         /// </summary>
-        public IEnumerable<(Entidade Entidade, VendaProduto VendaProduto)> GetQueryVendasProdutos(DateOnly dataInicial, DateOnly dataFinal, bool todasAsVendas) => (from clienteCampo3 in todasAsVendas
+        public IEnumerable<(Entidade entidade, VendaProduto vendaProduto)> GetQueryVendasProdutos(DateOnly dataInicial, DateOnly dataFinal, bool todasAsVendas) => (from clienteCampo3 in todasAsVendas
                                                                                                                                                                          ? _virtualDatabase!.TodosClientesCampos3
                                                                                                                                                                          : _virtualDatabase!.ClientesCampos3ForaPeriodo
                                                                                                                                                      join cliente in todasAsVendas
@@ -366,7 +367,7 @@ namespace ValraRen.Model.Elemento
                                                                                                                      where venda.Emissao >= dataInicial && venda.Emissao <= dataFinal
                                                                                                                      select new { clienteCampo3, venda, vendaProduto })
                                                                                                                      .Select(crm => (crm.clienteCampo3 as Entidade, crm.vendaProduto));
-        public IEnumerable<(Entidade Entidade, VendaProduto VendaProduto)> GetQueryVendasProdutos(IEnumerable<Venda> vendas, IEnumerable<VendaProduto> vendasProdutos) => (from clienteCampo3 in _virtualDatabase.ClientesCampos3ForaPeriodo
+        public IEnumerable<(Entidade entidade, VendaProduto vendaProduto)> GetQueryVendasProdutos(IEnumerable<Venda> vendas, IEnumerable<VendaProduto> vendasProdutos) => (from clienteCampo3 in _virtualDatabase.ClientesCampos3ForaPeriodo
                                                                                                                                                                            join cliente in _virtualDatabase.ClientesForaPeriodo
                                                                                                                                                                                on clienteCampo3.ID equals cliente.Campo3ID
                                                                                                                                                                            join venda in vendas
@@ -375,11 +376,11 @@ namespace ValraRen.Model.Elemento
                                                                                                                                                                                on venda.ID equals vendaProduto.VendaID
                                                                                                                                                                            select new { clienteCampo3, venda, vendaProduto })
                                                                                                                                                                            .Select(crm => (crm.clienteCampo3 as Entidade, crm.vendaProduto));
-        public IEnumerable<(Entidade Entidade, Cliente Cliente)> GetQueryClientes() => GetQueryClientes(false);
+        public IEnumerable<(Entidade entidade, VirtualDatabase.DataModel.Cliente cliente)> GetQueryClientes() => GetQueryClientes(false);
         /// <summary>
         /// One pair per customer that has a matching field value. No sales are involved.
         /// </summary>
-        public IEnumerable<(Entidade Entidade, Cliente Cliente)> GetQueryClientes(bool todasAsVendas) => (from clienteCampo3 in todasAsVendas
+        public IEnumerable<(Entidade entidade, VirtualDatabase.DataModel.Cliente cliente)> GetQueryClientes(bool todasAsVendas) => (from clienteCampo3 in todasAsVendas
                                                                                                                              ? _virtualDatabase!.TodosClientesCampos3
                                                                                                                              : _virtualDatabase!.ClientesCampos3
                                                                                                           join cliente in todasAsVendas
@@ -388,14 +389,14 @@ namespace ValraRen.Model.Elemento
                                                                                                                     on clienteCampo3.ID equals cliente.Campo3ID
                                                                                                           select new { clienteCampo3, cliente })
                                                                                                           .Select(crm => (crm.clienteCampo3 as Entidade, crm.cliente));
-        public IEnumerable<(Entidade Entidade, Cliente Cliente)> GetQueryClientes(DateOnly dataInicial, DateOnly dataFinal) => GetQueryClientes(dataInicial, dataFinal, false);
+        public IEnumerable<(Entidade entidade, VirtualDatabase.DataModel.Cliente cliente)> GetQueryClientes(DateOnly dataInicial, DateOnly dataFinal) => GetQueryClientes(dataInicial, dataFinal, false);
         /// <summary>
         /// Reduces the in-range sales to a distinct set of customer IDs first, then joins on that
         /// set. Each customer therefore yields one tuple however many sales it had in the range.
         /// The dated GetClientesPorEntidade joins straight on sales and so repeats a customer once
         /// per matching sale.
         /// </summary>
-        public IEnumerable<(Entidade Entidade, Cliente Cliente)> GetQueryClientes(DateOnly dataInicial, DateOnly dataFinal, bool todasAsVendas)
+        public IEnumerable<(Entidade entidade, VirtualDatabase.DataModel.Cliente cliente)> GetQueryClientes(DateOnly dataInicial, DateOnly dataFinal, bool todasAsVendas)
         {
             // ToArray runs the date filter now, while the query returned below stays deferred. The
             // customer and field tables are read only when the caller enumerates it.
@@ -426,7 +427,7 @@ namespace ValraRen.Model.Elemento
         /// list with no date filter. Only customers and field values in the ForaPeriodo tables can
         /// match. The vendasProdutos argument is ignored.
         /// </summary>
-        public IEnumerable<(Entidade Entidade, Cliente Cliente)> GetQueryClientes(IEnumerable<Venda> vendas, IEnumerable<VendaProduto> vendasProdutos)
+        public IEnumerable<(Entidade entidade, VirtualDatabase.DataModel.Cliente cliente)> GetQueryClientes(IEnumerable<Venda> vendas, IEnumerable<VendaProduto> vendasProdutos)
         {
             var clientesIds = vendas.Select(x => x.ClienteID).Distinct().ToArray();
 

@@ -378,7 +378,7 @@ namespace ValraRen.Model.Elemento
                 .ToDictionary(x => (Entidade)x.ClienteCampo4, x => x.Vendas);
         }
 
-        public Dictionary<Entidade, IEnumerable<Cliente>> GetClientesPorEntidade()
+        public Dictionary<Entidade, IEnumerable<VirtualDatabase.DataModel.Cliente>> GetClientesPorEntidade()
         {
             return GetClientesPorEntidade(false);
         }
@@ -387,7 +387,7 @@ namespace ValraRen.Model.Elemento
         /// Lists every customer holding each field value, regardless of sales; values with no
         /// customers are left out.
         /// </summary>
-        public Dictionary<Entidade, IEnumerable<Cliente>> GetClientesPorEntidade(bool todasAsVendas)
+        public Dictionary<Entidade, IEnumerable<VirtualDatabase.DataModel.Cliente>> GetClientesPorEntidade(bool todasAsVendas)
         {
             var clientesCampo4 = todasAsVendas == false ? _virtualDatabase.ClientesCampos4 : _virtualDatabase.TodosClientesCampos4;
             var clientes = todasAsVendas == false ? _virtualDatabase.Clientes : _virtualDatabase.TodosClientes;
@@ -406,7 +406,7 @@ namespace ValraRen.Model.Elemento
                 .ToDictionary(x => (Entidade)x.ClienteCampo4, x => x.Clientes);
         }
 
-        public Dictionary<Entidade, IEnumerable<Cliente>> GetClientesPorEntidade(DateOnly dataInicial, DateOnly dataFinal)
+        public Dictionary<Entidade, IEnumerable<VirtualDatabase.DataModel.Cliente>> GetClientesPorEntidade(DateOnly dataInicial, DateOnly dataFinal)
         {
             return GetClientesPorEntidade(dataInicial, dataFinal, false);
         }
@@ -415,7 +415,7 @@ namespace ValraRen.Model.Elemento
         /// A customer is repeated once for every sale in range, so the lists may hold the same
         /// customer several times; callers counting customers should apply Distinct.
         /// </summary>
-        public Dictionary<Entidade, IEnumerable<Cliente>> GetClientesPorEntidade(DateOnly dataInicial, DateOnly dataFinal, bool todasAsVendas)
+        public Dictionary<Entidade, IEnumerable<VirtualDatabase.DataModel.Cliente>> GetClientesPorEntidade(DateOnly dataInicial, DateOnly dataFinal, bool todasAsVendas)
         {
             var clientesCampo4 = todasAsVendas == false ? _virtualDatabase.ClientesCampos4ForaPeriodo : _virtualDatabase.TodosClientesCampos4;
             var clientes = todasAsVendas == false ? _virtualDatabase.ClientesForaPeriodo : _virtualDatabase.TodosClientes;
@@ -446,7 +446,7 @@ namespace ValraRen.Model.Elemento
         /// Like the dated overload, each customer repeats once per matching sale in vendas;
         /// vendasProdutos is not read.
         /// </summary>
-        public Dictionary<Entidade, IEnumerable<Cliente>> GetClientesPorEntidade(IEnumerable<Venda> vendas, IEnumerable<VendaProduto> vendasProdutos)
+        public Dictionary<Entidade, IEnumerable<VirtualDatabase.DataModel.Cliente>> GetClientesPorEntidade(IEnumerable<Venda> vendas, IEnumerable<VendaProduto> vendasProdutos)
         {
             return _virtualDatabase.ClientesCampos4ForaPeriodo
                 .Join(
@@ -518,7 +518,7 @@ namespace ValraRen.Model.Elemento
                 .ToDictionary(x => x.Elemento, x => (object)x.ClientesCampos4);
         }
 
-        public IEnumerable<(Entidade, VendaProduto)> GetQueryVendasProdutos()
+        public IEnumerable<(Entidade entidade, VendaProduto vendaProduto)> GetQueryVendasProdutos()
         {
             return GetQueryVendasProdutos(false);
         }
@@ -527,7 +527,7 @@ namespace ValraRen.Model.Elemento
         /// Lazy query: nothing runs until enumerated, and each enumeration reruns all three joins
         /// against the current tables.
         /// </summary>
-        public IEnumerable<(Entidade, VendaProduto)> GetQueryVendasProdutos(bool todasAsVendas)
+        public IEnumerable<(Entidade entidade, VendaProduto vendaProduto)> GetQueryVendasProdutos(bool todasAsVendas)
         {
             var clientesCampo4 = todasAsVendas == false ? _virtualDatabase.ClientesCampos4 : _virtualDatabase.TodosClientesCampos4;
             var clientes = todasAsVendas == false ? _virtualDatabase.Clientes : _virtualDatabase.TodosClientes;
@@ -554,7 +554,7 @@ namespace ValraRen.Model.Elemento
                 .Select(a => ((Entidade)a.clienteCampo4, vendaProduto: a.vendaProduto));
         }
 
-        public IEnumerable<(Entidade, VendaProduto)> GetQueryVendasProdutos(DateOnly dataInicial, DateOnly dataFinal)
+        public IEnumerable<(Entidade entidade, VendaProduto vendaProduto)> GetQueryVendasProdutos(DateOnly dataInicial, DateOnly dataFinal)
         {
             return GetQueryVendasProdutos(dataInicial, dataFinal, false);
         }
@@ -563,7 +563,7 @@ namespace ValraRen.Model.Elemento
         /// Inclusive date filter on the sale's Emissao, applied after the joins; the result is
         /// still lazy.
         /// </summary>
-        public IEnumerable<(Entidade, VendaProduto)> GetQueryVendasProdutos(DateOnly dataInicial, DateOnly dataFinal, bool todasAsVendas)
+        public IEnumerable<(Entidade entidade, VendaProduto vendaProduto)> GetQueryVendasProdutos(DateOnly dataInicial, DateOnly dataFinal, bool todasAsVendas)
         {
             var clientesCampo4 = todasAsVendas == false ? _virtualDatabase.ClientesCampos4ForaPeriodo : _virtualDatabase.TodosClientesCampos4;
             var clientes = todasAsVendas == false ? _virtualDatabase.ClientesForaPeriodo : _virtualDatabase.TodosClientes;
@@ -595,7 +595,7 @@ namespace ValraRen.Model.Elemento
         /// Limited to customers and field values in the *ForaPeriodo sets and to items whose sale
         /// is in vendas.
         /// </summary>
-        public IEnumerable<(Entidade, VendaProduto)> GetQueryVendasProdutos(IEnumerable<Venda> vendas, IEnumerable<VendaProduto> vendasProdutos)
+        public IEnumerable<(Entidade entidade, VendaProduto vendaProduto)> GetQueryVendasProdutos(IEnumerable<Venda> vendas, IEnumerable<VendaProduto> vendasProdutos)
         {
             return _virtualDatabase.ClientesCampos4ForaPeriodo.Join(
                     _virtualDatabase.ClientesForaPeriodo,
@@ -618,12 +618,12 @@ namespace ValraRen.Model.Elemento
                 .Select(a => ((Entidade)a.clienteCampo4, vendaProduto: a.vendaProduto));
         }
 
-        public IEnumerable<(Entidade, Cliente)> GetQueryClientes()
+        public IEnumerable<(Entidade entidade, VirtualDatabase.DataModel.Cliente cliente)> GetQueryClientes()
         {
             return GetQueryClientes(false);
         }
 
-        public IEnumerable<(Entidade, Cliente)> GetQueryClientes(bool todasAsVendas)
+        public IEnumerable<(Entidade entidade, VirtualDatabase.DataModel.Cliente cliente)> GetQueryClientes(bool todasAsVendas)
         {
             var clientesCampo4 = todasAsVendas == false ? _virtualDatabase.ClientesCampos4 : _virtualDatabase.TodosClientesCampos4;
             var clientes = todasAsVendas == false ? _virtualDatabase.Clientes : _virtualDatabase.TodosClientes;
@@ -635,7 +635,7 @@ namespace ValraRen.Model.Elemento
                 );
         }
 
-        public IEnumerable<(Entidade, Cliente)> GetQueryClientes(DateOnly dataInicial, DateOnly dataFinal)
+        public IEnumerable<(Entidade entidade, VirtualDatabase.DataModel.Cliente cliente)> GetQueryClientes(DateOnly dataInicial, DateOnly dataFinal)
         {
             return GetQueryClientes(dataInicial, dataFinal, false);
         }
@@ -644,7 +644,7 @@ namespace ValraRen.Model.Elemento
         /// Customer IDs with a sale in range are taken first and made distinct, so each customer
         /// appears once in the result even with many sales, unlike GetClientesPorEntidade.
         /// </summary>
-        public IEnumerable<(Entidade, Cliente)> GetQueryClientes(DateOnly dataInicial, DateOnly dataFinal, bool todasAsVendas)
+        public IEnumerable<(Entidade entidade, VirtualDatabase.DataModel.Cliente cliente)> GetQueryClientes(DateOnly dataInicial, DateOnly dataFinal, bool todasAsVendas)
         {
             var vendas = todasAsVendas == false ? _virtualDatabase.VendasForaPeriodo : _virtualDatabase.TodasVendas;
             // ToArray runs the date filter once at call time; the rest of the query stays lazy
@@ -671,7 +671,7 @@ namespace ValraRen.Model.Elemento
                 );
         }
 
-        public IEnumerable<(Entidade, Cliente)> GetQueryClientes(IEnumerable<Venda> vendas, IEnumerable<VendaProduto> vendasProdutos)
+        public IEnumerable<(Entidade entidade, VirtualDatabase.DataModel.Cliente cliente)> GetQueryClientes(IEnumerable<Venda> vendas, IEnumerable<VendaProduto> vendasProdutos)
         {
             // Distinct IDs ensure a customer with several of the given sales is returned once;
             // vendasProdutos is not read.

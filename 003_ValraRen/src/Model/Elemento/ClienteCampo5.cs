@@ -2,16 +2,10 @@ using ValraRen.Helpers;
 using ValraRen.VirtualDatabase;
 using ValraRen.VirtualDatabase.DataModel;
 using ValraRen.Views;
-using ValraRen.Views.Charts;
 using ValraRen.Views.Controls.PopupSelecao;
-using ValraRen.Views.Dialog;
 using Cyreren.Helpers;
 using Cyreren.Helpers.Datas;
-using Cyreren.Helpers.EntitiesStorage;
-using Cyreren.Helpers.Exceptions;
-using Cyreren.Services.Client;
 using Cyreren.Services.Model;
-using Cyreren.Services.Services;
 using System.Windows;
 using System.Windows.Controls;
 using System.Windows.Input;
@@ -115,7 +109,7 @@ namespace ValraRen.Model.Elemento
         {
             // With todasAsVendas false, both sources come from the out-of-period tables, so the
             // date range is applied to those rows, not to the current period's sales.
-            IEnumerable<Cliente> clientes = todasAsVendas ? _virtualDatabase.TodosClientes : _virtualDatabase.ClientesForaPeriodo;
+            IEnumerable<VirtualDatabase.DataModel.Cliente> clientes = todasAsVendas ? _virtualDatabase.TodosClientes : _virtualDatabase.ClientesForaPeriodo;
             IEnumerable<Venda> vendas = todasAsVendas ? _virtualDatabase.TodasVendas : _virtualDatabase.VendasForaPeriodo;
 
             // Counts the distinct attribute values among customers with at least one sale dated
@@ -157,7 +151,7 @@ namespace ValraRen.Model.Elemento
         public Dictionary<Entidade, IEnumerable<VendaProduto>> GetVendasProdutosPorEntidade(bool todasAsVendas)
         {
             IEnumerable<EntidadeClienteCampo5> clienteCampo5 = todasAsVendas ? _virtualDatabase.TodosClientesCampos5 : _virtualDatabase.ClientesCampos5;
-            IEnumerable<Cliente> clientes = todasAsVendas ? _virtualDatabase.TodosClientes : _virtualDatabase.Clientes;
+            IEnumerable<VirtualDatabase.DataModel.Cliente> clientes = todasAsVendas ? _virtualDatabase.TodosClientes : _virtualDatabase.Clientes;
             // Inner joins at each step: only attribute values with customers that have sales that
             // have items reach the grouping.
             var queryJoinCliente = clienteCampo5.Join(
@@ -206,7 +200,7 @@ namespace ValraRen.Model.Elemento
         public Dictionary<Entidade, IEnumerable<VendaProduto>> GetVendasProdutosPorEntidade(DateOnly dataInicial, DateOnly dataFinal, bool todasAsVendas)
         {
             IEnumerable<EntidadeClienteCampo5> clienteCampo5 = todasAsVendas ? _virtualDatabase.TodosClientesCampos5 : _virtualDatabase.ClientesCampos5ForaPeriodo;
-            IEnumerable<Cliente> clientes = todasAsVendas ? _virtualDatabase.TodosClientes : _virtualDatabase.ClientesForaPeriodo;
+            IEnumerable<VirtualDatabase.DataModel.Cliente> clientes = todasAsVendas ? _virtualDatabase.TodosClientes : _virtualDatabase.ClientesForaPeriodo;
             var queryJoinCliente = clienteCampo5.Join(
                                                         clientes,
                                                         clienteCampo5 => clienteCampo5.ID,
@@ -289,7 +283,7 @@ namespace ValraRen.Model.Elemento
             // The options choose which sales, customer and attribute tables are used, so the same
             // join can run on current, out-of-period or full data.
             IEnumerable<Venda> vendas = options.GetTabelaVendas(_virtualDatabase);
-            IEnumerable<Cliente> clientes = options.GetTabela<Cliente>(_virtualDatabase);
+            IEnumerable<VirtualDatabase.DataModel.Cliente> clientes = options.GetTabela<VirtualDatabase.DataModel.Cliente>(_virtualDatabase);
             var query = options.GetTabela<EntidadeClienteCampo5>(_virtualDatabase)
                                 .Join(
                                     clientes,
@@ -325,7 +319,7 @@ namespace ValraRen.Model.Elemento
         public Dictionary<Entidade, IEnumerable<Venda>> GetVendasPorEntidade(bool todasAsVendas)
         {
             IEnumerable<EntidadeClienteCampo5> clienteCampo5 = todasAsVendas ? _virtualDatabase.TodosClientesCampos5 : _virtualDatabase.ClientesCampos5;
-            IEnumerable<Cliente> clientes = todasAsVendas ? _virtualDatabase.TodosClientes : _virtualDatabase.Clientes;
+            IEnumerable<VirtualDatabase.DataModel.Cliente> clientes = todasAsVendas ? _virtualDatabase.TodosClientes : _virtualDatabase.Clientes;
             // An attribute value with customers but no sales is dropped by the second join.
             var queryJoinCliente = clienteCampo5.Join(
                                                         clientes,
@@ -363,7 +357,7 @@ namespace ValraRen.Model.Elemento
         public Dictionary<Entidade, IEnumerable<Venda>> GetVendasPorEntidade(DateOnly dataInicial, DateOnly dataFinal, bool todasAsVendas)
         {
             IEnumerable<EntidadeClienteCampo5> clienteCampo5 = todasAsVendas ? _virtualDatabase.TodosClientesCampos5 : _virtualDatabase.ClientesCampos5ForaPeriodo;
-            IEnumerable<Cliente> clientes = todasAsVendas ? _virtualDatabase.TodosClientes : _virtualDatabase.ClientesForaPeriodo;
+            IEnumerable<VirtualDatabase.DataModel.Cliente> clientes = todasAsVendas ? _virtualDatabase.TodosClientes : _virtualDatabase.ClientesForaPeriodo;
             var queryJoinCliente = clienteCampo5.Join(
                                                         clientes,
                                                         clienteCampo5 => clienteCampo5.ID,
@@ -425,15 +419,15 @@ namespace ValraRen.Model.Elemento
 
         #region Get Clientes
 
-        public Dictionary<Entidade, IEnumerable<Cliente>> GetClientesPorEntidade()
+        public Dictionary<Entidade, IEnumerable<VirtualDatabase.DataModel.Cliente>> GetClientesPorEntidade()
         {
             return GetClientesPorEntidade(false);
         }
 
-        public Dictionary<Entidade, IEnumerable<Cliente>> GetClientesPorEntidade(bool todasAsVendas)
+        public Dictionary<Entidade, IEnumerable<VirtualDatabase.DataModel.Cliente>> GetClientesPorEntidade(bool todasAsVendas)
         {
             IEnumerable<EntidadeClienteCampo5> clienteCampo5 = todasAsVendas ? _virtualDatabase.TodosClientesCampos5 : _virtualDatabase.ClientesCampos5;
-            IEnumerable<Cliente> clientes = todasAsVendas ? _virtualDatabase.TodosClientes : _virtualDatabase.Clientes;
+            IEnumerable<VirtualDatabase.DataModel.Cliente> clientes = todasAsVendas ? _virtualDatabase.TodosClientes : _virtualDatabase.Clientes;
             var query = clienteCampo5.Join(
                                         clientes,
                                         clienteCampo5 => clienteCampo5.ID,
@@ -454,15 +448,15 @@ namespace ValraRen.Model.Elemento
                         ).ToDictionary(x => x.ClienteCampo5 as Entidade, x => x.Clientes);
         }
 
-        public Dictionary<Entidade, IEnumerable<Cliente>> GetClientesPorEntidade(DateOnly dataInicial, DateOnly dataFinal)
+        public Dictionary<Entidade, IEnumerable<VirtualDatabase.DataModel.Cliente>> GetClientesPorEntidade(DateOnly dataInicial, DateOnly dataFinal)
         {
             return GetClientesPorEntidade(dataInicial, dataFinal, false);
         }
 
-        public Dictionary<Entidade, IEnumerable<Cliente>> GetClientesPorEntidade(DateOnly dataInicial, DateOnly dataFinal, bool todasAsVendas)
+        public Dictionary<Entidade, IEnumerable<VirtualDatabase.DataModel.Cliente>> GetClientesPorEntidade(DateOnly dataInicial, DateOnly dataFinal, bool todasAsVendas)
         {
             IEnumerable<EntidadeClienteCampo5> clienteCampo5 = todasAsVendas ? _virtualDatabase.TodosClientesCampos5 : _virtualDatabase.ClientesCampos5ForaPeriodo;
-            IEnumerable<Cliente> clientes = todasAsVendas ? _virtualDatabase.TodosClientes : _virtualDatabase.ClientesForaPeriodo;
+            IEnumerable<VirtualDatabase.DataModel.Cliente> clientes = todasAsVendas ? _virtualDatabase.TodosClientes : _virtualDatabase.ClientesForaPeriodo;
             var queryJoinCliente = clienteCampo5.Join(
                                         clientes,
                                         clienteCampo5 => clienteCampo5.ID,
@@ -492,7 +486,7 @@ namespace ValraRen.Model.Elemento
                         ).ToDictionary(x => x.ClienteCampo5 as Entidade, x => x.Clientes);
         }
 
-        public Dictionary<Entidade, IEnumerable<Cliente>> GetClientesPorEntidade(IEnumerable<Venda> vendas, IEnumerable<VendaProduto> vendasProdutos)
+        public Dictionary<Entidade, IEnumerable<VirtualDatabase.DataModel.Cliente>> GetClientesPorEntidade(IEnumerable<Venda> vendas, IEnumerable<VendaProduto> vendasProdutos)
         {
             // Sales are joined only to customers and attribute values from the out-of-period
             // tables, whatever the given sales are; a sale whose customer is missing there drops
@@ -581,15 +575,15 @@ namespace ValraRen.Model.Elemento
 
         #region Vendas Produtos
 
-        public IEnumerable<(Entidade entidade, VendaProduto vendasProdutos)> GetQueryVendasProdutos()
+        public IEnumerable<(Entidade entidade, VendaProduto vendaProduto)> GetQueryVendasProdutos()
         {
             return GetQueryVendasProdutos(false);
         }
 
-        public IEnumerable<(Entidade entidade, VendaProduto vendasProdutos)> GetQueryVendasProdutos(bool todasAsVendas)
+        public IEnumerable<(Entidade entidade, VendaProduto vendaProduto)> GetQueryVendasProdutos(bool todasAsVendas)
         {
             IEnumerable<EntidadeClienteCampo5> clienteCampo5 = todasAsVendas ? _virtualDatabase.TodosClientesCampos5 : _virtualDatabase.ClientesCampos5;
-            IEnumerable<Cliente> clientes = todasAsVendas ? _virtualDatabase.TodosClientes : _virtualDatabase.Clientes;
+            IEnumerable<VirtualDatabase.DataModel.Cliente> clientes = todasAsVendas ? _virtualDatabase.TodosClientes : _virtualDatabase.Clientes;
             // One pair is produced per sale item, so the same attribute value repeats once for
             // each item sold to its customers.
             var queryJoinCliente = clienteCampo5.Join(
@@ -626,15 +620,15 @@ namespace ValraRen.Model.Elemento
                                 );
         }
 
-        public IEnumerable<(Entidade entidade, VendaProduto vendasProdutos)> GetQueryVendasProdutos(DateOnly dataInicial, DateOnly dataFinal)
+        public IEnumerable<(Entidade entidade, VendaProduto vendaProduto)> GetQueryVendasProdutos(DateOnly dataInicial, DateOnly dataFinal)
         {
             return GetQueryVendasProdutos(dataInicial, dataFinal, false);
         }
 
-        public IEnumerable<(Entidade entidade, VendaProduto vendasProdutos)> GetQueryVendasProdutos(DateOnly dataInicial, DateOnly dataFinal, bool todasAsVendas)
+        public IEnumerable<(Entidade entidade, VendaProduto vendaProduto)> GetQueryVendasProdutos(DateOnly dataInicial, DateOnly dataFinal, bool todasAsVendas)
         {
             IEnumerable<EntidadeClienteCampo5> clienteCampo5 = todasAsVendas ? _virtualDatabase.TodosClientesCampos5 : _virtualDatabase.ClientesCampos5ForaPeriodo;
-            IEnumerable<Cliente> clientes = todasAsVendas ? _virtualDatabase.TodosClientes : _virtualDatabase.ClientesForaPeriodo;
+            IEnumerable<VirtualDatabase.DataModel.Cliente> clientes = todasAsVendas ? _virtualDatabase.TodosClientes : _virtualDatabase.ClientesForaPeriodo;
             var queryJoinCliente = clienteCampo5.Join(
                                                         clientes,
                                                         clienteCampo5 => clienteCampo5.ID,
@@ -669,7 +663,7 @@ namespace ValraRen.Model.Elemento
                                 );
         }
 
-        public IEnumerable<(Entidade entidade, VendaProduto vendasProdutos)> GetQueryVendasProdutos(IEnumerable<Venda> vendas, IEnumerable<VendaProduto> vendasProdutos)
+        public IEnumerable<(Entidade entidade, VendaProduto vendaProduto)> GetQueryVendasProdutos(IEnumerable<Venda> vendas, IEnumerable<VendaProduto> vendasProdutos)
         {
             // This joins the given sales against the out-of-period customer and attribute tables,
             // so a sale whose customer is not in those tables yields no row.
@@ -703,7 +697,7 @@ namespace ValraRen.Model.Elemento
         /// Retorna todos os clientes de maneira sequencial em uma dupla com a entidade
         /// </summary>
         /// <returns>Retorna todos os clientes de maneira sequencial em uma dupla com a entidade</returns>
-        public IEnumerable<(Entidade entidade, Cliente cliente)> GetQueryClientes()
+        public IEnumerable<(Entidade entidade, VirtualDatabase.DataModel.Cliente cliente)> GetQueryClientes()
         {
             return GetQueryClientes(false);
         }
@@ -713,16 +707,16 @@ namespace ValraRen.Model.Elemento
         /// </summary>
         /// <param name="todasAsVendas">Se irá pegar todas as vendas ou apenas as vendas fora do período</param>
         /// <returns>Retorna todos os clientes de maneira sequencial em uma dupla com a entidade</returns>
-        public IEnumerable<(Entidade entidade, Cliente cliente)> GetQueryClientes(bool todasAsVendas)
+        public IEnumerable<(Entidade entidade, VirtualDatabase.DataModel.Cliente cliente)> GetQueryClientes(bool todasAsVendas)
         {
             IEnumerable<EntidadeClienteCampo5> clienteCampo5 = todasAsVendas ? _virtualDatabase.TodosClientesCampos5 : _virtualDatabase.ClientesCampos5;
-            IEnumerable<Cliente> clientes = todasAsVendas ? _virtualDatabase.TodosClientes : _virtualDatabase.Clientes;
+            IEnumerable<VirtualDatabase.DataModel.Cliente> clientes = todasAsVendas ? _virtualDatabase.TodosClientes : _virtualDatabase.Clientes;
             // Customers are paired with their attribute value whether or not they bought anything.
             var query = clienteCampo5.Join(
                                         clientes,
                                         clienteCampo5 => clienteCampo5.ID,
                                         cliente => cliente.Campo5ID,
-                                        (clienteCampo5, cliente) => new ValueTuple<Entidade, Cliente>(clienteCampo5, cliente)
+                                        (clienteCampo5, cliente) => new ValueTuple<Entidade, VirtualDatabase.DataModel.Cliente>(clienteCampo5, cliente)
                                     );
 
             return query;
@@ -734,7 +728,7 @@ namespace ValraRen.Model.Elemento
         /// <param name="dataInicial">Data inicial para filtro dentro do período</param>
         /// <param name="dataFinal">Data final para filtro dentro do período</param>
         /// <returns>Retorna todos os clientes de maneira sequencial em uma dupla com a entidade</returns>
-        public IEnumerable<(Entidade entidade, Cliente cliente)> GetQueryClientes(DateOnly dataInicial, DateOnly dataFinal)
+        public IEnumerable<(Entidade entidade, VirtualDatabase.DataModel.Cliente cliente)> GetQueryClientes(DateOnly dataInicial, DateOnly dataFinal)
         {
             return GetQueryClientes(dataInicial, dataFinal, false);
         }
@@ -746,7 +740,7 @@ namespace ValraRen.Model.Elemento
         /// <param name="dataFinal">Data final para filtro dentro do período</param>
         /// <param name="todasAsVendas">Se irá pegar todas as vendas ou apenas as vendas fora do período</param>
         /// <returns>Retorna todos os clientes de maneira sequencial em uma dupla com a entidade</returns>
-        public IEnumerable<(Entidade entidade, Cliente cliente)> GetQueryClientes(DateOnly dataInicial, DateOnly dataFinal, bool todasAsVendas)
+        public IEnumerable<(Entidade entidade, VirtualDatabase.DataModel.Cliente cliente)> GetQueryClientes(DateOnly dataInicial, DateOnly dataFinal, bool todasAsVendas)
         {
             // The date filter is applied to sales first and reduced to distinct customer IDs, so
             // each customer that bought in the range yields one pair, not one per sale. With three
@@ -758,7 +752,7 @@ namespace ValraRen.Model.Elemento
                                         .ToArray();
 
             IEnumerable<EntidadeClienteCampo5> clienteCampo5 = todasAsVendas ? _virtualDatabase.TodosClientesCampos5 : _virtualDatabase.ClientesCampos5ForaPeriodo;
-            IEnumerable<Cliente> clientes = todasAsVendas ? _virtualDatabase.TodosClientes : _virtualDatabase.ClientesForaPeriodo;
+            IEnumerable<VirtualDatabase.DataModel.Cliente> clientes = todasAsVendas ? _virtualDatabase.TodosClientes : _virtualDatabase.ClientesForaPeriodo;
             var query = clienteCampo5.Join(
                                         clientes,
                                         clienteCampo5 => clienteCampo5.ID,
@@ -769,7 +763,7 @@ namespace ValraRen.Model.Elemento
                                         clienteIds,
                                         a => a.cliente.ID,
                                         clienteID => clienteID,
-                                        (a, clienteID) => new ValueTuple<Entidade, Cliente>(a.clienteCampo5, a.cliente)
+                                        (a, clienteID) => new ValueTuple<Entidade, VirtualDatabase.DataModel.Cliente>(a.clienteCampo5, a.cliente)
                                     );
 
             return query;
@@ -781,7 +775,7 @@ namespace ValraRen.Model.Elemento
         /// <param name="vendas">Vendas para fazer a busca</param>
         /// <param name="vendasProdutos">Vendas Produtos</param>
         /// <returns>Retorna todos os clientes de maneira sequencial em uma dupla com a entidade</returns>
-        public IEnumerable<(Entidade entidade, Cliente cliente)> GetQueryClientes(IEnumerable<Venda> vendas, IEnumerable<VendaProduto> vendasProdutos)
+        public IEnumerable<(Entidade entidade, VirtualDatabase.DataModel.Cliente cliente)> GetQueryClientes(IEnumerable<Venda> vendas, IEnumerable<VendaProduto> vendasProdutos)
         {
             // Each customer ID is kept once, so a customer with many sales gives a single row in
             // the join below rather than one per sale.
@@ -800,7 +794,7 @@ namespace ValraRen.Model.Elemento
                                         clienteIds,
                                         a => a.cliente.ID,
                                         clienteID => clienteID,
-                                        (a, clienteID) => new ValueTuple<Entidade, Cliente>(a.clienteCampo5, a.cliente)
+                                        (a, clienteID) => new ValueTuple<Entidade, VirtualDatabase.DataModel.Cliente>(a.clienteCampo5, a.cliente)
                                     );
 
             return query;

@@ -17,7 +17,7 @@ namespace ValraRen.Model.Elemento
     {
         private readonly Database _virtualDatabase;
 
-        public PopupSelecao.eTipoSelecao TipoElemento => PopupSelecao.eTipoSelecao.FrequenciaCompraClienteDia;
+        public eTipoSelecao TipoElemento => eTipoSelecao.FrequenciaCompraClienteDia;
 
         public global::Cyreren.Services.Model.eTipo? TipoBanco => null;
 

@@ -43,7 +43,7 @@ public class ConsultaBancoOptions {
 			?? throw new Exception("Tipo não instanciável");
 
 		// Vendedor and Fornecedor are refused before any table lookup.
-		if (entidade.Tipo == Services.Model.eTipo.Vendedor || entidade.Tipo == Services.Model.eTipo.Fornecedor)
+		if (entidade.Tipo == Cyreren.Services.Model.eTipo.Vendedor || entidade.Tipo == Cyreren.Services.Model.eTipo.Fornecedor)
 			throw new Exception("Tipo não suportado");
 
 		var tabelas = EntidadeFactory.GetTabelas(entidade.Tipo, database);

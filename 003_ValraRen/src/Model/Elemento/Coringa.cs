@@ -36,7 +36,7 @@ namespace ValraRen.Model.Elemento
         public SolidColorBrush Cor => (SolidColorBrush)Application.Current.FindResource("CorIconeCoringas");
         public bool PermiteHistorico => true;
         public bool PermiteFiltroDados => true;
-        public eTipo? TipoBanco => eTipo.NomeInformacaoNoPedido;
+        public eTipo? TipoBanco => eTipo.Coringa;
         public eTipoSelecao TipoElemento => eTipoSelecao.Coringa;
         /// <summary>
         /// N0 rounds to whole numbers with the current culture's group separator. For example,
@@ -54,7 +54,7 @@ namespace ValraRen.Model.Elemento
         /// First throws InvalidOperationException when Tipos has no entry for this type. The
         /// database must have loaded its type list before this is read.
         /// </summary>
-        public bool PossuiAcesso => _virtualDatabase.Tipos.First(x => x.TipoColuna == eTipo.NomeInformacaoNoPedido).Ativo;
+        public bool PossuiAcesso => _virtualDatabase.Tipos.First(x => x.TipoColuna == eTipo.Coringa).Ativo;
         public bool RankingInvertido => false;
 
         public string Descricao => "Informação atrelada ao pedido";
@@ -258,12 +258,12 @@ namespace ValraRen.Model.Elemento
 
         }
 
-        public Dictionary<Entidade, IEnumerable<Cliente>> GetClientesPorEntidade()
+        public Dictionary<Entidade, IEnumerable<VirtualDatabase.DataModel.Cliente>> GetClientesPorEntidade()
         {
             return GetClientesPorEntidade(false);
         }
 
-        public Dictionary<Entidade, IEnumerable<Cliente>> GetClientesPorEntidade(bool todasAsVendas)
+        public Dictionary<Entidade, IEnumerable<VirtualDatabase.DataModel.Cliente>> GetClientesPorEntidade(bool todasAsVendas)
         {
             var queryCoringaVenda = (!todasAsVendas ? _virtualDatabase.Coringas : _virtualDatabase.TodosCoringas).Join(
                         !todasAsVendas ? _virtualDatabase.Vendas : _virtualDatabase.TodasVendas,
@@ -284,12 +284,12 @@ namespace ValraRen.Model.Elemento
                     .Select(g => new { Coringa = (Entidade)g.Key, Clientes = g.Select(x => x) }).ToDictionary(x => x.Coringa, x => x.Clientes);
         }
 
-        public Dictionary<Entidade, IEnumerable<Cliente>> GetClientesPorEntidade(DateOnly dataInicial, DateOnly dataFinal)
+        public Dictionary<Entidade, IEnumerable<VirtualDatabase.DataModel.Cliente>> GetClientesPorEntidade(DateOnly dataInicial, DateOnly dataFinal)
         {
             return GetClientesPorEntidade(dataInicial, dataFinal, false);
         }
 
-        public Dictionary<Entidade, IEnumerable<Cliente>> GetClientesPorEntidade(DateOnly dataInicial, DateOnly dataFinal, bool todasAsVendas)
+        public Dictionary<Entidade, IEnumerable<VirtualDatabase.DataModel.Cliente>> GetClientesPorEntidade(DateOnly dataInicial, DateOnly dataFinal, bool todasAsVendas)
         {
             var queryCoringaVenda = (!todasAsVendas ? _virtualDatabase.CoringasForaPeriodo : _virtualDatabase.TodosCoringas).Join(
                         !todasAsVendas ? _virtualDatabase.VendasForaPeriodo : _virtualDatabase.TodasVendas,
@@ -311,7 +311,7 @@ namespace ValraRen.Model.Elemento
                     .Select(g => new { Coringa = (Entidade)g.Key, Clientes = g.Select(x => x) }).ToDictionary(x => x.Coringa, x => x.Clientes);
         }
 
-        public Dictionary<Entidade, IEnumerable<Cliente>> GetClientesPorEntidade(IEnumerable<Venda> vendas, IEnumerable<VendaProduto> vendasProdutos)
+        public Dictionary<Entidade, IEnumerable<VirtualDatabase.DataModel.Cliente>> GetClientesPorEntidade(IEnumerable<Venda> vendas, IEnumerable<VendaProduto> vendasProdutos)
         {
             // Uses the ForaPeriodo entry and customer tables rather than the full ones. Sales
             // whose entry or customer is not in those tables are dropped.
@@ -365,12 +365,12 @@ namespace ValraRen.Model.Elemento
                 .ToDictionary(x => x.Elemento, x => (object)x.Coringas);
         }
 
-        public IEnumerable<(Entidade Entidade, VendaProduto VendaProduto)> GetQueryVendasProdutos()
+        public IEnumerable<(Entidade entidade, VendaProduto vendaProduto)> GetQueryVendasProdutos()
         {
             return GetQueryVendasProdutos(false);
         }
 
-        public IEnumerable<(Entidade Entidade, VendaProduto VendaProduto)> GetQueryVendasProdutos(bool todasAsVendas)
+        public IEnumerable<(Entidade entidade, VendaProduto vendaProduto)> GetQueryVendasProdutos(bool todasAsVendas)
         {
             var queryCoringaVenda = (!todasAsVendas ? _virtualDatabase.Coringas : _virtualDatabase.TodosCoringas).Join(
                         !todasAsVendas ? _virtualDatabase.Vendas : _virtualDatabase.TodasVendas,
@@ -390,12 +390,12 @@ namespace ValraRen.Model.Elemento
             );
         }
 
-        public IEnumerable<(Entidade Entidade, VendaProduto VendaProduto)> GetQueryVendasProdutos(DateOnly dataInicial, DateOnly dataFinal)
+        public IEnumerable<(Entidade entidade, VendaProduto vendaProduto)> GetQueryVendasProdutos(DateOnly dataInicial, DateOnly dataFinal)
         {
             return GetQueryVendasProdutos(dataInicial, dataFinal, false);
         }
 
-        public IEnumerable<(Entidade Entidade, VendaProduto VendaProduto)> GetQueryVendasProdutos(DateOnly dataInicial, DateOnly dataFinal, bool todasAsVendas)
+        public IEnumerable<(Entidade entidade, VendaProduto vendaProduto)> GetQueryVendasProdutos(DateOnly dataInicial, DateOnly dataFinal, bool todasAsVendas)
         {
             var queryCoringaVenda = (!todasAsVendas ? _virtualDatabase.CoringasForaPeriodo : _virtualDatabase.TodosCoringas).Join(
                         !todasAsVendas ? _virtualDatabase.VendasForaPeriodo : _virtualDatabase.TodasVendas,
@@ -416,7 +416,7 @@ namespace ValraRen.Model.Elemento
              .Select(a_vendaProduto => ((Entidade)a_vendaProduto.a.coringa, a_vendaProduto.vendaProduto));
         }
 
-        public IEnumerable<(Entidade Entidade, VendaProduto VendaProduto)> GetQueryVendasProdutos(IEnumerable<Venda> vendas, IEnumerable<VendaProduto> vendasProdutos)
+        public IEnumerable<(Entidade entidade, VendaProduto vendaProduto)> GetQueryVendasProdutos(IEnumerable<Venda> vendas, IEnumerable<VendaProduto> vendasProdutos)
         {
             // Unlike the flagged overloads, the entry side is always CoringasForaPeriodo, whatever
             // sales are passed in.
@@ -432,12 +432,12 @@ namespace ValraRen.Model.Elemento
                             (a, vendaProduto) => ((Entidade)a.coringa, vendaProduto));
         }
 
-        public IEnumerable<(Entidade Entidade, Cliente Cliente)> GetQueryClientes()
+        public IEnumerable<(Entidade entidade, VirtualDatabase.DataModel.Cliente cliente)> GetQueryClientes()
         {
             return GetQueryClientes(false);
         }
 
-        public IEnumerable<(Entidade Entidade, Cliente Cliente)> GetQueryClientes(bool todasAsVendas)
+        public IEnumerable<(Entidade entidade, VirtualDatabase.DataModel.Cliente cliente)> GetQueryClientes(bool todasAsVendas)
         {
             var queryCoringaVenda = (!todasAsVendas ? _virtualDatabase.Coringas : _virtualDatabase.TodosCoringas).Join(
                      !todasAsVendas ? _virtualDatabase.Vendas : _virtualDatabase.TodasVendas,
@@ -458,12 +458,12 @@ namespace ValraRen.Model.Elemento
                     .Select(g => ((Entidade)g.Key.coringa, g.Key.cliente));
         }
 
-        public IEnumerable<(Entidade Entidade, Cliente Cliente)> GetQueryClientes(DateOnly dataInicial, DateOnly dataFinal)
+        public IEnumerable<(Entidade entidade, VirtualDatabase.DataModel.Cliente cliente)> GetQueryClientes(DateOnly dataInicial, DateOnly dataFinal)
         {
             return GetQueryClientes(dataInicial, dataFinal, false);
         }
 
-        public IEnumerable<(Entidade Entidade, Cliente Cliente)> GetQueryClientes(DateOnly dataInicial, DateOnly dataFinal, bool todasAsVendas)
+        public IEnumerable<(Entidade entidade, VirtualDatabase.DataModel.Cliente cliente)> GetQueryClientes(DateOnly dataInicial, DateOnly dataFinal, bool todasAsVendas)
         {
             var queryCoringaVenda = (!todasAsVendas ? _virtualDatabase.CoringasForaPeriodo : _virtualDatabase.TodosCoringas).Join(
                      !todasAsVendas ? _virtualDatabase.VendasForaPeriodo : _virtualDatabase.TodasVendas,
@@ -484,7 +484,7 @@ namespace ValraRen.Model.Elemento
                     .Select(a_cliente => ((Entidade)a_cliente.a.coringa, a_cliente.cliente));
         }
 
-        public IEnumerable<(Entidade Entidade, Cliente Cliente)> GetQueryClientes(IEnumerable<Venda> vendas, IEnumerable<VendaProduto> vendasProdutos)
+        public IEnumerable<(Entidade entidade, VirtualDatabase.DataModel.Cliente cliente)> GetQueryClientes(IEnumerable<Venda> vendas, IEnumerable<VendaProduto> vendasProdutos)
         {
             return _virtualDatabase.CoringasForaPeriodo.Join(
                     vendas,

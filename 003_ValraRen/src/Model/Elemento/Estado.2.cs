@@ -16,12 +16,12 @@ namespace ValraRen.Model.Elemento
         public Dictionary<Entidade, IEnumerable<VendaProduto>> GetVendasProdutosPorEntidade(DateOnly dataInicial, DateOnly dataFinal, bool todasAsVendas)
         {
             IEnumerable<VirtualDatabase.DataModel.Estado> estadosForaPeriodo = todasAsVendas ? _virtualDatabase.TodosEstados : _virtualDatabase.EstadosForaPeriodo;
-            IEnumerable<Cidade> cidadesForaPeriodo = todasAsVendas ? _virtualDatabase.TodasCidades : _virtualDatabase.CidadesForaPeriodo;
+            IEnumerable<VirtualDatabase.DataModel.Cidade> cidadesForaPeriodo = todasAsVendas ? _virtualDatabase.TodasCidades : _virtualDatabase.CidadesForaPeriodo;
             // Inner joins drop any state without a matching city, city without a client, client
             // without a sale, or sale without product lines, so such states never appear as keys.
             var EstadosCidade = estadosForaPeriodo.Join(cidadesForaPeriodo, estado => estado.ID, cidade => cidade.EstadoID, (estado, cidade) => new { estado, cidade });
 
-            IEnumerable<Cliente> clientesForaPeriodo = todasAsVendas ? _virtualDatabase.TodosClientes : _virtualDatabase.ClientesForaPeriodo;
+            IEnumerable<VirtualDatabase.DataModel.Cliente> clientesForaPeriodo = todasAsVendas ? _virtualDatabase.TodosClientes : _virtualDatabase.ClientesForaPeriodo;
             var EstadoseCliente = EstadosCidade.Join(clientesForaPeriodo, a => a.cidade.ID, cliente => cliente.CidadeID, (a, cliente) => new {
                 a,
                 cliente      

@@ -1,6 +1,4 @@
-using ValraRen.Constants;
 using ValraRen.Helpers;
-using ValraRen.Model.Context;
 using ValraRen.VirtualDatabase.DataModel;
 using Cyreren.Helpers;
 using System.Collections.Generic;
@@ -51,11 +49,11 @@ namespace ValraRen.Model.Elemento
             // step of the chain, not just to sales.
             IEnumerable<Venda> vendas = options.GetTabelaVendas(_virtualDatabase);
 
-            var cidades = options.GetTabela<Cidade>(_virtualDatabase);
+            var cidades = options.GetTabela<VirtualDatabase.DataModel.Cidade>(_virtualDatabase);
 
             var estados = options.GetTabela<EstadoModel>(_virtualDatabase);
 
-            var clientes = options.GetTabela<Cliente>(_virtualDatabase);
+            var clientes = options.GetTabela<VirtualDatabase.DataModel.Cliente>(_virtualDatabase);
 
             // Same join chain as for products, stopping at sales. Example: two clients in one city
             // with three sales each give one state key with six sales.

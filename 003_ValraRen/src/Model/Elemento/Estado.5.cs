@@ -36,7 +36,7 @@ namespace ValraRen.Model.Elemento
         /// <summary>
         /// Retorna um dicionário de entidade para cliente.
         /// </summary>
-        public Dictionary<VirtualDatabase.DataModel.Entidade, IEnumerable<Cliente>> GetClientesPorEntidade()
+        public Dictionary<VirtualDatabase.DataModel.Entidade, IEnumerable<VirtualDatabase.DataModel.Cliente>> GetClientesPorEntidade()
         {
             // The parameterless overload uses only the current selection.
             return GetClientesPorEntidade(false);
@@ -45,7 +45,7 @@ namespace ValraRen.Model.Elemento
         /// <summary>
         /// Retorna um dicionário de entidade para cliente.
         /// </summary>
-        public Dictionary<VirtualDatabase.DataModel.Entidade, IEnumerable<Cliente>> GetClientesPorEntidade(bool todasAsVendas)
+        public Dictionary<VirtualDatabase.DataModel.Entidade, IEnumerable<VirtualDatabase.DataModel.Cliente>> GetClientesPorEntidade(bool todasAsVendas)
         {
             // With todasAsVendas false, the selected states, cities and customers are used; with
             // true, the full tables are used. Mixing the two sources is avoided because every join
@@ -65,7 +65,7 @@ namespace ValraRen.Model.Elemento
         /// <summary>
         /// Retorna um dicionário de entidade para cliente.
         /// </summary>
-        public Dictionary<VirtualDatabase.DataModel.Entidade, IEnumerable<Cliente>> GetClientesPorEntidade(DateOnly dataInicial, DateOnly dataFinal)
+        public Dictionary<VirtualDatabase.DataModel.Entidade, IEnumerable<VirtualDatabase.DataModel.Cliente>> GetClientesPorEntidade(DateOnly dataInicial, DateOnly dataFinal)
         {
             // The date-range overload also defaults to the current selection, passing false.
             return GetClientesPorEntidade(dataInicial, dataFinal, false);

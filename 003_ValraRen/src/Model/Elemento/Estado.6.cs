@@ -1,4 +1,3 @@
-using LiveCharts;
 using ValraRen.VirtualDatabase.DataModel;
 using Cyreren.Helpers;
 using System;
@@ -24,7 +23,7 @@ namespace ValraRen.Model.Elemento
         /// <returns>Dicionário que associa cada Estado a uma coleção de Clientes que compraram entre dataInicial e
         ///     dataFinal.
         /// </returns>
-        public Dictionary<Entidade, IEnumerable<Cliente>> GetClientesPorEntidade(DateOnly dataInicial, DateOnly dataFinal, bool todasAsVendas)
+        public Dictionary<Entidade, IEnumerable<VirtualDatabase.DataModel.Cliente>> GetClientesPorEntidade(DateOnly dataInicial, DateOnly dataFinal, bool todasAsVendas)
         {
             // The same flag picks every source table (states, cities, customers, sales), so all
             // the joins read from one consistent set.
@@ -65,7 +64,7 @@ namespace ValraRen.Model.Elemento
         /// Groups the supplied sales by state through the city and customer tables, without any
         /// date filter. The vendasProdutos argument is not read here.
         /// </summary>
-        public Dictionary<Entidade, IEnumerable<Cliente>> GetClientesPorEntidade(IEnumerable<Venda> vendas, IEnumerable<VendaProduto> vendasProdutos)
+        public Dictionary<Entidade, IEnumerable<VirtualDatabase.DataModel.Cliente>> GetClientesPorEntidade(IEnumerable<Venda> vendas, IEnumerable<VendaProduto> vendasProdutos)
         {
             var estadosCidades = _virtualDatabase.EstadosForaPeriodo
                 .Join(

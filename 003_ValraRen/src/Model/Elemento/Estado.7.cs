@@ -16,7 +16,7 @@ public partial class Estado : IElemento, IElementoFiltro
             ? _virtualDatabase.Estados
             : _virtualDatabase.TodosEstados;
 
-        IEnumerable<Cidade> cidades = !todasAsVendas
+        IEnumerable<VirtualDatabase.DataModel.Cidade> cidades = !todasAsVendas
             ? _virtualDatabase.Cidades
             : _virtualDatabase.TodasCidades;
 

@@ -7,7 +7,7 @@ namespace ValraRen.Model.Elemento
 {
     public partial class Estado : IElemento, IElementoFiltro
     {
-        public IEnumerable<(Entidade, VendaProduto)> GetQueryVendasProdutos(bool todasAsVendas) =>
+        public IEnumerable<(Entidade entidade, VendaProduto vendaProduto)> GetQueryVendasProdutos(bool todasAsVendas) =>
             from estadoCidade in from estado in todasAsVendas ? _virtualDatabase.TodosEstados : _virtualDatabase.Estados
                                  join cidade in todasAsVendas ? _virtualDatabase.TodasCidades : _virtualDatabase.Cidades on
                                      estado.ID equals cidade.EstadoID
@@ -23,7 +23,7 @@ namespace ValraRen.Model.Elemento
         /// <summary>
         /// Shorthand that never uses the full sets: it always reads the "ForaPeriodo" collections.
         /// </summary>
-        public IEnumerable<(Entidade, VendaProduto)> GetQueryVendasProdutos(DateOnly dataInicial, DateOnly dataFinal) =>
+        public IEnumerable<(Entidade entidade, VendaProduto vendaProduto)> GetQueryVendasProdutos(DateOnly dataInicial, DateOnly dataFinal) =>
             GetQueryVendasProdutos(dataInicial, dataFinal, false);
 
         /// <summary>
@@ -32,7 +32,7 @@ namespace ValraRen.Model.Elemento
         /// the joins read the "ForaPeriodo" collections rather than the current selection, and the
         /// date filter is applied to those as well.
         /// </summary>
-        public IEnumerable<(Entidade, VendaProduto)> GetQueryVendasProdutos(DateOnly dataInicial, DateOnly dataFinal,
+        public IEnumerable<(Entidade entidade, VendaProduto vendaProduto)> GetQueryVendasProdutos(DateOnly dataInicial, DateOnly dataFinal,
             bool todasAsVendas) =>
             from estadoCidadeCliente in from estadoCidade in from estado in todasAsVendas
                                                                 ? _virtualDatabase.TodosEstados

@@ -7,7 +7,7 @@ namespace ValraRen.Model.Elemento;
 
 public partial class Estado : IElemento, IElementoFiltro
 {
-    public IEnumerable<(Entidade,VendaProduto)> GetQueryVendasProdutos(IEnumerable<Venda> vendas, IEnumerable<VendaProduto> vendasProdutos)
+    public IEnumerable<(Entidade entidade, VendaProduto vendaProduto)> GetQueryVendasProdutos(IEnumerable<Venda> vendas, IEnumerable<VendaProduto> vendasProdutos)
     {
         // Joins run in order state → city → customer → sale → sold product, so a product line
         // appears only if its sale's customer lives in a city of a known state. Lines whose chain
@@ -34,13 +34,13 @@ public partial class Estado : IElemento, IElementoFiltro
         return query;
     }
 
-    public IEnumerable<(Entidade,Cliente)> GetQueryClientes()
+    public IEnumerable<(Entidade entidade, VirtualDatabase.DataModel.Cliente cliente)> GetQueryClientes()
     {
         // Defaults to the period-bound collections.
         return GetQueryClientes(false);
     }
 
-    public IEnumerable<(Entidade,Cliente)> GetQueryClientes(bool todasAsVendas)
+    public IEnumerable<(Entidade entidade, VirtualDatabase.DataModel.Cliente cliente)> GetQueryClientes(bool todasAsVendas)
     {
         // Without todasAsVendas, only the period-bound states, cities and customers are joined,
         // unlike the date-range overloads, which use the "ForaPeriodo" collections.
@@ -56,13 +56,13 @@ public partial class Estado : IElemento, IElementoFiltro
         return query;
     }
 
-    public IEnumerable<(Entidade,Cliente)> GetQueryClientes(DateOnly dataInicial, DateOnly dataFinal)
+    public IEnumerable<(Entidade entidade, VirtualDatabase.DataModel.Cliente cliente)> GetQueryClientes(DateOnly dataInicial, DateOnly dataFinal)
     {
         // Defaults to the "ForaPeriodo" sales and entities.
         return GetQueryClientes(dataInicial, dataFinal, false);
     }
 
-    public IEnumerable<(Entidade,Cliente)> GetQueryClientes(DateOnly dataInicial, DateOnly dataFinal, bool todasAsVendas)
+    public IEnumerable<(Entidade entidade, VirtualDatabase.DataModel.Cliente cliente)> GetQueryClientes(DateOnly dataInicial, DateOnly dataFinal, bool todasAsVendas)
     {
         // Customer IDs of sales issued in the inclusive range dataInicial..dataFinal, made
         // distinct so that the join below yields each customer once rather than once per sale.
@@ -89,7 +89,7 @@ public partial class Estado : IElemento, IElementoFiltro
         return query;
     }
 
-    public IEnumerable<(Entidade,Cliente)> GetQueryClientes(IEnumerable<Venda> vendas, IEnumerable<VendaProduto> vendasProdutos)
+    public IEnumerable<(Entidade entidade, VirtualDatabase.DataModel.Cliente cliente)> GetQueryClientes(IEnumerable<Venda> vendas, IEnumerable<VendaProduto> vendasProdutos)
     {
         // Distinct keeps a customer with several sales from appearing several times. The
         // vendasProdutos argument is not read here.

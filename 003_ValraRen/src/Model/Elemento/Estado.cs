@@ -1,3 +1,4 @@
+using ValraRen.Views.Controls.PopupSelecao;
 using System;
 using System.Collections.Generic;
 using System.Linq;
@@ -34,9 +35,9 @@ public partial class Estado(Database virtualDatabase) : IElemento, IElementoFilt
 
 	public bool PermiteFiltroDados => true;
 
-	public Cyreren.Services.Model.eTipo? TipoBanco => Cyreren.Services.Model.eTipo.Estados;
+	public Cyreren.Services.Model.eTipo? TipoBanco => Cyreren.Services.Model.eTipo.Estado;
 
-	public PopupSelecao.eTipoSelecao TipoElemento => PopupSelecao.eTipoSelecao.Estado;
+	public eTipoSelecao TipoElemento => eTipoSelecao.Estado;
 
 	public Func<double, string> FormatoTotal => (double valor) => $"{valor:N0}";
 
@@ -44,9 +45,9 @@ public partial class Estado(Database virtualDatabase) : IElemento, IElementoFilt
 
 	public Type Type => typeof(int);
 
-	public IElemento.eEstiloTotalColuna EstiloTotalColuna => IElemento.eEstiloTotalColuna.Numerico;
+	public eEstiloTotalColuna EstiloTotalColuna => eEstiloTotalColuna.Numerico;
 
-	public IElemento.eCategoriaElemento CategoriaElemento => IElemento.eCategoriaElemento.CaracteristicaDeCliente;
+	public eCategoriaElemento CategoriaElemento => eCategoriaElemento.CaracteristicaDeCliente;
 
 	public bool PossuiAcesso => true;
 
@@ -90,13 +91,13 @@ public partial class Estado(Database virtualDatabase) : IElemento, IElementoFilt
 		// Joins city to client on CidadeID, then to sale on ClienteID, keeps sales whose Emissao
 		// lies in the inclusive range, and counts distinct EstadoID values. A state whose cities
 		// had no client with a sale in range is not counted.
-		IEnumerable<Cidade> first = (!todasAsVendas) ? _virtualDatabase.CidadesForaPeriodo : _virtualDatabase.TodasCidades;
-		IEnumerable<Cliente> second = (!todasAsVendas) ? _virtualDatabase.ClientesForaPeriodo : _virtualDatabase.TodosClientes;
-		IEnumerable<(Cidade cidade, Cliente cliente)> enumerable = first.Join(second, (Cidade cidade) => cidade.ID, (Cliente cliente) => cliente.CidadeID, (Cidade cidade, Cliente cliente) => (cidade, cliente));
+		IEnumerable<VirtualDatabase.DataModel.Cidade> first = (!todasAsVendas) ? _virtualDatabase.CidadesForaPeriodo : _virtualDatabase.TodasCidades;
+		IEnumerable<VirtualDatabase.DataModel.Cliente> second = (!todasAsVendas) ? _virtualDatabase.ClientesForaPeriodo : _virtualDatabase.TodosClientes;
+		IEnumerable<(VirtualDatabase.DataModel.Cidade cidade, VirtualDatabase.DataModel.Cliente cliente)> enumerable = first.Join(second, (VirtualDatabase.DataModel.Cidade cidade) => cidade.ID, (VirtualDatabase.DataModel.Cliente cliente) => cliente.CidadeID, (VirtualDatabase.DataModel.Cidade cidade, VirtualDatabase.DataModel.Cliente cliente) => (cidade, cliente));
 		IEnumerable<Venda> second2 = (!todasAsVendas) ? _virtualDatabase.VendasForaPeriodo : _virtualDatabase.TodasVendas;
 		// Both date bounds are inclusive, so dataInicial equal to dataFinal covers that single
 		// day. If dataInicial is after dataFinal the count is zero.
-		return enumerable.Join(second2, ((Cidade cidade, Cliente cliente) result) => result.cliente.ID, (Venda venda) => venda.ClienteID, ((Cidade cidade, Cliente cliente) left, Venda venda) => new
+		return enumerable.Join(second2, ((VirtualDatabase.DataModel.Cidade cidade, VirtualDatabase.DataModel.Cliente cliente) result) => result.cliente.ID, (Venda venda) => venda.ClienteID, ((VirtualDatabase.DataModel.Cidade cidade, VirtualDatabase.DataModel.Cliente cliente) left, Venda venda) => new
 		{
 			left.cidade,
 			left.cliente,
@@ -113,11 +114,11 @@ public partial class Estado(Database virtualDatabase) : IElemento, IElementoFilt
 	/// </summary>
 	public double GetTotal(List<Venda> vendas, List<VendaProduto> vendasProdutos)
 	{
-		return _virtualDatabase.ClientesForaPeriodo.Join(vendas, (Cliente cliente) => cliente.ID, (Venda venda) => venda.ClienteID, (Cliente cliente, Venda venda) => new
+		return _virtualDatabase.ClientesForaPeriodo.Join(vendas, (VirtualDatabase.DataModel.Cliente cliente) => cliente.ID, (Venda venda) => venda.ClienteID, (VirtualDatabase.DataModel.Cliente cliente, Venda venda) => new
 		{
 			cliente,
 			venda
-		}).Join(_virtualDatabase.CidadesForaPeriodo, result => result.cliente.CidadeID, (Cidade cidade) => cidade.ID, (result, cidade) => cidade.EstadoID)
+		}).Join(_virtualDatabase.CidadesForaPeriodo, result => result.cliente.CidadeID, (VirtualDatabase.DataModel.Cidade cidade) => cidade.ID, (result, cidade) => cidade.EstadoID)
 			.Distinct()
 			.Count();
 	}
@@ -135,12 +136,12 @@ public partial class Estado(Database virtualDatabase) : IElemento, IElementoFilt
 	public Dictionary<Entidade, IEnumerable<VendaProduto>> GetVendasProdutosPorEntidade(bool todasAsVendas)
 	{
 		IEnumerable<EstadoEntidade> first = (!todasAsVendas) ? _virtualDatabase.Estados : _virtualDatabase.TodosEstados;
-		IEnumerable<Cidade> second = (!todasAsVendas) ? _virtualDatabase.Cidades : _virtualDatabase.TodasCidades;
-		IEnumerable<(EstadoEntidade estado, Cidade cidade)> first2 = first.Join(second, (EstadoEntidade estado) => estado.ID, (Cidade cidade) => cidade.EstadoID, (EstadoEntidade estado, Cidade cidade) => (estado, cidade));
-		IEnumerable<Cliente> second2 = (!todasAsVendas) ? _virtualDatabase.Clientes : _virtualDatabase.TodosClientes;
-		IEnumerable<(EstadoEntidade estado, Cidade cidade, Cliente cliente)> first3 = first2.Join(second2, ((EstadoEntidade estado, Cidade cidade) result) => result.cidade.ID, (Cliente cliente) => cliente.CidadeID, ((EstadoEntidade estado, Cidade cidade) result, Cliente cliente) => (result.estado, result.cidade, cliente));
+		IEnumerable<VirtualDatabase.DataModel.Cidade> second = (!todasAsVendas) ? _virtualDatabase.Cidades : _virtualDatabase.TodasCidades;
+		IEnumerable<(EstadoEntidade estado, VirtualDatabase.DataModel.Cidade cidade)> first2 = first.Join(second, (EstadoEntidade estado) => estado.ID, (VirtualDatabase.DataModel.Cidade cidade) => cidade.EstadoID, (EstadoEntidade estado, VirtualDatabase.DataModel.Cidade cidade) => (estado, cidade));
+		IEnumerable<VirtualDatabase.DataModel.Cliente> second2 = (!todasAsVendas) ? _virtualDatabase.Clientes : _virtualDatabase.TodosClientes;
+		IEnumerable<(EstadoEntidade estado, VirtualDatabase.DataModel.Cidade cidade, VirtualDatabase.DataModel.Cliente cliente)> first3 = first2.Join(second2, ((EstadoEntidade estado, VirtualDatabase.DataModel.Cidade cidade) result) => result.cidade.ID, (VirtualDatabase.DataModel.Cliente cliente) => cliente.CidadeID, ((EstadoEntidade estado, VirtualDatabase.DataModel.Cidade cidade) result, VirtualDatabase.DataModel.Cliente cliente) => (result.estado, result.cidade, cliente));
 		IEnumerable<Venda> second3 = (!todasAsVendas) ? _virtualDatabase.Vendas : _virtualDatabase.TodasVendas;
-		IEnumerable<(EstadoEntidade estado, Cidade cidade, Cliente cliente, Venda venda)> first4 = first3.Join(second3, result => result.cliente.ID, (Venda venda) => venda.ClienteID, (result, venda) => (result.estado, result.cidade, result.cliente, venda));
+		IEnumerable<(EstadoEntidade estado, VirtualDatabase.DataModel.Cidade cidade, VirtualDatabase.DataModel.Cliente cliente, Venda venda)> first4 = first3.Join(second3, result => result.cliente.ID, (Venda venda) => venda.ClienteID, (result, venda) => (result.estado, result.cidade, result.cliente, venda));
 		IEnumerable<VendaProduto> second4 = (!todasAsVendas) ? _virtualDatabase.VendasProduto : _virtualDatabase.TodasVendasProduto;
 		// ToDictionary uses Estado entities as keys. Each state appears once because GroupBy
 		// already grouped by it, so no duplicate-key error arises here.

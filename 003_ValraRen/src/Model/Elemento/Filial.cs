@@ -58,7 +58,7 @@ namespace ValraRen.Model.Elemento
         /// First throws if the type list has no branch entry, so that entry must always be loaded
         /// before access is checked.
         /// </summary>
-        public bool PossuiAcesso => _virtualDatabase.Tipos.First(x => x.TipoColuna == Services.Model.eTipo.Filial).Ativo;
+        public bool PossuiAcesso => _virtualDatabase.Tipos.First(x => x.TipoColuna == Cyreren.Services.Model.eTipo.Filial).Ativo;
 
         public bool RankingInvertido => false;
         public string Descricao => "A filial de sua empresa em que foi gerado o pedido";
@@ -266,12 +266,12 @@ namespace ValraRen.Model.Elemento
             }).ToDictionary(x => (Entidade)x.Filial, x => x.Vendas);
         }
 
-        public Dictionary<Entidade, IEnumerable<Cliente>> GetClientesPorEntidade()
+        public Dictionary<Entidade, IEnumerable<VirtualDatabase.DataModel.Cliente>> GetClientesPorEntidade()
         {
             return GetClientesPorEntidade(false);
         }
 
-        public Dictionary<Entidade, IEnumerable<Cliente>> GetClientesPorEntidade(bool todasAsVendas)
+        public Dictionary<Entidade, IEnumerable<VirtualDatabase.DataModel.Cliente>> GetClientesPorEntidade(bool todasAsVendas)
         {
             var query =
                 (todasAsVendas ? _virtualDatabase.TodasFiliais : _virtualDatabase.Filiais)
@@ -290,12 +290,12 @@ namespace ValraRen.Model.Elemento
                 Clientes = g.Select(x => x.cliente)
             }).ToDictionary(x => (Entidade)x.Filial, x => x.Clientes);
         }
-        public Dictionary<Entidade, IEnumerable<Cliente>> GetClientesPorEntidade(DateOnly dataInicial, DateOnly dataFinal)
+        public Dictionary<Entidade, IEnumerable<VirtualDatabase.DataModel.Cliente>> GetClientesPorEntidade(DateOnly dataInicial, DateOnly dataFinal)
         {
             return GetClientesPorEntidade(dataInicial, dataFinal, false);
         }
 
-        public Dictionary<Entidade, IEnumerable<Cliente>> GetClientesPorEntidade(DateOnly dataInicial, DateOnly dataFinal, bool todasAsVendas)
+        public Dictionary<Entidade, IEnumerable<VirtualDatabase.DataModel.Cliente>> GetClientesPorEntidade(DateOnly dataInicial, DateOnly dataFinal, bool todasAsVendas)
         {
             var query =
                 (todasAsVendas ? _virtualDatabase.TodasFiliais : _virtualDatabase.FiliaisForaPeriodo)
@@ -315,7 +315,7 @@ namespace ValraRen.Model.Elemento
                     Clientes = g.Select(x => x.cliente)
                 }).ToDictionary(x => (Entidade)x.Filial, x => x.Clientes);
         }
-        public Dictionary<Entidade, IEnumerable<Cliente>> GetClientesPorEntidade(IEnumerable<Venda> vendas, IEnumerable<VendaProduto> vendasProdutos)
+        public Dictionary<Entidade, IEnumerable<VirtualDatabase.DataModel.Cliente>> GetClientesPorEntidade(IEnumerable<Venda> vendas, IEnumerable<VendaProduto> vendasProdutos)
         {
             var query =
                 _virtualDatabase.FiliaisForaPeriodo
@@ -373,12 +373,12 @@ namespace ValraRen.Model.Elemento
             }).ToDictionary(x => x.Elemento, x => (object)x.Filiais);
         }
 
-        public IEnumerable<(Entidade, VendaProduto)> GetQueryVendasProdutos()
+        public IEnumerable<(Entidade entidade, VendaProduto vendaProduto)> GetQueryVendasProdutos()
         {
             return GetQueryVendasProdutos(false);
         }
 
-        public IEnumerable<(Entidade, VendaProduto)> GetQueryVendasProdutos(bool todasAsVendas)
+        public IEnumerable<(Entidade entidade, VendaProduto vendaProduto)> GetQueryVendasProdutos(bool todasAsVendas)
         {
             var query =
                 (todasAsVendas ? _virtualDatabase.TodasFiliais : _virtualDatabase.Filiais)
@@ -394,12 +394,12 @@ namespace ValraRen.Model.Elemento
             return query;
         }
 
-        public IEnumerable<(Entidade, VendaProduto)> GetQueryVendasProdutos(DateOnly dataInicial, DateOnly dataFinal)
+        public IEnumerable<(Entidade entidade, VendaProduto vendaProduto)> GetQueryVendasProdutos(DateOnly dataInicial, DateOnly dataFinal)
         {
             return GetQueryVendasProdutos(dataInicial, dataFinal, false);
         }
 
-        public IEnumerable<(Entidade, VendaProduto)> GetQueryVendasProdutos(DateOnly dataInicial, DateOnly dataFinal, bool todasAsVendas)
+        public IEnumerable<(Entidade entidade, VendaProduto vendaProduto)> GetQueryVendasProdutos(DateOnly dataInicial, DateOnly dataFinal, bool todasAsVendas)
         {
             var query =
                 (todasAsVendas ? _virtualDatabase.TodasFiliais : _virtualDatabase.FiliaisForaPeriodo)
@@ -415,7 +415,7 @@ namespace ValraRen.Model.Elemento
             return query.Where(x => x.venda.venda.Emissao >= dataInicial && x.venda.venda.Emissao <= dataFinal)
                 .Select(x => ((Entidade)x.venda.filial, x.vendaProduto));
         }
-        public IEnumerable<(Entidade, VendaProduto)> GetQueryVendasProdutos(IEnumerable<Venda> vendas, IEnumerable<VendaProduto> vendasProdutos)
+        public IEnumerable<(Entidade entidade, VendaProduto vendaProduto)> GetQueryVendasProdutos(IEnumerable<Venda> vendas, IEnumerable<VendaProduto> vendasProdutos)
         {
             return _virtualDatabase.FiliaisForaPeriodo
                 .Join(vendas,
@@ -427,12 +427,12 @@ namespace ValraRen.Model.Elemento
                     vendaProduto => vendaProduto.VendaID,
                     (venda, vendaProduto) => ((Entidade)venda.filial, vendaProduto));
         }
-        public IEnumerable<(Entidade, Cliente)> GetQueryClientes()
+        public IEnumerable<(Entidade entidade, VirtualDatabase.DataModel.Cliente cliente)> GetQueryClientes()
         {
             return GetQueryClientes(false);
         }
 
-        public IEnumerable<(Entidade, Cliente)> GetQueryClientes(bool todasAsVendas)
+        public IEnumerable<(Entidade entidade, VirtualDatabase.DataModel.Cliente cliente)> GetQueryClientes(bool todasAsVendas)
         {
             var query =
                 (todasAsVendas ? _virtualDatabase.TodasFiliais : _virtualDatabase.Filiais)
@@ -451,12 +451,12 @@ namespace ValraRen.Model.Elemento
                 .Select(g => ((Entidade)g.Key.filial, g.Key.cliente));
         }
 
-        public IEnumerable<(Entidade, Cliente)> GetQueryClientes(DateOnly dataInicial, DateOnly dataFinal)
+        public IEnumerable<(Entidade entidade, VirtualDatabase.DataModel.Cliente cliente)> GetQueryClientes(DateOnly dataInicial, DateOnly dataFinal)
         {
             return GetQueryClientes(dataInicial, dataFinal, false);
         }
 
-        public IEnumerable<(Entidade, Cliente)> GetQueryClientes(DateOnly dataInicial, DateOnly dataFinal, bool todasAsVendas)
+        public IEnumerable<(Entidade entidade, VirtualDatabase.DataModel.Cliente cliente)> GetQueryClientes(DateOnly dataInicial, DateOnly dataFinal, bool todasAsVendas)
         {
             var query =
                 (todasAsVendas ? _virtualDatabase.TodasFiliais : _virtualDatabase.FiliaisForaPeriodo)
@@ -474,7 +474,7 @@ namespace ValraRen.Model.Elemento
             // sales at one branch appears three times; callers that count must deduplicate.
             return query2.Select(x => ((Entidade)x.venda.filial, x.cliente));
         }
-        public IEnumerable<(Entidade, Cliente)> GetQueryClientes(IEnumerable<Venda> vendas, IEnumerable<VendaProduto> vendasProdutos)
+        public IEnumerable<(Entidade entidade, VirtualDatabase.DataModel.Cliente cliente)> GetQueryClientes(IEnumerable<Venda> vendas, IEnumerable<VendaProduto> vendasProdutos)
         {
             // The branch and customer sets here are the out-of-period ones even though the sales
             // come from the caller; a sale whose branch or customer is missing from those sets is

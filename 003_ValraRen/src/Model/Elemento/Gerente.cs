@@ -1,6 +1,4 @@
 using ValraRen.VirtualDatabase.DataModel;
-using Cyreren.Commons;
-using Cyreren.Commons.Enums;
 using Cyreren.Helpers;
 using Cyreren.Helpers.Datas;
 using Cyreren.Services.Model;
@@ -12,7 +10,6 @@ using System.Linq;
 using System.Windows;
 using System.Windows.Media;
 using static ValraRen.Helpers.VirtualDatabaseExtensions;
-using static Cyreren.Commons.Extensions;
 using ValraRen.Views.Controls.PopupSelecao;
 
 namespace ValraRen.Model.Elemento;
@@ -162,8 +159,8 @@ public class Gerente : IElemento, IElementoFiltro
         .Select(g => new { Gerente = g.Key, Vendas = g.Select(x => x) })
         .ToDictionary(x => (Entidade)x.Gerente, x => x.Vendas);
 
-    public Dictionary<Entidade, IEnumerable<Cliente>> GetClientesPorEntidade() => GetClientesPorEntidade(false);
-    public Dictionary<Entidade, IEnumerable<Cliente>> GetClientesPorEntidade(bool todasAsVendas) =>
+    public Dictionary<Entidade, IEnumerable<VirtualDatabase.DataModel.Cliente>> GetClientesPorEntidade() => GetClientesPorEntidade(false);
+    public Dictionary<Entidade, IEnumerable<VirtualDatabase.DataModel.Cliente>> GetClientesPorEntidade(bool todasAsVendas) =>
         (!todasAsVendas ? _virtualDatabase.Gerentes : _virtualDatabase.TodosGerentes)
         .Join(!todasAsVendas ? _virtualDatabase.Vendas : _virtualDatabase.TodasVendas, gerente => gerente.ID, venda => venda.GerenteID, (gerente, venda) => new { gerente, venda })
         .Join(!todasAsVendas ? _virtualDatabase.Clientes : _virtualDatabase.TodosClientes, a => a.venda.ClienteID, cliente => cliente.ID, (a, cliente) => new { a, cliente })
@@ -171,8 +168,8 @@ public class Gerente : IElemento, IElementoFiltro
         .Select(g => new { Gerente = g.Key, Clientes = g.Select(x => x) })
         .ToDictionary(x => (Entidade)x.Gerente, x => x.Clientes);
 
-    public Dictionary<Entidade, IEnumerable<Cliente>> GetClientesPorEntidade(DateOnly dataInicial, DateOnly dataFinal) => GetClientesPorEntidade(dataInicial, dataFinal, false);
-    public Dictionary<Entidade, IEnumerable<Cliente>> GetClientesPorEntidade(DateOnly dataInicial, DateOnly dataFinal, bool todasAsVendas) =>
+    public Dictionary<Entidade, IEnumerable<VirtualDatabase.DataModel.Cliente>> GetClientesPorEntidade(DateOnly dataInicial, DateOnly dataFinal) => GetClientesPorEntidade(dataInicial, dataFinal, false);
+    public Dictionary<Entidade, IEnumerable<VirtualDatabase.DataModel.Cliente>> GetClientesPorEntidade(DateOnly dataInicial, DateOnly dataFinal, bool todasAsVendas) =>
         (!todasAsVendas ? _virtualDatabase.GerentesForaPeriodo : _virtualDatabase.TodosGerentes)
         .Join(!todasAsVendas ? _virtualDatabase.VendasForaPeriodo : _virtualDatabase.TodasVendas, gerente => gerente.ID, venda => venda.GerenteID, (gerente, venda) => new { gerente, venda })
         .Join(!todasAsVendas ? _virtualDatabase.ClientesForaPeriodo : _virtualDatabase.TodosClientes, a => a.venda.ClienteID, cliente => cliente.ID, (a, cliente) => new { a, cliente })
@@ -181,7 +178,7 @@ public class Gerente : IElemento, IElementoFiltro
         .Select(g => new { Gerente = g.Key, Clientes = g.Select(x => x) })
         .ToDictionary(x => (Entidade)x.Gerente, x => x.Clientes);
 
-    public Dictionary<Entidade, IEnumerable<Cliente>> GetClientesPorEntidade(IEnumerable<Venda> vendas, IEnumerable<VendaProduto> vendasProdutos) =>
+    public Dictionary<Entidade, IEnumerable<VirtualDatabase.DataModel.Cliente>> GetClientesPorEntidade(IEnumerable<Venda> vendas, IEnumerable<VendaProduto> vendasProdutos) =>
      _virtualDatabase.GerentesForaPeriodo
         .Join(vendas, gerente => gerente.ID, venda => venda.GerenteID, (gerente, venda) => new { gerente, venda })
         .Join(_virtualDatabase.ClientesForaPeriodo, a => a.venda.ClienteID, cliente => cliente.ID, (a, cliente) => new { a, cliente })
@@ -225,23 +222,23 @@ public class Gerente : IElemento, IElementoFiltro
         .Join(vendas, gerente => gerente.ID, venda => venda.GerenteID, (gerente, venda) => new { gerente, venda })
         .Join(vendasProdutos, a => a.venda.ID, vendaProduto => vendaProduto.VendaID, (a, vendaProduto) => (entidade: (Entidade)a.gerente, vendaProduto));
 
-    public IEnumerable<(Entidade entidade, Cliente cliente)> GetQueryClientes() => GetQueryClientes(false);
-    public IEnumerable<(Entidade entidade, Cliente cliente)> GetQueryClientes(bool todasAsVendas) =>
+    public IEnumerable<(Entidade entidade, VirtualDatabase.DataModel.Cliente cliente)> GetQueryClientes() => GetQueryClientes(false);
+    public IEnumerable<(Entidade entidade, VirtualDatabase.DataModel.Cliente cliente)> GetQueryClientes(bool todasAsVendas) =>
      (!todasAsVendas ? _virtualDatabase.Gerentes : _virtualDatabase.TodosGerentes)
         .Join(!todasAsVendas ? _virtualDatabase.Vendas : _virtualDatabase.TodasVendas, gerente => gerente.ID, venda => venda.GerenteID, (gerente, venda) => new { gerente, venda })
         .Join(!todasAsVendas ? _virtualDatabase.Clientes : _virtualDatabase.TodosClientes, a => a.venda.ClienteID, cliente => cliente.ID, (a, cliente) => new { a, cliente })
         .GroupBy(a => new { a.a.gerente, a.cliente }, a => a.a.venda)
         .Select(g => (entidade: (Entidade)g.Key.gerente, g.Key.cliente));
 
-    public IEnumerable<(Entidade entidade, Cliente cliente)> GetQueryClientes(DateOnly dataInicial, DateOnly dataFinal) => GetQueryClientes(dataInicial, dataFinal, false);
-    public IEnumerable<(Entidade entidade, Cliente cliente)> GetQueryClientes(DateOnly dataInicial, DateOnly dataFinal, bool todasAsVendas) =>
+    public IEnumerable<(Entidade entidade, VirtualDatabase.DataModel.Cliente cliente)> GetQueryClientes(DateOnly dataInicial, DateOnly dataFinal) => GetQueryClientes(dataInicial, dataFinal, false);
+    public IEnumerable<(Entidade entidade, VirtualDatabase.DataModel.Cliente cliente)> GetQueryClientes(DateOnly dataInicial, DateOnly dataFinal, bool todasAsVendas) =>
         (!todasAsVendas ? _virtualDatabase.GerentesForaPeriodo : _virtualDatabase.TodosGerentes)
         .Join(!todasAsVendas ? _virtualDatabase.VendasForaPeriodo : _virtualDatabase.TodasVendas, gerente => gerente.ID, venda => venda.GerenteID, (gerente, venda) => new { gerente, venda })
         .Join(!todasAsVendas ? _virtualDatabase.ClientesForaPeriodo : _virtualDatabase.TodosClientes, a => a.venda.ClienteID, cliente => cliente.ID, (a, cliente) => new { a, cliente })
         .Where(a => a.a.venda.Emissao >= dataInicial && a.a.venda.Emissao <= dataFinal)
         .Select(a => (entidade: (Entidade)a.a.gerente, a.cliente));
 
-    public IEnumerable<(Entidade entidade, Cliente cliente)> GetQueryClientes(IEnumerable<Venda> vendas, IEnumerable<VendaProduto> vendasProdutos) =>
+    public IEnumerable<(Entidade entidade, VirtualDatabase.DataModel.Cliente cliente)> GetQueryClientes(IEnumerable<Venda> vendas, IEnumerable<VendaProduto> vendasProdutos) =>
      _virtualDatabase.GerentesForaPeriodo
         .Join(vendas, gerente => gerente.ID, venda => venda.GerenteID, (gerente, venda) => new { gerente, venda })
         .Join(_virtualDatabase.ClientesForaPeriodo, a => a.venda.ClienteID, cliente => cliente.ID, (a, cliente) => (entidade: (Entidade)a.gerente, cliente));

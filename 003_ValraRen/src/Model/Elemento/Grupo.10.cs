@@ -10,7 +10,7 @@ namespace ValraRen.Model.Elemento
         /// customer is absent from the chosen set. The query is deferred, so the sets are read only
         /// when the result is enumerated.
         /// </summary>
-        public IEnumerable<(Entidade grupo, Cliente cliente)> GetQueryClientes(bool todasAsVendas)
+        public IEnumerable<(Entidade entidade, VirtualDatabase.DataModel.Cliente cliente)> GetQueryClientes(bool todasAsVendas)
         {
             var grupos = todasAsVendas ? _virtualDatabase.TodosGrupos : _virtualDatabase.Grupos;
             var produtos = todasAsVendas ? _virtualDatabase.TodosProdutos : _virtualDatabase.Produtos;
@@ -42,13 +42,13 @@ namespace ValraRen.Model.Elemento
             return query;
         }
         
-        public IEnumerable<(Entidade grupo, Cliente cliente)> GetQueryClientes(DateOnly dataInicial, DateOnly dataFinal)
+        public IEnumerable<(Entidade entidade, VirtualDatabase.DataModel.Cliente cliente)> GetQueryClientes(DateOnly dataInicial, DateOnly dataFinal)
         {
             // Without the flag this uses the "ForaPeriodo" sets, not every sale.
             return GetQueryClientes(dataInicial, dataFinal, false);
         }
         
-        public IEnumerable<(Entidade apelido, Cliente cliente)> GetQueryClientes(DateOnly dataInicial, DateOnly dataFinal, bool todasAsVendas)
+        public IEnumerable<(Entidade entidade, VirtualDatabase.DataModel.Cliente cliente)> GetQueryClientes(DateOnly dataInicial, DateOnly dataFinal, bool todasAsVendas)
         {
             var grupos = todasAsVendas ? _virtualDatabase.TodosGrupos : _virtualDatabase.GruposForaPeriodo;
             var produtos = todasAsVendas ? _virtualDatabase.TodosProdutos : _virtualDatabase.ProdutosForaPeriodo;

@@ -4,27 +4,19 @@ using System.Linq;
 using ValraRen.VirtualDatabase.DataModel;
 using Cyreren.Helpers;
 using Cyreren.Helpers.Datas;
-using Cyreren.Model.Extensions;
 
 namespace ValraRen.Model.Elemento;
 
 /// <summary>
 /// Values are boxed as object so this fits the dictionary shape shared through IElemento.
 /// </summary>
-public class Grupo(Database virtualDatabase) : IElemento, IElementoFiltro
+public partial class Grupo : IElemento, IElementoFiltro
 {
-    private readonly Database _virtualDatabase = virtualDatabase;
-    public string NomeSingular => Termos.Grupo;
-    public string NomePlural => Termos.Grupos;
-
-    public Func<double, string> FormatoTotal => total => Formato.Decimal6x.ComuSeDois(total);
-    public Func<double, string> FormatoMedia => media => Formato.Decimal6x.Comu(media);
-
     /// <summary>
     /// Yields one pair per matching sale item, so a customer appears once for every item bought in
     /// the group; callers deduplicate if needed.
     /// </summary>
-    public IEnumerable<(Entidade entidade, Cliente cliente)> GetQueryClientes(IEnumerable<Venda> vendas,
+    public IEnumerable<(Entidade entidade, VirtualDatabase.DataModel.Cliente cliente)> GetQueryClientes(IEnumerable<Venda> vendas,
         IEnumerable<VendaProduto> vendasProdutos) =>
         from grupo in _virtualDatabase.GruposForaPeriodo
         join produto in _virtualDatabase.ProdutosForaPeriodo on grupo.ID equals produto.GrupoID

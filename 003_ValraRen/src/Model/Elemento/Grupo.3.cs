@@ -12,7 +12,7 @@ namespace ValraRen.Model.Elemento
         {
             var (vendas, vendasProduto) = options.GetTabelasVendasEVendasProdutos(_virtualDatabase);
             var grupos = options.GetTabela<DataModel.Grupo>(_virtualDatabase);
-            var produtos = options.GetTabela<Produto>(_virtualDatabase);
+            var produtos = options.GetTabela<VirtualDatabase.DataModel.Produto>(_virtualDatabase);
 
             // Inner joins drop groups without products, products without sales lines and lines
             // without a matching sale, so such groups are absent from the result rather than

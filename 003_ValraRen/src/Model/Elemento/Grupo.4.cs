@@ -7,7 +7,6 @@ namespace ValraRen.Model.Elemento
 {
     public partial class Grupo : IElemento, IElementoFiltro
     {
-        private readonly Database _virtualDatabase;
 
         /// <summary>
         /// Sales are keyed by group; a group with no matching sale in range gets no entry. Emissao
@@ -70,7 +69,7 @@ namespace ValraRen.Model.Elemento
             return vendasPorGrupo;
         }
 
-        public Dictionary<Entidade, IEnumerable<Cliente>> GetClientesPorEntidade()
+        public Dictionary<Entidade, IEnumerable<VirtualDatabase.DataModel.Cliente>> GetClientesPorEntidade()
         {
             return GetClientesPorEntidade(false);
         }

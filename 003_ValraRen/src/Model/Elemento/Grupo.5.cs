@@ -1,12 +1,11 @@
 using System.Collections.Immutable;
-using ValraRen.Data.SqlQuery;
 using ValraRen.VirtualDatabase.DataModel;
 
 namespace ValraRen.Model.Elemento;
 
 public partial class Grupo : IElemento, IElementoFiltro
 {
-    public Dictionary<Entidade, IEnumerable<Cliente>> GetClientesPorEntidade(bool todasAsVendas)
+    public Dictionary<Entidade, IEnumerable<VirtualDatabase.DataModel.Cliente>> GetClientesPorEntidade(bool todasAsVendas)
     {
         var grupos = todasAsVendas ? _virtualDatabase.TodosGrupos : _virtualDatabase.Grupos;
 
@@ -52,5 +51,5 @@ public partial class Grupo : IElemento, IElementoFiltro
             .ToDictionary(x => (Entidade)x.Grupo, x => x.Clientes);
     }
 
-    public Dictionary<Entidade, IEnumerable<Cliente>> GetClientesPorEntidade(DateOnly dataInicial, DateOnly dataFinal) => GetClientesPorEntidade(dataInicial, dataFinal, false);
+    public Dictionary<Entidade, IEnumerable<VirtualDatabase.DataModel.Cliente>> GetClientesPorEntidade(DateOnly dataInicial, DateOnly dataFinal) => GetClientesPorEntidade(dataInicial, dataFinal, false);
 }

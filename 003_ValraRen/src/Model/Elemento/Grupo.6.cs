@@ -12,7 +12,7 @@ namespace ValraRen.Model.Elemento
 		/// and dataFinal, both ends inclusive. Groups with no matching sale get no key, so an empty
 		/// range yields an empty dictionary.
 		/// </summary>
-		public Dictionary<Entidade, IEnumerable<Cliente>> GetClientesPorEntidade(DateOnly dataInicial, DateOnly dataFinal, bool todasAsVendas)
+		public Dictionary<Entidade, IEnumerable<VirtualDatabase.DataModel.Cliente>> GetClientesPorEntidade(DateOnly dataInicial, DateOnly dataFinal, bool todasAsVendas)
 		{
 			// The same flag picks every source below, so groups, products, sales and customers
 			// always come from one consistent set.

@@ -11,7 +11,7 @@ namespace ValraRen.Model.Elemento
         /// Maps each product group to the customers of the given sales whose products belong to it;
         /// groups with no matching sale get no key.
         /// </summary>
-        public Dictionary<Entidade, IEnumerable<BI.VirtualDatabase.DataModel.Cliente>> GetClientesPorEntidade(IEnumerable<BI.VirtualDatabase.DataModel.Venda> vendas, IEnumerable<BI.VirtualDatabase.DataModel.VendaProduto> vendasProdutos)
+        public Dictionary<Entidade, IEnumerable<ValraRen.VirtualDatabase.DataModel.Cliente>> GetClientesPorEntidade(IEnumerable<ValraRen.VirtualDatabase.DataModel.Venda> vendas, IEnumerable<ValraRen.VirtualDatabase.DataModel.VendaProduto> vendasProdutos)
         {
             // Groups, products and customers come from the out-of-period sets, so only the vendas
             // and vendasProdutos passed in limit the result.
@@ -42,8 +42,8 @@ namespace ValraRen.Model.Elemento
         {
             // With todasAsVendas, groups and products come from the full sets so products outside
             // the period still join.
-            IEnumerable<BI.VirtualDatabase.DataModel.Grupo> grupos = todasAsVendas ? _virtualDatabase.TodosGrupos : _virtualDatabase.Grupos;
-            IEnumerable<BI.VirtualDatabase.DataModel.Produto> produtos = todasAsVendas ? _virtualDatabase.TodosProdutos : _virtualDatabase.Produtos;
+            IEnumerable<ValraRen.VirtualDatabase.DataModel.Grupo> grupos = todasAsVendas ? _virtualDatabase.TodosGrupos : _virtualDatabase.Grupos;
+            IEnumerable<ValraRen.VirtualDatabase.DataModel.Produto> produtos = todasAsVendas ? _virtualDatabase.TodosProdutos : _virtualDatabase.Produtos;
 
             // Counts distinct groups per entity: an entity that sold three products from two
             // groups maps to 2.

@@ -11,13 +11,12 @@ namespace ValraRen.Model.Elemento
 
       #region Virtual database
 
-      private readonly Database _virtualDatabase;
 
       /// <summary>
       /// Each pair links a group to one sale line. A group appears once per matching line, and
       /// groups without sales in range are left out.
       /// </summary>
-      public IEnumerable<(Entidade, VendaProduto)> GetQueryVendasProdutos(DateOnly dataInicial, DateOnly dataFinal, bool todasAsVendas)
+      public IEnumerable<(Entidade entidade, VendaProduto vendaProduto)> GetQueryVendasProdutos(DateOnly dataInicial, DateOnly dataFinal, bool todasAsVendas)
       {
          // One flag picks all four sources together, so groups, products, lines and sales always
          // come from the same set.
@@ -52,7 +51,7 @@ namespace ValraRen.Model.Elemento
       /// them against the out-of-period groups and products, so lines for products outside that set
       /// are dropped.
       /// </summary>
-      public IEnumerable<(Entidade, VendaProduto)> GetQueryVendasProdutos(IEnumerable<Venda> vendas, IEnumerable<VendaProduto> vendasProdutos)
+      public IEnumerable<(Entidade entidade, VendaProduto vendaProduto)> GetQueryVendasProdutos(IEnumerable<Venda> vendas, IEnumerable<VendaProduto> vendasProdutos)
       {
          var queryElementoProduto = _virtualDatabase.GruposForaPeriodo
             .Join(_virtualDatabase.ProdutosForaPeriodo,
@@ -75,7 +74,7 @@ namespace ValraRen.Model.Elemento
       /// <summary>
       /// Customer lookups pass false, so they use the default setting.
       /// </summary>
-      public IEnumerable<(Entidade, Cliente)> GetQueryClientes()
+      public IEnumerable<(Entidade entidade, VirtualDatabase.DataModel.Cliente cliente)> GetQueryClientes()
       {
          return GetQueryClientes(false);
       }

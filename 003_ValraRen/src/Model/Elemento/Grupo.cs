@@ -27,7 +27,7 @@ namespace ValraRen.Model.Elemento
         public SolidColorBrush Cor => (SolidColorBrush)Application.Current.FindResource("CorIconeGrupos");
         public bool PermiteHistorico => true;
         public bool PermiteFiltroDados => true;
-        public eTipo? TipoBanco => eTipo.CaracteristicaProduto;
+        public eTipo? TipoBanco => eTipo.Grupo;
         public eTipoSelecao TipoElemento => eTipoSelecao.Grupo;
         /// <summary>
         /// N0 rounds to a whole number with group separators, e.g. 1234.6 gives "1,235" in an en-US
@@ -49,7 +49,7 @@ namespace ValraRen.Model.Elemento
         /// First throws if no type of CaracteristicaProduto exists, so the type list must always
         /// hold one.
         /// </summary>
-        public bool PossuiAcesso => _virtualDatabase.Tipos.First(x => x.TipoColuna == eTipo.CaracteristicaProduto).Ativo;
+        public bool PossuiAcesso => _virtualDatabase.Tipos.First(x => x.TipoColuna == eTipo.Grupo).Ativo;
         public bool RankingInvertido => false;
 
         public string Descricao => "Informação atrelada ao produto";

@@ -6,7 +6,6 @@ using Cyreren.Helpers;
 using ValraRen.Views.Controls.PopupSelecao;
 using System.Windows;
 using System.Windows.Media;
-using static Cyreren.Helpers.Utils;
 
 namespace ValraRen.Model.Elemento
 {

@@ -2,8 +2,6 @@ using System;
 using System.Collections.Generic;
 using System.Data;
 using System.Linq;
-using ValraRen.Model.ConstantesBaseDados;
-using ValraRen.Model.Entidades.Constantes;
 using ValraRen.VirtualDatabase.DataModel;
 using Cyreren.Helpers.Extensions;
 using DataModel = ValraRen.VirtualDatabase.DataModel;

@@ -73,7 +73,7 @@ public partial class Linha : IElemento, IElementoFiltro
             .ToDictionary(x => (Entidade)x.Linha, x => x.Vendas);
     }
 
-    public Dictionary<Entidade, IEnumerable<Cliente>> GetClientesPorEntidade()
+    public Dictionary<Entidade, IEnumerable<VirtualDatabase.DataModel.Cliente>> GetClientesPorEntidade()
     {
         return GetClientesPorEntidade(false);
     }

@@ -2,7 +2,7 @@ namespace ValraRen.Model.Elemento;
 
 public partial class Linha : IElemento, IElementoFiltro
 {
-    public Dictionary<BI.VirtualDatabase.DataModel.Entidade, IEnumerable<BI.VirtualDatabase.DataModel.Cliente>>
+    public Dictionary<ValraRen.VirtualDatabase.DataModel.Entidade, IEnumerable<ValraRen.VirtualDatabase.DataModel.Cliente>>
         GetClientesPorEntidade(bool todasAsVendas)
     {
         // The same flag picks every source below, so filtered and unfiltered tables are never
@@ -35,7 +35,7 @@ public partial class Linha : IElemento, IElementoFiltro
                         Linha = g.Key,
                         Clientes = g.Select(x => x) 
                     })
-                .ToDictionary(x => x.Linha as BI.VirtualDatabase.DataModel.Entidade, x => x.Clientes)!;
+                .ToDictionary(x => x.Linha as ValraRen.VirtualDatabase.DataModel.Entidade, x => x.Clientes)!;
         
         
         return clientesPorEntidade;
@@ -45,7 +45,7 @@ public partial class Linha : IElemento, IElementoFiltro
     /// <summary>
     /// Always uses the filtered tables; the date range is applied by the three-argument overload.
     /// </summary>
-    public Dictionary<BI.VirtualDatabase.DataModel.Entidade, IEnumerable<BI.VirtualDatabase.DataModel.Cliente>>
+    public Dictionary<ValraRen.VirtualDatabase.DataModel.Entidade, IEnumerable<ValraRen.VirtualDatabase.DataModel.Cliente>>
         GetClientesPorEntidade(DateOnly dataInicial, DateOnly dataFinal)
     {
         return GetClientesPorEntidade(dataInicial, dataFinal, todasAsVendas: false);

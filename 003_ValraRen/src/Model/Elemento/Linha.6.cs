@@ -1,9 +1,7 @@
 using System;
 using System.Collections.Generic;
 using System.Linq;
-using LiveCharts;
 using ValraRen.VirtualDatabase.DataModel;
-using ValraRen.VirtualDatabase.Helpers.Enumeradores;
 
 namespace ValraRen.Model.Elemento
 {

@@ -1,4 +1,3 @@
-using ValraRen.Model.Filtro;
 using ValraRen.VirtualDatabase.DataModel;
 using System.Collections.Generic;
 using System.Linq;
@@ -11,7 +10,7 @@ namespace ValraRen.Model.Elemento
         /// Lines and customers come from the "ForaPeriodo" sets, while the sales scope is whatever
         /// the caller passes in.
         /// </summary>
-        public Dictionary<Entidade, IEnumerable<Cliente>> GetClientesPorEntidade(IEnumerable<Venda> vendas, IEnumerable<VendaProduto> vendasProdutos)
+        public Dictionary<Entidade, IEnumerable<VirtualDatabase.DataModel.Cliente>> GetClientesPorEntidade(IEnumerable<Venda> vendas, IEnumerable<VendaProduto> vendasProdutos)
         {
             // Inner joins drop lines with no matching sales, so only lines that were sold become
             // keys. A customer is listed once per matching sale-product row, so the same customer
@@ -77,7 +76,7 @@ namespace ValraRen.Model.Elemento
             // Lines and products must come from the same source, all sales or the current period,
             // or products would join to lines outside the chosen scope.
             IEnumerable<ValraRen.VirtualDatabase.DataModel.Linha> linhas = todasAsVendas ? _virtualDatabase.TodasLinhas : _virtualDatabase.Linhas;
-            IEnumerable<Produto> produtos = todasAsVendas ? _virtualDatabase.TodosProdutos : _virtualDatabase.Produtos;
+            IEnumerable<VirtualDatabase.DataModel.Produto> produtos = todasAsVendas ? _virtualDatabase.TodosProdutos : _virtualDatabase.Produtos;
 
             // Counts distinct line IDs per entity, because one entity can buy several products of
             // the same line. Products A and B of line 1 plus C of line 2 give 2. Entities with no

@@ -12,7 +12,7 @@ public partial class Linha : IElemento, IElementoFiltro
   /// sale was issued between dataInicial and dataFinal, both ends inclusive. Nothing runs until the
   /// result is enumerated.
   /// </summary>
-  public IEnumerable<(Entidade, VendaProduto)> GetQueryVendasProdutos(DateOnly dataInicial, DateOnly dataFinal,
+  public IEnumerable<(Entidade entidade, VendaProduto vendaProduto)> GetQueryVendasProdutos(DateOnly dataInicial, DateOnly dataFinal,
     bool todasAsVendas)
   {
     // All four sources switch together on todasAsVendas, so the joins never mix full data with the
@@ -56,7 +56,7 @@ public partial class Linha : IElemento, IElementoFiltro
   /// The given sales only filter the items, since an item whose sale is absent is dropped. Lines
   /// and products always come from the out-of-period set.
   /// </summary>
-  public IEnumerable<(Entidade, VendaProduto)> GetQueryVendasProdutos(IEnumerable<Venda> vendas, IEnumerable<VendaProduto> vendasProdutos)
+  public IEnumerable<(Entidade entidade, VendaProduto vendaProduto)> GetQueryVendasProdutos(IEnumerable<Venda> vendas, IEnumerable<VendaProduto> vendasProdutos)
   {
     var produtosVendasProdutos = from linha in _virtualDatabase.LinhasForaPeriodo
       join produto in _virtualDatabase.ProdutosForaPeriodo on linha.ID equals produto.LinhaID
@@ -68,5 +68,5 @@ public partial class Linha : IElemento, IElementoFiltro
       select ((Entidade)a.linha, a.vendaProduto);
   }
 
-  public IEnumerable<(Entidade, Cliente)> GetQueryClientes() => GetQueryClientes(false);
+  public IEnumerable<(Entidade entidade, VirtualDatabase.DataModel.Cliente cliente)> GetQueryClientes() => GetQueryClientes(false);
 }

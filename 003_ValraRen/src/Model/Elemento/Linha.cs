@@ -1,3 +1,4 @@
+using ValraRen.Views.Controls.PopupSelecao;
 using ValraRen.Helpers;
 using ValraRen.VirtualDatabase.DataModel;
 using ValraRen.Views.Controls;
@@ -24,8 +25,8 @@ public partial class Linha : IElemento, IElementoFiltro
     public SolidColorBrush Cor => (SolidColorBrush)Application.Current.FindResource("CorIconeLinhas");
     public bool PermiteHistorico => true;
     public bool PermiteFiltroDados => true;
-    public eTipo? TipoBanco => eTipo.LINHA;
-    public PopupSelecao.eTipoSelecao TipoElemento => PopupSelecao.eTipoSelecao.Linha;
+    public eTipo? TipoBanco => eTipo.Linha;
+    public eTipoSelecao TipoElemento => eTipoSelecao.Linha;
     public Func<double, string> FormatoTotal => valor => $"{valor:N0}";
     public Func<double, string> FormatoMedia => valor => $"{valor:N2}";
     public Type Type => typeof(int);
@@ -34,7 +35,7 @@ public partial class Linha : IElemento, IElementoFiltro
     /// <summary>
     /// First throws if Tipos has no LINHA entry, so reading access requires that entry to exist.
     /// </summary>
-    public bool PossuiAcesso => _virtualDatabase.Tipos.First(x => x.TipoColuna == eTipo.LINHA).Ativo;
+    public bool PossuiAcesso => _virtualDatabase.Tipos.First(x => x.TipoColuna == eTipo.Linha).Ativo;
     public bool RankingInvertido => false;
     public string Descricao => "Informação atrelada ao produto";
     public string Sigla => NomePlural;

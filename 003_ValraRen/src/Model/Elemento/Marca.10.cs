@@ -8,7 +8,7 @@ namespace ValraRen.Model.Elemento;
 
 public partial class Marca : IElemento, IElementoFiltro
 {
-    public IEnumerable<(Entidade, Cliente)> GetQueryClientes(IEnumerable<Venda> vendas, IEnumerable<VendaProduto> vendasProdutos)
+    public IEnumerable<(Entidade entidade, VirtualDatabase.DataModel.Cliente cliente)> GetQueryClientes(IEnumerable<Venda> vendas, IEnumerable<VendaProduto> vendasProdutos)
     {
         // Inner joins throughout, so a sale whose product, brand or customer is missing from the
         // out-of-period tables yields no pair. A customer is repeated once per matching sale line,

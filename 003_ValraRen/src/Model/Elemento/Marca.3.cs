@@ -94,6 +94,6 @@ namespace ValraRen.Model.Elemento
         /// <summary>
         /// Always uses the out-of-period set.
         /// </summary>
-        public Dictionary<Entidade, IEnumerable<Cliente>> GetClientesPorEntidade() => GetClientesPorEntidade(false);
+        public Dictionary<Entidade, IEnumerable<VirtualDatabase.DataModel.Cliente>> GetClientesPorEntidade() => GetClientesPorEntidade(false);
     }
 }

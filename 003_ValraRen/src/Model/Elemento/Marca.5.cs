@@ -2,8 +2,6 @@ using System;
 using System.Collections.Generic;
 using System.Linq;
 using System.Windows;
-using ValraRen.Model.Visao;
-using ValraRen.Model.ViewModel;
 using ValraRen.Services;
 using ValraRen.VirtualDatabase.DataModel;
 
@@ -18,7 +16,7 @@ namespace ValraRen.Model.Elemento
         /// dataFinal, both ends inclusive. Only brands with at least one matching sale become keys,
         /// so an empty range gives an empty dictionary.
         /// </summary>
-        public Dictionary<Entidade, IEnumerable<Cliente>> GetClientesPorEntidade(DateOnly dataInicial, DateOnly dataFinal, bool todasAsVendas)
+        public Dictionary<Entidade, IEnumerable<VirtualDatabase.DataModel.Cliente>> GetClientesPorEntidade(DateOnly dataInicial, DateOnly dataFinal, bool todasAsVendas)
         {
             // Every source below is picked by the same flag, so each join stays within one data
             // set, either all sales or only those outside the period.

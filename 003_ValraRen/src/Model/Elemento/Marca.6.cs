@@ -13,7 +13,7 @@ namespace ValraRen.Model.Elemento
         /// line → sale → customer. Brands, products and customers come from the out-of-period sets,
         /// so the result depends only on which sales and lines are passed in.
         /// </summary>
-        public Dictionary<Entidade, IEnumerable<Cliente>> GetClientesPorEntidade(IEnumerable<VirtualDatabase.DataModel.Venda> vendas, IEnumerable<VirtualDatabase.DataModel.VendaProduto> vendasProdutos)
+        public Dictionary<Entidade, IEnumerable<VirtualDatabase.DataModel.Cliente>> GetClientesPorEntidade(IEnumerable<VirtualDatabase.DataModel.Venda> vendas, IEnumerable<VirtualDatabase.DataModel.VendaProduto> vendasProdutos)
         {
             return _virtualDatabase.MarcasForaPeriodo
                                    .Join(_virtualDatabase.ProdutosForaPeriodo,
@@ -35,7 +35,7 @@ namespace ValraRen.Model.Elemento
                                    .GroupBy(a => a.a.a.a.marca,
                                             a => a.cliente)
                                    .Select(g => new { Marca = g.Key, Clientes = g.Select(x => x) })
-                                   .ToDictionary(x => x.Marca as Entidade, x => x.Clientes as IEnumerable<Cliente>);
+                                   .ToDictionary(x => x.Marca as Entidade, x => x.Clientes as IEnumerable<VirtualDatabase.DataModel.Cliente>);
         }
 
         public Dictionary<Entidade, object> GetTotalPorEntidade(IElementoFiltro elemento)

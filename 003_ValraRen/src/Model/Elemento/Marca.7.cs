@@ -54,12 +54,12 @@ public partial class Marca : IElemento, IElementoFiltro
         return entidadesPorMarca.ToDictionary(x => x.Elemento, x => (object)x.Marcas);
     }
 
-    public IEnumerable<(Entidade entidade, VendaProduto)> GetQueryVendasProdutos()
+    public IEnumerable<(Entidade entidade, VendaProduto vendaProduto)> GetQueryVendasProdutos()
     {
         return GetQueryVendasProdutos(false);
     }
 
-    public IEnumerable<(Entidade entidade, VendaProduto)> GetQueryVendasProdutos(bool todasAsVendas)
+    public IEnumerable<(Entidade entidade, VendaProduto vendaProduto)> GetQueryVendasProdutos(bool todasAsVendas)
     {
         // When false, the period-filtered brands, products and sale lines are used, and true takes
         // every sale. The parameterless overload passes false.
@@ -73,7 +73,7 @@ public partial class Marca : IElemento, IElementoFiltro
             .Join(vendasProdutos, a => a.produto.ID, vendaProduto => vendaProduto.ProdutoID, (a, vendaProduto) => ((Entidade)a.marca, vendaProduto));
     }
 
-    public IEnumerable<(Entidade entidade, VendaProduto)> GetQueryVendasProdutos(DateOnly dataInicial, DateOnly dataFinal)
+    public IEnumerable<(Entidade entidade, VendaProduto vendaProduto)> GetQueryVendasProdutos(DateOnly dataInicial, DateOnly dataFinal)
     {
         return GetQueryVendasProdutos(dataInicial, dataFinal, false);
     }

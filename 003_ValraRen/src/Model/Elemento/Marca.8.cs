@@ -8,7 +8,7 @@ namespace ValraRen.Model.Elemento
         /// The result is lazy LINQ, so the joins run on each enumeration; each row pairs a brand
         /// with one sale item, so a brand repeats once per matching item.
         /// </summary>
-        public IEnumerable<(Entidade marca, VendaProduto vendaProduto)> GetQueryVendasProdutos(
+        public IEnumerable<(Entidade entidade, VendaProduto vendaProduto)> GetQueryVendasProdutos(
             DateOnly dataInicial, DateOnly dataFinal, bool todasAsVendas)
         {
             // All four sources switch together on the flag, so every join stays within one data
@@ -51,7 +51,7 @@ namespace ValraRen.Model.Elemento
         /// The sales and items come from the caller, but brands and products always come from the
         /// outside-period sets, so a product missing there drops its items.
         /// </summary>
-        public IEnumerable<(Entidade marca, VendaProduto vendaProduto)> GetQueryVendasProdutos(
+        public IEnumerable<(Entidade entidade, VendaProduto vendaProduto)> GetQueryVendasProdutos(
             IEnumerable<Venda> vendas, IEnumerable<VendaProduto> vendasProdutos)
         {
             var marcasProdutos = _virtualDatabase.MarcasForaPeriodo.Join(
@@ -76,6 +76,6 @@ namespace ValraRen.Model.Elemento
             return registros;
         }
 
-        public IEnumerable<(Entidade marca, Cliente cliente)> GetQueryClientes() => GetQueryClientes(false);
+        public IEnumerable<(Entidade entidade, VirtualDatabase.DataModel.Cliente cliente)> GetQueryClientes() => GetQueryClientes(false);
     }
 }

@@ -1,15 +1,9 @@
-using ValraRen.Helpers.CustomControl.Chart;
-using ValraRen.Helpers.CustomControl.CustomDatagrid.ColumnTemplate;
-using ValraRen.Helpers.CustomControl.SuggestBox;
-using ValraRen.Model.Arguments;
-using ValraRen.Model.FilterModel.PrincipalFilterModel;
 using ValraRen.Services;
 using ValraRen.VirtualDatabase.DataModel;
 using System;
 using System.Collections.Concurrent;
 using System.Collections.Generic;
 using System.Linq;
-using Table = ValraRen.VirtualDatabase.DataModel.Table;
 
 namespace ValraRen.Model.Elemento;
 
@@ -20,7 +14,7 @@ public partial class Marca : IElemento, IElementoFiltro
     /// when this method returns. When todasAsVendas is true, every source switches to the full
     /// tables instead of the current-filter ones.
     /// </summary>
-    public IEnumerable<(Entidade entidade, Cliente cliente)> GetQueryClientes(bool todasAsVendas)
+    public IEnumerable<(Entidade entidade, VirtualDatabase.DataModel.Cliente cliente)> GetQueryClientes(bool todasAsVendas)
     {
         var queryMarca = todasAsVendas ? _virtualDatabase.TodasMarcas : _virtualDatabase.Marcas;
         var queryProduto = todasAsVendas ? _virtualDatabase.TodosProdutos : _virtualDatabase.Produtos;
@@ -63,13 +57,13 @@ public partial class Marca : IElemento, IElementoFiltro
         return queryResultante5;
     }
 
-    public IEnumerable<(Entidade entidade, Cliente cliente)> GetQueryClientes(DateOnly dataInicial, DateOnly dataFinal)
+    public IEnumerable<(Entidade entidade, VirtualDatabase.DataModel.Cliente cliente)> GetQueryClientes(DateOnly dataInicial, DateOnly dataFinal)
     {
         // Defaults to the out-of-period sources.
         return GetQueryClientes(dataInicial, dataFinal, false);
     }
 
-    public IEnumerable<(Entidade entidade, Cliente cliente)> GetQueryClientes(DateOnly dataInicial, DateOnly dataFinal, bool todasAsVendas)
+    public IEnumerable<(Entidade entidade, VirtualDatabase.DataModel.Cliente cliente)> GetQueryClientes(DateOnly dataInicial, DateOnly dataFinal, bool todasAsVendas)
     {
         var queryMarca = todasAsVendas ? _virtualDatabase.TodasMarcas : _virtualDatabase.MarcasForaPeriodo;
         var queryProduto = todasAsVendas ? _virtualDatabase.TodosProdutos : _virtualDatabase.ProdutosForaPeriodo;

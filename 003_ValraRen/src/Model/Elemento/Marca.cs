@@ -1,7 +1,5 @@
-using ValraRen.Converters;
 using ValraRen.Helpers;
 using ValraRen.VirtualDatabase.DataModel;
-using ValraRen.Views.Autenticacoes;
 using ValraRen.Views.Controls.PopupSelecao;
 using Cyreren.Services.Model;
 using System;

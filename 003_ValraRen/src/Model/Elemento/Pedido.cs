@@ -1,6 +1,5 @@
 using ValraRen.Helpers;
 using ValraRen.VirtualDatabase.DataModel;
-using ValraRen.VirtualDatabase.DataModel.ExtensionMethods;
 using ValraRen.Views.Controls.PopupSelecao;
 using Cyreren.Helpers.Datas;
 using Cyreren.Services.Model;
@@ -32,7 +31,7 @@ namespace ValraRen.Model.Elemento
         public bool PermiteHistorico => true;
         public bool PermiteFiltroDados => true;
 
-        public eTipo? TipoBanco => eTipo.Pedidos;
+        public eTipo? TipoBanco => eTipo.NF;
         public eTipoSelecao TipoElemento => eTipoSelecao.Pedido;
 
         /// <summary>
@@ -199,12 +198,12 @@ namespace ValraRen.Model.Elemento
             return vendas.ToDictionary(x => x as Entidade, x => new[] { x }.AsEnumerable());
         }
 
-        public Dictionary<Entidade, IEnumerable<Cliente>> GetClientesPorEntidade()
+        public Dictionary<Entidade, IEnumerable<VirtualDatabase.DataModel.Cliente>> GetClientesPorEntidade()
         {
             return GetClientesPorEntidade(false);
         }
 
-        public Dictionary<Entidade, IEnumerable<Cliente>> GetClientesPorEntidade(bool todasAsVendas)
+        public Dictionary<Entidade, IEnumerable<VirtualDatabase.DataModel.Cliente>> GetClientesPorEntidade(bool todasAsVendas)
         {
             var vendas = todasAsVendas ? _virtualDatabase.TodasVendas : _virtualDatabase.Vendas;
             var clientes = todasAsVendas ? _virtualDatabase.TodosClientes : _virtualDatabase.Clientes;
@@ -219,12 +218,12 @@ namespace ValraRen.Model.Elemento
                     ).ToDictionary(x => x.Venda as Entidade, x => x.Clientes);
         }
 
-        public Dictionary<Entidade, IEnumerable<Cliente>> GetClientesPorEntidade(DateOnly dataInicial, DateOnly dataFinal)
+        public Dictionary<Entidade, IEnumerable<VirtualDatabase.DataModel.Cliente>> GetClientesPorEntidade(DateOnly dataInicial, DateOnly dataFinal)
         {
             return GetClientesPorEntidade(dataInicial, dataFinal, false);
         }
 
-        public Dictionary<Entidade, IEnumerable<Cliente>> GetClientesPorEntidade(DateOnly dataInicial, DateOnly dataFinal, bool todasAsVendas)
+        public Dictionary<Entidade, IEnumerable<VirtualDatabase.DataModel.Cliente>> GetClientesPorEntidade(DateOnly dataInicial, DateOnly dataFinal, bool todasAsVendas)
         {
             var vendas = todasAsVendas ? _virtualDatabase.TodasVendas : _virtualDatabase.VendasForaPeriodo;
             var clientes = todasAsVendas ? _virtualDatabase.TodosClientes : _virtualDatabase.ClientesForaPeriodo;
@@ -244,7 +243,7 @@ namespace ValraRen.Model.Elemento
         /// Clients always come from ClientesForaPeriodo, whatever set the caller passed in vendas;
         /// vendasProdutos is not used.
         /// </summary>
-        public Dictionary<Entidade, IEnumerable<Cliente>> GetClientesPorEntidade(IEnumerable<Venda> vendas, IEnumerable<VendaProduto> vendasProdutos)
+        public Dictionary<Entidade, IEnumerable<VirtualDatabase.DataModel.Cliente>> GetClientesPorEntidade(IEnumerable<Venda> vendas, IEnumerable<VendaProduto> vendasProdutos)
         {
             // An order whose ClienteID matches no client in that set is dropped from the result.
             return (from venda in vendas
@@ -326,12 +325,12 @@ namespace ValraRen.Model.Elemento
                     select (venda as Entidade, vendaProduto));
         }
 
-        public IEnumerable<(Entidade entidade, Cliente cliente)> GetQueryClientes()
+        public IEnumerable<(Entidade entidade, VirtualDatabase.DataModel.Cliente cliente)> GetQueryClientes()
         {
             return GetQueryClientes(false);
         }
 
-        public IEnumerable<(Entidade entidade, Cliente cliente)> GetQueryClientes(bool todasAsVendas)
+        public IEnumerable<(Entidade entidade, VirtualDatabase.DataModel.Cliente cliente)> GetQueryClientes(bool todasAsVendas)
         {
             var vendas = todasAsVendas ? _virtualDatabase.TodasVendas : _virtualDatabase.Vendas;
             return (from venda in vendas
@@ -339,12 +338,12 @@ namespace ValraRen.Model.Elemento
                     select (venda as Entidade, cliente));
         }
 
-        public IEnumerable<(Entidade entidade, Cliente cliente)> GetQueryClientes(DateOnly dataInicial, DateOnly dataFinal)
+        public IEnumerable<(Entidade entidade, VirtualDatabase.DataModel.Cliente cliente)> GetQueryClientes(DateOnly dataInicial, DateOnly dataFinal)
         {
             return GetQueryClientes(dataInicial, dataFinal, false);
         }
 
-        public IEnumerable<(Entidade entidade, Cliente cliente)> GetQueryClientes(DateOnly dataInicial, DateOnly dataFinal, bool todasAsVendas)
+        public IEnumerable<(Entidade entidade, VirtualDatabase.DataModel.Cliente cliente)> GetQueryClientes(DateOnly dataInicial, DateOnly dataFinal, bool todasAsVendas)
         {
             var vendas = todasAsVendas ? _virtualDatabase.TodasVendas : _virtualDatabase.VendasForaPeriodo;
             var clientes = todasAsVendas ? _virtualDatabase.TodosClientes : _virtualDatabase.ClientesForaPeriodo;
@@ -356,7 +355,7 @@ namespace ValraRen.Model.Elemento
                    .Select(a => ((Entidade)a.venda, a.cliente));
         }
 
-        public IEnumerable<(Entidade entidade, Cliente cliente)> GetQueryClientes(IEnumerable<Venda> vendas, IEnumerable<VendaProduto> vendasProdutos)
+        public IEnumerable<(Entidade entidade, VirtualDatabase.DataModel.Cliente cliente)> GetQueryClientes(IEnumerable<Venda> vendas, IEnumerable<VendaProduto> vendasProdutos)
         {
             // As in GetClientesPorEntidade with explicit sets, clients are looked up in
             // ClientesForaPeriodo, and vendasProdutos is not used.

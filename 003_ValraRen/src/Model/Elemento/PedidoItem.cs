@@ -1,3 +1,4 @@
+using ValraRen.Views.Controls.PopupSelecao;
 using System;
 using System.Collections.Generic;
 using System.Linq;
@@ -30,9 +31,9 @@ public class PedidoItem(Database virtualDatabase) : IElemento, IElementoFiltro
     public bool PermiteHistorico => true;
     public bool PermiteFiltroDados => true;
 
-    public eTipo? TipoBanco => eTipo.Vend_Item;
+    public eTipo? TipoBanco => eTipo.VendaProduto;
 
-    public PopupSelecao.eTipoSelecao TipoElemento => PopupSelecao.eTipoSelecao.ItemDePedido;
+    public eTipoSelecao TipoElemento => eTipoSelecao.ItemDePedido;
 
     /// <summary>
     /// Totals are whole counts, shown with group separators and no decimals; averages keep two
@@ -286,14 +287,14 @@ public class PedidoItem(Database virtualDatabase) : IElemento, IElementoFiltro
         return query;
     }
 
-    public Dictionary<Entidade, IEnumerable<Cliente>> GetClientesPorEntidade()
+    public Dictionary<Entidade, IEnumerable<VirtualDatabase.DataModel.Cliente>> GetClientesPorEntidade()
     {
         return GetClientesPorEntidade(false);
     }
 
-    public Dictionary<Entidade, IEnumerable<Cliente>> GetClientesPorEntidade(bool todasAsVendas)
+    public Dictionary<Entidade, IEnumerable<VirtualDatabase.DataModel.Cliente>> GetClientesPorEntidade(bool todasAsVendas)
     {
-        IEnumerable<Cliente> tabelaCliente;
+        IEnumerable<VirtualDatabase.DataModel.Cliente> tabelaCliente;
 
         if (!todasAsVendas)
             tabelaCliente = _virtualDatabase.Clientes;
@@ -332,14 +333,14 @@ public class PedidoItem(Database virtualDatabase) : IElemento, IElementoFiltro
         return query2;
     }
 
-    public Dictionary<Entidade, IEnumerable<Cliente>> GetClientesPorEntidade(DateOnly dataInicial, DateOnly dataFinal)
+    public Dictionary<Entidade, IEnumerable<VirtualDatabase.DataModel.Cliente>> GetClientesPorEntidade(DateOnly dataInicial, DateOnly dataFinal)
     {
         return GetClientesPorEntidade(dataInicial, dataFinal, false);
     }
 
-    public Dictionary<Entidade, IEnumerable<Cliente>> GetClientesPorEntidade(DateOnly dataInicial, DateOnly dataFinal, bool todasAsVendas)
+    public Dictionary<Entidade, IEnumerable<VirtualDatabase.DataModel.Cliente>> GetClientesPorEntidade(DateOnly dataInicial, DateOnly dataFinal, bool todasAsVendas)
     {
-        IEnumerable<Cliente> tabelaClienteTotal;
+        IEnumerable<VirtualDatabase.DataModel.Cliente> tabelaClienteTotal;
 
         if (!todasAsVendas)
             tabelaClienteTotal = _virtualDatabase.ClientesForaPeriodo;
@@ -379,7 +380,7 @@ public class PedidoItem(Database virtualDatabase) : IElemento, IElementoFiltro
         return query2;
     }
 
-    public Dictionary<Entidade, IEnumerable<Cliente>> GetClientesPorEntidade(IEnumerable<Venda>? vendas, IEnumerable<VendaProduto>? vendasProdutos)
+    public Dictionary<Entidade, IEnumerable<VirtualDatabase.DataModel.Cliente>> GetClientesPorEntidade(IEnumerable<Venda>? vendas, IEnumerable<VendaProduto>? vendasProdutos)
     {
         var query = (from a in (from cliente in _virtualDatabase.ClientesForaPeriodo
                                 join venda in vendas!
@@ -445,12 +446,12 @@ public class PedidoItem(Database virtualDatabase) : IElemento, IElementoFiltro
         return query;
     }
 
-    public IEnumerable<(Entidade, VendaProduto)> GetQueryVendasProdutos()
+    public IEnumerable<(Entidade entidade, VendaProduto vendaProduto)> GetQueryVendasProdutos()
     {
         return GetQueryVendasProdutos(false);
     }
 
-    public IEnumerable<(Entidade, VendaProduto)> GetQueryVendasProdutos(bool todasAsVendas)
+    public IEnumerable<(Entidade entidade, VendaProduto vendaProduto)> GetQueryVendasProdutos(bool todasAsVendas)
     {
         IEnumerable<VendaProduto> tabelaVendaProduto;
 
@@ -468,12 +469,12 @@ public class PedidoItem(Database virtualDatabase) : IElemento, IElementoFiltro
         return query;
     }
 
-    public IEnumerable<(Entidade, VendaProduto)> GetQueryVendasProdutos(DateOnly dataInicial, DateOnly dataFinal)
+    public IEnumerable<(Entidade entidade, VendaProduto vendaProduto)> GetQueryVendasProdutos(DateOnly dataInicial, DateOnly dataFinal)
     {
         return GetQueryVendasProdutos(dataInicial, dataFinal, false);
     }
 
-    public IEnumerable<(Entidade, VendaProduto)> GetQueryVendasProdutos(DateOnly dataInicial, DateOnly dataFinal, bool todasAsVendas)
+    public IEnumerable<(Entidade entidade, VendaProduto vendaProduto)> GetQueryVendasProdutos(DateOnly dataInicial, DateOnly dataFinal, bool todasAsVendas)
     {
         IEnumerable<Venda> tabelaVendaTotal;
 
@@ -501,7 +502,7 @@ public class PedidoItem(Database virtualDatabase) : IElemento, IElementoFiltro
         return query;
     }
 
-    public IEnumerable<(Entidade, VendaProduto)> GetQueryVendasProdutos(IEnumerable<Venda>? vendas, IEnumerable<VendaProduto>? vendasProdutos)
+    public IEnumerable<(Entidade entidade, VendaProduto vendaProduto)> GetQueryVendasProdutos(IEnumerable<Venda>? vendas, IEnumerable<VendaProduto>? vendasProdutos)
     {
         var query = (from venda in vendas!
                      join vendaProduto in vendasProdutos!
@@ -512,12 +513,12 @@ public class PedidoItem(Database virtualDatabase) : IElemento, IElementoFiltro
         return query;
     }
 
-    public IEnumerable<(Entidade, Cliente)> GetQueryClientes()
+    public IEnumerable<(Entidade entidade, VirtualDatabase.DataModel.Cliente cliente)> GetQueryClientes()
     {
         return GetQueryClientes(false);
     }
 
-    public IEnumerable<(Entidade, Cliente)> GetQueryClientes(bool todasAsVendas)
+    public IEnumerable<(Entidade entidade, VirtualDatabase.DataModel.Cliente cliente)> GetQueryClientes(bool todasAsVendas)
     {
         IEnumerable<VendaProduto> tabelaVendaProduto;
 
@@ -540,7 +541,7 @@ public class PedidoItem(Database virtualDatabase) : IElemento, IElementoFiltro
                      on vendaProduto.VendaID equals venda.ID
                      select new { vendaProduto, venda });
 
-        IEnumerable<Cliente> tabelaCliente;
+        IEnumerable<VirtualDatabase.DataModel.Cliente> tabelaCliente;
 
         if (!todasAsVendas)
             tabelaCliente = _virtualDatabase.Clientes;
@@ -556,12 +557,12 @@ public class PedidoItem(Database virtualDatabase) : IElemento, IElementoFiltro
         return query2;
     }
 
-    public IEnumerable<(Entidade, Cliente)> GetQueryClientes(DateOnly dataInicial, DateOnly dataFinal)
+    public IEnumerable<(Entidade entidade, VirtualDatabase.DataModel.Cliente cliente)> GetQueryClientes(DateOnly dataInicial, DateOnly dataFinal)
     {
         return GetQueryClientes(dataInicial, dataFinal, false);
     }
 
-    public IEnumerable<(Entidade, Cliente)> GetQueryClientes(DateOnly dataInicial, DateOnly dataFinal, bool todasAsVendas)
+    public IEnumerable<(Entidade entidade, VirtualDatabase.DataModel.Cliente cliente)> GetQueryClientes(DateOnly dataInicial, DateOnly dataFinal, bool todasAsVendas)
     {
         IEnumerable<VendaProduto> tabelaVendaProdutoTotal;
 
@@ -582,7 +583,7 @@ public class PedidoItem(Database virtualDatabase) : IElemento, IElementoFiltro
                      on vendaProduto.VendaID equals venda.ID
                      select new { vendaProduto, venda });
 
-        IEnumerable<Cliente> tabelaClienteTotal;
+        IEnumerable<VirtualDatabase.DataModel.Cliente> tabelaClienteTotal;
 
         if (!todasAsVendas)
             tabelaClienteTotal = _virtualDatabase.ClientesForaPeriodo;
@@ -601,7 +602,7 @@ public class PedidoItem(Database virtualDatabase) : IElemento, IElementoFiltro
         return query2;
     }
 
-    public IEnumerable<(Entidade, Cliente)> GetQueryClientes(IEnumerable<Venda>? vendas, IEnumerable<VendaProduto>? vendasProdutos)
+    public IEnumerable<(Entidade entidade, VirtualDatabase.DataModel.Cliente cliente)> GetQueryClientes(IEnumerable<Venda>? vendas, IEnumerable<VendaProduto>? vendasProdutos)
     {
         var query = (from a in (from vendaProduto in vendasProdutos!
                                 join venda in vendas!

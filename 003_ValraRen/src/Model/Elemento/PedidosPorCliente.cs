@@ -1,3 +1,4 @@
+using ValraRen.Views.Controls.PopupSelecao;
 using ValraRen.VirtualDatabase.DataModel;
 using ValraRen.Services;
 using ValraRen.Views.Controls;
@@ -17,7 +18,7 @@ namespace ValraRen.Model.Elemento
     public class PedidosPorCliente : IElemento, IElementoNumerico
     {
         private readonly Database _virtualDatabase;
-        public PopupSelecao.eTipoSelecao TipoElemento => PopupSelecao.eTipoSelecao.PedidosPorCliente;
+        public eTipoSelecao TipoElemento => eTipoSelecao.PedidosPorCliente;
         public Cyreren.Services.Model.eTipo? TipoBanco => null;
         public string NomeSingular => "Pedidos por cliente";
         public string NomePlural => "Pedidos por cliente";

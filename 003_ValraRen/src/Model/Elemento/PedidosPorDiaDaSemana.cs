@@ -1,4 +1,3 @@
-using ValraRen.Model.ElementoFiltro;
 using ValraRen.Services;
 using ValraRen.VirtualDatabase.DataModel;
 using ValraRen.Views.Controls.PopupSelecao;

@@ -3,7 +3,6 @@ using System.Windows.Media;
 using ValraRen.VirtualDatabase.DataModel;
 using ValraRen.Model.Elemento;
 using ValraRen.Services;
-using ValraRen.Views.Controls.Historico;
 using ValraRen.Views.Controls.PopupSelecao;
 using Cyreren.Helpers.Datas;
 using Cyreren.Services.Model;

@@ -3,7 +3,6 @@ using ValraRen.Helpers;
 using ValraRen.VirtualDatabase.DataModel;
 using ValraRen.Views.Controls.PopupSelecao;
 using Cyreren.Helpers.Datas;
-using Cyreren.Helpers.Interface;
 
 namespace ValraRen.Model.Elemento
 {
@@ -26,7 +25,7 @@ namespace ValraRen.Model.Elemento
 
         public bool PermiteHistorico => true;
         public bool PermiteFiltroDados => true;
-        public Services.Model.eTipo? TipoBanco => Services.Model.eTipo.Produto;
+        public Cyreren.Services.Model.eTipo? TipoBanco => Cyreren.Services.Model.eTipo.Produto;
         public eTipoSelecao TipoElemento => eTipoSelecao.Produto;
 
         /// <summary>
@@ -226,11 +225,11 @@ namespace ValraRen.Model.Elemento
 
         // Cliente
 
-        public Dictionary<Entidade, IEnumerable<Cliente>> GetClientesPorEntidade()
+        public Dictionary<Entidade, IEnumerable<VirtualDatabase.DataModel.Cliente>> GetClientesPorEntidade()
         {
             return GetClientesPorEntidade(false);
         }
-        public Dictionary<Entidade, IEnumerable<Cliente>> GetClientesPorEntidade(bool todasAsVendas)
+        public Dictionary<Entidade, IEnumerable<VirtualDatabase.DataModel.Cliente>> GetClientesPorEntidade(bool todasAsVendas)
         {
             var produtos = todasAsVendas ? _virtualDatabase.TodosProdutos : _virtualDatabase.Produtos;
             var vendasProdutos = todasAsVendas ? _virtualDatabase.TodasVendasProduto : _virtualDatabase.VendasProduto;
@@ -248,11 +247,11 @@ namespace ValraRen.Model.Elemento
                 .Select(g => new { Produto = g.Key, Clientes = g.Select(x => x) })
                 .ToDictionary(x => (Entidade)x.Produto, x => x.Clientes);
         }
-        public Dictionary<Entidade, IEnumerable<Cliente>> GetClientesPorEntidade(DateOnly dataInicial, DateOnly dataFinal)
+        public Dictionary<Entidade, IEnumerable<VirtualDatabase.DataModel.Cliente>> GetClientesPorEntidade(DateOnly dataInicial, DateOnly dataFinal)
         {
             return GetClientesPorEntidade(dataInicial, dataFinal, false);
         }
-        public Dictionary<Entidade, IEnumerable<Cliente>> GetClientesPorEntidade(DateOnly dataInicial, DateOnly dataFinal, bool todasAsVendas)
+        public Dictionary<Entidade, IEnumerable<VirtualDatabase.DataModel.Cliente>> GetClientesPorEntidade(DateOnly dataInicial, DateOnly dataFinal, bool todasAsVendas)
         {
             var produtos = todasAsVendas ? _virtualDatabase.TodosProdutos : _virtualDatabase.ProdutosForaPeriodo;
             var vendasProdutos = todasAsVendas ? _virtualDatabase.TodasVendasProduto : _virtualDatabase.VendasProdutoForaPeriodo;
@@ -273,7 +272,7 @@ namespace ValraRen.Model.Elemento
         /// Unlike the matching sale and line item overloads, this one limits products and customers
         /// to the ForaPeriodo tables instead of the full history.
         /// </summary>
-        public Dictionary<Entidade, IEnumerable<Cliente>> GetClientesPorEntidade(IEnumerable<Venda> vendas, IEnumerable<VendaProduto> vendasProdutos)
+        public Dictionary<Entidade, IEnumerable<VirtualDatabase.DataModel.Cliente>> GetClientesPorEntidade(IEnumerable<Venda> vendas, IEnumerable<VendaProduto> vendasProdutos)
         {
             return _virtualDatabase.ProdutosForaPeriodo
                 .Join(vendasProdutos, produto => produto.ID, vendaProduto => vendaProduto.ProdutoID, (produto, vendaProduto) => new { produto, vendaProduto })
@@ -395,7 +394,7 @@ namespace ValraRen.Model.Elemento
                 .Join(vendas, a => a.vendaProduto.VendaID, venda => venda.ID, (a, venda) => new { a.produto, a.vendaProduto, venda })
                 .Select(a => ((Entidade)a.produto, a.vendaProduto));
         }
-        public IEnumerable<(Entidade entidade, Cliente cliente)> GetQueryClientes()
+        public IEnumerable<(Entidade entidade, VirtualDatabase.DataModel.Cliente cliente)> GetQueryClientes()
         {
             return GetQueryClientes(false);
         }
@@ -403,7 +402,7 @@ namespace ValraRen.Model.Elemento
         /// Grouping on the (product, customer) pair yields each pair once, however many sales link
         /// them; only the keys are kept.
         /// </summary>
-        public IEnumerable<(Entidade entidade, Cliente cliente)> GetQueryClientes(bool todasAsVendas)
+        public IEnumerable<(Entidade entidade, VirtualDatabase.DataModel.Cliente cliente)> GetQueryClientes(bool todasAsVendas)
         {
             var produtos = todasAsVendas ? _virtualDatabase.TodosProdutos : _virtualDatabase.Produtos;
             var vendasProdutos = todasAsVendas ? _virtualDatabase.TodasVendasProduto : _virtualDatabase.VendasProduto;
@@ -418,7 +417,7 @@ namespace ValraRen.Model.Elemento
                 .GroupBy(a => new { produto = a.a.produto, cliente = a.cliente }, a => a.a.venda)
                 .Select(g => ((Entidade)g.Key.produto, g.Key.cliente));
         }
-        public IEnumerable<(Entidade entidade, Cliente cliente)> GetQueryClientes(DateOnly dataInicial, DateOnly dataFinal)
+        public IEnumerable<(Entidade entidade, VirtualDatabase.DataModel.Cliente cliente)> GetQueryClientes(DateOnly dataInicial, DateOnly dataFinal)
         {
             return GetQueryClientes(dataInicial, dataFinal, false);
         }
@@ -426,7 +425,7 @@ namespace ValraRen.Model.Elemento
         /// Unlike the overload without dates, this one does not group, so a (product, customer)
         /// pair repeats once for each matching line item in the range.
         /// </summary>
-        public IEnumerable<(Entidade entidade, Cliente cliente)> GetQueryClientes(DateOnly dataInicial, DateOnly dataFinal, bool todasAsVendas)
+        public IEnumerable<(Entidade entidade, VirtualDatabase.DataModel.Cliente cliente)> GetQueryClientes(DateOnly dataInicial, DateOnly dataFinal, bool todasAsVendas)
         {
             var produtos = todasAsVendas ? _virtualDatabase.TodosProdutos : _virtualDatabase.ProdutosForaPeriodo;
             var vendasProdutos = todasAsVendas ? _virtualDatabase.TodasVendasProduto : _virtualDatabase.VendasProdutoForaPeriodo;
@@ -445,7 +444,7 @@ namespace ValraRen.Model.Elemento
         /// Neither grouped nor deduplicated; each matching line item gives one (product, customer)
         /// pair.
         /// </summary>
-        public IEnumerable<(Entidade entidade, Cliente cliente)> GetQueryClientes(IEnumerable<Venda> vendas, IEnumerable<VendaProduto> vendasProdutos)
+        public IEnumerable<(Entidade entidade, VirtualDatabase.DataModel.Cliente cliente)> GetQueryClientes(IEnumerable<Venda> vendas, IEnumerable<VendaProduto> vendasProdutos)
         {
             return _virtualDatabase.ProdutosForaPeriodo
                 .Join(vendasProdutos, produto => produto.ID, vendaProduto => vendaProduto.ProdutoID, (produto, vendaProduto) => new { produto, vendaProduto })

@@ -12,7 +12,7 @@ public partial class ProdutoCampo1
     /// <summary>
     ///     Consulta as vendas de produtos do Campo 1 que devem ser consideradas, separados por cliente
     /// </summary>
-    public IEnumerable<(Entidade, Cliente)> GetQueryClientes(DateOnly dataInicial, DateOnly dataFinal,
+    public IEnumerable<(Entidade entidade, VirtualDatabase.DataModel.Cliente cliente)> GetQueryClientes(DateOnly dataInicial, DateOnly dataFinal,
         bool todasAsVendas)
     {
         // todasAsVendas picks, for every table below, either the full set or the ForaPeriodo set,
@@ -91,7 +91,7 @@ public partial class ProdutoCampo1
     /// <summary>
     ///     Consulta as vendas de produtos que devem ser considerados, de acordo com a lista de produtos informada
     /// </summary>
-    public IEnumerable<(Entidade, Cliente)> GetQueryClientes(IEnumerable<Venda> vendas,
+    public IEnumerable<(Entidade entidade, VirtualDatabase.DataModel.Cliente cliente)> GetQueryClientes(IEnumerable<Venda> vendas,
         IEnumerable<VendaProduto> vendasProdutos)
     {
         // This overload always reads the ForaPeriodo sets and applies no date filter; the supplied

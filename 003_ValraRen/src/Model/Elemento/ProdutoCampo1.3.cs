@@ -10,7 +10,7 @@ public partial class ProdutoCampo1 : IElemento, IElementoFiltro
         // data scope.
         var (vendas, vendasProduto) = options.GetTabelasVendasEVendasProdutos(_virtualDatabase);
 
-        var produtosBase = options.GetTabela<Produto>(_virtualDatabase);
+        var produtosBase = options.GetTabela<VirtualDatabase.DataModel.Produto>(_virtualDatabase);
 
         // Inner joins: a classification value with no products, a product with no sale lines, or a
         // line whose sale is absent from the table is dropped, so such values get no key in the

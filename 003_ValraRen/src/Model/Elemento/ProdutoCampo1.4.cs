@@ -5,7 +5,6 @@ namespace ValraRen.Model.Elemento;
 
 public partial class ProdutoCampo1 : IElemento, IElementoFiltro
 {
-  private readonly Database _virtualDatabase;
 
   /// <summary>
   /// Groups sales by the ProdutoCampo1 row of each sold item's product. With todasAsVendas false,
@@ -115,5 +114,5 @@ public partial class ProdutoCampo1 : IElemento, IElementoFiltro
   /// <summary>
   /// Shortcut that passes false to the overload taking a flag.
   /// </summary>
-  public Dictionary<Entidade, IEnumerable<Cliente>> GetClientesPorEntidade() => GetClientesPorEntidade(false);
+  public Dictionary<Entidade, IEnumerable<VirtualDatabase.DataModel.Cliente>> GetClientesPorEntidade() => GetClientesPorEntidade(false);
 }

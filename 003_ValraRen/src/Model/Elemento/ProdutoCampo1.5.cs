@@ -10,7 +10,7 @@ public partial class ProdutoCampo1 : IElemento, IElementoFiltro {
     /// the all-sales set, so the two are never mixed. A customer appears once per matching sale
     /// line, so duplicates remain, and values with no sales get no key.
     /// </summary>
-    public Dictionary<Entidade, IEnumerable<Cliente>> GetClientesPorEntidade(bool todasAsVendas) {
+    public Dictionary<Entidade, IEnumerable<VirtualDatabase.DataModel.Cliente>> GetClientesPorEntidade(bool todasAsVendas) {
         return (
             from ProdutoCampo1 in (!todasAsVendas ? _virtualDatabase.ProdutosCampos1 : _virtualDatabase.TodosProdutosCampos1)
             join produto in (!todasAsVendas ? _virtualDatabase.Produtos : _virtualDatabase.TodosProdutos)
@@ -33,7 +33,7 @@ public partial class ProdutoCampo1 : IElemento, IElementoFiltro {
     /// <summary>
     /// Date-range overload; always passes false, so it uses the current selection.
     /// </summary>
-    public Dictionary<Entidade, IEnumerable<Cliente>> GetClientesPorEntidade(DateOnly dataInicial, DateOnly dataFinal) {
+    public Dictionary<Entidade, IEnumerable<VirtualDatabase.DataModel.Cliente>> GetClientesPorEntidade(DateOnly dataInicial, DateOnly dataFinal) {
         return GetClientesPorEntidade(dataInicial, dataFinal, false);
     }
 }

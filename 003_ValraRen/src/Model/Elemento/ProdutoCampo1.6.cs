@@ -2,7 +2,6 @@ using System;
 using System.Collections.Generic;
 using System.Linq;
 using LiveChartsCore;
-using ValraRen.Helper;
 using ValraRen.Helpers.Extensions;
 using ValraRen.VirtualDatabase.DataModel;
 using Database = ValraRen.VirtualDatabase.DataModel.Database;
@@ -13,15 +12,14 @@ namespace ValraRen.Model.Elemento;
 /// Lists, for each ProdutoCampo1 entity, the customers with at least one sale in a date range,
 /// drawing on all sales or only those outside the current period.
 /// </summary>
-public class ProdutoCampo1 : IElemento, IElementoFiltro
+public partial class ProdutoCampo1 : IElemento, IElementoFiltro
 {
-    private readonly Database _virtualDatabase;
 
     /// <summary>
     /// Both dates are inclusive. A customer appears once per matching sale line, so repeats are
     /// kept. Categories with no sales in the range get no key.
     /// </summary>
-    public Dictionary<Entidade, IEnumerable<Cliente>> GetClientesPorEntidade(DateOnly dataInicial, DateOnly dataFinal,
+    public Dictionary<Entidade, IEnumerable<VirtualDatabase.DataModel.Cliente>> GetClientesPorEntidade(DateOnly dataInicial, DateOnly dataFinal,
         bool todasAsVendas)
     {
         var produtosCampos1 =

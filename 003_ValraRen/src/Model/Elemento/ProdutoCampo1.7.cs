@@ -10,7 +10,7 @@ namespace ValraRen.Model.Elemento
         /// <summary>
         /// Retorna um dicionário com a lista de clientes que já compraram cada produto_campo1, considerando as vendas informadas.
         /// </summary>
-        public Dictionary<Entidade, IEnumerable<Cliente>> GetClientesPorEntidade(IEnumerable<Venda> vendas, IEnumerable<VendaProduto> vendasProdutos)
+        public Dictionary<Entidade, IEnumerable<VirtualDatabase.DataModel.Cliente>> GetClientesPorEntidade(IEnumerable<Venda> vendas, IEnumerable<VendaProduto> vendasProdutos)
         {
             // Each category lists a customer once per matching sale line, so a customer who bought
             // its products in three lines appears three times. Categories with no matching sale
@@ -51,7 +51,7 @@ namespace ValraRen.Model.Elemento
         public Dictionary<Entidade, object> GetTotalPorEntidade(IElementoFiltro elemento, bool todasAsVendas)
         {
             IEnumerable<ValraRen.VirtualDatabase.DataModel.ProdutoCampo1> produtosCampos1 = todasAsVendas ? _virtualDatabase.TodosProdutosCampos1 : _virtualDatabase.ProdutosCampos1;
-            IEnumerable<Produto> produtos = todasAsVendas ? _virtualDatabase.TodosProdutos : _virtualDatabase.Produtos;
+            IEnumerable<VirtualDatabase.DataModel.Produto> produtos = todasAsVendas ? _virtualDatabase.TodosProdutos : _virtualDatabase.Produtos;
 
             // Item1 of each pair returned by GetQueryVendasProdutos is the entity being counted,
             // and Item2 is the sale line whose ProdutoID is joined to the product.

@@ -13,7 +13,7 @@ public partial class ProdutoCampo1 : IElemento, IElementoFiltro
     public IEnumerable<(Entidade entidade, VendaProduto vendaProduto)> GetQueryVendasProdutos(DateOnly dataInicial, DateOnly dataFinal, bool todasAsVendas)
     {
         IEnumerable<ValraRen.VirtualDatabase.DataModel.ProdutoCampo1> produtosCampos1 = !todasAsVendas ? _virtualDatabase.ProdutosCampos1ForaPeriodo : _virtualDatabase.TodosProdutosCampos1;
-        IEnumerable<Produto> produtos = !todasAsVendas ? _virtualDatabase.ProdutosForaPeriodo : _virtualDatabase.TodosProdutos;
+        IEnumerable<VirtualDatabase.DataModel.Produto> produtos = !todasAsVendas ? _virtualDatabase.ProdutosForaPeriodo : _virtualDatabase.TodosProdutos;
 
         // Inner joins drop products without a matching Campo1ID and classifications with no
         // products.
@@ -63,7 +63,7 @@ public partial class ProdutoCampo1 : IElemento, IElementoFiltro
         return query3;
     }
 
-    public IEnumerable<(Entidade entidade, Cliente cliente)> GetQueryClientes()
+    public IEnumerable<(Entidade entidade, VirtualDatabase.DataModel.Cliente cliente)> GetQueryClientes()
     {
         // Passes false to the overload that takes a flag.
         return GetQueryClientes(false);

@@ -1,3 +1,4 @@
+using ValraRen.Views.Controls.PopupSelecao;
 using System;
 using System.Collections.Generic;
 using System.Linq;
@@ -35,7 +36,7 @@ namespace ValraRen.Model.Elemento
 
         public eTipo? TipoBanco => eTipo.ProdutoCampo1;
 
-        public PopupSelecao.eTipoSelecao TipoElemento => PopupSelecao.eTipoSelecao.ProdutoCampo1;
+        public eTipoSelecao TipoElemento => eTipoSelecao.ProdutoCampo1;
 
         /// <summary>
         /// Totals are shown as whole numbers and averages with two decimals, both with group

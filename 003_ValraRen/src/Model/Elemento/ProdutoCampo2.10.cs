@@ -1,6 +1,4 @@
-using ValraRen.Model.Estrutura;
 using ValraRen.VirtualDatabase.DataModel;
-using ValraRen.VirtualDatabase.SearchModel;
 using System;
 using System.Collections.Generic;
 using System.Linq;
@@ -14,7 +12,7 @@ public partial class ProdutoCampo2 : IElemento, IElementoFiltro
     /// reached through product, sale line and sale. When todasAsVendas is true every source is the
     /// full set; otherwise each comes from the current selection.
     /// </summary>
-    public IEnumerable<(Entidade, Cliente)> GetQueryClientes(bool todasAsVendas)
+    public IEnumerable<(Entidade entidade, VirtualDatabase.DataModel.Cliente cliente)> GetQueryClientes(bool todasAsVendas)
     {
         var produtosCampos2 = todasAsVendas ? _virtualDatabase.TodosProdutosCampos2 : _virtualDatabase.ProdutosCampos2;
         var produtos = todasAsVendas ? _virtualDatabase.TodosProdutos : _virtualDatabase.Produtos;
@@ -39,7 +37,7 @@ public partial class ProdutoCampo2 : IElemento, IElementoFiltro
     /// <summary>
     /// Delegates to the three-argument overload, passing false.
     /// </summary>
-    public IEnumerable<(Entidade, Cliente)> GetQueryClientes(DateOnly dataInicial, DateOnly dataFinal)
+    public IEnumerable<(Entidade entidade, VirtualDatabase.DataModel.Cliente cliente)> GetQueryClientes(DateOnly dataInicial, DateOnly dataFinal)
     {
         return GetQueryClientes(dataInicial, dataFinal, false);
     }

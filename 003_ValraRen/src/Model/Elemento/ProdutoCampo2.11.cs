@@ -1,22 +1,20 @@
-using ValraRen.Model.Helper;
 using ValraRen.VirtualDatabase.DataModel;
 
 namespace ValraRen.Model.Elemento
 {
-    public class ProdutoCampo2:IElemento, IElementoFiltro
+    public partial class ProdutoCampo2:IElemento, IElementoFiltro
     {
-        private readonly Database _virtualDatabase;
 
         /// <summary>
         /// The result is a deferred LINQ query that is rebuilt on each enumeration, so it reflects
         /// the virtual database as it stands at that time.
         /// </summary>
-        public IEnumerable<(Entidade, Cliente)> GetQueryClientes(DateOnly dataInicial, DateOnly dataFinal, bool todasAsVendas)
+        public IEnumerable<(Entidade entidade, VirtualDatabase.DataModel.Cliente cliente)> GetQueryClientes(DateOnly dataInicial, DateOnly dataFinal, bool todasAsVendas)
         {
             // When todasAsVendas is false, all five sources come from the out-of-period sets. When
             // it is true, they come from the full sets.
             IEnumerable<ValraRen.VirtualDatabase.DataModel.ProdutoCampo2> produtosCampos2 = !todasAsVendas ? _virtualDatabase.ProdutosCampos2ForaPeriodo : _virtualDatabase.TodosProdutosCampos2;
-            IEnumerable<Produto> produtos = !todasAsVendas ? _virtualDatabase.ProdutosForaPeriodo : _virtualDatabase.TodosProdutos;
+            IEnumerable<VirtualDatabase.DataModel.Produto> produtos = !todasAsVendas ? _virtualDatabase.ProdutosForaPeriodo : _virtualDatabase.TodosProdutos;
             // These are inner joins, so a product whose Campo2ID matches no attribute drops out,
             // and so does a sale line, sale or customer with no match. One pair is produced for
             // every matching sale line, so the same attribute and customer repeat once per line.
@@ -25,7 +23,7 @@ namespace ValraRen.Model.Elemento
             var produtosCampos2ProdutosVendasProduto = produtosCampos2Produtos.Join(vendasProduto, a => a.produto.ID, vendaProduto => vendaProduto.ProdutoID, (a, vendaProduto) => new { a, vendaProduto });
             IEnumerable<Venda> vendas = !todasAsVendas ? _virtualDatabase.VendasForaPeriodo : _virtualDatabase.TodasVendas;
             var produtosCampos2ProdutosVendasProdutoVendas = produtosCampos2ProdutosVendasProduto.Join(vendas, a => a.vendaProduto.VendaID, venda => venda.ID, (a, venda) => new { a, venda });
-            IEnumerable<Cliente> clientes = !todasAsVendas ? _virtualDatabase.ClientesForaPeriodo : _virtualDatabase.TodosClientes;
+            IEnumerable<VirtualDatabase.DataModel.Cliente> clientes = !todasAsVendas ? _virtualDatabase.ClientesForaPeriodo : _virtualDatabase.TodosClientes;
             var produtosCampos2ProdutosVendasProdutoVendasClientes = produtosCampos2ProdutosVendasProdutoVendas.Join(clientes, a => a.venda.ClienteID, cliente => cliente.ID, (a, cliente) => new { a.a, a.venda, cliente });
             // Both ends are inclusive, so sales issued on dataInicial and on dataFinal are kept.
             // The filter runs after the joins, so a date range that matches nothing yields an
@@ -38,7 +36,7 @@ namespace ValraRen.Model.Elemento
         /// Takes caller-supplied sales and sale lines with no date filter. Products, attributes and
         /// customers still come from the out-of-period sets.
         /// </summary>
-        public IEnumerable<(Entidade, Cliente)> GetQueryClientes(IEnumerable<Venda> vendas, IEnumerable<VendaProduto> vendasProdutos)
+        public IEnumerable<(Entidade entidade, VirtualDatabase.DataModel.Cliente cliente)> GetQueryClientes(IEnumerable<Venda> vendas, IEnumerable<VendaProduto> vendasProdutos)
         {
             var produtosCampos2Produtos = _virtualDatabase.ProdutosCampos2ForaPeriodo.Join(_virtualDatabase.ProdutosForaPeriodo, ProdutoCampo2 => ProdutoCampo2.ID, produto => produto.Campo2ID, (ProdutoCampo2, produto) => new { ProdutoCampo2, produto });
             var produtosCampos2ProdutosVendasProduto = produtosCampos2Produtos.Join(vendasProdutos, a => a.produto.ID, vendaProduto => vendaProduto.ProdutoID, (a, vendaProduto) => new { a, vendaProduto });

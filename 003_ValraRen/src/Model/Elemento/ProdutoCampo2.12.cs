@@ -12,14 +12,8 @@ using System.Linq;
 /// Counts distinct Campo2ID values among products sold in each reporting period; the counts are
 /// boxed as object so callers can treat every element's totals alike.
 /// </summary>
-public class ProdutoCampo2 : IElemento, IElementoFiltro
+public partial class ProdutoCampo2 : IElemento, IElementoFiltro
 {
-    private readonly Database _virtualDatabase;
-    public string NomeSingular { get; }
-    public string NomePlural { get; }
-    public Func<double, string> FormatoTotal { get; }
-    public Func<double, string> FormatoMedia { get; }
-
     /// <summary>
     /// Both date bounds are inclusive, and a product sold several times in one period adds one to
     /// that period's count.

@@ -1,7 +1,5 @@
-using ValraRen.Model.Comercial;
 using ValraRen.VirtualDatabase;
 using ValraRen.VirtualDatabase.DataModel;
-using ValraRen.VirtualDatabase.Utils;
 using Cyreren.Helpers.Extensions;
 using System;
 using System.Collections.Generic;
@@ -53,7 +51,7 @@ namespace ValraRen.Model.Elemento
 
 		#region CLIENTES
 
-		public Dictionary<Entidade, IEnumerable<Cliente>> GetClientesPorEntidade()
+		public Dictionary<Entidade, IEnumerable<VirtualDatabase.DataModel.Cliente>> GetClientesPorEntidade()
 		{
 			// Passes false to the overload that takes a flag.
 			return GetClientesPorEntidade(false);

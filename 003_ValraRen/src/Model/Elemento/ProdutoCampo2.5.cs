@@ -9,7 +9,7 @@ namespace ValraRen.Model.Elemento
     public partial class ProdutoCampo2 : IElemento, IElementoFiltro
     {
         #region GetClientesPorEntidade
-        public Dictionary<Entidade, IEnumerable<Cliente>> GetClientesPorEntidade(bool todasAsVendas)
+        public Dictionary<Entidade, IEnumerable<VirtualDatabase.DataModel.Cliente>> GetClientesPorEntidade(bool todasAsVendas)
         {
             // When todasAsVendas is false every source is the current filtered set; when true
             // every source is the full data, so both sides of each join come from the same view.
@@ -51,7 +51,7 @@ namespace ValraRen.Model.Elemento
         /// <summary>
         /// The date range always runs over the filtered data, never over all sales.
         /// </summary>
-        public Dictionary<Entidade, IEnumerable<Cliente>> GetClientesPorEntidade(DateOnly dataInicial, DateOnly dataFinal)
+        public Dictionary<Entidade, IEnumerable<VirtualDatabase.DataModel.Cliente>> GetClientesPorEntidade(DateOnly dataInicial, DateOnly dataFinal)
         {
             return GetClientesPorEntidade(dataInicial, dataFinal, false);
         }

@@ -14,7 +14,7 @@ namespace ValraRen.Model.Elemento
         /// Categories with no sale in the range are absent from the result, not mapped to an empty
         /// list.
         /// </summary>
-        public Dictionary<Entidade, IEnumerable<Cliente>> GetClientesPorEntidade(DateOnly dataInicial, DateOnly dataFinal, bool todasAsVendas)
+        public Dictionary<Entidade, IEnumerable<VirtualDatabase.DataModel.Cliente>> GetClientesPorEntidade(DateOnly dataInicial, DateOnly dataFinal, bool todasAsVendas)
         {
             // The flag picks all five sources from the same set, so every join runs over either
             // all sales or only out-of-period data.

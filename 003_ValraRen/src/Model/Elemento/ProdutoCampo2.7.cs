@@ -6,14 +6,13 @@ namespace ValraRen.Model.Elemento;
 
 public partial class ProdutoCampo2 : IElemento, IElementoFiltro
 {
-    private readonly Database _virtualDatabase;
 
     /// <summary>
     /// Maps each attribute value to the customers of the given sales whose products carry it.
     /// Attribute values with no matching sale are left out, and a customer is listed once per
     /// matching sale line, so duplicates occur.
     /// </summary>
-    public Dictionary<Entidade, IEnumerable<Cliente>> GetClientesPorEntidade(IEnumerable<Venda> vendas, IEnumerable<VendaProduto> vendasProdutos)
+    public Dictionary<Entidade, IEnumerable<VirtualDatabase.DataModel.Cliente>> GetClientesPorEntidade(IEnumerable<Venda> vendas, IEnumerable<VendaProduto> vendasProdutos)
     {
         return _virtualDatabase.ProdutosCampos2ForaPeriodo
             .Join(_virtualDatabase.ProdutosForaPeriodo, produtoCampo2 => produtoCampo2.ID,
@@ -36,7 +35,7 @@ public partial class ProdutoCampo2 : IElemento, IElementoFiltro
         // The flag picks the period-scoped collections or the all-sales ones; both product and
         // attribute sources must follow it, or the joins would mix scopes.
         IEnumerable<ValraRen.VirtualDatabase.DataModel.ProdutoCampo2> produtosCampos2 = !todasAsVendas ? _virtualDatabase.ProdutosCampos2 : _virtualDatabase.TodosProdutosCampos2;
-        IEnumerable<Produto> produtos = !todasAsVendas ? _virtualDatabase.Produtos : _virtualDatabase.TodosProdutos;
+        IEnumerable<VirtualDatabase.DataModel.Produto> produtos = !todasAsVendas ? _virtualDatabase.Produtos : _virtualDatabase.TodosProdutos;
 
         var produtosCampos2ComProdutos = produtosCampos2
             .Join(produtos, produtoCampo2 => produtoCampo2.ID,

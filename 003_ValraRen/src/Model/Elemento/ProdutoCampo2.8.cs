@@ -44,13 +44,13 @@ namespace ValraRen.Model.Elemento
 								.ToDictionary(x => x.Key, x => (Object)x.ProdutosCampos2);
 		}
 
-		public IEnumerable<(VirtualDatabase.DataModel.Entidade, VirtualDatabase.DataModel.VendaProduto)> GetQueryVendasProdutos() => GetQueryVendasProdutos(false);
+		public IEnumerable<(VirtualDatabase.DataModel.Entidade entidade, VirtualDatabase.DataModel.VendaProduto vendaProduto)> GetQueryVendasProdutos() => GetQueryVendasProdutos(false);
 
 		/// <summary>
 		/// Pairs every sales line with its product's ProdutoCampo2, cast as the Entidade. A product
 		/// whose Campo2ID matches no grouping drops out of the inner join.
 		/// </summary>
-		public IEnumerable<(VirtualDatabase.DataModel.Entidade, VirtualDatabase.DataModel.VendaProduto)> GetQueryVendasProdutos(bool todasAsVendas)
+		public IEnumerable<(VirtualDatabase.DataModel.Entidade entidade, VirtualDatabase.DataModel.VendaProduto vendaProduto)> GetQueryVendasProdutos(bool todasAsVendas)
 		{
 			var produtosCampos2 = !todasAsVendas ? _virtualDatabase.ProdutosCampos2 : _virtualDatabase.TodosProdutosCampos2;
 			var produtos = !todasAsVendas ? _virtualDatabase.Produtos : _virtualDatabase.TodosProdutos;
@@ -66,6 +66,6 @@ namespace ValraRen.Model.Elemento
 				select ((VirtualDatabase.DataModel.Entidade)x.ProdutoCampo2, vendaProduto);            
 		}
 
-		public IEnumerable<(VirtualDatabase.DataModel.Entidade, VirtualDatabase.DataModel.VendaProduto)> GetQueryVendasProdutos(DateOnly dataInicial, DateOnly dataFinal) => GetQueryVendasProdutos(dataInicial, dataFinal, false);        
+		public IEnumerable<(VirtualDatabase.DataModel.Entidade entidade, VirtualDatabase.DataModel.VendaProduto vendaProduto)> GetQueryVendasProdutos(DateOnly dataInicial, DateOnly dataFinal) => GetQueryVendasProdutos(dataInicial, dataFinal, false);        
 	}
 }

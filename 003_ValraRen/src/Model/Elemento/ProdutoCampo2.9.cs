@@ -11,7 +11,7 @@ namespace ValraRen.Model.Elemento
     /// </summary>
     public partial class ProdutoCampo2 : IElemento, IElementoFiltro
     {
-        public IEnumerable<(Entidade, VendaProduto)> GetQueryVendasProdutos(DateOnly dataInicial, DateOnly dataFinal, bool todasAsVendas)
+        public IEnumerable<(Entidade entidade, VendaProduto vendaProduto)> GetQueryVendasProdutos(DateOnly dataInicial, DateOnly dataFinal, bool todasAsVendas)
         {
             // todasAsVendas picks all four sources together, either the full sets or the
             // out-of-period sets. Both dates are inclusive, so equal dates cover one day.
@@ -31,7 +31,7 @@ namespace ValraRen.Model.Elemento
         /// from the out-of-period sets. A line is kept only if its product, its sale and its Campo2
         /// all match, so an empty list yields nothing.
         /// </summary>
-        public IEnumerable<(Entidade, VendaProduto)> GetQueryVendasProdutos(IEnumerable<ValraRen.VirtualDatabase.DataModel.Venda> vendas, IEnumerable<VendaProduto> vendasProdutos)
+        public IEnumerable<(Entidade entidade, VendaProduto vendaProduto)> GetQueryVendasProdutos(IEnumerable<ValraRen.VirtualDatabase.DataModel.Venda> vendas, IEnumerable<VendaProduto> vendasProdutos)
         {
             var baseQuery =
                 from produto in _virtualDatabase.ProdutosCampos2ForaPeriodo
@@ -43,7 +43,7 @@ namespace ValraRen.Model.Elemento
             return baseQuery;
         }
 
-        public IEnumerable<(Entidade, Cliente)> GetQueryClientes()
+        public IEnumerable<(Entidade entidade, VirtualDatabase.DataModel.Cliente cliente)> GetQueryClientes()
         {
             // The parameterless form always passes false.
             return GetQueryClientes(false);

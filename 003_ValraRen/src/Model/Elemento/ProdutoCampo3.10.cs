@@ -10,7 +10,7 @@ public partial class ProdutoCampo3 : IElemento, IElementoFiltro
     /// every sold product line that links them; callers wanting distinct customers must
     /// deduplicate.
     /// </summary>
-    public IEnumerable<(Entidade elemento, Cliente cliente)> GetQueryClientes(DateOnly dataInicial, DateOnly dataFinal, bool todasAsVendas)
+    public IEnumerable<(Entidade entidade, VirtualDatabase.DataModel.Cliente cliente)> GetQueryClientes(DateOnly dataInicial, DateOnly dataFinal, bool todasAsVendas)
     {
         // Every source below follows the same flag, so the joins never mix the full data set with
         // the outside-period subset.
@@ -53,7 +53,7 @@ public partial class ProdutoCampo3 : IElemento, IElementoFiltro
     /// values and customers always come from the outside-period sets, so sales whose customer or
     /// product is absent there are dropped.
     /// </summary>
-    public IEnumerable<(Entidade elemento, Cliente cliente)> GetQueryClientes(IEnumerable<Venda> vendas, IEnumerable<VendaProduto> vendasProdutos)
+    public IEnumerable<(Entidade entidade, VirtualDatabase.DataModel.Cliente cliente)> GetQueryClientes(IEnumerable<Venda> vendas, IEnumerable<VendaProduto> vendasProdutos)
     {
         var queryProdutoCampo3Produto = from ProdutoCampo3 in _virtualDatabase.ProdutosCampos3ForaPeriodo
                                         join produto in _virtualDatabase.ProdutosForaPeriodo on ProdutoCampo3.ID equals produto.Campo3ID

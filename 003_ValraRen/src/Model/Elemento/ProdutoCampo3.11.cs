@@ -1,6 +1,5 @@
 using Cyreren.Helpers.Datas;
 using ValraRen.VirtualDatabase.DataModel;
-using ValraRen.Services.Filtragens.Agregador;
 
 namespace ValraRen.Model.Elemento;
 

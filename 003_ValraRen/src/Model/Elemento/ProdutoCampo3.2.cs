@@ -1,5 +1,3 @@
-using LowUtility;
-using ValraRen.Base.Util.Log;
 using ValraRen.VirtualDatabase.DataModel;
 using System;
 using System.Collections.Generic;

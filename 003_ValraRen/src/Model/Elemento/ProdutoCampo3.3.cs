@@ -9,10 +9,8 @@ using System.Windows;
 using System.Windows.Input;
 using Autofac;
 using Serilog;
-using ValraRen.Services.Database;
 using ValraRen.Services;
 using ValraRen.Helpers;
-using ValraRen.Services.Windows;
 
 namespace ValraRen.Model.Elemento;
 
@@ -26,7 +24,7 @@ public partial class ProdutoCampo3 : IElemento, IElementoFiltro
     public Dictionary<Entidade, IEnumerable<Venda>> GetVendasPorEntidade(ConsultaBancoOptions options)
     {
         var (vendas, vendasProduto) = options.GetTabelasVendasEVendasProdutos(_virtualDatabase);
-        var produtos = options.GetTabela<Produto>(_virtualDatabase);
+        var produtos = options.GetTabela<VirtualDatabase.DataModel.Produto>(_virtualDatabase);
 
         // Each sale appears once per matching sale line, so a sale with two lines of products
         // carrying the same value is listed twice under that key.

@@ -90,7 +90,7 @@ namespace ValraRen.Model.Elemento
             return result;
         }
 
-        public Dictionary<Entidade, IEnumerable<Cliente>> GetClientesPorEntidade()
+        public Dictionary<Entidade, IEnumerable<VirtualDatabase.DataModel.Cliente>> GetClientesPorEntidade()
         => GetClientesPorEntidade(false);
     }
 }

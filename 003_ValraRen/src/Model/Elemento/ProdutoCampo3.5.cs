@@ -1,8 +1,6 @@
 using Microsoft.Web.WebView2.Wpf;
 using ValraRen.VirtualDatabase.DataModel;
-using ValraRen.VirtualDatabase.Repositorio;
 using Cyreren.Helpers;
-using Cyreren.Theme;
 
 namespace ValraRen.Model.Elemento
 {
@@ -13,7 +11,7 @@ namespace ValraRen.Model.Elemento
         /// chaining joins from category to product, sale line, sale and customer. A customer
         /// appears once per matching sale line, so duplicates are kept.
         /// </summary>
-        public Dictionary<Entidade, IEnumerable<Cliente>> GetClientesPorEntidade(bool todasAsVendas)
+        public Dictionary<Entidade, IEnumerable<VirtualDatabase.DataModel.Cliente>> GetClientesPorEntidade(bool todasAsVendas)
         {
             // Each source switches together on todasAsVendas, so every join uses either the
             // filtered set or all sales, never a mix.
@@ -53,7 +51,7 @@ namespace ValraRen.Model.Elemento
         /// <summary>
         /// Date-range overload that always uses the filtered data set.
         /// </summary>
-        public Dictionary<Entidade, IEnumerable<Cliente>> GetClientesPorEntidade(DateOnly dataInicial, DateOnly dataFinal)
+        public Dictionary<Entidade, IEnumerable<VirtualDatabase.DataModel.Cliente>> GetClientesPorEntidade(DateOnly dataInicial, DateOnly dataFinal)
         {
             return GetClientesPorEntidade(dataInicial, dataFinal, false);
         }

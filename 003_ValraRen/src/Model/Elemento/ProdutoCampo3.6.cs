@@ -10,9 +10,8 @@ namespace ValraRen.Model.Elemento
     /// <summary>
     /// Campo de Produto que é utilizado para representar uma partição de fornecimento de vendas para produtos.
     /// </summary>
-    public class ProdutoCampo3 : IElemento, IElementoFiltro
+    public partial class ProdutoCampo3 : IElemento, IElementoFiltro
     {
-        private readonly DataModel.Database _virtualDatabase;
 
         /// <summary>
         /// Returns, for each product group that has at least one sale line whose sale was issued in

@@ -12,7 +12,7 @@ namespace ValraRen.Model.Elemento
         /// sales. Grouping values with no matching sale get no key, so an empty input yields an
         /// empty dictionary.
         /// </summary>
-        public Dictionary<Entidade, IEnumerable<Cliente>> GetClientesPorEntidade(
+        public Dictionary<Entidade, IEnumerable<VirtualDatabase.DataModel.Cliente>> GetClientesPorEntidade(
             IEnumerable<Venda> vendas,
             IEnumerable<VendaProduto> vendasProdutos
         )
@@ -61,7 +61,7 @@ namespace ValraRen.Model.Elemento
                 ? _virtualDatabase.TodosProdutosCampos3
                 : _virtualDatabase.ProdutosCampos3;
             
-            IEnumerable<Produto> produtos = todasAsVendas
+            IEnumerable<VirtualDatabase.DataModel.Produto> produtos = todasAsVendas
                 ? _virtualDatabase.TodosProdutos
                 : _virtualDatabase.Produtos;
 

@@ -75,8 +75,8 @@ public partial class ProdutoCampo3 : IElemento, IElementoFiltro
     /// <summary>
     /// With no argument, this defaults to the current-period sets.
     /// </summary>
-    public IEnumerable<(Entidade Entidades, VendaProduto VendaProduto)> GetQueryVendasProdutos () => GetQueryVendasProdutos(todasAsVendas: false);
-    public IEnumerable<(Entidade Entidades, VendaProduto VendaProduto)> GetQueryVendasProdutos (bool todasAsVendas)
+    public IEnumerable<(Entidade entidade, VendaProduto vendaProduto)> GetQueryVendasProdutos () => GetQueryVendasProdutos(todasAsVendas: false);
+    public IEnumerable<(Entidade entidade, VendaProduto vendaProduto)> GetQueryVendasProdutos (bool todasAsVendas)
     {
         var campos3 = todasAsVendas ? _virtualDatabase.TodosProdutosCampos3 : _virtualDatabase.ProdutosCampos3;
         var produtos = todasAsVendas ? _virtualDatabase.TodosProdutos : _virtualDatabase.Produtos;
@@ -103,5 +103,5 @@ public partial class ProdutoCampo3 : IElemento, IElementoFiltro
         // virtual database sets.
         return query;
     }
-    public IEnumerable<(Entidade Entidades, VendaProduto VendaProduto)> GetQueryVendasProdutos (DateOnly dataInicial, DateOnly dataFinal) => GetQueryVendasProdutos(dataInicial, dataFinal, todasAsVendas: false);
+    public IEnumerable<(Entidade entidade, VendaProduto vendaProduto)> GetQueryVendasProdutos (DateOnly dataInicial, DateOnly dataFinal) => GetQueryVendasProdutos(dataInicial, dataFinal, todasAsVendas: false);
 }

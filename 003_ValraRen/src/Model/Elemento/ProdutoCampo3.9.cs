@@ -7,7 +7,7 @@ namespace ValraRen.Model.Elemento
 {
     public partial class ProdutoCampo3 : IElemento, IElementoFiltro
     {
-        public IEnumerable<(Entidade protabela, Cliente cliente)> GetQueryClientes(bool todasAsVendas)
+        public IEnumerable<(Entidade entidade, VirtualDatabase.DataModel.Cliente cliente)> GetQueryClientes(bool todasAsVendas)
         {
             var produtoCampo3 = todasAsVendas ? _virtualDatabase.TodosProdutosCampos3 : _virtualDatabase.ProdutosCampos3;
             
@@ -44,7 +44,7 @@ namespace ValraRen.Model.Elemento
         /// <summary>
         /// Passes false, so this overload always reads the filtered sets.
         /// </summary>
-        public IEnumerable<(Entidade protabela, Cliente cliente)> GetQueryClientes(DateOnly dataInicial, DateOnly dataFinal)
+        public IEnumerable<(Entidade entidade, VirtualDatabase.DataModel.Cliente cliente)> GetQueryClientes(DateOnly dataInicial, DateOnly dataFinal)
             => GetQueryClientes(dataInicial, dataFinal, false);
     }
 }

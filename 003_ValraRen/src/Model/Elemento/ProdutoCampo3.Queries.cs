@@ -11,7 +11,7 @@ namespace ValraRen.Model.Elemento
         /// The query is deferred. The joins and the date filter run again on each enumeration,
         /// against whatever the collections hold at that time.
         /// </summary>
-        public IEnumerable<(Entidade Entidade, VendaProduto vendaProduto)> GetQueryVendasProdutos(DateOnly dataInicial, DateOnly dataFinal, bool todasAsVendas)
+        public IEnumerable<(Entidade entidade, VendaProduto vendaProduto)> GetQueryVendasProdutos(DateOnly dataInicial, DateOnly dataFinal, bool todasAsVendas)
         {
             // When todasAsVendas is false, all four sources come from the ForaPeriodo collections.
             // They are chosen together so every join step reads the same set.
@@ -44,7 +44,7 @@ namespace ValraRen.Model.Elemento
         /// Only the sold items and sales passed in are used, and no date filter is applied.
         /// Groupings and products always come from the ForaPeriodo collections.
         /// </summary>
-        public IEnumerable<(Entidade Entidade, VendaProduto vendaProduto)> GetQueryVendasProdutos(IEnumerable<Venda> vendas, IEnumerable<VendaProduto> vendasProdutos)
+        public IEnumerable<(Entidade entidade, VendaProduto vendaProduto)> GetQueryVendasProdutos(IEnumerable<Venda> vendas, IEnumerable<VendaProduto> vendasProdutos)
         {
             var produtosForaPeriodo = _virtualDatabase.ProdutosCampos3ForaPeriodo;
             var joinProduto = produtosForaPeriodo.Join(inner: _virtualDatabase.ProdutosForaPeriodo,
@@ -62,7 +62,7 @@ namespace ValraRen.Model.Elemento
             return products;
         }
 
-        public IEnumerable<(Entidade Entidade, Cliente Cliente)> GetQueryClientes()
+        public IEnumerable<(Entidade entidade, VirtualDatabase.DataModel.Cliente cliente)> GetQueryClientes()
         {
             // Equivalent to calling GetQueryClientes(false).
             return GetQueryClientes(false);

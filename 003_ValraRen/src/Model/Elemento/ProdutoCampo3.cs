@@ -6,7 +6,7 @@ using System.Collections.Generic;
 using System.Linq;
 using System.Windows;
 using System.Windows.Media;
-using static ValraRen.Views.Controls.PopupSelecao;
+using ValraRen.Views.Controls.PopupSelecao;
 
 namespace ValraRen.Model.Elemento
 {
@@ -77,7 +77,7 @@ namespace ValraRen.Model.Elemento
 
         public double GetTotal(DateOnly dataInicial, DateOnly dataFinal, bool todasAsVendas)
         {
-            IEnumerable<Produto> produtos;
+            IEnumerable<VirtualDatabase.DataModel.Produto> produtos;
 
             if (!todasAsVendas)
                 produtos = _virtualDatabase.ProdutosForaPeriodo;
@@ -164,7 +164,7 @@ namespace ValraRen.Model.Elemento
                 produtosCampos3 = todosProdutosCampos3;
             }
 
-            IEnumerable<Produto> produtos;
+            IEnumerable<VirtualDatabase.DataModel.Produto> produtos;
 
             if (!todasAsVendas)
                 produtos = _virtualDatabase.Produtos;

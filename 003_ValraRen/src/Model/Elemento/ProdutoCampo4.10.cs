@@ -4,9 +4,8 @@ namespace ValraRen.Model.Elemento;
 
 public partial class ProdutoCampo4 : IElemento, IElementoFiltro
 {
-    private readonly Database _virtualDatabase;
 
-    public IEnumerable<(Entidade, Cliente)> GetQueryClientes(bool todasAsVendas)
+    public IEnumerable<(Entidade entidade, VirtualDatabase.DataModel.Cliente cliente)> GetQueryClientes(bool todasAsVendas)
     {
         // Every source is picked by the same flag, so the filtered view and the all-sales view are
         // never mixed within one query.
@@ -44,5 +43,5 @@ public partial class ProdutoCampo4 : IElemento, IElementoFiltro
         return queryProdutosECampo4_Cliente;
     }
 
-    public IEnumerable<(Entidade, Cliente)> GetQueryClientes(DateOnly dataInicial, DateOnly dataFinal) => GetQueryClientes(dataInicial, dataFinal, false);
+    public IEnumerable<(Entidade entidade, VirtualDatabase.DataModel.Cliente cliente)> GetQueryClientes(DateOnly dataInicial, DateOnly dataFinal) => GetQueryClientes(dataInicial, dataFinal, false);
 }

@@ -12,7 +12,7 @@ namespace ValraRen.Model.Elemento
         /// for every item and sale, with no deduplication. The query is deferred and reads the
         /// chosen collections when enumerated.
         /// </summary>
-        public IEnumerable<(Entidade, Cliente)> GetQueryClientes(DateOnly dataInicial, DateOnly dataFinal, bool todasAsVendas)
+        public IEnumerable<(Entidade entidade, VirtualDatabase.DataModel.Cliente cliente)> GetQueryClientes(DateOnly dataInicial, DateOnly dataFinal, bool todasAsVendas)
         {
             // The same flag picks every source, so the joins never mix full and out-of-period
             // data.
@@ -53,7 +53,7 @@ namespace ValraRen.Model.Elemento
             return result;
         }
 
-        public IEnumerable<(Entidade, Cliente)> GetQueryClientes(IEnumerable<Venda> vendas, IEnumerable<VendaProduto> vendasProdutos)
+        public IEnumerable<(Entidade entidade, VirtualDatabase.DataModel.Cliente cliente)> GetQueryClientes(IEnumerable<Venda> vendas, IEnumerable<VendaProduto> vendasProdutos)
         {
             // Classifications, products and customers always come from the out-of-period sets
             // here, whatever period the supplied sales belong to.

@@ -1,17 +1,7 @@
 using System.Collections.Concurrent;
 using System.Linq;
-using ValraRen.Framework;
-using ValraRen.Framework.Pool;
-using ValraRen.Model.ModelConsulta;
 using ValraRen.VirtualDatabase;
-using ValraRen.VirtualDatabase.Comparer;
 using ValraRen.VirtualDatabase.DataModel;
-using ValraRen.Framework.Helper;
-using ValraRen.VirtualDatabase.DataViewObject;
-using ValraRen.VirtualDatabase.Iterator;
-using ValraRen.VirtualDatabase.Processor;
-using ValraRen.VirtualDatabase.Pool;
-using ValraRen.VirtualDatabase.SortedList;
 
 namespace ValraRen.Model.Elemento;
 
@@ -25,7 +15,7 @@ public partial class ProdutoCampo4 : IElemento, IElementoFiltro
 	public Dictionary<Entidade, IEnumerable<Venda>> GetVendasPorEntidade(ConsultaBancoOptions options)
 	{
 		var (vendas, vendasProduto) = options.GetTabelasVendasEVendasProdutos(_virtualDatabase);
-		var produtos = options.GetTabela<Produto>(_virtualDatabase);
+		var produtos = options.GetTabela<VirtualDatabase.DataModel.Produto>(_virtualDatabase);
 
 		return options.GetTabela<VirtualDatabase.DataModel.ProdutoCampo4>(_virtualDatabase)
 			.Join(produtos, produtoCampo4 => produtoCampo4.ID, produto => produto.Campo4ID,

@@ -130,7 +130,7 @@ public partial class ProdutoCampo4 : IElemento, IElementoFiltro
         return vendasPorProdutoCampo4;
     }
 
-    public Dictionary<Entidade, IEnumerable<Cliente>> GetClientesPorEntidade()
+    public Dictionary<Entidade, IEnumerable<VirtualDatabase.DataModel.Cliente>> GetClientesPorEntidade()
     {
         // Delegates with false, so this overload never uses the full table set.
         var clientesPorProdutoCampo4 = GetClientesPorEntidade(false);

@@ -12,7 +12,7 @@ namespace ValraRen.Model.Elemento
         /// Values with no matching customer are absent from the result. A customer repeats in a
         /// group once per matching sale line.
         /// </summary>
-        public Dictionary<Entidade, IEnumerable<Cliente>> GetClientesPorEntidade(bool todasAsVendas)
+        public Dictionary<Entidade, IEnumerable<VirtualDatabase.DataModel.Cliente>> GetClientesPorEntidade(bool todasAsVendas)
         {
             // todasAsVendas picks every source from the full set or every source from the current
             // selection, so the four joins never mix the two.
@@ -39,7 +39,7 @@ namespace ValraRen.Model.Elemento
         /// <summary>
         /// Passes false, so this overload reads the current selection.
         /// </summary>
-        public Dictionary<Entidade, IEnumerable<Cliente>> GetClientesPorEntidade(DateOnly dataInicial, DateOnly dataFinal)
+        public Dictionary<Entidade, IEnumerable<VirtualDatabase.DataModel.Cliente>> GetClientesPorEntidade(DateOnly dataInicial, DateOnly dataFinal)
         {
             return GetClientesPorEntidade(dataInicial, dataFinal, false);
         }

@@ -7,7 +7,7 @@ namespace ValraRen.Model.Elemento
 {
     public partial class ProdutoCampo4 : IElemento, IElementoFiltro
     {
-        public Dictionary<Entidade, IEnumerable<Cliente>> GetClientesPorEntidade(DateOnly dataInicial,
+        public Dictionary<Entidade, IEnumerable<VirtualDatabase.DataModel.Cliente>> GetClientesPorEntidade(DateOnly dataInicial,
             DateOnly dataFinal, bool todasAsVendas)
         {
 

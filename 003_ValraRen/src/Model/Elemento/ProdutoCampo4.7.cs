@@ -11,7 +11,7 @@ namespace ValraRen.Model.Elemento
         /// Each category maps to every customer of a matching sale, with repeats: a customer who
         /// bought twice appears twice. Categories without sales are absent, not empty.
         /// </summary>
-        public Dictionary<Entidade, IEnumerable<Cliente>> GetClientesPorEntidade(IEnumerable<Venda> vendas, IEnumerable<VendaProduto> vendasProdutos)
+        public Dictionary<Entidade, IEnumerable<VirtualDatabase.DataModel.Cliente>> GetClientesPorEntidade(IEnumerable<Venda> vendas, IEnumerable<VendaProduto> vendasProdutos)
         {
             var clientesPorProdutoCarecteristica = _virtualDatabase.ProdutosCampos4ForaPeriodo
                 .Join(_virtualDatabase.ProdutosForaPeriodo, produtoCampo4 => produtoCampo4.ID, produto => produto.Campo4ID, (produtoCampo4, produto) => new { produtoCampo4, produto })

@@ -53,12 +53,12 @@ namespace ValraRen.Model.Elemento
         #endregion
 
 
-        public IEnumerable<(Entidade Entidade, VendaProduto VendaProduto)> GetQueryVendasProdutos()
+        public IEnumerable<(Entidade entidade, VendaProduto vendaProduto)> GetQueryVendasProdutos()
         {
             return GetQueryVendasProdutos(false);
         }
 
-        public IEnumerable<(Entidade Entidade, VendaProduto VendaProduto)> GetQueryVendasProdutos(bool todasAsVendas)
+        public IEnumerable<(Entidade entidade, VendaProduto vendaProduto)> GetQueryVendasProdutos(bool todasAsVendas)
         {
             // Without todasAsVendas, categories, products and items are all the period sets,
             // unlike GetTotalPorEntidade, which uses the ForaPeriodo sets.
@@ -72,7 +72,7 @@ namespace ValraRen.Model.Elemento
             return produtosJoin.Join(vendasProdutosParaUsar, a => a.produto.ID, vendaProduto => vendaProduto.ProdutoID, (a, vendaProduto) => (Entidade: (Entidade)a.ProdutoCampo4, VendaProduto: vendaProduto));
         }
 
-        public IEnumerable<(Entidade Entidade, VendaProduto VendaProduto)> GetQueryVendasProdutos(DateOnly dataInicial, DateOnly dataFinal)
+        public IEnumerable<(Entidade entidade, VendaProduto vendaProduto)> GetQueryVendasProdutos(DateOnly dataInicial, DateOnly dataFinal)
         {
             return GetQueryVendasProdutos(dataInicial, dataFinal, false);
         }

@@ -19,7 +19,7 @@ namespace ValraRen.Model.Elemento
         /// drop out rather than yielding empty rows. ID is cast to int to match the key type of
         /// Campo4ID and ProdutoID.
         /// </summary>
-        public IEnumerable<(Entidade Grupo, VendaProduto VendaProduto)> GetQueryVendasProdutos(DateOnly dataInicial, DateOnly dataFinal, bool todasAsVendas)
+        public IEnumerable<(Entidade entidade, VendaProduto vendaProduto)> GetQueryVendasProdutos(DateOnly dataInicial, DateOnly dataFinal, bool todasAsVendas)
             => (todasAsVendas ? _virtualDatabase.TodosProdutosCampos4 : _virtualDatabase.ProdutosCampos4ForaPeriodo)
             .Join(todasAsVendas ? _virtualDatabase.TodosProdutos : _virtualDatabase.ProdutosForaPeriodo,
                   ProdutoCampo4 => (int)ProdutoCampo4.ID,
@@ -39,7 +39,7 @@ namespace ValraRen.Model.Elemento
         /// Always uses the outside-period groups and products, but the sale items and sales passed
         /// in. No date filter is applied here, so the caller's lists decide the range.
         /// </summary>
-        public IEnumerable<(Entidade Grupo, VendaProduto VendaProduto)> GetQueryVendasProdutos(IEnumerable<Venda> vendas, IEnumerable<VendaProduto> vendasProdutos)
+        public IEnumerable<(Entidade entidade, VendaProduto vendaProduto)> GetQueryVendasProdutos(IEnumerable<Venda> vendas, IEnumerable<VendaProduto> vendasProdutos)
             => _virtualDatabase.ProdutosCampos4ForaPeriodo
        .Join(_virtualDatabase.ProdutosForaPeriodo,
              ProdutoCampo4 => (int)ProdutoCampo4.ID,
@@ -57,7 +57,7 @@ namespace ValraRen.Model.Elemento
         /// <summary>
         /// Defaults to false for GetQueryClientes.
         /// </summary>
-        public IEnumerable<(Entidade Grupo, Cliente Cliente)> GetQueryClientes()
+        public IEnumerable<(Entidade entidade, VirtualDatabase.DataModel.Cliente cliente)> GetQueryClientes()
             => GetQueryClientes(false);
 
     }

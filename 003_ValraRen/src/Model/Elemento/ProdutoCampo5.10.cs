@@ -8,10 +8,10 @@ namespace ValraRen.Model.Elemento
     public partial class ProdutoCampo5: IElemento, IElementoFiltro
     {
 
-        public IEnumerable<(Entidade, Cliente)> GetQueryClientes(bool todasAsVendas)
+        public IEnumerable<(Entidade entidade, VirtualDatabase.DataModel.Cliente cliente)> GetQueryClientes(bool todasAsVendas)
         {
             IEnumerable<ValraRen.VirtualDatabase.DataModel.ProdutoCampo5> produtosCampos5 = !todasAsVendas ? _virtualDatabase.ProdutosCampos5 : _virtualDatabase.TodosProdutosCampos5;
-            IEnumerable<Produto> produtos = !todasAsVendas ? _virtualDatabase.Produtos : _virtualDatabase.TodosProdutos;
+            IEnumerable<VirtualDatabase.DataModel.Produto> produtos = !todasAsVendas ? _virtualDatabase.Produtos : _virtualDatabase.TodosProdutos;
 
             // Inner joins throughout: values with no products, products never sold, or sales
             // without a matching customer drop out.
@@ -22,7 +22,7 @@ namespace ValraRen.Model.Elemento
             var produtosComProdutosCampos5ComVendaProduto = produtosComProdutosCampos5.Join(vendasProduto, a => a.produto.ID, vendaProduto => vendaProduto.ProdutoID, (a, vendaProduto) => new { a, vendaProduto });
 
             IEnumerable<Venda> vendas = !todasAsVendas ? _virtualDatabase.Vendas : _virtualDatabase.TodasVendas;
-            IEnumerable<Cliente> clientes = !todasAsVendas ? _virtualDatabase.Clientes : _virtualDatabase.TodosClientes;
+            IEnumerable<VirtualDatabase.DataModel.Cliente> clientes = !todasAsVendas ? _virtualDatabase.Clientes : _virtualDatabase.TodosClientes;
 
             var clientesComVendasComProdutosCampo5 = produtosComProdutosCampos5ComVendaProduto.Join(vendas, a => a.vendaProduto.VendaID, venda => venda.ID, (a, venda) => new { a, venda }).Join(clientes, a => a.venda.ClienteID, cliente => cliente.ID, (a, cliente) => new { a, cliente });
 
@@ -32,7 +32,7 @@ namespace ValraRen.Model.Elemento
             return clientesComVendasComProdutosCampo5.GroupBy(a => new { a.a.a.a.produtoCampo5, a.cliente }, a => a.a.venda).Select(g => ((Entidade)g.Key.produtoCampo5, g.Key.cliente));
         }
 
-        public IEnumerable<(Entidade, Cliente)> GetQueryClientes(DateOnly dataInicial, DateOnly dataFinal)
+        public IEnumerable<(Entidade entidade, VirtualDatabase.DataModel.Cliente cliente)> GetQueryClientes(DateOnly dataInicial, DateOnly dataFinal)
         {
             // Forwards to an overload with a bool third argument set to false.
             return GetQueryClientes(dataInicial, dataFinal, false);

@@ -6,7 +6,7 @@ namespace ValraRen.Model.Elemento {
         /// todasAsVendas picks the full sets or the outside-period sets for all four sources
         /// together, so every join compares rows from the same set.
         /// </summary>
-        public IEnumerable<(Entidade Elemento, Cliente Cliente)> GetQueryClientes(DateOnly dataInicial, DateOnly dataFinal, Boolean todasAsVendas) {
+        public IEnumerable<(Entidade entidade, VirtualDatabase.DataModel.Cliente cliente)> GetQueryClientes(DateOnly dataInicial, DateOnly dataFinal, Boolean todasAsVendas) {
             var ProdutoCampo5 = todasAsVendas
                 ? _virtualDatabase.TodosProdutosCampos5
                 : _virtualDatabase.ProdutosCampos5ForaPeriodo;
@@ -50,7 +50,7 @@ namespace ValraRen.Model.Elemento {
         /// whatever vendas and vendasProdutos the caller passes in. A sale line, sale or customer
         /// with no match in them is dropped.
         /// </summary>
-        public IEnumerable<(Entidade Elemento, Cliente Cliente)> GetQueryClientes(IEnumerable<Venda> vendas, IEnumerable<VendaProduto> vendasProdutos) {
+        public IEnumerable<(Entidade entidade, VirtualDatabase.DataModel.Cliente cliente)> GetQueryClientes(IEnumerable<Venda> vendas, IEnumerable<VendaProduto> vendasProdutos) {
             var join_Produto_Campo5 = _virtualDatabase.ProdutosCampos5ForaPeriodo.Join(_virtualDatabase.ProdutosForaPeriodo,
                 ProdutoCampo5 => ProdutoCampo5.ID,
                 produto => produto.Campo5ID,

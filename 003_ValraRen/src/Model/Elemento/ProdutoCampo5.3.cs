@@ -7,11 +7,11 @@ public partial class ProdutoCampo5 : IElemento, IElementoFiltro
 	public Dictionary<Entidade, IEnumerable<Venda>> GetVendasPorEntidade(ConsultaBancoOptions options)
 	{
 		(IEnumerable<Venda> vendas, IEnumerable<VendaProduto> produtosDasVendas) = options.GetTabelasVendasEVendasProdutos(_virtualDatabase);
-		IEnumerable<Produto> produtos = options.GetTabela<Produto>(_virtualDatabase);
+		IEnumerable<VirtualDatabase.DataModel.Produto> produtos = options.GetTabela<VirtualDatabase.DataModel.Produto>(_virtualDatabase);
 		// Inner joins keep only attribute values that have products with sale lines in a sale, so
 		// values with no sales never become keys. A sale appears once per matching sale line, so
 		// it can repeat under one key.
-		return options.GetTabela<ValraRen.VirtualDatabase.DataModel.ProdutoCampo5>(_virtualDatabase).Join(produtos, (ValraRen.VirtualDatabase.DataModel.ProdutoCampo5 produtoCampo5) => produtoCampo5.ID, (Produto produto) => produto.Campo5ID, (ValraRen.VirtualDatabase.DataModel.ProdutoCampo5 produtoCampo5, Produto produto) => new
+		return options.GetTabela<ValraRen.VirtualDatabase.DataModel.ProdutoCampo5>(_virtualDatabase).Join(produtos, (ValraRen.VirtualDatabase.DataModel.ProdutoCampo5 produtoCampo5) => produtoCampo5.ID, (VirtualDatabase.DataModel.Produto produto) => produto.Campo5ID, (ValraRen.VirtualDatabase.DataModel.ProdutoCampo5 produtoCampo5, VirtualDatabase.DataModel.Produto produto) => new
 		{
 			produtoCampo5,
 			produto

@@ -56,7 +56,7 @@ namespace ValraRen.Model.Elemento
         /// <summary>
         /// Always uses false for the flag.
         /// </summary>
-        public Dictionary<Entidade, IEnumerable<Cliente>> GetClientesPorEntidade() =>
+        public Dictionary<Entidade, IEnumerable<VirtualDatabase.DataModel.Cliente>> GetClientesPorEntidade() =>
             GetClientesPorEntidade(false);
     }
 }

@@ -12,7 +12,7 @@ namespace ValraRen.Model.Elemento
         /// matching sale never appear as keys. A customer is repeated once per sold item line, not
         /// deduplicated.
         /// </summary>
-        public Dictionary<Entidade, IEnumerable<Cliente>> GetClientesPorEntidade(Boolean todasAsVendas)
+        public Dictionary<Entidade, IEnumerable<VirtualDatabase.DataModel.Cliente>> GetClientesPorEntidade(Boolean todasAsVendas)
         {
             // Every source flips together on todasAsVendas, so the chain never mixes all-sales
             // rows with filtered rows. Inner joins drop rows whose product, sale or customer is
@@ -33,7 +33,7 @@ namespace ValraRen.Model.Elemento
         /// <summary>
         /// Date-range overload always restricts to the currently filtered sales.
         /// </summary>
-        public Dictionary<Entidade, IEnumerable<Cliente>> GetClientesPorEntidade(DateOnly dataInicial, DateOnly dataFinal)
+        public Dictionary<Entidade, IEnumerable<VirtualDatabase.DataModel.Cliente>> GetClientesPorEntidade(DateOnly dataInicial, DateOnly dataFinal)
         {
             return GetClientesPorEntidade(dataInicial, dataFinal, todasAsVendas: false);
         }

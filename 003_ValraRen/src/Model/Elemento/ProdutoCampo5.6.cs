@@ -13,7 +13,7 @@ namespace ValraRen.Model.Elemento
         /// those sales. Categories with no matching sale are absent. The flag picks the full lists
         /// or the out-of-period lists for every join.
         /// </summary>
-        public Dictionary<Entidade, IEnumerable<Cliente>> GetClientesPorEntidade(DateOnly dataInicial, DateOnly dataFinal, bool todasAsVendas)
+        public Dictionary<Entidade, IEnumerable<VirtualDatabase.DataModel.Cliente>> GetClientesPorEntidade(DateOnly dataInicial, DateOnly dataFinal, bool todasAsVendas)
         {
             // Produto Campo5
             var listaProdutoCampos5 = todasAsVendas ? _virtualDatabase.TodosProdutosCampos5 : _virtualDatabase.ProdutosCampos5ForaPeriodo;

@@ -13,7 +13,7 @@ public partial class ProdutoCampo5 : IElemento, IElementoFiltro
     /// groups with at least one matching sale appear; a customer is repeated once per matching sale
     /// line, so duplicates are kept.
     /// </summary>
-    public Dictionary<Entidade, IEnumerable<Cliente>> GetClientesPorEntidade(
+    public Dictionary<Entidade, IEnumerable<VirtualDatabase.DataModel.Cliente>> GetClientesPorEntidade(
         IEnumerable<Venda> vendas, 
         IEnumerable<VendaProduto> vendasProdutos)
     {

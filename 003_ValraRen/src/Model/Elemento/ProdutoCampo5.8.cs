@@ -63,13 +63,13 @@ namespace ValraRen.Model.Elemento
                 .ToDictionary(x => x.Elemento, x => (object)x.ProdutosCampos5);
         }
 
-        public IEnumerable<(Entidade, VendaProduto VendaProduto)> GetQueryVendasProdutos()
+        public IEnumerable<(Entidade entidade, VendaProduto vendaProduto)> GetQueryVendasProdutos()
         {
             // Defaults to the period-bound sets.
             return GetQueryVendasProdutos(false);
         }
 
-        public IEnumerable<(Entidade, VendaProduto VendaProduto)> GetQueryVendasProdutos(bool todasAsVendas)
+        public IEnumerable<(Entidade entidade, VendaProduto vendaProduto)> GetQueryVendasProdutos(bool todasAsVendas)
         {
             var produtosCampos5 = !todasAsVendas
                 ? _virtualDatabase.ProdutosCampos5
@@ -93,7 +93,7 @@ namespace ValraRen.Model.Elemento
                 (a, vendaProduto) => ((Entidade)a.ProdutoCampo5, vendaProduto));
         }
 
-        public IEnumerable<(Entidade, VendaProduto VendaProduto)> GetQueryVendasProdutos(DateOnly dataInicial,
+        public IEnumerable<(Entidade entidade, VendaProduto vendaProduto)> GetQueryVendasProdutos(DateOnly dataInicial,
             DateOnly dataFinal)
         {
             // Defaults to the period-bound sets; the three-argument overload lives in another part

@@ -1,4 +1,3 @@
-using LiveCharts;
 using System;
 using System.Collections.Generic;
 using System.Linq;
@@ -14,7 +13,7 @@ namespace ValraRen.Model.Elemento
         /// <param name="dataInicial">Data inicial do periodo</param>
         /// <param name="dataFinal">Data final do periodo</param>
         /// <param name="todasAsVendas">Filtros da tela possuem os status de Venda todos selecionados</param>
-        public IEnumerable<(Entidade, VendaProduto)> GetQueryVendasProdutos(DateOnly dataInicial, DateOnly dataFinal, bool todasAsVendas)
+        public IEnumerable<(Entidade entidade, VendaProduto vendaProduto)> GetQueryVendasProdutos(DateOnly dataInicial, DateOnly dataFinal, bool todasAsVendas)
         {
             //Setar em qual coluna de cada tabela os dados serão procurados
             var query = ((!todasAsVendas) ? _virtualDatabase.ProdutosCampos5ForaPeriodo
@@ -46,7 +45,7 @@ namespace ValraRen.Model.Elemento
         /// product with no Campo5 match yields nothing. The joins are inner joins, so duplicate IDs
         /// in any input yield one tuple per match.
         /// </summary>
-        public IEnumerable<(Entidade, VendaProduto)> GetQueryVendasProdutos(IEnumerable<Venda> vendas, IEnumerable<VendaProduto> vendasProdutos)
+        public IEnumerable<(Entidade entidade, VendaProduto vendaProduto)> GetQueryVendasProdutos(IEnumerable<Venda> vendas, IEnumerable<VendaProduto> vendasProdutos)
         {
             //nao usar vendas.Join pq um produto pode ter multiplos campo5 compartilhados (outros group by teriam esse problema tambem)
             var query = _virtualDatabase.ProdutosCampos5ForaPeriodo.Join(_virtualDatabase.ProdutosForaPeriodo,
@@ -70,6 +69,6 @@ namespace ValraRen.Model.Elemento
         /// <summary>
         /// Realiza uma query nos Clientes no VirtualDatabase, para ser utilizado em Graficos, usando x/y e possivelmente z
         /// </summary>
-        public IEnumerable<(Entidade, Cliente)> GetQueryClientes() => GetQueryClientes(false);
+        public IEnumerable<(Entidade entidade, VirtualDatabase.DataModel.Cliente cliente)> GetQueryClientes() => GetQueryClientes(false);
     }
 }

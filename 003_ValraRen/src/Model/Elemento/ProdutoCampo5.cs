@@ -1,3 +1,4 @@
+using ValraRen.Views.Controls.PopupSelecao;
 using System;
 using System.Collections.Generic;
 using System.Linq;
@@ -50,7 +51,7 @@ namespace ValraRen.Model.Elemento
         /// <summary>
         /// Identifica o tipo da tabela Campo5 de produto.
         /// </summary>
-        public eTipo? TipoBanco => eTipo.Campo5Produto;
+        public eTipo? TipoBanco => eTipo.ProdutoCampo5;
 
         /// <summary>
         /// Identifica o tipo da constante.
@@ -80,7 +81,7 @@ namespace ValraRen.Model.Elemento
         /// First throws when Tipos has no Campo5Produto entry, so that entry must be loaded before
         /// access is checked.
         /// </summary>
-        public bool PossuiAcesso => _virtualDatabase.Tipos.First(x => x.TipoColuna == eTipo.Campo5Produto).Ativo;
+        public bool PossuiAcesso => _virtualDatabase.Tipos.First(x => x.TipoColuna == eTipo.ProdutoCampo5).Ativo;
 
         public bool RankingInvertido => false;
 
@@ -130,7 +131,7 @@ namespace ValraRen.Model.Elemento
 
         public double GetTotal(DateOnly dataInicial, DateOnly dataFinal, bool todasAsVendas)
         {
-            IEnumerable<Produto> produtos;
+            IEnumerable<VirtualDatabase.DataModel.Produto> produtos;
             IEnumerable<VendaProduto> vendasProduto;
             IEnumerable<Venda> vendas;
 
@@ -194,7 +195,7 @@ namespace ValraRen.Model.Elemento
         public Dictionary<Entidade, IEnumerable<VendaProduto>> GetVendasProdutosPorEntidade(bool todasAsVendas)
         {
             IEnumerable<ValraRen.VirtualDatabase.DataModel.ProdutoCampo5> produtoCampo5;
-            IEnumerable<Produto> produtos;
+            IEnumerable<VirtualDatabase.DataModel.Produto> produtos;
             IEnumerable<VendaProduto> vendasProduto;
 
             if (todasAsVendas == false)

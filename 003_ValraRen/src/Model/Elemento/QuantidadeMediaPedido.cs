@@ -1,3 +1,4 @@
+using ValraRen.Views.Controls.PopupSelecao;
 using System;
 using System.Data;
 using System.Collections.Generic;
@@ -97,7 +98,7 @@ namespace ValraRen.Model.Elemento
                 .ToDictionary(x => x.Elemento, x => (object)x.QuantidadeMediaPedido);
         }
 
-        public Dictionary<Helpers.Datas.Periodo, object> GetTotalPorPeriodo(Func<DateOnly, Helpers.Datas.Periodo> getPeriodo)
+        public Dictionary<Cyreren.Helpers.Datas.Periodo, object> GetTotalPorPeriodo(Func<DateOnly, Cyreren.Helpers.Datas.Periodo> getPeriodo)
         {
             // This is an inner join on venda.ID and VendaID. A sale with no product lines, or a
             // product line with no matching sale, is left out. A period with no joined rows gets
@@ -115,7 +116,7 @@ namespace ValraRen.Model.Elemento
                 })
                 .ToDictionary(x => x.Periodo, x => (object)x.QuantidadeMedia);
         }
-        public Dictionary<Helpers.Datas.Periodo, object> GetTotalPorPeriodo(Func<DateOnly, Helpers.Datas.Periodo> getPeriodo, DateOnly dataInicial, DateOnly dataFinal)
+        public Dictionary<Cyreren.Helpers.Datas.Periodo, object> GetTotalPorPeriodo(Func<DateOnly, Cyreren.Helpers.Datas.Periodo> getPeriodo, DateOnly dataInicial, DateOnly dataFinal)
         {
             // The range is inclusive at both ends, so sales issued on dataInicial or dataFinal are
             // counted. Filtering runs after the join, so only product lines of sales inside the
@@ -134,7 +135,7 @@ namespace ValraRen.Model.Elemento
                 })
                 .ToDictionary(x => x.Periodo, x => (object)x.QuantidadeMedia);
         }
-        public Dictionary<Helpers.Datas.Periodo, object> GetTotalPorPeriodo(Func<DateOnly, Helpers.Datas.Periodo> getPeriodo, List<VirtualDatabase.DataModel.Venda> vendas, List<VirtualDatabase.DataModel.VendaProduto> vendasProdutos)
+        public Dictionary<Cyreren.Helpers.Datas.Periodo, object> GetTotalPorPeriodo(Func<DateOnly, Cyreren.Helpers.Datas.Periodo> getPeriodo, List<VirtualDatabase.DataModel.Venda> vendas, List<VirtualDatabase.DataModel.VendaProduto> vendasProdutos)
         {
             // This works on the caller's lists, not on the database, and follows the same join
             // rules as the overall version.

@@ -3,7 +3,6 @@ using System.Windows.Media;
 using ValraRen.Helpers;
 using ValraRen.VirtualDatabase;
 using ValraRen.VirtualDatabase.DataModel;
-using ValraRen.VirtualDatabase.Extensions;
 using ValraRen.Views.Controls.PopupSelecao;
 using Cyreren.Helpers.Datas;
 using Cyreren.Services.Model;

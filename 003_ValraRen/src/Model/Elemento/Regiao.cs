@@ -1,3 +1,4 @@
+using ValraRen.Views.Controls.PopupSelecao;
 using ValraRen.Helpers;
 using ValraRen.Views.Controls;
 using ValraRen.VirtualDatabase.DataModel;
@@ -26,7 +27,7 @@ namespace ValraRen.Model.Elemento
         public bool PermiteHistorico => true;
         public bool PermiteFiltroDados => true;
         public Tipo? TipoBanco => Tipo.Regiao;
-        public PopupSelecao.eTipoSelecao TipoElemento => PopupSelecao.eTipoSelecao.Regiao;
+        public eTipoSelecao TipoElemento => eTipoSelecao.Regiao;
         public Func<double, string> FormatoTotal => (valor) => valor.ToString("N0");
         public Func<double, string> FormatoMedia => (valor) => valor.ToString("N2");
         /// <summary>
@@ -266,7 +267,7 @@ namespace ValraRen.Model.Elemento
                 .ToDictionary(x => x.Regiao as Entidade, x => x.Vendas);
         }
 
-        public Dictionary<Entidade, IEnumerable<Cliente>> GetClientesPorEntidade()
+        public Dictionary<Entidade, IEnumerable<VirtualDatabase.DataModel.Cliente>> GetClientesPorEntidade()
         {
             return GetClientesPorEntidade(false);
         }
@@ -275,7 +276,7 @@ namespace ValraRen.Model.Elemento
         /// A client appears once per sale in the region, not once per region. Two sales to the same
         /// client give two entries in that region's list.
         /// </summary>
-        public Dictionary<Entidade, IEnumerable<Cliente>> GetClientesPorEntidade(bool todasAsVendas)
+        public Dictionary<Entidade, IEnumerable<VirtualDatabase.DataModel.Cliente>> GetClientesPorEntidade(bool todasAsVendas)
         {
             var regioes = todasAsVendas ? _virtualDatabase.TodasRegioes : _virtualDatabase.Regioes;
             var vendas = todasAsVendas ? _virtualDatabase.TodasVendas : _virtualDatabase.Vendas;
@@ -301,7 +302,7 @@ namespace ValraRen.Model.Elemento
                 .ToDictionary(x => x.Regiao as Entidade, x => x.Clientes);
         }
 
-        public Dictionary<Entidade, IEnumerable<Cliente>> GetClientesPorEntidade(DateOnly dataInicial, DateOnly dataFinal)
+        public Dictionary<Entidade, IEnumerable<VirtualDatabase.DataModel.Cliente>> GetClientesPorEntidade(DateOnly dataInicial, DateOnly dataFinal)
         {
             return GetClientesPorEntidade(dataInicial, dataFinal, false);
         }
@@ -310,7 +311,7 @@ namespace ValraRen.Model.Elemento
         /// The date range is applied after both joins, on the sale's Emissao. Regions whose sales
         /// all fall outside the range are left out.
         /// </summary>
-        public Dictionary<Entidade, IEnumerable<Cliente>> GetClientesPorEntidade(DateOnly dataInicial, DateOnly dataFinal, bool todasAsVendas)
+        public Dictionary<Entidade, IEnumerable<VirtualDatabase.DataModel.Cliente>> GetClientesPorEntidade(DateOnly dataInicial, DateOnly dataFinal, bool todasAsVendas)
         {
             var regioes = todasAsVendas ? _virtualDatabase.TodasRegioes : _virtualDatabase.RegioesForaPeriodo;
             var vendas = todasAsVendas ? _virtualDatabase.TodasVendas : _virtualDatabase.VendasForaPeriodo;
@@ -340,7 +341,7 @@ namespace ValraRen.Model.Elemento
         /// Regions and clients come from the ForaPeriodo sets, so a sale only counts if both its
         /// region and its client are in those sets.
         /// </summary>
-        public Dictionary<Entidade, IEnumerable<Cliente>> GetClientesPorEntidade(IEnumerable<Venda> vendas, IEnumerable<VendaProduto> vendasProdutos)
+        public Dictionary<Entidade, IEnumerable<VirtualDatabase.DataModel.Cliente>> GetClientesPorEntidade(IEnumerable<Venda> vendas, IEnumerable<VendaProduto> vendasProdutos)
         {
             var joinRegiaoVenda = _virtualDatabase.RegioesForaPeriodo
                 .Join(vendas,
@@ -516,7 +517,7 @@ namespace ValraRen.Model.Elemento
                     (a, vendaProduto) => ((Entidade)a.regiao, vendaProduto));
         }
 
-        public IEnumerable<(Entidade entidade, Cliente cliente)> GetQueryClientes()
+        public IEnumerable<(Entidade entidade, VirtualDatabase.DataModel.Cliente cliente)> GetQueryClientes()
         {
             return GetQueryClientes(false);
         }
@@ -525,7 +526,7 @@ namespace ValraRen.Model.Elemento
         /// Grouping by the (region, client) pair makes each pair appear once, however many sales
         /// link them.
         /// </summary>
-        public IEnumerable<(Entidade entidade, Cliente cliente)> GetQueryClientes(bool todasAsVendas)
+        public IEnumerable<(Entidade entidade, VirtualDatabase.DataModel.Cliente cliente)> GetQueryClientes(bool todasAsVendas)
         {
             var regioes = todasAsVendas ? _virtualDatabase.TodasRegioes : _virtualDatabase.Regioes;
             var vendas = todasAsVendas ? _virtualDatabase.TodasVendas : _virtualDatabase.Vendas;
@@ -552,7 +553,7 @@ namespace ValraRen.Model.Elemento
         /// This overload reads Regioes and Clientes, not the ForaPeriodo sets. The given sales must
         /// reference both sets to produce a pair.
         /// </summary>
-        public IEnumerable<(Entidade entidade, Cliente cliente)> GetQueryClientes(IEnumerable<Venda> vendas, IEnumerable<VendaProduto> vendasProdutos)
+        public IEnumerable<(Entidade entidade, VirtualDatabase.DataModel.Cliente cliente)> GetQueryClientes(IEnumerable<Venda> vendas, IEnumerable<VendaProduto> vendasProdutos)
         {
             var joinRegiaoVenda = _virtualDatabase.Regioes
                 .Join(vendas,
@@ -571,7 +572,7 @@ namespace ValraRen.Model.Elemento
             return joinQuery.Select(g => (g.Key.regiao, g.Key.cliente));
         }
 
-        public IEnumerable<(Entidade entidade, Cliente cliente)> GetQueryClientes(DateOnly dataInicial, DateOnly dataFinal)
+        public IEnumerable<(Entidade entidade, VirtualDatabase.DataModel.Cliente cliente)> GetQueryClientes(DateOnly dataInicial, DateOnly dataFinal)
         {
             return GetQueryClientes(dataInicial, dataFinal, false);
         }
@@ -579,7 +580,7 @@ namespace ValraRen.Model.Elemento
         /// <summary>
         /// There is no grouping here, so a pair repeats once per sale in the range.
         /// </summary>
-        public IEnumerable<(Entidade entidade, Cliente cliente)> GetQueryClientes(DateOnly dataInicial, DateOnly dataFinal, bool todasAsVendas)
+        public IEnumerable<(Entidade entidade, VirtualDatabase.DataModel.Cliente cliente)> GetQueryClientes(DateOnly dataInicial, DateOnly dataFinal, bool todasAsVendas)
         {
             var regioes = todasAsVendas ? _virtualDatabase.TodasRegioes : _virtualDatabase.RegioesForaPeriodo;
             var vendas = todasAsVendas ? _virtualDatabase.TodasVendas : _virtualDatabase.VendasForaPeriodo;

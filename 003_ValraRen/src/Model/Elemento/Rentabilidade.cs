@@ -1,4 +1,3 @@
-using ValraRen.Model.ObjectModel;
 using ValraRen.VirtualDatabase.DataModel;
 using Cyreren.Helpers.Datas;
 using Cyreren.Services.Model;
@@ -7,7 +6,7 @@ using System.Collections.Generic;
 using System.Linq;
 using System.Windows;
 using System.Windows.Media;
-using static ValraRen.Views.Controls.PopupSelecao;
+using ValraRen.Views.Controls.PopupSelecao;
 
 namespace ValraRen.Model.Elemento
 {

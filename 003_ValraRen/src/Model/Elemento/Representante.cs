@@ -1,3 +1,4 @@
+using ValraRen.Views.Controls.PopupSelecao;
 using System.Windows;
 using System.Windows.Media;
 using ValraRen.Helpers;
@@ -36,7 +37,7 @@ namespace ValraRen.Model.Elemento
 
         public eTipo? TipoBanco => eTipo.Representante;
 
-        public PopupSelecao.eTipoSelecao TipoElemento => PopupSelecao.eTipoSelecao.Representante;
+        public eTipoSelecao TipoElemento => eTipoSelecao.Representante;
 
         /// <summary>
         /// Totals are whole counts of salespeople, so no decimals; averages use two, for example
@@ -222,7 +223,7 @@ namespace ValraRen.Model.Elemento
                 .ToDictionary(x => (Entidade)x.Representante, x => x.VendasProdutos);
         }
 
-        public Dictionary<Entidade, IEnumerable<Cliente>> GetClientesPorEntidade()
+        public Dictionary<Entidade, IEnumerable<VirtualDatabase.DataModel.Cliente>> GetClientesPorEntidade()
         {
             return GetClientesPorEntidade(false);
         }
@@ -231,7 +232,7 @@ namespace ValraRen.Model.Elemento
         /// A customer appears once per sale with a salesperson, so repeat buyers repeat inside a
         /// group. Distinct is left to the consumer.
         /// </summary>
-        public Dictionary<Entidade, IEnumerable<Cliente>> GetClientesPorEntidade(bool todasAsVendas)
+        public Dictionary<Entidade, IEnumerable<VirtualDatabase.DataModel.Cliente>> GetClientesPorEntidade(bool todasAsVendas)
         {
             var representantes = todasAsVendas ? _virtualDatabase.TodosRepresentantes : _virtualDatabase.Representantes;
             var vendas = todasAsVendas ? _virtualDatabase.TodasVendas : _virtualDatabase.Vendas;
@@ -262,12 +263,12 @@ namespace ValraRen.Model.Elemento
                 .ToDictionary(x => (Entidade)x.Representante, x => x.Clientes);
         }
 
-        public Dictionary<Entidade, IEnumerable<Cliente>> GetClientesPorEntidade(DateOnly dataInicial, DateOnly dataFinal)
+        public Dictionary<Entidade, IEnumerable<VirtualDatabase.DataModel.Cliente>> GetClientesPorEntidade(DateOnly dataInicial, DateOnly dataFinal)
         {
             return GetClientesPorEntidade(dataInicial, dataFinal, false);
         }
 
-        public Dictionary<Entidade, IEnumerable<Cliente>> GetClientesPorEntidade(DateOnly dataInicial, DateOnly dataFinal, bool todasAsVendas)
+        public Dictionary<Entidade, IEnumerable<VirtualDatabase.DataModel.Cliente>> GetClientesPorEntidade(DateOnly dataInicial, DateOnly dataFinal, bool todasAsVendas)
         {
             var representantes = todasAsVendas ? _virtualDatabase.TodosRepresentantes : _virtualDatabase.RepresentantesForaPeriodo;
             var vendas = todasAsVendas ? _virtualDatabase.TodasVendas : _virtualDatabase.VendasForaPeriodo;
@@ -304,7 +305,7 @@ namespace ValraRen.Model.Elemento
         /// Salespeople and customers come from the ForaPeriodo tables, so sales that point to
         /// entities outside those tables are dropped by the inner joins. The item list is not used.
         /// </summary>
-        public Dictionary<Entidade, IEnumerable<Cliente>> GetClientesPorEntidade(IEnumerable<Venda> vendas, IEnumerable<VendaProduto> vendasProdutos)
+        public Dictionary<Entidade, IEnumerable<VirtualDatabase.DataModel.Cliente>> GetClientesPorEntidade(IEnumerable<Venda> vendas, IEnumerable<VendaProduto> vendasProdutos)
         {
             return _virtualDatabase.RepresentantesForaPeriodo
                 .Join(
@@ -534,7 +535,7 @@ namespace ValraRen.Model.Elemento
                 );
         }
 
-        public IEnumerable<(Entidade entidade, Cliente cliente)> GetQueryClientes()
+        public IEnumerable<(Entidade entidade, VirtualDatabase.DataModel.Cliente cliente)> GetQueryClientes()
         {
             return GetQueryClientes(false);
         }
@@ -543,7 +544,7 @@ namespace ValraRen.Model.Elemento
         /// Grouping by the pair with its anonymous-type key removes repeats, so each (salesperson,
         /// customer) pair appears once, however many sales link them.
         /// </summary>
-        public IEnumerable<(Entidade entidade, Cliente cliente)> GetQueryClientes(bool todasAsVendas)
+        public IEnumerable<(Entidade entidade, VirtualDatabase.DataModel.Cliente cliente)> GetQueryClientes(bool todasAsVendas)
         {
             var representantes = todasAsVendas ? _virtualDatabase.TodosRepresentantes : _virtualDatabase.Representantes;
             var vendas = todasAsVendas ? _virtualDatabase.TodasVendas : _virtualDatabase.Vendas;
@@ -572,7 +573,7 @@ namespace ValraRen.Model.Elemento
             return query;
         }
 
-        public IEnumerable<(Entidade entidade, Cliente cliente)> GetQueryClientes(DateOnly dataInicial, DateOnly dataFinal)
+        public IEnumerable<(Entidade entidade, VirtualDatabase.DataModel.Cliente cliente)> GetQueryClientes(DateOnly dataInicial, DateOnly dataFinal)
         {
             return GetQueryClientes(dataInicial, dataFinal, false);
         }
@@ -581,7 +582,7 @@ namespace ValraRen.Model.Elemento
         /// Unlike the other overloads, this one does not group, so a pair appears once per matching
         /// sale in the range. Callers that count customers must deduplicate.
         /// </summary>
-        public IEnumerable<(Entidade entidade, Cliente cliente)> GetQueryClientes(DateOnly dataInicial, DateOnly dataFinal, bool todasAsVendas)
+        public IEnumerable<(Entidade entidade, VirtualDatabase.DataModel.Cliente cliente)> GetQueryClientes(DateOnly dataInicial, DateOnly dataFinal, bool todasAsVendas)
         {
             var representantes = todasAsVendas ? _virtualDatabase.TodosRepresentantes : _virtualDatabase.RepresentantesForaPeriodo;
             var vendas = todasAsVendas ? _virtualDatabase.TodasVendas : _virtualDatabase.VendasForaPeriodo;
@@ -614,7 +615,7 @@ namespace ValraRen.Model.Elemento
         /// Uses the default salesperson and customer tables whatever period the given sales cover,
         /// and deduplicates pairs like the parameterless overload.
         /// </summary>
-        public IEnumerable<(Entidade entidade, Cliente cliente)> GetQueryClientes(IEnumerable<Venda> vendas, IEnumerable<VendaProduto> vendasProdutos)
+        public IEnumerable<(Entidade entidade, VirtualDatabase.DataModel.Cliente cliente)> GetQueryClientes(IEnumerable<Venda> vendas, IEnumerable<VendaProduto> vendasProdutos)
         {
             var query =
                 _virtualDatabase.Representantes

@@ -1,3 +1,4 @@
+using ValraRen.Views.Controls.PopupSelecao;
 using System;
 using System.Collections.Generic;
 using System.Linq;
@@ -67,14 +68,14 @@ namespace ValraRen.Model.Elemento
         /// This is always MixDeProdutos, so the HasValue checks in the name properties always pass
         /// here.
         /// </summary>
-        public Services.Model.eTipo? TipoBanco
+        public Cyreren.Services.Model.eTipo? TipoBanco
         {
-            get { return Services.Model.eTipo.MixDeProdutos; }
+            get { return Cyreren.Services.Model.eTipo.Segmento; }
         }
 
-        public PopupSelecao.eTipoSelecao TipoElemento
+        public eTipoSelecao TipoElemento
         {
-            get { return PopupSelecao.eTipoSelecao.Segmento; }
+            get { return eTipoSelecao.Segmento; }
         }
 
         /// <summary>
@@ -101,7 +102,7 @@ namespace ValraRen.Model.Elemento
         {
             get
             {
-                return _virtualDatabase.Tipos.First(x => x.TipoColuna == Services.Model.eTipo.MixDeProdutos).Ativo;
+                return _virtualDatabase.Tipos.First(x => x.TipoColuna == Cyreren.Services.Model.eTipo.Segmento).Ativo;
             }
         }
 
@@ -477,7 +478,7 @@ namespace ValraRen.Model.Elemento
 
         #region Cliente
 
-        public Dictionary<VirtualDatabase.DataModel.Entidade, IEnumerable<Cliente>> GetClientesPorEntidade()
+        public Dictionary<VirtualDatabase.DataModel.Entidade, IEnumerable<VirtualDatabase.DataModel.Cliente>> GetClientesPorEntidade()
         {
             return GetClientesPorEntidade(false);
         }
@@ -486,7 +487,7 @@ namespace ValraRen.Model.Elemento
         /// A customer appears once per sale they made in the segment. A customer with three sales
         /// in one segment is listed three times under that key, because there is no Distinct here.
         /// </summary>
-        public Dictionary<VirtualDatabase.DataModel.Entidade, IEnumerable<Cliente>> GetClientesPorEntidade(bool todasAsVendas)
+        public Dictionary<VirtualDatabase.DataModel.Entidade, IEnumerable<VirtualDatabase.DataModel.Cliente>> GetClientesPorEntidade(bool todasAsVendas)
         {
             // Condicionais
             IEnumerable<VirtualDatabase.DataModel.Segmento> segmentos;
@@ -675,7 +676,7 @@ namespace ValraRen.Model.Elemento
             return agrupados.ToDictionary(x => x.Elemento, x => (object)x.Segmentos);
         }
 
-        public IEnumerable<(VirtualDatabase.DataModel.Entidade, VendaProduto)> GetQueryVendasProdutos()
+        public IEnumerable<(VirtualDatabase.DataModel.Entidade entidade, VendaProduto vendaProduto)> GetQueryVendasProdutos()
         {
             return GetQueryVendasProdutos(false);
         }
@@ -685,7 +686,7 @@ namespace ValraRen.Model.Elemento
         /// sales. The query is lazy and runs on each enumeration against the sets current at that
         /// time.
         /// </summary>
-        public IEnumerable<(VirtualDatabase.DataModel.Entidade, VendaProduto)> GetQueryVendasProdutos(bool todasAsVendas)
+        public IEnumerable<(VirtualDatabase.DataModel.Entidade entidade, VendaProduto vendaProduto)> GetQueryVendasProdutos(bool todasAsVendas)
         {
             // Condicionais
             IEnumerable<VirtualDatabase.DataModel.Segmento> segmentos;
@@ -713,7 +714,7 @@ namespace ValraRen.Model.Elemento
                    select ((VirtualDatabase.DataModel.Entidade)x.a.segmento, x.vendaProduto);
         }
 
-        public IEnumerable<(VirtualDatabase.DataModel.Entidade, VendaProduto)> GetQueryVendasProdutos(DateOnly dataInicial, DateOnly dataFinal)
+        public IEnumerable<(VirtualDatabase.DataModel.Entidade entidade, VendaProduto vendaProduto)> GetQueryVendasProdutos(DateOnly dataInicial, DateOnly dataFinal)
         {
             return GetQueryVendasProdutos(dataInicial, dataFinal, false);
         }
@@ -722,7 +723,7 @@ namespace ValraRen.Model.Elemento
         /// The inclusive range is tested on the sale's Emissao. The ForaPeriodo sets are used
         /// unless todasAsVendas is set.
         /// </summary>
-        public IEnumerable<(VirtualDatabase.DataModel.Entidade, VendaProduto)> GetQueryVendasProdutos(DateOnly dataInicial, DateOnly dataFinal, bool todasAsVendas)
+        public IEnumerable<(VirtualDatabase.DataModel.Entidade entidade, VendaProduto vendaProduto)> GetQueryVendasProdutos(DateOnly dataInicial, DateOnly dataFinal, bool todasAsVendas)
         {
             // Condicionais
             IEnumerable<VirtualDatabase.DataModel.Segmento> segmentos;
@@ -751,7 +752,7 @@ namespace ValraRen.Model.Elemento
                    select ((VirtualDatabase.DataModel.Entidade)x.a.segmento, x.vendaProduto);
         }
 
-        public IEnumerable<(VirtualDatabase.DataModel.Entidade, VendaProduto)> GetQueryVendasProdutos(IEnumerable<Venda> vendas, IEnumerable<VendaProduto> vendasProdutos)
+        public IEnumerable<(VirtualDatabase.DataModel.Entidade entidade, VendaProduto vendaProduto)> GetQueryVendasProdutos(IEnumerable<Venda> vendas, IEnumerable<VendaProduto> vendasProdutos)
         {
             var query = from segmento in _virtualDatabase.SegmentosForaPeriodo
                         join venda in vendas on segmento.ID equals venda.SegmentoID
@@ -766,12 +767,12 @@ namespace ValraRen.Model.Elemento
                    select ((VirtualDatabase.DataModel.Entidade)x.a.segmento, x.vendaProduto);
         }
 
-        public IEnumerable<(VirtualDatabase.DataModel.Entidade, Cliente)> GetQueryClientes()
+        public IEnumerable<(VirtualDatabase.DataModel.Entidade entidade, VirtualDatabase.DataModel.Cliente cliente)> GetQueryClientes()
         {
             return GetQueryClientes(false);
         }
 
-        public IEnumerable<(VirtualDatabase.DataModel.Entidade, Cliente)> GetQueryClientes(bool todasAsVendas)
+        public IEnumerable<(VirtualDatabase.DataModel.Entidade entidade, VirtualDatabase.DataModel.Cliente cliente)> GetQueryClientes(bool todasAsVendas)
         {
             // Condicionais
             IEnumerable<VirtualDatabase.DataModel.Segmento> segmentos;
@@ -804,7 +805,7 @@ namespace ValraRen.Model.Elemento
         /// Segments and customers come from Segmentos and Clientes, which differ from the sets in
         /// the other list-based overloads. A supplied sale matching neither is dropped.
         /// </summary>
-        public IEnumerable<(VirtualDatabase.DataModel.Entidade, Cliente)> GetQueryClientes(IEnumerable<Venda> vendas, IEnumerable<VendaProduto> vendasProdutos)
+        public IEnumerable<(VirtualDatabase.DataModel.Entidade entidade, VirtualDatabase.DataModel.Cliente cliente)> GetQueryClientes(IEnumerable<Venda> vendas, IEnumerable<VendaProduto> vendasProdutos)
         {
             var query = from segmento in _virtualDatabase.Segmentos
                         join venda in vendas on segmento.ID equals venda.SegmentoID
@@ -820,12 +821,12 @@ namespace ValraRen.Model.Elemento
                    select ((VirtualDatabase.DataModel.Entidade)g.Key.segmento, g.Key.cliente);
         }
 
-        public IEnumerable<(VirtualDatabase.DataModel.Entidade, Cliente)> GetQueryClientes(DateOnly dataInicial, DateOnly dataFinal)
+        public IEnumerable<(VirtualDatabase.DataModel.Entidade entidade, VirtualDatabase.DataModel.Cliente cliente)> GetQueryClientes(DateOnly dataInicial, DateOnly dataFinal)
         {
             return GetQueryClientes(dataInicial, dataFinal, false);
         }
 
-        public IEnumerable<(VirtualDatabase.DataModel.Entidade, Cliente)> GetQueryClientes(DateOnly dataInicial, DateOnly dataFinal, bool todasAsVendas)
+        public IEnumerable<(VirtualDatabase.DataModel.Entidade entidade, VirtualDatabase.DataModel.Cliente cliente)> GetQueryClientes(DateOnly dataInicial, DateOnly dataFinal, bool todasAsVendas)
         {
             // Condicionais
             IEnumerable<VirtualDatabase.DataModel.Segmento> segmentos;

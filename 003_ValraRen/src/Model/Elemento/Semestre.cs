@@ -2,7 +2,6 @@ using Cyreren.Helpers.Datas;
 using System.Windows.Media;
 using System.Windows;
 using ValraRen.VirtualDatabase.DataModel;
-using ValraRen.Helpers.Extensoes;
 using ValraRen.Views.Controls.PopupSelecao;
 using Cyreren.Services.Model;
 
@@ -107,17 +106,17 @@ public class Semestre(Database virtualDatabase) : IElemento, IElementoFiltro
         return null;
     }
 
-    public Dictionary<Entidade, IEnumerable<Cliente>>? GetClientesPorEntidade()
+    public Dictionary<Entidade, IEnumerable<VirtualDatabase.DataModel.Cliente>>? GetClientesPorEntidade()
     {
         return null;
     }
 
-    public Dictionary<Entidade, IEnumerable<Cliente>>? GetClientesPorEntidade(DateOnly dataInicial, DateOnly dataFinal)
+    public Dictionary<Entidade, IEnumerable<VirtualDatabase.DataModel.Cliente>>? GetClientesPorEntidade(DateOnly dataInicial, DateOnly dataFinal)
     {
         return null;
     }
 
-    public Dictionary<Entidade, IEnumerable<Cliente>>? GetClientesPorEntidade(DateOnly dataInicial, DateOnly dataFinal, bool todasAsVendas)
+    public Dictionary<Entidade, IEnumerable<VirtualDatabase.DataModel.Cliente>>? GetClientesPorEntidade(DateOnly dataInicial, DateOnly dataFinal, bool todasAsVendas)
     {
         return null;
     }
@@ -158,17 +157,17 @@ public class Semestre(Database virtualDatabase) : IElemento, IElementoFiltro
         return null;
     }
 
-    public IEnumerable<(Entidade Entidade, Cliente Cliente)>? GetQueryClientes()
+    public IEnumerable<(Entidade Entidade, VirtualDatabase.DataModel.Cliente Cliente)>? GetQueryClientes()
     {
         return null;
     }
 
-    public IEnumerable<(Entidade Entidade, Cliente Cliente)>? GetQueryClientes(DateOnly dataInicial, DateOnly dataFinal)
+    public IEnumerable<(Entidade Entidade, VirtualDatabase.DataModel.Cliente Cliente)>? GetQueryClientes(DateOnly dataInicial, DateOnly dataFinal)
     {
         return null;
     }
 
-    public IEnumerable<(Entidade Entidade, Cliente Cliente)>? GetQueryClientes(DateOnly dataInicial, DateOnly dataFinal, bool todasAsVendas)
+    public IEnumerable<(Entidade Entidade, VirtualDatabase.DataModel.Cliente Cliente)>? GetQueryClientes(DateOnly dataInicial, DateOnly dataFinal, bool todasAsVendas)
     {
         return null;
     }

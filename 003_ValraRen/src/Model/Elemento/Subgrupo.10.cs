@@ -1,21 +1,17 @@
 using ValraRen.VirtualDatabase.DataModel;
-using Cyreren.Helpers.BaseComp.Collections.More;
-using Cyreren.Helpers.BaseComp.Linq.More;
 using Cyreren.Helpers.Datas;
-using SectionesComp;
 
 namespace ValraRen.Model.Elemento;
 
-public class Subgrupo : IElemento, IElementoFiltro
+public partial class Subgrupo : IElemento, IElementoFiltro
 {
-    private readonly Database _virtualDatabase;
 
     /// <summary>
     /// Joins subgroup to product to sale line to sale to customer, then keeps only sales issued
     /// between dataInicial and dataFinal, both dates included. todasAsVendas picks the full tables
     /// over the ForaPeriodo sets for every join.
     /// </summary>
-    public IEnumerable<(Entidade, Cliente)> GetQueryClientes(DateOnly dataInicial, DateOnly dataFinal, bool todasAsVendas) => (
+    public IEnumerable<(Entidade entidade, VirtualDatabase.DataModel.Cliente cliente)> GetQueryClientes(DateOnly dataInicial, DateOnly dataFinal, bool todasAsVendas) => (
         from subgrupo in todasAsVendas ? _virtualDatabase.TodosSubgrupos : _virtualDatabase.SubgruposForaPeriodo
         join produto in todasAsVendas ? _virtualDatabase.TodosProdutos : _virtualDatabase.ProdutosForaPeriodo on subgrupo.ID equals produto.SubgrupoID
         join vendaProduto in todasAsVendas ? _virtualDatabase.TodasVendasProduto : _virtualDatabase.VendasProdutoForaPeriodo on produto.ID equals vendaProduto.ProdutoID
@@ -29,7 +25,7 @@ public class Subgrupo : IElemento, IElementoFiltro
     /// Filters nothing by date; only the given sales and sale lines decide which pairs come out, so
     /// empty input gives no pairs.
     /// </summary>
-    public IEnumerable<(Entidade, Cliente)> GetQueryClientes(IEnumerable<Venda> vendas, IEnumerable<VendaProduto> vendasProdutos) => (
+    public IEnumerable<(Entidade entidade, VirtualDatabase.DataModel.Cliente cliente)> GetQueryClientes(IEnumerable<Venda> vendas, IEnumerable<VendaProduto> vendasProdutos) => (
         from subgrupo in _virtualDatabase.SubgruposForaPeriodo
         join produto in _virtualDatabase.ProdutosForaPeriodo on subgrupo.ID equals produto.SubgrupoID
         join vendaProduto in vendasProdutos on produto.ID equals vendaProduto.ProdutoID

@@ -1,6 +1,6 @@
 using Cyreren.Helpers.Datas;
 using ValraRen.VirtualDatabase.DataModel;
-using static ValraRen.Views.Controls.PopupSelecao;
+using ValraRen.Views.Controls.PopupSelecao;
 using System.Windows;
 using System.Collections.Generic;
 using System;

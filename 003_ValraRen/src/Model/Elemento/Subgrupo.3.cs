@@ -16,7 +16,7 @@ namespace ValraRen.Model.Elemento
         {
             var (vendas, vendasProduto) = options.GetTabelasVendasEVendasProdutos(_virtualDatabase);
             var grupos = options.GetTabela<VirtualDatabase.DataModel.Subgrupo>(_virtualDatabase);
-            var produtos = options.GetTabela<Produto>(_virtualDatabase);
+            var produtos = options.GetTabela<VirtualDatabase.DataModel.Produto>(_virtualDatabase);
 
             // Inner joins: a subgroup with no products, or products with no sold lines, gets no
             // key in the result, so callers never see empty sequences. A sale listed once per

@@ -64,7 +64,7 @@ public partial class Subgrupo : IElemento, IElementoFiltro
         .ToDictionary(x => (Entidade)x.Key, x => x.Vendas);
     }
 
-    public Dictionary<Entidade, IEnumerable<Cliente>> GetClientesPorEntidade()
+    public Dictionary<Entidade, IEnumerable<VirtualDatabase.DataModel.Cliente>> GetClientesPorEntidade()
     {
         // The parameterless overload always passes false.
         return GetClientesPorEntidade(false);

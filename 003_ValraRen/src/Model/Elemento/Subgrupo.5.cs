@@ -11,16 +11,16 @@ namespace ValraRen.Model.Elemento
         /// Maps each subgroup to the customers who bought any of its products. Only subgroups with
         /// at least one matching sale get a key; with no sales the dictionary is empty.
         /// </summary>
-        public Dictionary<Entidade, IEnumerable<Cliente>> GetClientesPorEntidade(bool todasAsVendas)
+        public Dictionary<Entidade, IEnumerable<VirtualDatabase.DataModel.Cliente>> GetClientesPorEntidade(bool todasAsVendas)
         {
             // Every source must come from the same side, all-sales or current selection, or the
             // joins would mix the two and drop rows.
             IEnumerable<ValraRen.VirtualDatabase.DataModel.Subgrupo> subgrupos =
                 todasAsVendas ? _virtualDatabase.TodosSubgrupos : _virtualDatabase.Subgrupos;
-            IEnumerable<Produto> produtos = todasAsVendas ? _virtualDatabase.TodosProdutos : _virtualDatabase.Produtos;
+            IEnumerable<VirtualDatabase.DataModel.Produto> produtos = todasAsVendas ? _virtualDatabase.TodosProdutos : _virtualDatabase.Produtos;
             IEnumerable<VendaProduto> vendasProduto = todasAsVendas ? _virtualDatabase.TodasVendasProduto : _virtualDatabase.VendasProduto;
             IEnumerable<Venda> vendas = todasAsVendas ? _virtualDatabase.TodasVendas : _virtualDatabase.Vendas;
-            IEnumerable<Cliente> clientes = todasAsVendas ? _virtualDatabase.TodosClientes : _virtualDatabase.Clientes;
+            IEnumerable<VirtualDatabase.DataModel.Cliente> clientes = todasAsVendas ? _virtualDatabase.TodosClientes : _virtualDatabase.Clientes;
 
             // Inner joins repeat a customer once per sale item, so a customer who bought three
             // items of a subgroup appears three times in its list.
@@ -44,7 +44,7 @@ namespace ValraRen.Model.Elemento
                 }).ToDictionary(x => (Entidade)x.Subgrupo, x => x.Clientes);
         }
 
-        public Dictionary<Entidade, IEnumerable<Cliente>> GetClientesPorEntidade(DateOnly dataInicial, DateOnly dataFinal)
+        public Dictionary<Entidade, IEnumerable<VirtualDatabase.DataModel.Cliente>> GetClientesPorEntidade(DateOnly dataInicial, DateOnly dataFinal)
         {
             // Passing false selects the overload that filters by date range.
             return GetClientesPorEntidade(dataInicial, dataFinal, false);

@@ -7,7 +7,7 @@ public partial class Subgrupo : IElemento, IElementoFiltro
     /// <summary>
     /// Método utilizado como agregador para obter os clientes que compraram cada subgrupo
     /// </summary>
-    public Dictionary<Entidade, IEnumerable<Cliente>> GetClientesPorEntidade(IEnumerable<Venda> vendas, IEnumerable<VendaProduto> vendasProdutos)
+    public Dictionary<Entidade, IEnumerable<VirtualDatabase.DataModel.Cliente>> GetClientesPorEntidade(IEnumerable<Venda> vendas, IEnumerable<VendaProduto> vendasProdutos)
         => _virtualDatabase.SubgruposForaPeriodo
             .Join(_virtualDatabase.ProdutosForaPeriodo,
                 subgrupo => subgrupo.ID,
@@ -39,7 +39,7 @@ public partial class Subgrupo : IElemento, IElementoFiltro
     {
         // The products and subgroups are taken from the same source that todasAsVendas selects for
         // the sales query, so the joins compare records from one scope.
-        IEnumerable<Produto> ProdutosVM = todasAsVendas ? _virtualDatabase.TodosProdutos : _virtualDatabase.Produtos;
+        IEnumerable<VirtualDatabase.DataModel.Produto> ProdutosVM = todasAsVendas ? _virtualDatabase.TodosProdutos : _virtualDatabase.Produtos;
         IEnumerable<ValraRen.VirtualDatabase.DataModel.Subgrupo> SubgruposVM = todasAsVendas ? _virtualDatabase.TodosSubgrupos : _virtualDatabase.Subgrupos;
 
         // Each result entry counts distinct subgroup IDs, so several products or sales in one

@@ -5,7 +5,7 @@ using ValraRen.VirtualDatabase.DataModel;
 
 namespace ValraRen.Model.Elemento {
     public partial class Subgrupo : IElemento, IElementoFiltro {
-        public IEnumerable<(Entidade, Cliente)> GetQueryClientes(bool todasAsVendas) {
+        public IEnumerable<(Entidade entidade, VirtualDatabase.DataModel.Cliente cliente)> GetQueryClientes(bool todasAsVendas) {
             // todasAsVendas picks every table from the unfiltered set; otherwise all four joins
             // use the filtered tables, and no table mixes the two.
             var Subgrupos = todasAsVendas ? _virtualDatabase.TodosSubgrupos : _virtualDatabase.Subgrupos;
@@ -30,7 +30,7 @@ namespace ValraRen.Model.Elemento {
         /// <summary>
         /// Date-range overload that always uses the filtered tables.
         /// </summary>
-        public IEnumerable<(Entidade, Cliente)> GetQueryClientes(DateOnly dataInicial, DateOnly dataFinal) {
+        public IEnumerable<(Entidade entidade, VirtualDatabase.DataModel.Cliente cliente)> GetQueryClientes(DateOnly dataInicial, DateOnly dataFinal) {
             return GetQueryClientes(dataInicial, dataFinal, false);
         }
     }

@@ -18,7 +18,7 @@ public partial class Subgrupo
         // When todasAsVendas is false, all four sources come from the ForaPeriodo sets; the date
         // filter below applies in both cases.
         IEnumerable<VirtualDatabase.DataModel.Subgrupo> _subgrupos = !todasAsVendas ? _virtualDatabase.SubgruposForaPeriodo : _virtualDatabase.TodosSubgrupos;
-        IEnumerable<Produto> _produtos = !todasAsVendas ? _virtualDatabase.ProdutosForaPeriodo : _virtualDatabase.TodosProdutos;
+        IEnumerable<VirtualDatabase.DataModel.Produto> _produtos = !todasAsVendas ? _virtualDatabase.ProdutosForaPeriodo : _virtualDatabase.TodosProdutos;
         var _subgruposProdutos = _subgrupos.Join(_produtos, subgrupo => subgrupo.ID, produto => produto.SubgrupoID, (subgrupo, produto) => new { subgrupo, produto });
 
         IEnumerable<VendaProduto> _vendasProdutos = !todasAsVendas ? _virtualDatabase.VendasProdutoForaPeriodo : _virtualDatabase.TodasVendasProduto;
@@ -45,7 +45,7 @@ public partial class Subgrupo
     /// <summary>
     /// Same as passing false.
     /// </summary>
-    public IEnumerable<(Entidade entidade, Cliente cliente)> GetQueryClientes()
+    public IEnumerable<(Entidade entidade, VirtualDatabase.DataModel.Cliente cliente)> GetQueryClientes()
     {
         return GetQueryClientes(false);
     }

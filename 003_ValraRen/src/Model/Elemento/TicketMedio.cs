@@ -1,3 +1,4 @@
+using ValraRen.Views.Controls.PopupSelecao;
 using ValraRen.VirtualDatabase.DataModel;
 using System.Windows;
 using System.Windows.Media;
@@ -20,7 +21,7 @@ namespace ValraRen.Model.Elemento
         /// <summary>
         /// Tipo de elemento
         /// </summary>
-        public PopupSelecao.eTipoSelecao TipoElemento => PopupSelecao.eTipoSelecao.TicketMedio;
+        public eTipoSelecao TipoElemento => eTipoSelecao.TicketMedio;
 
         /// <summary>
         /// Tipo de elemento

@@ -1,3 +1,4 @@
+using ValraRen.Views.Controls.PopupSelecao;
 using System;
 using System.Collections.Generic;
 using System.Linq;
@@ -52,7 +53,7 @@ public class TipoOperacao : IElemento, IElementoFiltro
     public bool PermiteFiltroDados => true;
     public eTipo? TipoBanco => eTipo.TipoOperacao;
     
-    public PopupSelecao.eTipoSelecao TipoElemento => PopupSelecao.eTipoSelecao.TipoOperacao;
+    public eTipoSelecao TipoElemento => eTipoSelecao.TipoOperacao;
 
     /// <summary>
     /// Totals are counts of distinct types and so are shown with no decimals. Averages can be
@@ -447,10 +448,10 @@ public class TipoOperacao : IElemento, IElementoFiltro
 
     #region VendasClientes
 
-    public Dictionary<Entidade, IEnumerable<Cliente>> GetClientesPorEntidade() =>
+    public Dictionary<Entidade, IEnumerable<VirtualDatabase.DataModel.Cliente>> GetClientesPorEntidade() =>
         GetClientesPorEntidade(false);
 
-    public Dictionary<Entidade, IEnumerable<Cliente>> GetClientesPorEntidade(bool todasAsVendas)
+    public Dictionary<Entidade, IEnumerable<VirtualDatabase.DataModel.Cliente>> GetClientesPorEntidade(bool todasAsVendas)
     {
         IEnumerable<TipoOperacaoDataModel> tiposOperacoes;
 
@@ -474,7 +475,7 @@ public class TipoOperacao : IElemento, IElementoFiltro
                 (TipoOperacao, venda) => new { TipoOperacao, venda }
             );
 
-        IEnumerable<Cliente> clientes;
+        IEnumerable<VirtualDatabase.DataModel.Cliente> clientes;
 
         if (!todasAsVendas)
             clientes = _virtualDatabase.Clientes;
@@ -507,10 +508,10 @@ public class TipoOperacao : IElemento, IElementoFiltro
         return query;
     }
 
-    public Dictionary<Entidade, IEnumerable<Cliente>> GetClientesPorEntidade(DateOnly dataInicial, DateOnly dataFinal) =>
+    public Dictionary<Entidade, IEnumerable<VirtualDatabase.DataModel.Cliente>> GetClientesPorEntidade(DateOnly dataInicial, DateOnly dataFinal) =>
         GetClientesPorEntidade(dataInicial, dataFinal, false);
 
-    public Dictionary<Entidade, IEnumerable<Cliente>> GetClientesPorEntidade(DateOnly dataInicial, DateOnly dataFinal,
+    public Dictionary<Entidade, IEnumerable<VirtualDatabase.DataModel.Cliente>> GetClientesPorEntidade(DateOnly dataInicial, DateOnly dataFinal,
         bool todasAsVendas)
     {
         IEnumerable<TipoOperacaoDataModel> tiposOperacoes;
@@ -535,7 +536,7 @@ public class TipoOperacao : IElemento, IElementoFiltro
                 (TipoOperacao, venda) => new { TipoOperacao, venda }
             );
 
-        IEnumerable<Cliente> clientes;
+        IEnumerable<VirtualDatabase.DataModel.Cliente> clientes;
 
         if (!todasAsVendas)
             clientes = _virtualDatabase.ClientesForaPeriodo;
@@ -569,7 +570,7 @@ public class TipoOperacao : IElemento, IElementoFiltro
         return query;
     }
 
-    public Dictionary<Entidade, IEnumerable<Cliente>> GetClientesPorEntidade(IEnumerable<Venda> vendas,
+    public Dictionary<Entidade, IEnumerable<VirtualDatabase.DataModel.Cliente>> GetClientesPorEntidade(IEnumerable<Venda> vendas,
         IEnumerable<VendaProduto> vendasProdutos)
     {
         // The given sales are joined only with TiposOperacoesForaPeriodo and ClientesForaPeriodo,
@@ -817,10 +818,10 @@ public class TipoOperacao : IElemento, IElementoFiltro
 
     #region QueryClientes
 
-    public IEnumerable<(Entidade entidade, Cliente cliente)> GetQueryClientes() =>
+    public IEnumerable<(Entidade entidade, VirtualDatabase.DataModel.Cliente cliente)> GetQueryClientes() =>
         GetQueryClientes(false);
 
-    public IEnumerable<(Entidade entidade, Cliente cliente)> GetQueryClientes(bool todasAsVendas)
+    public IEnumerable<(Entidade entidade, VirtualDatabase.DataModel.Cliente cliente)> GetQueryClientes(bool todasAsVendas)
     {
         IEnumerable<TipoOperacaoDataModel> tiposOperacoes;
 
@@ -844,7 +845,7 @@ public class TipoOperacao : IElemento, IElementoFiltro
                 (TipoOperacao, venda) => new { TipoOperacao, venda }
             );
 
-        IEnumerable<Cliente> clientes;
+        IEnumerable<VirtualDatabase.DataModel.Cliente> clientes;
 
         if (!todasAsVendas)
             clientes = _virtualDatabase.Clientes;
@@ -877,11 +878,11 @@ public class TipoOperacao : IElemento, IElementoFiltro
         return query;
     }
 
-    public IEnumerable<(Entidade entidade, Cliente cliente)> GetQueryClientes(DateOnly dataInicial,
+    public IEnumerable<(Entidade entidade, VirtualDatabase.DataModel.Cliente cliente)> GetQueryClientes(DateOnly dataInicial,
         DateOnly dataFinal) =>
         GetQueryClientes(dataInicial, dataFinal, false);
 
-    public IEnumerable<(Entidade entidade, Cliente cliente)> GetQueryClientes(DateOnly dataInicial,
+    public IEnumerable<(Entidade entidade, VirtualDatabase.DataModel.Cliente cliente)> GetQueryClientes(DateOnly dataInicial,
         DateOnly dataFinal, bool todasAsVendas)
     {
         IEnumerable<TipoOperacaoDataModel> tiposOperacoes;
@@ -906,7 +907,7 @@ public class TipoOperacao : IElemento, IElementoFiltro
                 (TipoOperacao, venda) => new { TipoOperacao, venda }
             );
 
-        IEnumerable<Cliente> clientes;
+        IEnumerable<VirtualDatabase.DataModel.Cliente> clientes;
 
         if (!todasAsVendas)
             clientes = _virtualDatabase.ClientesForaPeriodo;
@@ -933,7 +934,7 @@ public class TipoOperacao : IElemento, IElementoFiltro
         return query;
     }
 
-    public IEnumerable<(Entidade entidade, Cliente cliente)> GetQueryClientes(IEnumerable<Venda> vendas,
+    public IEnumerable<(Entidade entidade, VirtualDatabase.DataModel.Cliente cliente)> GetQueryClientes(IEnumerable<Venda> vendas,
         IEnumerable<VendaProduto> vendasProdutos)
     {
         // Passed-in sales are joined only with TiposOperacoesForaPeriodo and ClientesForaPeriodo,

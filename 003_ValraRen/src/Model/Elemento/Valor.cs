@@ -1,3 +1,4 @@
+using ValraRen.Views.Controls.PopupSelecao;
 using ValraRen.VirtualDatabase.DataModel;
 using Cyreren.Helpers.Datas;
 using Cyreren.Services.Model;
@@ -13,7 +14,7 @@ public class Valor
     : IElemento,
     IElementoNumerico
 {
-    readonly BI.VirtualDatabase.DataModel.Database _virtualDatabase;
+    readonly ValraRen.VirtualDatabase.DataModel.Database _virtualDatabase;
 
     public Views.Controls.PopupSelecao.eTipoSelecao TipoElemento => Views.Controls.PopupSelecao.eTipoSelecao.Valor;
     public eTipo? TipoBanco => null;
@@ -51,7 +52,7 @@ public class Valor
 
     public string Sigla => NomePlural;
 
-    public Valor(BI.VirtualDatabase.DataModel.Database virtualDatabase)
+    public Valor(ValraRen.VirtualDatabase.DataModel.Database virtualDatabase)
     {
         _virtualDatabase = virtualDatabase;
     }

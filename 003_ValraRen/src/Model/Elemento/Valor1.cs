@@ -7,7 +7,6 @@ using System.Collections.Generic;
 using System.Linq;
 using System.Windows;
 using System.Windows.Media;
-using static ValraRen.Model.Constante.idMenu;
 using Database = ValraRen.VirtualDatabase.DataModel.Database;
 
 namespace ValraRen.Model.Elemento
@@ -18,7 +17,7 @@ namespace ValraRen.Model.Elemento
 
         public eTipoSelecao TipoElemento => eTipoSelecao.ValorAdicional1;
 
-        public Services.Model.eTipo? TipoBanco => Services.Model.eTipo.VENDA_PRODUTO;
+        public Cyreren.Services.Model.eTipo? TipoBanco => Cyreren.Services.Model.eTipo.Valor1;
 
         /// <summary>
         /// An empty string is returned only if TipoBanco is null, which the fixed value above rules
@@ -154,7 +153,7 @@ namespace ValraRen.Model.Elemento
         /// Periods with no sold items have no key in the result, so callers must treat a missing
         /// key as zero rather than expect every period to appear.
         /// </summary>
-        public Dictionary<Datas.Periodo, object> GetTotalPorPeriodo(Func<DateOnly, Datas.Periodo> getPeriodo)
+        public Dictionary<Cyreren.Helpers.Datas.Periodo, object> GetTotalPorPeriodo(Func<DateOnly, Cyreren.Helpers.Datas.Periodo> getPeriodo)
         {
             return (from venda in _virtualDatabase.Vendas
                     join vendaProduto in _virtualDatabase.VendasProduto on venda.ID equals vendaProduto.VendaID
@@ -175,7 +174,7 @@ namespace ValraRen.Model.Elemento
                    .ToDictionary(x => x.Key, x => (object)x.TotalValor);
         }
 
-        public Dictionary<Datas.Periodo, object> GetTotalPorPeriodo(Func<DateOnly, Datas.Periodo> getPeriodo,
+        public Dictionary<Cyreren.Helpers.Datas.Periodo, object> GetTotalPorPeriodo(Func<DateOnly, Cyreren.Helpers.Datas.Periodo> getPeriodo,
             DateOnly dataInicial, DateOnly dataFinal)
         {
             // Like the ranged GetTotal, this draws on the "ForaPeriodo" sets and filters by the
@@ -197,7 +196,7 @@ namespace ValraRen.Model.Elemento
                    .ToDictionary(x => x.Key, x => (object)x.TotalValor);
         }
 
-        public Dictionary<Datas.Periodo, object> GetTotalPorPeriodo(Func<DateOnly, Datas.Periodo> getPeriodo, List<Venda> vendas, List<VendaProduto> vendasProdutos)
+        public Dictionary<Cyreren.Helpers.Datas.Periodo, object> GetTotalPorPeriodo(Func<DateOnly, Cyreren.Helpers.Datas.Periodo> getPeriodo, List<Venda> vendas, List<VendaProduto> vendasProdutos)
         {
             return (from venda in vendas
                     join vendaProduto in vendasProdutos on venda.ID equals vendaProduto.VendaID

@@ -1,3 +1,4 @@
+using ValraRen.Views.Controls.PopupSelecao;
 using ValraRen.Helpers;
 using ValraRen.VirtualDatabase.DataModel;
 using Cyreren.Helpers.Datas;
@@ -19,7 +20,7 @@ namespace ValraRen.Model.Elemento
 
         public Views.Controls.PopupSelecao.eTipoSelecao TipoElemento => Views.Controls.PopupSelecao.eTipoSelecao.ValorAdicional2;
 
-        public Services.Model.eTipo? TipoBanco => Services.Model.eTipo.ValorAdicional2;
+        public Cyreren.Services.Model.eTipo? TipoBanco => Cyreren.Services.Model.eTipo.Valor2;
 
         /// <summary>
         /// Returns an empty string only if TipoBanco has no value, which never happens here since

@@ -1,3 +1,4 @@
+using ValraRen.Views.Controls.PopupSelecao;
 using ValraRen.Helpers;
 
 namespace ValraRen.Model.Elemento

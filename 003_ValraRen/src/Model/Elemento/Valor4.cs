@@ -1,13 +1,10 @@
+using ValraRen.Views.Controls.PopupSelecao;
 using ValraRen.Helpers;
 using ValraRen.VirtualDatabase.DataModel;
 using Cyreren.Helpers.Datas;
 using System.Windows;
 using System.Windows.Media;
 using VirtualDB = ValraRen.VirtualDatabase.DataModel;
-using static ValraRen.Services.Comparers;
-using static Cyreren.Services.Model.Database.Tables.EnumTipos;
-using static ValraRen.Views.Controls.PopupSelecao.PopupSelecaoPesquisa;
-using Cyreren.Services.Model.Database;
 
 namespace ValraRen.Model.Elemento
 {  
@@ -15,7 +12,7 @@ namespace ValraRen.Model.Elemento
     {
         private readonly VirtualDB.Database _virtualDatabase;
 
-        public PopupSelecao.eTipoSelecao TipoElemento => PopupSelecao.eTipoSelecao.ValorAdicional4;
+        public eTipoSelecao TipoElemento => eTipoSelecao.ValorAdicional4;
         public eTipo? TipoBanco => eTipo.Valor4;
 
         /// <summary>

@@ -1,10 +1,7 @@
 using ValraRen.Helpers;
-using ValraRen.ViewModels;
 using ValraRen.VirtualDatabase.DataModel;
 using ValraRen.Views.Controls.PopupSelecao;
 using Cyreren.Helpers.Datas;
-using Cyreren.Helpers.Model;
-using Cyreren.Helpers.Moeda;
 using Cyreren.Services.Model;
 using System.Collections.Generic;
 using System.Linq;
@@ -17,7 +14,7 @@ namespace ValraRen.Model.Elemento
     {
         public eTipoSelecao TipoElemento => eTipoSelecao.ValorAdicional5;
 
-        public eTipo? TipoBanco => eTipo.ValorAdicional5;
+        public eTipo? TipoBanco => eTipo.Valor5;
 
         /// <summary>
         /// The names come from the database's description for ValorAdicional5; TipoBanco is never

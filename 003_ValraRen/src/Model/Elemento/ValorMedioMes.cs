@@ -1,15 +1,11 @@
-using LiveCharts.Wpf;
 using LiveChartsCore;
 using LiveChartsCore.SkiaSharpView;
 using LiveChartsCore.SkiaSharpView.Painting;
-using ValraRen.Abstracoes;
-using ValraRen.Extensions;
 using ValraRen.Model;
 using ValraRen.Model.Elemento;
 using ValraRen.Services;
 using ValraRen.Views.Controls.PopupSelecao;
 using ValraRen.VirtualDatabase.DataModel;
-using ValraRen.VirtualDatabase.Services.ExecutorQuery;
 using Cyreren.Helpers.Datas;
 using Cyreren.Services.Model;
 using System;
@@ -25,7 +21,7 @@ namespace ValraRen.Model.Elemento
     /// lists, per related record (Entidade) and per period (Periodo). Per-entity and per-period
     /// results are boxed as object.
     /// </summary>
-    public class ValorMedioMes : Model.IElemento, IElementoNumerico
+    public class ValorMedioMes : IElemento, IElementoNumerico
     {
         private readonly ValraRen.VirtualDatabase.DataModel.Database _virtualDatabase;
         public eTipoSelecao TipoElemento => eTipoSelecao.ValorMedioMes;

@@ -1,12 +1,9 @@
 using LiveChartsCore;
 using LiveChartsCore.SkiaSharpView;
-using LiveChartsCore.SkiaSharpView.WPF;
 using VirtualDB = ValraRen.VirtualDatabase.DataModel;
 using ValraRen.Services;
 using ValraRen.VirtualDatabase.DataModel;
 using Cyreren.Helpers.Datas;
-using Cyreren.Helpers.Strings;
-using ValraRen.Views.Windows.TelasModais;
 using Cyreren.Services.Model;
 using System.Windows;
 using System.Windows.Controls;

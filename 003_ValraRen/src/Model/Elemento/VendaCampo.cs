@@ -1,3 +1,4 @@
+using ValraRen.Views.Controls.PopupSelecao;
 using ValraRen.Helpers;
 using ValraRen.VirtualDatabase.DataModel;
 using Cyreren.Helpers.Datas;
@@ -200,13 +201,13 @@ public abstract class VendaCampo : IElemento, IElementoFiltro
             .ToDictionary(x => x.VendaCampo, x => x.Vendas);
     }
 
-    public Dictionary<Entidade, IEnumerable<Cliente>> GetClientesPorEntidade() => GetClientesPorEntidade(false);
+    public Dictionary<Entidade, IEnumerable<VirtualDatabase.DataModel.Cliente>> GetClientesPorEntidade() => GetClientesPorEntidade(false);
 
     /// <summary>
     /// A customer is listed once per matching sale, so a customer with several sales under the same
     /// value repeats within that group.
     /// </summary>
-    public Dictionary<Entidade, IEnumerable<Cliente>> GetClientesPorEntidade(bool todasAsVendas) => (todasAsVendas ? GetTabelaTotal(_virtualDatabase)
+    public Dictionary<Entidade, IEnumerable<VirtualDatabase.DataModel.Cliente>> GetClientesPorEntidade(bool todasAsVendas) => (todasAsVendas ? GetTabelaTotal(_virtualDatabase)
         : GetTabela(_virtualDatabase))
         .Join(!todasAsVendas ? _virtualDatabase.Vendas : _virtualDatabase.TodasVendas, VendaCampo => VendaCampo.ID, venda => GetCampoID(venda),
             (VendaCampo, venda) => new { VendaCampo, venda })
@@ -216,9 +217,9 @@ public abstract class VendaCampo : IElemento, IElementoFiltro
         .Select(g => new { VendaCampo = g.Key, Clientes = g.Select(x => x) })
         .ToDictionary(x => x.VendaCampo, x => x.Clientes);
 
-    public Dictionary<Entidade, IEnumerable<Cliente>> GetClientesPorEntidade(DateOnly dataInicial, DateOnly dataFinal) => GetClientesPorEntidade(dataInicial, dataFinal, false);
+    public Dictionary<Entidade, IEnumerable<VirtualDatabase.DataModel.Cliente>> GetClientesPorEntidade(DateOnly dataInicial, DateOnly dataFinal) => GetClientesPorEntidade(dataInicial, dataFinal, false);
 
-    public Dictionary<Entidade, IEnumerable<Cliente>> GetClientesPorEntidade(DateOnly dataInicial, DateOnly dataFinal, bool todasAsVendas) => (todasAsVendas ? GetTabelaTotal(_virtualDatabase)
+    public Dictionary<Entidade, IEnumerable<VirtualDatabase.DataModel.Cliente>> GetClientesPorEntidade(DateOnly dataInicial, DateOnly dataFinal, bool todasAsVendas) => (todasAsVendas ? GetTabelaTotal(_virtualDatabase)
         : GetTabelaForaPeriodo(_virtualDatabase))
         .Join(!todasAsVendas ? _virtualDatabase.VendasForaPeriodo : _virtualDatabase.TodasVendas, VendaCampo => VendaCampo.ID, venda => GetCampoID(venda),
             (VendaCampo, venda) => new { VendaCampo, venda })
@@ -233,7 +234,7 @@ public abstract class VendaCampo : IElemento, IElementoFiltro
     /// The table side and the customers come from the out-of-period sources, whatever sales are
     /// passed in.
     /// </summary>
-    public Dictionary<Entidade, IEnumerable<Cliente>> GetClientesPorEntidade(IEnumerable<Venda> vendas, IEnumerable<VendaProduto> vendasProdutos) => GetTabelaForaPeriodo(_virtualDatabase)
+    public Dictionary<Entidade, IEnumerable<VirtualDatabase.DataModel.Cliente>> GetClientesPorEntidade(IEnumerable<Venda> vendas, IEnumerable<VendaProduto> vendasProdutos) => GetTabelaForaPeriodo(_virtualDatabase)
         .Join(vendas, VendaCampo => VendaCampo.ID, venda => GetCampoID(venda), (VendaCampo, venda) => new { VendaCampo, venda })
         .Join(_virtualDatabase.ClientesForaPeriodo, a => a.venda.ClienteID, cliente => cliente.ID, (a, cliente) => new { a, cliente })
         .GroupBy(a => a.a.VendaCampo, a => a.cliente)
@@ -270,25 +271,25 @@ public abstract class VendaCampo : IElemento, IElementoFiltro
         return elemento.GetVendasPorEntidade(vendas, vendasProdutos).Select(x => new { x.Key, VendasCampos = x.Value.Select(GetCampoID).Distinct().Count() }).ToDictionary(x => x.Key, x => (object)x.VendasCampos);
     }
 
-    public IEnumerable<(Entidade, VendaProduto)> GetQueryVendasProdutos() => GetQueryVendasProdutos(false);
+    public IEnumerable<(Entidade entidade, VendaProduto vendaProduto)> GetQueryVendasProdutos() => GetQueryVendasProdutos(false);
 
     /// <summary>
     /// Returns one pair per order item, not grouped, and lazily evaluated.
     /// </summary>
-    public IEnumerable<(Entidade, VendaProduto)> GetQueryVendasProdutos(bool todasAsVendas) => (todasAsVendas ? GetTabelaTotal(_virtualDatabase)
+    public IEnumerable<(Entidade entidade, VendaProduto vendaProduto)> GetQueryVendasProdutos(bool todasAsVendas) => (todasAsVendas ? GetTabelaTotal(_virtualDatabase)
         : GetTabela(_virtualDatabase))
         .Join(!todasAsVendas ? _virtualDatabase.Vendas : _virtualDatabase.TodasVendas, VendaCampo => VendaCampo.ID, venda => GetCampoID(venda),
             (VendaCampo, venda) => new { VendaCampo, venda })
         .Join(!todasAsVendas ? _virtualDatabase.VendasProduto : _virtualDatabase.TodasVendasProduto, a => a.venda.ID, vendaProduto => vendaProduto.VendaID,
             (a, vendaProduto) => (a.VendaCampo, vendaProduto));
 
-    public IEnumerable<(Entidade, VendaProduto)> GetQueryVendasProdutos(DateOnly dataInicial, DateOnly dataFinal) => GetQueryVendasProdutos(dataInicial, dataFinal, false);
+    public IEnumerable<(Entidade entidade, VendaProduto vendaProduto)> GetQueryVendasProdutos(DateOnly dataInicial, DateOnly dataFinal) => GetQueryVendasProdutos(dataInicial, dataFinal, false);
 
     /// <summary>
     /// The date filter is applied after the joins, with both bounds inclusive on the parent sale's
     /// date.
     /// </summary>
-    public IEnumerable<(Entidade, VendaProduto)> GetQueryVendasProdutos(DateOnly dataInicial, DateOnly dataFinal, bool todasAsVendas) => (todasAsVendas ? GetTabelaTotal(_virtualDatabase)
+    public IEnumerable<(Entidade entidade, VendaProduto vendaProduto)> GetQueryVendasProdutos(DateOnly dataInicial, DateOnly dataFinal, bool todasAsVendas) => (todasAsVendas ? GetTabelaTotal(_virtualDatabase)
         : GetTabelaForaPeriodo(_virtualDatabase))
         .Join(!todasAsVendas ? _virtualDatabase.VendasForaPeriodo : _virtualDatabase.TodasVendas, VendaCampo => VendaCampo.ID, venda => GetCampoID(venda),
             (VendaCampo, venda) => new { VendaCampo, venda })
@@ -300,17 +301,17 @@ public abstract class VendaCampo : IElemento, IElementoFiltro
     /// <summary>
     /// Uses the out-of-period table on the attribute side.
     /// </summary>
-    public IEnumerable<(Entidade, VendaProduto)> GetQueryVendasProdutos(IEnumerable<Venda> vendas, IEnumerable<VendaProduto> vendasProdutos) => GetTabelaForaPeriodo(_virtualDatabase)
+    public IEnumerable<(Entidade entidade, VendaProduto vendaProduto)> GetQueryVendasProdutos(IEnumerable<Venda> vendas, IEnumerable<VendaProduto> vendasProdutos) => GetTabelaForaPeriodo(_virtualDatabase)
         .Join(vendas, VendaCampo => VendaCampo.ID, venda => GetCampoID(venda), (VendaCampo, venda) => new { VendaCampo, venda })
         .Join(vendasProdutos, a => a.venda.ID, vendaProduto => vendaProduto.VendaID, (a, vendaProduto) => (a.VendaCampo, vendaProduto));
 
-    public IEnumerable<(Entidade, Cliente)> GetQueryClientes() => GetQueryClientes(false);
+    public IEnumerable<(Entidade entidade, VirtualDatabase.DataModel.Cliente cliente)> GetQueryClientes() => GetQueryClientes(false);
 
     /// <summary>
     /// Grouping on the (row, customer) pair collapses repeat sales, so each customer appears at
     /// most once per value. The anonymous key compares its members with their own Equals.
     /// </summary>
-    public IEnumerable<(Entidade, Cliente)> GetQueryClientes(bool todasAsVendas) => (todasAsVendas ? GetTabelaTotal(_virtualDatabase)
+    public IEnumerable<(Entidade entidade, VirtualDatabase.DataModel.Cliente cliente)> GetQueryClientes(bool todasAsVendas) => (todasAsVendas ? GetTabelaTotal(_virtualDatabase)
         : GetTabela(_virtualDatabase))
         .Join(!todasAsVendas ? _virtualDatabase.Vendas : _virtualDatabase.TodasVendas, VendaCampo => VendaCampo.ID, venda => GetCampoID(venda),
             (VendaCampo, venda) => new { VendaCampo, venda })
@@ -319,12 +320,12 @@ public abstract class VendaCampo : IElemento, IElementoFiltro
         .GroupBy(a => new { VendaCampo = a.a.VendaCampo as Entidade, cliente = a.cliente }, a => a.a.venda)
         .Select(g => (g.Key.VendaCampo, g.Key.cliente));
 
-    public IEnumerable<(Entidade, Cliente)> GetQueryClientes(DateOnly dataInicial, DateOnly dataFinal) => GetQueryClientes(dataInicial, dataFinal, false);
+    public IEnumerable<(Entidade entidade, VirtualDatabase.DataModel.Cliente cliente)> GetQueryClientes(DateOnly dataInicial, DateOnly dataFinal) => GetQueryClientes(dataInicial, dataFinal, false);
 
     /// <summary>
     /// Unlike the undated overload, this keeps one pair per matching sale, so pairs can repeat.
     /// </summary>
-    public IEnumerable<(Entidade, Cliente)> GetQueryClientes(DateOnly dataInicial, DateOnly dataFinal, bool todasAsVendas) => (todasAsVendas ? GetTabelaTotal(_virtualDatabase)
+    public IEnumerable<(Entidade entidade, VirtualDatabase.DataModel.Cliente cliente)> GetQueryClientes(DateOnly dataInicial, DateOnly dataFinal, bool todasAsVendas) => (todasAsVendas ? GetTabelaTotal(_virtualDatabase)
         : GetTabelaForaPeriodo(_virtualDatabase))
         .Join(!todasAsVendas ? _virtualDatabase.VendasForaPeriodo : _virtualDatabase.TodasVendas, VendaCampo => VendaCampo.ID, venda => GetCampoID(venda),
             (VendaCampo, venda) => new { VendaCampo, venda })
@@ -333,7 +334,7 @@ public abstract class VendaCampo : IElemento, IElementoFiltro
         .Where(a => a.a.venda.Emissao >= dataInicial && a.a.venda.Emissao <= dataFinal)
         .Select(a => (a.a.VendaCampo, a.cliente));
 
-    public IEnumerable<(Entidade, Cliente)> GetQueryClientes(IEnumerable<Venda> vendas, IEnumerable<VendaProduto> vendasProdutos) => GetTabelaForaPeriodo(_virtualDatabase)
+    public IEnumerable<(Entidade entidade, VirtualDatabase.DataModel.Cliente cliente)> GetQueryClientes(IEnumerable<Venda> vendas, IEnumerable<VendaProduto> vendasProdutos) => GetTabelaForaPeriodo(_virtualDatabase)
         .Join(vendas, VendaCampo => VendaCampo.ID, venda => GetCampoID(venda), (VendaCampo, venda) => new { VendaCampo, venda })
         .Join(_virtualDatabase.ClientesForaPeriodo, a => a.venda.ClienteID, cliente => cliente.ID, (a, cliente) => (a.VendaCampo, cliente));
 

@@ -1,6 +1,5 @@
-using ValraRen.Resources.Icones.Elementos;
+using ValraRen.Views.Controls.PopupSelecao;
 using ValraRen.Services;
-using ValraRen.ViewModel;
 using ValraRen.VirtualDatabase.DataModel;
 using ValraRen.Views.Controls;
 using Cyreren.Services.Model;
@@ -23,12 +22,12 @@ namespace ValraRen.Model.Elemento
         {
             // This must stay paired with VendaCampo4 in TipoElemento and with the Campos4 tables
             // below.
-            get { return eTipo.PedidoAdicional4; }
+            get { return eTipo.VendaCampo4; }
         }
 
-        public override PopupSelecao.eTipoSelecao TipoElemento
+        public override eTipoSelecao TipoElemento
         {
-            get { return PopupSelecao.eTipoSelecao.VendaCampo4; }
+            get { return eTipoSelecao.VendaCampo4; }
         }
 
         public override ImageSource Icone

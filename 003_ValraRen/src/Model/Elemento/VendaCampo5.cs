@@ -1,6 +1,5 @@
-using ValraRen.Resources.Icones.Elementos;
+using ValraRen.Views.Controls.PopupSelecao;
 using ValraRen.Services;
-using ValraRen.ViewModel;
 using ValraRen.VirtualDatabase.DataModel;
 using ValraRen.Views.Controls;
 using Cyreren.Services.Model;
@@ -23,12 +22,12 @@ namespace ValraRen.Model.Elemento
         {
             // This must stay paired with VendaCampo5 in TipoElemento and with the Campos5 tables
             // below.
-            get { return eTipo.PedidoAdicional5; }
+            get { return eTipo.VendaCampo5; }
         }
 
-        public override PopupSelecao.eTipoSelecao TipoElemento
+        public override eTipoSelecao TipoElemento
         {
-            get { return PopupSelecao.eTipoSelecao.VendaCampo5; }
+            get { return eTipoSelecao.VendaCampo5; }
         }
 
         public override ImageSource Icone

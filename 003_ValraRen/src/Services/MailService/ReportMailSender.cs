@@ -1,4 +1,3 @@
-using ValraRen.Services.AzureStorage;
 using ValraRen.Services.MapasOnline;
 using Newtonsoft.Json;
 using System;

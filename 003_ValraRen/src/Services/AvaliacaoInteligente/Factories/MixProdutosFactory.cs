@@ -2,7 +2,6 @@ using ValraRen.VirtualDatabase.DataModel;
 using ValraRen.Model;
 using ValraRen.Helpers;
 using ValraRen.Helpers.Extensions;
-using ValraRen.VirtualDatabase.Services.Factories;
 using Views.Modulos.Clientes.Clientes.Abas.VisaoGeral.Avaliacao;
 using System.Windows.Media;
 using System.Windows;

@@ -5,7 +5,6 @@ using ValraRen.Helpers.Extensions;
 using ValraRen.Model;
 using ValraRen.VirtualDatabase.DataModel;
 using ValraRen.VirtualDatabase.Services;
-using ValraRen.VirtualDatabase.Services.Factories;
 using Views.Modulos.Clientes.Clientes.Abas.VisaoGeral.Avaliacao;
 
 namespace ValraRen.Services.AvaliacaoInteligente.Factories;

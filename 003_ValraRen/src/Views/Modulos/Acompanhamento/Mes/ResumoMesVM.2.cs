@@ -29,7 +29,7 @@ using System.Threading;
 using System.Threading.Tasks;
 using System.Windows;
 using System.Windows.Media;
-using static ValraRen.Views.Controls.PopupSelecao;
+using ValraRen.Views.Controls.PopupSelecao;
 using static ValraRen.Views.Modulos.Acompanhamento.Mes.ResumoMesView;
 using static ValraRen.Views.Modulos.VendasSemanticas.VendasSemanticasVM;
 

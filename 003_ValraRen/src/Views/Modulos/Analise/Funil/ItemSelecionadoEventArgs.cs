@@ -1,4 +1,4 @@
-using static ValraRen.Views.Controls.PopupSelecao;
+using ValraRen.Views.Controls.PopupSelecao;
 using Cyreren.Services.Model;
 
 namespace ValraRen.Views.Modulos.Analise.Funil;

@@ -14,7 +14,7 @@ namespace ValraRen.Model
 			/// item and sale; when todasAsVendas is false every source is the filtered set,
 			/// otherwise the unfiltered one.
 			/// </summary>
-			public IEnumerable<(Entidade, Cliente)> GetQueryClientes(bool todasAsVendas)
+			public IEnumerable<(Entidade entidade, VirtualDatabase.DataModel.Cliente cliente)> GetQueryClientes(bool todasAsVendas)
 			{
 				IEnumerable<global::ValraRen.VirtualDatabase.DataModel.ProdutoCampo1> produtosCampos1 = todasAsVendas
 																											 ? _virtualDatabase.TodosProdutosCampos1
@@ -42,7 +42,7 @@ namespace ValraRen.Model
 							   join v in baseVendas on pxvp.vendaProduto.VendaID equals v.ID
 							   select new { pxvp, venda = v };
 
-				IEnumerable<Cliente> clientes = todasAsVendas ? _virtualDatabase.TodosClientes : _virtualDatabase.Clientes;
+				IEnumerable<VirtualDatabase.DataModel.Cliente> clientes = todasAsVendas ? _virtualDatabase.TodosClientes : _virtualDatabase.Clientes;
 
 				var queryVCx = from vxc in queryVxC
 							   join c in clientes on vxc.venda.ClienteID equals c.ID
@@ -67,7 +67,7 @@ namespace ValraRen.Model
 			/// <summary>
 			/// Forwards to the three-argument overload with false as its third argument.
 			/// </summary>
-			public IEnumerable<(Entidade, Cliente)> GetQueryClientes(DateOnly dataInicial, DateOnly dataFinal)
+			public IEnumerable<(Entidade entidade, VirtualDatabase.DataModel.Cliente cliente)> GetQueryClientes(DateOnly dataInicial, DateOnly dataFinal)
 			{
 				return GetQueryClientes(dataInicial, dataFinal, false);
 			}

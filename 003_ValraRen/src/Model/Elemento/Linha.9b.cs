@@ -13,7 +13,7 @@ public partial class Linha : IElemento, IElementoFiltro
     /// Lists the distinct customer and line pairs reached through line, product, sale item, sale
     /// and customer, using either every sale or the current selection.
     /// </summary>
-    public IEnumerable<(VirtualDatabase.DataModel.Entidade, VirtualDatabase.DataModel.Cliente)> GetQueryClientes(bool todasAsVendas)
+    public IEnumerable<(VirtualDatabase.DataModel.Entidade entidade, VirtualDatabase.DataModel.Cliente cliente)> GetQueryClientes(bool todasAsVendas)
     {
         // All four sources must come from the same set, chosen by todasAsVendas, or the joins
         // would mix records from different scopes.
@@ -55,13 +55,13 @@ public partial class Linha : IElemento, IElementoFiltro
     /// <summary>
     /// Shorthand that always reads the out-of-period collections.
     /// </summary>
-    public IEnumerable<(VirtualDatabase.DataModel.Entidade, VirtualDatabase.DataModel.Cliente)> GetQueryClientes(DateOnly dataInicial, DateOnly dataFinal)
+    public IEnumerable<(VirtualDatabase.DataModel.Entidade entidade, VirtualDatabase.DataModel.Cliente cliente)> GetQueryClientes(DateOnly dataInicial, DateOnly dataFinal)
     { return GetQueryClientes(dataInicial, dataFinal, false); }
 
     /// <summary>
     /// Like the overload without dates, but keeps only sales whose Emissao falls inside the range.
     /// </summary>
-    public IEnumerable<(VirtualDatabase.DataModel.Entidade, VirtualDatabase.DataModel.Cliente)> GetQueryClientes(DateOnly dataInicial, DateOnly dataFinal, bool todasAsVendas)
+    public IEnumerable<(VirtualDatabase.DataModel.Entidade entidade, VirtualDatabase.DataModel.Cliente cliente)> GetQueryClientes(DateOnly dataInicial, DateOnly dataFinal, bool todasAsVendas)
     {
         // When todasAsVendas is false, this overload draws every source from the out-of-period
         // collections, not the selection used by the overload without dates.
