@@ -1,7 +1,7 @@
 using ValraRen.VirtualDatabase.DataModel;
 using ValraRen.Views.Controls.PopupSelecao;
-using ValraRen.Views.Modulos.Analise.TotaisDeVendas;
 using Cyreren.Helpers;
+using ValraRen.Views.Modulos.Analise.TotaisDeVendas;
 
 namespace ValraRen.Model
 {

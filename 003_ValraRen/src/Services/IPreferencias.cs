@@ -1,3 +1,4 @@
+using Cyreren.Services.Model;
 using ValraRen.Model;
 using ValraRen.Views.Controls.PopupSelecao;
 

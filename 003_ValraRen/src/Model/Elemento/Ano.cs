@@ -188,5 +188,8 @@ namespace ValraRen.Model.Elemento
         public string GetAjudaMediaPorPeriodo(double total, string nomePeriodo) => "";
 
         public string GetAjudaMediaPorCliente(double total) => "";
+
+        // No entity breakdown for a period element (as in Trimestre).
+        public IEnumerable<Entidade> GetEntidades(bool todasAsVendas) => throw new NotSupportedException();
     }
 }

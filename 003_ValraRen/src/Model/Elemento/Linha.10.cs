@@ -13,7 +13,7 @@ namespace ValraRen.Model.Elemento
     {
         /// <summary>Retorna as linhas e os clientes das vendas submetidas</summary>
         /// <returns>Elemento(Entidade) e o Cliente</returns>
-        public IEnumerable< (Entidade, Cliente) > GetQueryClientes(IEnumerable<Venda> vendas, IEnumerable<VendaProduto> vendasProdutos)
+        public IEnumerable<(Entidade entidade, VirtualDatabase.DataModel.Cliente cliente)> GetQueryClientes(IEnumerable<Venda> vendas, IEnumerable<VendaProduto> vendasProdutos)
         {
             // Inner joins drop any sale whose product, line or customer is missing. A customer
             // appears once per sold item, so duplicate (line, customer) pairs are possible.

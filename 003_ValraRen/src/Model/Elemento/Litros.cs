@@ -171,6 +171,10 @@ namespace ValraRen.Model.Elemento
                    .ToDictionary(x => x.Periodo, x => (object)x.Litros);
         }
 
+        public string GetAjudaTotal(double total) => $"Foram vendidos {FormatoTotal(total)} {(total == 1 ? NomeSingular : NomePlural).ToLower()} no período.";
+
+        public string GetAjudaMediaPorPeriodo(double total, string nomePeriodo) => $"São vendidos, em média, {FormatoMedia(total)} {(total == 1 ? NomeSingular : NomePlural).ToLower()} por {nomePeriodo}.";
+
         public string GetAjudaMediaPorCliente(double total)
         {
             // Only an exact total of 1 takes the singular name; 1.5 or 0 use the plural.

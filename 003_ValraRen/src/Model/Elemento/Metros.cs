@@ -210,6 +210,10 @@ public class Metros : IElemento, IElementoNumerico
            .ToDictionary(x => x.Periodo, x => (object)x.Metros);
     }
 
+    public string GetAjudaTotal(double total) => $"Foram vendidos {FormatoTotal(total)} {(total == 1 ? NomeSingular : NomePlural).ToLower()} no período.";
+
+    public string GetAjudaMediaPorPeriodo(double total, string nomePeriodo) => $"São vendidos, em média, {FormatoMedia(total)} {(total == 1 ? NomeSingular : NomePlural).ToLower()} por {nomePeriodo}.";
+
     public string GetAjudaMediaPorCliente(double total)
     {
         // Singular is chosen only for an exact average of 1; 1.004 shows as "1,00" yet takes the

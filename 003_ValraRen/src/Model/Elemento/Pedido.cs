@@ -405,6 +405,10 @@ namespace ValraRen.Model.Elemento
                     ).ToDictionary(x => x.Key, x => x.Pedidos as object);
         }
 
+        public string GetAjudaTotal(double total) => $"Foram feitos {FormatoTotal(total)} {(total == 1 ? NomeSingular : NomePlural).ToLower()} no período.";
+
+        public string GetAjudaMediaPorPeriodo(double total, string nomePeriodo) => $"São feitos, em média, {FormatoMedia(total)} {(total == 1 ? NomeSingular : NomePlural).ToLower()} por {nomePeriodo}.";
+
         public string GetAjudaMediaPorCliente(double total)
         {
             // Picks the singular name only when total is exactly 1; 1.5 reads "1,50" plus the

@@ -657,6 +657,10 @@ public class PedidoItem(Database virtualDatabase) : IElemento, IElementoFiltro
         return query;
     }
 
+    public string GetAjudaTotal(double total) => $"Foram vendidos {FormatoTotal(total)} {(total == 1 ? NomeSingular : NomePlural).ToLower()} no período.";
+
+    public string GetAjudaMediaPorPeriodo(double total, string nomePeriodo) => $"São vendidos, em média, {FormatoMedia(total)} {(total == 1 ? NomeSingular : NomePlural).ToLower()} por {nomePeriodo}.";
+
     /// <summary>
     /// The singular name is used only when the average is exactly 1. An average such as 1.5 takes
     /// the plural name, and the text reads "Cada cliente gera, em média, 1,50 itens de pedidos"

@@ -133,6 +133,8 @@ public class PedidosPorDiaDaSemana : IElemento, IElementoNumerico
                      .Select(static g => (Periodo: g.Key, PedidosPorDia: CalculadoraKPI.PedidosPorDiaDaSemana(g)))
                      .ToDictionary(static x => x.Periodo, static x => (object)x.PedidosPorDia);
     }
+    public string GetAjudaTotal(double total) => $"São feitos, em média, {FormatoTotal(total)} pedido{(total != 1 ? "s" : "")} por dia da semana.";
+
     public string GetAjudaMediaPorPeriodo(double total, string nomePeriodo)
     {
         return "";

@@ -135,6 +135,8 @@ public class PedidosPorMes(Database virtualDatabase) : IElemento, IElementoNumer
                 .ToDictionary(x => x.Periodo, x => (object)x.PedidosPorDia);
     }
 
+    public string GetAjudaTotal(double total) => $"São feitos, em média, {FormatoTotal(total)} pedido{(total != 1 ? "s" : "")} por mês.";
+
     /// <summary>
     /// An empty string means no per-period help text is offered for this indicator.
     /// </summary>

@@ -506,6 +506,10 @@ namespace ValraRen.Model.Elemento
 
         // Ajuda
 
+        public string GetAjudaTotal(double total) => $"Foram vendidos {FormatoTotal(total)} {(total == 1 ? NomeSingular : NomePlural).ToLower()} diferentes no período.";
+
+        public string GetAjudaMediaPorPeriodo(double total, string nomePeriodo) => $"São vendidos, em média, {FormatoMedia(total)} {(total == 1 ? NomeSingular : NomePlural).ToLower()} diferentes por {nomePeriodo}.";
+
         public string GetAjudaMediaPorCliente(double total)
         {
             // Compares the double total to 1f; only an exact 1 takes the singular name, so an

@@ -153,6 +153,8 @@ namespace ValraRen.Model.Elemento
                 .ToDictionary(x => x.Periodo, x => (object)x.QuantidadeMedia);
         }
 
+        public string GetAjudaTotal(double total) => $"Cada pedido tem, em média, {FormatoTotal(total)} de quantidade.";
+
         public string GetAjudaMediaPorPeriodo(double total, string nomePeriodo) { return ""; }
         public string GetAjudaMediaPorCliente(double total) { return ""; }
     }

@@ -112,6 +112,10 @@ public class Quilos(Database virtualDatabase) : IElemento, IElementoNumerico
 
     public Dictionary<Periodo, object> GetTotalPorPeriodo(Func<DateOnly, Periodo> getPeriodo, List<Venda> vendas, List<VendaProduto> vendasProdutos) => vendas.Join(vendasProdutos, venda => venda.ID, vendaProduto => vendaProduto.VendaID, (venda, vendaProduto) => new { venda, vendaProduto }).GroupBy(a => getPeriodo.Invoke(a.venda.Emissao), a => a.vendaProduto).Select(g => new { Periodo = g.Key, Quilos = g.Sum(x => x.Quilos) }).ToDictionary(x => x.Periodo, x => (object)x.Quilos);
 
+    public string GetAjudaTotal(double total) => $"Foram vendidos {FormatoTotal(total)} {(total == 1 ? NomeSingular : NomePlural).ToLower()} no período.";
+
+    public string GetAjudaMediaPorPeriodo(double total, string nomePeriodo) => $"São vendidos, em média, {FormatoMedia(total)} {(total == 1 ? NomeSingular : NomePlural).ToLower()} por {nomePeriodo}.";
+
     /// <summary>
     /// The singular name is used only when the average is exactly 1. For example, 1.5 gives the
     /// plural name with "1,50" or "1.50" depending on culture.

@@ -196,6 +196,8 @@ public class SKUsPorPedido(Database virtualDatabase) : IElemento, IElementoNumer
             .ToDictionary(x=> x.Periodo, object (x) => x.SKUPorPedido);
     }
 
+    public string GetAjudaTotal(double total) => $"Cada pedido tem, em média, {FormatoTotal(total)} SKU{(total != 1 ? "s" : "")}.";
+
     /// <summary>
     /// No help text is given for this indicator; callers get an empty string.
     /// </summary>

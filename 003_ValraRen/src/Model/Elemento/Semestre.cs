@@ -141,33 +141,33 @@ public class Semestre(Database virtualDatabase) : IElemento, IElementoFiltro
         return null;
     }
 
-    public IEnumerable<(Entidade Entidade, VendaProduto VendaProduto)>? GetQueryVendasProdutos()
+    public IEnumerable<(Entidade entidade, VendaProduto vendaProduto)>? GetQueryVendasProdutos()
     {
         return null;
     }
 
-    public IEnumerable<(Entidade Entidade, VendaProduto VendaProduto)>? GetQueryVendasProdutos(DateOnly dataInicial, DateOnly dataFinal)
+    public IEnumerable<(Entidade entidade, VendaProduto vendaProduto)>? GetQueryVendasProdutos(DateOnly dataInicial, DateOnly dataFinal)
     {
         return null;
     }
 
-    public IEnumerable<(Entidade Entidade, VendaProduto VendaProduto)>? GetQueryVendasProdutos(DateOnly dataInicial, DateOnly dataFinal,
+    public IEnumerable<(Entidade entidade, VendaProduto vendaProduto)>? GetQueryVendasProdutos(DateOnly dataInicial, DateOnly dataFinal,
         bool todasAsVendas)
     {
         return null;
     }
 
-    public IEnumerable<(Entidade Entidade, VirtualDatabase.DataModel.Cliente Cliente)>? GetQueryClientes()
+    public IEnumerable<(Entidade entidade, VirtualDatabase.DataModel.Cliente cliente)>? GetQueryClientes()
     {
         return null;
     }
 
-    public IEnumerable<(Entidade Entidade, VirtualDatabase.DataModel.Cliente Cliente)>? GetQueryClientes(DateOnly dataInicial, DateOnly dataFinal)
+    public IEnumerable<(Entidade entidade, VirtualDatabase.DataModel.Cliente cliente)>? GetQueryClientes(DateOnly dataInicial, DateOnly dataFinal)
     {
         return null;
     }
 
-    public IEnumerable<(Entidade Entidade, VirtualDatabase.DataModel.Cliente Cliente)>? GetQueryClientes(DateOnly dataInicial, DateOnly dataFinal, bool todasAsVendas)
+    public IEnumerable<(Entidade entidade, VirtualDatabase.DataModel.Cliente cliente)>? GetQueryClientes(DateOnly dataInicial, DateOnly dataFinal, bool todasAsVendas)
     {
         return null;
     }
@@ -207,4 +207,18 @@ public class Semestre(Database virtualDatabase) : IElemento, IElementoFiltro
     }
 
     public string GetAjudaMediaPorCliente(double total) => "";
+
+    // No entity breakdown for a period element (as in Trimestre).
+    public Dictionary<Entidade, IEnumerable<VirtualDatabase.DataModel.Cliente>> GetClientesPorEntidade(IEnumerable<Venda> vendas, IEnumerable<VendaProduto> vendasProdutos) => throw new NotSupportedException();
+    public Dictionary<Entidade, IEnumerable<VirtualDatabase.DataModel.Cliente>> GetClientesPorEntidade(bool todasAsVendas) => throw new NotSupportedException();
+    public IEnumerable<Entidade> GetEntidades(bool todasAsVendas) => throw new NotSupportedException();
+    public IEnumerable<(Entidade entidade, VirtualDatabase.DataModel.Cliente cliente)> GetQueryClientes(IEnumerable<Venda> vendas, IEnumerable<VendaProduto> vendasProdutos) => throw new NotSupportedException();
+    public IEnumerable<(Entidade entidade, VirtualDatabase.DataModel.Cliente cliente)> GetQueryClientes(bool todasAsVendas) => throw new NotSupportedException();
+    public IEnumerable<(Entidade entidade, VendaProduto vendaProduto)> GetQueryVendasProdutos(IEnumerable<Venda> vendas, IEnumerable<VendaProduto> vendasProdutos) => throw new NotSupportedException();
+    public IEnumerable<(Entidade entidade, VendaProduto vendaProduto)> GetQueryVendasProdutos(bool todasAsVendas) => throw new NotSupportedException();
+    public Dictionary<Entidade, object> GetTotalPorEntidade(IElementoFiltro elemento, bool todasAsVendas) => throw new NotSupportedException();
+    public Dictionary<Entidade, IEnumerable<Venda>> GetVendasPorEntidade(IEnumerable<Venda> vendas, IEnumerable<VendaProduto> vendasProdutos) => throw new NotSupportedException();
+    public Dictionary<Entidade, IEnumerable<Venda>> GetVendasPorEntidade(bool todasAsVendas) => throw new NotSupportedException();
+    public Dictionary<Entidade, IEnumerable<VendaProduto>> GetVendasProdutosPorEntidade(IEnumerable<Venda> vendas, IEnumerable<VendaProduto> vendasProdutos) => throw new NotSupportedException();
+    public Dictionary<Entidade, IEnumerable<VendaProduto>> GetVendasProdutosPorEntidade(bool todasAsVendas) => throw new NotSupportedException();
 }

@@ -2,6 +2,7 @@ using ValraRen.Views.Controls.PopupSelecao;
 using ValraRen.Helpers;
 using ValraRen.VirtualDatabase.DataModel;
 using Cyreren.Helpers.Datas;
+using Cyreren.Services.Model;
 using System.Windows;
 using System.Windows.Media;
 using VirtualDB = ValraRen.VirtualDatabase.DataModel;

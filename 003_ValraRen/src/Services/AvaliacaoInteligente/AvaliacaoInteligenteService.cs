@@ -3,13 +3,13 @@ using ValraRen.Model;
 using ValraRen.Services.AvaliacaoInteligente.Factories;
 using ValraRen.VirtualDatabase.DataModel;
 using System.Collections.Concurrent;
-using static Views.Modulos.Clientes.Clientes.Abas.VisaoGeral.Avaliacao.AvaliacaoItem;
+using static global::Views.Modulos.Clientes.Clientes.Abas.VisaoGeral.Avaliacao.AvaliacaoItem;
 
 namespace ValraRen.Services.AvaliacaoInteligente;
 
 public static class AvaliacaoInteligenteService
 {
-    public static async Task<Dictionary<Cliente, Dictionary<eTipoAvaliacaoInteligente, Views.Modulos.Clientes.Clientes.Abas.VisaoGeral.Avaliacao.AvaliacaoItem>>> GetAvaliacaoClientesAsync(Database virtualDatabase, ConfiguracoesAtividade configuracoesAtividade)
+    public static async Task<Dictionary<Cliente, Dictionary<eTipoAvaliacaoInteligente, global::Views.Modulos.Clientes.Clientes.Abas.VisaoGeral.Avaliacao.AvaliacaoItem>>> GetAvaliacaoClientesAsync(Database virtualDatabase, ConfiguracoesAtividade configuracoesAtividade)
     {
 
         var clientesIDs = virtualDatabase.Clientes.Select(x => x.ID).ToList();
@@ -36,7 +36,7 @@ public static class AvaliacaoInteligenteService
             var ultimaCompra = vendasCliente.Max(x => x.Emissao);
             var ticketMedio = TicketMedioFactory.GetAvaliacaoCliente(vendasCliente, vendasProdutosCliente, virtualDatabase, cliente.ID, ultimaCompra);
 
-            var avaliacao = new Dictionary<eTipoAvaliacaoInteligente, Views.Modulos.Clientes.Clientes.Abas.VisaoGeral.Avaliacao.AvaliacaoItem>
+            var avaliacao = new Dictionary<eTipoAvaliacaoInteligente, global::Views.Modulos.Clientes.Clientes.Abas.VisaoGeral.Avaliacao.AvaliacaoItem>
             {
                 [eTipoAvaliacaoInteligente.UltimaCompra] = avaliacoesUltimaCompra[cliente],
                 [eTipoAvaliacaoInteligente.TicketMedio] = ticketMedio,
@@ -52,7 +52,7 @@ public static class AvaliacaoInteligenteService
         .ToDictionary(x => x.ClienteID, x => x.Avaliacao));
     }
 
-    public static async Task<List<Views.Modulos.Clientes.Clientes.Abas.VisaoGeral.Avaliacao.AvaliacaoItem>> GetAvaliacaoClienteAsync(Database virtualDatabase, ConfiguracoesAtividade configuracoesAtividade, int clienteID)
+    public static async Task<List<global::Views.Modulos.Clientes.Clientes.Abas.VisaoGeral.Avaliacao.AvaliacaoItem>> GetAvaliacaoClienteAsync(Database virtualDatabase, ConfiguracoesAtividade configuracoesAtividade, int clienteID)
     {
         new object[] { virtualDatabase, configuracoesAtividade, clienteID }.ThrowIfNull();
 

@@ -328,7 +328,7 @@ namespace ValraRen.Services.GooglePlaceService
             return FactoryUrlDetails.GetFullUrl();
         }
 
-        internal static string GetComponent(GeoCodeResponse.address_component[] address_Components, string[] types, bool useShortName)
+        internal static string GetComponent(Model.GeoCodeResponse.address_component[] address_Components, string[] types, bool useShortName)
         {
             if (address_Components == null || address_Components.Length == 0)
             {

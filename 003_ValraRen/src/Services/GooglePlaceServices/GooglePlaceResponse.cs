@@ -17,7 +17,7 @@ internal record GooglePlaceResponseResult(
     OpeningHours? opening_hours,
     string? website,
     List<Photo>? photos,
-    GeoCodeResponse.address_component[] address_components
+    Model.GeoCodeResponse.address_component[] address_components
     );
 
 internal record Photo(string photo_reference);

@@ -13,7 +13,7 @@ namespace ValraRen.Services.ObservacaoCliente
     public static class ObservacaoClienteServices
     {
         #region Leitura de dados
-        public static async Task<ModuloUsuario.ObservacaoCliente> Get(int observacaoID, string token)
+        public static async Task<ObservacaoCliente> Get(int observacaoID, string token)
         {
             ArgumentNullExceptionExtensions.ThrowIfNullOrEmpty(token);
             using var http = new HttpClient();
@@ -32,7 +32,7 @@ namespace ValraRen.Services.ObservacaoCliente
             string conteudo = await response.Content.ReadAsStringAsync();
             // The API sends UTC. A date without an offset gets Kind Unspecified, which ToLocalTime
             // treats as UTC, so 12:00 is shown as 09:00 at UTC-3.
-            var observacao = JsonConvert.DeserializeObject<ModuloUsuario.ObservacaoCliente>(conteudo);
+            var observacao = JsonConvert.DeserializeObject<ObservacaoCliente>(conteudo);
             if (observacao == null)
             {
                 return null;
@@ -100,7 +100,7 @@ namespace ValraRen.Services.ObservacaoCliente
         #endregion
 
         #region Escrita de dados
-        public static async Task<ModuloUsuario.ObservacaoCliente> Create(ObservacaoClienteRequest novaObservacaoCliente, string token)
+        public static async Task<ObservacaoCliente> Create(ObservacaoClienteRequest novaObservacaoCliente, string token)
         {
             ArgumentNullExceptionExtensions.ThrowIfNullOrEmpty(novaObservacaoCliente, token);
             using var http = new HttpClient();
@@ -129,7 +129,7 @@ namespace ValraRen.Services.ObservacaoCliente
             }
 
             string conteudo = await response.Content.ReadAsStringAsync();
-            var observacao = JsonConvert.DeserializeObject<ModuloUsuario.ObservacaoCliente>(conteudo)
+            var observacao = JsonConvert.DeserializeObject<ObservacaoCliente>(conteudo)
                 ?? throw new Exception("Erro ao criar observação de cliente");
 
             //Convertendo para data local
@@ -138,7 +138,7 @@ namespace ValraRen.Services.ObservacaoCliente
             return observacao;
         }
 
-        public static async Task<ModuloUsuario.ObservacaoCliente> Update(ModuloUsuario.ObservacaoCliente observacaoCliente, string token)
+        public static async Task<ObservacaoCliente> Update(ObservacaoCliente observacaoCliente, string token)
         {
             ArgumentNullExceptionExtensions.ThrowIfNullOrEmpty(observacaoCliente, token);
             using var http = new HttpClient();
@@ -146,7 +146,7 @@ namespace ValraRen.Services.ObservacaoCliente
             http.DefaultRequestHeaders.Add("Authorization", "Bearer " + token);
 
             //Convertendo para data UTC
-            ModuloUsuario.ObservacaoCliente requestBody = new()
+            ObservacaoCliente requestBody = new()
             {
                 ID = observacaoCliente.ID,
                 UsuarioClienteID = observacaoCliente.UsuarioClienteID,
@@ -167,7 +167,7 @@ namespace ValraRen.Services.ObservacaoCliente
             }
 
             string conteudo = await response.Content.ReadAsStringAsync();
-            return JsonConvert.DeserializeObject<ModuloUsuario.ObservacaoCliente>(conteudo) ?? 
+            return JsonConvert.DeserializeObject<ObservacaoCliente>(conteudo) ?? 
                 throw new Exception("Erro ao atualizar observação de cliente");
         }
 

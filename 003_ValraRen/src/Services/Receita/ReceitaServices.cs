@@ -8,7 +8,7 @@ using System.Threading;
 using Serilog;
 using ValraRen.Helpers.Extensions;
 
-namespace Services.Receita
+namespace ValraRen.Services.Receita
 {
     /// <summary>
     /// Shape of the lookup service JSON; property names match the payload keys so Newtonsoft can
