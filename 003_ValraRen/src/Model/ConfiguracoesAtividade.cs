@@ -4,7 +4,8 @@ namespace ValraRen.Model;
 
 /// <summary>
 /// Months without a purchase after which a customer is almost inactive or inactive, and months
-/// since the first purchase during which a customer is new.
+/// since the first purchase during which a customer is new. The preferences keep the
+/// almost-inactive value as months before inactivity; here it is months without a purchase.
 /// </summary>
 public class ConfiguracoesAtividade
 {
@@ -18,7 +19,7 @@ public class ConfiguracoesAtividade
         return new ConfiguracoesAtividade
         {
             MesesParaSeTornarInativo = preferencias.Atividade_MesesInativo,
-            MesesParaSeTornarQuaseInativo = preferencias.Atividade_MesesQuaseInativo,
+            MesesParaSeTornarQuaseInativo = preferencias.Atividade_MesesInativo - preferencias.Atividade_MesesQuaseInativo,
             MesesConsideradoNovo = preferencias.Atividade_MesesNovo
         };
     }

@@ -75,7 +75,7 @@ namespace ValraRen.Model
                             select new
                             {
                                 g,
-                                clienteComLocalizacao = g.Select(s => s.clientes).FirstOrDefault(c => c.PrecisaoLocalizacaoID != PrecisaoLocalizacao.Nenhum)
+                                clienteComLocalizacao = g.Select(s => s.clientes).FirstOrDefault(c => c.PrecisaoLocalizacaoID != default(PrecisaoLocalizacao))
                             } into a
                             select new
                             {

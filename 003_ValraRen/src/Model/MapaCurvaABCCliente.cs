@@ -31,7 +31,7 @@ namespace ValraRen.Model
         public int Posicao { get; set; }
         public decimal ValorTotal { get; set; }
         public decimal Rentabilidade { get; set; }
-        public int Quantidade { get; set; }
+        public double Quantidade { get; set; }
         public double Litros { get; set; }
         public double Quilos { get; set; }
         public double Metros { get; set; }

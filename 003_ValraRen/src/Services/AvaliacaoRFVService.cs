@@ -91,11 +91,11 @@ public static class AvaliacaoRFVService
             var frequenciaComprasPorCliente = CalculadoraKPI.FrequenciaCompraClientesEmDias(database.TodasVendas);
             // Ordering by days before Mediana means First and Last below are the lower and upper
             // bounds of the typical range that Mediana returns. An empty result makes First throw.
-            var totaisFrequenciaCompra = frequenciaComprasPorCliente.OrderBy(x => x.dias)
+            var totaisFrequenciaCompra = frequenciaComprasPorCliente.OrderBy(x => x.frequencia)
                                                                     .Mediana();
             var clientesMinimoFrequenciaCompra = totaisFrequenciaCompra.ToArray();
-            var frequenciaMinimaCliente = clientesMinimoFrequenciaCompra.First().dias;
-            var frequenciaMaximaCliente = clientesMinimoFrequenciaCompra.Last().dias;
+            var frequenciaMinimaCliente = clientesMinimoFrequenciaCompra.First().frequencia;
+            var frequenciaMaximaCliente = clientesMinimoFrequenciaCompra.Last().frequencia;
             return (frequenciaMinimaCliente, frequenciaMaximaCliente);
         });
 
@@ -109,8 +109,8 @@ public static class AvaliacaoRFVService
                                                 .Mediana();
 
             var clientesMinimoTm = valoresFaixaTm.ToArray();
-            decimal ticketMedioMinimo = clientesMinimoTm.First().Value;
-            decimal ticketMedioMaximo = clientesMinimoTm.Last().Value;
+            decimal ticketMedioMinimo = Convert.ToDecimal(clientesMinimoTm.First().Value);
+            decimal ticketMedioMaximo = Convert.ToDecimal(clientesMinimoTm.Last().Value);
             return (tmMinimo: ticketMedioMinimo, tmMaximo: ticketMedioMaximo);
         });
         int diasSemComprasParaSeTornarInativo = await diasSemComprasParaSeTornarInativoTask;
@@ -140,7 +140,7 @@ public static class AvaliacaoRFVService
     public static Avaliacao GetFromCliente(int clienteID, Database database, ConfiguracoesAtividade configuracoesAtividade)
     {
         // Both dependencies are validated together before any query is run.
-        new object[] { database, configuracoesAtividade }.ThrowIfNull();
+        ArgumentNullExceptionExtensions.ThrowIfNull(database, configuracoesAtividade);
         // A zero ID is treated as a missing customer.
         if (clienteID == 0)
         {
@@ -291,11 +291,11 @@ public static class AvaliacaoRFVService
             return (Nota.UmaEstrela, "Comprou em um único dia");
         }
         var frequenciaComprasPorCliente = CalculadoraKPI.FrequenciaCompraClientesEmDias(database.TodasVendas);
-        var totaisFrequenciaCompra = frequenciaComprasPorCliente.OrderBy(x => x.dias)
+        var totaisFrequenciaCompra = frequenciaComprasPorCliente.OrderBy(x => x.frequencia)
                                                                 .Mediana();
         var clientesMinimoFrequenciaCompra = totaisFrequenciaCompra.ToArray();
-        var frequenciaMinimaCliente = clientesMinimoFrequenciaCompra.First().dias;
-        var frequenciaMaximaCliente = clientesMinimoFrequenciaCompra.Last().dias;
+        var frequenciaMinimaCliente = clientesMinimoFrequenciaCompra.First().frequencia;
+        var frequenciaMaximaCliente = clientesMinimoFrequenciaCompra.Last().frequencia;
         // The frequency is computed only from this customer's sales and is compared with the range
         // across all customers.
         var frequenciaCompraCliente = CalculadoraKPI.FrequenciaCompraEmDias(database.TodasVendas.Where(v => v.ClienteID == clienteID));

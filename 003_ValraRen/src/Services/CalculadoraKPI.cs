@@ -160,7 +160,7 @@ namespace ValraRen.Services
 
             // Divides by units sold, not by item lines. For example, 300 over 2 lines holding 3
             // units gives 100.
-            var valorMedio = virtualDatabase.VendasProduto.Sum(vp => vp.Valor) / quantidade;
+            var valorMedio = virtualDatabase.VendasProduto.Sum(vp => vp.Valor) / (decimal)quantidade;
 
             return valorMedio;
         }
@@ -270,7 +270,7 @@ namespace ValraRen.Services
                 return decimal.Zero;
 
             // Price per unit: the value sum is divided by the Quantidade sum.
-            var precoMedio = vendasProduto.Sum(vp => vp.Valor) / quantidade;
+            var precoMedio = vendasProduto.Sum(vp => vp.Valor) / (decimal)quantidade;
 
             return precoMedio;
         }
@@ -1487,8 +1487,8 @@ namespace ValraRen.Services
                         let primeiraVenda = g.Min(x => x.venda.Emissao)
                         let ultimaVenda = g.Max(x => x.venda.Emissao)
                         // calcula o valor mensal a partir do valor total de vendas de cada cliente
-                        select ValorMedioPorMes(
-                            valorTotal: Convert.ToDouble(valorTotal),
+                        select MediaPorMes(
+                            valorTotal: valorTotal,
                             dataPrimeiraVenda: primeiraVenda,
                             dataUltimaVenda: ultimaVenda)
                     ).Average()); // faz a média dos totais mensais de vendas dos clientes
@@ -1537,8 +1537,8 @@ namespace ValraRen.Services
                         let primeiraVenda = g.Min(x => x.venda.Emissao)
                         let ultimaVenda = g.Max(x => x.venda.Emissao)
                         // calcula o valor mensal a partir do valor total de vendas de cada cliente
-                        select ValorMedioPorMes(
-                            valorTotal: Convert.ToDouble(valorTotal),
+                        select MediaPorMes(
+                            valorTotal: valorTotal,
                             dataPrimeiraVenda: primeiraVenda,
                             dataUltimaVenda: ultimaVenda)
                     ) // faz a média dos totais mensais de vendas dos clientes
@@ -1576,8 +1576,8 @@ namespace ValraRen.Services
                         let primeiraVenda = g.Min(x => x.venda.Emissao)
                         let ultimaVenda = g.Max(x => x.venda.Emissao)
                         // calcula o valor mensal a partir do valor total de vendas de cada cliente
-                        select ValorMedioPorMes(
-                            valorTotal: Convert.ToDouble(valorTotal),
+                        select MediaPorMes(
+                            valorTotal: valorTotal,
                             dataPrimeiraVenda: primeiraVenda,
                             dataUltimaVenda: ultimaVenda)
                     ) // faz a média dos totais mensais de vendas dos clientes
@@ -1651,7 +1651,7 @@ namespace ValraRen.Services
             }
 
             // Totals are bucketed by calendar month (month and year) of each date.
-            var porMes = elemento.GetTotalPorPeriodo(data => new Mes(data.Month, data.Year));
+            var porMes = elemento.GetTotalPorPeriodo(data => new Cyreren.Helpers.Datas.Mes(data.Month, data.Year));
 
             if (porMes.Count == 0) return 0;
 
@@ -1662,7 +1662,7 @@ namespace ValraRen.Services
 
             // Counts every month between the first and the last month that has a value, including
             // months with no sales. Empty months therefore lower the average.
-            var quantidadeMeses = Mes.GetMeses(new Periodo(dataInicial, dataFinal)).Count();
+            var quantidadeMeses = Cyreren.Helpers.Datas.Mes.GetMeses(new Periodo(dataInicial, dataFinal)).Count();
 
             return somaMeses / quantidadeMeses;
         }
@@ -1687,7 +1687,7 @@ namespace ValraRen.Services
                 return MediaPorAno(elemento.GetTotal(), database);
             }
 
-            var porAno = elemento.GetTotalPorPeriodo(data => new Ano(data.Year));
+            var porAno = elemento.GetTotalPorPeriodo(data => new Cyreren.Helpers.Datas.Ano(data.Year));
 
             if (porAno.Count == 0) return 0;
 

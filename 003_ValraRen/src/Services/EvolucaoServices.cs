@@ -25,13 +25,13 @@ public static class EvolucaoServices
         var valorZero = Convert.ChangeType(0, elementoValor.Type);
         var itensPeriodo1 = elementoValor
             .GetTotalPorEntidade(elementoFiltro, periodo1.Inicial, periodo1.Final)
-            .Where(x => x.Value != 0)
+            .Where(x => Convert.ToDouble(x.Value) != 0)
             .Select(x => new { Elemento = x.Key, Valor = x.Value })
             .ToDictionary(x => x.Elemento, x => x.Valor);
 
         var itensPeriodo2 = elementoValor
             .GetTotalPorEntidade(elementoFiltro, periodo2.Inicial, periodo2.Final)
-            .Where(x => x.Value != 0)
+            .Where(x => Convert.ToDouble(x.Value) != 0)
             .Select(x => new { Elemento = x.Key, Valor = x.Value })
             .ToDictionary(x => x.Elemento, x => x.Valor);
 
@@ -56,12 +56,12 @@ public static class EvolucaoServices
     /// <summary>
     /// Shortcut that returns per-period values without accumulating and with filters applied.
     /// </summary>
-    public static IEnumerable<(Periodo, decimal)> GetEvolucao(Database virtualDatabase, DateOnly dataInicial, DateOnly dataFinal, Func<DateOnly, Periodo> getPeriodo, IElemento elemento)
+    public static IEnumerable<(Periodo periodo, decimal valor)> GetEvolucao(Database virtualDatabase, DateOnly dataInicial, DateOnly dataFinal, Func<DateOnly, Periodo> getPeriodo, IElemento elemento)
     {
         return GetEvolucao(virtualDatabase, dataInicial, dataFinal, getPeriodo, elemento, false, false);
     }
 
-    public static IEnumerable<(Periodo, decimal)> GetEvolucao(
+    public static IEnumerable<(Periodo periodo, decimal valor)> GetEvolucao(
         Database virtualDatabase,
         DateOnly dataInicial,
         DateOnly dataFinal,
@@ -106,7 +106,7 @@ public static class EvolucaoServices
         for (var i = 0; i < todosOsPeriodos.Length; i++)
         {
             var periodo = todosOsPeriodos[i];
-            var valor = periodosValores.ContainsKey(periodo) ? periodosValores[periodo] : 0;
+            var valor = periodosValores.ContainsKey(periodo) ? Convert.ToDecimal(periodosValores[periodo]) : 0;
 
             if (acumulaResultados)
             {
@@ -122,7 +122,7 @@ public static class EvolucaoServices
         }
     }
 
-    public static IEnumerable<(Periodo, decimal)> GetEvolucao(List<Venda> vendas, List<VendaProduto> vendasProdutos, Func<DateOnly, Periodo> getPeriodo, DateOnly dataInicial,
+    public static IEnumerable<(Periodo periodo, decimal valor)> GetEvolucao(List<Venda> vendas, List<VendaProduto> vendasProdutos, Func<DateOnly, Periodo> getPeriodo, DateOnly dataInicial,
         DateOnly dataFinal, IElemento elemento)
     {
         ArgumentNullExceptionExtensions.ThrowIfNull(vendas, vendasProdutos, getPeriodo, elemento);
@@ -137,12 +137,12 @@ public static class EvolucaoServices
         for (var i = 0; i < todosOsPeriodos.Length; i++)
         {
             var periodo = todosOsPeriodos[i];
-            var valor = periodosValores.ContainsKey(periodo) ? periodosValores[periodo] : 0;
+            var valor = periodosValores.ContainsKey(periodo) ? Convert.ToDecimal(periodosValores[periodo]) : 0;
             yield return (periodo, valor);
         }
     }
 
-    public static IEnumerable<(Periodo, decimal)> GetEvolucao(
+    public static IEnumerable<(Periodo periodo, decimal valor)> GetEvolucao(
         Database virtualDatabase,
         DateOnly dataInicial,
         DateOnly dataFinal,
@@ -166,12 +166,12 @@ public static class EvolucaoServices
         for (var i = 0; i < todosOsPeriodos.Length; i++)
         {
             var periodo = todosOsPeriodos[i];
-            var valor = periodosValores.ContainsKey(periodo) ? periodosValores[periodo] : 0;
+            var valor = periodosValores.ContainsKey(periodo) ? Convert.ToDecimal(periodosValores[periodo]) : 0;
             yield return (periodo, valor);
         }
     }
 
-    public static IEnumerable<(Periodo, double)> GetEvolucaoAcumulada(Database virtualDatabase, DateOnly dataInicial, DateOnly dataFinal, Func<DateOnly, Periodo> getPeriodo, IElemento elemento)
+    public static IEnumerable<(Periodo periodo, double valorAcumulado)> GetEvolucaoAcumulada(Database virtualDatabase, DateOnly dataInicial, DateOnly dataFinal, Func<DateOnly, Periodo> getPeriodo, IElemento elemento)
     {
         if (virtualDatabase is null)
         {

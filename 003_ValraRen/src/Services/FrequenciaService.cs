@@ -99,11 +99,11 @@ public static class FrequenciaService
               .Select(a => new
                {
                    a,
-                   diasComVendas = a.a.g.Distinct().Count()
+                   diasComVendas = a.a.a.g.Distinct().Count()
                })
               .Select(a => new FrequenciaCompraClientesEmDiasResponse
                {
-                   ClienteID = a.a.a.g.Key,
+                   ClienteID = a.a.a.a.g.Key,
                    Dias = a.diasComVendas,
                    Frequencia = Convert.ToDouble(a.a.dias) / (a.diasComVendas - 1)
                });

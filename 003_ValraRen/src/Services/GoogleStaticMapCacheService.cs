@@ -1,3 +1,4 @@
+using System.Net.Http;
 using System.IO;
 using ValraRen.Configuration;
 using ValraRen.Helpers.Extensions;

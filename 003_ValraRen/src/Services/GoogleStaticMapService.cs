@@ -24,7 +24,7 @@ public static class GoogleStaticMapService
     public static async Task<Uri> GetCustomerStaticMapUrl(IEnumerable<(string lat, string lng)> locations, int mapWidth, int mapHeight, CancellationToken ct, StaticMapOptions? options)
     {
         var zoom = options?.Zoom ?? 3;
-        var markerSize = options?.MarkerSize ?? eMarkerSize.Small;
+        var markerSize = options?.MarkerSize ?? eMarkerSize.Tiny;
         var milisecondsBeforeCallApi = options?.MillisecondsBeforeCallApi ?? 1000;
 
         var mapFromCache = GoogleStaticMapCacheService.GetMapFromCache(locations, mapWidth, mapHeight, zoom, markerSize);
@@ -59,7 +59,7 @@ public static class GoogleStaticMapService
         url.AddParameter("map_id",   mapId);
         var pins     = string.Join("|", locations.Select(location => location.lat + "," + location.lng));
         // Any size other than Small is sent as "mid".
-        var size     = markerSize == eMarkerSize.Small ? "tiny" : "mid";
+        var size     = markerSize == eMarkerSize.Tiny ? "tiny" : "mid";
         url.AddParameter("markers", $"size:{size}|{pins}");
         return url.GetFullUrl();
     }

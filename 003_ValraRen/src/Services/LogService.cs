@@ -1,3 +1,4 @@
+using System.IO;
 using Cyreren.Services;
 using Serilog;
 using Serilog.Events;

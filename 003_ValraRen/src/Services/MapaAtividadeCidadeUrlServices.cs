@@ -43,7 +43,7 @@ public static class MapaAtividadeCidadeUrlServices
 
         try
         {
-            var atividade = AtividadeService.GetAtividadeNaData(new Cidade(database), database.DataFinalSelecionada, database.PeriodoSelecionado, database.PeriodoPermitido, config, Preferencias.GetPreferencias().DesconsiderarDevolucoes);
+            var atividade = AtividadeService.GetAtividadeNaData(new Model.Elemento.Cidade(database), database.DataFinalSelecionada, database.PeriodoSelecionado, database.PeriodoPermitido, config, Preferencias.GetPreferencias().DesconsiderarDevolucoes);
             var pontos = await MapaAtividadeCidadeItem.ListaAsync(database, atividade);
 
             // A folder exclusive to this call keeps the copied template and the data from

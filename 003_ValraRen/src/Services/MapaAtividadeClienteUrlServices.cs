@@ -41,7 +41,7 @@ public static class MapaAtividadeClienteUrlServices
 
         try
         {
-            var atividade = AtividadeService.GetAtividadeNaData(new Cliente(database), database.DataFinalSelecionada, database.PeriodoSelecionado, database.PeriodoPermitido, ConfiguracoesAtividade.GetFromPreferences(), Preferencias.GetPreferencias().DesconsiderarDevolucoes);
+            var atividade = AtividadeService.GetAtividadeNaData(new Model.Elemento.Cliente(database), database.DataFinalSelecionada, database.PeriodoSelecionado, database.PeriodoPermitido, ConfiguracoesAtividade.GetFromPreferences(), Preferencias.GetPreferencias().DesconsiderarDevolucoes);
             var pontos = await MapaAtividadeClienteItem.ListaAsync(database, atividade);
 
             // A folder exclusive to this call keeps concurrent map generations from overwriting

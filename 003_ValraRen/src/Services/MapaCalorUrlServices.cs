@@ -54,7 +54,7 @@ namespace ValraRen.Services
         /// </summary>
         private static eFormatoValor GetFormatoNumerico(eTipoSelecao tipoMapa, Database virtualDatabase)
         {
-            ElementoInfo elemento = ElementoFactory.GetElemento(tipoMapa, virtualDatabase);
+            IElemento elemento = ElementoFactory.GetElemento(tipoMapa, virtualDatabase);
             if (elemento.EstiloTotalColuna != default(eEstiloTotalColuna))
             {
                 return eFormatoValor.Numerico;
@@ -71,7 +71,7 @@ namespace ValraRen.Services
         /// </summary>
         private static string GetNomeTipo(eTipoSelecao tipoMapa, Database virtualDatabase)
         {
-            ElementoInfo elemento = ElementoFactory.GetElemento(tipoMapa, virtualDatabase);
+            IElemento elemento = ElementoFactory.GetElemento(tipoMapa, virtualDatabase);
             return elemento.NomeSingular;
         }
 

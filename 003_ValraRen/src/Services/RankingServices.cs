@@ -36,7 +36,7 @@ public static class RankingServices
         // empty list.
         var entities = elementoValor
             .GetTotalPorEntidade(elementoSelecao)
-            .Where(x => x.Value != 0)
+            .Where(x => Convert.ToDouble(x.Value) != 0)
             .Select(x => new {entity = x.Key, value = x.Value});
 
         // Ascending order is used only when the value element flags its ranking as inverted, so
@@ -82,7 +82,7 @@ public static class RankingServices
         // instead of the whole database. Zero totals are dropped here too.
         var entities = elementoValor
             .GetTotalPorEntidade(elementoSelecao, vendas, vendasProdutos)
-            .Where(x => x.Value != 0)
+            .Where(x => Convert.ToDouble(x.Value) != 0)
             .Select(x => new {entity = x.Key, value = x.Value});
         
         // This must stay in step with the other overload so that both rank in the same direction

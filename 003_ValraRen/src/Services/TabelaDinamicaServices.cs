@@ -23,16 +23,16 @@ namespace ValraRen.Services
                 .GetQueryVendasProdutos()
                 .Join(
                     elementoColuna.GetQueryVendasProdutos(),
-                    linhaVendaProduto => linhaVendaProduto.VendaProduto.ID,
-                    colunaVendaProduto => colunaVendaProduto.VendaProduto.ID,
+                    linhaVendaProduto => linhaVendaProduto.vendaProduto.ID,
+                    colunaVendaProduto => colunaVendaProduto.vendaProduto.ID,
                     (linhaVendaProduto, colunaVendaProduto) => new
                     {
                         linhaVendaProduto,
                         colunaVendaProduto
                     }
                 ).GroupBy(
-                    g => new { Linha = g.linhaVendaProduto.Entidade, Coluna = g.colunaVendaProduto.Entidade },
-                    a => a.linhaVendaProduto.VendaProduto
+                    g => new { Linha = g.linhaVendaProduto.entidade, Coluna = g.colunaVendaProduto.entidade },
+                    a => a.linhaVendaProduto.vendaProduto
                 )
                 .Select(g => new { g.Key.Linha, g.Key.Coluna, Valor = elementoValor.GetTotal(listaVazia, g.ToList()) })
                 .ToList()

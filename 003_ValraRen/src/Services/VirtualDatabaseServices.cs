@@ -41,7 +41,7 @@ namespace ValraRen.Services
 
             // This reuses the local loader so the downloaded copy goes through the same validation
             // and migration as any local file.
-            return await GetVirtualDatabaseLocalAsync(CloudDatabaseServices.GetCloudDatabasePath(),chaveLicenca, usuario, permissoes, progresso);
+            return await GetVirtualDatabaseLocalAsync(Cyreren.Services.CloudDatabaseServices.GetCloudDatabasePath(),chaveLicenca, usuario, permissoes, progresso);
         }
 
 

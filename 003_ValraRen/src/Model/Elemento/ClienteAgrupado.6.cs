@@ -25,12 +25,12 @@ public partial class ClienteAgrupado : IElemento, IElementoFiltro
                             .Select(g => (g, primeiroCliente: g.First()))
                             .Select(a => (a, clientesFilhos: a.g.ToArray()))
                             .Select(a => new ClienteFilial(
-                                                        clientesFilhos: a.clientesFilhos
+                                                        clientes: a.clientesFilhos
                                                                         .Select(x => (x.ID, x.Nome))
                                                                         .ToArray(), 
                                                         nome: a.a.primeiroCliente.Nome, 
                                                         cnpjInicio:  a.a.g.Key,
-                                                        qtdClientesFilhos: a.clientesFilhos.Count()
+                                                        filiais: a.clientesFilhos.Count()
                                                         )
                                                 );
 

@@ -58,7 +58,7 @@ namespace ValraRen.Model.Elemento
             // the range are absent rather than mapped to an empty collection.
             return estadosCidadesClientesVendas
                 .Select(g => new { Estado = g.Key, Clientes = g.Select( x=> x) })
-                .ToDictionary(x => x.Estado, x=> x.Clientes);
+                .ToDictionary(x => (Entidade)x.Estado, x=> x.Clientes);
         }
         /// <summary>
         /// Groups the supplied sales by state through the city and customer tables, without any
@@ -90,7 +90,7 @@ namespace ValraRen.Model.Elemento
 
             return estadosCidadesClientesVendas
                 .Select(g => new { Estado = g.Key, Clientes = g.Select(x => x) })
-                .ToDictionary(x => x.Estado, x => x.Clientes);
+                .ToDictionary(x => (Entidade)x.Estado, x => x.Clientes);
         }
         /// <summary>
         /// Retorna dicionário que associa cada estado existente na coleção Vendas a um decimal que é a

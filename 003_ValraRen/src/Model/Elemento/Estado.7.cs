@@ -23,7 +23,7 @@ public partial class Estado : IElemento, IElementoFiltro
         // Estado joins Cidade by state ID, then customers by city ID; a customer whose city or
         // state is absent from the chosen set is skipped.
         return estados.Join(cidades, estado => estado.ID, cidade => cidade.EstadoID, (estado, cidade) => new { estado, cidade })
-                      .Join(elemento.GetQueryClientes(todasAsVendas), a => a.cidade.ID, entidade => entidade.Cliente.CidadeID, (a, entidade) => new { a, entidade })
+                      .Join(elemento.GetQueryClientes(todasAsVendas), a => a.cidade.ID, entidade => entidade.cliente.CidadeID, (a, entidade) => new { a, entidade })
                       .GroupBy(a => a.entidade.Item1, a => a.a.estado)
                       .Select(g => new { Elemento = g.Key, Estados = g.Select(x => x.ID).Distinct().Count() })
                       .ToDictionary(x => x.Elemento, x => (object)x.Estados);
@@ -48,8 +48,8 @@ public partial class Estado : IElemento, IElementoFiltro
                                                         estado => estado.ID, 
                                                         cidade => cidade.EstadoID, 
                                                         (estado, cidade) => new { estado, cidade })
-                              .Join(entidades, a => a.cidade.ID, entidade => entidade.Cliente.CidadeID, (a, entidade) => new { a, entidade })
-                              .Join(vendas, a => a.entidade.Cliente.ID, venda => venda.ClienteID, (a, venda) => new { a, venda })
+                              .Join(entidades, a => a.cidade.ID, entidade => entidade.cliente.CidadeID, (a, entidade) => new { a, entidade })
+                              .Join(vendas, a => a.entidade.cliente.ID, venda => venda.ClienteID, (a, venda) => new { a, venda })
                               .GroupBy(a => a.a.entidade.Item1, a => a.a.a.estado)
                               .Select(g => new { Elemento = g.Key, Estados = g.Select(x => x.ID).Distinct().Count() })
                               .ToDictionary(x => x.Elemento, x => (object)x.Estados);
@@ -65,7 +65,7 @@ public partial class Estado : IElemento, IElementoFiltro
                                                         estado => estado.ID,
                                                         cidade => cidade.EstadoID,
                                                         (estado, cidade) => new { estado, cidade })
-                              .Join(elemento.GetQueryClientes(vendas, vendasProdutos), a => a.cidade.ID, entidade => entidade.Cliente.CidadeID, (a, entidade) => new { a, entidade })
+                              .Join(elemento.GetQueryClientes(vendas, vendasProdutos), a => a.cidade.ID, entidade => entidade.cliente.CidadeID, (a, entidade) => new { a, entidade })
                               .GroupBy(a => a.entidade.Item1, a => a.a.estado)
                               .Select(g => new { Elemento = g.Key, Estados = g.Select(x => x.ID).Distinct().Count() })
                               .ToDictionary(x => x.Elemento, x => (object)x.Estados);

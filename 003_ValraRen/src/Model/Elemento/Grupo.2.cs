@@ -29,7 +29,7 @@ namespace ValraRen.Model.Elemento
             // over the grouped lines.
             return grupoProdutoVendaProdutoJoin.Join(vendas, a => a.vendaProduto.VendaID, venda => venda.ID, (a, venda) => new { a, venda })
             .Where(a => a.venda.Emissao >= dataInicial && a.venda.Emissao <= dataFinal)
-            .GroupBy(a => a.a.grupo, a => a.a.vendaProduto)
+            .GroupBy(a => a.a.a.grupo, a => a.a.vendaProduto)
             .Select(g => new
             {
                 Grupo = g.Key,
@@ -46,7 +46,7 @@ namespace ValraRen.Model.Elemento
             var gruposPordutosJoinResult = _virtualDatabase.TodosGrupos.Join(_virtualDatabase.TodosProdutos, grupo => ((Entidade)(grupo)).ID, produto => produto.GrupoID, (grupo, produto) => new { grupo, produto });
             return gruposPordutosJoinResult.Join(vendasProdutos, a => a.produto.ID, vendaProduto => vendaProduto.ProdutoID, (a, vendaProduto) => new { a, vendaProduto })
                 .Join(vendas, a => a.vendaProduto.VendaID, venda => venda.ID, (a, venda) => new { a, venda })
-                .GroupBy(a => a.a.grupo, a => a.a.vendaProduto)
+                .GroupBy(a => a.a.a.grupo, a => a.a.vendaProduto)
                 .Select(g => new
                 {
                     Grupo = g.Key,

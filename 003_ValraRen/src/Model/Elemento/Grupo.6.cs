@@ -53,7 +53,7 @@ namespace ValraRen.Model.Elemento
                     cliente => cliente.ID, 
                     (a, cliente) => new { a, cliente })
                 .Where(a => a.a.venda.Emissao >= dataInicial && a.a.venda.Emissao <= dataFinal)
-                .GroupBy(a => a.a.a.grupo, a => a.cliente)
+                .GroupBy(a => a.a.a.a.grupo, a => a.cliente)
                 .Select(g => new {
                     Grupo = g.Key, 
                     Clientes = g.Select(x => x)

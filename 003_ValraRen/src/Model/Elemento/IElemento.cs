@@ -38,7 +38,16 @@ public enum eCategoriaElemento
     [System.ComponentModel.Description("Totais")]
     Quantidade,
     [System.ComponentModel.Description("Totais")]
-    Valor
+    Valor,
+    // Categories the services test for; no element reports them.
+    Qualidade,
+    Marca,
+    TempoDeVida,
+    Tempo,
+    Premiacao,
+    Metas,
+    TipoPessoa,
+    Estado
 }
 /// <summary>
 /// A measure or dimension that can be totaled over sales, grouped by entity or by period, and

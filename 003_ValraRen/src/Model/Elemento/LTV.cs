@@ -102,8 +102,8 @@ namespace ValraRen.Model.Elemento
             // entity. Each group passes its items and their matching sales to the calculator, so
             // an entity with no matching sale gets no entry.
             return itensVenda
-            .Join(vendas, itemElemento => itemElemento.itemVenda.VendaID, venda => venda.ID, (itemElemento, venda) => new { itemElemento, venda })
-            .GroupBy(a => a.itemElemento.entidade, a => new { venda = a.venda, vendaProduto = a.itemElemento.itemVenda })
+            .Join(vendas, itemElemento => itemElemento.vendaProduto.VendaID, venda => venda.ID, (itemElemento, venda) => new { itemElemento, venda })
+            .GroupBy(a => a.itemElemento.entidade, a => new { venda = a.venda, vendaProduto = a.itemElemento.vendaProduto })
             .Select(g => new { Entidade = g.Key, LTV = CalculadoraKPI.LTVValorTotalPorCliente(g.Select(x => x.vendaProduto), g.Select(x => x.venda))})
             .ToDictionary(x => x.Entidade, x => (object)x.LTV);
         }
@@ -122,8 +122,8 @@ namespace ValraRen.Model.Elemento
             var vendas = todasAsVendas ? _virtualDatabase.TodasVendas : _virtualDatabase.VendasForaPeriodo;
 
             return itensVenda
-            .Join(vendas, itemElemento => itemElemento.itemVenda.VendaID, venda => venda.ID, (itemElemento, venda) => new { itemElemento, venda })
-            .GroupBy(a => a.itemElemento.entidade, a => new { venda = a.venda, vendaProduto = a.itemElemento.itemVenda })
+            .Join(vendas, itemElemento => itemElemento.vendaProduto.VendaID, venda => venda.ID, (itemElemento, venda) => new { itemElemento, venda })
+            .GroupBy(a => a.itemElemento.entidade, a => new { venda = a.venda, vendaProduto = a.itemElemento.vendaProduto })
             .Select(g => new { Entidade = g.Key, LTV = CalculadoraKPI.LTVValorTotalPorCliente(g.Select(x => x.vendaProduto), g.Select(x => x.venda)) })
             .ToDictionary(x => x.Entidade, x => (object)x.LTV);
         }
@@ -135,8 +135,8 @@ namespace ValraRen.Model.Elemento
             var itensVenda = elemento.GetQueryVendasProdutos(vendas, vendasProdutos);
 
             return itensVenda
-            .Join(vendas, itemElemento => itemElemento.itemVenda.VendaID, venda => venda.ID, (itemElemento, venda) => new { itemElemento, venda })
-            .GroupBy(a => a.itemElemento.entidade, a => new { venda = a.venda, vendaProduto = a.itemElemento.itemVenda })
+            .Join(vendas, itemElemento => itemElemento.vendaProduto.VendaID, venda => venda.ID, (itemElemento, venda) => new { itemElemento, venda })
+            .GroupBy(a => a.itemElemento.entidade, a => new { venda = a.venda, vendaProduto = a.itemElemento.vendaProduto })
             .Select(g => new { Entidade = g.Key, LTV = CalculadoraKPI.LTVValorTotalPorCliente(g.Select(x => x.vendaProduto), g.Select(x => x.venda)) })
             .ToDictionary(x => x.Entidade, x => (object)x.LTV);
         }

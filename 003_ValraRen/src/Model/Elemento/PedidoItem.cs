@@ -327,7 +327,7 @@ public class PedidoItem(Database virtualDatabase) : IElemento, IElementoFiltro
                       join vendaProduto in tabelaVendaProduto
                       on a.venda.ID equals vendaProduto.VendaID
                       select new { a.cliente, vendaProduto })
-                      .Select(x => new { Entidade = (Entidade)x.vendaProduto, clientes = new Cliente[] { x.cliente }.AsEnumerable() })
+                      .Select(x => new { Entidade = (Entidade)x.vendaProduto, clientes = new VirtualDatabase.DataModel.Cliente[] { x.cliente }.AsEnumerable() })
                       .ToDictionary(x => x.Entidade, x => x.clientes);
 
         return query2;
@@ -374,7 +374,7 @@ public class PedidoItem(Database virtualDatabase) : IElemento, IElementoFiltro
                       select new { a, vendaProduto })
                      .Where(a => a.a.venda.Emissao >= dataInicial && a.a.venda.Emissao <= dataFinal)
                      .Select(a => new { a.a.cliente, a.vendaProduto })
-                     .Select(x => new { Entidade = (Entidade)x.vendaProduto, clientes = new Cliente[] { x.cliente }.AsEnumerable() })
+                     .Select(x => new { Entidade = (Entidade)x.vendaProduto, clientes = new VirtualDatabase.DataModel.Cliente[] { x.cliente }.AsEnumerable() })
                      .ToDictionary(x => x.Entidade, x => x.clientes);
 
         return query2;
@@ -389,7 +389,7 @@ public class PedidoItem(Database virtualDatabase) : IElemento, IElementoFiltro
                      join vendaProduto in vendasProdutos!
                      on a.venda.ID equals vendaProduto.VendaID
                      select new { a, vendaProduto })
-                     .Select(x => new { Entidade = (Entidade)x.vendaProduto, clientes = new Cliente[] { x.a.cliente }.AsEnumerable() })
+                     .Select(x => new { Entidade = (Entidade)x.vendaProduto, clientes = new VirtualDatabase.DataModel.Cliente[] { x.a.cliente }.AsEnumerable() })
                      .ToDictionary(x => x.Entidade, x => x.clientes);
 
         return query;

@@ -100,7 +100,7 @@ namespace ValraRen.Model.Elemento
                     vendaProduto => vendaProduto.VendaID,
                     (venda, vendaProduto) => new { venda, vendaProduto })
                 .GroupBy(a => getPeriodo.Invoke(a.venda.Emissao), a => a.vendaProduto)
-                .Select(g => new { Periodo = g.Key, PrecoMedioProduto = CalculadoraKPI.PrecoMedio(g.Sum(x => x.Quantidade), g.Sum(x => x.Valor)) })
+                .Select(g => new { Periodo = g.Key, PrecoMedioProduto = CalculadoraKPI.PrecoMedio(g) })
                 .ToDictionary(x => x.Periodo, y => (object)y.PrecoMedioProduto);
             return result;
         }
@@ -116,7 +116,7 @@ namespace ValraRen.Model.Elemento
                     (venda, vendaProduto) => new { venda, vendaProduto })
                 .Where(a => a.venda.Emissao >= dataInicial && a.venda.Emissao <= dataFinal)
                 .GroupBy(a => getPeriodo.Invoke(a.venda.Emissao), a => a.vendaProduto)
-                .Select(g => new { Periodo = g.Key, PrecoMedioProduto = CalculadoraKPI.PrecoMedio(g.Sum(x => x.Quantidade), g.Sum(x => x.Valor)) })
+                .Select(g => new { Periodo = g.Key, PrecoMedioProduto = CalculadoraKPI.PrecoMedio(g) })
                 .ToDictionary(x => x.Periodo, y => (object)y.PrecoMedioProduto);
             return result;
         }
@@ -128,7 +128,7 @@ namespace ValraRen.Model.Elemento
                     vendaProduto => vendaProduto.VendaID,
                     (venda, vendaProduto) => new { venda, vendaProduto })
                 .GroupBy(a => getPeriodo.Invoke(a.venda.Emissao), a => a.vendaProduto)
-                .Select(g => new { Periodo = g.Key, PrecoMedioProduto = CalculadoraKPI.PrecoMedio(g.Sum(x => x.Quantidade), g.Sum(x => x.Valor)) })
+                .Select(g => new { Periodo = g.Key, PrecoMedioProduto = CalculadoraKPI.PrecoMedio(g) })
                 .ToDictionary(x => x.Periodo, y => (object)y.PrecoMedioProduto);
             return result;
         }

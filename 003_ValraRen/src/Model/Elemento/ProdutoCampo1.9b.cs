@@ -59,7 +59,7 @@ namespace ValraRen.Model
 								   };
 
 				// Query is deferred and re-runs the joins on each enumeration.
-				IEnumerable<(Entidade, Cliente)> query = queryGroupBy.Select((g) => (g.Key.produtoCampo1 as Entidade, g.Key.cliente));
+				IEnumerable<(Entidade, VirtualDatabase.DataModel.Cliente)> query = queryGroupBy.Select((g) => (g.Key.produtoCampo1 as Entidade, g.Key.cliente));
 
 				return query;
 			}

@@ -29,7 +29,7 @@ namespace ValraRen.Model.Elemento {
                 .Where(a => { return a.venda.Emissao >= dataInicial && a.venda.Emissao <= dataFinal; })
                 .Select(a => new { a.a.a.ProdutoCampo3, a.a.vendaProduto })
                 .GroupBy(x => x.ProdutoCampo3)
-                .Select(g => new { ProdutoCampo3 = g.Key, VendasProdutos = g.Select(x => { return x; }) })
+                .Select(g => new { ProdutoCampo3 = g.Key, VendasProdutos = g.Select(x => { return x.vendaProduto; }) })
                 .ToDictionary(x => (Entidade)x.ProdutoCampo3, x => x.VendasProdutos)
             ;
         }
@@ -44,7 +44,7 @@ namespace ValraRen.Model.Elemento {
                 .Join(vendas, a => a.vendaProduto.VendaID, venda => venda.ID, (a, venda) => new { a, venda })
                 .Select(a => new { a.a.a.ProdutoCampo3, a.a.vendaProduto })
                 .GroupBy(x => x.ProdutoCampo3)
-                .Select(g => new { ProdutoCampo3 = g.Key, VendasProdutos = g.Select(x => { return x; }) })
+                .Select(g => new { ProdutoCampo3 = g.Key, VendasProdutos = g.Select(x => { return x.vendaProduto; }) })
                 .ToDictionary(x => (Entidade)x.ProdutoCampo3, x => x.VendasProdutos)
             ;
         }

@@ -25,10 +25,10 @@ public partial class ProdutoCampo3 : IElemento, IElementoFiltro
         .Join(
             elemento.GetQueryVendasProdutos(dataInicial, dataFinal, todasAsVendas),
             a => a.produto.ID,
-            entidade => entidade.VendaProduto.ProdutoID,
+            entidade => entidade.vendaProduto.ProdutoID,
             (a, entidade) => new
             {
-                entidade.Entidades,
+                Entidades = entidade.entidade,
                 a.ProdutoCampo3,
             })
         .GroupBy(a => a.Entidades)
@@ -56,10 +56,10 @@ public partial class ProdutoCampo3 : IElemento, IElementoFiltro
         .Join(
             elemento.GetQueryVendasProdutos(vendas, vendasProdutos),
             a => a.produto.ID,
-            entidade => entidade.VendaProduto.ProdutoID,
+            entidade => entidade.vendaProduto.ProdutoID,
             (a, entidade) => new
             {
-                entidade.Entidades,
+                Entidades = entidade.entidade,
                 a.ProdutoCampo3,
             })
         .GroupBy(a => a.Entidades)

@@ -29,7 +29,7 @@ namespace ValraRen.Model.Elemento
             // GroupBy keys on the classification object itself, so two instances with the same ID
             // count as separate keys unless the type overrides equality. The inner groups are not
             // materialized.
-            var result =produtosCampos4ProdutosVendasProdutosVendasFiltradas.GroupBy(a => a.a.ProdutoCampo4, a => a.a.vendaProduto).Select(g => new { ProdutoCampo4 = g.Key, VendasProdutos = g.Select(x => x) }).ToDictionary(x => (Entidade)x.ProdutoCampo4, x => x.VendasProdutos);
+            var result =produtosCampos4ProdutosVendasProdutosVendasFiltradas.GroupBy(a => a.a.a.ProdutoCampo4, a => a.a.vendaProduto).Select(g => new { ProdutoCampo4 = g.Key, VendasProdutos = g.Select(x => x) }).ToDictionary(x => (Entidade)x.ProdutoCampo4, x => x.VendasProdutos);
             return result;
         }
 
@@ -41,7 +41,7 @@ namespace ValraRen.Model.Elemento
         {
             var produtosCampos4ProdutosVendasProdutos = _virtualDatabase.TodosProdutosCampos4.Join(_virtualDatabase.TodosProdutos, ProdutoCampo4 => ProdutoCampo4.ID, produto => produto.Campo4ID, (ProdutoCampo4, produto) => new { ProdutoCampo4, produto }).Join(vendasProdutos, a => a.produto.ID, vendaProduto => vendaProduto.ProdutoID, (a, vendaProduto) => new { a, vendaProduto });
             var produtosCampos4ProdutosVendasProdutosVendas = produtosCampos4ProdutosVendasProdutos.Join(vendas, a => a.vendaProduto.VendaID, venda => venda.ID, (a, venda) => new { a, venda });
-            return produtosCampos4ProdutosVendasProdutosVendas.GroupBy(a => a.a.ProdutoCampo4, a => a.a.vendaProduto).Select(g => new { ProdutoCampo4 = g.Key, VendasProdutos = g.Select(x => x) }).ToDictionary(x => (Entidade)x.ProdutoCampo4, x => x.VendasProdutos);
+            return produtosCampos4ProdutosVendasProdutosVendas.GroupBy(a => a.a.a.ProdutoCampo4, a => a.a.vendaProduto).Select(g => new { ProdutoCampo4 = g.Key, VendasProdutos = g.Select(x => x) }).ToDictionary(x => (Entidade)x.ProdutoCampo4, x => x.VendasProdutos);
         }
     }
 }

@@ -33,8 +33,8 @@ namespace ValraRen.Model.Elemento
             // categories 7, 7 and 9 give 2.
             return produtosCampo4ParaUsar
                    .Join(produtosParaUsar, ProdutoCampo4 => ProdutoCampo4.ID, produto => produto.Campo4ID, (ProdutoCampo4, produto) => new { ProdutoCampo4, produto })
-                   .Join(elemento.GetQueryVendasProdutos(dataInicial, dataFinal, todasAsVendas), a => a.produto.ID, entidade => entidade.VendaProduto.ProdutoID, (a, entidade) => new { a, entidade })
-                   .GroupBy(m => m.entidade.Entidade, m => m.a.ProdutoCampo4)
+                   .Join(elemento.GetQueryVendasProdutos(dataInicial, dataFinal, todasAsVendas), a => a.produto.ID, entidade => entidade.vendaProduto.ProdutoID, (a, entidade) => new { a, entidade })
+                   .GroupBy(m => m.entidade.entidade, m => m.a.ProdutoCampo4)
                    .Select(g => new { Elemento = g.Key, ProdutosCampos4 = g.Select(x => x.ID).Distinct().Count() })
                    .ToDictionary(x => x.Elemento, x => (object)x.ProdutosCampos4);
         }
@@ -45,8 +45,8 @@ namespace ValraRen.Model.Elemento
             // which sales are counted.
             return _virtualDatabase.ProdutosCampos4ForaPeriodo
                    .Join(_virtualDatabase.ProdutosForaPeriodo, ProdutoCampo4 => ProdutoCampo4.ID, produto => produto.Campo4ID, (ProdutoCampo4, produto) => new { ProdutoCampo4, produto })
-                   .Join(elemento.GetQueryVendasProdutos(vendas, vendasProdutos), a => a.produto.ID, entidade => entidade.VendaProduto.ProdutoID, (a, entidade) => new { a, entidade })
-                   .GroupBy(m => m.entidade.Entidade, m => m.a.ProdutoCampo4)
+                   .Join(elemento.GetQueryVendasProdutos(vendas, vendasProdutos), a => a.produto.ID, entidade => entidade.vendaProduto.ProdutoID, (a, entidade) => new { a, entidade })
+                   .GroupBy(m => m.entidade.entidade, m => m.a.ProdutoCampo4)
                    .Select(g => new { Elemento = g.Key, ProdutosCampos4 = g.Select(x => x.ID).Distinct().Count() })
                    .ToDictionary(x => x.Elemento, x => (object)x.ProdutosCampos4);
         }

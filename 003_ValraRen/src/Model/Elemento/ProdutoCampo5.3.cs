@@ -24,7 +24,7 @@ public partial class ProdutoCampo5 : IElemento, IElementoFiltro
 			a,
 			venda
 		})
-			.GroupBy((a) => a.a.produtoCampo5, a => a.venda).ToDictionary(g => (Entidade)g.Key, g => g.Select(x => x));
+			.GroupBy((a) => a.a.a.produtoCampo5, a => a.venda).ToDictionary(g => (Entidade)g.Key, g => g.Select(x => x));
 	}
 
 	/// <summary>
@@ -60,7 +60,7 @@ public partial class ProdutoCampo5 : IElemento, IElementoFiltro
 		// Grouping by the row object relies on its equality, and the cast assumes the data model
 		// row converts to Entidade.
 		return (from a in equipamentoVendaProdutoVenda
-				group a.venda by a.a.produtoCampo5 into g
+				group a.venda by a.a.a.produtoCampo5 into g
 				select new
 				{
 					ProdutoCampo5 = g.Key,

@@ -36,7 +36,7 @@ namespace ValraRen.Model.Elemento
                     (ProdutoCampo5, produto) => new { ProdutoCampo5, produto })
                 .Join(elemento.GetQueryVendasProdutos(dataInicial, dataFinal, todasAsVendas),
                     a => a.produto.ID,
-                    entidade => entidade.VendaProduto.ProdutoID,
+                    entidade => entidade.vendaProduto.ProdutoID,
                     (a, entidade) => new { a, entidade })
                 .Select(a => new { elemento = a.entidade.Item1, cwv = a.a.ProdutoCampo5 })
                 .GroupBy(a => a.elemento)
@@ -55,7 +55,7 @@ namespace ValraRen.Model.Elemento
                     (ProdutoCampo5, produto) => new { ProdutoCampo5, produto })
                 .Join(elemento.GetQueryVendasProdutos(vendas, vendasProdutos),
                     a => a.produto.ID,
-                    entidade => entidade.VendaProduto.ProdutoID,
+                    entidade => entidade.vendaProduto.ProdutoID,
                     (a, entidade) => new { a, entidade })
                 .Select(a => new { elemento = a.entidade.Item1, cwv = a.a.ProdutoCampo5 })
                 .GroupBy(a => a.elemento)

@@ -88,7 +88,7 @@ public class RentabilidadePorCliente : IElemento, IElementoNumerico
                 itemElemento => itemElemento.vendaProduto.VendaID,
                 venda => venda.ID,
                 (itemElemento, venda) => new { itemElemento, venda })
-            .GroupBy(a => a.itemElemento.Entidade, a => new { a.venda, a.itemElemento.vendaProduto })
+            .GroupBy(a => a.itemElemento.entidade, a => new { a.venda, a.itemElemento.vendaProduto })
             .Select(g => new
             {
                 Entidade = g.Key,
@@ -113,7 +113,7 @@ public class RentabilidadePorCliente : IElemento, IElementoNumerico
                 itemElemento => itemElemento.vendaProduto.VendaID,
                 venda => venda.ID,
                 (itemElemento, venda) => new { itemElemento, venda })
-            .GroupBy(a => a.itemElemento.Entidade, a => new { a.venda, a.itemElemento.vendaProduto })
+            .GroupBy(a => a.itemElemento.entidade, a => new { a.venda, a.itemElemento.vendaProduto })
             .Select(g => new
             {
                 Entidade = g.Key,
@@ -130,7 +130,7 @@ public class RentabilidadePorCliente : IElemento, IElementoNumerico
                 itemElemento => itemElemento.vendaProduto.VendaID,
                 venda => venda.ID,
                 (itemElemento, venda) => new { itemElemento, venda })
-            .GroupBy(a => a.itemElemento.Entidade, a => new { a.venda, a.itemElemento.vendaProduto })
+            .GroupBy(a => a.itemElemento.entidade, a => new { a.venda, a.itemElemento.vendaProduto })
             .Select(g => new
             {
                 Entidade = g.Key,

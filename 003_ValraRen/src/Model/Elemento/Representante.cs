@@ -27,9 +27,9 @@ namespace ValraRen.Model.Elemento
 
         public string NomePlural => TipoBanco is not null ? _virtualDatabase.DescricaoTipoPlural(TipoBanco.Value) : "";
 
-        public ImageSource Icone => (ImageSource)Application.Current.FindResource(nameof(Icones.IconeRepresentantes));
+        public ImageSource Icone => (ImageSource)Application.Current.FindResource("IconeRepresentantes");
 
-        public SolidColorBrush Cor => (SolidColorBrush)Application.Current.FindResource(nameof(Cores.CorIconeRepresentantes));
+        public SolidColorBrush Cor => (SolidColorBrush)Application.Current.FindResource("CorIconeRepresentantes");
 
         public bool PermiteHistorico => true;
 

@@ -92,10 +92,10 @@ public class ValorMedioDiaSemana : IElemento, IElementoNumerico
         // once per product; Distinct on the sales of each group keeps a sale from being counted
         // more than once by the calculator.
         return query.Join(
-            vendas, q => q.VendaProduto.VendaID, venda => venda.ID, (q, venda) => new {query = q, venda}) // Join agora sim!
-            .GroupBy(a => a.query.Entidade, a => new {a.query.VendaProduto, a.venda}) // Agrupar por entidade
+            vendas, q => q.vendaProduto.VendaID, venda => venda.ID, (q, venda) => new {query = q, venda}) // Join agora sim!
+            .GroupBy(a => a.query.entidade, a => new {a.query.vendaProduto, a.venda}) // Agrupar por entidade
             .Select(g => new
-                { Elemento = g.Key, ValorMedioDiaSemana = CalculadoraKPI.ValorMedioPorDiaDaSemana(g.Select(x => x.VendaProduto), g.Select(x => x.venda).Distinct()) })
+                { Elemento = g.Key, ValorMedioDiaSemana = CalculadoraKPI.ValorMedioPorDiaDaSemana(g.Select(x => x.vendaProduto), g.Select(x => x.venda).Distinct()) })
             .ToDictionary(x => x.Elemento, object (x) => x.ValorMedioDiaSemana);
     }
 
@@ -115,11 +115,11 @@ public class ValorMedioDiaSemana : IElemento, IElementoNumerico
         IEnumerable<Venda> vendas = !todasAsVendas ? _virtualDatabase.VendasForaPeriodo : _virtualDatabase.TodasVendas;
 
         return query.Join(
-                vendas, q => q.VendaProduto.VendaID, venda => venda.ID, (q, venda) => new {query = q, venda}) // Join agora sim!
+                vendas, q => q.vendaProduto.VendaID, venda => venda.ID, (q, venda) => new {query = q, venda}) // Join agora sim!
             .Where(a => a.venda.Emissao >= dataInicial && a.venda.Emissao <= dataFinal)
-            .GroupBy(a => a.query.Entidade, a => new {a.query.VendaProduto, a.venda}) // Agrupar por entidade
+            .GroupBy(a => a.query.entidade, a => new {a.query.vendaProduto, a.venda}) // Agrupar por entidade
             .Select(g => new
-                { Elemento = g.Key, ValorMedioDiaSemana = CalculadoraKPI.ValorMedioPorDiaDaSemana(g.Select(x => x.VendaProduto), g.Select(x => x.venda).Distinct()) })
+                { Elemento = g.Key, ValorMedioDiaSemana = CalculadoraKPI.ValorMedioPorDiaDaSemana(g.Select(x => x.vendaProduto), g.Select(x => x.venda).Distinct()) })
             .ToDictionary(x => x.Elemento, object (x) => x.ValorMedioDiaSemana);
     }
 
@@ -137,10 +137,10 @@ public class ValorMedioDiaSemana : IElemento, IElementoNumerico
         // Obtém o valor do elemento (operação numérica) e retorna, já jogando em um
         // Dictionary (que é a interface do método)
         return parcialQuery
-            .Join(vendas, a => a.VendaProduto.VendaID, venda => venda.ID, (query, venda) => new {query, venda})
-            .GroupBy(j => j.query.Entidade, j => new {j.query.VendaProduto, j.venda})
+            .Join(vendas, a => a.vendaProduto.VendaID, venda => venda.ID, (query, venda) => new {query, venda})
+            .GroupBy(j => j.query.entidade, j => new {j.query.vendaProduto, j.venda})
             .Select(g => new
-                { Elemento = g.Key, ValorMedioDiaSemana = CalculadoraKPI.ValorMedioPorDiaDaSemana(g.Select(x => x.VendaProduto), g.Select(x => x.venda).Distinct()) })
+                { Elemento = g.Key, ValorMedioDiaSemana = CalculadoraKPI.ValorMedioPorDiaDaSemana(g.Select(x => x.vendaProduto), g.Select(x => x.venda).Distinct()) })
             .ToDictionary(x => x.Elemento, object (x) => x.ValorMedioDiaSemana);
     }
     #endregion

@@ -74,7 +74,7 @@ namespace ValraRen.Model.Elemento
             // The range total comes from the Valor element and is then spread over the months
             // between dataInicial and dataFinal, so this overload uses the same filtering as Valor
             // for the same todasVendas flag.
-            return (double)CalculadoraKPI.ValorMedioPorMes(new Valor(_virtualDatabase).GetTotal(dataInicial, dataFinal, todasVendas), dataInicial, dataFinal);
+            return (double)CalculadoraKPI.ValorMedioPorMes((decimal)new Valor(_virtualDatabase).GetTotal(dataInicial, dataFinal, todasVendas), dataInicial, dataFinal);
         }
 
         public double GetTotal(List<Venda> vendas, List<VendaProduto> vendasProdutos)

@@ -65,11 +65,11 @@ public class ValorMensalPorCliente(VirtualDB.Database virtualDatabase) : IElemen
 		// line is still passed.
 		var resultado = elemento.GetQueryVendasProdutos(todasAsVendas).Join(
 			!todasAsVendas ? _virtualDatabase.Vendas : _virtualDatabase.TodasVendas,
-			query => query.VendaProduto.VendaID,
+			query => query.vendaProduto.VendaID,
 			venda => venda.ID,
 			(query, venda) => new { query, venda }
 		)
-		.GroupBy(a => a.query.Entidade, a => new { vendaProduto = a.query.VendaProduto, venda = a.venda })
+		.GroupBy(a => a.query.entidade, a => new { vendaProduto = a.query.vendaProduto, venda = a.venda })
 		.Select(g => new
 		{
 			Elemento = g.Key,
@@ -91,12 +91,12 @@ public class ValorMensalPorCliente(VirtualDB.Database virtualDatabase) : IElemen
 		// issued on the 31st.
 		var resultado = elemento.GetQueryVendasProdutos(dataInicial, dataFinal, todasAsVendas).Join(
 			!todasAsVendas ? _virtualDatabase.VendasForaPeriodo : _virtualDatabase.TodasVendas,
-			query => query.VendaProduto.VendaID,
+			query => query.vendaProduto.VendaID,
 			venda => venda.ID,
 			(query, venda) => new { query, venda }
 		)
 		.Where(a => a.venda.Emissao >= dataInicial && a.venda.Emissao <= dataFinal)
-		.GroupBy(a => a.query.Entidade, a => new { vendaProduto = a.query.VendaProduto, venda = a.venda })
+		.GroupBy(a => a.query.entidade, a => new { vendaProduto = a.query.vendaProduto, venda = a.venda })
 		.Select(g => new
 		{
 			Elemento = g.Key,
@@ -116,11 +116,11 @@ public class ValorMensalPorCliente(VirtualDB.Database virtualDatabase) : IElemen
 		// dropped.
 		var resultado = elemento.GetQueryVendasProdutos(vendas, vendasProdutos).Join(
 			vendas,
-			query => query.VendaProduto.VendaID,
+			query => query.vendaProduto.VendaID,
 			venda => venda.ID,
 			(query, venda) => new { query, venda }
 		)
-		.GroupBy(a => a.query.Entidade, a => new { vendaProduto = a.query.VendaProduto, venda = a.venda })
+		.GroupBy(a => a.query.entidade, a => new { vendaProduto = a.query.vendaProduto, venda = a.venda })
 		.Select(g => new
 		{
 			Elemento = g.Key,

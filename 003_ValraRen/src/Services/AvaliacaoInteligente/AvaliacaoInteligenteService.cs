@@ -54,7 +54,7 @@ public static class AvaliacaoInteligenteService
 
     public static async Task<List<global::Views.Modulos.Clientes.Clientes.Abas.VisaoGeral.Avaliacao.AvaliacaoItem>> GetAvaliacaoClienteAsync(Database virtualDatabase, ConfiguracoesAtividade configuracoesAtividade, int clienteID)
     {
-        new object[] { virtualDatabase, configuracoesAtividade, clienteID }.ThrowIfNull();
+        ArgumentNullExceptionExtensions.ThrowIfNull(virtualDatabase, configuracoesAtividade, clienteID);
 
         var vendas = virtualDatabase.TodasVendas.Where(v => v.ClienteID == clienteID).ToList();
         // This is an inner join, so only product lines whose VendaID matches one of this

@@ -1,3 +1,4 @@
+using System.Net.Http;
 using Newtonsoft.Json;
 using ValraRen.Configuration;
 using ValraRen.Helpers.Extensions;

@@ -1,3 +1,4 @@
+using System.IO;
 using Newtonsoft.Json;
 using ValraRen.Services.Receita;
 using ValraRen.Views.Modulos.Clientes.Clientes.Abas.Contato;

@@ -86,6 +86,14 @@ public static partial class FrequenciaFactory
     }
 
     /// <summary>
+    /// The grade of the customer's frequency against the band of the portfolio, and the text that
+    /// shows it.
+    /// </summary>
+    private static (Nota nota, string mensagem) GetIndices(double frequenciaCliente, double frequenciaMinimaClientes, double frequenciaMaximaClientes) =>
+        (GetNota(frequenciaCliente, frequenciaMinimaClientes, frequenciaMaximaClientes),
+         $"Compra a cada {frequenciaCliente:N0} dia{(Math.Round(frequenciaCliente) == 1 ? "" : "s")}");
+
+    /// <summary>
     /// Frequency is days between purchases, so a lower value is better: below the band is five
     /// stars, above it one star.
     /// </summary>

@@ -97,7 +97,7 @@ public static class UltimaCompraFactory
             // to 1. The grade never exceeds 5 unless the sale is dated after the period end, which
             // would overrun the description arrays.
             return ((Model.Nota)(int)Math.Max(1, Math.Ceiling(5 - (diasDesdeUltimaVendaCliente / passoCasaDecimal))), 
-                dataUltimaVendaCliente.ToDateTime(TimeOnly.MinValue).GetEllapsedTimeDescription().ToLower());
+                DateTimeHelpers.GetEllapsedTimeDescription(dataUltimaVendaCliente.ToDateTime(TimeOnly.MinValue)).ToLower());
         }
     }
 }
