@@ -78,9 +78,9 @@ namespace ValraRen.Model.Elemento
         public Dictionary<Entidade, IEnumerable<Venda>>? GetVendasPorEntidade() => null;
         public Dictionary<Entidade, IEnumerable<Venda>>? GetVendasPorEntidade(DateOnly dataInicial, DateOnly dataFinal) => null;
         public Dictionary<Entidade, IEnumerable<Venda>>? GetVendasPorEntidade(DateOnly dataInicial, DateOnly dataFinal, bool todasAsVendas) => null;
-        public Dictionary<Entidade, IEnumerable<Cliente>>? GetClientesPorEntidade() => null;
-        public Dictionary<Entidade, IEnumerable<Cliente>>? GetClientesPorEntidade(DateOnly dataInicial, DateOnly dataFinal) => null;
-        public Dictionary<Entidade, IEnumerable<Cliente>>? GetClientesPorEntidade(DateOnly dataInicial, DateOnly dataFinal, bool todasAsVendas) => null;
+        public Dictionary<Entidade, IEnumerable<VirtualDatabase.DataModel.Cliente>>? GetClientesPorEntidade() => null;
+        public Dictionary<Entidade, IEnumerable<VirtualDatabase.DataModel.Cliente>>? GetClientesPorEntidade(DateOnly dataInicial, DateOnly dataFinal) => null;
+        public Dictionary<Entidade, IEnumerable<VirtualDatabase.DataModel.Cliente>>? GetClientesPorEntidade(DateOnly dataInicial, DateOnly dataFinal, bool todasAsVendas) => null;
         public Dictionary<Entidade, object>? GetTotalPorEntidade(IElementoFiltro elemento) => null;
         public Dictionary<Entidade, object>? GetTotalPorEntidade(IElementoFiltro elemento, DateOnly dataInicial, DateOnly dataFinal) => null;
         public Dictionary<Entidade, object>? GetTotalPorEntidade(IElementoFiltro elemento, DateOnly dataInicial, DateOnly dataFinal, bool todasAsVendas) => null;
@@ -88,9 +88,9 @@ namespace ValraRen.Model.Elemento
         public IEnumerable<(Entidade entidade, VendaProduto vendaProduto)> GetQueryVendasProdutos() => null;
         public IEnumerable<(Entidade entidade, VendaProduto vendaProduto)> GetQueryVendasProdutos(DateOnly dataInicial, DateOnly dataFinal) => null;
         public IEnumerable<(Entidade entidade, VendaProduto vendaProduto)> GetQueryVendasProdutos(DateOnly dataInicial, DateOnly dataFinal, bool todasAsVendas) => null;
-        public IEnumerable<(Entidade entidade, Cliente cliente)> GetQueryClientes() => null;
-        public IEnumerable<(Entidade entidade, Cliente cliente)> GetQueryClientes(DateOnly dataInicial, DateOnly dataFinal) => null;
-        public IEnumerable<(Entidade entidade, Cliente cliente)> GetQueryClientes(DateOnly dataInicial, DateOnly dataFinal, bool todasAsVendas) => null;
+        public IEnumerable<(Entidade entidade, VirtualDatabase.DataModel.Cliente cliente)> GetQueryClientes() => null;
+        public IEnumerable<(Entidade entidade, VirtualDatabase.DataModel.Cliente cliente)> GetQueryClientes(DateOnly dataInicial, DateOnly dataFinal) => null;
+        public IEnumerable<(Entidade entidade, VirtualDatabase.DataModel.Cliente cliente)> GetQueryClientes(DateOnly dataInicial, DateOnly dataFinal, bool todasAsVendas) => null;
         public Dictionary<Periodo, object>? GetTotalPorPeriodo(Func<DateOnly, Periodo> getPeriodo) => null;
         public Dictionary<Periodo, object>? GetTotalPorPeriodo(Func<DateOnly, Periodo> getPeriodo, DateOnly dataInicial, DateOnly dataFinal) => null;
         public Dictionary<Periodo, object>? GetTotalPorPeriodo(Func<DateOnly, Periodo> getPeriodo, List<Venda> vendas, List<VendaProduto> vendasProdutos) => null;
@@ -119,5 +119,19 @@ namespace ValraRen.Model.Elemento
         {
             return null;
         }
+
+        // No entity breakdown for a period element (as in Trimestre).
+        public Dictionary<Entidade, IEnumerable<VirtualDatabase.DataModel.Cliente>> GetClientesPorEntidade(IEnumerable<Venda> vendas, IEnumerable<VendaProduto> vendasProdutos) => throw new NotSupportedException();
+        public Dictionary<Entidade, IEnumerable<VirtualDatabase.DataModel.Cliente>> GetClientesPorEntidade(bool todasAsVendas) => throw new NotSupportedException();
+        public IEnumerable<Entidade> GetEntidades(bool todasAsVendas) => throw new NotSupportedException();
+        public IEnumerable<(Entidade entidade, VirtualDatabase.DataModel.Cliente cliente)> GetQueryClientes(IEnumerable<Venda> vendas, IEnumerable<VendaProduto> vendasProdutos) => throw new NotSupportedException();
+        public IEnumerable<(Entidade entidade, VirtualDatabase.DataModel.Cliente cliente)> GetQueryClientes(bool todasAsVendas) => throw new NotSupportedException();
+        public IEnumerable<(Entidade entidade, VendaProduto vendaProduto)> GetQueryVendasProdutos(IEnumerable<Venda> vendas, IEnumerable<VendaProduto> vendasProdutos) => throw new NotSupportedException();
+        public IEnumerable<(Entidade entidade, VendaProduto vendaProduto)> GetQueryVendasProdutos(bool todasAsVendas) => throw new NotSupportedException();
+        public Dictionary<Entidade, object> GetTotalPorEntidade(IElementoFiltro elemento, bool todasAsVendas) => throw new NotSupportedException();
+        public Dictionary<Entidade, IEnumerable<Venda>> GetVendasPorEntidade(IEnumerable<Venda> vendas, IEnumerable<VendaProduto> vendasProdutos) => throw new NotSupportedException();
+        public Dictionary<Entidade, IEnumerable<Venda>> GetVendasPorEntidade(bool todasAsVendas) => throw new NotSupportedException();
+        public Dictionary<Entidade, IEnumerable<VendaProduto>> GetVendasProdutosPorEntidade(IEnumerable<Venda> vendas, IEnumerable<VendaProduto> vendasProdutos) => throw new NotSupportedException();
+        public Dictionary<Entidade, IEnumerable<VendaProduto>> GetVendasProdutosPorEntidade(bool todasAsVendas) => throw new NotSupportedException();
     }
 }

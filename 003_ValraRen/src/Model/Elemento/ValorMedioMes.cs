@@ -1,15 +1,11 @@
-using LiveCharts.Wpf;
 using LiveChartsCore;
 using LiveChartsCore.SkiaSharpView;
 using LiveChartsCore.SkiaSharpView.Painting;
-using ValraRen.Abstracoes;
-using ValraRen.Extensions;
 using ValraRen.Model;
 using ValraRen.Model.Elemento;
 using ValraRen.Services;
 using ValraRen.Views.Controls.PopupSelecao;
 using ValraRen.VirtualDatabase.DataModel;
-using ValraRen.VirtualDatabase.Services.ExecutorQuery;
 using Cyreren.Helpers.Datas;
 using Cyreren.Services.Model;
 using System;
@@ -25,7 +21,7 @@ namespace ValraRen.Model.Elemento
     /// lists, per related record (Entidade) and per period (Periodo). Per-entity and per-period
     /// results are boxed as object.
     /// </summary>
-    public class ValorMedioMes : Model.IElemento, IElementoNumerico
+    public class ValorMedioMes : IElemento, IElementoNumerico
     {
         private readonly ValraRen.VirtualDatabase.DataModel.Database _virtualDatabase;
         public eTipoSelecao TipoElemento => eTipoSelecao.ValorMedioMes;
@@ -78,7 +74,7 @@ namespace ValraRen.Model.Elemento
             // The range total comes from the Valor element and is then spread over the months
             // between dataInicial and dataFinal, so this overload uses the same filtering as Valor
             // for the same todasVendas flag.
-            return (double)CalculadoraKPI.ValorMedioPorMes(new Valor(_virtualDatabase).GetTotal(dataInicial, dataFinal, todasVendas), dataInicial, dataFinal);
+            return (double)CalculadoraKPI.ValorMedioPorMes((decimal)new Valor(_virtualDatabase).GetTotal(dataInicial, dataFinal, todasVendas), dataInicial, dataFinal);
         }
 
         public double GetTotal(List<Venda> vendas, List<VendaProduto> vendasProdutos)
