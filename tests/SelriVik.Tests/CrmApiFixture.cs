@@ -25,6 +25,8 @@ public sealed class CrmApiFixture : IDisposable
             RedirectStandardOutput = true,
             RedirectStandardError = true,
         })!;
+        _server.BeginOutputReadLine();
+        _server.BeginErrorReadLine();
         for (var i = 0; i < 100; i++)
         {
             try { using var c = new TcpClient("127.0.0.1", 5104); return; }

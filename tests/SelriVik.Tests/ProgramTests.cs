@@ -109,9 +109,9 @@ public class ProgramTests : IClassFixture<CrmApiFixture>, IDisposable
     [InlineData(0.5, 0, true)]
     [InlineData(1.5, 3.9, false)]
     [InlineData(1.5, 4, true)]
-    [InlineData(2.5, 10, false)]
+    [InlineData(2.5, 11.9, false)]
     [InlineData(2.5, 12, true)]
-    [InlineData(6, 23, false)]
+    [InlineData(6, 23.9, false)]
     [InlineData(6, 24, true)]
     [InlineData(7, 1000, false)]
     public void UsageTiersDecideWhetherToImport(double diasSemUsar, double horasSemImportar, bool esperado)
