@@ -25,6 +25,27 @@ static class Ambiente
 
     public static void Preparar() { }
 
+    /// <summary>
+    /// Port 5101 for one test at a time, across the net10.0 and net48 runs that dotnet test starts together.
+    /// </summary>
+    public static IDisposable Porta()
+    {
+        var marca = Path.Combine(Path.GetTempPath(), "cyreren-core-tests-5101.lock");
+        for (var i = 0; ; i++)
+        {
+            try
+            {
+                return new FileStream(marca, FileMode.CreateNew, FileAccess.Write, FileShare.None, 1, FileOptions.DeleteOnClose);
+            }
+            catch (IOException) when (i < 1200)
+            {
+                if (File.Exists(marca) && File.GetLastWriteTimeUtc(marca) < DateTime.UtcNow.AddMinutes(-1))
+                    File.Delete(marca);
+                Thread.Sleep(100);
+            }
+        }
+    }
+
     public static string Banco(string sql)
     {
         var caminho = Path.Combine(Home, Guid.NewGuid() + ".db");
@@ -50,6 +71,8 @@ static class Ambiente
 sealed class ServidorCrm : IDisposable
 {
     readonly Process _processo;
+    readonly IDisposable _porta = Ambiente.Porta();
+    readonly System.Text.StringBuilder _saida = new();
     public string Dados { get; } = Path.Combine(Ambiente.Home, "crmapi-" + Guid.NewGuid().ToString("N"));
 
     public ServidorCrm()
@@ -63,11 +86,11 @@ sealed class ServidorCrm : IDisposable
             RedirectStandardOutput = true,
             RedirectStandardError = true,
         })!;
-        _processo.OutputDataReceived += (_, _) => { };
-        _processo.ErrorDataReceived += (_, _) => { };
+        _processo.OutputDataReceived += (_, e) => { lock (_saida) _saida.AppendLine(e.Data); };
+        _processo.ErrorDataReceived += (_, e) => { lock (_saida) _saida.AppendLine(e.Data); };
         _processo.BeginOutputReadLine();
         _processo.BeginErrorReadLine();
-        for (var i = 0; i < 300; i++)
+        for (var i = 0; i < 300 && !_processo.HasExited; i++)
         {
             try
             {
@@ -75,12 +98,15 @@ sealed class ServidorCrm : IDisposable
                 tcp.Connect("127.0.0.1", 5101);
                 return;
             }
-            catch (SocketException) when (!_processo.HasExited)
+            catch (SocketException)
             {
                 Thread.Sleep(100);
             }
         }
-        throw new Exception("stubs/CrmApi did not start");
+        if (!_processo.HasExited)
+            _processo.Kill();
+        _porta.Dispose();
+        throw new Exception("stubs/CrmApi did not start: " + _saida);
     }
 
     public void Cliente(string chave, string json)
@@ -91,8 +117,17 @@ sealed class ServidorCrm : IDisposable
 
     public void Dispose()
     {
-        _processo.Kill();
-        _processo.WaitForExit();
-        _processo.Dispose();
+        try
+        {
+            if (_processo.HasExited)
+                throw new Exception("stubs/CrmApi stopped: " + _saida);
+            _processo.Kill();
+            _processo.WaitForExit();
+        }
+        finally
+        {
+            _processo.Dispose();
+            _porta.Dispose();
+        }
     }
 }

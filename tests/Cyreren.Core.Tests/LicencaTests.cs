@@ -23,7 +23,7 @@ public class LicencaTests
     [Fact]
     public async Task OfflineCopyHoldsForSevenDaysThenBlocks()
     {
-        Ambiente.Preparar(); // nothing listens on 5101: the server cannot be reached
+        using var porta = Ambiente.Porta(); // nothing listens on 5101: the server cannot be reached
         var backup = Path.Combine(Helpers.PastasPadrao.GetPastaCyreren(), "licenca.backup");
         Directory.CreateDirectory(Path.GetDirectoryName(backup));
         void Copia(DateTime validade) => File.WriteAllText(backup, Criptografia.Criptografia.EncriptarParaUsuarioAtual(

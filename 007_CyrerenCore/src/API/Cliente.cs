@@ -15,17 +15,19 @@ namespace Cyreren.Core.API
         public decimal ValorUsuarioExtra { get; set; }
 
         /// <summary>
-        /// GET clientes/licenca/{chave} with the token; null when the API does not know the key.
+        /// GET clientes with the token: the signed-in user's customer; null when it is not the
+        /// customer of this licence key.
         /// </summary>
         public static async Task<Cliente> GetClienteAsync(string chaveLicenca, string token)
         {
             using (var http = CRMServices.GetApi(token))
             {
-                var response = await http.GetAsync("clientes/licenca/" + WebUtility.UrlEncode(chaveLicenca));
+                var response = await http.GetAsync("clientes");
                 if (response.StatusCode == HttpStatusCode.NotFound)
                     return null;
                 response.EnsureSuccessStatusCode();
-                return JsonConvert.DeserializeObject<Cliente>(await response.Content.ReadAsStringAsync());
+                var cliente = JsonConvert.DeserializeObject<Cliente>(await response.Content.ReadAsStringAsync());
+                return cliente != null && cliente.ChaveLicenca == chaveLicenca ? cliente : null;
             }
         }
     }

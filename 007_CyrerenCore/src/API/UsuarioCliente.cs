@@ -1,5 +1,6 @@
 using System;
 using System.Collections.Generic;
+using System.Linq;
 using System.Net;
 using System.Net.Http;
 using System.Text;
@@ -38,14 +39,14 @@ namespace Cyreren.Core.API
         private class RetornoLogin
         {
             public UsuarioCliente Usuario { get; set; }
-            public List<Permissao> Permissoes { get; set; }
+            public List<ConjuntoPermissaoResponse> Permissoes { get; set; }
             public string Token { get; set; }
             public ClienteCRM Cliente { get; set; }
         }
 
         /// <summary>
         /// GET v3/clientes/usuarios/{email}/{senha}. A refused login comes back with StatusRetorno
-        /// SenhaInvalida and no user, customer or token.
+        /// SenhaInvalida and no user, customer or token; the user's permission sets come back as one list.
         /// </summary>
         public static async Task<LoginResponse> LoginAsync(string email, string senha)
         {
@@ -64,7 +65,8 @@ namespace Cyreren.Core.API
                 {
                     StatusRetorno = eLoginResponse.Sucesso,
                     Usuario = new Seguranca.Usuario(retorno.Usuario, null),
-                    Permissoes = retorno.Permissoes ?? new List<Permissao>(),
+                    Permissoes = (retorno.Permissoes ?? new List<ConjuntoPermissaoResponse>()).SelectMany(conjunto => conjunto)
+                        .Select(permissao => new Permissao { Tipo = (eTipoColuna)permissao.Tipo, Valor = permissao.Valor }).ToList(),
                     Token = retorno.Token,
                     Cliente = retorno.Cliente
                 };
