@@ -3,7 +3,6 @@ using System.Windows.Media;
 using ValraRen.VirtualDatabase.DataModel;
 using ValraRen.Model.Elemento;
 using ValraRen.Services;
-using ValraRen.Views.Controls.Historico;
 using ValraRen.Views.Controls.PopupSelecao;
 using Cyreren.Helpers.Datas;
 using Cyreren.Services.Model;
@@ -135,6 +134,8 @@ public class PedidosPorMes(Database virtualDatabase) : IElemento, IElementoNumer
                 })
                 .ToDictionary(x => x.Periodo, x => (object)x.PedidosPorDia);
     }
+
+    public string GetAjudaTotal(double total) => $"São feitos, em média, {FormatoTotal(total)} pedido{(total != 1 ? "s" : "")} por mês.";
 
     /// <summary>
     /// An empty string means no per-period help text is offered for this indicator.
