@@ -35,7 +35,7 @@ static class Ambiente
         {
             try
             {
-                return new FileStream(marca, FileMode.CreateNew, FileAccess.Write, FileShare.None, 1, FileOptions.DeleteOnClose);
+                return new Marca(marca, new FileStream(marca, FileMode.CreateNew, FileAccess.Write, FileShare.None));
             }
             catch (IOException) when (i < 1200)
             {
@@ -43,6 +43,15 @@ static class Ambiente
                     File.Delete(marca);
                 Thread.Sleep(100);
             }
+        }
+    }
+
+    sealed class Marca(string caminho, FileStream arquivo) : IDisposable
+    {
+        public void Dispose()
+        {
+            arquivo.Dispose();
+            File.Delete(caminho);
         }
     }
 
