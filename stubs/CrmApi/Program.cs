@@ -199,6 +199,7 @@ app.MapPost("/v3/clientes/usuarios", async (HttpRequest r) =>
         novo["ID"] = Store.NextId(usuarios);
         novo["ClienteID"] = (int?)store.Cliente(key)["ID"] ?? 0;
         novo["Ativo"] ??= true;
+        Store.EmConjuntos(novo);
         usuarios.Add(novo);
         store.Write(store.UsersPath(key), usuarios);
         return Results.Json(Store.Completo(novo, usuarios.OfType<JsonObject>().ToList()));
@@ -215,6 +216,7 @@ app.MapPut("/v3/clientes/usuarios/{id:int}", async (int id, HttpRequest r) =>
         if (usuarios.OfType<JsonObject>().FirstOrDefault(u => (int?)u["ID"] == id) is not JsonObject u) return Results.NotFound();
         foreach (var (campo, valor) in dados.ToList())
             if (campo is not ("ID" or "ClienteID") && !(campo == "Senha" && string.IsNullOrEmpty((string?)valor))) u[campo] = valor?.DeepClone();
+        Store.EmConjuntos(u);
         store.Write(store.UsersPath(a.Value.Key), usuarios);
         return Results.Json(Store.Completo(u, usuarios.OfType<JsonObject>().ToList()));
     }
@@ -526,6 +528,13 @@ class Store(string root)
         var inicial = Math.Max(0, ((int?)c["GeolocalizacaoInicial"] ?? 0) - ((int?)c["GeolocalizacaoInicialUtilizada"] ?? 0));
         var usadasHoje = (string?)c["GeolocalizacaoDataUso"] == DateTime.Today.ToString("yyyy-MM-dd") ? (int?)c["GeolocalizacaoUsadaHoje"] ?? 0 : 0;
         return inicial + Math.Max(0, ((int?)c["GeolocalizacaoDiaria"] ?? 0) - usadasHoje);
+    }
+
+    // Requests send Permissoes flat (type and value pairs); users keep them as permission sets.
+    public static void EmConjuntos(JsonObject u)
+    {
+        if (u["Permissoes"] is JsonArray lista && lista.Count > 0 && lista.All(p => p is JsonObject))
+            u["Permissoes"] = new JsonArray(new JsonArray(lista.Select(p => p!.DeepClone()).ToArray()));
     }
 
     // A user as answered: no password nor access log; permissions only when asked.
