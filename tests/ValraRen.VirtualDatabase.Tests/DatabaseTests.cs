@@ -85,6 +85,8 @@ public class DatabaseTests
         Assert.Equal([1, 2, 3], db.ClientesForaPeriodo.Select(c => c.ID).Order());
         Assert.Equal(3, db.TodasVendas.Count());
         Assert.Equal(new DateOnly(2024, 2, 1), db.GetPeriodoSelecionado().Inicial);
+        var linhasNoPeriodo = await new VendaProduto().GetVendasProdutosAsync(db, false, new DateOnly(2024, 1, 10), new DateOnly(2024, 2, 15));
+        Assert.Equal([1, 2, 3], linhasNoPeriodo.Select(e => e.Entidade!.ID).Order());
     }
 
     [Fact]
