@@ -33,8 +33,8 @@ namespace ValraRen.Model.Elemento
             // categories 7, 7 and 9 give 2.
             return produtosCampo4ParaUsar
                    .Join(produtosParaUsar, ProdutoCampo4 => ProdutoCampo4.ID, produto => produto.Campo4ID, (ProdutoCampo4, produto) => new { ProdutoCampo4, produto })
-                   .Join(elemento.GetQueryVendasProdutos(dataInicial, dataFinal, todasAsVendas), a => a.produto.ID, entidade => entidade.VendaProduto.ProdutoID, (a, entidade) => new { a, entidade })
-                   .GroupBy(m => m.entidade.Entidade, m => m.a.ProdutoCampo4)
+                   .Join(elemento.GetQueryVendasProdutos(dataInicial, dataFinal, todasAsVendas), a => a.produto.ID, entidade => entidade.vendaProduto.ProdutoID, (a, entidade) => new { a, entidade })
+                   .GroupBy(m => m.entidade.entidade, m => m.a.ProdutoCampo4)
                    .Select(g => new { Elemento = g.Key, ProdutosCampos4 = g.Select(x => x.ID).Distinct().Count() })
                    .ToDictionary(x => x.Elemento, x => (object)x.ProdutosCampos4);
         }
@@ -45,20 +45,20 @@ namespace ValraRen.Model.Elemento
             // which sales are counted.
             return _virtualDatabase.ProdutosCampos4ForaPeriodo
                    .Join(_virtualDatabase.ProdutosForaPeriodo, ProdutoCampo4 => ProdutoCampo4.ID, produto => produto.Campo4ID, (ProdutoCampo4, produto) => new { ProdutoCampo4, produto })
-                   .Join(elemento.GetQueryVendasProdutos(vendas, vendasProdutos), a => a.produto.ID, entidade => entidade.VendaProduto.ProdutoID, (a, entidade) => new { a, entidade })
-                   .GroupBy(m => m.entidade.Entidade, m => m.a.ProdutoCampo4)
+                   .Join(elemento.GetQueryVendasProdutos(vendas, vendasProdutos), a => a.produto.ID, entidade => entidade.vendaProduto.ProdutoID, (a, entidade) => new { a, entidade })
+                   .GroupBy(m => m.entidade.entidade, m => m.a.ProdutoCampo4)
                    .Select(g => new { Elemento = g.Key, ProdutosCampos4 = g.Select(x => x.ID).Distinct().Count() })
                    .ToDictionary(x => x.Elemento, x => (object)x.ProdutosCampos4);
         }
         #endregion
 
 
-        public IEnumerable<(Entidade Entidade, VendaProduto VendaProduto)> GetQueryVendasProdutos()
+        public IEnumerable<(Entidade entidade, VendaProduto vendaProduto)> GetQueryVendasProdutos()
         {
             return GetQueryVendasProdutos(false);
         }
 
-        public IEnumerable<(Entidade Entidade, VendaProduto VendaProduto)> GetQueryVendasProdutos(bool todasAsVendas)
+        public IEnumerable<(Entidade entidade, VendaProduto vendaProduto)> GetQueryVendasProdutos(bool todasAsVendas)
         {
             // Without todasAsVendas, categories, products and items are all the period sets,
             // unlike GetTotalPorEntidade, which uses the ForaPeriodo sets.
@@ -72,7 +72,7 @@ namespace ValraRen.Model.Elemento
             return produtosJoin.Join(vendasProdutosParaUsar, a => a.produto.ID, vendaProduto => vendaProduto.ProdutoID, (a, vendaProduto) => (Entidade: (Entidade)a.ProdutoCampo4, VendaProduto: vendaProduto));
         }
 
-        public IEnumerable<(Entidade Entidade, VendaProduto VendaProduto)> GetQueryVendasProdutos(DateOnly dataInicial, DateOnly dataFinal)
+        public IEnumerable<(Entidade entidade, VendaProduto vendaProduto)> GetQueryVendasProdutos(DateOnly dataInicial, DateOnly dataFinal)
         {
             return GetQueryVendasProdutos(dataInicial, dataFinal, false);
         }
