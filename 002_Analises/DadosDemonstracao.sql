@@ -1,6 +1,6 @@
 -- Fills the demonstration database (Dados/Demonstracao.db) after the empty schema of the sales
 -- database (001's Services/BancoVendas.sql, what BancoServices.CriaBancoSeNaoExistir runs):
---   sqlite3 Demonstracao.db < BancoVendas.sql && sqlite3 Demonstracao.db < DadosDemonstracao.sql
+--   sqlite3 Demonstracao.db < ../001_CyrerenIntegrador/src/Services/BancoVendas.sql && sqlite3 Demonstracao.db < DadosDemonstracao.sql
 -- Invented sales of 24 months; VendaProduto holds exactly 21094 rows (the demo tamper check).
 INSERT INTO Filial(ID, Nome) VALUES (1, 'Matriz'), (2, 'Filial Sul'), (3, 'Filial Norte');
 INSERT INTO Estado(ID, Nome) VALUES (1, 'SP'), (2, 'RJ'), (3, 'MG'), (4, 'PR'), (5, 'RS');
