@@ -253,7 +253,7 @@ Partial Friend Class frmTendenciasFiltro
     ''' </summary>
     Private Sub btnNenhum2_Click(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles btnTudo.Click
         ' When the last filter equals 14, the same grouping question as the client button is
-        ' asked. Otherwise the type is copied from EvolucaoUltimoFiltro.
+        ' asked. Otherwise the type is copied from TendenciasUltimoFiltro.
         If TendenciasUltimoFiltro = 14 Then
             imgSetaAcima1.Visible = False
 
@@ -265,7 +265,7 @@ Partial Friend Class frmTendenciasFiltro
         Else
             ' TendenciasTipo is assigned before validation, so it stays changed even when
             ' Consiste_Parametros stops the selection.
-            TendenciasTipo = EvolucaoUltimoFiltro
+            TendenciasTipo = TendenciasUltimoFiltro
         End If
 
         ' Both flags are reset here, but only yFrequencia_Prossegue decides whether the selection
