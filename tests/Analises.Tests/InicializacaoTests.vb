@@ -22,6 +22,36 @@ Public Class InicializacaoTests
         Assert.Equal(New Date(2025, 1, 1), Analises.xDataInicio)
     End Function
 
+    ''' <summary>
+    ''' The list a filter screen shows: a dimension's values sold in the period under the chosen
+    ''' filters, with customers and sales total (the same sums read straight from the database).
+    ''' </summary>
+    <Fact>
+    Public Async Function ListaDeUmaDimensaoRespeitaFiltrosEPeriodo() As Task
+        Dim pastaUsuario As String = Path.Combine(Path.GetTempPath(), "analises-tests-" & Guid.NewGuid().ToString("N"))
+        Environment.SetEnvironmentVariable("XDG_CONFIG_HOME", pastaUsuario)
+        CopiaPasta(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Cyreren"), Path.Combine(pastaUsuario, "Cyreren"))
+        Assert.True(Await Analises.Inicializacao.IniciaAsync())
+
+        Dim internet As New Cyreren.Core.Model.Filtro(Cyreren.Core.Model.eTipoColuna.Canal, 3, "Internet")
+        Dim lista = Await Cyreren.Analises.Model.Pesquisas.Pesquisa.RetornaListaAsync(Analises.Banco, New List(Of Cyreren.Core.Model.Filtro) From {internet},
+            Cyreren.Core.Model.eTipoColuna.Regiao, Analises.Tipos, New Date(2025, 3, 1), New Date(2025, 3, 31), Nothing, Nothing)
+
+        Dim esperado As New Dictionary(Of String, Decimal)
+        Using leitor = Analises.Banco.RetornarLeitor("SELECT Regiao.Nome, SUM(VendaProduto.Valor) FROM Venda JOIN VendaProduto ON VendaProduto.VendaID = Venda.ID " &
+                "JOIN Regiao ON Regiao.ID = Venda.RegiaoID WHERE Venda.CanalID = 3 AND Venda.Emissao BETWEEN '2025-03-01' AND '2025-03-31' GROUP BY Regiao.Nome")
+            While leitor.Read()
+                esperado(leitor.GetString(0)) = Convert.ToDecimal(leitor(1))
+            End While
+        End Using
+        Assert.NotEmpty(esperado)
+        Assert.Equal(esperado.Count, lista.Count)
+        For Each item In lista
+            Assert.Equal(esperado(item.Valor), item.Vendas)
+            Assert.True(item.Itens > 0)
+        Next
+    End Function
+
     Private Shared Sub CopiaPasta(origem As String, destino As String)
         Directory.CreateDirectory(destino)
         For Each arquivo In Directory.GetFiles(origem)
