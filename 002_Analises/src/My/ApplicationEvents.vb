@@ -15,7 +15,7 @@ Namespace My
         End Sub
 
         Private Sub MyApplication_Shutdown(sender As Object, e As EventArgs) Handles Me.Shutdown
-            Cyreren.Analises.Services.TelemetriaStorage.RegistrarEncerramentoAsync().Wait()
+            Task.Run(Function() Cyreren.Analises.Services.TelemetriaStorage.RegistrarEncerramentoAsync()).Wait()
         End Sub
 
     End Class
