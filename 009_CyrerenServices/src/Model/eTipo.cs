@@ -74,6 +74,7 @@ public enum eTipo
     /// <summary>The sale (order); X_TIPOS row 16 "Pedido", table Venda.</summary>
     NF = 16,
     Venda = NF,
+    Pedido = NF,
     Pedidos = NF,
     CNPJ = NF,
     NumeroNota = NF,
@@ -82,6 +83,7 @@ public enum eTipo
 
     /// <summary>The sale line (VendaProduto.ID).</summary>
     VendaProduto = 17,
+    ItemDePedido = VendaProduto,
     Vend_Item = VendaProduto,
     NumeroNotaItem = VendaProduto,
     CNPJClienteFaturamento = VendaProduto,
@@ -90,6 +92,7 @@ public enum eTipo
     /// <summary>Client network: clients sharing Cliente.CnpjInicio.</summary>
     ClienteFilial = 18,
     ClienteFilialAgrupada = ClienteFilial,
+    ClienteFiliaisAgrupadas = ClienteFilial,
     CNPJCliente = ClienteFilial,
     ClienteIni13 = ClienteFilial,
     CnpjAbertura = ClienteFilial,
