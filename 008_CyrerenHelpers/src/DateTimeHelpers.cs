@@ -38,9 +38,10 @@ public static class DateTimeHelpers
     }
 
     /// <summary>
-    /// Retorna descrição relativa da data e hora em relação ao data e hora atual.
+    /// Retorna descrição relativa da data e hora em relação ao data e hora atual (also called as an
+    /// extension of DateTime).
     /// </summary>
-    public static string GetEllapsedTimeDescription(DateTime value, GetEllapsedTimeDescriptionOptions? opcoes = null)
+    public static string GetEllapsedTimeDescription(this DateTime value, GetEllapsedTimeDescriptionOptions? opcoes = null)
     {
         if (opcoes?.NuncaExibirHoras == true)
         {
