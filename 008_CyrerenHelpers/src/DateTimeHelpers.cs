@@ -32,6 +32,14 @@ public static class DateTimeHelpers
         return Mes.GetShortDescription((Mes.eMes)mes);
     }
 
+    /// <summary>
+    /// The one-day period of the date.
+    /// </summary>
+    public static Periodo ToPeriodo(this DateOnly data)
+    {
+        return new Periodo(data, data);
+    }
+
     public static string GetEllapsedTimeDescription(DateOnly value, GetEllapsedTimeDescriptionOptions? opcoes = null)
     {
         return GetEllapsedTimeDescription(value.ToDateTime(TimeOnly.MinValue), opcoes);

@@ -118,6 +118,19 @@ public static class DateOnlyExtensions
         };
     }
 
+    public static string GetNomeDiaDaSemanaAbreviado(this DateOnly data)
+    {
+        return data.GetNomeDiaDaSemana()[..3];
+    }
+
+    /// <summary>
+    /// d/M without zero padding; MinValue gives an empty string.
+    /// </summary>
+    public static string ConverteParaStringSemAno(this DateOnly data)
+    {
+        return data == DateOnly.MinValue ? "" : $"{data.Day}/{data.Month}";
+    }
+
     /// <summary>
     /// d/M/yyyy without zero padding; MinValue gives an empty string.
     /// </summary>
