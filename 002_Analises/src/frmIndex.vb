@@ -40,8 +40,24 @@ Public Class frmIndex
         CType(formulario, iFormFilho).IniciaTela()
     End Sub
 
+    Private Sub menuEvolucao_ClickBotao(sender As Object, e As EventArgs) Handles menuEvolucao.ClickBotao
+        AbreAnalise(menuEvolucao, frmEvolucaoFiltro)
+    End Sub
+
+    Private Sub menuRanking_ClickBotao(sender As Object, e As EventArgs) Handles menuRanking.ClickBotao
+        AbreAnalise(menuRanking, frmRankingFiltro)
+    End Sub
+
+    Private Sub menuComparacao_ClickBotao(sender As Object, e As EventArgs) Handles menuComparacao.ClickBotao
+        AbreAnalise(menuComparacao, frmComparacaoFiltro)
+    End Sub
+
     Private Sub menuParticipacao_ClickBotao(sender As Object, e As EventArgs) Handles menuParticipacao.ClickBotao
         AbreAnalise(menuParticipacao, frmParticipacaoFiltro)
+    End Sub
+
+    Private Sub menuFotografe_ClickBotao(sender As Object, e As EventArgs) Handles menuFotografe.ClickBotao
+        AbreAnalise(menuFotografe, frmFotografeFiltro)
     End Sub
 
     Private Sub menuMovimentos_ClickBotao(sender As Object, e As EventArgs) Handles menuMovimentos.ClickBotao
