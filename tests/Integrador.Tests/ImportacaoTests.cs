@@ -1,7 +1,7 @@
-using System.Data.SQLite;
 using Cyreren.Core.API;
 using Cyreren.Integrador.Exceptions;
 using Cyreren.Integrador.Model;
+using Cyreren.Integrador.Repositories;
 using Cyreren.Integrador.Services;
 using Dapper;
 using static Integrador.Tests.Vendas;
@@ -13,7 +13,7 @@ public class ImportacaoTests(Ambiente ambiente)
 {
     private string Pasta => ambiente.Pasta;
 
-    private static string Historico => Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData), "Cyreren", "Integrador", "historico.db");
+    private static string PastaIntegrador => Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData), "Cyreren", "Integrador");
 
     [Theory]
     [InlineData("csv", true)]
@@ -63,13 +63,10 @@ public class ImportacaoTests(Ambiente ambiente)
 
         Assert.Equal(3, Valor<int>(banco, "SELECT COUNT(*) FROM VendaProduto"));
         Assert.Equal(350.5, Valor<double>(banco, "SELECT SUM(Valor) FROM VendaProduto"));
-        using var h = new SQLiteConnection($"Data Source={Historico};Version=3;");
-        var registro = h.QuerySingle("SELECT * FROM Historico WHERE CaminhoCompleto = @banco", new { banco });
-        Assert.Equal("Adicionar vendas", (string)registro.Operacao);
-        Assert.Equal(query, (string)registro.CaminhoArquivo);
-        Assert.True(registro.Sucesso && registro.Automatico);
+        var registro = HistoricoRepository.GetAll().Single(r => r.CaminhoCompleto == banco);
+        Assert.Equal(("Adicionar vendas", query, true, true), (registro.Operacao, registro.CaminhoArquivo, registro.Sucesso, registro.Automatico));
         // The local backup of the run is named after its history record.
-        Assert.True(File.Exists(Path.Combine(Path.GetDirectoryName(Historico), "backups", $"{registro.ID}.zip")));
+        Assert.True(File.Exists(Path.Combine(PastaIntegrador, "backups", $"{registro.ID}.zip")));
     }
 
     [Fact]
@@ -89,8 +86,8 @@ public class ImportacaoTests(Ambiente ambiente)
 
         // The command-line runner records the rejected rows in the history.
         HistoricoServices.IncluiHistoricoErroValidacao(banco, "Adicionar vendas", arquivo, true, erro.Erros);
-        using var h = new SQLiteConnection($"Data Source={Historico};Version=3;");
-        Assert.Equal(3, h.ExecuteScalar<int>("SELECT COUNT(*) FROM HistoricoErroLinha e JOIN Historico r ON r.ID = e.HistoricoID WHERE r.CaminhoCompleto = @banco AND NOT r.Sucesso", new { banco }));
+        var registro = HistoricoRepository.GetAll().Single(r => r.CaminhoCompleto == banco && !r.Sucesso);
+        Assert.Equal([2, 2, 3], HistoricoRepository.GetErros(registro.ID).Select(e => e.Linha));
     }
 
     [Fact]

@@ -2,6 +2,7 @@ using System;
 using System.Collections.Generic;
 using System.Data.SQLite;
 using System.IO;
+using System.Linq;
 using Cyreren.Core.Helpers;
 using Dapper;
 
@@ -46,6 +47,8 @@ namespace Cyreren.Integrador.Repositories
         public string Descricao { get; set; }
         public string Conteudo { get; set; }
 
+        public ErroLinha() { }
+
         public ErroLinha(int linha, string descricao, string conteudo)
         {
             Linha = linha;
@@ -72,22 +75,8 @@ namespace Cyreren.Integrador.Repositories
         /// </summary>
         public static int Incluir(RegistroHistorico registro, List<ErroLinha> erros)
         {
-            Directory.CreateDirectory(PastasPadrao.GetPastaIntegrador());
-
-            using (var conexao = new SQLiteConnection($"Data Source={CaminhoBanco};Version=3;"))
+            using (var conexao = AbreConexao())
             {
-                conexao.Open();
-                conexao.Execute(@"
-                    CREATE TABLE IF NOT EXISTS [Historico](
-                      [ID] INTEGER PRIMARY KEY AUTOINCREMENT NOT NULL,
-                      [Banco] VARCHAR(255), [CaminhoCompleto] VARCHAR(1000), [Operacao] VARCHAR(100),
-                      [CaminhoArquivo] VARCHAR(1000), [Automatico] BOOLEAN, [Sucesso] BOOLEAN,
-                      [Data] DATETIME, [MensagemErroGenerico] VARCHAR(1000));
-                    CREATE TABLE IF NOT EXISTS [HistoricoErroLinha](
-                      [ID] INTEGER PRIMARY KEY AUTOINCREMENT NOT NULL,
-                      [HistoricoID] INTEGER NOT NULL REFERENCES [Historico]([ID]),
-                      [Linha] INTEGER, [Descricao] VARCHAR(255), [Conteudo] VARCHAR(1000));");
-
                 using (var transacao = conexao.BeginTransaction())
                 {
                     registro.ID = conexao.ExecuteScalar<int>(@"
@@ -105,6 +94,39 @@ namespace Cyreren.Integrador.Repositories
                 }
                 return registro.ID;
             }
+        }
+
+        public static List<RegistroHistorico> GetAll()
+        {
+            using (var conexao = AbreConexao())
+                return conexao.Query<RegistroHistorico>("SELECT * FROM Historico").ToList();
+        }
+
+        public static List<ErroLinha> GetErros(int idHistorico)
+        {
+            using (var conexao = AbreConexao())
+                return conexao.Query<ErroLinha>("SELECT Linha, Descricao, Conteudo FROM HistoricoErroLinha WHERE HistoricoID = @idHistorico ORDER BY ID", new { idHistorico }).ToList();
+        }
+
+        /// <summary>
+        /// Opens historico.db, creating the folder, the file and its tables on first use.
+        /// </summary>
+        private static SQLiteConnection AbreConexao()
+        {
+            Directory.CreateDirectory(PastasPadrao.GetPastaIntegrador());
+            var conexao = new SQLiteConnection($"Data Source={CaminhoBanco};Version=3;");
+            conexao.Open();
+            conexao.Execute(@"
+                CREATE TABLE IF NOT EXISTS [Historico](
+                  [ID] INTEGER PRIMARY KEY AUTOINCREMENT NOT NULL,
+                  [Banco] VARCHAR(255), [CaminhoCompleto] VARCHAR(1000), [Operacao] VARCHAR(100),
+                  [CaminhoArquivo] VARCHAR(1000), [Automatico] BOOLEAN, [Sucesso] BOOLEAN,
+                  [Data] DATETIME, [MensagemErroGenerico] VARCHAR(1000));
+                CREATE TABLE IF NOT EXISTS [HistoricoErroLinha](
+                  [ID] INTEGER PRIMARY KEY AUTOINCREMENT NOT NULL,
+                  [HistoricoID] INTEGER NOT NULL,
+                  [Linha] INTEGER, [Descricao] VARCHAR(255), [Conteudo] VARCHAR(1000));");
+            return conexao;
         }
     }
 }
