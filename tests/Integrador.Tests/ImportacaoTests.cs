@@ -37,6 +37,12 @@ public class ImportacaoTests(Ambiente ambiente)
         // Two branches split the data, one representative does not.
         Assert.True(Valor<bool>(banco, "SELECT Habilitado FROM X_TIPOS WHERE Nome = 'Filial'"));
         Assert.False(Valor<bool>(banco, "SELECT Habilitado FROM X_TIPOS WHERE Nome = 'Representante'"));
+
+        // Valra Ren (006) loads the database written here.
+        var vdb = await ValraRen.VirtualDatabase.DataModel.Database.GetVirtualDatabase(banco, Ambiente.Chave, null!, [], null!);
+        Assert.Equal(2, vdb.TodasVendas.Count());
+        Assert.Equal(350.5m, vdb.TodasVendasProduto.Sum(vp => vp.Valor));
+        Assert.Equal(new DateOnly(2024, 3, 5), vdb.PeriodoPermitido.Inicial);
     }
 
     [Fact]
