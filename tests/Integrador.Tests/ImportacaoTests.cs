@@ -16,15 +16,17 @@ public class ImportacaoTests(Ambiente ambiente)
     private static string PastaIntegrador => Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData), "Cyreren", "Integrador");
 
     [Theory]
-    [InlineData("csv", true)]
-    [InlineData("txt", false)]
-    [InlineData("xlsx", true)]
-    public async Task Arquivo_EmBancoNovo_GravaVendasItensEDimensoes(string formato, bool cabecalho)
+    [InlineData("csv", true, false)]
+    [InlineData("txt", false, true)]
+    [InlineData("xlsx", true, false)]
+    public async Task Arquivo_EmBancoNovo_GravaVendasItensEDimensoes(string formato, bool cabecalho, bool normaliza)
     {
         var banco = NovoBanco(Pasta);
         var fonte = FonteDadosFactory.GetFonteDadosFromArquivo(Escreve(Pasta, formato, Marco()));
+        var opcoes = Opcoes(cabecalho);
+        opcoes.Normaliza = normaliza;
 
-        var resultado = await Importa(fonte, banco, Opcoes(cabecalho));
+        var resultado = await Importa(fonte, banco, opcoes);
 
         Assert.Equal(new DateTime(2024, 3, 5), resultado.PeriodoImportado.Inicial);
         Assert.Equal(2, Valor<int>(banco, "SELECT COUNT(*) FROM Venda"));
@@ -33,6 +35,7 @@ public class ImportacaoTests(Ambiente ambiente)
         Assert.Equal(2, Valor<int>(banco, "SELECT COUNT(*) FROM Produto"));
         Assert.Equal("123456780001", Valor<string>(banco, "SELECT CnpjTotal FROM Cliente ORDER BY ID LIMIT 1"));
         Assert.Equal(200.0, Valor<double>(banco, "SELECT SUM(vp.Valor) FROM VendaProduto vp JOIN Venda v ON v.ID = vp.VendaID JOIN Filial f ON f.ID = v.FilialID WHERE f.Nome = 'Filial Sul'"));
+        Assert.Equal(normaliza ? "Padaria Sao Joao" : "Padaria São João", Valor<string>(banco, "SELECT Nome FROM Cliente ORDER BY ID LIMIT 1"));
         Assert.NotNull(Valor<string>(banco, "SELECT Ultima_Integracao FROM X_VERSAO"));
         // Two branches split the data, one representative does not.
         Assert.True(Valor<bool>(banco, "SELECT Habilitado FROM X_TIPOS WHERE Nome = 'Filial'"));

@@ -65,7 +65,8 @@ namespace Cyreren.Integrador.Helpers.Extensions
         }
     
         /// <summary>
-        /// Removes accents and other combining marks: "Ação São" becomes "Acao Sao".
+        /// The text without accents (combining marks) and without surrounding spaces: " Ação São "
+        /// becomes "Acao Sao". It stands for the plain trim of the import when normalising.
         /// </summary>
         public static string RemoveAcentos(this string value)
         {
@@ -74,7 +75,7 @@ namespace Cyreren.Integrador.Helpers.Extensions
 
             var decomposto = value.Normalize(NormalizationForm.FormD);
             var semAcentos = new string(decomposto.Where(c => CharUnicodeInfo.GetUnicodeCategory(c) != UnicodeCategory.NonSpacingMark).ToArray());
-            return semAcentos.Normalize(NormalizationForm.FormC);
+            return semAcentos.Normalize(NormalizationForm.FormC).Trim();
         }
     }
 }

@@ -21,8 +21,8 @@ namespace Cyreren.Integrador.Model.FonteDados
         /// </summary>
         public IEnumerable<LinhaFonteDados> GetLinhas(LayoutImportacao layout, bool possuiCabecalho, eSeparadorDecimal separadorDecimal, bool normaliza)
         {
-            // A column that is disabled or beyond the end of this row yields "". With normaliza
-            // set, accents are removed but the text is not trimmed. Otherwise it is only trimmed.
+            // A column that is disabled or beyond the end of this row yields "". The text is
+            // trimmed; with normaliza set, its accents are removed too.
             string GetString(string[] linha, int colunasNaLinha, ColunaDestino.eTipoColunaImportacao tipoColunaImportacao)
             {
                 var posicao = layout.GetPosicaoHabilitada(tipoColunaImportacao);
