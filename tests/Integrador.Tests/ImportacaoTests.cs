@@ -140,6 +140,21 @@ public class ImportacaoTests(Ambiente ambiente)
     }
 
     [Fact]
+    public async Task Geolocalizacao_ClientesDoCacheRecebemAsCoordenadas()
+    {
+        var pasta = Directory.CreateDirectory(Path.Combine(Pasta, "geo")).FullName;
+        var cache = new CacheGeolocalizacoesRepository(pasta);
+        cache.CreateCacheIfNotExists();
+        await cache.Update(new ClienteLocalizacao { CNPJ = "123456780001", Latitude = "-23.55", Longitude = "-46.63" });
+        var banco = NovoBanco(pasta);
+
+        await Importa(FonteDadosFactory.GetFonteDadosFromArquivo(Escreve(Pasta, "csv", Marco())), banco, Opcoes());
+
+        Assert.Equal("-23.55;-46.63;2", Valor<string>(banco, "SELECT Latitude || ';' || Longitude || ';' || PrecisaoLocalizacaoID FROM Cliente WHERE CnpjTotal = '123456780001'"));
+        Assert.Equal("0;0", Valor<string>(banco, "SELECT Latitude || ';' || Longitude FROM Cliente WHERE CnpjTotal = '987654320001'"));
+    }
+
+    [Fact]
     public async Task EnvioMobile_SobeOBancoComPermissoesParaOServidor()
     {
         var login = await UsuarioCliente.LoginAsync("adm@teste.example", "s");
