@@ -1,4 +1,3 @@
-using LiveCharts;
 using ValraRen.VirtualDatabase.DataModel;
 using Cyreren.Helpers;
 using System;
@@ -24,7 +23,7 @@ namespace ValraRen.Model.Elemento
         /// <returns>Dicionário que associa cada Estado a uma coleção de Clientes que compraram entre dataInicial e
         ///     dataFinal.
         /// </returns>
-        public Dictionary<Entidade, IEnumerable<Cliente>> GetClientesPorEntidade(DateOnly dataInicial, DateOnly dataFinal, bool todasAsVendas)
+        public Dictionary<Entidade, IEnumerable<VirtualDatabase.DataModel.Cliente>> GetClientesPorEntidade(DateOnly dataInicial, DateOnly dataFinal, bool todasAsVendas)
         {
             // The same flag picks every source table (states, cities, customers, sales), so all
             // the joins read from one consistent set.
@@ -59,13 +58,13 @@ namespace ValraRen.Model.Elemento
             // the range are absent rather than mapped to an empty collection.
             return estadosCidadesClientesVendas
                 .Select(g => new { Estado = g.Key, Clientes = g.Select( x=> x) })
-                .ToDictionary(x => x.Estado, x=> x.Clientes);
+                .ToDictionary(x => (Entidade)x.Estado, x=> x.Clientes);
         }
         /// <summary>
         /// Groups the supplied sales by state through the city and customer tables, without any
         /// date filter. The vendasProdutos argument is not read here.
         /// </summary>
-        public Dictionary<Entidade, IEnumerable<Cliente>> GetClientesPorEntidade(IEnumerable<Venda> vendas, IEnumerable<VendaProduto> vendasProdutos)
+        public Dictionary<Entidade, IEnumerable<VirtualDatabase.DataModel.Cliente>> GetClientesPorEntidade(IEnumerable<Venda> vendas, IEnumerable<VendaProduto> vendasProdutos)
         {
             var estadosCidades = _virtualDatabase.EstadosForaPeriodo
                 .Join(
@@ -91,7 +90,7 @@ namespace ValraRen.Model.Elemento
 
             return estadosCidadesClientesVendas
                 .Select(g => new { Estado = g.Key, Clientes = g.Select(x => x) })
-                .ToDictionary(x => x.Estado, x => x.Clientes);
+                .ToDictionary(x => (Entidade)x.Estado, x => x.Clientes);
         }
         /// <summary>
         /// Retorna dicionário que associa cada estado existente na coleção Vendas a um decimal que é a

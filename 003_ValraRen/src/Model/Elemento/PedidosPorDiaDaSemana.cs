@@ -1,4 +1,3 @@
-using ValraRen.Model.ElementoFiltro;
 using ValraRen.Services;
 using ValraRen.VirtualDatabase.DataModel;
 using ValraRen.Views.Controls.PopupSelecao;
@@ -134,6 +133,8 @@ public class PedidosPorDiaDaSemana : IElemento, IElementoNumerico
                      .Select(static g => (Periodo: g.Key, PedidosPorDia: CalculadoraKPI.PedidosPorDiaDaSemana(g)))
                      .ToDictionary(static x => x.Periodo, static x => (object)x.PedidosPorDia);
     }
+    public string GetAjudaTotal(double total) => $"São feitos, em média, {FormatoTotal(total)} pedido{(total != 1 ? "s" : "")} por dia da semana.";
+
     public string GetAjudaMediaPorPeriodo(double total, string nomePeriodo)
     {
         return "";
