@@ -29,10 +29,10 @@ namespace Cyreren.Integrador.Views.ConfigurarImportacao
         {
             Layouts = new List<OpcaoLayout>
             {
-                new OpcaoLayout("Padrão", () => Novo(new Importacao(), LayoutRepository.GetLayoutPadrao())),
-                new OpcaoLayout("Legado", () => Novo(Importacao.GetImportacaoLegada(), LayoutRepository.GetLayoutLegado())),
-                new OpcaoLayout("Bling", () => Novo(new Importacao(), LayoutRepository.GetLayoutBling())),
-                new OpcaoLayout("Omie", () => Novo(new Importacao(), LayoutRepository.GetLayoutOmie())),
+                new OpcaoLayout("Padrão", () => Novo("Padrão", new Importacao(), LayoutRepository.GetLayoutPadrao())),
+                new OpcaoLayout("Legado", () => Novo("Legado", Importacao.GetImportacaoLegada(), LayoutRepository.GetLayoutLegado())),
+                new OpcaoLayout("Bling", () => Novo("Bling", new Importacao(), LayoutRepository.GetLayoutBling())),
+                new OpcaoLayout("Omie", () => Novo("Omie", new Importacao(), LayoutRepository.GetLayoutOmie())),
             };
 
             InitializeComponent();
@@ -42,10 +42,10 @@ namespace Cyreren.Integrador.Views.ConfigurarImportacao
 
         public LayoutPredefinido Retorno { get; private set; }
 
-        private static LayoutPredefinido Novo(Importacao importacao, LayoutImportacao layout)
+        private static LayoutPredefinido Novo(string nome, Importacao importacao, LayoutImportacao layout)
         {
             importacao.LayoutImportacao = layout;
-            return new LayoutPredefinido { Importacao = importacao };
+            return new LayoutPredefinido { Nome = nome, Importacao = importacao };
         }
 
         private void BotaoCarregar_Click(object sender, RoutedEventArgs e)
