@@ -68,15 +68,17 @@ public partial class SegmentChartControl : UserControl, INotifyPropertyChanged
         // new blocks with the same values.
         BlocosGrafico = Segmentos.Select(delegate(Segment s, int i)
         {
-            BlocoGrafico blocoGrafico = new BlocoGrafico();
-            blocoGrafico.Nome = s.Nome;
-            blocoGrafico.Valor = s.Valor;
-            blocoGrafico.Cor = s.Cor;
-            // The fraction of the total becomes a star width. For example, values 30 and 10 give
-            // 0.75 and 0.25, a 3:1 split of the width. A zero total gives 0 instead of dividing by
-            // zero.
-            blocoGrafico.LarguraPercentual = valorTotal == 0 ? 0f : (float)s.Valor / (float)valorTotal;
-            blocoGrafico.Ordem = i;
+            BlocoGrafico blocoGrafico = new BlocoGrafico
+            {
+                Nome = s.Nome,
+                Valor = s.Valor,
+                Cor = s.Cor,
+                // The fraction of the total becomes a star width. For example, values 30 and 10
+                // give 0.75 and 0.25, a 3:1 split of the width. A zero total gives 0 instead of
+                // dividing by zero.
+                LarguraPercentual = valorTotal == 0 ? 0f : (float)s.Valor / (float)valorTotal,
+                Ordem = i
+            };
             return blocoGrafico;
         });
         ControleGrid.ColumnDefinitions.Clear();
