@@ -1,0 +1,139 @@
+using ValraRen.Model;
+using ValraRen.Model.Elemento;
+using ValraRen.Services;
+using ValraRen.Views.Controls.PopupSelecao;
+using ValraRen.VirtualDatabase.DataModel;
+using static ValraRen.Services.ChanceDePerdaServices;
+using Cliente = ValraRen.Model.Elemento.Cliente;
+using Mes = Cyreren.Helpers.Datas.Mes;
+
+namespace ValraRen.Tests;
+
+/// <summary>
+/// The analyses of 003 on a sales file made by BancoVendas and loaded by 006, as the program
+/// loads it. The file's last sale is 2024-12-20.
+/// </summary>
+public class AnaliseTests
+{
+    private static readonly DateOnly Fim = new(2024, 12, 20);
+
+    private static readonly ConfiguracoesAtividade Configuracoes = new()
+    {
+        MesesParaSeTornarInativo = 6,
+        MesesParaSeTornarQuaseInativo = 3,
+        MesesConsideradoNovo = 2
+    };
+
+    private static Task<Database> Carrega() => Database.GetVirtualDatabase(BancoVendas.Cria(), "", null!, [], null!);
+
+    [Fact]
+    public async Task TotaisEKpisDoPrimeiroSemestre()
+    {
+        var db = await Carrega();
+        DateOnly inicio = new(2024, 1, 1), fim = new(2024, 6, 30);
+
+        Assert.Equal(1010d, new Valor(db).GetTotal(inicio, fim));
+        Assert.Equal(8d, new Pedido(db).GetTotal(inicio, fim));
+        Assert.Equal(126.25m, CalculadoraKPI.TicketMedio(db, inicio, fim));
+        Assert.Equal(63.125m, CalculadoraKPI.PrecoMedio(db, inicio, fim));
+        Assert.Equal(0.25f, CalculadoraKPI.Margem(db, inicio, fim));
+        Assert.Equal(1d, CalculadoraKPI.SKUsPorPedido(db, inicio, fim));
+    }
+
+    [Fact]
+    public async Task CurvaAbcClassificaPelaPosicaoNoFaturamento()
+    {
+        var db = await Carrega();
+
+        var classes = (await CurvaABCService.GetClienteClassificacao(db, 20, 30, 50, eTipoClassificacaoABC.Faturamento))
+            .ToDictionary(x => x.ClienteID);
+
+        // Six customers: one slot in A, two in B; Delta never bought and is not classified.
+        Assert.Equal(eClassificacaoABC.ClasseA, classes[1].Classificacao);
+        Assert.Equal([eClassificacaoABC.ClasseB, eClassificacaoABC.ClasseB], new[] { classes[2].Classificacao, classes[5].Classificacao });
+        Assert.Equal([eClassificacaoABC.ClasseC, eClassificacaoABC.ClasseC], new[] { classes[6].Classificacao, classes[3].Classificacao });
+        Assert.False(classes.ContainsKey(4));
+        Assert.Equal([1, 2, 3, 4, 5], classes.Values.OrderBy(x => x.Posicao).Select(x => x.Posicao));
+    }
+
+    [Fact]
+    public async Task AvaliacaoRfvDaNotaPelaUltimaCompra()
+    {
+        var db = await Carrega();
+
+        Assert.Equal(Nota.CincoEstrelas, AvaliacaoRFVService.GetFromCliente(1, db, Configuracoes).NotaAtividade);
+        Assert.Equal(Nota.UmaEstrela, AvaliacaoRFVService.GetFromCliente(2, db, Configuracoes).NotaAtividade);
+    }
+
+    [Fact]
+    public async Task PrevisaoSimplesDoMesUsaOMesAnterior()
+    {
+        var db = await Carrega();
+        var dezembro = new Mes(12, 2024).GetPeriodoFromData(Fim, db.PeriodoPermitido);
+
+        var (previsao, tipo) = await PrevisaoServices.GetPrevisaoAsync(dezembro, 150m, new Valor(db), db);
+
+        // November sold 420; the file is too old for the smart forecast.
+        Assert.Equal(eTipoPrevisao.Simples, tipo);
+        Assert.Equal(420m, previsao);
+    }
+
+    [Fact]
+    public async Task RankingDeClientesPorValor()
+    {
+        var db = await Carrega();
+
+        var ranking = RankingServices.GetRanking(eTipoSelecao.Cliente, eTipoSelecao.Valor, db);
+
+        Assert.Equal(["Alfa", "Beta", "Epsilon", "Zeta", "Gama"], ranking.Select(x => x.entityElement.Nome));
+        Assert.Equal(900d, Convert.ToDouble(ranking[0].entityValue));
+    }
+
+    [Fact]
+    public async Task FrequenciaDeCompraEmDias()
+    {
+        var db = await Carrega();
+
+        var alfa = FrequenciaService.GetFrequenciaCompraClientesEmDias(db, null).Single(x => x.ClienteID == 1);
+
+        // 345 days from the first to the last purchase, over eight purchase days.
+        Assert.Equal(8, alfa.Dias);
+        Assert.Equal(345d / 7, alfa.Frequencia, 6);
+    }
+
+    [Fact]
+    public async Task ChanceDePerdaDeClienteNovoEInativo()
+    {
+        var db = await Carrega();
+        var diasParaInativar = Fim.AddMonths(-6).DayNumber;
+        int dias = Fim.DayNumber - diasParaInativar;
+
+        ChancePerda Chance(int clienteID)
+        {
+            var vendas = db.TodasVendas.Where(v => v.ClienteID == clienteID).ToList();
+            var itens = db.TodasVendasProduto.Where(vp => vendas.Any(v => v.ID == vp.VendaID)).ToList();
+            return GetChancePerda(clienteID, db.PeriodoPermitido, Configuracoes, dias, 60, 1, vendas, itens, Fim.AddYears(-1));
+        }
+
+        // A customer past the inactive limit has no chance to compute.
+        Assert.Null(Chance(2).Percentual);
+        Assert.Contains(ChancePerdaMotivo.ClienteNovo, Chance(3).Motivos);
+        Assert.True(Chance(6).Percentual > Chance(1).Percentual);
+    }
+
+    [Fact]
+    public async Task StatusDeAtividadeDosClientesNaData()
+    {
+        var db = await Carrega();
+
+        var atividade = AtividadeService.GetAtividadeNaData(new Cliente(db), Fim, db.PeriodoSelecionado, db.PeriodoPermitido, Configuracoes, false)
+            .ToDictionary(x => x.ElementoID, x => x.TipoAtividade);
+
+        Assert.Equal(eTipoAtividade.Ativo, atividade[1]);
+        Assert.Equal(eTipoAtividade.Inativo, atividade[2]);
+        Assert.Equal(eTipoAtividade.Novo, atividade[3]);
+        Assert.Equal(eTipoAtividade.NaoComprou, atividade[4]);
+        Assert.Equal(eTipoAtividade.Recuperado, atividade[5]);
+        Assert.Equal(eTipoAtividade.QuaseInativo, atividade[6]);
+    }
+}
