@@ -1,3 +1,4 @@
+using ValraRen.Configuration;
 using Azure.Storage.Blobs;
 using System.Threading.Tasks;
 
@@ -24,7 +25,7 @@ namespace ValraRen.Services
             // The link is built by hand from the account and container names, so it must be kept
             // in step with CONNECTION_STRING; it is only reachable if the container allows public
             // reads.
-            return "https://cyrerenblogstorage.blob.core.windows.net/" + CONTAINER_NAME + "/" + newName;
+            return Settings.Endereco("https://cyrerenblogstorage.blob.core.windows.net/" + CONTAINER_NAME + "/" + newName);
         }
         #endregion
     }

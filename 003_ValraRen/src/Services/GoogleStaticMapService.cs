@@ -49,7 +49,7 @@ public static class GoogleStaticMapService
         const string mapId = "YOUR_GOOGLE_MAP_ID";
         var  apiKey = Settings.GOOGLE_MAPS_KEY;
         // Scale 2 doubles the returned pixel dimensions relative to "size".
-        var    url      = new UrlFactory(new Uri("https://maps.googleapis.com/maps/api/staticmap"));
+        var    url      = new UrlFactory(new Uri(Settings.Endereco("https://maps.googleapis.com/maps/api/staticmap")));
         url.AddParameter("language", "pt-br");
         url.AddParameter("size",     mapWidth + "x" + mapHeight);
         url.AddParameter("scale",    "2");

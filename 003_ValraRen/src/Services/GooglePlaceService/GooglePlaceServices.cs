@@ -26,7 +26,7 @@ namespace ValraRen.Services.GooglePlaceService
     {
         public static Uri GetPhotoUrl(double maxWidth, string googleKey, string photoReference)
         {
-            UrlFactory FactoryUrlPhoto = new UrlFactory(new("https://maps.googleapis.com/maps/api/place/photo"));
+            UrlFactory FactoryUrlPhoto = new UrlFactory(new(Settings.Endereco("https://maps.googleapis.com/maps/api/place/photo")));
             FactoryUrlPhoto.AddParameter("maxwidth", maxWidth.ToString());
             FactoryUrlPhoto.AddParameter("key", googleKey);
             FactoryUrlPhoto.AddParameter("photoreference", photoReference);
@@ -318,7 +318,7 @@ namespace ValraRen.Services.GooglePlaceService
                 ? "formatted_address,business_status,name,url,formatted_phone_number,opening_hours,website,photo/photo_reference"
                 : "business_status,formatted_address,name,formatted_phone_number,url,opening_hours,website";
 
-            UrlFactory FactoryUrlDetails = new UrlFactory(new("https://maps.googleapis.com/maps/api/place/details/json"));
+            UrlFactory FactoryUrlDetails = new UrlFactory(new(Settings.Endereco("https://maps.googleapis.com/maps/api/place/details/json")));
             FactoryUrlDetails.AddParameter("key", googleKey);
             FactoryUrlDetails.AddParameter("place_id", googlePlaceID);
             // Names and addresses come back localized to Brazilian Portuguese.

@@ -1,3 +1,4 @@
+using ValraRen.Configuration;
 using Newtonsoft.Json;
 using System;
 using System.Collections.Generic;
@@ -14,7 +15,7 @@ namespace ValraRen.Services.MailService
     /// </summary>
     public class MapMailSender : IMailSender
     {
-        private const string URL_API = "https://maps-service.example/email/mapa";
+        private static readonly string URL_API = Settings.Endereco("https://maps-service.example/email/mapa");
 
         private readonly string _nomeMapa;
         private readonly string _linkMapaOnline;

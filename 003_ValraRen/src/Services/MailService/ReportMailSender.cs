@@ -1,3 +1,4 @@
+using ValraRen.Configuration;
 using ValraRen.Services.MapasOnline;
 using Newtonsoft.Json;
 using System;
@@ -16,7 +17,7 @@ namespace ValraRen.Services.MailService
     /// </summary>
     public class ReportMailSender : IMailSender
     {
-        private const string URL_API = "https://maps-service.example/email/relatorio";
+        private static readonly string URL_API = Settings.Endereco("https://maps-service.example/email/relatorio");
 
         private readonly string _nomeRelatorio;
         private readonly string _caminhoAnexo;

@@ -1,3 +1,4 @@
+using ValraRen.Configuration;
 using ValraRen.Model;
 using Newtonsoft.Json;
 using System;
@@ -25,8 +26,8 @@ namespace ValraRen.Services.MapasOnline
         /// GetUrl takes the map identifier returned by the POST, while PostUrl takes the client
         /// GUID. Both share the same base path.
         /// </summary>
-        public override string GetUrl(string guidMap) => $"https://maps-service.example/inatividade/cidades/{guidMap}";
+        public override string GetUrl(string guidMap) => Settings.Endereco($"https://maps-service.example/inatividade/cidades/{guidMap}");
 
-        public override string PostUrl(string guidCliente) => $"https://maps-service.example/inatividade/cidades/{guidCliente}";
+        public override string PostUrl(string guidCliente) => Settings.Endereco($"https://maps-service.example/inatividade/cidades/{guidCliente}");
     }
 }

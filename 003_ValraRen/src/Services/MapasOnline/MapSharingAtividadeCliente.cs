@@ -1,3 +1,4 @@
+using ValraRen.Configuration;
 using ValraRen.Model;
 using Newtonsoft.Json;
 using System;
@@ -21,8 +22,8 @@ namespace ValraRen.Services.MapasOnline
             _getItems = GetItems;
         }
 
-        public override string GetUrl(string guidMap) => $"https://maps-service.example/inatividade/clientes/{guidMap}";
+        public override string GetUrl(string guidMap) => Settings.Endereco($"https://maps-service.example/inatividade/clientes/{guidMap}");
 
-        public override string PostUrl(string guidCliente) => $"https://maps-service.example/inatividade/clientes/{guidCliente}";
+        public override string PostUrl(string guidCliente) => Settings.Endereco($"https://maps-service.example/inatividade/clientes/{guidCliente}");
     }
 }

@@ -1,3 +1,4 @@
+using ValraRen.Configuration;
 using ValraRen.Model;
 using ValraRen.VirtualDatabase.DataModel;
 using System;
@@ -27,14 +28,14 @@ namespace ValraRen.Services.MapasOnline
 
         public override string GetUrl(string guidMap)
         {
-            return $"https://online-maps.example/calorV2/{guidMap}";
+            return Settings.Endereco($"https://online-maps.example/calorV2/{guidMap}");
         }
 
         public override string PostUrl(string guidCliente)
         {
             // The format is embedded as its integer value and the type name is inserted without
             // escaping, so a name with slashes or spaces changes the path.
-            return $"https://online-maps.example/calorV2/{guidCliente}/{(int)_formatoValor}/{_nomeTipo}";
+            return Settings.Endereco($"https://online-maps.example/calorV2/{guidCliente}/{(int)_formatoValor}/{_nomeTipo}");
         }
     }
 }

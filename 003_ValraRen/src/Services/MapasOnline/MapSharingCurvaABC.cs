@@ -1,3 +1,4 @@
+using ValraRen.Configuration;
 using ValraRen.Helpers;
 using ValraRen.VirtualDatabase.DataModel;
 using System;
@@ -105,7 +106,7 @@ namespace ValraRen.Services.MapasOnline
             Valida();
             // The map code is inserted into the path as given, so it must already be valid in a
             // URL.
-            UrlFactory url = new UrlFactory(new Uri($"https://online-maps.example/curvaabc/{guidMap}"));
+            UrlFactory url = new UrlFactory(new Uri(Settings.Endereco($"https://online-maps.example/curvaabc/{guidMap}")));
             url.AddParameter("nomeQuilos", _nomeQuilos);
             url.AddParameter("nomeLitros", _nomeLitros);
             url.AddParameter("nomeMetros", _nomeMetros);
@@ -121,7 +122,7 @@ namespace ValraRen.Services.MapasOnline
 
         public override string PostUrl(string guidCliente)
         {
-            return $"https://online-maps.example/curvaabc/{guidCliente}";
+            return Settings.Endereco($"https://online-maps.example/curvaabc/{guidCliente}");
         }
     }
 

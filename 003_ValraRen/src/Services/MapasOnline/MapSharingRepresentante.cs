@@ -1,3 +1,4 @@
+using ValraRen.Configuration;
 using ValraRen.Model;
 using ValraRen.VirtualDatabase.DataModel;
 using System;
@@ -25,12 +26,12 @@ namespace ValraRen.Services.MapasOnline
         {
             // The map code travels as the query value "mapa", not as a path segment as in the
             // other shared maps.
-            return $"https://online-maps.example/representantesv2/index.html?mapa={guidMap}";
+            return Settings.Endereco($"https://online-maps.example/representantesv2/index.html?mapa={guidMap}");
         }
 
         public override string PostUrl(string guidCliente)
         {
-            return $"https://online-maps.example/representantes/v2/{guidCliente}";
+            return Settings.Endereco($"https://online-maps.example/representantes/v2/{guidCliente}");
         }
     }
 }

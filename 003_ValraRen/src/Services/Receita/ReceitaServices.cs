@@ -1,3 +1,4 @@
+using ValraRen.Configuration;
 using System;
 using System.Net.Http;
 using System.Threading.Tasks;
@@ -239,7 +240,7 @@ namespace ValraRen.Services.Receita
 
                 using (var http = new HttpClient())
                 {
-                    var url = $"https://comercial.cnpj.ws/cnpj/{Uri.EscapeDataString(cnpjSemMascaras)}?token={token}";
+                    var url = Settings.Endereco($"https://comercial.cnpj.ws/cnpj/{Uri.EscapeDataString(cnpjSemMascaras)}?token={token}");
                     var response = await http.GetAsync(url, ct);
                     // Any non-success status, including not found or an exhausted quota, is
                     // treated as "no data" rather than an error.
