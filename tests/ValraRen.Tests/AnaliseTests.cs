@@ -136,4 +136,18 @@ public class AnaliseTests
         Assert.Equal(eTipoAtividade.Recuperado, atividade[5]);
         Assert.Equal(eTipoAtividade.QuaseInativo, atividade[6]);
     }
+
+    [Fact]
+    public async Task HistoricoDeAtividadeEClientesAbertos()
+    {
+        var db = await Carrega();
+
+        var historico = await AtividadeService.GetHistoricoElementoAsync(db.PeriodoPermitido, db.PeriodoPermitido, new Cliente(db), Configuracoes, false);
+
+        Assert.Equal([(new DateOnly(2024, 1, 15), eTipoAtividade.Novo), (new DateOnly(2024, 5, 15), eTipoAtividade.QuaseInativo), (new DateOnly(2024, 8, 15), eTipoAtividade.Inativo)],
+                     historico.Where(x => x.EntidadeID == 2).Select(x => (x.Data, x.TipoAtividade)));
+        Assert.Equal([(new DateOnly(2024, 7, 5), eTipoAtividade.Inativo), (new DateOnly(2024, 11, 1), eTipoAtividade.Recuperado)],
+                     historico.Where(x => x.EntidadeID == 5 && x.TipoAtividade is eTipoAtividade.Inativo or eTipoAtividade.Recuperado).Select(x => (x.Data, x.TipoAtividade)));
+        Assert.Equal(["Gama"], AtividadeService.ClientesAbertos(db, new(new DateOnly(2024, 12, 1), Fim), new AtividadeService.ClientesAbertosOptions()).Select(c => c.Nome));
+    }
 }

@@ -43,6 +43,77 @@ public static class AtividadeService
                        .ToList();
     }
 
+    /// <summary>
+    /// The state of every entity at the end of each period.
+    /// </summary>
+    public static Dictionary<Periodo, List<ElementoTipoAtividade>> GetAtividadePorPeriodo(Database database, IElementoFiltro elemento,
+        List<Periodo> periodos, ConfiguracoesAtividade configuracoes) =>
+        periodos.ToDictionary(periodo => periodo,
+                              periodo => GetAtividadeNaData(elemento, periodo.Final, database.PeriodoSelecionado, database.PeriodoPermitido, configuracoes, false).ToList());
+
+    /// <summary>
+    /// The changes of state of every entity that fall in the selected period, worked out from its
+    /// sale dates in the allowed period: new on the first purchase; almost inactive and inactive
+    /// when those months pass without a purchase; recovered on a purchase after an inactive gap.
+    /// </summary>
+    public static Task<List<AtividadeHistoricoEntidade>> GetHistoricoElementoAsync(Periodo periodoPermitido, Periodo periodoSelecionado,
+        IElementoFiltro elemento, ConfiguracoesAtividade configuracoes, bool desconsiderarDevolucoes, IProgress<double>? progresso = null,
+        CancellationToken cancellationToken = default) => Task.Run(() =>
+    {
+#pragma warning disable CS0612, CS0618
+        var vendasPorEntidade = elemento.GetVendasPorEntidade(periodoPermitido.Inicial, periodoPermitido.Final, false).ToList();
+#pragma warning restore CS0612, CS0618
+        var historico = new List<AtividadeHistoricoEntidade>();
+
+        for (int i = 0; i < vendasPorEntidade.Count; i++)
+        {
+            cancellationToken.ThrowIfCancellationRequested();
+            var (entidade, vendas) = (vendasPorEntidade[i].Key, vendasPorEntidade[i].Value);
+            var datas = vendas.Where(venda => !(desconsiderarDevolucoes && venda.Devolucao)).Select(venda => venda.Emissao).Distinct().Order().ToList();
+            if (datas.Count == 0) continue;
+
+            historico.Add(new(entidade.ID, datas[0], eTipoAtividade.Novo));
+            for (int j = 0; j < datas.Count; j++)
+            {
+                // Up to the next purchase, or the end of the data for the last one.
+                var proxima = j + 1 < datas.Count ? datas[j + 1] : periodoPermitido.Final.AddDays(1);
+                var quaseInativo = datas[j].AddMonths(configuracoes.MesesParaSeTornarQuaseInativo);
+                var inativo = datas[j].AddMonths(configuracoes.MesesParaSeTornarInativo);
+                if (quaseInativo < proxima) historico.Add(new(entidade.ID, quaseInativo, eTipoAtividade.QuaseInativo));
+                if (inativo < proxima) historico.Add(new(entidade.ID, inativo, eTipoAtividade.Inativo));
+                if (j + 1 < datas.Count && datas[j] <= proxima.AddMonths(-configuracoes.MesesParaSeTornarInativo))
+                    historico.Add(new(entidade.ID, proxima, eTipoAtividade.Recuperado));
+            }
+            progresso?.Report((i + 1d) / vendasPorEntidade.Count);
+        }
+
+        return historico.Where(x => x.Data >= periodoSelecionado.Inicial && x.Data <= periodoSelecionado.Final)
+                        .OrderBy(x => x.Data)
+                        .ToList();
+    }, cancellationToken);
+
+    public class ClientesAbertosOptions
+    {
+        /// <summary>Uses every sale of the file, not only the filtered ones.</summary>
+        public bool IgnorarFiltros { get; init; }
+        public bool IgnorarDevolucoes { get; init; }
+    }
+
+    /// <summary>
+    /// The customers whose first purchase falls in the period.
+    /// </summary>
+    public static IEnumerable<VirtualDatabase.DataModel.Cliente> ClientesAbertos(Database database, Periodo periodo, ClientesAbertosOptions opcoes)
+    {
+        var vendas = opcoes.IgnorarFiltros ? database.TodasVendas : database.VendasForaPeriodo;
+        var clientes = opcoes.IgnorarFiltros ? database.TodosClientes : database.ClientesForaPeriodo;
+        var primeiraCompra = vendas.Where(venda => !(opcoes.IgnorarDevolucoes && venda.Devolucao))
+                                   .GroupBy(venda => venda.ClienteID)
+                                   .ToDictionary(g => g.Key, g => g.Min(venda => venda.Emissao));
+
+        return clientes.Where(cliente => primeiraCompra.TryGetValue(cliente.ID, out var data) && data >= periodo.Inicial && data <= periodo.Final)
+                       .ToList();
+    }
+
     static ElementoTipoAtividade GetAtividade(int elementoID, IEnumerable<Venda> vendas, DateOnly data, ConfiguracoesAtividade configuracoes,
         bool desconsiderarDevolucoes)
     {
