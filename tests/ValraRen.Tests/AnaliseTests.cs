@@ -1,6 +1,8 @@
 using ValraRen.Model;
 using ValraRen.Model.Elemento;
+using Autofac;
 using ValraRen.Services;
+using ValraRen.Storages;
 using ValraRen.Views.Controls.PopupSelecao;
 using ValraRen.VirtualDatabase.DataModel;
 using static ValraRen.Services.ChanceDePerdaServices;
@@ -104,21 +106,20 @@ public class AnaliseTests
     [Fact]
     public async Task ChanceDePerdaDeClienteNovoEInativo()
     {
+        // The chance reads the user's preferences through the container, as the program does.
+        Environment.SetEnvironmentVariable("XDG_CONFIG_HOME", Path.Combine(Path.GetTempPath(), $"valra-{Guid.NewGuid():N}"));
+        var preferencias = Preferencias.LoadPreferencias();
+        preferencias.Atividade_MesesInativo = 6;
+        preferencias.Atividade_MesesQuaseInativo = 3;
+        AppContainer.Build(builder => builder.RegisterInstance<IPreferencias>(preferencias));
         var db = await Carrega();
-        var diasParaInativar = Fim.AddMonths(-6).DayNumber;
-        int dias = Fim.DayNumber - diasParaInativar;
 
-        ChancePerda Chance(int clienteID)
-        {
-            var vendas = db.TodasVendas.Where(v => v.ClienteID == clienteID).ToList();
-            var itens = db.TodasVendasProduto.Where(vp => vendas.Any(v => v.ID == vp.VendaID)).ToList();
-            return GetChancePerda(clienteID, db.PeriodoPermitido, Configuracoes, dias, 60, 1, vendas, itens, Fim.AddYears(-1));
-        }
+        var chances = GetClientesChancePerda([1, 2, 3, 6], db);
 
         // A customer past the inactive limit has no chance to compute.
-        Assert.Null(Chance(2).Percentual);
-        Assert.Contains(ChancePerdaMotivo.ClienteNovo, Chance(3).Motivos);
-        Assert.True(Chance(6).Percentual > Chance(1).Percentual);
+        Assert.Null(chances[2].Percentual);
+        Assert.Contains(ChancePerdaMotivo.ClienteNovo, chances[3].Motivos);
+        Assert.True(chances[6].Percentual > chances[1].Percentual);
     }
 
     [Fact]
