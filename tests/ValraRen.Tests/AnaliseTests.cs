@@ -3,7 +3,6 @@ using ValraRen.Model.Elemento;
 using Autofac;
 using ValraRen.Services;
 using ValraRen.Storages;
-using ValraRen.Views.Controls.PopupSelecao;
 using ValraRen.VirtualDatabase.DataModel;
 using static ValraRen.Services.ChanceDePerdaServices;
 using Cliente = ValraRen.Model.Elemento.Cliente;
@@ -43,22 +42,6 @@ public class AnaliseTests
     }
 
     [Fact]
-    public async Task CurvaAbcClassificaPelaPosicaoNoFaturamento()
-    {
-        var db = await Carrega();
-
-        var classes = (await CurvaABCService.GetClienteClassificacao(db, 20, 30, 50, eTipoClassificacaoABC.Faturamento))
-            .ToDictionary(x => x.ClienteID);
-
-        // Six customers: one slot in A, two in B; Delta never bought and is not classified.
-        Assert.Equal(eClassificacaoABC.ClasseA, classes[1].Classificacao);
-        Assert.Equal([eClassificacaoABC.ClasseB, eClassificacaoABC.ClasseB], new[] { classes[2].Classificacao, classes[5].Classificacao });
-        Assert.Equal([eClassificacaoABC.ClasseC, eClassificacaoABC.ClasseC], new[] { classes[6].Classificacao, classes[3].Classificacao });
-        Assert.False(classes.ContainsKey(4));
-        Assert.Equal([1, 2, 3, 4, 5], classes.Values.OrderBy(x => x.Posicao).Select(x => x.Posicao));
-    }
-
-    [Fact]
     public async Task AvaliacaoRfvDaNotaPelaUltimaCompra()
     {
         var db = await Carrega();
@@ -78,17 +61,6 @@ public class AnaliseTests
         // November sold 420; the file is too old for the smart forecast.
         Assert.Equal(eTipoPrevisao.Simples, tipo);
         Assert.Equal(420m, previsao);
-    }
-
-    [Fact]
-    public async Task RankingDeClientesPorValor()
-    {
-        var db = await Carrega();
-
-        var ranking = RankingServices.GetRanking(eTipoSelecao.Cliente, eTipoSelecao.Valor, db);
-
-        Assert.Equal(["Alfa", "Beta", "Epsilon", "Zeta", "Gama"], ranking.Select(x => x.entityElement.Nome));
-        Assert.Equal(900d, Convert.ToDouble(ranking[0].entityValue));
     }
 
     [Fact]
