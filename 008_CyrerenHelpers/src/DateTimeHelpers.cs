@@ -32,15 +32,24 @@ public static class DateTimeHelpers
         return Mes.GetShortDescription((Mes.eMes)mes);
     }
 
+    /// <summary>
+    /// The one-day period of the date.
+    /// </summary>
+    public static Periodo ToPeriodo(this DateOnly data)
+    {
+        return new Periodo(data, data);
+    }
+
     public static string GetEllapsedTimeDescription(DateOnly value, GetEllapsedTimeDescriptionOptions? opcoes = null)
     {
         return GetEllapsedTimeDescription(value.ToDateTime(TimeOnly.MinValue), opcoes);
     }
 
     /// <summary>
-    /// Retorna descrição relativa da data e hora em relação ao data e hora atual.
+    /// Retorna descrição relativa da data e hora em relação ao data e hora atual (also called as an
+    /// extension of DateTime).
     /// </summary>
-    public static string GetEllapsedTimeDescription(DateTime value, GetEllapsedTimeDescriptionOptions? opcoes = null)
+    public static string GetEllapsedTimeDescription(this DateTime value, GetEllapsedTimeDescriptionOptions? opcoes = null)
     {
         if (opcoes?.NuncaExibirHoras == true)
         {
