@@ -1,7 +1,7 @@
-using System.Data.SQLite;
 using Cyreren.Core.API;
 using Cyreren.Integrador.Exceptions;
 using Cyreren.Integrador.Model;
+using Cyreren.Integrador.Repositories;
 using Cyreren.Integrador.Services;
 using Dapper;
 using static Integrador.Tests.Vendas;
@@ -13,18 +13,20 @@ public class ImportacaoTests(Ambiente ambiente)
 {
     private string Pasta => ambiente.Pasta;
 
-    private static string Historico => Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData), "Cyreren", "Integrador", "historico.db");
+    private static string PastaIntegrador => Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData), "Cyreren", "Integrador");
 
     [Theory]
-    [InlineData("csv", true)]
-    [InlineData("txt", false)]
-    [InlineData("xlsx", true)]
-    public async Task Arquivo_EmBancoNovo_GravaVendasItensEDimensoes(string formato, bool cabecalho)
+    [InlineData("csv", true, false)]
+    [InlineData("txt", false, true)]
+    [InlineData("xlsx", true, false)]
+    public async Task Arquivo_EmBancoNovo_GravaVendasItensEDimensoes(string formato, bool cabecalho, bool normaliza)
     {
         var banco = NovoBanco(Pasta);
         var fonte = FonteDadosFactory.GetFonteDadosFromArquivo(Escreve(Pasta, formato, Marco()));
+        var opcoes = Opcoes(cabecalho);
+        opcoes.Normaliza = normaliza;
 
-        var resultado = await Importa(fonte, banco, Opcoes(cabecalho));
+        var resultado = await Importa(fonte, banco, opcoes);
 
         Assert.Equal(new DateTime(2024, 3, 5), resultado.PeriodoImportado.Inicial);
         Assert.Equal(2, Valor<int>(banco, "SELECT COUNT(*) FROM Venda"));
@@ -33,10 +35,17 @@ public class ImportacaoTests(Ambiente ambiente)
         Assert.Equal(2, Valor<int>(banco, "SELECT COUNT(*) FROM Produto"));
         Assert.Equal("123456780001", Valor<string>(banco, "SELECT CnpjTotal FROM Cliente ORDER BY ID LIMIT 1"));
         Assert.Equal(200.0, Valor<double>(banco, "SELECT SUM(vp.Valor) FROM VendaProduto vp JOIN Venda v ON v.ID = vp.VendaID JOIN Filial f ON f.ID = v.FilialID WHERE f.Nome = 'Filial Sul'"));
+        Assert.Equal(normaliza ? "Padaria Sao Joao" : "Padaria São João", Valor<string>(banco, "SELECT Nome FROM Cliente ORDER BY ID LIMIT 1"));
         Assert.NotNull(Valor<string>(banco, "SELECT Ultima_Integracao FROM X_VERSAO"));
         // Two branches split the data, one representative does not.
         Assert.True(Valor<bool>(banco, "SELECT Habilitado FROM X_TIPOS WHERE Nome = 'Filial'"));
         Assert.False(Valor<bool>(banco, "SELECT Habilitado FROM X_TIPOS WHERE Nome = 'Representante'"));
+
+        // Valra Ren (006) loads the database written here.
+        var vdb = await ValraRen.VirtualDatabase.DataModel.Database.GetVirtualDatabase(banco, Ambiente.Chave, null!, [], null!);
+        Assert.Equal(2, vdb.TodasVendas.Count());
+        Assert.Equal(350.5m, vdb.TodasVendasProduto.Sum(vp => vp.Valor));
+        Assert.Equal(new DateOnly(2024, 3, 5), vdb.PeriodoPermitido.Inicial);
     }
 
     [Fact]
@@ -63,13 +72,10 @@ public class ImportacaoTests(Ambiente ambiente)
 
         Assert.Equal(3, Valor<int>(banco, "SELECT COUNT(*) FROM VendaProduto"));
         Assert.Equal(350.5, Valor<double>(banco, "SELECT SUM(Valor) FROM VendaProduto"));
-        using var h = new SQLiteConnection($"Data Source={Historico};Version=3;");
-        var registro = h.QuerySingle("SELECT * FROM Historico WHERE CaminhoCompleto = @banco", new { banco });
-        Assert.Equal("Adicionar vendas", (string)registro.Operacao);
-        Assert.Equal(query, (string)registro.CaminhoArquivo);
-        Assert.True(registro.Sucesso && registro.Automatico);
+        var registro = HistoricoRepository.GetAll().Single(r => r.CaminhoCompleto == banco);
+        Assert.Equal(("Adicionar vendas", query, true, true), (registro.Operacao, registro.CaminhoArquivo, registro.Sucesso, registro.Automatico));
         // The local backup of the run is named after its history record.
-        Assert.True(File.Exists(Path.Combine(Path.GetDirectoryName(Historico), "backups", $"{registro.ID}.zip")));
+        Assert.True(File.Exists(Path.Combine(PastaIntegrador, "backups", $"{registro.ID}.zip")));
     }
 
     [Fact]
@@ -89,8 +95,8 @@ public class ImportacaoTests(Ambiente ambiente)
 
         // The command-line runner records the rejected rows in the history.
         HistoricoServices.IncluiHistoricoErroValidacao(banco, "Adicionar vendas", arquivo, true, erro.Erros);
-        using var h = new SQLiteConnection($"Data Source={Historico};Version=3;");
-        Assert.Equal(3, h.ExecuteScalar<int>("SELECT COUNT(*) FROM HistoricoErroLinha e JOIN Historico r ON r.ID = e.HistoricoID WHERE r.CaminhoCompleto = @banco AND NOT r.Sucesso", new { banco }));
+        var registro = HistoricoRepository.GetAll().Single(r => r.CaminhoCompleto == banco && !r.Sucesso);
+        Assert.Equal([2, 2, 3], HistoricoRepository.GetErros(registro.ID).Select(e => e.Linha));
     }
 
     [Fact]
@@ -131,6 +137,21 @@ public class ImportacaoTests(Ambiente ambiente)
         Assert.Equal(1, Valor<int>(banco, "SELECT COUNT(*) FROM Cliente"));
         Assert.Equal("Matriz", Valor<string>(banco, "SELECT Nome FROM Filial"));
         await Assert.ThrowsAsync<Exception>(() => IntegracaoServices.ExcluirVendasAsync(banco, Ambiente.Chave, p.DataFinal, p.DataInicial.AddDays(-1)));
+    }
+
+    [Fact]
+    public async Task Geolocalizacao_ClientesDoCacheRecebemAsCoordenadas()
+    {
+        var pasta = Directory.CreateDirectory(Path.Combine(Pasta, "geo")).FullName;
+        var cache = new CacheGeolocalizacoesRepository(pasta);
+        cache.CreateCacheIfNotExists();
+        await cache.Update(new ClienteLocalizacao { CNPJ = "123456780001", Latitude = "-23.55", Longitude = "-46.63" });
+        var banco = NovoBanco(pasta);
+
+        await Importa(FonteDadosFactory.GetFonteDadosFromArquivo(Escreve(Pasta, "csv", Marco())), banco, Opcoes());
+
+        Assert.Equal("-23.55;-46.63;2", Valor<string>(banco, "SELECT Latitude || ';' || Longitude || ';' || PrecisaoLocalizacaoID FROM Cliente WHERE CnpjTotal = '123456780001'"));
+        Assert.Equal("0;0", Valor<string>(banco, "SELECT Latitude || ';' || Longitude FROM Cliente WHERE CnpjTotal = '987654320001'"));
     }
 
     [Fact]
