@@ -53,6 +53,7 @@ Partial Class frmEmail
         '
         'frmEmail
         '
+        Me.AcceptButton = Me.botaoEnviar
         Me.CancelButton = Me.botaoCancelar
         Me.ClientSize = New System.Drawing.Size(480, 290)
         Me.Controls.AddRange(New System.Windows.Forms.Control() {Me.labelPara, Me.txtPara, Me.labelAssunto, Me.txtAssunto, Me.txtMensagem, Me.labelAnexo, Me.botaoEnviar, Me.botaoCancelar})

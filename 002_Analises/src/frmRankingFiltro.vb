@@ -342,6 +342,7 @@ Partial Friend Class frmRankingFiltro
         xDescricaoGrafico2a = "Ranking de " & plural
         xDescricaoGrafico2b = If(Filtros.Count > 0, Help.TextoDeFiltros(Filtros, Tipos), "Todas as vendas")
         xDescricaoGrafico22a = xDescricaoGrafico2a & " - " & xDescricaoGrafico2b
+        yQuemeQuem_ListHelpCampo = xDescricaoGrafico2b
         RankingAbaVisivel = "1"
         yQuemeQuem_PrimeiroGrafico = "1"
 
