@@ -1,6 +1,7 @@
 using System.Data.SQLite;
 using System.Diagnostics;
 using System.Net.Sockets;
+using Cyreren.Core.API;
 using Cyreren.Integrador;
 using Cyreren.Integrador.Services;
 using Xunit;
@@ -26,6 +27,13 @@ public sealed class Servidor : IDisposable
         Environment.SetEnvironmentVariable("XDG_CONFIG_HOME", Path.Combine(Pasta, ".config"));
         Environment.SetEnvironmentVariable("CYREREN_CRM_API", Origem);
         Environment.SetEnvironmentVariable("CYREREN_ONLINE_MAPS_API", Origem);
+
+        // One customer of the stand-in, with an administrator who used the programs twice in January.
+        var cliente = Path.Combine(Pasta, "crmapi", "clientes", "chave-estatisticas");
+        Directory.CreateDirectory(cliente);
+        File.WriteAllText(Path.Combine(cliente, "cliente.json"), """{"ID":3,"RazaoSocial":"Cliente teste"}""");
+        File.WriteAllText(Path.Combine(cliente, "usuarios.json"),
+            """[{"ID":1,"Login":"adm@teste.example","Email":"adm@teste.example","Senha":"s","Nome":"Adm","Administrador":true,"Perfil":3,"Ativo":true,"Acessos":["2026-01-05T10:00:00Z","2026-01-20T15:30:00Z","2025-12-01T09:00:00Z"]}]""");
     }
 
     public Servidor()
@@ -68,11 +76,15 @@ public sealed class Servidor : IDisposable
     }
 }
 
+[CollectionDefinition("Servidor")]
+public class ColecaoServidor : ICollectionFixture<Servidor> { }
+
 /// <summary>
 /// The run without windows (Integrador.exe with arguments), as the scheduled task starts it. The
 /// licence is checked first, so every run here stops behind it.
 /// </summary>
-public sealed class ExecucaoAutomaticaTests : IClassFixture<Servidor>
+[Collection("Servidor")]
+public sealed class ExecucaoAutomaticaTests
 {
     private const string Chave = "0f3a9c1e-teste-integrador";
     private readonly string _pasta = Path.Combine(Servidor.Pasta, Guid.NewGuid().ToString("N"));
@@ -150,5 +162,28 @@ public sealed class ExecucaoAutomaticaTests : IClassFixture<Servidor>
 
         Assert.Equal(2, codigo);
         Assert.Equal(antes, RegistrosHistorico());
+    }
+}
+
+/// <summary>
+/// The usage statistics of the users screen (EstatisticasView), as the company API reports them.
+/// </summary>
+[Collection("Servidor")]
+public sealed class EstatisticasTests
+{
+    [Fact]
+    public async Task EstatisticasDoMesTrazemAcessosEUltimoAcessoDeCadaUsuario()
+    {
+        var login = await UsuarioCliente.LoginAsync("adm@teste.example", "s");
+
+        var estatisticas = await UsuarioEstatisticasService.GetAll(login.Token, new DateTime(2026, 1, 1), new DateTime(2026, 2, 1));
+
+        var adm = Assert.Single(estatisticas);
+        Assert.Equal("Adm", adm.Nome);
+        Assert.Equal("adm@teste.example", adm.Email);
+        Assert.Equal(2, adm.Acessos);
+        // The login itself is the last access.
+        Assert.InRange(adm.UltimoAcesso, DateTime.Now.AddMinutes(-1), DateTime.Now.AddMinutes(1));
+        Assert.NotEqual("", adm.DescricaoUltimoAcesso);
     }
 }
