@@ -1,5 +1,4 @@
 using PropertyChanged;
-using ValraRen.Enums;
 using ValraRen.Helpers;
 using ValraRen.Helpers.Extensions;
 using ValraRen.Services.MailService;

@@ -1,7 +1,6 @@
 using ValraRen.Helpers;
 using ValraRen.Helpers.Configuracao;
 using ValraRen.Services;
-using ValraRen.Services.Database.Helpers;
 using ValraRen.Storages;
 using ValraRen.VirtualDatabase.Model;
 using ValraRen.Views.Configuracoes.Menu;

@@ -10,6 +10,29 @@ namespace ValraRen.Views.Filtros {
         public string Observacoes { get; init; } = string.Empty;
 
         #region [ GET FILTRO CLIENTE ]
+        /// <summary>
+        /// The line under a value in the filter window: a customer's city, state and CNPJ; a product's
+        /// brand, line, group, subgroup and free fields; nothing for the other types.
+        /// </summary>
+        private static string GetObservacoes(Database database, Entidade entidade)
+        {
+            static string Nome(IEnumerable<Entidade> tabela, int id) => tabela.FirstOrDefault(e => e.ID == id)?.Nome ?? "";
+
+            switch (entidade)
+            {
+                case Cliente cliente:
+                    var cidade = database.TodasCidades.FirstOrDefault(c => c.ID == cliente.CidadeID);
+                    return GetObservacoesCliente(cidade?.Nome ?? "", cidade == null ? "" : Nome(database.TodosEstados, cidade.EstadoID), cliente.CnpjTotal ?? "");
+                case Produto produto:
+                    return GetObservacoesProduto(Nome(database.TodasMarcas, produto.MarcaID), Nome(database.TodasLinhas, produto.LinhaID),
+                        Nome(database.TodosGrupos, produto.GrupoID), Nome(database.TodosSubgrupos, produto.SubgrupoID),
+                        Nome(database.TodosProdutosCampos1, produto.Campo1ID), Nome(database.TodosProdutosCampos2, produto.Campo2ID),
+                        Nome(database.TodosProdutosCampos3, produto.Campo3ID), Nome(database.TodosProdutosCampos4, produto.Campo4ID),
+                        Nome(database.TodosProdutosCampos5, produto.Campo5ID));
+                default:
+                    return string.Empty;
+            }
+        }
         #endregion
         private static string GetObservacoesCliente(string cidade, string estado, string cnpj) {
             var sb = new StringBuilder();

@@ -1,4 +1,3 @@
-using Autofac;
 using ValraRen.Helpers;
 using ValraRen.Helpers.Extensions;
 using ValraRen.Model;

@@ -192,7 +192,7 @@ namespace ValraRen.Views.Pagina
         /// <summary>
         /// Construtor para TelaEscolha
         /// </summary>
-        public PaginaView(eModulo moduloInicial, IConfiguracoesModulo? configuracoesModuloInicial, IList<Filtro> filtros, Periodo? periodo)
+        public PaginaView(eModulo moduloInicial, IConfiguracoesModulo? configuracoesModuloInicial, IList<Filtro> filtros, Periodo? periodo = null)
         {
             try
             {
@@ -337,6 +337,17 @@ namespace ValraRen.Views.Pagina
         /// The handlers are detached before the database is removed from storage, so a late update
         /// cannot reach this page.
         /// </summary>
+        /// <summary>
+        /// The page follows its database's updates (busy state, then the module's refresh) until
+        /// it is unloaded, when it hands the database back.
+        /// </summary>
+        private void AtachaEventosAoBanco()
+        {
+            _virtualDatabase!.ComecouAtualizacaoBanco += BancoComecouAtualizacao;
+            _virtualDatabase.BancoAtualizado += AtualizacaoBancoFinalizada;
+            Unloaded += DesatachaEventosDoBanco;
+        }
+
         private void DesatachaEventosDoBanco(object s, RoutedEventArgs e)
         {
             _virtualDatabase!.ComecouAtualizacaoBanco -= BancoComecouAtualizacao;

@@ -71,7 +71,6 @@ namespace ValraRen.Views.Controls.MenuModulos
         /// Changes to the dependency properties are reported by the WPF property system, not by
         /// this event.
         /// </summary>
-        [SuppressPropertyChangedWarnings]
         public event PropertyChangedEventHandler PropertyChanged;
 
         #endregion

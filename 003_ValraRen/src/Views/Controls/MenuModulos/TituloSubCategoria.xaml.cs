@@ -61,7 +61,6 @@ namespace ValraRen.Views.Controls.MenuModulos
         /// <summary>
         /// Dependency property changes go through the WPF property system, not through this event.
         /// </summary>
-        [SuppressPropertyChangedWarnings]
         public event PropertyChangedEventHandler PropertyChanged;
 
         #endregion

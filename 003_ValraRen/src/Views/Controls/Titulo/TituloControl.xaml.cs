@@ -3,7 +3,6 @@
 using System.ComponentModel;
 using System.Windows.Controls;
 using System.Windows;
-using ValraRen.ViewModel;
 using System.Windows.Media;
 
 namespace ValraRen.Views.Controls.Titulo;

@@ -6,7 +6,6 @@ using Cyreren.Helpers.Extensions;
 using ValraRen.Model;
 using ValraRen.Model.Elemento;
 using ValraRen.Services;
-using ValraRen.ViewModel;
 using ValraRen.Views.Controls.TagAtividade;
 using Serilog;
 

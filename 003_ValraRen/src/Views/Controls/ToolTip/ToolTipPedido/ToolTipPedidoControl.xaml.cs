@@ -7,7 +7,6 @@ using System.Threading.Tasks;
 using System.Windows;
 using System.Windows.Controls;
 using ValraRen.VirtualDatabase.DataModel;
-using ValraRen.Views.Bases;
 using Serilog;
 
 namespace ValraRen.Views.Controls.ToolTip.ToolTipPedido;
