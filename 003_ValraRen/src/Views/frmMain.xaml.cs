@@ -1,16 +1,12 @@
 using System.ComponentModel;
 using System.Windows;
-using System.Windows.Input;
-using ValraRen.Helpers;
 using ValraRen.Storages;
-using ValraRen.Views.Controls.Abas;
-using ValraRen.Views.Pagina;
 
 namespace ValraRen.Views
 {
     /// <summary>
-    /// The main window: a borderless window whose title bar is TabsControl's tab strip, opened with
-    /// the first analysis tab. Ctrl+Tab goes to the next tab, Ctrl+W closes the current one.
+    /// The main window: a borderless window whose title bar is the tab strip of TabsControl
+    /// (frmMain.Abas.cs), opened with the first analysis tab.
     /// </summary>
     public partial class frmMain : Window
     {
@@ -25,26 +21,16 @@ namespace ValraRen.Views
         public frmMain()
         {
             InitializeComponent();
-            ControleAbas.AdicionarAba(new PaginaView(true));
-
-            InputBindings.Add(new KeyBinding(new Command(ControleAbas.SelecionaProximaAba), Key.Tab, ModifierKeys.Control));
-            InputBindings.Add(new KeyBinding(new Command(ControleAbas.FecharAbaAtual), Key.W, ModifierKeys.Control));
+            IniciaAbas();
         }
 
-        private void ControleAbas_TabsAreaHeightChanged(object? sender, TabsAreaHeightChangedEventArgs e)
-        {
-            // The tab strip is the caption: dragging it moves the window.
-            Chrome.CaptionHeight = ControleAbas.AlturaAreaTitulo;
-        }
+        partial void IniciaAbas();
 
-        private void Window_StateChanged(object? sender, EventArgs e)
-        {
-            ControleAbas.EstaMaximizado = WindowState == WindowState.Maximized;
-        }
+        partial void FechaAbas();
 
         private void Window_Closing(object? sender, CancelEventArgs e)
         {
-            ControleAbas.Dispose();
+            FechaAbas();
             TelemetriaStorage.RegistrarEncerramento();
             Application.Current.Shutdown();
         }

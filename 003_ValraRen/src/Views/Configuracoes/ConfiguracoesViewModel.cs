@@ -165,7 +165,7 @@ namespace ValraRen.Views.Configuracoes
                 return eTipoBanco.Demonstracao;
             }
 
-            string caminhoBancoNuvem = CloudDatabaseServices.GetCloudDatabasePath();
+            string caminhoBancoNuvem = Cyreren.Services.CloudDatabaseServices.GetCloudDatabasePath();
 
             // Only an exact match with the cloud path counts as cloud; any other path, including
             // an empty one, is local.
@@ -188,7 +188,7 @@ namespace ValraRen.Views.Configuracoes
                 {
                     // For cloud, the saved path is always the cloud path, whatever CaminhoBanco
                     // holds.
-                    return CloudDatabaseServices.GetCloudDatabasePath();
+                    return Cyreren.Services.CloudDatabaseServices.GetCloudDatabasePath();
                 }
 
                 return CaminhoBanco;
@@ -275,7 +275,7 @@ namespace ValraRen.Views.Configuracoes
             try
             {
                 CarregandoBancoNuvem = true;
-                await CloudDatabaseServices.DownloadDatabase(Licenca.Chave);
+                await Cyreren.Services.CloudDatabaseServices.DownloadDatabase(Licenca.Chave);
                 // The refresh sets the loading flag and clears it again, and the outer finally
                 // clears it once more.
                 await CarregaInformacoesBancoNuvemAsync();
@@ -311,7 +311,7 @@ namespace ValraRen.Views.Configuracoes
             {
                 CarregandoBancoNuvem = true;
 
-                BancoNuvemHabilitado = await CloudDatabaseServices.HasCloudDatabaseAsync(Licenca.Chave);
+                BancoNuvemHabilitado = await Cyreren.Services.CloudDatabaseServices.HasCloudDatabaseAsync(Licenca.Chave);
 
                 if (BancoNuvemHabilitado)
                 {
@@ -479,7 +479,7 @@ namespace ValraRen.Views.Configuracoes
             // This catches a switch to cloud while CaminhoBanco still holds the old local path.
             // The check at the top misses it because it compares the screen path, but saving
             // writes the cloud path.
-            if (CaminhoBanco != CloudDatabaseServices.GetCloudDatabasePath() && TipoBanco == eTipoBanco.Nuvem)
+            if (CaminhoBanco != Cyreren.Services.CloudDatabaseServices.GetCloudDatabasePath() && TipoBanco == eTipoBanco.Nuvem)
             {
                 return true;
             }
