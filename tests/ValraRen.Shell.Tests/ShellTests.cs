@@ -49,6 +49,24 @@ public class ShellTests
     }
 
     [Fact]
+    public void PrimeiroInicioCriaAsConfiguracoesEGuardaAEscolha()
+    {
+        Environment.SetEnvironmentVariable("XDG_CONFIG_HOME", Directory.CreateTempSubdirectory("valra-config-").FullName);
+
+        var configuracao = ConfiguracaoStorage.GetConfiguracao();
+        Assert.True(configuracao.PrimeiroAcesso);
+        Assert.False(configuracao.BancoDemo);
+
+        configuracao.PrimeiroAcesso = false;
+        configuracao.BancoDemo = true;
+        configuracao.SalvaPropriedades();
+
+        var relida = new ValraRen.Helpers.Configuracao.Configuracao(ConfiguracaoStorage.GetCaminhoConfiguracao());
+        Assert.False(relida.PrimeiroAcesso);
+        Assert.True(relida.BancoDemo);
+    }
+
+    [Fact]
     public async Task NovaLicencaRecusadaPeloServidorNaoValida()
     {
         const string origem = "http://127.0.0.1:5110";
