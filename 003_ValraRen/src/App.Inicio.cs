@@ -28,7 +28,6 @@ namespace ValraRen
             base.OnStartup(e);
 
             LogService.IniciaLog();
-            DispatcherUnhandledException += (s, a) => Log.Error(a.Exception, "[App]: Erro não tratado");
 
             try
             {
