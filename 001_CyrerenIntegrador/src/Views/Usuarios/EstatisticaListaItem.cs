@@ -4,9 +4,8 @@ using Cyreren.Integrador.Helpers.Extensions;
 namespace Cyreren.Integrador.Views.Usuarios
 {
     /// <summary>
-    /// One row of the usage report (v2/clientes/usuarios/relatoriousabilidade). The grid of
-    /// EstatisticasView shows the properties in this order; the Excel export leaves out the fifth,
-    /// the description of the last access.
+    /// One row of the usage report (v2/clientes/usuarios/relatoriousabilidade), one column each in
+    /// the grid of EstatisticasView.
     /// </summary>
     public class EstatisticaListaItem
     {
