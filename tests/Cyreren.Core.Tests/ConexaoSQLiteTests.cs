@@ -26,7 +26,7 @@ public class ConexaoSQLiteTests
             banco.FecharConexao();
         }
 
-        iConexao original = new ConexaoSQLite(caminho);
+        var original = new ConexaoSQLite(caminho);
         Assert.Equal(1L, original.RetornarValor("SELECT COUNT(*) FROM VENDA;"));
         original.FecharConexao();
     }

@@ -94,17 +94,6 @@ namespace Cyreren.Core.Helpers
         /// </summary>
         /// <param name="file">Caminho para o arquivo</param>
         /// <param name="onlyStore">Indica se deve ou não comprimir o arquivo</param>
-        /// <returns>Caminho completo do arquivo compactado</returns>
-        public static string CompactZipFile(string file, bool onlyStore)
-        {
-            return CompactZipFile(file, "", onlyStore);
-        }
-
-        /// <summary>
-        /// Compacta um arquivo para a pasta temporária do Cyreren, utilizando o formato .zip, e apaga o original quando pedido
-        /// </summary>
-        /// <param name="file">Caminho para o arquivo</param>
-        /// <param name="onlyStore">Indica se deve ou não comprimir o arquivo</param>
         /// <param name="deleteFile">Indica se o arquivo original deve ser apagado depois de compactado</param>
         /// <returns>Caminho completo do arquivo compactado</returns>
         public static string CompactZipFile(string file, bool onlyStore = false, bool deleteFile = false)

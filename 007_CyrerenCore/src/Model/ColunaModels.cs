@@ -32,7 +32,6 @@ namespace Cyreren.Core.Model {
         /// </summary>
         UF = Estado, Pedido = NF, Venda = NF, CoringaPedido = Coringa, CNPJParcial = CnpjInicio, TextoCNPJ4 = CnpjFim,
         ItemPedidoValorExtra1 = Valor1,
-        ColunaOpcional1 = Valor1, ColunaOpcional2 = Valor2, ColunaOpcional3 = Valor3, ColunaOpcional4 = Valor4, ColunaOpcional5 = Valor5,
         CampoVenda1 = VendaCampo1, CampoVenda2 = VendaCampo2, CampoVenda3 = VendaCampo3, CampoVenda4 = VendaCampo4, CampoVenda5 = VendaCampo5,
         CampoTextoProduto1 = ProdutoCampo1, CampoTextoProduto2 = ProdutoCampo2, CampoTextoProduto3 = ProdutoCampo3, CampoTextoProduto4 = ProdutoCampo4, CampoTextoProduto5 = ProdutoCampo5,
         CampoTextoCliente1 = ClienteCampo1, CampoTextoCliente2 = ClienteCampo2, CampoTextoCliente3 = ClienteCampo3, CampoTextoCliente4 = ClienteCampo4, CampoTextoCliente5 = ClienteCampo5
