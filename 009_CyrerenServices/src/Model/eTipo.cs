@@ -12,64 +12,48 @@ public enum eTipo
     Nenhum = 0,
 
     Filial = 1,
-    eFilial = Filial,
 
     Estado = 2,
     Estados = Estado,
     RegiaoMicroEstado = Estado,
-    eEstado = Estado,
 
     Cidade = 3,
     Municipio = Cidade,
     RegiaoMicro = Cidade,
-    eCidade = Cidade,
 
     Regiao = 4,
-    eRegiao = Regiao,
 
     Gerente = 5,
-    eGerente = Gerente,
 
     Representante = 6,
-    eRepresentante = Representante,
 
     Canal = 7,
-    eCanal = Canal,
 
     Segmento = 8,
     MixDeProdutos = Segmento,
-    eSegmento = Segmento,
 
     Marca = 9,
     MarcaProduto = Marca,
-    eMarca = Marca,
 
     Linha = 10,
     LINHA = Linha,
     LinhaProduto = Linha,
-    eLinha = Linha,
 
     Grupo = 11,
     GrupoProduto = Grupo,
     CaracteristicaProduto = Grupo,
-    eGrupo = Grupo,
 
     Subgrupo = 12,
     SubgrupoProduto = Subgrupo,
     Subgrupos = Subgrupo,
-    eSubgrupo = Subgrupo,
 
     Produto = 13,
     Referencia = Produto,
-    eProduto = Produto,
 
     Cliente = 14,
-    eCliente = Cliente,
 
     Coringa = 15,
     RegionalCoringa = Coringa,
-    NomeInformacaoNoPedido = Coringa,
-    eCoringa = Coringa,
 
     /// <summary>The sale (order); X_TIPOS row 16 "Pedido", table Venda.</summary>
     NF = 16,
@@ -79,38 +63,29 @@ public enum eTipo
     CNPJ = NF,
     NumeroNota = NF,
     SelecionarVendaPorIDDeVenda = NF,
-    ePedido = NF,
 
     /// <summary>The sale line (VendaProduto.ID).</summary>
     VendaProduto = 17,
     ItemDePedido = VendaProduto,
-    Vend_Item = VendaProduto,
     NumeroNotaItem = VendaProduto,
     CNPJClienteFaturamento = VendaProduto,
     FornecedorDonoItens = VendaProduto,
 
     /// <summary>Client network: clients sharing Cliente.CnpjInicio.</summary>
     ClienteFilial = 18,
-    ClienteFilialAgrupada = ClienteFilial,
     ClienteFiliaisAgrupadas = ClienteFilial,
     CNPJCliente = ClienteFilial,
     ClienteIni13 = ClienteFilial,
     CnpjAbertura = ClienteFilial,
 
     Quantidade = 19,
-    eQuantidade = Quantidade,
 
     Quilos = 20,
     QuilosTotal = Quilos,
-    ePeso = Quilos,
 
     Litros = 21,
-    LitersTotal = Litros,
-    eVolume = Litros,
 
     Metros = 22,
-    MetersTotal = Metros,
-    eMetragem = Metros,
 
     Valor1 = 23,
     ValorAdicional1 = Valor1,
