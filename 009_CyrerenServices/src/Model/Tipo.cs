@@ -197,19 +197,7 @@ namespace Cyreren.Services.Model
         #region Tipos das tabelas do banco
         // The table types as X_TIPOS describes them (ID = eTipo, Tabela = Nome, values in "Nome"),
         // for loaders that need the table before reading X_TIPOS. Each call gives a new instance.
-        public static Tipo VendasProduto => new Tipo
-        {
-            Ativo = true,
-            NomeColunaId = "ID",
-            NomeColunaValor = "ID",
-            DescricaoOriginal = "Item do pedido",
-            DescricaoSingular = "Item do pedido",
-            DescricaoPlural = "Itens dos pedidos",
-            Tabela = "VendaProduto",
-            Genero = eGenero.Feminino,
-            TipoColuna = eTipo.VendaProduto,
-            PermiteFiltro = getPermiteFiltro(eTipo.VendaProduto)
-        };
+        public static Tipo VendasProduto => GetHardcodedTipos().First(t => t.TipoColuna == eTipo.VendaProduto);
         public static Tipo Filial => DaTabela(eTipo.Filial, nameof(Filial));
         public static Tipo Estado => DaTabela(eTipo.Estado, nameof(Estado));
         public static Tipo Cidade => DaTabela(eTipo.Cidade, nameof(Cidade));
