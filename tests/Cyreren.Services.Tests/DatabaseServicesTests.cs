@@ -24,13 +24,15 @@ public class DatabaseServicesTests : IDisposable
         using var conexao = new SQLiteConnection(new SQLiteConnectionStringBuilder { DataSource = caminho }.ToString());
         conexao.Open();
         using var comando = conexao.CreateCommand();
-        comando.CommandText = $@"
+        comando.CommandText = @"
             CREATE TABLE X_VERSAO (Versao INTEGER);
-            INSERT INTO X_VERSAO VALUES ({versao});
+            INSERT INTO X_VERSAO VALUES (@versao);
             CREATE TABLE Venda (ID INTEGER PRIMARY KEY, Emissao DATE);
             CREATE TABLE VendaProduto (ID INTEGER PRIMARY KEY, VendaID INTEGER);
-            WITH RECURSIVE n(i) AS (SELECT 1 UNION ALL SELECT i + 1 FROM n WHERE i < {linhasVendaProduto})
-            INSERT INTO VendaProduto (ID, VendaID) SELECT i, 1 FROM n WHERE {linhasVendaProduto} > 0;";
+            WITH RECURSIVE n(i) AS (SELECT 1 UNION ALL SELECT i + 1 FROM n WHERE i < @linhas)
+            INSERT INTO VendaProduto (ID, VendaID) SELECT i, 1 FROM n WHERE @linhas > 0;";
+        comando.Parameters.AddWithValue("@versao", versao);
+        comando.Parameters.AddWithValue("@linhas", linhasVendaProduto);
         comando.ExecuteNonQuery();
         foreach (var emissao in emissoes)
         {
