@@ -1,50 +1,33 @@
 using System.Data.SQLite;
-using System.Diagnostics;
-using System.Net.Sockets;
 using Cyreren.Services.Licenciamento;
+using SelriVik.Tests;
 using SharpCompress.Compressors.LZMA;
 using Xunit;
 
 namespace Cyreren.Services.Tests;
 
 /// <summary>
-/// Starts stubs/CrmApi on 127.0.0.1:5102 with its own data folder, points CYREREN_CRM_API at it,
-/// and gives the programs a private AppData (XDG_CONFIG_HOME) and temporary folder (TMPDIR).
+/// The stand-in on 127.0.0.1:5102 (data under Pasta/crm), with a private AppData (XDG_CONFIG_HOME) and
+/// temporary folder (TMPDIR) for the programs.
 /// </summary>
-public sealed class CrmApiFixture : IDisposable
+public sealed class CrmApiFixture : ServidorCrmApi
 {
-    public const string Origem = "http://127.0.0.1:5102";
-    public string Pasta { get; } = Directory.CreateTempSubdirectory("services-crm-").FullName;
-    public string DataFolder => Path.Combine(Pasta, "crm");
-    readonly Process _server;
+    public string Pasta { get; }
 
-    public CrmApiFixture()
+    public CrmApiFixture() : this(Directory.CreateTempSubdirectory("services-crm-").FullName)
     {
-        Environment.SetEnvironmentVariable("CYREREN_CRM_API", Origem);
-        Environment.SetEnvironmentVariable("XDG_CONFIG_HOME", Directory.CreateDirectory(Path.Combine(Pasta, "config")).FullName);
-        Environment.SetEnvironmentVariable("TMPDIR", Directory.CreateDirectory(Path.Combine(Pasta, "tmp")).FullName);
-        // bin/<Configuration>/net10.0 of this project gives the stand-in's build folder.
-        var baseDir = new DirectoryInfo(AppContext.BaseDirectory.TrimEnd('/'));
-        var raiz = baseDir;
-        while (!File.Exists(Path.Combine(raiz.FullName, "Cyreren.sln"))) raiz = raiz.Parent!;
-        var dll = Path.Combine(raiz.FullName, "stubs", "CrmApi", "bin", baseDir.Parent!.Name, "net10.0", "CrmApi.dll");
-        _server = Process.Start(new ProcessStartInfo("dotnet", $"\"{dll}\" --urls {Origem} --data \"{DataFolder}\"")
-        {
-            RedirectStandardOutput = true,
-            RedirectStandardError = true,
-        })!;
-        for (var i = 0; i < 100; i++)
-        {
-            try { using var c = new TcpClient("127.0.0.1", 5102); return; }
-            catch (SocketException) { Thread.Sleep(100); }
-        }
-        throw new Exception("stubs/CrmApi did not start");
     }
 
-    public void Dispose()
+    CrmApiFixture(string pasta) : base(5102, Path.Combine(pasta, "crm"))
     {
-        _server.Kill();
-        _server.WaitForExit();
+        Pasta = pasta;
+        Environment.SetEnvironmentVariable("XDG_CONFIG_HOME", Directory.CreateDirectory(Path.Combine(Pasta, "config")).FullName);
+        Environment.SetEnvironmentVariable("TMPDIR", Directory.CreateDirectory(Path.Combine(Pasta, "tmp")).FullName);
+    }
+
+    public override void Dispose()
+    {
+        base.Dispose();
         SQLiteConnection.ClearAllPools();
         Directory.Delete(Pasta, true);
     }
