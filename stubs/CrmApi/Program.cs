@@ -174,8 +174,7 @@ app.MapGet("/v3/clientes/usuarios/{id:int}", (int id, HttpRequest r) =>
     var u = usuarios.FirstOrDefault(u => (int?)u["ID"] == id);
     return u == null ? Results.NotFound() : Results.Json(Store.Completo(u, usuarios));
 });
-foreach (var versao in new[] { "v2", "v3" })
-app.MapGet($"/{versao}/clientes/usuarios/{{id:int}}/ultimoacesso", (int id, HttpRequest r) =>
+app.MapGet("/v2/clientes/usuarios/{id:int}/ultimoacesso", (int id, HttpRequest r) =>
 {
     var a = Auth(r);
     if (a == null) return Results.Unauthorized();
