@@ -33,10 +33,6 @@ namespace Cyreren.Core.API
         public int Tipo { get; set; }
         public string Valor { get; set; }
 
-        public UsuarioClientePermissaoRequest()
-        {
-        }
-
         public UsuarioClientePermissaoRequest(int tipo, string valor)
         {
             Tipo = tipo;
