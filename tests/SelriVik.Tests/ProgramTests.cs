@@ -63,21 +63,12 @@ public class ProgramTests : IClassFixture<CrmApiFixture>, IDisposable
     static string BancoLocal => Path.Combine(PastasPadrao.GetPastaCloudDatabase(), "Database.db");
 
     [Fact]
-    public async Task DownloadsAndUnpacksTheNewCloudDatabase()
-    {
-        await PublicaBanco();
-
-        await (Task)Call("DownloadNewDatabaseAsync", _key)!;
-
-        Assert.Equal(_banco, File.ReadAllBytes(BancoLocal));
-        Assert.Equal(_key, CloudDatabaseConfig.GetCloudDatabaseConfig().licenceKey);
-    }
-
-    [Fact]
-    public async Task DownloadsAgainOnlyWhenTheServerHasANewerDatabase()
+    public async Task DownloadsAndUnpacksTheNewCloudDatabaseAndAgainOnlyWhenTheServerHasANewerOne()
     {
         var zip = await PublicaBanco();
         await (Task)Call("DownloadNewDatabaseAsync", _key)!;
+        Assert.Equal(_banco, File.ReadAllBytes(BancoLocal));
+        Assert.Equal(_key, CloudDatabaseConfig.GetCloudDatabaseConfig().licenceKey);
         File.WriteAllText(BancoLocal, "local");
 
         await (Task)Call("DownloadNewDatabaseAsync", _key)!;
