@@ -4,6 +4,9 @@ using SelriVik.Tests;
 using SharpCompress.Compressors.LZMA;
 using Xunit;
 
+// The stand-in's fixture points TMPDIR and XDG_CONFIG_HOME at its own folder while its tests run.
+[assembly: CollectionBehavior(DisableTestParallelization = true)]
+
 namespace Cyreren.Services.Tests;
 
 /// <summary>
@@ -13,6 +16,8 @@ namespace Cyreren.Services.Tests;
 public sealed class CrmApiFixture : ServidorCrmApi
 {
     public string Pasta { get; }
+    readonly string? _configAnterior = Environment.GetEnvironmentVariable("XDG_CONFIG_HOME");
+    readonly string? _tempAnterior = Environment.GetEnvironmentVariable("TMPDIR");
 
     public CrmApiFixture() : this(Directory.CreateTempSubdirectory("services-crm-").FullName)
     {
@@ -28,6 +33,9 @@ public sealed class CrmApiFixture : ServidorCrmApi
     public override void Dispose()
     {
         base.Dispose();
+        // The other test classes run after this one (no parallel runs) and use the usual folders again.
+        Environment.SetEnvironmentVariable("XDG_CONFIG_HOME", _configAnterior);
+        Environment.SetEnvironmentVariable("TMPDIR", _tempAnterior);
         SQLiteConnection.ClearAllPools();
         Directory.Delete(Pasta, true);
     }
