@@ -7,4 +7,3 @@ namespace Cyreren.Library.Helpers { }
 namespace Cyreren.Core.Repository.Integrador { }
 namespace Cyreren.Core.Integrador { }
 namespace Cyreren.Integrador.Controller { }
-namespace Cyreren.Integrador.Views { }
