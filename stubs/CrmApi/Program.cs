@@ -337,6 +337,34 @@ app.MapPut("/observacaoCliente", async (HttpRequest r) =>
 });
 app.MapDelete("/observacaoCliente/{id:int}", (int id, HttpRequest r) => RemoveFrom(r, "observacoes.json", id, true));
 
+// ---- Password reset: a code e-mailed to the user (stored under DATA/emails), then code and new password ----
+var codigosSenha = new ConcurrentDictionary<string, string>();
+app.MapPost("/v3/clientes/usuarios/senha/codigo", async (HttpRequest r) =>
+{
+    if (await Body(r) is not JsonObject corpo || (string?)corpo["ChaveLicenca"] is not string key || (string?)corpo["Email"] is not string email) return Results.BadRequest();
+    if (!store.Users(key).OfType<JsonObject>().Any(u => string.Equals((string?)u["Email"], email, StringComparison.OrdinalIgnoreCase)))
+        return Results.NotFound("Usuário não encontrado");
+    var codigo = RandomNumberGenerator.GetInt32(100000, 1000000).ToString();
+    codigosSenha[key + "|" + email.ToLowerInvariant()] = codigo;
+    store.Save("emails", "codigosenha", new JsonObject { ["Email"] = email, ["Codigo"] = codigo }.ToJsonString());
+    return Results.Ok();
+});
+app.MapPut("/v3/clientes/usuarios/senha", async (HttpRequest r) =>
+{
+    if (await Body(r) is not JsonObject corpo || (string?)corpo["ChaveLicenca"] is not string key || (string?)corpo["Email"] is not string email) return Results.BadRequest();
+    if (!codigosSenha.TryGetValue(key + "|" + email.ToLowerInvariant(), out var codigo) || codigo != (string?)corpo["Codigo"])
+        return Results.BadRequest("Código inválido");
+    lock (store)
+    {
+        var usuarios = store.Users(key);
+        if (usuarios.OfType<JsonObject>().FirstOrDefault(u => string.Equals((string?)u["Email"], email, StringComparison.OrdinalIgnoreCase)) is not JsonObject u) return Results.NotFound();
+        u["Senha"] = (string?)corpo["Senha"];
+        store.Write(store.UsersPath(key), usuarios);
+    }
+    codigosSenha.TryRemove(key + "|" + email.ToLowerInvariant(), out _);
+    return Results.Ok();
+});
+
 // ---- E-mail sends (stored as files under DATA/emails) ----
 foreach (var tipo in new[] { "mapa", "relatorio", "errointegracaogeral", "errointegracaodados" })
     app.MapPost($"/email/{tipo}", async (HttpRequest r) => await Guarda(r, "emails", tipo));
