@@ -13,6 +13,8 @@ namespace ValraRen.Model.Elemento;
 /// </summary>
 public enum eCategoriaElemento
 {
+    // No element reports it; the modules test for it. Its value keeps the others' numbers.
+    Nenhuma = -1,
     [System.ComponentModel.Description("Período")]
     Data,
     [System.ComponentModel.Description("Produto")]

@@ -17,7 +17,6 @@ using ValraRen.Views.Modulos.Clientes.Atividade;
 using ValraRen.Views.Modulos.Clientes.Avaliacao;
 using ValraRen.Views.Modulos.Clientes.Comportamento.FrequenciaDeCompra;
 using ValraRen.Views.Modulos.Clientes.CurvaABC;
-using ValraRen.Views.Modulos.Desempenho.Rentabilidade;
 using ValraRen.Views.Modulos.Desempenho.Ranking;
 using ValraRen.Views.Modulos.Historico.ComparacaoDePeriodos;
 using ValraRen.Views.Modulos.Historico.EvolucaoVendas;
@@ -25,15 +24,12 @@ using ValraRen.Views.Modulos.Historico.LinhaDoTempo;
 using ValraRen.Views.Modulos.Mapas.Atividade;
 using ValraRen.Views.Modulos.Mapas.Calor;
 using ValraRen.Views.Modulos.Mapas.CurvaABC;
-using ValraRen.Views.Modulos.Mapas.EvolucaoAtividade;
 using ValraRen.Views.Modulos.Mapas.Representantes;
 using ValraRen.Views.Modulos.Representantes.Atendimentos;
 using ValraRen.Views.Modulos.Representantes.ComparativoPerformance;
 using ValraRen.Views.Modulos.Vendas.Analise.HistoricoKPIs;
 using Views.Modulos.AberturasEPerdas.TotalAberturas;
 using Views.Modulos.Clientes.Clientes;
-using Views.Modulos.Representantes.Representantes;
-using Views.Modulos.Vendas.Pedidos;
 
 namespace ValraRen.Views.Modulos
 {

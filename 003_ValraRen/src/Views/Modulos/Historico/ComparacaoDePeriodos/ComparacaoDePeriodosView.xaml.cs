@@ -615,15 +615,16 @@ namespace ValraRen.Views.Modulos.Historico.ComparacaoDePeriodos
             // "+". 150 then 100 gives -50, left to the formatter's own sign. Equal values give an
             // empty cell.
             Lista = evolucaoPorEntidade
+                .Select(item => (item.Entidade, item.Evolucao, Valor1: Convert.ToDecimal(item.Evolucao.Valor1), Valor2: Convert.ToDecimal(item.Evolucao.Valor2)))
                 .Select(item => new ItemLista(
                     entidade: item.Entidade,
-                    total1: item.Evolucao.Valor1,
-                    total1Texto: item.Evolucao.Valor1 == 0 ? "" : ElementoValor.FormatoTotal((double)item.Evolucao.Valor1),
-                    total2: item.Evolucao.Valor2,
-                    total2Texto: item.Evolucao.Valor2 == 0 ? "" : ElementoValor.FormatoTotal((double)item.Evolucao.Valor2),
-                    evolucaoPorPeriodo: item.Evolucao.Evolucao,
-                    diferenca: item.Evolucao.Valor2 - item.Evolucao.Valor1,
-                    diferencaTexto: item.Evolucao.Valor2 - item.Evolucao.Valor1 == 0 ? "" : (item.Evolucao.Valor2 - item.Evolucao.Valor1 > 0 ? "+" : "") + ElementoValor.FormatoTotal((double)(item.Evolucao.Valor2 - item.Evolucao.Valor1))
+                    valor1: item.Evolucao.Valor1,
+                    valorFormatado1: item.Valor1 == 0 ? "" : ElementoValor.FormatoTotal((double)item.Valor1),
+                    valor2: item.Evolucao.Valor2,
+                    valorFormatado2: item.Valor2 == 0 ? "" : ElementoValor.FormatoTotal((double)item.Valor2),
+                    evolucao: item.Evolucao.Evolucao,
+                    diferenca: item.Valor2 - item.Valor1,
+                    diferencaFormatada: item.Valor2 - item.Valor1 == 0 ? "" : (item.Valor2 - item.Valor1 > 0 ? "+" : "") + ElementoValor.FormatoTotal((double)(item.Valor2 - item.Valor1))
                 )).ToList();
             // Shown only after Lista has been replaced, so the grid never appears with stale rows.
             GridVisivel = true;
@@ -651,22 +652,26 @@ namespace ValraRen.Views.Modulos.Historico.ComparacaoDePeriodos
             var valor2 = ElementoValor.GetTotal(Periodo2.Inicial, Periodo2.Final);
             var valor2Title = ElementoValor.NomePlural + " em " + _nomePeriodo2;
             var valor2Value = valor2 != 0 ? Convert.ChangeType(valor2, ElementoValor.Type) : "-";
-            // Period 2 is passed as Valor1 and period 1 as Valor2, so the argument names do not
-            // follow the period numbers here.
-            float evolucaoPorPeriodo = CalculadoraKPI.Evolucao(Valor1: valor2, Valor2: valor1);
+            // Period 2 is the current value and period 1 the previous one.
+            float evolucaoPorPeriodo = CalculadoraKPI.Evolucao(valorAtual: valor2, valorAnterior: valor1);
             // Unlike the value columns, a zero difference is still converted and shown, not
             // replaced by "-".
             var evolucaoValue = Convert.ChangeType((valor2 - valor1), ElementoValor.Type);
 
-            Valor1Header = new ColunaTotal(title: valor1Title, total: valor1Value, estiloTotalColuna: ElementoValor.EstiloTotalColuna, tipoCorDestaque: eCorDestaque.Valor);
-            Valor2Header = new ColunaTotal(title: valor2Title, total: valor2Value, estiloTotalColuna: ElementoValor.EstiloTotalColuna, tipoCorDestaque: eCorDestaque.Valor);
-            EvolucaoHeader = new ColunaTotal(title: "Evolução", total: evolucaoPorPeriodo, estiloTotalColuna: eEstiloTotalColuna.Percentual, tipoCorDestaque: eCorDestaque.KPI);
-            DiferencaHeader = new ColunaTotal(title: "Diferença", total: evolucaoValue, estiloTotalColuna: eEstiloTotalColuna.Percentual, tipoCorDestaque: eCorDestaque.KPI);
+            Valor1Header = new ColunaTotal(titulo: valor1Title, total: FormataTotal(valor1Value), estilo: ElementoValor.EstiloTotalColuna, corDestaque: eCorDestaque.Valor);
+            Valor2Header = new ColunaTotal(titulo: valor2Title, total: FormataTotal(valor2Value), estilo: ElementoValor.EstiloTotalColuna, corDestaque: eCorDestaque.Valor);
+            EvolucaoHeader = new ColunaTotal(titulo: "Evolução", total: evolucaoPorPeriodo.FormatAsPercentage(), estilo: eEstiloTotalColuna.Percentual, corDestaque: eCorDestaque.KPI);
+            DiferencaHeader = new ColunaTotal(titulo: "Diferença", total: FormataTotal(evolucaoValue), estilo: eEstiloTotalColuna.Percentual, corDestaque: eCorDestaque.KPI);
 
             EstiloColunaTotal = ElementoValor.GetEstiloColuna();
 
             EstiloTotalColuna = ElementoValor.EstiloTotalColuna;
         }
+
+        /// <summary>
+        /// Header text of a total: "-" stays as is, a number takes the value element's format.
+        /// </summary>
+        private string FormataTotal(object total) => total is string texto ? texto : ElementoValor.FormatoTotal(Convert.ToDouble(total));
         #endregion
 
         #region Métodos da interface

@@ -12,7 +12,6 @@ using LiveChartsCore;
 using LiveChartsCore.SkiaSharpView.Painting;
 using System.Runtime.CompilerServices;
 using ValraRen.VirtualDatabase.DataModel;
-using ValraRen.Views.Controls.CardFiltro;
 using ValraRen.Model.Elemento;
 using ValraRen.Views.Pagina;
 using ValraRen.Views.Controls.PopupSelecao;
@@ -22,7 +21,6 @@ using ValraRen.Helpers;
 using Cyreren.Helpers.Datas;
 using Grid = System.Windows.Controls.Grid;
 using Serilog;
-using ValraRen.Model.Tabela;
 using System.Windows.Media;
 using ValraRen.Storages;
 

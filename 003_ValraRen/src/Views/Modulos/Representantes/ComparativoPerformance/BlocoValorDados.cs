@@ -1,7 +1,7 @@
+using ValraRen.Views.Modulos.Representantes.ComparativoPerformance.BlocoValores;
 using ValraRen.Model;
 using System.Collections.Generic;
 using System.Windows.Media;
-using static ValraRen.Views.Modulos.Representantes.ComparativoPerformance.BlocoValores;
 
 namespace ValraRen.Views.Modulos.Representantes.ComparativoPerformance
 {

@@ -1,3 +1,4 @@
+using PopupSelecao = ValraRen.Views.Controls.PopupSelecao;
 using ValraRen.Helpers;
 using ValraRen.Model;
 using ValraRen.Model.Elemento;
@@ -209,22 +210,22 @@ public class BlocosFactory
 
         // The per-rep totals are sorted here by total, descending, before taking six, since this
         // service's result is ordered locally rather than by RankingServices.
-        var ranking = await Task.Run(async () => (await AberturasEPerdas.AberturaClientes.AberturaClientesServices.GetTotalAbertoPorEntidade(new Representante(VirtualDatabase), VirtualDatabase, Periodo)).OrderByDescending(x => x.total).Take(TAMANHO_RANKINGS).ToList());
+        var ranking = await Task.Run(async () => (await AberturasEPerdas.AberturaClientes.AberturaClientesServices.GetTotalAbertoPorEntidade(new Representante(VirtualDatabase), VirtualDatabase, Periodo)).OrderByDescending(x => x.totalClientesAbertos).Take(TAMANHO_RANKINGS).ToList());
         // Sorted but kept whole, so a rep in the current top six can be matched by ID.
-        var rankingPeriodoAnterior = await Task.Run(async () => (await AberturasEPerdas.AberturaClientes.AberturaClientesServices.GetTotalAbertoPorEntidade(new Representante(VirtualDatabase), VirtualDatabase, PeriodoAnterior)).OrderByDescending(x => x.total).ToList());
+        var rankingPeriodoAnterior = await Task.Run(async () => (await AberturasEPerdas.AberturaClientes.AberturaClientesServices.GetTotalAbertoPorEntidade(new Representante(VirtualDatabase), VirtualDatabase, PeriodoAnterior)).OrderByDescending(x => x.totalClientesAbertos).ToList());
 
         var itens = ranking.Select(x =>
         {
-            var valor = Convert.ToDouble(x.total);
+            var valor = Convert.ToDouble(x.totalClientesAbertos);
             // With no previous entry, the default tuple supplies the previous total.
-            var valorAnterior = Convert.ToDouble(rankingPeriodoAnterior.FirstOrDefault(y => y.Entidade.ID == x.Entidade.ID).total);
+            var valorAnterior = Convert.ToDouble(rankingPeriodoAnterior.FirstOrDefault(y => y.entidade.ID == x.entidade.ID).totalClientesAbertos);
 
             return new BlocoValorItem
             {
-                Titulo = x.Entidade.Nome,
+                Titulo = x.entidade.Nome,
                 Valor = valor,
                 Crescimento = CalculadoraKPI.Evolucao(valor, valorAnterior),
-                ValorFormatado = FormatoValorHelpers.GetValorFormatado(x.total, eFormatoValor.Numerico),
+                ValorFormatado = FormatoValorHelpers.GetValorFormatado(x.totalClientesAbertos, eFormatoValor.Numerico),
                 ValorFormatadoAnterior = FormatoValorHelpers.GetValorFormatado(valorAnterior, eFormatoValor.Numerico)
             };
         });

@@ -7,9 +7,6 @@ using System.Windows.Controls;
 using System.Windows.Media;
 using PropertyChanged;
 using ValraRen.Helpers;
-using Cyreren.Services.Enums;
-using Cyreren.Services.Interfaces.Dados;
-using static Cyreren.Services.Enums.eTipoRanking;
 
 namespace ValraRen.Views.Modulos.Representantes.ComparativoPerformance.BlocoValores;
 

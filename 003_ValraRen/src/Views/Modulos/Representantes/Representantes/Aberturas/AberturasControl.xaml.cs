@@ -1,3 +1,4 @@
+using PopupSelecao = ValraRen.Views.Controls.PopupSelecao;
 #nullable enable
 using ValraRen.Model.Elemento;
 using ValraRen.VirtualDatabase.DataModel;
@@ -15,6 +16,8 @@ using ValraRen.Views.Modulos.Analise.TotaisDeVendas;
 using ValraRen.Views.Pagina;
 using Cyreren.Services.Model;
 using Filtro = Cyreren.Services.Model.Filtro;
+using Cliente = ValraRen.VirtualDatabase.DataModel.Cliente;
+using Representante = ValraRen.Model.Elemento.Representante;
 
 namespace ValraRen.Views.Modulos.Representantes.Representantes.Aberturas;
 
@@ -93,6 +96,10 @@ public partial class AberturasControl : INotifyPropertyChanged
     public bool SemResultado => !Carregando && ClientesAbertos == 0;
 
     public event EventHandler<AdicionarAbaEventArgs>? AdicionarAba;
+
+    public event PropertyChangedEventHandler? PropertyChanged;
+
+    private void OnPropertyChanged(string propertyName) => PropertyChanged?.Invoke(this, new PropertyChangedEventArgs(propertyName));
     
     public AberturasControl()
     {
@@ -119,7 +126,7 @@ public partial class AberturasControl : INotifyPropertyChanged
 
             // The five openings with the latest positive day come first, and only the first of
             // them is flagged with isUltimo.
-            UltimosClientesAbertos = clientesAbertos.OrderByDescending(x => x.Item2).Take(5).Select((x, i) => new ItemValor(x.Item1.Nome, DateTimeHelpers.GetEllapsedTimeDescription(x.Item2, new DateTimeHelpers.GetEllapsedTimeDescriptionOptions { NuncaExibirHoras = true }), corTexto, isUltimo: i == 0)).ToList();
+            UltimosClientesAbertos = clientesAbertos.OrderByDescending(x => x.Item2).Take(5).Select((x, i) => new ItemValor(x.Item1.Nome, DateTimeHelpers.GetEllapsedTimeDescription(x.Item2, new DateTimeHelpers.GetEllapsedTimeDescriptionOptions { NuncaExibirHoras = true }), corTexto, null, ehPrimeiro: i == 0)).ToList();
         }
         finally
         {

@@ -5,7 +5,6 @@ using ValraRen.Views.Modulos.Historico.EvolucaoVendas;
 using System;
 using System.Windows;
 using System.Windows.Controls;
-using static ValraRen.Views.Controls.FundoRelatorio;
 
 namespace ValraRen.Views.Modulos.Representantes.Representantes.Atalhos;
 

@@ -75,7 +75,7 @@ public partial class MaioresClientesControl : UserControl
             {
                 Texto = x.Item1.Nome,
                 Valor = Convert.ToDouble(x.Item2),
-                ValorFormatado = x.Item2.ToString("C")
+                ValorFormatado = Convert.ToDecimal(x.Item2).ToString("C")
             }).ToList();
         });
     }

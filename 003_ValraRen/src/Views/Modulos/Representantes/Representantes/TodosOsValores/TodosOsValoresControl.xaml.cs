@@ -125,6 +125,14 @@ namespace ValraRen.Views.Modulos.Representantes.Representantes.TodosOsValores
             }
         }
 
+        /// <summary>
+        /// What a click on an indicator opens: the sales report grouped by it, or its history.
+        /// </summary>
+        private static string GetDescricaoClick(IElemento elemento, double valor) =>
+            elemento.PermiteFiltroDados
+                ? $"Ver vendas por {elemento.NomeSingular.ToLower()}"
+                : $"Ver histórico de {elemento.NomePlural.ToLower()}";
+
         private void BotaoIndicador_Click(object sender, RoutedEventArgs e)
         {
             if (!(sender is Button button))

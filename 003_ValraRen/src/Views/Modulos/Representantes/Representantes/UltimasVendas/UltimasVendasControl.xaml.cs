@@ -1,3 +1,4 @@
+using PopupSelecao = ValraRen.Views.Controls.PopupSelecao;
 using ValraRen.Controls.TabelaInformacoes;
 using ValraRen.Model;
 using ValraRen.Views.Modulos.Analise.TotaisDeVendas;

@@ -1,3 +1,4 @@
+using PopupSelecao = ValraRen.Views.Controls.PopupSelecao;
 using ValraRen.Model;
 using ValraRen.Services;
 using ValraRen.VirtualDatabase.DataModel;

@@ -1,6 +1,6 @@
+using PopupSelecao = ValraRen.Views.Controls.PopupSelecao;
 using LiveCharts;
 using LiveCharts.Wpf;
-using ValraRen.Exceptions;
 using ValraRen.Helpers;
 using ValraRen.Helpers.Extensions;
 using ValraRen.Model;

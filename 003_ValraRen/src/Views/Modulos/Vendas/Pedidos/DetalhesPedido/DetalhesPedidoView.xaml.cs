@@ -7,11 +7,12 @@ using System.Windows;
 using System.Windows.Controls;
 using System.Windows.Media;
 using PropertyChanged;
+using ValraRen.Model;
 using ValraRen.Model.Elemento;
+using Cliente = ValraRen.VirtualDatabase.DataModel.Cliente;
+using Representante = ValraRen.VirtualDatabase.DataModel.Representante;
 using ValraRen.VirtualDatabase.DataModel;
 using ValraRen.VirtualDatabase.Services;
-using ValraRen.Views.Controls.Charts.Venda;
-using ValraRen.Views.Controls.Charts.Core;
 using ValraRen.Views.Controls.PopupSelecao;
 using ValraRen.Views.Modulos.Analise.TotaisDeVendas;
 using ValraRen.Views.Modulos.Representantes.Representantes;
@@ -47,7 +48,7 @@ public partial class DetalhesPedidoView
 
     public string NumeroPedido { get; private set; } = string.Empty;
     public decimal Valor { get; private set; }
-    public int Quantidade { get; private set; }
+    public double Quantidade { get; private set; }
     public DateOnly Data { get; private set; }
     public string ClienteNome { get; private set; } = string.Empty;
     public int RepresentanteID { get; private set; }
@@ -145,7 +146,7 @@ public partial class DetalhesPedidoView
             .Where(x => !string.IsNullOrWhiteSpace(x.ValorFormatado)).ToList();
 
         ValoresPedido = ElementoFactory.GetElementos(database)
-            .Where(e => e.PossuiAcesso && e.CategoriaElemento is eCategoriaElemento.Valores or eCategoriaElemento.Indicadores)
+            .Where(e => e.PossuiAcesso && e.CategoriaElemento is eCategoriaElemento.Valor or eCategoriaElemento.Quantidade or eCategoriaElemento.KPIVendas)
             .OrderBy(elemento => elemento.TipoElemento.GetOrder())
             .Select((elemento, i) =>
             {
@@ -227,7 +228,7 @@ public partial class DetalhesPedidoView
 
         filtros.Add(new Filtro(eTipo.Cliente, clienteID, ClienteNome));
 
-        ConfiguracoesRepresentanteView configuracoesRelatorio = new ConfiguracoesRepresentanteView(clienteID);
+        ConfiguracoesRepresentantesView configuracoesRelatorio = new ConfiguracoesRepresentantesView(clienteID);
 
         var paginaView = new PaginaView(eModulo.Clientes, configuracoesRelatorio, filtros, DetalhesPedidoParams.Database.PeriodoSelecionado);
 

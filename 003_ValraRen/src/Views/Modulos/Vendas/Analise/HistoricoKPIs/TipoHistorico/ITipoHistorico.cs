@@ -1,9 +1,6 @@
 using ValraRen.VirtualDatabase.DataModel;
-using ValraRen.VirtualDatabase.QueryFilters;
-using ValraRen.VirtualDatabase.QueryResults;
 using ValraRen.Views.Controls.PopupSelecao;
 using Cyreren.Helpers.Datas;
-using Cyreren.Helpers.Text;
 using Cyreren.Services.Model;
 using System.Collections;
 using System.Collections.Immutable;
