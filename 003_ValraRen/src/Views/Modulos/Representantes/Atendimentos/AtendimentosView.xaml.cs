@@ -575,7 +575,7 @@ public partial class AtendimentosView : UserControl, IModulo, IDisposable, INoti
     {
         // One representative filter per selected row, carrying its ID and name.
         var filtros = atendimentosSelecionados
-            .Select(item => new Cyreren.Services.Model.Filtro(eTipo.Repesentante, item.RepresentanteID, item.Representante))
+            .Select(item => new Cyreren.Services.Model.Filtro(eTipo.Representante, item.RepresentanteID, item.Representante))
             .ToList();
         
         // An empty selection raises nothing, so clearing the selection leaves the last quick
@@ -639,12 +639,12 @@ public partial class AtendimentosView : UserControl, IModulo, IDisposable, INoti
         // the clicked ones, and all other filters and the period carry over.
         List<Cyreren.Services.Model.Filtro> filtros = [.. VirtualDatabase.Filtros];
         
-        filtros.RemoveAll(x => x.Tipo == eTipo.Repesentante);
+        filtros.RemoveAll(x => x.Tipo == eTipo.Representante);
         
         
         List<Cyreren.Services.Model.Filtro> filtrosRepresentantes = [.. VirtualDatabase.TodosRepresentantes
             .Where(x => e.RepresentantesIDs.Contains(x.ID))
-            .Select(x => new Cyreren.Services.Model.Filtro(eTipo.Repesentante, x.ID, x.Nome))];
+            .Select(x => new Cyreren.Services.Model.Filtro(eTipo.Representante, x.ID, x.Nome))];
 
         filtros.AddRange(filtrosRepresentantes);
 

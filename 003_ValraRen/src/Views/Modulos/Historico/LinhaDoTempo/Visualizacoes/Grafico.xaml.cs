@@ -167,12 +167,8 @@ namespace ValraRen.Views.Modulos.Historico.LinhaDoTempo.Visualizacoes
             // point's share of its period total.
             LiveChartsCore.LiveCharts.Configure(config =>
                 config
-                    .HasMap<GraficoValorPercentual>((valor, point) =>
-                    {
-                        point.PrimaryValue = valor.Valor;
-                        point.SecondaryValue = point.Context.Index;
-                        point.TertiaryValue = Convert.ToDouble(valor.Percentual);
-                    })
+                    .HasMap<GraficoValorPercentual>((valor, index) =>
+                        new LiveChartsCore.Kernel.Coordinate(index, valor.Valor, Convert.ToDouble(valor.Percentual)))
             );
         }
 
@@ -295,8 +291,8 @@ namespace ValraRen.Views.Modulos.Historico.LinhaDoTempo.Visualizacoes
                             GeometrySize = 10,
                             ZIndex = 2,
                             Values = valores,
-                            TooltipLabelFormatter = value => serie.Entidade.Nome,
-                            DataLabelsFormatter = value => formatter(value.PrimaryValue)
+                            YToolTipLabelFormatter = value => serie.Entidade.Nome,
+                            DataLabelsFormatter = value => formatter(value.Coordinate.PrimaryValue)
                         };
                     });
 
