@@ -47,7 +47,14 @@ public enum eCategoriaElemento
     Premiacao,
     Metas,
     TipoPessoa,
-    Estado
+    Estado,
+    // Percentage categories the module tables test for (their totals show "-", not 100%).
+    Percentual,
+    TaxaDePenetracao,
+    DetalhamentoTaxaDePenetracao,
+    PercentualTotal,
+    MetaPercentual,
+    IndicadorPercentual
 }
 /// <summary>
 /// A measure or dimension that can be totaled over sales, grouped by entity or by period, and
