@@ -9,7 +9,7 @@ public static class ObjectExtensions
     /// </summary>
     public static string FormatAsNumeric(this object valor) => $"{valor:n0}";
 
-    public static string FormatAsNumericWithDecimalPlaces(this object valor, int decimalPlaces) => string.Format("{0:n" + decimalPlaces + "}", valor);
+    public static string FormatAsNumericWithDecimalPlaces(this object valor, int decimalPlaces = 2) => string.Format("{0:n" + decimalPlaces + "}", valor);
 
     public static string FormatAsPercentage(this object valor) => $"{valor:p}";
 

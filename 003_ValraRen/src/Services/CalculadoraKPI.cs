@@ -184,7 +184,7 @@ namespace ValraRen.Services
         /// <param name="quantidadeTotal">Quantidade total de itens de pedido</param>
         /// <param name="valorTotal">Valor total de venda</param>
         /// <returns></returns>
-        public static decimal PrecoMedio(int quantidadeTotal, decimal valorTotal)
+        public static decimal PrecoMedio(double quantidadeTotal, decimal valorTotal)
         {
             // A zero quantity returns 0.
             if (quantidadeTotal != 0)

@@ -14,6 +14,8 @@ public class ColunaFunil
     /// Unlike the other properties, this one stays settable after construction.
     /// </summary>
     public eTipoSelecao? SelecaoAnterior { get; set; }
+    /// <summary>The first column of the funnel: nothing was selected before it.</summary>
+    public ColunaFunil(eTipoSelecao selecaoInicial, eTipoSelecao valorInicial) : this(selecaoInicial, valorInicial, true, null) { }
     public ColunaFunil(eTipoSelecao selecaoInicial, eTipoSelecao valorInicial, bool ehPrimeiraColuna, eTipoSelecao? selecaoAnterior)
     {
         // Each instance gets a fresh GUID key, so two columns built with identical arguments still

@@ -1,3 +1,4 @@
+using PopupSelecao = ValraRen.Views.Controls.PopupSelecao;
 using ValraRen.Model;
 using ValraRen.Services;
 using ValraRen.Storages;
@@ -15,7 +16,6 @@ using System.Threading.Tasks;
 using System.Windows;
 using System.Windows.Controls;
 using System.Windows.Media;
-using static ValraRen.Views.Controls.PopupSelecao.PopupSelecaoFunil;
 
 namespace ValraRen.Views.Modulos.Analise.Funil
 {

@@ -27,8 +27,7 @@ namespace ValraRen.Views.Modulos.Analise.TabelaDinamica
     /// <summary>
     /// Lógica interna para TabelaDinamicaView.xaml
     /// </summary>
-    [AddINotifyPropertyChangedInterface]
-    public partial class TabelaDinamicaView : UserControl, IModulo
+    public partial class TabelaDinamicaView : UserControl, IModulo, INotifyPropertyChanged
     {
         private bool _carregado;
         private readonly Progress<double> _progresso;

@@ -4,7 +4,6 @@ using ValraRen.Model;
 using ValraRen.Model.Elemento;
 using ValraRen.Services;
 using ValraRen.Storages;
-using ValraRen.Storages.Model;
 using ValraRen.VirtualDatabase.DataModel;
 using ValraRen.Views.Controls;
 using ValraRen.Views.Controls.PopupSelecao;

@@ -1,3 +1,4 @@
+using PopupSelecao = ValraRen.Views.Controls.PopupSelecao;
 using ValraRen.VirtualDatabase.DataModel;
 using ValraRen.Views.Controls;
 using ValraRen.Views.Modulos.Analise.TotaisDeVendas.Visualizacoes;
@@ -23,8 +24,8 @@ namespace ValraRen.Views.Modulos.Analise.TotaisDeVendas
 			// their own view class. All other period choices share RelatorioVendasPeriodo, which
 			// receives the same popup value it was picked with. The remaining groupings share
 			// RelatorioVendasDetalhe, which is told which eTipo to group by. The popup value and
-			// the eTipo usually have the same name, but Representante maps to
-			// eTipo.RepresentanteRC, so a rename on either side has to be checked here. The order
+			// the eTipo have the same name, so a rename on either side has to be
+			// checked here. The order
 			// of the arms does not change the result, because each one matches a single distinct
 			// value and only the discard arm catches the rest.
 			return tipoRelatorio switch
@@ -50,7 +51,7 @@ namespace ValraRen.Views.Modulos.Analise.TotaisDeVendas
 				PopupSelecao.eTipoSelecao.Filial => new RelatorioVendasDetalhe(virtualDatabase, permiteExportar, eTipo.Filial),
 				PopupSelecao.eTipoSelecao.Regiao => new RelatorioVendasDetalhe(virtualDatabase, permiteExportar, eTipo.Regiao),
 				PopupSelecao.eTipoSelecao.Gerente => new RelatorioVendasDetalhe(virtualDatabase, permiteExportar, eTipo.Gerente),
-				PopupSelecao.eTipoSelecao.Representante => new RelatorioVendasDetalhe(virtualDatabase, permiteExportar, eTipo.RepresentanteRC),
+				PopupSelecao.eTipoSelecao.Representante => new RelatorioVendasDetalhe(virtualDatabase, permiteExportar, eTipo.Representante),
 				PopupSelecao.eTipoSelecao.Canal => new RelatorioVendasDetalhe(virtualDatabase, permiteExportar, eTipo.Canal),
 				PopupSelecao.eTipoSelecao.Segmento => new RelatorioVendasDetalhe(virtualDatabase, permiteExportar, eTipo.Segmento),
 				PopupSelecao.eTipoSelecao.Coringa => new RelatorioVendasDetalhe(virtualDatabase, permiteExportar, eTipo.Coringa),

@@ -1,3 +1,4 @@
+using PopupSelecao = ValraRen.Views.Controls.PopupSelecao;
 using ValraRen.Model;
 
 namespace ValraRen.Views.Modulos.Desempenho.Ranking;

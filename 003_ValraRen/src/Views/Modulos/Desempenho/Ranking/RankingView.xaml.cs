@@ -1,12 +1,9 @@
-using LiveCharts.Wpf;
 using PropertyChanged;
 using ValraRen.Helpers.Extensions;
-using ValraRen.Helpers.Extensions.DataGridExtensions;
 using ValraRen.Model;
 using ValraRen.Model.Elemento;
 using ValraRen.Services;
 using ValraRen.Storages;
-using ValraRen.Storages.Entities;
 using ValraRen.Views.Controls.PopupSelecao;
 using ValraRen.VirtualDatabase.DataModel;
 using Serilog;
@@ -26,8 +23,7 @@ namespace ValraRen.Views.Modulos.Desempenho.Ranking
     /// <summary>
     /// Interaction logic for RankingView.xaml
     /// </summary>
-    [AddINotifyPropertyChangedInterface]
-    public partial class RankingView : UserControl, IModulo
+    public partial class RankingView : UserControl, IModulo, INotifyPropertyChanged
     {
         private bool _carregado;
 
@@ -62,7 +58,7 @@ namespace ValraRen.Views.Modulos.Desempenho.Ranking
         public IElementoFiltro ElementoSelecao => ElementoFactory.GetElementoFiltro(TipoSelecao,VirtualDatabase);
         public IElemento ElementoValor => ElementoFactory.GetElemento(TipoValor, VirtualDatabase);
 
-        public DataGridClipboardCopyMode TipoCopiaDatagrid { get; set; } = DataGridClipboardCopyMode.ExcludingHeader;
+        public DataGridClipboardCopyMode TipoCopiaDatagrid { get; set; } = DataGridClipboardCopyMode.ExcludeHeader;
 
         /// <summary>
         /// Sharing is offered only with export permission and while the report is shown.
@@ -118,7 +114,7 @@ namespace ValraRen.Views.Modulos.Desempenho.Ranking
             // Without export permission, clipboard copying from the grid is disabled rather than
             // copied without headers.
             TipoCopiaDatagrid =
-                permiteExportar ? DataGridClipboardCopyMode.IncludingHeader : DataGridClipboardCopyMode.None;
+                permiteExportar ? DataGridClipboardCopyMode.IncludeHeader : DataGridClipboardCopyMode.None;
 
             PermiteCompartilhar = permiteExportar;
         }

@@ -1,4 +1,3 @@
-using ValraRen.Properties;
 using Cyreren.Helpers.Extensions;
 using System.Windows;
 

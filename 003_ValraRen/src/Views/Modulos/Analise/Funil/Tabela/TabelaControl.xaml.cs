@@ -12,12 +12,10 @@ using ValraRen.Helpers;
 using ValraRen.Helpers.Extensions;
 using ValraRen.Model;
 using ValraRen.Model.Elemento;
-using ValraRen.Properties;
 using ValraRen.Services;
 using ValraRen.Storages;
 using ValraRen.Views.Controls;
 using ValraRen.Views.Controls.PopupSelecao;
-using ValraRen.Views.Modulos.Relatorios;
 using Serilog;
 
 namespace ValraRen.Views.Modulos.Analise.Funil.Tabela;
@@ -334,9 +332,9 @@ public partial class TabelaControl : UserControl, INotifyPropertyChanged
 
         var valorHeader = ElementoValor.NomePlural;
 
-        // A zero total is shown as "-" instead of a formatted zero. Any other total is converted
-        // to the element's own Type for display.
-        object valorDoTotal = valorTotal != 0 ? Convert.ChangeType(valorTotal, ElementoValor.Type) : "-";
+        // A zero total is shown as "-" instead of a formatted zero. Any other total is shown
+        // with the element's own total format.
+        string valorDoTotal = valorTotal != 0 ? ElementoValor.FormatoTotal(valorTotal) : "-";
         ColunaPercentualVisivel = RankingServices.PossuiPercentual(ElementoSelecao, ElementoValor);
         EstiloColunaTotal = ElementoValor.GetEstiloColuna();
         ValorHeader = new ColunaTotal(valorHeader, valorDoTotal, ElementoValor.EstiloTotalColuna, eCorDestaque.Valor);

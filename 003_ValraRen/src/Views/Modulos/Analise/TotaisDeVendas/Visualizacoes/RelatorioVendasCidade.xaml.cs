@@ -6,11 +6,8 @@ using System.Linq;
 using System.Threading.Tasks;
 using System.Windows;
 using System.Windows.Controls;
-using ValraRen.Comparers;
 using ValraRen.Helpers;
 using ValraRen.Helpers.Extensions;
-using ValraRen.Helpers.ModelHelpers;
-using ValraRen.Helpers.Validadores;
 using ValraRen.Model;
 using ValraRen.Services;
 using ValraRen.VirtualDatabase.DataModel;
@@ -34,7 +31,7 @@ namespace ValraRen.Views.Modulos.Analise.TotaisDeVendas.Visualizacoes
         /// CIDADE drives both the header description and the type of filter each selected row
         /// produces.
         /// </summary>
-        public eTipo TipoFiltro { get; private set; } = eTipo.CIDADE;
+        public eTipo TipoFiltro { get; private set; } = eTipo.Cidade;
         public bool PermiteBusca => true;
         public string Nome => "Relatório de vendas por cidade";
         public double Progresso { get; set; }
@@ -188,7 +185,7 @@ namespace ValraRen.Views.Modulos.Analise.TotaisDeVendas.Visualizacoes
 
             // States are counted distinct, so several cities in the same state count once.
             var qtdEstados = repositorio.Select(x => x.Estado).Distinct().Count();
-            EstadoHeader = new ColunaTotal(_virtualDatabase.DescricaoTipoSingular(eTipo.ESTADO), $"{qtdEstados.FormatAsNumeric()} {_virtualDatabase.DescricaoTipo(eTipo.ESTADO, qtdEstados > 1).ToLower()}");
+            EstadoHeader = new ColunaTotal(_virtualDatabase.DescricaoTipoSingular(eTipo.Estado), $"{qtdEstados.FormatAsNumeric()} {_virtualDatabase.DescricaoTipo(eTipo.Estado, qtdEstados > 1).ToLower()}");
 
             if (_virtualDatabase.PossuiValor)
             {
@@ -203,7 +200,7 @@ namespace ValraRen.Views.Modulos.Analise.TotaisDeVendas.Visualizacoes
                 var ticketMedio = CalculadoraKPI.TicketMedio(repositorio.Sum(x => x.ValorTotal), repositorio.Sum(x => x.Pedidos));
                 // The ticket is computed even when filtered, but a filtered view shows "-" in
                 // plain style instead of a money value.
-                TicketMedioHeader = new ColunaTotal("Ticket médio", filtroAplicado ? "-" : ticketMedio.FormatAsMoney(), filtroAplicado ? eEstiloTotalColuna.Geral : eEstiloTotalColuna.Dinheiro, eCorDestaque.KPI);
+                TicketMedioHeader = new ColunaTotal("Ticket médio", filtroAplicado ? "-" : ticketMedio.FormatAsMoney(), filtroAplicado ? eEstiloTotalColuna.Texto : eEstiloTotalColuna.Dinheiro, eCorDestaque.KPI);
 
                 var qtdProdutos = repositorio.Sum(x => x.Quantidade);
                 // When filtered, the average uses only the visible quantity and value. Otherwise
@@ -214,7 +211,7 @@ namespace ValraRen.Views.Modulos.Analise.TotaisDeVendas.Visualizacoes
                 // This is computed only for the whole database; with a filter the header shows "-"
                 // and the 0 is never displayed.
                 var valorMedioPorDia = filtroAplicado ? 0 : CalculadoraKPI.ValorMedioPorDiaDaSemana(_virtualDatabase, valorTotal);
-                ValorMedioPorDiaHeader = new ColunaTotal("Valor médio por dia de semana", filtroAplicado ? "-" : valorMedioPorDia.FormatAsMoney(), filtroAplicado ? eEstiloTotalColuna.Geral : eEstiloTotalColuna.Dinheiro, eCorDestaque.KPI);
+                ValorMedioPorDiaHeader = new ColunaTotal("Valor médio por dia de semana", filtroAplicado ? "-" : valorMedioPorDia.FormatAsMoney(), filtroAplicado ? eEstiloTotalColuna.Texto : eEstiloTotalColuna.Dinheiro, eCorDestaque.KPI);
 
                 // The last sale has no meaningful total across cities, so this header is always
                 // "-".
@@ -244,7 +241,7 @@ namespace ValraRen.Views.Modulos.Analise.TotaisDeVendas.Visualizacoes
 
             if (_virtualDatabase.PossuiLitros)
             {
-                var descricao = _virtualDatabase.DescricaoTipoPlural(eTipo.LITROS);
+                var descricao = _virtualDatabase.DescricaoTipoPlural(eTipo.Litros);
                 var quantidadeLitros = repositorio.Sum(v => v.Litros);
                 LitrosHeader = new ColunaTotal(descricao, quantidadeLitros.FormatAsNumericWithDecimalPlaces(), eEstiloTotalColuna.Numerico, eCorDestaque.Valor);
                 var litrosPercentual = filtroAplicado ? repositorio.Sum(r => r.LitrosPercentual) : 1;
@@ -253,7 +250,7 @@ namespace ValraRen.Views.Modulos.Analise.TotaisDeVendas.Visualizacoes
 
             if (_virtualDatabase.PossuiQuilos)
             {
-                var descricao = _virtualDatabase.DescricaoTipoPlural(eTipo.QUILOS);
+                var descricao = _virtualDatabase.DescricaoTipoPlural(eTipo.Quilos);
                 var quantidadeQuilos = repositorio.Sum(v => v.Quilos);
                 QuilosHeader = new ColunaTotal(descricao, quantidadeQuilos.FormatAsNumericWithDecimalPlaces(), eEstiloTotalColuna.Numerico, eCorDestaque.Valor);
                 var quilosPercentual = filtroAplicado ? repositorio.Sum(r => r.QuilosPercentual) : 1;
@@ -262,7 +259,7 @@ namespace ValraRen.Views.Modulos.Analise.TotaisDeVendas.Visualizacoes
 
             if (_virtualDatabase.PossuiMetros)
             {
-                var descricao = _virtualDatabase.DescricaoTipoPlural(eTipo.METROS);
+                var descricao = _virtualDatabase.DescricaoTipoPlural(eTipo.Metros);
                 var quantidadeMetros = repositorio.Sum(v => v.Metros);
                 MetrosHeader = new ColunaTotal(descricao, quantidadeMetros.FormatAsNumericWithDecimalPlaces(), eEstiloTotalColuna.Numerico, eCorDestaque.Valor);
                 var metrosPercentual = filtroAplicado ? repositorio.Sum(r => r.MetrosPercentual) : 1;
@@ -273,7 +270,7 @@ namespace ValraRen.Views.Modulos.Analise.TotaisDeVendas.Visualizacoes
             {
                 // This check repeats the enclosing if, so the 0 branch is never taken here.
                 var valor1Total = _virtualDatabase.PossuiValor1 ? repositorio.Sum(v => v.Valor1) : 0;
-                var descricao = _virtualDatabase.DescricaoTipoPlural(eTipo.VALOR1);
+                var descricao = _virtualDatabase.DescricaoTipoPlural(eTipo.Valor1);
                 Valor1Header = new ColunaTotal(descricao, valor1Total.FormatAsMoney(), eEstiloTotalColuna.Dinheiro, eCorDestaque.Valor);
                 var valor1percentual = filtroAplicado ? repositorio.Sum(x => x.Valor1Percentual) : 1;
                 Valor1PercentualHeader = new ColunaTotal($"% {descricao}", valor1percentual.FormatAsPercentage(), eEstiloTotalColuna.Percentual, eCorDestaque.Valor);
@@ -282,7 +279,7 @@ namespace ValraRen.Views.Modulos.Analise.TotaisDeVendas.Visualizacoes
             if (_virtualDatabase.PossuiValor2)
             {
                 var valor2Total = _virtualDatabase.PossuiValor2 ? repositorio.Sum(v => v.Valor2) : 0;
-                var descricao = _virtualDatabase.DescricaoTipoPlural(eTipo.VALOR2);
+                var descricao = _virtualDatabase.DescricaoTipoPlural(eTipo.Valor2);
                 Valor2Header = new ColunaTotal(descricao, valor2Total.FormatAsMoney(), eEstiloTotalColuna.Dinheiro, eCorDestaque.Valor);
                 var valor2percentual = filtroAplicado ? repositorio.Sum(x => x.Valor2Percentual) : 1;
                 Valor2PercentualHeader = new ColunaTotal($"% {descricao}", valor2percentual.FormatAsPercentage(), eEstiloTotalColuna.Percentual, eCorDestaque.Valor);
@@ -291,7 +288,7 @@ namespace ValraRen.Views.Modulos.Analise.TotaisDeVendas.Visualizacoes
             if (_virtualDatabase.PossuiValor3)
             {
                 var valor3Total = _virtualDatabase.PossuiValor3 ? repositorio.Sum(v => v.Valor3) : 0;
-                var descricao = _virtualDatabase.DescricaoTipoPlural(eTipo.VALOR3);
+                var descricao = _virtualDatabase.DescricaoTipoPlural(eTipo.Valor3);
                 Valor3Header = new ColunaTotal(descricao, valor3Total.FormatAsMoney(), eEstiloTotalColuna.Dinheiro, eCorDestaque.Valor);
                 var valor3Percentual = filtroAplicado ? repositorio.Sum(x => x.Valor3Percentual) : 1;
                 Valor3PercentualHeader = new ColunaTotal($"% {descricao}", valor3Percentual.FormatAsPercentage(), eEstiloTotalColuna.Percentual, eCorDestaque.Valor);
@@ -300,7 +297,7 @@ namespace ValraRen.Views.Modulos.Analise.TotaisDeVendas.Visualizacoes
             if (_virtualDatabase.PossuiValor4)
             {
                 var valor4Total = _virtualDatabase.PossuiValor4 ? repositorio.Sum(v => v.Valor4) : 0;
-                var descricao = _virtualDatabase.DescricaoTipoPlural(eTipo.VALOR4);
+                var descricao = _virtualDatabase.DescricaoTipoPlural(eTipo.Valor4);
                 Valor4Header = new ColunaTotal(descricao, valor4Total.FormatAsMoney(), eEstiloTotalColuna.Dinheiro, eCorDestaque.Valor);
                 var valor4percentual = filtroAplicado ? repositorio.Sum(x => x.Valor4Percentual) : 1;
                 Valor4PercentualHeader = new ColunaTotal($"% {descricao}", valor4percentual.FormatAsPercentage(), eEstiloTotalColuna.Percentual, eCorDestaque.Valor);
@@ -309,7 +306,7 @@ namespace ValraRen.Views.Modulos.Analise.TotaisDeVendas.Visualizacoes
             if (_virtualDatabase.PossuiValor5)
             {
                 var valor5Total = _virtualDatabase.PossuiValor5 ? repositorio.Sum(v => v.Valor5) : 0;
-                var descricao = _virtualDatabase.DescricaoTipoPlural(eTipo.VALOR5);
+                var descricao = _virtualDatabase.DescricaoTipoPlural(eTipo.Valor5);
                 Valor5Header = new ColunaTotal(descricao, valor5Total.FormatAsMoney(), eEstiloTotalColuna.Dinheiro, eCorDestaque.Valor);
                 var valor5Percentual = filtroAplicado ? repositorio.Sum(x => x.Valor5Percentual) : 1;
                 Valor5PercentualHeader = new ColunaTotal($"% {descricao}", valor5Percentual.FormatAsPercentage(), eEstiloTotalColuna.Percentual, eCorDestaque.Valor);

@@ -29,7 +29,7 @@ namespace ValraRen.Views.Modulos.Analise.TotaisDeVendas.Visualizacoes
         public decimal RentabilidadeTotal { get; init; }
         public float RentabilidadePercentual { get; init; }
 
-        public int Quantidade { get; init; }
+        public double Quantidade { get; init; }
         public float QuantidadePercentual { get; init; }
         public double Litros { get; init; }
         public float LitrosPercentual { get; init; }
@@ -89,7 +89,7 @@ namespace ValraRen.Views.Modulos.Analise.TotaisDeVendas.Visualizacoes
             // city's percentage.
             decimal valorTotal = virtualDatabase.VendasProduto.Sum(v => v.Valor);
             decimal rentabilidadeTotal = virtualDatabase.VendasProduto.Sum(v => v.Rentabilidade);
-            int quantidadeTotal = virtualDatabase.VendasProduto.Sum(v => v.Quantidade);
+            double quantidadeTotal = virtualDatabase.VendasProduto.Sum(v => v.Quantidade);
             double litrosTotal = virtualDatabase.PossuiLitros ? virtualDatabase.VendasProduto.Sum(v => v.Litros) : 0;
             double quilosTotal = virtualDatabase.PossuiQuilos ? virtualDatabase.VendasProduto.Sum(v => v.Quilos) : 0;
             double metrosTotal = virtualDatabase.PossuiMetros ? virtualDatabase.VendasProduto.Sum(v => v.Metros) : 0;

@@ -1087,9 +1087,9 @@ public partial class RelatorioVendasCliente : IRelatorioVendas, INotifyPropertyC
 
     public string Nome => "Vendas de clientes";
 
-    private Services.Model.eTipo _tipoFiltro = Services.Model.eTipo.Cliente;
+    private Cyreren.Services.Model.eTipo _tipoFiltro = Cyreren.Services.Model.eTipo.Cliente;
 
-    public Services.Model.eTipo TipoFiltro
+    public Cyreren.Services.Model.eTipo TipoFiltro
     {
         get => _tipoFiltro;
         private set
@@ -1193,7 +1193,7 @@ public partial class RelatorioVendasCliente : IRelatorioVendas, INotifyPropertyC
             var totalLitros = clientes.Sum(v => v.Litros);
             // The configured plural label serves both as the column title and, prefixed with "% ",
             // as the percentage title.
-            var litrosDescricao = _virtualDatabase.DescricaoTipoPlural(Services.Model.eTipo.QuantidadeLitros);
+            var litrosDescricao = _virtualDatabase.DescricaoTipoPlural(Cyreren.Services.Model.eTipo.Litros);
             ColunaLitrosHeader = new ColunaTotal(litrosDescricao, totalLitros.FormatAsNumericWithDecimalPlaces(), eEstiloTotalColuna.Numerico, eCorDestaque.Valor);
             var totalLitrosPercentual = possuiFiltro ? clientes.Sum(r => r.LitrosPercentual) : 1f;
             ColunaLitrosPercentualHeader = new ColunaTotal("% " + litrosDescricao, totalLitrosPercentual.FormatAsPercentage(), eEstiloTotalColuna.Percentual, eCorDestaque.Valor);
@@ -1202,7 +1202,7 @@ public partial class RelatorioVendasCliente : IRelatorioVendas, INotifyPropertyC
         if (_virtualDatabase.PossuiQuilos)
         {
             var totalQuilos = clientes.Sum(v => v.Quilos);
-            var quilosDescricao = _virtualDatabase.DescricaoTipoPlural(Services.Model.eTipo.QuantidadeQuilos);
+            var quilosDescricao = _virtualDatabase.DescricaoTipoPlural(Cyreren.Services.Model.eTipo.Quilos);
             ColunaQuilosHeader = new ColunaTotal(quilosDescricao, totalQuilos.FormatAsNumericWithDecimalPlaces(), eEstiloTotalColuna.Numerico, eCorDestaque.Valor);
             var totalQuilosPercentual = possuiFiltro ? clientes.Sum(r => r.QuilosPercentual) : 1f;
             ColunaQuilosPercentualHeader = new ColunaTotal("% " + quilosDescricao, totalQuilosPercentual.FormatAsPercentage(), eEstiloTotalColuna.Percentual, eCorDestaque.Valor);
@@ -1211,7 +1211,7 @@ public partial class RelatorioVendasCliente : IRelatorioVendas, INotifyPropertyC
         if (_virtualDatabase.PossuiMetros)
         {
             var totalMetros = clientes.Sum(v => v.Metros);
-            var metrosDescricao = _virtualDatabase.DescricaoTipoPlural(Services.Model.eTipo.QuantidadeMetros);
+            var metrosDescricao = _virtualDatabase.DescricaoTipoPlural(Cyreren.Services.Model.eTipo.Metros);
             ColunaMetrosHeader = new ColunaTotal(metrosDescricao, totalMetros.FormatAsNumericWithDecimalPlaces(), eEstiloTotalColuna.Numerico, eCorDestaque.Valor);
             var totalMetrosPercentual = possuiFiltro ? clientes.Sum(r => r.MetrosPercentual) : 1f;
             ColunaMetrosPercentualHeader = new ColunaTotal("% " + metrosDescricao, totalMetrosPercentual.FormatAsPercentage(), eEstiloTotalColuna.Percentual, eCorDestaque.Valor);
@@ -1220,7 +1220,7 @@ public partial class RelatorioVendasCliente : IRelatorioVendas, INotifyPropertyC
         if (_virtualDatabase.PossuiValor1)
         {
             var totalValor1 = clientes.Sum(v => v.Valor1);
-            var valor1Descricao = _virtualDatabase.DescricaoTipoPlural(Services.Model.eTipo.Valor1);
+            var valor1Descricao = _virtualDatabase.DescricaoTipoPlural(Cyreren.Services.Model.eTipo.Valor1);
             ColunaValor1Header = new ColunaTotal(valor1Descricao, totalValor1.FormatAsMoney(), eEstiloTotalColuna.Dinheiro, eCorDestaque.Valor);
             var total1Percentual = possuiFiltro ? clientes.Sum(x => x.Valor1Percentual) : 1f;
             ColunaValor1PercentualHeader = new ColunaTotal("% " + valor1Descricao, total1Percentual.FormatAsPercentage(), eEstiloTotalColuna.Percentual, eCorDestaque.Valor);
@@ -1229,7 +1229,7 @@ public partial class RelatorioVendasCliente : IRelatorioVendas, INotifyPropertyC
         if (_virtualDatabase.PossuiValor2)
         {
             var totalValor2 = clientes.Sum(v => v.Valor2);
-            var valor2Descricao = _virtualDatabase.DescricaoTipoPlural(Services.Model.eTipo.Valor2);
+            var valor2Descricao = _virtualDatabase.DescricaoTipoPlural(Cyreren.Services.Model.eTipo.Valor2);
             ColunaValor2Header = new ColunaTotal(valor2Descricao, totalValor2.FormatAsMoney(), eEstiloTotalColuna.Dinheiro, eCorDestaque.Valor);
             var total2Percentual = possuiFiltro ? clientes.Sum(x => x.Valor2Percentual) : 1f;
             ColunaValor2PercentualHeader = new ColunaTotal("% " + valor2Descricao, total2Percentual.FormatAsPercentage(), eEstiloTotalColuna.Percentual, eCorDestaque.Valor);
@@ -1238,7 +1238,7 @@ public partial class RelatorioVendasCliente : IRelatorioVendas, INotifyPropertyC
         if (_virtualDatabase.PossuiValor3)
         {
             var totalValor3 = clientes.Sum(v => v.Valor3);
-            var valor3Descricao = _virtualDatabase.DescricaoTipoPlural(Services.Model.eTipo.Valor3);
+            var valor3Descricao = _virtualDatabase.DescricaoTipoPlural(Cyreren.Services.Model.eTipo.Valor3);
             ColunaValor3Header = new ColunaTotal(valor3Descricao, totalValor3.FormatAsMoney(), eEstiloTotalColuna.Dinheiro, eCorDestaque.Valor);
             var total3Percentual = possuiFiltro ? clientes.Sum(x => x.Valor3Percentual) : 1f;
             ColunaValor3PercentualHeader = new ColunaTotal("% " + valor3Descricao, total3Percentual.FormatAsPercentage(), eEstiloTotalColuna.Percentual, eCorDestaque.Valor);
@@ -1247,7 +1247,7 @@ public partial class RelatorioVendasCliente : IRelatorioVendas, INotifyPropertyC
         if (_virtualDatabase.PossuiValor4)
         {
             var totalValor4 = clientes.Sum(v => v.Valor4);
-            var valor4Descricao = _virtualDatabase.DescricaoTipoPlural(Services.Model.eTipo.Valor4);
+            var valor4Descricao = _virtualDatabase.DescricaoTipoPlural(Cyreren.Services.Model.eTipo.Valor4);
             ColunaValor4Header = new ColunaTotal(valor4Descricao, totalValor4.FormatAsMoney(), eEstiloTotalColuna.Dinheiro, eCorDestaque.Valor);
             var total4Percentual = possuiFiltro ? clientes.Sum(x => x.Valor4Percentual) : 1f;
             ColunaValor4PercentualHeader = new ColunaTotal("% " + valor4Descricao, total4Percentual.FormatAsPercentage(), eEstiloTotalColuna.Percentual, eCorDestaque.Valor);
@@ -1256,7 +1256,7 @@ public partial class RelatorioVendasCliente : IRelatorioVendas, INotifyPropertyC
         if (_virtualDatabase.PossuiValor5)
         {
             var totalValor5 = clientes.Sum(v => v.Valor5);
-            var valor5Descricao = _virtualDatabase.DescricaoTipoPlural(Services.Model.eTipo.Valor5);
+            var valor5Descricao = _virtualDatabase.DescricaoTipoPlural(Cyreren.Services.Model.eTipo.Valor5);
             ColunaValor5Header = new ColunaTotal(valor5Descricao, totalValor5.FormatAsMoney(), eEstiloTotalColuna.Dinheiro, eCorDestaque.Valor);
             var total5Percentual = possuiFiltro ? clientes.Sum(x => x.Valor5Percentual) : 1f;
             ColunaValor5PercentualHeader = new ColunaTotal("% " + valor5Descricao, total5Percentual.FormatAsPercentage(), eEstiloTotalColuna.Percentual, eCorDestaque.Valor);
@@ -1308,7 +1308,7 @@ public partial class RelatorioVendasCliente : IRelatorioVendas, INotifyPropertyC
         {
             // The value total is converted to double for the monthly average over the selected
             // date range.
-            var totalValorPorMes = CalculadoraKPI.ValorMedioPorMes(Convert.ToDouble(totalValor), _virtualDatabase.DataInicialSelecionada, _virtualDatabase.DataFinalSelecionada);
+            var totalValorPorMes = CalculadoraKPI.ValorMedioPorMes(Convert.ToDecimal(totalValor), _virtualDatabase.DataInicialSelecionada, _virtualDatabase.DataFinalSelecionada);
             ColunaValorPorMesHeader = new ColunaTotal("Valor médio por mês", totalValorPorMes.FormatAsMoney(), eEstiloTotalColuna.Dinheiro, eCorDestaque.KPI);
         }
 
@@ -1329,15 +1329,15 @@ public partial class RelatorioVendasCliente : IRelatorioVendas, INotifyPropertyC
         var totalRepresentantes = possuiFiltro ? 0 : _virtualDatabase.Representantes.Count();
         // First throws InvalidOperationException if no configured type has TipoColuna
         // Representante, which stops the whole totals bar.
-        var tipoRepresentante = _virtualDatabase.Tipos.First(x => x.TipoColuna == Services.Model.eTipo.Representante);
+        var tipoRepresentante = _virtualDatabase.Tipos.First(x => x.TipoColuna == Cyreren.Services.Model.eTipo.Representante);
         ColunaRepresentantesHeader = new ColunaTotal(
             tipoRepresentante.DescricaoPlural,
-            possuiFiltro ? "-" : $"{totalRepresentantes.FormatAsNumeric()} {_virtualDatabase.DescricaoTipo(Services.Model.eTipo.Representante, totalRepresentantes > 1).ToLower()}",
+            possuiFiltro ? "-" : $"{totalRepresentantes.FormatAsNumeric()} {_virtualDatabase.DescricaoTipo(Cyreren.Services.Model.eTipo.Representante, totalRepresentantes > 1).ToLower()}",
             eEstiloTotalColuna.Texto, eCorDestaque.Informacao);
 
         // Chooses the masculine or feminine adjective to agree with the gender configured for the
         // representative noun.
-        var generoDaDescricao = tipoRepresentante.Genero == Services.Model.eGenero.Masculino ? "Último" : "Última";
+        var generoDaDescricao = tipoRepresentante.Genero == Cyreren.Services.Model.eGenero.Masculino ? "Último" : "Última";
         ColunaUltimoRepresentanteHeader = new ColunaTotal(generoDaDescricao + ' ' + tipoRepresentante.DescricaoSingular, "-", eEstiloTotalColuna.Texto, eCorDestaque.Informacao);
 
         ColunaCnpjHeader = new ColunaTotal("CNPJ", "-", eEstiloTotalColuna.Texto, eCorDestaque.Informacao);
@@ -1347,28 +1347,28 @@ public partial class RelatorioVendasCliente : IRelatorioVendas, INotifyPropertyC
         // Cities are counted by state-and-city pair, since anonymous types compare by value. Two
         // cities with the same name in different states count as 2.
         var totalCidades = clientes.Select(x => new { x.Estado, x.Cidade }).Distinct().Count();
-        ColunaCidadeHeader = new ColunaTotal("Cidade", $"{totalCidades} {_virtualDatabase.DescricaoTipo(Services.Model.eTipo.Cidade, totalCidades > 1).ToLower()}", eEstiloTotalColuna.Texto, eCorDestaque.Informacao);
+        ColunaCidadeHeader = new ColunaTotal("Cidade", $"{totalCidades} {_virtualDatabase.DescricaoTipo(Cyreren.Services.Model.eTipo.Cidade, totalCidades > 1).ToLower()}", eEstiloTotalColuna.Texto, eCorDestaque.Informacao);
 
         // Clients with no state still add one distinct value to this count.
         var totalEstados = clientes.Select(x => x.Estado).Distinct().Count();
-        ColunaEstadoHeader = new ColunaTotal("Estado", $"{totalEstados} {_virtualDatabase.DescricaoTipo(Services.Model.eTipo.Estado, totalEstados > 1).ToLower()}", eEstiloTotalColuna.Texto, eCorDestaque.Informacao);
+        ColunaEstadoHeader = new ColunaTotal("Estado", $"{totalEstados} {_virtualDatabase.DescricaoTipo(Cyreren.Services.Model.eTipo.Estado, totalEstados > 1).ToLower()}", eEstiloTotalColuna.Texto, eCorDestaque.Informacao);
 
         ColunaCEPHeader = new ColunaTotal("CEP", "-", eEstiloTotalColuna.Texto, eCorDestaque.Informacao);
         ColunaTelefoneHeader = new ColunaTotal("Telefone", "-", eEstiloTotalColuna.Texto, eCorDestaque.Informacao);
         ColunaEmailHeader = new ColunaTotal("Email", "-", eEstiloTotalColuna.Texto, eCorDestaque.Informacao);
         ColunaObservacoesHeader = new ColunaTotal("Observações", "-", eEstiloTotalColuna.Texto, eCorDestaque.Informacao);
 
-        ColunaCampo1Header = FormataColunaCampoAdicional(Services.Model.eTipo.Campo1, vm => vm.Campo1);
-        ColunaCampo2Header = FormataColunaCampoAdicional(Services.Model.eTipo.Campo2, vm => vm.Campo2);
-        ColunaCampo3Header = FormataColunaCampoAdicional(Services.Model.eTipo.Campo3, vm => vm.Campo3);
-        ColunaCampo4Header = FormataColunaCampoAdicional(Services.Model.eTipo.Campo4, vm => vm.Campo4);
-        ColunaCampo5Header = FormataColunaCampoAdicional(Services.Model.eTipo.Campo5, vm => vm.Campo5);
+        ColunaCampo1Header = FormataColunaCampoAdicional(Cyreren.Services.Model.eTipo.Campo1, vm => vm.Campo1);
+        ColunaCampo2Header = FormataColunaCampoAdicional(Cyreren.Services.Model.eTipo.Campo2, vm => vm.Campo2);
+        ColunaCampo3Header = FormataColunaCampoAdicional(Cyreren.Services.Model.eTipo.Campo3, vm => vm.Campo3);
+        ColunaCampo4Header = FormataColunaCampoAdicional(Cyreren.Services.Model.eTipo.Campo4, vm => vm.Campo4);
+        ColunaCampo5Header = FormataColunaCampoAdicional(Cyreren.Services.Model.eTipo.Campo5, vm => vm.Campo5);
 
         // Returns null when the field type is inactive, leaving that header null. Otherwise it
         // counts distinct values among the visible clients, and a null or an empty value each
         // counts as one value. A count of 1 takes the singular noun; any other count, including 0,
         // takes the plural. The title is always the singular label.
-        ColunaTotal FormataColunaCampoAdicional(Services.Model.eTipo tipo, Func<RelatorioVendasClienteList, string> getValorFromVM)
+        ColunaTotal FormataColunaCampoAdicional(Cyreren.Services.Model.eTipo tipo, Func<RelatorioVendasClienteList, string> getValorFromVM)
         {
 
             if (!_virtualDatabase.TipoEstaAtivo(tipo))
@@ -1401,11 +1401,11 @@ public partial class RelatorioVendasCliente : IRelatorioVendas, INotifyPropertyC
         ColunaValor4Visivel = _virtualDatabase.PossuiValor4;
         ColunaValor5Visivel = _virtualDatabase.PossuiValor5;
 
-        ColunaCampo1Visivel = _virtualDatabase.TipoEstaAtivo(Services.Model.eTipo.Campo1);
-        ColunaCampo2Visivel = _virtualDatabase.TipoEstaAtivo(Services.Model.eTipo.Campo2);
-        ColunaCampo3Visivel = _virtualDatabase.TipoEstaAtivo(Services.Model.eTipo.Campo3);
-        ColunaCampo4Visivel = _virtualDatabase.TipoEstaAtivo(Services.Model.eTipo.Campo4);
-        ColunaCampo5Visivel = _virtualDatabase.TipoEstaAtivo(Services.Model.eTipo.Campo5);
+        ColunaCampo1Visivel = _virtualDatabase.TipoEstaAtivo(Cyreren.Services.Model.eTipo.Campo1);
+        ColunaCampo2Visivel = _virtualDatabase.TipoEstaAtivo(Cyreren.Services.Model.eTipo.Campo2);
+        ColunaCampo3Visivel = _virtualDatabase.TipoEstaAtivo(Cyreren.Services.Model.eTipo.Campo3);
+        ColunaCampo4Visivel = _virtualDatabase.TipoEstaAtivo(Cyreren.Services.Model.eTipo.Campo4);
+        ColunaCampo5Visivel = _virtualDatabase.TipoEstaAtivo(Cyreren.Services.Model.eTipo.Campo5);
     }
 
     /// <summary>
@@ -1459,7 +1459,7 @@ public partial class RelatorioVendasCliente : IRelatorioVendas, INotifyPropertyC
         // SelectedItems is read whole on every change, so the raised list always holds the full
         // current selection, not just the rows added or removed.
         var filtros = dataGrid.SelectedItems.Cast<RelatorioVendasClienteList>()
-            .Select(item => new Services.Model.Filtro(Services.Model.eTipo.Cliente, item.ClienteID, item.Nome));
+            .Select(item => new Cyreren.Services.Model.Filtro(Cyreren.Services.Model.eTipo.Cliente, item.ClienteID, item.Nome));
 
         FiltrosSelecionadosAlterados.Invoke(this, new FiltrosSelecionadosRelatorioEventArgs(filtros.ToList()));
         // A new array is built on every change, so the reference-equality check in the setter

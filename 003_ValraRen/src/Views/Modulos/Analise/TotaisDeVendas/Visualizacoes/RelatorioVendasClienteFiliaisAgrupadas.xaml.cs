@@ -5,9 +5,7 @@ using ValraRen.Helpers.Extensions;
 using ValraRen.Model;
 using ValraRen.Services;
 using ValraRen.VirtualDatabase.DataModel;
-using Cyreren.Services.Interfaces;
 using Cyreren.Services.Model;
-using Cyreren.Services.Services.Desktop;
 using System.Collections.Generic;
 using System.ComponentModel;
 using System.Data;
@@ -1710,7 +1708,7 @@ namespace ValraRen.Views.Modulos.Analise.TotaisDeVendas.Visualizacoes
         /// <summary>
         /// Selection filters are also emitted as ClienteRede, matching this value.
         /// </summary>
-        eTipo _TipoFiltro = eTipo.ClienteRede;
+        eTipo _TipoFiltro = eTipo.ClienteFilial;
         public eTipo TipoFiltro
         {
             get
@@ -1835,7 +1833,7 @@ namespace ValraRen.Views.Modulos.Analise.TotaisDeVendas.Visualizacoes
                 ColunaRentabilidadePercentualHeader = new ColunaTotal("% Rentabilidade", totalRentabilidadePercentual.FormatAsPercentage(), eEstiloTotalColuna.Percentual, eCorDestaque.Valor);
             }
 
-            int totalQuantidade = repositorio.Sum(v => v.Quantidade);
+            double totalQuantidade = repositorio.Sum(v => v.Quantidade);
             float totalQuantidadePercentual = selecaoTodos ? 1 : repositorio.Sum(r => r.QuantidadePercentual);
             ColunaQuantidadeHeader = new ColunaTotal("Quantidade", totalQuantidade.FormatAsNumeric(), eEstiloTotalColuna.Numerico, eCorDestaque.Valor);
             ColunaQuantidadePercentualHeader = new ColunaTotal("% Quantidade", totalQuantidadePercentual.FormatAsPercentage(), eEstiloTotalColuna.Percentual, eCorDestaque.Valor);
@@ -1976,7 +1974,7 @@ namespace ValraRen.Views.Modulos.Analise.TotaisDeVendas.Visualizacoes
             {
                 // Converted to double for the KPI calculator. The months come from the database's
                 // selected date range, not from the dates of the visible rows.
-                decimal valorMedioPorMes = CalculadoraKPI.ValorMedioPorMes(Convert.ToDouble(totalValor), _virtualDatabase.DataInicialSelecionada, _virtualDatabase.DataFinalSelecionada);
+                decimal valorMedioPorMes = CalculadoraKPI.ValorMedioPorMes(Convert.ToDecimal(totalValor), _virtualDatabase.DataInicialSelecionada, _virtualDatabase.DataFinalSelecionada);
                 ColunaValorPorMesHeader = new ColunaTotal("Valor médio por mês", valorMedioPorMes.FormatAsMoney(), eEstiloTotalColuna.Dinheiro, eCorDestaque.KPI);
             }
 
@@ -2009,11 +2007,11 @@ namespace ValraRen.Views.Modulos.Analise.TotaisDeVendas.Visualizacoes
 
             ColunaEmailsHeader = new ColunaTotal("Emails", "-", eEstiloTotalColuna.Texto, eCorDestaque.Informacao);
 
-            ColunaCampos1Header = FormataColunaCampoAdicional(eTipo.Campos1, vm => vm.Campos1);
-            ColunaCampos2Header = FormataColunaCampoAdicional(eTipo.Campos2, vm => vm.Campos2);
-            ColunaCampos3Header = FormataColunaCampoAdicional(eTipo.Campos3, vm => vm.Campos3);
-            ColunaCampos4Header = FormataColunaCampoAdicional(eTipo.Campos4, vm => vm.Campos4);
-            ColunaCampos5Header = FormataColunaCampoAdicional(eTipo.Campos5, vm => vm.Campos5);
+            ColunaCampos1Header = FormataColunaCampoAdicional(eTipo.ClienteCampo1, vm => vm.Campos1);
+            ColunaCampos2Header = FormataColunaCampoAdicional(eTipo.ClienteCampo2, vm => vm.Campos2);
+            ColunaCampos3Header = FormataColunaCampoAdicional(eTipo.ClienteCampo3, vm => vm.Campos3);
+            ColunaCampos4Header = FormataColunaCampoAdicional(eTipo.ClienteCampo4, vm => vm.Campos4);
+            ColunaCampos5Header = FormataColunaCampoAdicional(eTipo.ClienteCampo5, vm => vm.Campos5);
 
             // Returns null when the field type is inactive, leaving the header empty;
             // VisibilidadeColunas hides that column in the same case. Distinct values are counted
@@ -2048,11 +2046,11 @@ namespace ValraRen.Views.Modulos.Analise.TotaisDeVendas.Visualizacoes
             ColunaValor4Visivel = _virtualDatabase.PossuiValor4;
             ColunaValor5Visivel = _virtualDatabase.PossuiValor5;
 
-            ColunaCampos1Visivel = _virtualDatabase.TipoEstaAtivo(eTipo.Campos1);
-            ColunaCampos2Visivel = _virtualDatabase.TipoEstaAtivo(eTipo.Campos2);
-            ColunaCampos3Visivel = _virtualDatabase.TipoEstaAtivo(eTipo.Campos3);
-            ColunaCampos4Visivel = _virtualDatabase.TipoEstaAtivo(eTipo.Campos4);
-            ColunaCampos5Visivel = _virtualDatabase.TipoEstaAtivo(eTipo.Campos5);
+            ColunaCampos1Visivel = _virtualDatabase.TipoEstaAtivo(eTipo.ClienteCampo1);
+            ColunaCampos2Visivel = _virtualDatabase.TipoEstaAtivo(eTipo.ClienteCampo2);
+            ColunaCampos3Visivel = _virtualDatabase.TipoEstaAtivo(eTipo.ClienteCampo3);
+            ColunaCampos4Visivel = _virtualDatabase.TipoEstaAtivo(eTipo.ClienteCampo4);
+            ColunaCampos5Visivel = _virtualDatabase.TipoEstaAtivo(eTipo.ClienteCampo5);
         }
 
         /// <summary>
@@ -2120,7 +2118,7 @@ namespace ValraRen.Views.Modulos.Analise.TotaisDeVendas.Visualizacoes
                         cliente.ID,
                         cliente.Nome
                     })
-                .Select(cliente => new Filtro(eTipo.ClienteRede, cliente.ID, cliente.Nome))
+                .Select(cliente => new Filtro(eTipo.ClienteFilial, cliente.ID, cliente.Nome))
                 .ToList();
 
             // Raised on every selection change, including when the selection becomes empty; in

@@ -5,7 +5,7 @@ using ValraRen.VirtualDatabase.DataModel;
 
 namespace ValraRen.Views.Modulos.Analise.TotaisDeVendas.Visualizacoes
 {
-    public class RelatorioVendasClienteFiliaisAgrupadasList
+    public partial class RelatorioVendasClienteFiliaisAgrupadasList
     {
         public int ID { get; set; }
         public int Filiais { get; set; }
@@ -17,7 +17,7 @@ namespace ValraRen.Views.Modulos.Analise.TotaisDeVendas.Visualizacoes
         public float ValorPercentual { get; set; }
         public decimal Rentabilidade { get; set; }
         public float RentabilidadePercentual { get; set; }
-        public int Quantidade { get; set; }
+        public double Quantidade { get; set; }
         public float QuantidadePercentual { get; set; }
         public double Litros { get; set; }
         public float LitrosPercentual { get; set; }

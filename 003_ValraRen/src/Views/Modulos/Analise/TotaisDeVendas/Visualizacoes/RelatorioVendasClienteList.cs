@@ -1,5 +1,4 @@
 using Cyreren.Helpers.Extensions;
-using ValraRen.VirtualDatabase.DataModel.ModeloAgrupamento;
 using System;
 using System.Collections.Generic;
 using System.Linq;
@@ -22,7 +21,7 @@ namespace ValraRen.Views.Modulos.Analise.TotaisDeVendas.Visualizacoes
         public float ValorPercentual { get; set; }
         public decimal Rentabilidade { get; set; }
         public float RentabilidadePercentual { get; set; }
-        public int Quantidade { get; set; }
+        public double Quantidade { get; set; }
         public float QuantidadePercentual { get; set; }
         public double Litros { get; set; }
         public float LitrosPercentual { get; set; }

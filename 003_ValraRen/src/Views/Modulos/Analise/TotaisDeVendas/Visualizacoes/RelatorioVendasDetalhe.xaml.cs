@@ -31,7 +31,7 @@ namespace ValraRen.Views.Modulos.Analise.TotaisDeVendas.Visualizacoes
         #endregion
 
         #region Atributos
-        private readonly BI.VirtualDatabase.DataModel.Database _virtualDatabase;
+        private readonly Database _virtualDatabase;
         private List<RelatorioVendasDetalheList>? _repositorio;
         private readonly Progress<double> _progresso;
         #endregion
@@ -152,7 +152,7 @@ namespace ValraRen.Views.Modulos.Analise.TotaisDeVendas.Visualizacoes
         /// TipoFiltro picks the category the rows are grouped by. permiteExportar only sets the
         /// clipboard copy mode.
         /// </summary>
-        public RelatorioVendasDetalhe(BI.VirtualDatabase.DataModel.Database database, bool permiteExportar, eTipo tipo)
+        public RelatorioVendasDetalhe(Database database, bool permiteExportar, eTipo tipo)
         {
             InitializeComponent();
             TipoFiltro = tipo;

@@ -26,7 +26,7 @@ namespace ValraRen.Views.Modulos.Analise.TotaisDeVendas.Visualizacoes
         public float ValorPercentual { get; set; }
         public decimal RentabilidadeTotal { get; set; }
         public float RentabilidadePercentual { get; set; }
-        public int Quantidade { get; set; }
+        public double Quantidade { get; set; }
         public float QuantidadePercentual { get; set; }
         public double Litros { get; set; }
         public float LitrosPercentual { get; set; }
@@ -108,7 +108,7 @@ namespace ValraRen.Views.Modulos.Analise.TotaisDeVendas.Visualizacoes
             // its share of the whole. When a measure is switched off, its total stays zero.
             decimal valorTotal = virtualDatabase.PossuiValor ? virtualDatabase.VendasProduto.Sum(v => v.Valor) : decimal.Zero;
             decimal rentabilidadeTotal = virtualDatabase.PossuiRentabilidade ? virtualDatabase.VendasProduto.Sum(v => v.Rentabilidade) : decimal.Zero;
-            int quantidadeTotal = virtualDatabase.VendasProduto.Sum(v => v.Quantidade);
+            double quantidadeTotal = virtualDatabase.VendasProduto.Sum(v => v.Quantidade);
             double quilosTotal = virtualDatabase.PossuiQuilos ? virtualDatabase.VendasProduto.Sum(v => v.Quilos) : 0;
             double litrosTotal = virtualDatabase.PossuiLitros ? virtualDatabase.VendasProduto.Sum(v => v.Litros) : 0;
             double metrosTotal = virtualDatabase.PossuiMetros ? virtualDatabase.VendasProduto.Sum(v => v.Metros) : 0;
@@ -187,7 +187,7 @@ namespace ValraRen.Views.Modulos.Analise.TotaisDeVendas.Visualizacoes
                     DiasEntrePedidos = vendasDoGrupo.Count() == 1 ? null : diasEntrePedidos,
                     ValorUltimaVenda = valorUltimaVenda,
                     ValorMedioPorDia = valorMedioPorDia,
-                    PrecoMedioProduto = (valor / Math.Max(1, quantidade))
+                    PrecoMedioProduto = (valor / (decimal)Math.Max(1, quantidade))
                 };
         }
     }

@@ -1,6 +1,5 @@
 using Microsoft.Win32;
 using PropertyChanged;
-using ValraRen.Extensions;
 using ValraRen.Helpers;
 using ValraRen.Helpers.Extensions;
 using ValraRen.Model;
@@ -135,7 +134,7 @@ namespace ValraRen.Views.Modulos.Analise.TotaisDeVendas.Visualizacoes
 
         public bool PermiteBusca => true;
 
-        public Services.Model.eTipo TipoFiltro => Services.Model.eTipo.Nota;
+        public Cyreren.Services.Model.eTipo TipoFiltro => Cyreren.Services.Model.eTipo.NF;
 
         public string Nome => "Relatório de vendas por nota";
 
@@ -221,7 +220,7 @@ namespace ValraRen.Views.Modulos.Analise.TotaisDeVendas.Visualizacoes
             decimal valor5 = VirtualDatabase.PossuiValor5 ? list.Sum(v => v.Valor5) : decimal.Zero;
             // Sum over int is checked, so a total quantity beyond the int range throws instead of
             // wrapping.
-            int quantidade = list.Sum(v => v.Quantidade);
+            double quantidade = list.Sum(v => v.Quantidade);
 
             int pedidos = list.Count;
             // Only exactly one uses the singular, so zero orders reads as plural.
@@ -232,7 +231,7 @@ namespace ValraRen.Views.Modulos.Analise.TotaisDeVendas.Visualizacoes
             int clientes = list.Select(r => r.ClienteID).Distinct().Count();
             // DescricaoTipo gets plural only for more than one, so zero and one both use the
             // singular. The extra-field headers below switch on exactly one instead.
-            ClienteHeader = new ColunaTotal("Cliente", $"{clientes.FormatAsNumeric()} {VirtualDatabase.DescricaoTipo(Services.Model.eTipo.Cliente, clientes > 1).ToLower()}", eEstiloTotalColuna.Texto, eCorDestaque.Informacao);
+            ClienteHeader = new ColunaTotal("Cliente", $"{clientes.FormatAsNumeric()} {VirtualDatabase.DescricaoTipo(Cyreren.Services.Model.eTipo.Cliente, clientes > 1).ToLower()}", eEstiloTotalColuna.Texto, eCorDestaque.Informacao);
 
             // Min and Max over an empty list can throw, so with no rows both dates stay empty and
             // the header reads only " à ".
@@ -273,7 +272,7 @@ namespace ValraRen.Views.Modulos.Analise.TotaisDeVendas.Visualizacoes
 
             if (VirtualDatabase.PossuiQuilos)
             {
-                string quilosDescricaoDescricao = VirtualDatabase.DescricaoTipoPlural(Services.Model.eTipo.Quilos);
+                string quilosDescricaoDescricao = VirtualDatabase.DescricaoTipoPlural(Cyreren.Services.Model.eTipo.Quilos);
                 double quilosTotal = VirtualDatabase.PossuiQuilos ? list.Sum(r => r.Quilos) : 0;
                 QuilosHeader = new ColunaTotal(quilosDescricaoDescricao, quilosTotal.FormatAsNumericWithDecimalPlaces(2), eEstiloTotalColuna.Numerico, eCorDestaque.Valor);
                 float quilosPercentual = MostraPercentual ? list.Sum(r => r.QuilosPercentual) : 1;
@@ -282,7 +281,7 @@ namespace ValraRen.Views.Modulos.Analise.TotaisDeVendas.Visualizacoes
 
             if (VirtualDatabase.PossuiLitros)
             {
-                string litrosDescricao = VirtualDatabase.DescricaoTipoPlural(Services.Model.eTipo.Litros);
+                string litrosDescricao = VirtualDatabase.DescricaoTipoPlural(Cyreren.Services.Model.eTipo.Litros);
                 double litrosTotal = VirtualDatabase.PossuiLitros ? list.Sum(r => r.Litros) : 0;
                 LitrosHeader = new ColunaTotal(litrosDescricao, litrosTotal.FormatAsNumericWithDecimalPlaces(2), eEstiloTotalColuna.Numerico, eCorDestaque.Valor);
                 float litrosPercentual = MostraPercentual ? list.Sum(r => r.LitrosPercentual) : 1;
@@ -291,7 +290,7 @@ namespace ValraRen.Views.Modulos.Analise.TotaisDeVendas.Visualizacoes
 
             if (VirtualDatabase.PossuiMetros)
             {
-                string metrosDescricao = VirtualDatabase.DescricaoTipoPlural(Services.Model.eTipo.Metros);
+                string metrosDescricao = VirtualDatabase.DescricaoTipoPlural(Cyreren.Services.Model.eTipo.Metros);
                 double metrosTotal = VirtualDatabase.PossuiMetros ? list.Sum(r => r.Metros) : 0;
                 MetrosHeader = new ColunaTotal(metrosDescricao, metrosTotal.FormatAsNumericWithDecimalPlaces(2), eEstiloTotalColuna.Numerico, eCorDestaque.Valor);
                 float metrosPercentual = MostraPercentual ? list.Sum(r => r.MetrosPercentual) : 1;
@@ -300,7 +299,7 @@ namespace ValraRen.Views.Modulos.Analise.TotaisDeVendas.Visualizacoes
 
             if (VirtualDatabase.PossuiValor1)
             {
-                string valor1Descricao = VirtualDatabase.DescricaoTipoPlural(Services.Model.eTipo.Valor1);
+                string valor1Descricao = VirtualDatabase.DescricaoTipoPlural(Cyreren.Services.Model.eTipo.Valor1);
                 Valor1Header = new ColunaTotal(valor1Descricao, valor1.FormatAsMoney(), eEstiloTotalColuna.Dinheiro, eCorDestaque.Valor);
                 float valor1Percentual = MostraPercentual ? list.Sum(x => x.Valor1Percentual) : 1;
                 Valor1PercentualHeader = new ColunaTotal($"% {valor1Descricao}", valor1Percentual.FormatAsPercentage(), eEstiloTotalColuna.Percentual, eCorDestaque.Valor);
@@ -308,7 +307,7 @@ namespace ValraRen.Views.Modulos.Analise.TotaisDeVendas.Visualizacoes
 
             if (VirtualDatabase.PossuiValor2)
             {
-                string valor2Descricao = VirtualDatabase.DescricaoTipoPlural(Services.Model.eTipo.Valor2);
+                string valor2Descricao = VirtualDatabase.DescricaoTipoPlural(Cyreren.Services.Model.eTipo.Valor2);
                 Valor2Header = new ColunaTotal(valor2Descricao, valor2.FormatAsMoney(), eEstiloTotalColuna.Dinheiro, eCorDestaque.Valor);
                 float valor2Percentual = MostraPercentual ? list.Sum(x => x.Valor2Percentual) : 1;
                 Valor2PercentualHeader = new ColunaTotal($"% {valor2Descricao}", valor2Percentual.FormatAsPercentage(), eEstiloTotalColuna.Percentual, eCorDestaque.Valor);
@@ -316,7 +315,7 @@ namespace ValraRen.Views.Modulos.Analise.TotaisDeVendas.Visualizacoes
 
             if (VirtualDatabase.PossuiValor3)
             {
-                string valor3Descricao = VirtualDatabase.DescricaoTipoPlural(Services.Model.eTipo.Valor3);
+                string valor3Descricao = VirtualDatabase.DescricaoTipoPlural(Cyreren.Services.Model.eTipo.Valor3);
                 Valor3Header = new ColunaTotal(valor3Descricao, valor3.FormatAsMoney(), eEstiloTotalColuna.Dinheiro, eCorDestaque.Valor);
                 float valor3Percentual = MostraPercentual ? list.Sum(x => x.Valor3Percentual) : 1;
                 Valor3PercentualHeader = new ColunaTotal($"% {valor3Descricao}", valor3Percentual.FormatAsPercentage(), eEstiloTotalColuna.Percentual, eCorDestaque.Valor);
@@ -324,7 +323,7 @@ namespace ValraRen.Views.Modulos.Analise.TotaisDeVendas.Visualizacoes
 
             if (VirtualDatabase.PossuiValor4)
             {
-                string valor4Descricao = VirtualDatabase.DescricaoTipoPlural(Services.Model.eTipo.Valor4);
+                string valor4Descricao = VirtualDatabase.DescricaoTipoPlural(Cyreren.Services.Model.eTipo.Valor4);
                 Valor4Header = new ColunaTotal(valor4Descricao, valor4.FormatAsMoney(), eEstiloTotalColuna.Dinheiro, eCorDestaque.Valor);
                 float valor4Percentual = MostraPercentual ? list.Sum(x => x.Valor4Percentual) : 1;
                 Valor4PercentualHeader = new ColunaTotal($"% {valor4Descricao}", valor4Percentual.FormatAsPercentage(), eEstiloTotalColuna.Percentual, eCorDestaque.Valor);
@@ -332,7 +331,7 @@ namespace ValraRen.Views.Modulos.Analise.TotaisDeVendas.Visualizacoes
 
             if (VirtualDatabase.PossuiValor5)
             {
-                string valor5Descricao = VirtualDatabase.DescricaoTipoPlural(Services.Model.eTipo.Valor5);
+                string valor5Descricao = VirtualDatabase.DescricaoTipoPlural(Cyreren.Services.Model.eTipo.Valor5);
                 Valor5Header = new ColunaTotal(valor5Descricao, valor5.FormatAsMoney(), eEstiloTotalColuna.Dinheiro, eCorDestaque.Valor);
                 float valor5Percentual = MostraPercentual ? list.Sum(x => x.Valor5Percentual) : 1;
                 Valor5PercentualHeader = new ColunaTotal($"% {valor5Descricao}", valor5Percentual.FormatAsPercentage(), eEstiloTotalColuna.Percentual, eCorDestaque.Valor);
@@ -345,35 +344,35 @@ namespace ValraRen.Views.Modulos.Analise.TotaisDeVendas.Visualizacoes
             // These counts show how many distinct values of each dimension appear among the
             // visible rows.
             int filiais = list.Select(r => r.Filial).Distinct().Count();
-            FilialHeader = new ColunaTotal(VirtualDatabase.DescricaoTipoSingular(Services.Model.eTipo.Filial), $"{filiais.FormatAsNumeric()} {VirtualDatabase.DescricaoTipo(Services.Model.eTipo.Filial, filiais > 1).ToLower()}", eEstiloTotalColuna.Texto, eCorDestaque.Informacao);
+            FilialHeader = new ColunaTotal(VirtualDatabase.DescricaoTipoSingular(Cyreren.Services.Model.eTipo.Filial), $"{filiais.FormatAsNumeric()} {VirtualDatabase.DescricaoTipo(Cyreren.Services.Model.eTipo.Filial, filiais > 1).ToLower()}", eEstiloTotalColuna.Texto, eCorDestaque.Informacao);
 
             int regioes = list.Select(r => r.Regiao).Distinct().Count();
-            RegiaoHeader = new ColunaTotal(VirtualDatabase.DescricaoTipoSingular(Services.Model.eTipo.Regiao), $"{regioes.FormatAsNumeric()} {VirtualDatabase.DescricaoTipo(Services.Model.eTipo.Regiao, regioes > 1).ToLower()}", eEstiloTotalColuna.Texto, eCorDestaque.Informacao);
+            RegiaoHeader = new ColunaTotal(VirtualDatabase.DescricaoTipoSingular(Cyreren.Services.Model.eTipo.Regiao), $"{regioes.FormatAsNumeric()} {VirtualDatabase.DescricaoTipo(Cyreren.Services.Model.eTipo.Regiao, regioes > 1).ToLower()}", eEstiloTotalColuna.Texto, eCorDestaque.Informacao);
 
             int representantes = list.Select(r => r.Representante).Distinct().Count();
-            RepresentanteHeader = new ColunaTotal(VirtualDatabase.DescricaoTipoSingular(Services.Model.eTipo.Representante), $"{representantes.FormatAsNumeric()} {VirtualDatabase.DescricaoTipo(Services.Model.eTipo.Representante, representantes > 1).ToLower()}", eEstiloTotalColuna.Texto, eCorDestaque.Informacao);
+            RepresentanteHeader = new ColunaTotal(VirtualDatabase.DescricaoTipoSingular(Cyreren.Services.Model.eTipo.Representante), $"{representantes.FormatAsNumeric()} {VirtualDatabase.DescricaoTipo(Cyreren.Services.Model.eTipo.Representante, representantes > 1).ToLower()}", eEstiloTotalColuna.Texto, eCorDestaque.Informacao);
 
             int gerentes = list.Select(r => r.Gerente).Distinct().Count();
-            GerenteHeader = new ColunaTotal(VirtualDatabase.DescricaoTipoSingular(Services.Model.eTipo.Gerente), $"{gerentes.FormatAsNumeric()} {VirtualDatabase.DescricaoTipo(Services.Model.eTipo.Gerente, gerentes > 1).ToLower()}", eEstiloTotalColuna.Texto, eCorDestaque.Informacao);
+            GerenteHeader = new ColunaTotal(VirtualDatabase.DescricaoTipoSingular(Cyreren.Services.Model.eTipo.Gerente), $"{gerentes.FormatAsNumeric()} {VirtualDatabase.DescricaoTipo(Cyreren.Services.Model.eTipo.Gerente, gerentes > 1).ToLower()}", eEstiloTotalColuna.Texto, eCorDestaque.Informacao);
 
             int canais = list.Select(r => r.Canal).Distinct().Count();
-            CanalHeader = new ColunaTotal(VirtualDatabase.DescricaoTipoSingular(Services.Model.eTipo.Canal), $"{canais.FormatAsNumeric()} {VirtualDatabase.DescricaoTipo(Services.Model.eTipo.Canal, canais > 1).ToLower()}", eEstiloTotalColuna.Texto, eCorDestaque.Informacao);
+            CanalHeader = new ColunaTotal(VirtualDatabase.DescricaoTipoSingular(Cyreren.Services.Model.eTipo.Canal), $"{canais.FormatAsNumeric()} {VirtualDatabase.DescricaoTipo(Cyreren.Services.Model.eTipo.Canal, canais > 1).ToLower()}", eEstiloTotalColuna.Texto, eCorDestaque.Informacao);
 
             int segmentos = list.Select(r => r.Segmento).Distinct().Count();
-            SegmentoHeader = new ColunaTotal(VirtualDatabase.DescricaoTipoSingular(Services.Model.eTipo.Segmento), $"{segmentos.FormatAsNumeric()} {VirtualDatabase.DescricaoTipo(Services.Model.eTipo.Segmento, segmentos > 1).ToLower()}", eEstiloTotalColuna.Texto, eCorDestaque.Informacao);
+            SegmentoHeader = new ColunaTotal(VirtualDatabase.DescricaoTipoSingular(Cyreren.Services.Model.eTipo.Segmento), $"{segmentos.FormatAsNumeric()} {VirtualDatabase.DescricaoTipo(Cyreren.Services.Model.eTipo.Segmento, segmentos > 1).ToLower()}", eEstiloTotalColuna.Texto, eCorDestaque.Informacao);
 
             int coringas = list.Select(r => r.Coringa).Distinct().Count();
-            CoringaHeader = new ColunaTotal(VirtualDatabase.DescricaoTipoSingular(Services.Model.eTipo.Coringa), $"{coringas.FormatAsNumeric()} {VirtualDatabase.DescricaoTipo(Services.Model.eTipo.Coringa, coringas > 1).ToLower()}", eEstiloTotalColuna.Texto, eCorDestaque.Informacao);
+            CoringaHeader = new ColunaTotal(VirtualDatabase.DescricaoTipoSingular(Cyreren.Services.Model.eTipo.Coringa), $"{coringas.FormatAsNumeric()} {VirtualDatabase.DescricaoTipo(Cyreren.Services.Model.eTipo.Coringa, coringas > 1).ToLower()}", eEstiloTotalColuna.Texto, eCorDestaque.Informacao);
 
-            Campo1Header = FormataColunaCampoAdicional(Services.Model.eTipo.Campo1, vm => vm.Campo1);
-            Campo2Header = FormataColunaCampoAdicional(Services.Model.eTipo.Campo2, vm => vm.Campo2);
-            Campo3Header = FormataColunaCampoAdicional(Services.Model.eTipo.Campo3, vm => vm.Campo3);
-            Campo4Header = FormataColunaCampoAdicional(Services.Model.eTipo.Campo4, vm => vm.Campo4);
-            Campo5Header = FormataColunaCampoAdicional(Services.Model.eTipo.Campo5, vm => vm.Campo5);
+            Campo1Header = FormataColunaCampoAdicional(Cyreren.Services.Model.eTipo.Campo1, vm => vm.Campo1);
+            Campo2Header = FormataColunaCampoAdicional(Cyreren.Services.Model.eTipo.Campo2, vm => vm.Campo2);
+            Campo3Header = FormataColunaCampoAdicional(Cyreren.Services.Model.eTipo.Campo3, vm => vm.Campo3);
+            Campo4Header = FormataColunaCampoAdicional(Cyreren.Services.Model.eTipo.Campo4, vm => vm.Campo4);
+            Campo5Header = FormataColunaCampoAdicional(Cyreren.Services.Model.eTipo.Campo5, vm => vm.Campo5);
 
             // Builds the count header for an optional field. It returns null when the field type
             // is inactive, and its column is then hidden by VisibilidadeColunas.
-            ColunaTotal FormataColunaCampoAdicional(Services.Model.eTipo tipo, Func<RelatorioVendasNotaList, string> getValorFromVM)
+            ColunaTotal FormataColunaCampoAdicional(Cyreren.Services.Model.eTipo tipo, Func<RelatorioVendasNotaList, string> getValorFromVM)
             {
                 if (VirtualDatabase.TipoEstaAtivo(tipo))
                 {
@@ -414,8 +413,8 @@ namespace ValraRen.Views.Modulos.Analise.TotaisDeVendas.Visualizacoes
 
         void VisibilidadeColunas()
         {
-            NotaVisivel = VirtualDatabase.TipoEstaAtivo(Services.Model.eTipo.Nota);
-            ClienteVisivel = VirtualDatabase.TipoEstaAtivo(Services.Model.eTipo.Cliente);
+            NotaVisivel = VirtualDatabase.TipoEstaAtivo(Cyreren.Services.Model.eTipo.NF);
+            ClienteVisivel = VirtualDatabase.TipoEstaAtivo(Cyreren.Services.Model.eTipo.Cliente);
             ValorVisivel = VirtualDatabase.PossuiValor;
             RentabilidadeVisivel = VirtualDatabase.PossuiRentabilidade;
             QuilosVisivel = VirtualDatabase.PossuiQuilos;
@@ -426,25 +425,25 @@ namespace ValraRen.Views.Modulos.Analise.TotaisDeVendas.Visualizacoes
             Valor3Visivel = VirtualDatabase.PossuiValor3;
             Valor4Visivel = VirtualDatabase.PossuiValor4;
             Valor5Visivel = VirtualDatabase.PossuiValor5;
-            FilialVisivel = VirtualDatabase.TipoEstaAtivo(Services.Model.eTipo.Filial);
-            RegiaoVisivel = VirtualDatabase.TipoEstaAtivo(Services.Model.eTipo.Regiao);
-            RepresentanteVisivel = VirtualDatabase.TipoEstaAtivo(Services.Model.eTipo.Representante);
-            GerenteVisivel = VirtualDatabase.TipoEstaAtivo(Services.Model.eTipo.Gerente);
-            CanalVisivel = VirtualDatabase.TipoEstaAtivo(Services.Model.eTipo.Canal);
-            SegmentoVisivel = VirtualDatabase.TipoEstaAtivo(Services.Model.eTipo.Segmento);
-            CoringaVisivel = VirtualDatabase.TipoEstaAtivo(Services.Model.eTipo.Coringa);
-            Campo1Visivel = VirtualDatabase.TipoEstaAtivo(Services.Model.eTipo.Campo1);
-            Campo2Visivel = VirtualDatabase.TipoEstaAtivo(Services.Model.eTipo.Campo2);
-            Campo3Visivel = VirtualDatabase.TipoEstaAtivo(Services.Model.eTipo.Campo3);
-            Campo4Visivel = VirtualDatabase.TipoEstaAtivo(Services.Model.eTipo.Campo4);
-            Campo5Visivel = VirtualDatabase.TipoEstaAtivo(Services.Model.eTipo.Campo5);
+            FilialVisivel = VirtualDatabase.TipoEstaAtivo(Cyreren.Services.Model.eTipo.Filial);
+            RegiaoVisivel = VirtualDatabase.TipoEstaAtivo(Cyreren.Services.Model.eTipo.Regiao);
+            RepresentanteVisivel = VirtualDatabase.TipoEstaAtivo(Cyreren.Services.Model.eTipo.Representante);
+            GerenteVisivel = VirtualDatabase.TipoEstaAtivo(Cyreren.Services.Model.eTipo.Gerente);
+            CanalVisivel = VirtualDatabase.TipoEstaAtivo(Cyreren.Services.Model.eTipo.Canal);
+            SegmentoVisivel = VirtualDatabase.TipoEstaAtivo(Cyreren.Services.Model.eTipo.Segmento);
+            CoringaVisivel = VirtualDatabase.TipoEstaAtivo(Cyreren.Services.Model.eTipo.Coringa);
+            Campo1Visivel = VirtualDatabase.TipoEstaAtivo(Cyreren.Services.Model.eTipo.Campo1);
+            Campo2Visivel = VirtualDatabase.TipoEstaAtivo(Cyreren.Services.Model.eTipo.Campo2);
+            Campo3Visivel = VirtualDatabase.TipoEstaAtivo(Cyreren.Services.Model.eTipo.Campo3);
+            Campo4Visivel = VirtualDatabase.TipoEstaAtivo(Cyreren.Services.Model.eTipo.Campo4);
+            Campo5Visivel = VirtualDatabase.TipoEstaAtivo(Cyreren.Services.Model.eTipo.Campo5);
         }
 
         private void dataGrid_SelectionChanged(object sender, SelectionChangedEventArgs e)
         {
             // Rebuilds the whole filter list from the current selection each time, one filter per
             // selected row. An empty selection yields an empty list.
-            List<Services.Model.Filtro> filtros = dataGrid.SelectedItems.Cast<RelatorioVendasNotaList>().Select(item => new Services.Model.Filtro(TipoFiltro, item.VendaID, item.Nota)).ToList();
+            List<Cyreren.Services.Model.Filtro> filtros = dataGrid.SelectedItems.Cast<RelatorioVendasNotaList>().Select(item => new Cyreren.Services.Model.Filtro(TipoFiltro, item.VendaID, item.Nota)).ToList();
 
             FiltrosSelecionadosAlterados.Invoke(this, new FiltrosSelecionadosRelatorioEventArgs(filtros));
         }

@@ -144,7 +144,7 @@ namespace ValraRen.Views.Modulos.Analise.TotaisDeVendas.Visualizacoes
 
         public Model.eModulo TipoModulo => Model.eModulo.RelatorioVendas;
         public string Nome => "Relatório de vendas por item de nota";
-        public eTipo TipoFiltro { get; private set; } = eTipo.NaoSelecionavel;
+        public eTipo TipoFiltro { get; private set; } = eTipo.Nenhum;
         public bool PermiteBusca => true;
         /// <summary>
         /// A null _repositorio is also reported as having results. An empty list is not.
@@ -287,7 +287,7 @@ namespace ValraRen.Views.Modulos.Analise.TotaisDeVendas.Visualizacoes
             {
                 // The average price is total value over total quantity, for example 1000 / 40 =
                 // 25. A zero quantity yields 0 instead of dividing by zero.
-                var valorMedioPorProduto = totalQuantidade == 0 ? 0 : totalValor / totalQuantidade;
+                var valorMedioPorProduto = totalQuantidade == 0 ? 0 : totalValor / (decimal)totalQuantidade;
                 PrecoMedioProdutoHeader = new ColunaTotal("Preço médio por produto", valorMedioPorProduto.FormatAsMoney(), eEstiloTotalColuna.Dinheiro, eCorDestaque.KPI);
             }
             if (_virtualDatabase.PossuiValor && _virtualDatabase.PossuiRentabilidade)
@@ -305,7 +305,7 @@ namespace ValraRen.Views.Modulos.Analise.TotaisDeVendas.Visualizacoes
 
             if (_virtualDatabase.PossuiQuilos)
             {
-                var descricao = _virtualDatabase.DescricaoTipoPlural(eTipo.TotalPC6_Quilos);
+                var descricao = _virtualDatabase.DescricaoTipoPlural(eTipo.Quilos);
                 var totalQuilos = list.Sum(r => r.Quilos);
                 QuilosHeader = new ColunaTotal(descricao, totalQuilos.FormatAsNumericWithDecimalPlaces(2), eEstiloTotalColuna.Numerico, eCorDestaque.Valor);
                 var totalQuilosPercentual = possuiFiltros ? list.Sum(r => r.QuilosPercentual) : 1;
@@ -314,7 +314,7 @@ namespace ValraRen.Views.Modulos.Analise.TotaisDeVendas.Visualizacoes
 
             if (_virtualDatabase.PossuiLitros)
             {
-                var descricao = _virtualDatabase.DescricaoTipoPlural(eTipo.TotalPC7_Litros);
+                var descricao = _virtualDatabase.DescricaoTipoPlural(eTipo.Litros);
                 var totalLitros = list.Sum(r => r.Litros);
                 LitrosHeader = new ColunaTotal(descricao, totalLitros.FormatAsNumericWithDecimalPlaces(2), eEstiloTotalColuna.Numerico, eCorDestaque.Valor);
                 var totalLitrosPercentual = possuiFiltros ? list.Sum(r => r.LitrosPercentual) : 1;
@@ -323,7 +323,7 @@ namespace ValraRen.Views.Modulos.Analise.TotaisDeVendas.Visualizacoes
 
             if (_virtualDatabase.PossuiMetros)
             {
-                var descricao = _virtualDatabase.DescricaoTipoPlural(eTipo.TotalPC8_Metros);
+                var descricao = _virtualDatabase.DescricaoTipoPlural(eTipo.Metros);
                 var totalMetros = list.Sum(r => r.Metros);
                 MetrosHeader = new ColunaTotal(descricao, totalMetros.FormatAsNumericWithDecimalPlaces(2), eEstiloTotalColuna.Numerico, eCorDestaque.Valor);
                 var totalMetrosPercentual = possuiFiltros ? list.Sum(r => r.MetrosPercentual) : 1;

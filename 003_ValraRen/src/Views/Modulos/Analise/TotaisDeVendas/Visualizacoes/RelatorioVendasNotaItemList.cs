@@ -26,7 +26,7 @@ namespace ValraRen.Views.Modulos.Analise.TotaisDeVendas.Visualizacoes
 		public float ValorPercentual { get; init; }
 		public decimal Rentabilidade { get; init; }
 		public float RentabilidadePercentual { get; init; }
-		public int Quantidade { get; init; }
+		public double Quantidade { get; init; }
 		public float QuantidadePercentual { get; init; }
 		public double Litros { get; init; }
 		public float LitrosPercentual { get; init; }
@@ -83,7 +83,7 @@ namespace ValraRen.Views.Modulos.Analise.TotaisDeVendas.Visualizacoes
 			decimal rentabilidadeTotal = virtualDatabase.VendasProduto.Sum(v => v.Rentabilidade);
 			// The quantity share casts both sides to float before dividing. With integer division,
 			// 3 units out of 12 would give 0 instead of 25.
-			int quantidadeTotal = virtualDatabase.VendasProduto.Sum(v => v.Quantidade);
+			double quantidadeTotal = virtualDatabase.VendasProduto.Sum(v => v.Quantidade);
 			// When the database has no liters, the total stays 0. The line values and shares for
 			// liters are then also forced to 0, whatever the product sale holds. The same rule
 			// applies to kilos, meters and Valor1 through Valor5.
@@ -146,13 +146,13 @@ namespace ValraRen.Views.Modulos.Analise.TotaisDeVendas.Visualizacoes
 			{
 				VendaID = a.a.a.a.a.a.a.a.vendasProduto.VendaID,
 				Nota = a.a.a.a.a.a.a.a.vendas.Nota,
-				Produto = a.a.a.a.a.a.produtos.NomeExibicao,
-				Filial = a.a.a.filiais.NomeExibicao,
-				Regiao = a.a.regioes.NomeExibicao,
-				Canal = a.a.a.a.a.canais.NomeExibicao,
-				Segmento = a.segmentos.NomeExibicao,
-				Cliente = a.a.a.a.a.a.a.clientes.NomeExibicao,
-				Coringa = a.a.a.a.coringas.NomeExibicao,
+				Produto = a.a.a.a.a.a.produtos.Nome,
+				Filial = a.a.a.filiais.Nome,
+				Regiao = a.a.regioes.Nome,
+				Canal = a.a.a.a.a.canais.Nome,
+				Segmento = a.segmentos.Nome,
+				Cliente = a.a.a.a.a.a.a.clientes.Nome,
+				Coringa = a.a.a.a.coringas.Nome,
 				Valor = a.a.a.a.a.a.a.a.vendasProduto.Valor,
 				ValorPercentual = valorTotal == 0 ? 0 : (float)(a.a.a.a.a.a.a.a.vendasProduto.Valor / valorTotal) * 100f,
 				Rentabilidade = a.a.a.a.a.a.a.a.vendasProduto.Rentabilidade,

@@ -1,4 +1,3 @@
-using ValraRen.ViewModels.Extensions.Campos;
 using ValraRen.VirtualDatabase;
 using ValraRen.VirtualDatabase.DataModel;
 using System.ComponentModel.DataAnnotations;
@@ -60,7 +59,7 @@ namespace ValraRen.Views.Modulos.Analise.TotaisDeVendas.Visualizacoes
         /// <summary>
         /// Summed for every invoice regardless of database flags.
         /// </summary>
-        public int Quantidade { get; init; }
+        public double Quantidade { get; init; }
         public float QuantidadePercentual { get; init; }
 
         public double Litros { get; init; }

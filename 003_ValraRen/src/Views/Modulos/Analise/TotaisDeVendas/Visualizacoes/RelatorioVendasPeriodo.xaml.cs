@@ -1,5 +1,4 @@
 using PropertyChanged;
-using ValraRen.Extensions;
 using ValraRen.Helpers;
 using ValraRen.Helpers.Extensions;
 using ValraRen.Model;
@@ -923,11 +922,11 @@ namespace ValraRen.Views.Modulos.Analise.TotaisDeVendas.Visualizacoes
             {
                 eTipoSelecao.Dia => new Periodo(data, data),
                 eTipoSelecao.Semana => Cyreren.Helpers.Datas.Semana.GetSemana(data, _virtualDatabase.PeriodoPermitido),
-                eTipoSelecao.Mes => Mes.GetMes(data),
-                eTipoSelecao.Bimestre => Bimestre.GetBimestre(data),
-                eTipoSelecao.Trimestre => Trimestre.GetTrimestre(data),
-                eTipoSelecao.Semestre => Semestre.GetSemestre(data),
-                eTipoSelecao.Ano => new Ano(data.Year),
+                eTipoSelecao.Mes => Cyreren.Helpers.Datas.Mes.GetMes(data),
+                eTipoSelecao.Bimestre => Cyreren.Helpers.Datas.Bimestre.GetBimestre(data),
+                eTipoSelecao.Trimestre => Cyreren.Helpers.Datas.Trimestre.GetTrimestre(data),
+                eTipoSelecao.Semestre => Cyreren.Helpers.Datas.Semestre.GetSemestre(data),
+                eTipoSelecao.Ano => new Cyreren.Helpers.Datas.Ano(data.Year),
                 _ => throw new ArgumentException("Tipo de período não suportado", nameof(data))
             };
         }
@@ -994,21 +993,21 @@ namespace ValraRen.Views.Modulos.Analise.TotaisDeVendas.Visualizacoes
 
             if (_virtualDatabase.PossuiLitros)
             {
-                var nomeTipoLitros = _virtualDatabase.DescricaoTipoPlural(eTipo.Litro);
+                var nomeTipoLitros = _virtualDatabase.DescricaoTipoPlural(eTipo.Litros);
                 LitrosHeader = new ColunaTotal(nomeTipoLitros, litros.FormatAsNumericWithDecimalPlaces(2), eEstiloTotalColuna.Numerico, eCorDestaque.Valor);
                 LitrosPercentualHeader = new ColunaTotal("% " + nomeTipoLitros, "100%", eEstiloTotalColuna.Percentual, eCorDestaque.Valor);
             }
 
             if (_virtualDatabase.PossuiQuilos)
             {
-                var nomeTipoQuilos = _virtualDatabase.DescricaoTipoPlural(eTipo.Quilo);
+                var nomeTipoQuilos = _virtualDatabase.DescricaoTipoPlural(eTipo.Quilos);
                 QuilosHeader = new ColunaTotal(nomeTipoQuilos, quilos.FormatAsNumericWithDecimalPlaces(2), eEstiloTotalColuna.Numerico, eCorDestaque.Valor);
                 QuilosPercentualHeader = new ColunaTotal("% " + nomeTipoQuilos, "100%", eEstiloTotalColuna.Percentual, eCorDestaque.Valor);
             }
 
             if (_virtualDatabase.PossuiMetros)
             {
-                var nomeTipoMetros = _virtualDatabase.DescricaoTipoPlural(eTipo.Metro);
+                var nomeTipoMetros = _virtualDatabase.DescricaoTipoPlural(eTipo.Metros);
                 MetrosHeader = new ColunaTotal(nomeTipoMetros, metros.FormatAsNumericWithDecimalPlaces(2), eEstiloTotalColuna.Numerico, eCorDestaque.Valor);
                 MetrosPercentualHeader = new ColunaTotal("% " + nomeTipoMetros, "100%", eEstiloTotalColuna.Percentual, eCorDestaque.Valor);
             }

@@ -20,7 +20,7 @@ namespace ValraRen.Views.Modulos.Analise.TotaisDeVendas.Visualizacoes
 		public float ValorPercentual { get; set; }
 		public decimal RentabilidadeTotal { get; set; }
 		public float RentabilidadePercentual { get; set; }
-		public int Quantidade { get; set; }
+		public double Quantidade { get; set; }
 		public float QuantidadePercentual { get; set; }
 		public double Litros { get; set; }
 		public float LitrosPercentual { get; set; }
@@ -136,7 +136,7 @@ namespace ValraRen.Views.Modulos.Analise.TotaisDeVendas.Visualizacoes
 					   Valor5Percentual = (float)Valor5 / (float)valor5Total,
 					   Margem = (float)Rentabilidade / (float)Valor,
 					   TicketMedio = Valor / pedidos,
-					   PrecoMedioProduto = Quantidade != 0 ? Valor / Quantidade : 0,
+					   PrecoMedioProduto = Quantidade != 0 ? Valor / (decimal)Quantidade : 0,
 					   ValorPorDia = diasVendidos != 0 ? Valor / diasVendidos : Valor,
 					   Visivel = true
 				   };

@@ -43,7 +43,7 @@ namespace ValraRen.Views.Modulos.Analise.TotaisDeVendas.Visualizacoes
         public float ValorPercentual { get; set; }
         public decimal RentabilidadeTotal { get; set; }
         public float RentabilidadePercentual { get; set; }
-        public int Quantidade { get; set; }
+        public double Quantidade { get; set; }
         public float QuantidadePercentual { get; set; }
         /// <summary>
         /// This is the period sum converted to double. Quilos and Metros follow the same rule.
@@ -103,7 +103,7 @@ namespace ValraRen.Views.Modulos.Analise.TotaisDeVendas.Visualizacoes
             // percentage is a period figure divided by one of these totals.
             decimal valorTotal = virtualDatabase.VendasProduto.Sum(v => v.Valor);
             decimal rentabilidadeTotal = virtualDatabase.VendasProduto.Sum(v => v.Rentabilidade);
-            int quantidadeTotal = virtualDatabase.VendasProduto.Sum(v => v.Quantidade);
+            double quantidadeTotal = virtualDatabase.VendasProduto.Sum(v => v.Quantidade);
             double quilosTotal = virtualDatabase.VendasProduto.Sum(v => v.Quilos);
             double litrosTotal = virtualDatabase.VendasProduto.Sum(v => v.Litros);
             double metrosTotal = virtualDatabase.VendasProduto.Sum(v => v.Metros);
@@ -154,7 +154,7 @@ namespace ValraRen.Views.Modulos.Analise.TotaisDeVendas.Visualizacoes
                                                     Clientes = a.a.a.a.a.a.a.a.a.a.a.a.a.a.g.Select(v => v.vendas.ClienteID).Distinct().Count(),
                                                     ValorPercentual = (float)(a.a.a.a.a.a.a.a.a.a.a.a.ValorTotal / valorTotal),
                                                     RentabilidadePercentual = (float)(a.a.a.a.a.a.a.a.a.a.a.RentabilidadeTotal / rentabilidadeTotal),
-                                                    QuantidadePercentual = (float)a.a.a.a.a.a.a.a.a.a.Quantidade / quantidadeTotal,
+                                                    QuantidadePercentual = (float)(a.a.a.a.a.a.a.a.a.a.Quantidade / quantidadeTotal),
                                                     QuilosPercentual = (float)(a.a.a.a.a.a.a.a.a.Quilos / quilosTotal),
                                                     LitrosPercentual = (float)(a.a.a.a.a.a.a.a.Litros / litrosTotal),
                                                     MetrosPercentual = (float)(a.a.a.a.a.a.a.Metros / metrosTotal),
@@ -165,7 +165,7 @@ namespace ValraRen.Views.Modulos.Analise.TotaisDeVendas.Visualizacoes
                                                     Valor5Percentual = valor5Total == 0 ? 0 : (float)(a.a.Valor5 / valor5Total),
                                                     Margem = (float)(a.a.a.a.a.a.a.a.a.a.a.RentabilidadeTotal / a.a.a.a.a.a.a.a.a.a.a.a.ValorTotal),
                                                     TicketMedio = a.a.a.a.a.a.a.a.a.a.a.a.ValorTotal / a.Pedidos,
-                                                    PrecoMedioProduto = a.a.a.a.a.a.a.a.a.a.a.a.ValorTotal / a.a.a.a.a.a.a.a.a.a.Quantidade
+                                                    PrecoMedioProduto = a.a.a.a.a.a.a.a.a.a.a.a.ValorTotal / (decimal)a.a.a.a.a.a.a.a.a.a.Quantidade
                                                 });
         }
     }

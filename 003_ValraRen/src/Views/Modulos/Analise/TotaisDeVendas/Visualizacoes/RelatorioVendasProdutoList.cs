@@ -131,7 +131,7 @@ namespace ValraRen.Views.Modulos.Analise.TotaisDeVendas.Visualizacoes
             // product sales, before the joins below drop any rows.
             decimal valorTotal        = virtualDatabase.VendasProduto.Sum(v => v.Valor);
             decimal rentabilidadeTotal= virtualDatabase.VendasProduto.Sum(v => v.Rentabilidade);
-            int     quantidadeTotal   = virtualDatabase.VendasProduto.Sum(v => v.Quantidade);
+            double     quantidadeTotal   = virtualDatabase.VendasProduto.Sum(v => v.Quantidade);
             // A measure that is switched off has a total of 0. That makes its percentage 0 through
             // the zero guard further down.
             double  litrosTotal       = virtualDatabase.PossuiLitros ? virtualDatabase.VendasProduto.Sum(v => v.Litros)   : 0;

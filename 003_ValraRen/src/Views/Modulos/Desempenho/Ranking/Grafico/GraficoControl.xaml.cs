@@ -75,7 +75,7 @@ namespace ValraRen.Views.Modulos.Desempenho.Ranking.Grafico
         private SolidColorBrush GetCorValor(IElemento elementoValor)
         {
             // Falls back to the "Texto" brush when the resource string gives no brush.
-            return elementoValor.EstiloTotalColuna == eEstiloTotalColuna.Normal ?
+            return elementoValor.EstiloTotalColuna == eEstiloTotalColuna.Dinheiro ?
                 (Application.Current.FindResource("DinheiroPositivo").ToString()?.ToBrush() ?? (SolidColorBrush)Application.Current.FindResource("Texto"))
                 : Application.Current.FindResource("Texto").ToString()?.ToBrush() ?? (SolidColorBrush)Application.Current.FindResource("Texto");
         }
@@ -167,8 +167,8 @@ namespace ValraRen.Views.Modulos.Desempenho.Ranking.Grafico
                         // current value.
                         return Legenda switch
                         {
-                            eLegendaGrafico.Total => ElementoValor.FormatoTotal(value.PrimaryValue),
-                            eLegendaGrafico.Percentual => (_valorTotal == 0 ? 0 : Convert.ToDecimal(value.PrimaryValue) / _valorTotal).ToString("P2"),
+                            eLegendaGrafico.Total => ElementoValor.FormatoTotal(value.Coordinate.PrimaryValue),
+                            eLegendaGrafico.Percentual => (_valorTotal == 0 ? 0 : Convert.ToDecimal(value.Coordinate.PrimaryValue) / _valorTotal).ToString("P2"),
                             _ => ""
                         };
                     },
@@ -180,7 +180,7 @@ namespace ValraRen.Views.Modulos.Desempenho.Ranking.Grafico
                     DataLabelsSize = 12,
                     DataLabelsPosition = DataLabelsPosition.Top,
                     Padding = 2,
-                    TooltipLabelFormatter = (value) => _labels.Length > value.Context.Index ? _labels[value.Context.Index] ?? "" : "",
+                    YToolTipLabelFormatter = (value) => _labels.Length > value.Index ? _labels[value.Index] ?? "" : "",
                     Fill = new LinearGradientPaint(
                         new[]
                         {
@@ -194,7 +194,7 @@ namespace ValraRen.Views.Modulos.Desempenho.Ranking.Grafico
 
             SKColor GetLabelColor(eEstiloTotalColuna estilo)
             {
-                if (Legenda == eLegendaGrafico.Total && estilo == eEstiloTotalColuna.Normal)
+                if (Legenda == eLegendaGrafico.Total && estilo == eEstiloTotalColuna.Dinheiro)
                 {
                     return SKColor.Parse(Application.Current.FindResource("DinheiroPositivo").ToString());
                 }
@@ -223,7 +223,7 @@ namespace ValraRen.Views.Modulos.Desempenho.Ranking.Grafico
             // Taken, then reversed, so the first ranked item sits on the last index. GetLabels
             // does the same Take and Reverse, so index i of the values and of _labels always
             // refers to the same entity.
-            _series.AddRange(RankingItens.Select(x => Convert.ToDecimal(x.Item2)).Take(QuantidadeItensGrafico).Reverse().ToArray());
+            foreach (var valor in RankingItens.Select(x => Convert.ToDecimal(x.Item2)).Take(QuantidadeItensGrafico).Reverse()) _series.Add(valor);
                     
             XAxis =
             [

@@ -1,7 +1,6 @@
 using PropertyChanged;
 using ValraRen.Helpers;
 using ValraRen.Model;
-using ValraRen.Model.Arquivo;
 using ValraRen.Model.Elemento;
 using ValraRen.Services;
 using ValraRen.Views.Controls.PopupSelecao;
@@ -152,9 +151,9 @@ namespace ValraRen.Views.Modulos.Desempenho.Ranking.Tabela
 
             ///Valor
             var nomeValor = ElementoValor.NomePlural;
-            // A zero total is shown as "-"; any other total is converted to the element's own
-            // type.
-            var valorFormatadoTotal = valorTotal != 0 ? Convert.ChangeType(valorTotal, ElementoValor.Type) : "-";
+            // A zero total is shown as "-"; any other total with the element's own total
+            // format.
+            var valorFormatadoTotal = valorTotal != 0 ? ElementoValor.FormatoTotal(valorTotal) : "-";
             this.ColunaPercentualVisivel = RankingServices.PossuiPercentual(ElementoSelecao, ElementoValor);
             this.EstiloColunaTotal = ElementoValor.GetEstiloColuna();
 
