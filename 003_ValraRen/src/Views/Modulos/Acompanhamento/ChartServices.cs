@@ -2,6 +2,7 @@ using LiveChartsCore;
 using LiveChartsCore.Drawing;
 using LiveChartsCore.Kernel;
 using LiveChartsCore.Measure;
+using LiveChartsCore.Painting;
 using LiveChartsCore.SkiaSharpView;
 using LiveChartsCore.SkiaSharpView.Drawing.Geometries;
 using LiveChartsCore.SkiaSharpView.Painting;
@@ -110,7 +111,7 @@ namespace ValraRen.Views.Modulos.Acompanhamento
                     DataLabelsPaint = dataLabelsPaint,
                     DataLabelsSize = 11,
                     DataLabelsPosition = DataLabelsPosition.Middle,
-                    TooltipLabelFormatter = tooltipFormatter,
+                    YToolTipLabelFormatter = tooltipFormatter,
                     Fill = fillSeries
                 }
             };

@@ -1,4 +1,3 @@
-using ValraRen.VirtualDatabase.BDVendaStats;
 using Cyreren.Helpers.Datas;
 using Cyreren.Helpers.Extensions;
 

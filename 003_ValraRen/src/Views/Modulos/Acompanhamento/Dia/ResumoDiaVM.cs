@@ -1,3 +1,4 @@
+using PopupSelecao = ValraRen.Views.Controls.PopupSelecao;
 using System.Collections.ObjectModel;
 using System.ComponentModel;
 using System.Runtime.CompilerServices;
@@ -749,7 +750,7 @@ public partial class ResumoDiaVM : INotifyPropertyChanged
                     x.Tipo.FormatoTotal.Invoke(x.ValorAnterior), x.Tipo.Descricao,
                     x.Tipo.TipoElemento, x.Tipo.CategoriaElemento.GetDescription(),
                     false,
-                    GetOptions(x.Tipo, x.Valor)
+                    Indicador.GetDescricaoClick(x.Tipo, x.Valor)
                 )
             )
             .OrderBy(tipo => tipo.TipoSelecao.GetOrder()).ToList();

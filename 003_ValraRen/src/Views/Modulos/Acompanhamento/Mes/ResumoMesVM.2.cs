@@ -31,12 +31,14 @@ using System.Windows;
 using System.Windows.Media;
 using ValraRen.Views.Controls.PopupSelecao;
 using static ValraRen.Views.Modulos.Acompanhamento.Mes.ResumoMesView;
-using static ValraRen.Views.Modulos.VendasSemanticas.VendasSemanticasVM;
 
 namespace ValraRen.Views.Modulos.Acompanhamento.Mes
 {
   public partial class ResumoMesVM : INotifyPropertyChanged
   {
+    protected void OnPropertyChanged([System.Runtime.CompilerServices.CallerMemberName] string? propertyName = null) =>
+      PropertyChanged?.Invoke(this, new PropertyChangedEventArgs(propertyName));
+
     #region Controles
 
     private CancellationTokenSource _cts = new();
@@ -169,8 +171,8 @@ namespace ValraRen.Views.Modulos.Acompanhamento.Mes
         Padding = 5,
         MaxBarWidth = 400,
         IgnoresBarPosition = true,
-        TooltipLabelFormatter = (value) => "Valor",
-        DataLabelsFormatter = value => value.PrimaryValue.ToString("C")
+        YToolTipLabelFormatter = (value) => "Valor",
+        DataLabelsFormatter = value => value.Coordinate.PrimaryValue.ToString("C")
       };
 
       // These handlers are attached once, when the series is built. They keep this view model
@@ -196,8 +198,8 @@ namespace ValraRen.Views.Modulos.Acompanhamento.Mes
           Fill = null,
           ZIndex = 2,
           DataPadding = new LvcPoint(0, 0),
-          TooltipLabelFormatter = value => "Média mensal",
-          DataLabelsFormatter = value => value.PrimaryValue.ToString("C"), // Formata o valor da media mensal igual do valor
+          YToolTipLabelFormatter = value => "Média mensal",
+          DataLabelsFormatter = value => value.Coordinate.PrimaryValue.ToString("C"), // Formata o valor da media mensal igual do valor
         },
 
         new StackedColumnSeries<decimal?>
@@ -213,8 +215,8 @@ namespace ValraRen.Views.Modulos.Acompanhamento.Mes
           Padding = 5,
           MaxBarWidth = 400,
           IgnoresBarPosition = true,
-          TooltipLabelFormatter = value => "Previsão",
-          DataLabelsFormatter = value => value.PrimaryValue.ToString("C")
+          YToolTipLabelFormatter = value => "Previsão",
+          DataLabelsFormatter = value => value.Coordinate.PrimaryValue.ToString("C")
         }
       ];
     }
@@ -233,7 +235,7 @@ namespace ValraRen.Views.Modulos.Acompanhamento.Mes
       }
 
       (obj.Visual as RoundedRectangleGeometry)!.Fill = new SolidColorPaint(SKColor.Parse(Convert.ToString(Application.Current.FindResource(
-        obj.Context.Index == _seriesVendasUltimosMeses.Count - 1 ? "CorPadrao" : "CorPadraoLight"))));
+        obj.Index == _seriesVendasUltimosMeses.Count - 1 ? "CorPadrao" : "CorPadraoLight"))));
     }
 
     /// <summary>
@@ -252,7 +254,7 @@ namespace ValraRen.Views.Modulos.Acompanhamento.Mes
         }
 
         // Busca o índice do mês clicado
-        int index = Convert.ToInt32(points.First().SecondaryValue);
+        int index = Convert.ToInt32(points.First().Coordinate.SecondaryValue);
 
         // The clicked column's X value is taken as the position in UltimosMeses, so the chart
         // points must stay in the same order as that list; an index outside it is ignored instead

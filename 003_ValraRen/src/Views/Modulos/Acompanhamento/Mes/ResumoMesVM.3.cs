@@ -1,15 +1,13 @@
 using PropertyChanged;
 using ValraRen.Helpers;
 using ValraRen.Model.Elemento;
-using ValraRen.Model.Venda;
 using ValraRen.Services;
 using ValraRen.VirtualDatabase.DataModel;
 using ValraRen.Views.Controls.PopupSelecao;
-using ValraRen.Views.Modulos.Acompanhamento.Controls.EvolucaoVendas;
 using ValraRen.Views.Modulos.Acompanhamento.Controls.MapaVendas;
-using ValraRen.Views.Modulos.Acompanhamento.Controls.ResumoMesIndicadores;
 using ValraRen.Views.Modulos.Acompanhamento.Mes.TipoComparacao;
 using Cyreren.Helpers.Datas;
+using Cyreren.Helpers.Extensions;
 using Serilog;
 using System;
 using System.Collections.Generic;
@@ -78,7 +76,7 @@ public partial class ResumoMesVM : INotifyPropertyChanged
         {
             // Stored in a field, not a local, because LoadMapa() without arguments reuses this
             // month's sales when the map is shown later.
-            _vendasDoMes = _virtualDatabase.VendasForaPeriodo.Where(venda => mes.Contains(venda.Emissao)).ToList();
+            _vendasDoMes = _virtualDatabase.VendasForaPeriodo.Where(venda => mes.PossuiData(venda.Emissao)).ToList();
             token.ThrowIfCancellationRequested();
 
             // The join keeps only product lines whose VendaID matches a sale of the month; a
@@ -92,7 +90,7 @@ public partial class ResumoMesVM : INotifyPropertyChanged
 
             token.ThrowIfCancellationRequested();
 
-            var vendasMesAnterior = _virtualDatabase.VendasForaPeriodo.Where(venda => mesAnterior.Contains(venda.Emissao)).ToList();
+            var vendasMesAnterior = _virtualDatabase.VendasForaPeriodo.Where(venda => mesAnterior.PossuiData(venda.Emissao)).ToList();
 
             token.ThrowIfCancellationRequested();
 
@@ -113,25 +111,13 @@ public partial class ResumoMesVM : INotifyPropertyChanged
             // may change those lists.
             await Task.WhenAll
             (
-                LoadEvolucaoVendasAsync(mes, _vendasDoMes, vendasProdutosDoMes),
+                LoadEvolucaoVendasAsync(mes, _vendasDoMes, vendasProdutosDoMes, vendasProdutosMesAnterior),
                 LoadPartnersAsync(vendasProdutosDoMes, vendasProdutosMesAnterior),
-                Task.Run(() => IndicadorFaturamento.LoadIndicador(mes, _vendasDoMes, _virtualDatabase)),
                 Task.Run(() => AtualizaMesAnterior()),
-                Task.Run(() => IndicadorMargemBruta.LoadIndicador(vendasProdutosDoMes)),
-                Task.Run(() => IndicadorPedidosFaturados.LoadIndicador(vendasProdutosDoMes)),
-                Task.Run(() => IndicadorTicketMedioUnificado.LoadIndicador(vendasProdutosDoMes)),
-                Task.Run(() => LoadIndicadores(mes, _vendasDoMes, vendasProdutosDoMes)),
-                Task.Run(() => LoadClientesInativosNoPeriodo(_vendasDoMes, vendasProdutosDoMes)),
-                LoadDetalhesMesAsync(_vendasDoMes, vendasProdutosDoMes)
+                Task.Run(() => AtualizarIndicadoresDoMes(_vendasDoMes, vendasProdutosDoMes, vendasMesAnterior, vendasProdutosMesAnterior))
             );
 
             token.ThrowIfCancellationRequested();
-
-            // Runs after WhenAll because it reads IndicadorAtual and IndicadorAnterior, which are
-            // filled by IndicadorFaturamento.LoadIndicador in the batch above.
-            await Task.Run(() =>
-                    Charts_LoadMetaFaturamentoMensal(mes.DataReferencia.Year, mes.DataReferencia.Month, IndicadorFaturamento.IndicadorAtual, IndicadorFaturamento.IndicadorAnterior, vendasProdutosDoMes, vendasProdutosMesAnterior),
-                token);
 
             // The map is built only when visible; otherwise LoadMapa() builds it later from
             // _vendasDoMes.
@@ -176,13 +162,9 @@ public partial class ResumoMesVM : INotifyPropertyChanged
         // Removes elements by selection type and by destination category, then sorts by GetOrder;
         // sorting after AsParallel keeps the final list order fixed.
         var indicadores = ElementoFactory.GetElementos(_virtualDatabase)
-            .Where(e => !naoExibir.Contains(e.TipoSelecao) && !naoExibirCategorias.Contains(e.Destino))
+            .Where(e => e.PossuiAcesso && !naoExibir.Contains(e.TipoElemento) && !naoExibirCategorias.Contains(e.CategoriaElemento))
             .AsParallel()
-            .Select(elemento => new Indicador
-            {
-                TipoSelecao = elemento.TipoSelecao,
-                Nome = elemento.Nomes.Singular
-            })
+            .Select(elemento => new Indicador(elemento, _virtualDatabase, vendas, vendasProduto, vendasAnteriores, vendasProdutoAnteriores))
             .OrderBy(tipo => tipo.TipoSelecao.GetOrder())
             .ToList();
 

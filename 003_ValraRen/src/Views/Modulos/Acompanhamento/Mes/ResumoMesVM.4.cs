@@ -14,14 +14,12 @@ using ValraRen.VirtualDatabase.Services;
 using Cyreren.Helpers;
 using Cyreren.Helpers.Datas;
 using Cyreren.Services.Model;
-using Cyreren.Services.Services;
 using SkiaSharp;
 using System;
 using System.Collections.Generic;
 using System.ComponentModel;
 using System.Windows;
 using Indicador = ValraRen.VirtualDatabase.Model.EntidadeVendaProduto;
-using Periodo = ValraRen.VirtualDatabase.Model.Periodo;
 using RC = System.Windows.Application;
 
 #endregion

@@ -7,18 +7,9 @@ using Cyreren.Helpers.Datas;
 using ClosedXML.Excel;
 using ValraRen.Controls.Charts.RankingChart;
 using System.ComponentModel;
-using static Cyreren.Helpers.Constants;
 using System.Linq;
-using ValraRen.Views.Componentes.ProdutoMap;
 using ValraRen.Model;
 using System.Windows.Media.Animation;
-using ValraRen.Configuracoes;
-using ValraRen.Views.Componentes.VendasPorCidade;
-using ValraRen.Views.Componentes.VendasPorFormaPagamento;
-using ValraRen.Views.Componentes.JanelaInformacaoCidade;
-using ValraRen.Views.Componentes.JanelaInformacaoCliente;
-using ValraRen.Views.Componentes.VendasPorEntidade;
-using ValraRen.Views.Componentes.VendasPorRepresentante;
 using System.Windows;
 
 namespace ValraRen.Views.Modulos.Acompanhamento.Mes

@@ -24,9 +24,9 @@ namespace ValraRen.Views.Modulos.Acompanhamento.Mes
             IEnumerable<(Periodo periodo, decimal valor)> evolucao = EvolucaoServices
                 .GetEvolucao(
                     _virtualDatabase,
-                    inicial: mes.Inicial.AddMonths(-12).PrimeiroDiaDoMes(),
-                    final: mes.Final,
-                    agruparPor: (data => new Cyreren.Helpers.Datas.Mes(data.Month, data.Year)),
+                    dataInicial: mes.Inicial.AddMonths(-12).PrimeiroDiaDoMes(),
+                    dataFinal: mes.Final,
+                    getPeriodo: (data => new Cyreren.Helpers.Datas.Mes(data.Month, data.Year)),
                     elemento: valor
                 );
 

@@ -3,16 +3,13 @@ using LiveChartsCore.Measure;
 using LiveChartsCore.SkiaSharpView;
 using LiveChartsCore.SkiaSharpView.Painting;
 using LiveChartsCore.SkiaSharpView.Painting.Effects;
-using ValraRen.Enums;
 using ValraRen.Helpers.Extensions;
-using ValraRen.Helpers.Extensions.Cache;
 using ValraRen.Model;
 using ValraRen.Model.Elemento;
 using ValraRen.Services;
 using ValraRen.VirtualDatabase.DataModel;
 using Cyreren.Helpers.Datas;
 using Cyreren.Helpers.Extensions;
-using Cyreren.Services.Implementation;
 using SkiaSharp;
 using System;
 using System.Collections.Generic;
@@ -147,8 +144,8 @@ namespace ValraRen.Views.Modulos.Acompanhamento.Mes
                 GeometrySize = 0,
                 ZIndex = -999,
                 GeometryFill = null,
-                TooltipLabelFormatter = _ => $"{escopo}",
-                DataLabelsFormatter = value => $"{value.PrimaryValue:C}"
+                YToolTipLabelFormatter = _ => $"{escopo}",
+                DataLabelsFormatter = value => $"{value.Coordinate.PrimaryValue:C}"
             };
         }
 
@@ -182,8 +179,8 @@ namespace ValraRen.Views.Modulos.Acompanhamento.Mes
                 Fill = null,
                 ZIndex = 1,
                 GeometryFill = null,
-                TooltipLabelFormatter = value => $"{escopo}",
-                DataLabelsFormatter = value => $"{value.PrimaryValue:C}",
+                YToolTipLabelFormatter = value => $"{escopo}",
+                DataLabelsFormatter = value => $"{value.Coordinate.PrimaryValue:C}",
             };
         }
 

@@ -8,24 +8,15 @@ using LiveChartsCore.SkiaSharpView;
 using LiveChartsCore.SkiaSharpView.Painting;
 using LiveChartsCore.SkiaSharpView.VisualElements;
 using Microsoft.Web.WebView2.Core;
-using ValraRen.Controls.Charts.PizzaChart;
 using ValraRen.Controls.Charts.RankingChart;
-using ValraRen.Dapper.DataAccesses;
-using ValraRen.Features;
-using ValraRen.Models;
 using ValraRen.Services;
 using ValraRen.Views.Modulos.Acompanhamento.Controls.MapaVendas;
-using ValraRen.Views.Modulos.Acompanhamento.Controls.PedidosRanking;
-using ValraRen.Views.Modulos.Acompanhamento.Controls.Ranking;
-using ValraRen.Views.Modulos.Acompanhamento.Principal;
-using ValraRen.VirtualDatabase.Dapper.Repositorios;
 using ValraRen.VirtualDatabase.DataModel;
 using Cyreren.Helpers.Datas;
 using Cyreren.Helpers.Extensions;
 using ClosedXML.Excel;
 using LiveChartsCore.Measure;
 using LiveChartsCore.SkiaSharpView.WPF;
-using ValraRen.Services.Api;
 using Serilog;
 
 namespace ValraRen.Views.Modulos.Acompanhamento.Mes;
@@ -161,15 +152,18 @@ public partial class ResumoMesVM : INotifyPropertyChanged
     /// </summary>
     public bool PossuiProximoMes => Mes is not null && Mes.Final < UltimoDiaComVendas;
 
+    private Func<double, string> _formatDinheiro = valor => $"R$ {valor:N2}";
+    private bool _conquistasVisivel;
+
     public Func<double, string> FormatDinheiro
     {
-        get => asbv;
+        get => _formatDinheiro;
         set
         {
-            if(Equals(asbv, value))
+            if(Equals(_formatDinheiro, value))
                 return;
             
-            asbv = value;
+            _formatDinheiro = value;
             OnPropertyChanged();
         }
     }
@@ -216,24 +210,24 @@ public partial class ResumoMesVM : INotifyPropertyChanged
 
     public bool ConquistasVisivel
     {
-        get => asby;
+        get => _conquistasVisivel;
         set
         {
-            if (asby == value) return;
+            if (_conquistasVisivel == value) return;
             
-            asby = value;
+            _conquistasVisivel = value;
             OnPropertyChanged();
         }
     }
 
     public ObservableCollection<TipoComparacaoMesItem> TiposComparacoes
     {
-        get => asbz;
+        get => _tiposComparacoes;
         init
         {
-            if (Equals(asbz, value)) return;
+            if (Equals(_tiposComparacoes, value)) return;
 
-            asbz = value;
+            _tiposComparacoes = value;
             OnPropertyChanged();
         }
     }
@@ -568,18 +562,18 @@ public partial class ResumoMesVM : INotifyPropertyChanged
         }
     }
 
-    private ISeries[] _seriesVendasUltimosMeses = [];
+    private ISeries[] _seriesVendasUltimosMesesGrafico = [];
 
     public ISeries[] SeriesVendasUltimosMeses
     {
-        get => _seriesVendasUltimosMeses;
+        get => _seriesVendasUltimosMesesGrafico;
         private set
         {
             // Arrays are compared by reference. Refresh the chart by assigning a new array rather
             // than writing into the existing one.
-            if (Equals(_seriesVendasUltimosMeses, value)) return;
+            if (Equals(_seriesVendasUltimosMesesGrafico, value)) return;
 
-            _seriesVendasUltimosMeses = value;
+            _seriesVendasUltimosMesesGrafico = value;
             OnPropertyChanged();
         }
     }

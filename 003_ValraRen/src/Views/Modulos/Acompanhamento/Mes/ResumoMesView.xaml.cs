@@ -1,9 +1,11 @@
+using PopupSelecao = ValraRen.Views.Controls.PopupSelecao;
 using Controls.Indicadores;
 using ValraRen.Helpers.Extensions;
 using ValraRen.Model;
 using ValraRen.Model.Elemento;
+using Cliente = ValraRen.VirtualDatabase.DataModel.Cliente;
+using Representante = ValraRen.VirtualDatabase.DataModel.Representante;
 using ValraRen.Storages;
-using ValraRen.ViewModels.Modulos.Acompanhamento.Mes;
 using ValraRen.Views.Controls.BlocoValor;
 using ValraRen.Views.Controls.CalendarioMes;
 using ValraRen.Views.Modulos.Acompanhamento.Controls.MaioresPedidos;
@@ -11,9 +13,7 @@ using ValraRen.Views.Modulos.Analise.TotaisDeVendas;
 using ValraRen.Views.Modulos.Clientes.Atividade;
 using ValraRen.Views.Modulos.Desempenho.Ranking;
 using ValraRen.Views.Modulos.Vendas.Analise.HistoricoKPIs;
-using ValraRen.Views.Modulos.Vendas.LinhaDoTempo;
 using ValraRen.Views.Modulos.Vendas.Pedidos;
-using ValraRen.Views.Modulos.Vendas.RankingProdutos;
 using ValraRen.Views.Pagina;
 using Cyreren.Helpers.Datas;
 using Cyreren.Helpers.Extensions;
@@ -30,10 +30,6 @@ using System.Windows.Media;
 using ValraRen.VirtualDatabase.DataModel;
 using ValraRen.Views.Controls;
 using ValraRen.Views.Controls.CalendarMenu3;
-using ValraRen.Views.Modulos.Analise.PesquisaDeVendas;
-using ValraRen.Views.Modulos.Vendas.Carteira;
-using ValraRen.Views.Modulos.Vendas.MaioresClientes;
-using ValraRen.Views.Modulos.Vendas.MaioresVolumes;
 
 namespace ValraRen.Views.Modulos.Acompanhamento.Mes
 {

@@ -2,7 +2,7 @@ using System.Collections.Generic;
 using System.ComponentModel;
 using System.Runtime.CompilerServices;
 
-using static ValraRen.Views.Modulos.Acompanhamento.Mes.TipoComparacao;
+using ValraRen.Views.Modulos.Acompanhamento.Mes.TipoComparacao;
 
 namespace ValraRen.Views.Modulos.Acompanhamento.Mes;
 

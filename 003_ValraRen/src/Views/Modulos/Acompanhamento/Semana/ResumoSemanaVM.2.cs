@@ -1,7 +1,6 @@
 using ValraRen.Views.Modulos.Acompanhamento.Semana;
 using Cyreren.Helpers.Extensions;
 using ValraRen.VirtualDatabase.DataModel;
-using ValraRen.VirtualDatabase.DAO;
 using Cyreren.Helpers.Datas;
 using LiveChartsCore;
 using LiveChartsCore.Drawing;
@@ -25,6 +24,9 @@ namespace ValraRen.Views.Modulos.Acompanhamento.Semana
     public partial class ResumoSemanaVM : INotifyPropertyChanged
     {
         public event PropertyChangedEventHandler? PropertyChanged;
+
+        protected void OnPropertyChanged([System.Runtime.CompilerServices.CallerMemberName] string? propertyName = null) =>
+            PropertyChanged?.Invoke(this, new PropertyChangedEventArgs(propertyName));
         public event EventHandler<AdicionarAbaEventArgs>? AdicionarAba;
 
         private Func<double, string> _labelsFormatter = valor => String.Format("R$ {0:N2}", valor);
@@ -160,34 +162,36 @@ namespace ValraRen.Views.Modulos.Acompanhamento.Semana
                     Fill = new SolidColorPaint(corPadrao, 1f),
                     ZIndex = 2,
 
-                    TooltipLabelFormatter = value => value.PrimaryValue.ToString("C"),
-                    DataLabelsFormatter = value => value.PrimaryValue.ToString("C")
+                    YToolTipLabelFormatter = value => value.Coordinate.PrimaryValue.ToString("C"),
+                    DataLabelsFormatter = value => value.Coordinate.PrimaryValue.ToString("C")
                 }
             ];
 
             return series;
         }
 
+        private IEnumerable<ItemRanking> _maisVendidosSemana = [];
+
         public IEnumerable<ItemRanking> MaisVendidosSemana
         {
-            get => aqml;
+            get => _maisVendidosSemana;
             set
             {
                 // Equals(object, object) falls back to reference equality for most collections, so
                 // setting the same instance raises no notification.
-                if (Equals(aqml, value))
+                if (Equals(_maisVendidosSemana, value))
                 {
                     return;
                 }
 
-                aqml = value;
+                _maisVendidosSemana = value;
                 OnPropertyChanged(nameof(MaisVendidosSemana));
             }
         }
         
         private void SelecionaTipoComparacaoInicial()
         {
-            Preferencias preferencias = ValraRen.Services.Preferencias.GetPreferencias();
+            IPreferencias preferencias = ValraRen.Services.Preferencias.GetPreferencias();
 
             // A saved type that is no longer in the list falls back to the first entry; First()
             // throws if the list is empty.

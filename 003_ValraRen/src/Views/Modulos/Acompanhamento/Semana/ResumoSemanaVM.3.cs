@@ -9,7 +9,6 @@ using ValraRen.Model;
 using ValraRen.Services;
 using ValraRen.VirtualDatabase.DataModel;
 using ValraRen.Views.Controls.PopupSelecao;
-using ValraRen.Views.Modulos.Acompanhamento.Aniversariante;
 using ValraRen.Views.Modulos.Analise.TotaisDeVendas;
 using ValraRen.Views.Pagina;
 using Cyreren.Helpers;
@@ -39,8 +38,8 @@ namespace ValraRen.Views.Modulos.Acompanhamento.Semana
                 Values = _seriesVendasSemana,
                 Fill = new SolidColorPaint(SKColor.Parse(Application.Current.FindResource("CorPadrao").ToString()), 1),
                 ZIndex = 2,
-                TooltipLabelFormatter = value => $"Semana selecionada",
-                DataLabelsFormatter = value => value.PrimaryValue.ToString("C"),
+                YToolTipLabelFormatter = value => $"Semana selecionada",
+                DataLabelsFormatter = value => value.Coordinate.PrimaryValue.ToString("C"),
                 Padding = 30,
                 MaxBarWidth = double.PositiveInfinity
             };
@@ -62,8 +61,8 @@ namespace ValraRen.Views.Modulos.Acompanhamento.Semana
                     GeometryStroke = new SolidColorPaint(SKColor.Parse("#F2BD45"), 4),
                     LineSmoothness = .2,
                     ZIndex = 3,
-                    TooltipLabelFormatter = value => $"Semana anterior",
-                    DataLabelsFormatter = value=>value.PrimaryValue.ToString("C"),
+                    YToolTipLabelFormatter = value => $"Semana anterior",
+                    DataLabelsFormatter = value=>value.Coordinate.PrimaryValue.ToString("C"),
                 },
                 new LineSeries<decimal>
                 {
@@ -75,8 +74,8 @@ namespace ValraRen.Views.Modulos.Acompanhamento.Semana
                     GeometryStroke = new SolidColorPaint(SKColor.Parse("#FF667C"), 4),
                     LineSmoothness = .2,
                     ZIndex = 3,
-                    TooltipLabelFormatter = value => $"Média dos últimos 12 meses",
-                    DataLabelsFormatter = value => value.PrimaryValue.ToString("C"),
+                    YToolTipLabelFormatter = value => $"Média dos últimos 12 meses",
+                    DataLabelsFormatter = value => value.Coordinate.PrimaryValue.ToString("C"),
                 }
             };
         }
@@ -97,7 +96,7 @@ namespace ValraRen.Views.Modulos.Acompanhamento.Semana
                     // The column series X coordinate is the point's index in _seriesVendasSemana,
                     // so it doubles as the day offset from Semana.Inicial (index 0 is the first
                     // day of the week).
-                    int dia = Convert.ToInt32(points.First().SecondaryValue);
+                    int dia = Convert.ToInt32(points.First().Coordinate.SecondaryValue);
                     // Days with no sales open nothing; a zero bar has no report worth showing.
                     if (_seriesVendasSemana[dia] == 0)
                     {
@@ -131,8 +130,8 @@ namespace ValraRen.Views.Modulos.Acompanhamento.Semana
                     Values = _seriesMaioresClientes,
                     Name = $"Cliente",
                     Stroke= null,
-                    TooltipLabelFormatter =value => value.PrimaryValue.ToString("C"),
-                    DataLabelsFormatter = value => value.PrimaryValue.ToString("C"),
+                    YToolTipLabelFormatter =value => value.Coordinate.PrimaryValue.ToString("C"),
+                    DataLabelsFormatter = value => value.Coordinate.PrimaryValue.ToString("C"),
                     DataLabelsPaint = new SolidColorPaint(SKColor.Parse(Application.Current.FindResource("DinheiroPositivo").ToString())),
                     DataLabelsSize = 11,
                     DataLabelsPosition = DataLabelsPosition.Top,

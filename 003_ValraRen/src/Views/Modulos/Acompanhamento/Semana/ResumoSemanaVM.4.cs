@@ -6,12 +6,9 @@ using LiveChartsCore.SkiaSharpView.Painting;
 using ValraRen.Helpers;
 using ValraRen.Model.Elemento;
 using ValraRen.VirtualDatabase.DataModel;
-using ValraRen.Views.Controls.Aviso;
 using ValraRen.Views.Controls.PopupSelecao;
-using ValraRen.Views.Helpers.DataGrafico;
 using ValraRen.Views.Modulos.Acompanhamento.Controls.MapaVendas;
 using ValraRen.Views.Modulos.Acompanhamento.Semana.TipoComparacao;
-using ValraRen.Views.Modulos.Acompanhamento.Semana.TipoComparacao.Concrete;
 using Cyreren.Helpers;
 using Cyreren.Helpers.Datas;
 using Cyreren.Helpers.Extensions;
@@ -32,7 +29,7 @@ namespace ValraRen.Views.Modulos.Acompanhamento.Semana
                     Values = _seriesRepresentantesAtendimentos,
                     Name = "Representante",
                     Stroke = null,
-                    TooltipLabelFormatter = point => $"{point.Model:N0}",
+                    YToolTipLabelFormatter = point => $"{point.Model:N0}",
                     DataLabelsFormatter = point => $"{point.Model:N0}",
                     DataLabelsPaint = new SolidColorPaint(SKColor.Parse(Application.Current.FindResource("TextoSecundario").ToString()!)),
                     DataLabelsSize = 11,
@@ -54,14 +51,14 @@ namespace ValraRen.Views.Modulos.Acompanhamento.Semana
             {
                 // Sales are kept in a field so that the parameterless LoadMapa can reuse this
                 // week's list later without filtering it again.
-                _vendasDaSemana = _virtualDatabase.VendasForaPeriodo.Where(venda => semana.Inclui(venda.Emissao)).ToList();
+                _vendasDaSemana = _virtualDatabase.VendasForaPeriodo.Where(venda => semana.PossuiData(venda.Emissao)).ToList();
                 // The inner join keeps only the product lines whose VendaID matches a sale of the
                 // week. A product line whose sale falls outside the week is dropped.
                 var vendasProdutoDaSemana = _virtualDatabase.VendasProdutoForaPeriodo.Join(_vendasDaSemana, vendaProduto => vendaProduto.VendaID, venda => venda.ID, (vendaProduto, venda) => vendaProduto).ToList();
 
                 // With no comparison week, both previous lists are empty rather than null, so the
                 // indicators still get collections to work with.
-                var vendasSemanaAnterior = semanaAnterior is null ? [] : _virtualDatabase.VendasForaPeriodo.Where(venda => semanaAnterior.Inclui(venda.Emissao)).ToList();
+                var vendasSemanaAnterior = semanaAnterior is null ? [] : _virtualDatabase.VendasForaPeriodo.Where(venda => semanaAnterior.PossuiData(venda.Emissao)).ToList();
                 var vendasProdutosSemanaAnterior = semanaAnterior is null ? [] : _virtualDatabase.VendasProdutoForaPeriodo.Join(vendasSemanaAnterior, vendaProduto => vendaProduto.VendaID, venda => venda.ID, (vendaProduto, venda) => vendaProduto).ToList();
 
                 // The flag is cleared once filtering is done, before the loaders run. The finally
@@ -77,17 +74,7 @@ namespace ValraRen.Views.Modulos.Acompanhamento.Semana
                 // finish, and the map is not loaded.
                 await Task.WhenAll(
                     CarregarVendasPeriodoAtualAsync(semana, _vendasDaSemana, vendasProdutoDaSemana),
-                    Task.Run(CarregaTiposComparacoes),
-                    Task.Run(CarregaVendasDoDia),
-                    Task.Run(CarregaVendasPrazoPagamento),
                     Task.Run(() => CarregaRepresentantes(semana, _vendasDaSemana)),
-                    Task.Run(CarregaLucroPedidosPorDiaDaSemana),
-                    Task.Run(CarregaDiasSemAtendimento),
-                    Task.Run(CarregaPercentualPositivacao),
-                    Task.Run(() => CarregaVendasPorSegmento(_vendasDaSemana, vendasProdutoDaSemana)),
-                    Task.Run(CarregaWidgetUltimoPedido),
-                    Task.Run(CarregaWidgetAniversariantes),
-                    Task.Run(() => CarregaBonificacoes(semana, _vendasDaSemana)),
                     CarregarIndicadoresAsync(_vendasDaSemana, vendasProdutoDaSemana, vendasSemanaAnterior, vendasProdutosSemanaAnterior)
                 );
 
@@ -130,7 +117,7 @@ namespace ValraRen.Views.Modulos.Acompanhamento.Semana
             // Inactive elements and the excluded selection types and categories are removed before
             // building. AsParallel builds each Indicador in parallel, and OrderBy then restores a
             // stable display order by the selection type's order.
-            var indicadores = ElementoFactory.GetElementos(_virtualDatabase).Where(elemento => !elemento.Desativado && !naoExibir.Contains(elemento.TipoSelecao) && !naoExibirCategorias.Contains(elemento.Categoria)).AsParallel()
+            var indicadores = ElementoFactory.GetElementos(_virtualDatabase).Where(elemento => elemento.PossuiAcesso && !naoExibir.Contains(elemento.TipoElemento) && !naoExibirCategorias.Contains(elemento.CategoriaElemento)).AsParallel()
                 .Select(elemento => new Indicador(elemento, _virtualDatabase, vendas, vendasProduto, vendasAnteriores, vendasProdutoAnteriores))
                 .OrderBy(tipo => tipo.TipoSelecao.GetOrder()).ToList();
 
@@ -141,7 +128,7 @@ namespace ValraRen.Views.Modulos.Acompanhamento.Semana
         {
             // Max throws on an empty sequence, so this needs at least one sale. The week is
             // computed from the latest emission date, bounded by the allowed period.
-            return _virtualDatabase.TodasVendas.Max(v => v.Emissao).GetSemana(_virtualDatabase.PeriodoPermitido);
+            return Cyreren.Helpers.Datas.Semana.GetSemana(_virtualDatabase.TodasVendas.Max(v => v.Emissao), _virtualDatabase.PeriodoPermitido);
         }
 
         public ICommand IrParaDataAnterior => new Command(() =>
@@ -152,7 +139,7 @@ namespace ValraRen.Views.Modulos.Acompanhamento.Semana
             // Stepping one day before the start lands inside the previous week. For example, a
             // week starting on the 10th goes to the 9th, and GetSemana resolves the week
             // containing it.
-            Semana = Semana.Inicial.AddDays(-1).GetSemana(_virtualDatabase.PeriodoPermitido);
+            Semana = Cyreren.Helpers.Datas.Semana.GetSemana(Semana.Inicial.AddDays(-1), _virtualDatabase.PeriodoPermitido);
         });
 
         public ICommand IrParaProximaData => new Command(() =>
@@ -162,7 +149,7 @@ namespace ValraRen.Views.Modulos.Acompanhamento.Semana
 
             // One day after the final date falls in the next week, which is then bounded by the
             // allowed period.
-            Semana = Semana.Final.AddDays(1).GetSemana(_virtualDatabase.PeriodoPermitido);
+            Semana = Cyreren.Helpers.Datas.Semana.GetSemana(Semana.Final.AddDays(1), _virtualDatabase.PeriodoPermitido);
         });
 
         /// <summary>

@@ -1,4 +1,3 @@
-using ValraRen.Helpers.Entities;
 using ValraRen.Helpers.Extensions;
 using ValraRen.VirtualDatabase.DataModel;
 using System.Collections.Generic;

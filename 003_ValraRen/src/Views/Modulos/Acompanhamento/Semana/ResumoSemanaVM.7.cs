@@ -1,17 +1,10 @@
 using Autofac;
-using LiveCharts.Wpf;
 using ValraRen.Helpers.Extensions;
-using ValraRen.Main;
-using ValraRen.Services.Interfaces;
 using ValraRen.VirtualDatabase.DataModel;
-using ValraRen.VirtualDatabase.Indicadores;
-using ValraRen.Views.Acompanhamento;
-using ValraRen.Views.Controls.BarraFiltros.Services;
 using ValraRen.Views.Controls.PopupSelecao;
 using Cyreren.Helpers;
 using Cyreren.Helpers.Datas;
 using Cyreren.Helpers.Extensions;
-using Cyreren.Services.Interfaces.Services;
 using System;
 using System.Collections.Generic;
 using System.ComponentModel;

@@ -168,15 +168,18 @@ public partial class ResumoSemanaVM : INotifyPropertyChanged
         }
     }
 
+    private Func<double, string>? _formatDinheiro = valor => $"R$ {valor:N2}";
+    private bool _conquistasVisivel;
+
     public Func<double, string>? FormatDinheiro
     {
-        get => aqlc;
+        get => _formatDinheiro;
         set
         {
-            if (aqlc == value)
+            if (_formatDinheiro == value)
                 return;
 
-            aqlc = value;
+            _formatDinheiro = value;
             OnPropertyChanged();
         }
     }
@@ -225,13 +228,13 @@ public partial class ResumoSemanaVM : INotifyPropertyChanged
 
     public bool ConquistasVisivel
     {
-        get => aqlf;
+        get => _conquistasVisivel;
         set
         {
-            if (aqlf == value)
+            if (_conquistasVisivel == value)
                 return;
 
-            aqlf = value;
+            _conquistasVisivel = value;
             OnPropertyChanged();
         }
     }
@@ -346,13 +349,13 @@ public partial class ResumoSemanaVM : INotifyPropertyChanged
 
     public ObservableCollection<TipoComparacaoSemanaItem> TiposComparacoes
     {
-        get => aqlm;
+        get => _tiposComparacoes;
         init
         {
-            if (aqlm == value)
+            if (_tiposComparacoes == value)
                 return;
 
-            aqlm = value;
+            _tiposComparacoes = value;
             OnPropertyChanged();
         }
     }
@@ -657,8 +660,8 @@ public partial class ResumoSemanaVM : INotifyPropertyChanged
     /// </summary>
     public ISeries[] SeriesRankingProdutos => ChartServices
     .GetRankingSeries<decimal>("Produto", _seriesRankingProdutos,
-        c => c.PrimaryValue.ToString("C"),
-        c => c.PrimaryValue.ToString("C"));
+        c => c.Coordinate.PrimaryValue.ToString("C"),
+        c => c.Coordinate.PrimaryValue.ToString("C"));
 
     private List<Axis>? _xRankingProdutos;
     public List<Axis>? XRankingProdutos
@@ -690,8 +693,8 @@ public partial class ResumoSemanaVM : INotifyPropertyChanged
 
     public ISeries[] SeriesRepresentantesValores => ChartServices
     .GetRankingSeries<decimal>("Representante", _seriesRepresentantesValores,
-        c => c.PrimaryValue.ToString("C"),
-        c => c.PrimaryValue.ToString("C"));
+        c => c.Coordinate.PrimaryValue.ToString("C"),
+        c => c.Coordinate.PrimaryValue.ToString("C"));
 
     public List<Axis> XRepresentantesValores => ChartServices.GetRankingXAxis(value => value.ToString("C"));
 

@@ -9,19 +9,19 @@ using System.Windows.Media;
 using ValraRen.Helpers;
 using ValraRen.Model;
 using ValraRen.Model.Elemento;
+using Cliente = ValraRen.VirtualDatabase.DataModel.Cliente;
+using Representante = ValraRen.VirtualDatabase.DataModel.Representante;
 using ValraRen.Storages;
 using ValraRen.VirtualDatabase.DataModel;
 using ValraRen.Views.Controls.BlocoValor;
 using ValraRen.Views.Controls.PopupSelecao;
 using ValraRen.Views.Modulos.Analise.TotaisDeVendas;
-using ValraRen.Views.Modulos.Analise.TotaisDeVendas.CategoriasHorizontal;
 using ValraRen.Views.Modulos.Clientes.Atividade;
 using ValraRen.Views.Modulos.Desempenho.Ranking;
 using ValraRen.Views.Modulos.Historico.EvolucaoVendas;
 using ValraRen.Views.Modulos.Vendas.Analise.HistoricoKPIs;
 using Cyreren.Services.Model;
 using Serilog;
-using DataServices.Model;
 using ValraRen.Views.Modulos.Vendas.Pedidos;
 using ValraRen.Views.Pagina;
 using ValraRen.Helpers.Extensions;
@@ -395,7 +395,7 @@ namespace ValraRen.Views.Modulos.Acompanhamento.Semana
             var filtros = _virtualDatabase.Filtros.ToList();
             // The ranking dimension comes from the clicked item's column type; the ranking is
             // always by value.
-            var config = new ConfiguracoesModuloRanking(itemRanking.Tipo.GetTipoRelatorioFromTipoColuna(), eTipoSelecao.Valor);
+            var config = new ConfiguracoesModuloRanking(SelecaoHelpers.GetTipoRelatorioFromTipoColuna(itemRanking.Tipo), eTipoSelecao.Valor);
             var paginaView = new PaginaView(eModulo.Ranking, config, filtros, _vm.Semana);
 
             AdicionarAba?.Invoke(this, new AdicionarAbaEventArgs(paginaView));

@@ -76,8 +76,7 @@ namespace ValraRen.Views.Modulos.Acompanhamento.Controls.MaioresPedidos
         {
             // Only a Button whose Tag holds a PedidoItemRanking counts; any other sender or Tag
             // returns without raising the event.
-            PedidoItemRanking rankingSelecionado = (sender as Button)?.Tag is PedidoItemRanking btnSelecionado ? btnSelecionado : null;
-            if (rankingSelecionado == null)
+            if ((sender as Button)?.Tag is not PedidoItemRanking rankingSelecionado)
                 return;
 
             // Listeners receive only the sale ID and the note, not the ranking item.

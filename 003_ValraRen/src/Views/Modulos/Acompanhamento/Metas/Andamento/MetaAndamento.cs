@@ -4,7 +4,6 @@ using PropertyChanged;
 using ValraRen.Services;
 using ValraRen.Services.MetaServices;
 using ValraRen.Storages;
-using ValraRen.Views.Modulos.Acompanhamento.Metas.Cards;
 using ValraRen.Views.Modulos.Acompanhamento.Metas.Factories;
 using Cyreren.Helpers.Extensions;
 using Cyreren.Services;

@@ -17,7 +17,7 @@ public class MetaAndamentoAberturas : MetaAndamento
 
     public override MetaAndamentoFactory Factory => new MetaAndamentoAberturasFactory();
 
-    public override decimal GetMeta(BI.Services.MetaServices.MetaResponse metaResponse) => Convert.ToDecimal( metaResponse.Aberturas );
+    public override decimal GetMeta(ValraRen.Services.MetaServices.MetaResponse metaResponse) => Convert.ToDecimal( metaResponse.Aberturas );
 
     /// <summary>
     /// Only exactly 1 takes the singular; 0 and fractions such as 1.5 take the plural, with N0

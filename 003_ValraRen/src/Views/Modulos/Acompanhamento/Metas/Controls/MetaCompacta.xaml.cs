@@ -1,7 +1,6 @@
 using System;
 using System.Windows;
 using System.Windows.Controls;
-using Cyreren.Models.Metas;
 
 namespace ValraRen.Views.Modulos.Acompanhamento.Metas.Controls
 {

@@ -11,7 +11,6 @@ using ValraRen.Helpers.Extensions;
 using ValraRen.Model;
 using ValraRen.Services;
 using ValraRen.Storages;
-using ValraRen.ViewModel;
 using ValraRen.Views.Controls.PopupCompartilhamento;
 using ValraRen.Views.Modulos.Acompanhamento.Metas.Andamento;
 

@@ -2,7 +2,6 @@ using ValraRen.Helpers;
 using ValraRen.Helpers.Extensions;
 using ValraRen.Model;
 using ValraRen.Storages;
-using ValraRen.ViewModels.Controls;
 using ValraRen.Views.Modulos.Acompanhamento.Metas.Andamento;
 using System;
 using System.ComponentModel;

@@ -51,7 +51,7 @@ namespace ValraRen.Views.Modulos.Acompanhamento.Metas.Factories
                 Prazo = metaResponse.DataFim,
                 PercentualPrazoAtingido = GetPercentualPrazoAtingido(),
                 DiasParaPrazoFinal = data.DiasAte(metaResponse.DataFim),
-                StatusPrazo = data < metaResponse.DataInicio ? eStatusPrazo.NaoIniciado : data <= metaResponse.DataFim ? eStatusPrazo.EmAndamento : eStatusPrazo.Encerrado,
+                StatusPrazo = data < metaResponse.DataInicio ? eStatusPrazo.NaoIniciado : data <= metaResponse.DataFim ? eStatusPrazo.EmAndamento : eStatusPrazo.Finalizado,
                 GraficoSeries = plotarGrafico == null ? null : plotarGrafico.Value.Item1,
                 GraficoXAxes = plotarGrafico == null ? null : plotarGrafico.Value.Item2,
                 GraficoYAxes = plotarGrafico == null ? null : plotarGrafico.Value.Item3,
@@ -96,7 +96,7 @@ namespace ValraRen.Views.Modulos.Acompanhamento.Metas.Factories
                     return new LiveChartsCore.SkiaSharpView.LineSeries<decimal>
                     {
                         Name = "Meta",
-                        Values = Enumerable.Repeat(metaResponse.Aberturas, evolucao.Count()).Select(x => Convert.ToDecimal(x)),
+                        Values = Enumerable.Repeat(metaResponse.Aberturas, evolucao.Count()).Select(x => Convert.ToDecimal(x)).ToList(),
                         Stroke = new LiveChartsCore.SkiaSharpView.Painting.SolidColorPaint
                         {
                             Color = SKColor.Parse("#15CB9A"),
@@ -110,8 +110,8 @@ namespace ValraRen.Views.Modulos.Acompanhamento.Metas.Factories
                         Fill = null,
                         ZIndex = 1,
                         DataPadding = new LiveChartsCore.Drawing.LvcPoint(0, 0),
-                        TooltipLabelFormatter = value => "Meta",
-                        DataLabelsFormatter = value => GetQuantidadeFormatada(Convert.ToInt32(value.PrimaryValue))
+                        YToolTipLabelFormatter = value => "Meta",
+                        DataLabelsFormatter = value => GetQuantidadeFormatada(Convert.ToInt32(value.Coordinate.PrimaryValue))
                     };
                 }
 
@@ -128,7 +128,7 @@ namespace ValraRen.Views.Modulos.Acompanhamento.Metas.Factories
                     return new LiveChartsCore.SkiaSharpView.LineSeries<decimal>
                     {
                         Name = "Esperado",
-                        Values = Enumerable.Range(0, quantidadePeriodos).Select(x => metaIncrementoPorPeriodo * (x + 1)).Select(x => Convert.ToDecimal(x)),
+                        Values = Enumerable.Range(0, quantidadePeriodos).Select(x => metaIncrementoPorPeriodo * (x + 1)).Select(x => Convert.ToDecimal(x)).ToList(),
                         Stroke = new LiveChartsCore.SkiaSharpView.Painting.SolidColorPaint
                         {
                             Color = SKColor.Parse("#F2BD45"),
@@ -142,8 +142,8 @@ namespace ValraRen.Views.Modulos.Acompanhamento.Metas.Factories
                         Fill = null,
                         ZIndex = -999,
                         DataPadding = new LiveChartsCore.Drawing.LvcPoint(0, 0),
-                        TooltipLabelFormatter = value => "Esperado",
-                        DataLabelsFormatter = value => GetQuantidadeFormatada(Convert.ToInt32(value.PrimaryValue))
+                        YToolTipLabelFormatter = value => "Esperado",
+                        DataLabelsFormatter = value => GetQuantidadeFormatada(Convert.ToInt32(value.Coordinate.PrimaryValue))
                     };
                 }
             }
@@ -168,8 +168,8 @@ namespace ValraRen.Views.Modulos.Acompanhamento.Metas.Factories
                     GeometrySize = 0,
                     LineSmoothness = 0,
                     ZIndex = 2,
-                    TooltipLabelFormatter = value => "Clientes abertos",
-                    DataLabelsFormatter = value => GetQuantidadeFormatada(Convert.ToInt32(value.PrimaryValue))
+                    YToolTipLabelFormatter = value => "Clientes abertos",
+                    DataLabelsFormatter = value => GetQuantidadeFormatada(Convert.ToInt32(value.Coordinate.PrimaryValue))
                 };
             }
 

@@ -52,7 +52,7 @@ public class MetaAndamentoValorFactory : MetaAndamentoFactory
             Prazo = metaResponse.DataFim,
             PercentualPrazoAtingido = GetPercentualPrazoAtingido(),
             DiasParaPrazoFinal = data.DiasAte(metaResponse.DataFim),
-            StatusPrazo = data < metaResponse.DataInicio ? eStatusPrazo.NaoIniciada : data <= metaResponse.DataFim ? eStatusPrazo.EmAndamento : eStatusPrazo.Finalizada,
+            StatusPrazo = data < metaResponse.DataInicio ? eStatusPrazo.NaoIniciado : data <= metaResponse.DataFim ? eStatusPrazo.EmAndamento : eStatusPrazo.Finalizado,
             GraficoSeries = grafico == null ? null : grafico.Value.gSeries,
             GraficoXAxes = grafico == null ? null : grafico.Value.xAxes,
             GraficoYAxes = grafico == null ? null : grafico.Value.yAxes,
@@ -173,8 +173,8 @@ public class MetaAndamentoValorFactory : MetaAndamentoFactory
                 GeometrySize = 0,
                 LineSmoothness = 0,
                 ZIndex = 2,
-                TooltipLabelFormatter = (value) => "Vendas",
-                DataLabelsFormatter = (value) => value.PrimaryValue.ToString("C")
+                YToolTipLabelFormatter = (value) => "Vendas",
+                DataLabelsFormatter = (value) => value.Coordinate.PrimaryValue.ToString("C")
             };
 
             return dataSeries;
@@ -189,7 +189,7 @@ public class MetaAndamentoValorFactory : MetaAndamentoFactory
             var series = new LineSeries<decimal>
             {
                 Name = "Meta",
-                Values = Enumerable.Repeat(metaResponse.Valor, evolucao.Count()),
+                Values = Enumerable.Repeat(metaResponse.Valor, evolucao.Count()).ToList(),
                 Stroke = new SolidColorPaint
                 {
                     Color = SKColor.Parse("#15CB9A"),
@@ -203,8 +203,8 @@ public class MetaAndamentoValorFactory : MetaAndamentoFactory
                 Fill = null,
                 ZIndex = 1,
                 DataPadding = new LvcPoint(0, 0),
-                TooltipLabelFormatter = (value) => "Meta",
-                DataLabelsFormatter = (value) => value.PrimaryValue.ToString("C")
+                YToolTipLabelFormatter = (value) => "Meta",
+                DataLabelsFormatter = (value) => value.Coordinate.PrimaryValue.ToString("C")
             };
 
             return series;
@@ -224,7 +224,7 @@ public class MetaAndamentoValorFactory : MetaAndamentoFactory
             var esperadoSeries = new LineSeries<decimal>
             {
                 Name = "Esperado",
-                Values = Enumerable.Range(0, periodos).Select(x => metaIncrementoPorPeriodo * (x + 1)),
+                Values = Enumerable.Range(0, periodos).Select(x => metaIncrementoPorPeriodo * (x + 1)).ToList(),
                 Stroke = new SolidColorPaint
                 {
                     Color = SKColor.Parse("#F2BD45"),
@@ -238,8 +238,8 @@ public class MetaAndamentoValorFactory : MetaAndamentoFactory
                 Fill = null,
                 ZIndex = -999,
                 DataPadding = new LvcPoint(0, 0),
-                TooltipLabelFormatter = (value) => "Esperado",
-                DataLabelsFormatter = (value) => value.PrimaryValue.ToString("C")
+                YToolTipLabelFormatter = (value) => "Esperado",
+                DataLabelsFormatter = (value) => value.Coordinate.PrimaryValue.ToString("C")
             };
 
             return esperadoSeries;

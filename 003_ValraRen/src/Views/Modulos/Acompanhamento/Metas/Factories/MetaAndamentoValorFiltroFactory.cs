@@ -1,3 +1,4 @@
+using PopupSelecao = ValraRen.Views.Controls.PopupSelecao;
 using LiveChartsCore;
 using LiveChartsCore.Drawing;
 using LiveChartsCore.SkiaSharpView;
@@ -86,7 +87,7 @@ namespace ValraRen.Views.Modulos.Acompanhamento.Metas.Factories
                 PercentualPrazoAtingido = GetPercentualPrazoAtingido(),
                 // Dias restantes
                 DiasParaPrazoFinal = data.DiasAte(metaResponse.DataFim),
-                StatusPrazo = data < metaResponse.DataInicio ? eStatusPrazo.NaoIniciado : data <= metaResponse.DataFim ? eStatusPrazo.NoPrazo : eStatusPrazo.Ausente,
+                StatusPrazo = data < metaResponse.DataInicio ? eStatusPrazo.NaoIniciado : data <= metaResponse.DataFim ? eStatusPrazo.EmAndamento : eStatusPrazo.Finalizado,
 
                 // Progresso progresso acumulado (gráfico)
                 GraficoSeries = grafico?.Series,
@@ -199,8 +200,8 @@ namespace ValraRen.Views.Modulos.Acompanhamento.Metas.Factories
                         GeometrySize = 0,
                         LineSmoothness = 0,
                         ZIndex = 2,
-                        TooltipLabelFormatter = value => "Vendas",
-                        DataLabelsFormatter = value => value.PrimaryValue.ToString("C")
+                        YToolTipLabelFormatter = value => "Vendas",
+                        DataLabelsFormatter = value => value.Coordinate.PrimaryValue.ToString("C")
                     };
                 }
 
@@ -215,7 +216,7 @@ namespace ValraRen.Views.Modulos.Acompanhamento.Metas.Factories
                     return new LineSeries<decimal>
                     {
                         Name = "Meta",
-                        Values = Enumerable.Repeat(metaResponse.Valor, evolucao.Count()),
+                        Values = Enumerable.Repeat(metaResponse.Valor, evolucao.Count()).ToList(),
                         Stroke = new SolidColorPaint
                         {
                             Color = SKColor.Parse("#15CB9A"),
@@ -229,8 +230,8 @@ namespace ValraRen.Views.Modulos.Acompanhamento.Metas.Factories
                         Fill = null,
                         ZIndex = 1,
                         DataPadding = new LvcPoint(0, 0),
-                        TooltipLabelFormatter = value => "Meta",
-                        DataLabelsFormatter = value => value.PrimaryValue.ToString("C")
+                        YToolTipLabelFormatter = value => "Meta",
+                        DataLabelsFormatter = value => value.Coordinate.PrimaryValue.ToString("C")
                     };
                 }
 
@@ -253,7 +254,7 @@ namespace ValraRen.Views.Modulos.Acompanhamento.Metas.Factories
                     return new LineSeries<decimal>
                     {
                         Name = "Esperado",
-                        Values = Enumerable.Range(0, quantidadeDeValores).Select(x => metaIncrementoPorPeriodo * (x + 1)),
+                        Values = Enumerable.Range(0, quantidadeDeValores).Select(x => metaIncrementoPorPeriodo * (x + 1)).ToList(),
                         Stroke = new SolidColorPaint
                         {
                             Color = SKColor.Parse("#F2BD45"),
@@ -267,8 +268,8 @@ namespace ValraRen.Views.Modulos.Acompanhamento.Metas.Factories
                         Fill = null,
                         ZIndex = -999,
                         DataPadding = new LvcPoint(0, 0),
-                        TooltipLabelFormatter = value => "Esperado",
-                        DataLabelsFormatter = value => value.PrimaryValue.ToString("C")
+                        YToolTipLabelFormatter = value => "Esperado",
+                        DataLabelsFormatter = value => value.Coordinate.PrimaryValue.ToString("C")
                     };
                 }
 

@@ -1,3 +1,4 @@
+using PopupSelecao = ValraRen.Views.Controls.PopupSelecao;
 using System;
 using System.Collections.Generic;
 using System.Linq;
@@ -260,9 +261,9 @@ public class MetaAndamentoValorUsuarioFactory : MetaAndamentoFactory
                 GeometrySize = 0,
                 LineSmoothness = 0,
                 ZIndex = 2,
-                TooltipLabelFormatter = value => "Vendas",
+                YToolTipLabelFormatter = value => "Vendas",
                 DataLabelsFormatter =
-                    value => value.PrimaryValue.ToString("C")
+                    value => value.Coordinate.PrimaryValue.ToString("C")
             };
         }
                 
@@ -284,7 +285,7 @@ public class MetaAndamentoValorUsuarioFactory : MetaAndamentoFactory
             return new LineSeries<decimal>
             {
                 Name = "Esperado",
-                Values = Enumerable.Range(0, periodos).Select(x => (metaIncrementoPorPeriodo * (x + 1))),
+                Values = Enumerable.Range(0, periodos).Select(x => (metaIncrementoPorPeriodo * (x + 1))).ToList(),
                 Stroke = new SolidColorPaint
                 {
                     Color = SKColor.Parse("#F2BD45"),
@@ -298,9 +299,9 @@ public class MetaAndamentoValorUsuarioFactory : MetaAndamentoFactory
                 Fill = null,
                 ZIndex = -999,
                 DataPadding = new LiveChartsCore.Drawing.LvcPoint(0, 0),
-                TooltipLabelFormatter = value => "Esperado",
+                YToolTipLabelFormatter = value => "Esperado",
                 DataLabelsFormatter =
-                    value => value.PrimaryValue.ToString("C")
+                    value => value.Coordinate.PrimaryValue.ToString("C")
             };
         }
 
@@ -315,7 +316,7 @@ public class MetaAndamentoValorUsuarioFactory : MetaAndamentoFactory
             return new LineSeries<decimal>
             {
                 Name = "Meta",
-                Values = Enumerable.Repeat(metaResponse.Valor, faturamentos.Count()),
+                Values = Enumerable.Repeat(metaResponse.Valor, faturamentos.Count()).ToList(),
                 Stroke = new SolidColorPaint
                 {
                     Color = SKColor.Parse("#15CB9A"),
@@ -329,9 +330,9 @@ public class MetaAndamentoValorUsuarioFactory : MetaAndamentoFactory
                 Fill = null,
                 ZIndex = 1,
                 DataPadding = new LiveChartsCore.Drawing.LvcPoint(0, 0),
-                TooltipLabelFormatter = value => "Meta",
+                YToolTipLabelFormatter = value => "Meta",
                 DataLabelsFormatter =
-                    value => value.PrimaryValue.ToString("C")
+                    value => value.Coordinate.PrimaryValue.ToString("C")
             };
         }
     }

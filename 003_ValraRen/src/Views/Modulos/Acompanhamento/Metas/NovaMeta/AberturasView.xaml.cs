@@ -27,7 +27,7 @@ public partial class AberturasView : UserControl, IEtapaNovaMeta, INotifyPropert
     /// <param name="meta">Meta.</param>
     public AberturasView(MetaCreateRequest meta, Database virtualDatabase)
     {
-        new object[] { meta, virtualDatabase }.ThrowIfNull();
+        ArgumentNullExceptionExtensions.ThrowIfNull(meta, virtualDatabase);
 
         _meta        = meta;
         _virtualDatabase = virtualDatabase;

@@ -27,7 +27,7 @@ namespace ValraRen.Views.Modulos.Acompanhamento.Metas.NovaMeta
         public SucessoView(MetaCreateRequest meta, int? metaID)
         {
             // The request must not be null.
-            new object[] { meta }.ThrowIfNullOrEmpty();
+            ArgumentNullExceptionExtensions.ThrowIfNullOrEmpty(meta);
 
             _meta = meta;
             _metaID = metaID;

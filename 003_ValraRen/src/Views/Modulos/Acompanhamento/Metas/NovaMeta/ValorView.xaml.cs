@@ -62,7 +62,7 @@ namespace ValraRen.Views.Modulos.Acompanhamento.Metas.NovaMeta
 
         public ValorView(MetaCreateRequest meta, VirtualDatabase.DataModel.Database virtualDatabase)
         {
-            new object[] { meta, virtualDatabase }.ThrowIfNull();
+            ArgumentNullExceptionExtensions.ThrowIfNull(meta, virtualDatabase);
 
             _meta = meta;
             _virtualDatabase = virtualDatabase;

@@ -268,7 +268,7 @@ namespace ValraRen.Views.Modulos.Acompanhamento.Metas.NovaMeta
         /// </summary>
         async Task Initialization()
         {
-            new object[] { SessionSettings.Token, SessionSettings.Usuario }.ThrowIfNull();
+            ArgumentNullExceptionExtensions.ThrowIfNull(SessionSettings.Token, SessionSettings.Usuario);
 
             var usuarios = await CRMServices.GetAllUsuariosAsync(SessionSettings.Token);
 

@@ -1,4 +1,3 @@
-using ValraRen.Views.Controls.Popup;
 
 namespace ValraRen.Views.Modulos.Acompanhamento.Metas.NovaMeta
 {

@@ -1,3 +1,4 @@
+using PopupSelecao = ValraRen.Views.Controls.PopupSelecao;
 using System;
 using System.Collections.Generic;
 using System.ComponentModel;
@@ -13,7 +14,6 @@ using ValraRen.Views.Modulos.Clientes.Atividade;
 using ValraRen.Views.Pagina;
 using ValraRen.VirtualDatabase.DataModel;
 using Cyreren.Helpers.Datas;
-using static Cyreren.Helpers.Constants;
 using Filtro = Cyreren.Services.Model.Filtro;
 using eTipo = Cyreren.Services.Model.eTipo;
 using INotifyPropertyChanged = System.ComponentModel.INotifyPropertyChanged;

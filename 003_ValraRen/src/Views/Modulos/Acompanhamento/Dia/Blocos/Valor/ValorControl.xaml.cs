@@ -1,3 +1,4 @@
+using PopupSelecao = ValraRen.Views.Controls.PopupSelecao;
 using LiveChartsCore;
 using LiveChartsCore.Kernel.Sketches;
 using LiveChartsCore.SkiaSharpView;
@@ -197,7 +198,7 @@ namespace ValraRen.Views.Modulos.Acompanhamento.Dia.Blocos.Valor
                 Values = _seriesVendasUltimosDias,
                 Fill = new SolidColorPaint(corColuna),
                 ZIndex = 2,
-                TooltipLabelFormatter = value => value.PrimaryValue.ToString("C"),
+                YToolTipLabelFormatter = value => value.Coordinate.PrimaryValue.ToString("C"),
                 DataLabelsFormatter = value =>
                 {
                     if (XAxes is not { Count: > 0 } || XAxes[0].Labels is null)
@@ -205,7 +206,7 @@ namespace ValraRen.Views.Modulos.Acompanhamento.Dia.Blocos.Valor
 
                     // The labels are indexed in the same order as the columns. An index past the
                     // end shows no label instead of throwing.
-                    int index = Convert.ToInt32(value.SecondaryValue);
+                    int index = Convert.ToInt32(value.Coordinate.SecondaryValue);
 
                     return index < XAxes[0].Labels!.Count ? XAxes[0].Labels![index] ?? "" : "";
                 }
@@ -225,7 +226,7 @@ namespace ValraRen.Views.Modulos.Acompanhamento.Dia.Blocos.Valor
             // A column's SecondaryValue is its position on the x axis. UltimosDias, the labels and
             // the series values are all built from the same list in the same order, so that
             // position picks the matching day.
-            var intervalo = UltimosDias[Convert.ToInt32(points.First().SecondaryValue)];
+            var intervalo = UltimosDias[Convert.ToInt32(points.First().Coordinate.SecondaryValue)];
             var configuracoes = new ConfiguracoesRelatorioVendas(PopupSelecao.eTipoSelecao.Pedido);
 
             var novaAba = new PaginaView(
@@ -246,7 +247,7 @@ namespace ValraRen.Views.Modulos.Acompanhamento.Dia.Blocos.Valor
 
             // The range ends on dia, so the last column is the tile's own day and gets the full
             // color. Earlier days get the light variant.
-            var corFundoColunaFinal = obj.Context.Index == _seriesVendasUltimosDias.Count - 1 ? "CorPadrao" : "CorPadraoLight";
+            var corFundoColunaFinal = obj.Index == _seriesVendasUltimosDias.Count - 1 ? "CorPadrao" : "CorPadraoLight";
             obj.Visual.Fill = new SolidColorPaint(SKColor.Parse(Convert.ToString(FindResource(corFundoColunaFinal))!));
         }
     }
