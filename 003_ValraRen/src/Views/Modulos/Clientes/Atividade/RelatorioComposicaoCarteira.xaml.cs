@@ -9,7 +9,6 @@ using ValraRen.Controls.SegmentChart;
 using Cyreren.Helpers.Datas;
 using ValraRen.Model;
 using ValraRen.Model.Elemento;
-using ValraRen.Model.PainelCliente;
 using ValraRen.Services;
 using ValraRen.VirtualDatabase.DataModel;
 using ValraRen.Views.Modulos;
@@ -17,7 +16,6 @@ using ValraRen.Views.Modulos.AberturasEPerdas;
 using ValraRen.Views.Modulos.Clientes.Atividade.Visualizacoes;
 using Cyreren.Services.Model;
 using Cyreren.Helpers.Extensions;
-using ValraRen.Model.Paineis;
 using eTipoRelatorio = ValraRen.Views.Modulos.Clientes.Atividade.eTipoRelatorio;
 
 namespace ValraRen.Views.Modulos.Clientes.Atividade
@@ -519,14 +517,14 @@ namespace ValraRen.Views.Modulos.Clientes.Atividade
             IElementoFiltro elementoFiltro;
             // Both client report types share the client element set. Both city types use cities.
             if (TipoRelatorio is eTipoRelatorio.Cliente or eTipoRelatorio.ClienteAgrupadoAtividade)
-                elementoFiltro = new Cliente(VirtualDatabase);
+                elementoFiltro = new ValraRen.Model.Elemento.Cliente(VirtualDatabase);
             else
-                elementoFiltro = new Cidade(VirtualDatabase);
+                elementoFiltro = new ValraRen.Model.Elemento.Cidade(VirtualDatabase);
 
             // Activity is worked out at the selected end date within the selected and allowed
             // periods, using the activity settings and the returns option from preferences.
             _tiposAtividades = AtividadeService.GetAtividadeNaData
-                (elementoFiltro, VirtualDatabase.DataFinalSelecionada, VirtualDatabase.PeriodoSelecionado, VirtualDatabase.PeriodoPermitido, ConfiguracoesAtividade.GetFromPreferences(), Preferencias.GetPreferencias().DesconsiderarDevolucoes).ToList();
+                (elementoFiltro, VirtualDatabase.DataFinalSelecionada, VirtualDatabase.PeriodoSelecionado, VirtualDatabase.PeriodoPermitido, ConfiguracoesAtividade.GetFromPreferences(), Preferencias.GetPreferencias().DesconsiderarDevolucoes).ToList<IElementoTipoAtividade>();
         }
 
         private void CarregaGrafico(List<IElementoTipoAtividade> atividade)

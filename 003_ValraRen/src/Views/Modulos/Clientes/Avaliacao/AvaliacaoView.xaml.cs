@@ -7,8 +7,6 @@ using System.Windows.Controls;
 using System.Windows.Media;
 using ValraRen.Model;
 using PropertyChanged;
-using ValraRen.Views.Controls.Telas;
-using ValraRen.Views.Modulos.Busca;
 using ValraRen.Views.Modulos.Clientes.Avaliacao.Relatorios;
 using ValraRen.Views.Modulos.Clientes.Avaliacao.Relatorios.Inteligente;
 using ValraRen.Views.Modulos.Clientes.Avaliacao.Relatorios.RFV;
@@ -26,8 +24,7 @@ namespace ValraRen.Views.Modulos.Clientes.Avaliacao
     /// <summary>
     ///     Interação lógica para AvaliacaoView.xaml
     /// </summary>
-    [AddINotifyPropertyChangedInterface]
-    public partial class AvaliacaoView : UserControl, IModulo, IDisposable
+    public partial class AvaliacaoView : UserControl, IModulo, IDisposable, INotifyPropertyChanged
     {
         public IRelatorioAvaliacao Relatorio { get; private set; }
 
@@ -58,9 +55,9 @@ namespace ValraRen.Views.Modulos.Clientes.Avaliacao
         /// These go through the current report on every read, so they follow a swap of Relatorio
         /// and are null while there is none.
         /// </summary>
-        public Func<string, Task> CreateExcelFile => Relatorio?.SaveExcel;
+        public Func<string, Task> CreateExcelFile => Relatorio is null ? null : Relatorio.SaveExcel;
 
-        public Action CopiarConteudo => Relatorio?.CopiarDataGrid;
+        public Action CopiarConteudo => Relatorio is null ? null : Relatorio.CopiarDataGrid;
 
         #region IModulo
 
@@ -195,7 +192,7 @@ namespace ValraRen.Views.Modulos.Clientes.Avaliacao
             // Each client becomes one quick filter carrying its ID and name.
             FiltrosRapidosAlterados?.Invoke(this, new FiltrosSelecionadosRelatorioEventArgs
             {
-                Filtros = e.Clientes.Select(cliente => new Filtro(eTipo.FiltroRapido_Cliente, cliente.ID, cliente.Nome)).ToList()
+                Filtros = e.Clientes.Select(cliente => new Filtro(eTipo.Cliente, cliente.ID, cliente.Nome)).ToList()
             });
         }
         public void Dispose()

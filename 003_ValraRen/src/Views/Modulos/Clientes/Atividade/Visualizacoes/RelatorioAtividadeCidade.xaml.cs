@@ -254,7 +254,7 @@ namespace ValraRen.Views.Modulos.Clientes.Atividade.Visualizacoes
 
             if (_virtualDatabase.PossuiLitros)
             {
-                var litrosLegenda = _virtualDatabase.DescricaoTipoPlural(eTipo.Litro);
+                var litrosLegenda = _virtualDatabase.DescricaoTipoPlural(eTipo.Litros);
                 var somaLitros = registros.Sum(r => r.Litros);
                 LitrosHeader = new ColunaTotal(litrosLegenda, somaLitros.FormatAsNumericWithDecimalPlaces(2), eEstiloTotalColuna.Numerico, eCorDestaque.Valor);
                 var litrosPercentual = totaisIguais ? 1 : registros.Sum(r => r.LitrosPercentual);
@@ -263,7 +263,7 @@ namespace ValraRen.Views.Modulos.Clientes.Atividade.Visualizacoes
 
             if (_virtualDatabase.PossuiQuilos)
             {
-                var quilosLegenda = _virtualDatabase.DescricaoTipoPlural(eTipo.Quilo);
+                var quilosLegenda = _virtualDatabase.DescricaoTipoPlural(eTipo.Quilos);
                 var somaQuilos = registros.Sum(r => r.Quilos);
                 QuilosHeader = new ColunaTotal(quilosLegenda, somaQuilos.FormatAsNumericWithDecimalPlaces(2), eEstiloTotalColuna.Numerico, eCorDestaque.Valor);
                 var quilosPercentual = totaisIguais ? 1 : registros.Sum(r => r.QuilosPercentual);
@@ -272,7 +272,7 @@ namespace ValraRen.Views.Modulos.Clientes.Atividade.Visualizacoes
 
             if (_virtualDatabase.PossuiMetros)
             {
-                var metrosLegenda = _virtualDatabase.DescricaoTipoPlural(eTipo.Metro);
+                var metrosLegenda = _virtualDatabase.DescricaoTipoPlural(eTipo.Metros);
                 var somaMetros = registros.Sum(r => r.Metros);
                 MetrosHeader = new ColunaTotal(metrosLegenda, somaMetros.FormatAsNumericWithDecimalPlaces(2), eEstiloTotalColuna.Numerico, eCorDestaque.Valor);
                 var metrosPercentual = totaisIguais ? 1 : registros.Sum(r => r.MetrosPercentual);

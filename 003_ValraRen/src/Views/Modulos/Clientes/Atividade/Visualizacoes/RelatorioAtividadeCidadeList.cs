@@ -42,7 +42,7 @@ public class RelatorioAtividadeCidadeList
     public float ValorPercentual { get; set; }
     public decimal Rentabilidade { get; set; }
     public float RentabilidadePercentual { get; set; }
-    public int Quantidade { get; set; }
+    public double Quantidade { get; set; }
     public float QuantidadePercentual { get; set; }
     public double Litros { get; set; }
     public float LitrosPercentual { get; set; }
@@ -163,7 +163,7 @@ public class RelatorioAtividadeCidadeList
                 Rentabilidade = g.SomaRentabilidade,
                 RentabilidadePercentual = rentabilidadeTotal == 0 ? 0 : (float)(g.SomaRentabilidade / rentabilidadeTotal),
                 Quantidade = g.SomaQuantidade,
-                QuantidadePercentual = (float)g.SomaQuantidade / quantidadeTotal,
+                QuantidadePercentual = (float)(g.SomaQuantidade / quantidadeTotal),
                 Litros = g.SomaLitros,
                 LitrosPercentual = litrosTotal == 0 ? 0 : (float)(g.SomaLitros / litrosTotal),
                 Quilos = g.SomaQuilos,
@@ -184,7 +184,7 @@ public class RelatorioAtividadeCidadeList
                 PedidosPercentual = (float)g.ContagemVendas / pedidosTotal,
                 Margem = (float)g.SomaRentabilidade / (float)g.SomaValor,
                 TicketMedio = g.SomaValor / g.ContagemVendas,
-                PrecoMedioProduto = g.SomaValor / g.SomaQuantidade,
+                PrecoMedioProduto = g.SomaValor / (decimal)g.SomaQuantidade,
                 TempoDeVida = (int)(g.UltimaVenda.DayNumber - g.PrimeiraVenda.DayNumber)
             })
             .OrderBy(g => g.UltimaVenda);

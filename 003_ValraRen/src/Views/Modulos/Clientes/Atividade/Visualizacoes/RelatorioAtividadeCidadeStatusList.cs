@@ -30,7 +30,7 @@ namespace ValraRen.Views.Modulos.Clientes.Atividade.Visualizacoes
         public float PercentualValor { get; set; }
         public decimal Rentabilidade { get; set; }
         public float PercentualRentabilidade { get; set; }
-        public int Quantidade { get; set; }
+        public double Quantidade { get; set; }
         public float PercentualQuantidade { get; set; }
         public decimal ValorMedioCidade { get; set; }
         public decimal RentabilidadeMediaCidade { get; set; }
@@ -89,7 +89,7 @@ namespace ValraRen.Views.Modulos.Clientes.Atividade.Visualizacoes
             // Quantity, litres, kilos, metres and Valor1-5 are summed per type without the
             // zero-total check used for Valor and Rentabilidade, so those rows keep their sums
             // even when the matching flag is off.
-            int quantidadeTotal = virtualDatabase.VendasProduto.Sum(v => v.Quantidade);
+            double quantidadeTotal = virtualDatabase.VendasProduto.Sum(v => v.Quantidade);
             double litrosTotal = virtualDatabase.PossuiLitros ? virtualDatabase.VendasProduto.Sum(v => v.Litros) : 0;
             double quilosTotal = virtualDatabase.PossuiQuilos ? virtualDatabase.VendasProduto.Sum(v => v.Quilos) : 0;
             double metrosTotal = virtualDatabase.PossuiMetros ? virtualDatabase.VendasProduto.Sum(v => v.Metros) : 0;

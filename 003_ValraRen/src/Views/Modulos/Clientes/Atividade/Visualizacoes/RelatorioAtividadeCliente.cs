@@ -5,7 +5,6 @@ using ValraRen.Model;
 using ValraRen.Services;
 using ValraRen.Storages;
 using ValraRen.Views.Modulos.AberturasEPerdas;
-using ValraRen.Views.Modulos.Global;
 using Cyreren.Services.Model;
 using System;
 using System.Collections.Generic;
@@ -19,8 +18,7 @@ using VirtualDatabase = ValraRen.VirtualDatabase.DataModel.Database;
 
 namespace ValraRen.Views.Modulos.Clientes.Atividade.Visualizacoes
 {
-    [AddINotifyPropertyChangedInterface]
-    public partial class RelatorioAtividadeCliente : UserControl, IRelatorioAtividade
+    public partial class RelatorioAtividadeCliente : UserControl, IRelatorioAtividade, INotifyPropertyChanged
     {
         /// <summary>
         /// This is null until the first load. It holds every row, and rows hidden by the search
@@ -33,7 +31,7 @@ namespace ValraRen.Views.Modulos.Clientes.Atividade.Visualizacoes
         private readonly Progress<double> _progresso;
         private readonly bool _colunasPercentual;
 
-        public RelatorioAtividadeCliente(VirtualDatabase virtualDatabase, List<IElementoTipoAtividade> tiposAtividades, eTipoAtividade[] tiposSelecionados, bool permiteExportar, bool colunasPercentual)
+        public RelatorioAtividadeCliente(ValraRen.VirtualDatabase.DataModel.Database virtualDatabase, List<IElementoTipoAtividade> tiposAtividades, eTipoAtividade[] tiposSelecionados, bool permiteExportar, bool colunasPercentual)
         {
             // The DataContext is set before InitializeComponent so that XAML bindings such as
             // RepositorioVisivel resolve against this control.
@@ -77,7 +75,7 @@ namespace ValraRen.Views.Modulos.Clientes.Atividade.Visualizacoes
         /// </summary>
         public List<RelatorioAtividadeClienteList> RepositorioVisivel { get; set; }
         public bool DataGridVisivel { get; set; }
-        public VirtualDatabase VirtualDatabase { get; set; }
+        public ValraRen.VirtualDatabase.DataModel.Database VirtualDatabase { get; set; }
 
         // Totais
         public ColunaTotal TipoHeader { get; set; }
@@ -217,7 +215,7 @@ namespace ValraRen.Views.Modulos.Clientes.Atividade.Visualizacoes
 
         private void CarregaTotais(List<RelatorioAtividadeClienteList> repositorioVisivel, bool filtrado)
         {
-            new object[] { repositorioVisivel, VirtualDatabase }.ThrowIfNull();
+            ArgumentNullExceptionExtensions.ThrowIfNull(repositorioVisivel, VirtualDatabase);
 
             var quantidadeClientes = repositorioVisivel.Count;
             // Without value or rentability data, these totals are 0 and their headers below are

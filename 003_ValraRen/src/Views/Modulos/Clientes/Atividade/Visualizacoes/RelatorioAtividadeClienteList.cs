@@ -3,10 +3,11 @@ namespace ValraRen.Views.Modulos.Clientes.Atividade.Visualizacoes
 	using System;
 	using System.Collections.Generic;
 	using System.Linq;
-	using BI.Model;
-	using BI.Services;
-	using BI.VirtualDatabase.DataModel;
+	using ValraRen.Model;
+	using ValraRen.Services;
+	using ValraRen.VirtualDatabase.DataModel;
 	using Helpers.Extensions;
+	using Cyreren.Helpers.Extensions;
 
 	public class RelatorioAtividadeClienteList
 	{
@@ -109,7 +110,7 @@ namespace ValraRen.Views.Modulos.Clientes.Atividade.Visualizacoes
 
 		public float RentabilidadePercentual { get; init; }
 
-		public int Quantidade { get; init; }
+		public double Quantidade { get; init; }
 
 		public float QuantidadePercentual { get; init; }
 
@@ -250,7 +251,7 @@ namespace ValraRen.Views.Modulos.Clientes.Atividade.Visualizacoes
 						Cliente = cliente.Nome,
 						Latitude = cliente.Latitude,
 						Longitude = cliente.Longitude,
-						CNPJ = BI.VirtualDatabase.DataModel.Cliente.GetCnpjFormatado(cliente.CnpjTotal),
+						CNPJ = ValraRen.VirtualDatabase.DataModel.Cliente.GetCnpjFormatado(cliente.CnpjTotal),
 						cliente.Endereco,
 						cliente.BairroLocalizado,
 						Cidade = cidade.Nome,
@@ -300,7 +301,7 @@ namespace ValraRen.Views.Modulos.Clientes.Atividade.Visualizacoes
 					DiasUltimaVenda = virtualDatabase.DataFinalSelecionada.Subtract(g.Key.UltimaVenda).Days,
 					ValorUltimaVenda = g.Where(v => v.venda.Emissao == g.Key.UltimaVenda).Sum(v => v.vendaProduto.Valor),
 					Quantidade = quantidade,
-					QuantidadePercentual = quantidadeTotal != 0 ? (float)quantidade / quantidadeTotal : 0,
+					QuantidadePercentual = quantidadeTotal != 0 ? (float)(quantidade / quantidadeTotal) : 0,
 					ValorPercentual = valorTotal != decimal.Zero ? (float)(valor / valorTotal) : 0,
 					Rentabilidade = rentabilidade,
 					RentabilidadePercentual = rentabilidadeTotal != decimal.Zero ? (float)(rentabilidade / rentabilidadeTotal) : 0,

@@ -1244,7 +1244,7 @@ namespace ValraRen.Views.Modulos.Clientes.Atividade.Visualizacoes
                 RentabilidadeMediaClienteHeader = new ColunaTotal("Rentabilidade média por cliente", rentabilidadeMediaClienteTotal.FormatAsMoney(), eEstiloTotalColuna.Dinheiro, eCorDestaque.Valor);
             }
 
-            int quantidadeTotal = repositorioVisivel.Sum(x => x.Quantidade);
+            double quantidadeTotal = repositorioVisivel.Sum(x => x.Quantidade);
             QuantidadeHeader = new ColunaTotal("Quantidade total", quantidadeTotal.FormatAsNumeric(), eEstiloTotalColuna.Numerico, eCorDestaque.Valor);
             PercentualQuantidadeHeader = new ColunaTotal("% Quantidade", "100%", eEstiloTotalColuna.Percentual, eCorDestaque.Valor);
             // Converting to double makes this a floating division, shown with one decimal place.
@@ -1258,7 +1258,7 @@ namespace ValraRen.Views.Modulos.Clientes.Atividade.Visualizacoes
                 // Column titles come from the database's plural descriptions. The average title
                 // lowercases that text, so a description "Litros" would give "Média de litros por
                 // cliente".
-                var descLitros = _virtualDatabase.DescricaoTipoPlural(eTipo.CapacidadeTotal);
+                var descLitros = _virtualDatabase.DescricaoTipoPlural(eTipo.Litros);
                 double litrosTotal = repositorioVisivel.Sum(x => x.Litros);
                 LitrosHeader = new ColunaTotal(descLitros, litrosTotal.FormatAsNumericWithDecimalPlaces(2), eEstiloTotalColuna.Numerico, eCorDestaque.Valor);
                 PercentualLitrosHeader = new ColunaTotal($"% {descLitros}", "100%", eEstiloTotalColuna.Percentual, eCorDestaque.Valor);
@@ -1272,7 +1272,7 @@ namespace ValraRen.Views.Modulos.Clientes.Atividade.Visualizacoes
             if (_virtualDatabase.PossuiQuilos)
             {
                 double quilosTotal = repositorioVisivel.Sum(x => x.Quilos);
-                var descQuilos = _virtualDatabase.DescricaoTipoPlural(eTipo.Peso);
+                var descQuilos = _virtualDatabase.DescricaoTipoPlural(eTipo.Quilos);
                 QuilosHeader = new ColunaTotal(descQuilos, quilosTotal.FormatAsNumericWithDecimalPlaces(2), eEstiloTotalColuna.Numerico, eCorDestaque.Valor);
                 PercentualQuilosHeader = new ColunaTotal($"% {descQuilos}", "100%", eEstiloTotalColuna.Percentual, eCorDestaque.Valor);
                 double quilosMediaClienteTotal = quantidadeClientes == 0 ? 0 : quilosTotal / quantidadeClientes;
@@ -1282,7 +1282,7 @@ namespace ValraRen.Views.Modulos.Clientes.Atividade.Visualizacoes
             if (_virtualDatabase.PossuiMetros)
             {
                 double metrosTotal = repositorioVisivel.Sum(x => x.Metros);
-                var descMetros = _virtualDatabase.DescricaoTipoPlural(eTipo.Metragem);
+                var descMetros = _virtualDatabase.DescricaoTipoPlural(eTipo.Metros);
                 MetrosHeader = new ColunaTotal(descMetros, metrosTotal.FormatAsNumericWithDecimalPlaces(2), eEstiloTotalColuna.Numerico, eCorDestaque.Valor);
                 PercentualMetrosHeader = new ColunaTotal($"% {descMetros}", "100%", eEstiloTotalColuna.Percentual, eCorDestaque.Valor);
                 double metrosMediaClienteTotal = quantidadeClientes == 0 ? 0 : metrosTotal / quantidadeClientes;

@@ -19,7 +19,7 @@ namespace ValraRen.Views.Modulos.Clientes.Atividade.Visualizacoes
 		public decimal Rentabilidade { get; set; }
 		public float PercentualRentabilidade { get; set; }
 		public decimal RentabilidadeMediaCliente { get; set; }
-		public int Quantidade { get; set; }
+		public double Quantidade { get; set; }
 		public float PercentualQuantidade { get; set; }
 		public double QuantidadeMediaCliente { get; set; }
 		public double Litros { get; set; }
@@ -151,9 +151,9 @@ namespace ValraRen.Views.Modulos.Clientes.Atividade.Visualizacoes
 								Valor5MediaCliente = clientes == 0 ? 0 : valor5 / clientes,
 								Pedidos = pedidos,
 								PedidosPercentual = (float)pedidos / pedidosTotal * 100f,
-								Margem = rentabilidade == 0 ? 0 : (float)(valor / rentabilidade * 100),
-								TicketMedio = quantidade == 0 ? 0 : valor / (decimal)quantidade,
-								TempoDeVida = g.Select(x => x.venda).Distinct().Average(venda => (venda.DataUltimaAtualizacao - venda.DataCadastro).TotalDays),
+								Margem = valor == 0 ? 0 : (float)(rentabilidade / valor * 100),
+								TicketMedio = pedidos == 0 ? 0 : valor / pedidos,
+								TempoDeVida = g.GroupBy(x => x.cliente.ID).Average(c => (double)(c.Max(x => x.venda.Emissao).DayNumber - c.Min(x => x.venda.Emissao).DayNumber)),
 								Visivel = true
 							};
 			return resultado;

@@ -139,8 +139,8 @@ namespace ValraRen.Views.Modulos.Clientes.Comportamento.FrequenciaDeCompra
                 _valorMinimoPedido = preferences.FrequenciaDeCompras_ValorMinimoDia;
                 // If both stored flags are true, the next line closes the client panel again, so
                 // the settings panel wins.
-                PainelClienteVisivel = preferences.RiscoDePerda_PainelClienteVisivel;
-                PainelConfiguracoesVisivel = preferences.RiscoDePerda_PainelAtividadeVisivel;
+                PainelClienteVisivel = preferences.FrequenciaDeCompras_PainelClienteVisivel;
+                PainelConfiguracoesVisivel = preferences.FrequenciaDeCompras_PainelConfiguracoesVisivel;
 
                 await Atualiza();
 
@@ -300,8 +300,8 @@ namespace ValraRen.Views.Modulos.Clientes.Comportamento.FrequenciaDeCompra
 
             var preferences = Preferencias.GetPreferencias();
 
-            preferences.RiscoDePerda_PainelAtividadeVisivel = PainelConfiguracoesVisivel;
-            preferences.RiscoDePerda_PainelClienteVisivel = PainelClienteVisivel;
+            preferences.FrequenciaDeCompras_PainelConfiguracoesVisivel = PainelConfiguracoesVisivel;
+            preferences.FrequenciaDeCompras_PainelClienteVisivel = PainelClienteVisivel;
 
             preferences.Salvar();
         }
@@ -309,10 +309,13 @@ namespace ValraRen.Views.Modulos.Clientes.Comportamento.FrequenciaDeCompra
         private void PainelClienteControl_BotaoFecharClicado(object sender, EventArgs e)
             => PainelClienteVisivel = false;
 
+        private void PainelConfigurar_BotaoFecharClicado(object sender, EventArgs e)
+            => PainelConfiguracoesVisivel = false;
+
         private async void PainelConfigurarAtividade_ParametrosAtualizados(object sender, Views.Modulos.Clientes.Comportamento.FrequenciaDeCompra.PainelConfigurarFrequencia.ConfiguracoesFrequenciaAlteradasEventArgs e)
         {
-            // The new thresholds stay in these fields only. The next load reads the thresholds
-            // from preferences again.
+            // The panel has saved the new thresholds to the preferences, where the next load
+            // reads them.
             _minimoDiasComCompras = e.MinimoDiasComCompras;
             _valorMinimoPedido = e.ValorMinimoDia;
 

@@ -1,5 +1,4 @@
 using PropertyChanged;
-using ValraRen.Controls.Icons.Turquoise;
 using ValraRen.Helpers;
 using ValraRen.Helpers.Extensions;
 using ValraRen.Model;
@@ -1087,7 +1086,7 @@ namespace ValraRen.Views.Modulos.Clientes.CurvaABC.Visualizacoes
         {
             decimal valor = VirtualDatabase.PossuiValor ? repositorioVisivel.Sum(r => r.ValorTotal) : 0;
             decimal rentabilidade = VirtualDatabase.PossuiRentabilidade ? repositorioVisivel.Sum(r => r.RentabilidadeTotal) : 0;
-            int quantidade = repositorioVisivel.Sum(r => r.QuantidadeTotal);
+            double quantidade = repositorioVisivel.Sum(r => r.QuantidadeTotal);
 
             double quilos = VirtualDatabase.PossuiQuilos ? repositorioVisivel.Sum(r => r.QuilosTotal) : 0;
             double litros = VirtualDatabase.PossuiLitros ? repositorioVisivel.Sum(r => r.LitrosTotal) : 0;
@@ -1129,8 +1128,8 @@ namespace ValraRen.Views.Modulos.Clientes.CurvaABC.Visualizacoes
                 if (VirtualDatabase.PossuiValor)
                 {
                     // The monthly average uses the selected date range of the database, not the
-                    // dates of the visible rows. The decimal total is passed as double.
-                    decimal valorPorMes = CalculadoraKPI.ValorMedioPorMes((double)valor,
+                    // dates of the visible rows.
+                    decimal valorPorMes = CalculadoraKPI.ValorMedioPorMes(valor,
                                                                           VirtualDatabase.DataInicialSelecionada,
                                                                           VirtualDatabase.DataFinalSelecionada);
 
@@ -1168,7 +1167,7 @@ namespace ValraRen.Views.Modulos.Clientes.CurvaABC.Visualizacoes
                 // The column captions for the unit and extra-value measures come from the
                 // database's own plural descriptions. The percentage caption is the same text
                 // prefixed with "% ".
-                string nomeTipoLitros = VirtualDatabase.DescricaoTipoPlural(eTipo.TipoLitros);
+                string nomeTipoLitros = VirtualDatabase.DescricaoTipoPlural(eTipo.Litros);
                 LitrosHeader = new ColunaTotal(nomeTipoLitros, litros.FormatAsNumericWithDecimalPlaces(2), eEstiloTotalColuna.Numerico, eCorDestaque.Valor);
 
                 float litrosPercentual = filtrado ? repositorioVisivel.Sum(r => r.LitrosPercentual) : 1;
@@ -1177,7 +1176,7 @@ namespace ValraRen.Views.Modulos.Clientes.CurvaABC.Visualizacoes
 
             if (VirtualDatabase.PossuiQuilos)
             {
-                string nomeTipoQuilos = VirtualDatabase.DescricaoTipoPlural(eTipo.TipoQuilos);
+                string nomeTipoQuilos = VirtualDatabase.DescricaoTipoPlural(eTipo.Quilos);
                 QuilosHeader = new ColunaTotal(nomeTipoQuilos, quilos.FormatAsNumericWithDecimalPlaces(2), eEstiloTotalColuna.Numerico, eCorDestaque.Valor);
 
                 float quilosPercentual = filtrado ? repositorioVisivel.Sum(r => r.QuilosPercentual) : 1;
@@ -1186,7 +1185,7 @@ namespace ValraRen.Views.Modulos.Clientes.CurvaABC.Visualizacoes
 
             if (VirtualDatabase.PossuiMetros)
             {
-                string nomeTipoMetros = VirtualDatabase.DescricaoTipoPlural(eTipo.TipoMetros);
+                string nomeTipoMetros = VirtualDatabase.DescricaoTipoPlural(eTipo.Metros);
                 MetrosHeader = new ColunaTotal(nomeTipoMetros, metros.FormatAsNumericWithDecimalPlaces(2), eEstiloTotalColuna.Numerico, eCorDestaque.Valor);
 
                 float metrosPercentual = filtrado ? repositorioVisivel.Sum(r => r.MetrosPercentual) : 1;
@@ -1195,7 +1194,7 @@ namespace ValraRen.Views.Modulos.Clientes.CurvaABC.Visualizacoes
 
             if (VirtualDatabase.PossuiValor1)
             {
-                string nomeTipoValor1 = VirtualDatabase.DescricaoTipoPlural(eTipo.TipoValor1);
+                string nomeTipoValor1 = VirtualDatabase.DescricaoTipoPlural(eTipo.Valor1);
                 Valor1Header = new ColunaTotal(nomeTipoValor1, valor1.FormatAsMoney(), eEstiloTotalColuna.Dinheiro, eCorDestaque.Valor);
 
                 float valor1Percentual = filtrado ? repositorioVisivel.Sum(r => r.Valor1Percentual) : 1;
@@ -1204,7 +1203,7 @@ namespace ValraRen.Views.Modulos.Clientes.CurvaABC.Visualizacoes
 
             if (VirtualDatabase.PossuiValor2)
             {
-                string nomeTipoValor2 = VirtualDatabase.DescricaoTipoPlural(eTipo.TipoValor2);
+                string nomeTipoValor2 = VirtualDatabase.DescricaoTipoPlural(eTipo.Valor2);
                 Valor2Header = new ColunaTotal(nomeTipoValor2, valor2.FormatAsMoney(), eEstiloTotalColuna.Dinheiro, eCorDestaque.Valor);
 
                 float valor2Percentual = filtrado ? repositorioVisivel.Sum(r => r.Valor2Percentual) : 1;
@@ -1213,7 +1212,7 @@ namespace ValraRen.Views.Modulos.Clientes.CurvaABC.Visualizacoes
 
             if (VirtualDatabase.PossuiValor3)
             {
-                string nomeTipoValor3 = VirtualDatabase.DescricaoTipoPlural(eTipo.TipoValor3);
+                string nomeTipoValor3 = VirtualDatabase.DescricaoTipoPlural(eTipo.Valor3);
                 Valor3Header = new ColunaTotal(nomeTipoValor3, valor3.FormatAsMoney(), eEstiloTotalColuna.Dinheiro, eCorDestaque.Valor);
 
                 float valor3Percentual = filtrado ? repositorioVisivel.Sum(r => r.Valor3Percentual) : 1;
@@ -1222,7 +1221,7 @@ namespace ValraRen.Views.Modulos.Clientes.CurvaABC.Visualizacoes
 
             if (VirtualDatabase.PossuiValor4)
             {
-                string nomeTipoValor4 = VirtualDatabase.DescricaoTipoPlural(eTipo.TipoValor4);
+                string nomeTipoValor4 = VirtualDatabase.DescricaoTipoPlural(eTipo.Valor4);
                 Valor4Header = new ColunaTotal(nomeTipoValor4, valor4.FormatAsMoney(), eEstiloTotalColuna.Dinheiro, eCorDestaque.Valor);
 
                 float valor4Percentual = filtrado ? repositorioVisivel.Sum(r => r.Valor4Percentual) : 1;
@@ -1231,7 +1230,7 @@ namespace ValraRen.Views.Modulos.Clientes.CurvaABC.Visualizacoes
 
             if (VirtualDatabase.PossuiValor5)
             {
-                string nomeTipoValor5 = VirtualDatabase.DescricaoTipoPlural(eTipo.TipoValor5);
+                string nomeTipoValor5 = VirtualDatabase.DescricaoTipoPlural(eTipo.Valor5);
                 Valor5Header = new ColunaTotal(nomeTipoValor5, valor5.FormatAsMoney(), eEstiloTotalColuna.Dinheiro, eCorDestaque.Valor);
 
                 float valor5Percentual = filtrado ? repositorioVisivel.Sum(r => r.Valor5Percentual) : 1;

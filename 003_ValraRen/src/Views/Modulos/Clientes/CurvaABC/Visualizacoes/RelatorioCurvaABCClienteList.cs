@@ -75,7 +75,7 @@ public class RelatorioCurvaABCClienteList
     ///<summary>
     /// Quantidade Total
     /// </summary>
-    public required int QuantidadeTotal { get; init; }
+    public required double QuantidadeTotal { get; init; }
 
     /// <summary>
     /// Quantidade percentual
@@ -347,7 +347,7 @@ public class RelatorioCurvaABCClienteList
                     a.a.a.a.a.a.clientes.Nome,
                     a.a.a.a.a.a.clientes.Latitude,
                     a.a.a.a.a.a.clientes.Longitude,
-                    CNPJ = Cliente.GetCnpjFormatado(a.a.a.a.a.a.clientes.CnpjTotal),
+                    CNPJ = ValraRen.VirtualDatabase.DataModel.Cliente.GetCnpjFormatado(a.a.a.a.a.a.clientes.CnpjTotal),
                     a.a.a.a.a.a.clientes.Endereco,
                     Cidade = a.a.a.cidades.Nome,
                     Estado = a.a.estados.Nome,

@@ -8,7 +8,6 @@ using System.Windows;
 using ValraRen.Helpers.Extensions;
 using ValraRen.Model;
 using ValraRen.Services;
-using ValraRen.Services.Filtering;
 using ValraRen.VirtualDatabase.DataModel;
 using Serilog;
 using ValraRen.Storages;
@@ -24,8 +23,7 @@ namespace ValraRen.Views.Modulos.Clientes.CurvaABC.Visualizacoes
     /// <summary>
     /// Interaction logic for RelatorioCurvaABCClienteStatus.xaml
     /// </summary>
-    [AddINotifyPropertyChangedInterface]
-    public partial class RelatorioCurvaABCClienteStatus : UserControl, IRelatorioCurvaABC
+    public partial class RelatorioCurvaABCClienteStatus : UserControl, IRelatorioCurvaABC, INotifyPropertyChanged
     {
         private List<RelatorioCurvaABCClienteStatusList> _repositorio;
         private readonly Progress<double> _progresso;

@@ -40,7 +40,7 @@ namespace ValraRen.Views.Modulos.Clientes.CurvaABC.Visualizacoes
     public decimal Rentabilidade { get; set; }
     public float PercentualRentabilidade { get; set; }
 
-    public int Quantidade { get; set; }
+    public double Quantidade { get; set; }
     public float PercentualQuantidade { get; set; }
 
     /// <summary>
@@ -123,7 +123,7 @@ namespace ValraRen.Views.Modulos.Clientes.CurvaABC.Visualizacoes
       //cálculos de totais para porcentagem
       decimal valorTotal = virtualDatabase.VendasProduto.Sum(s => s.Valor);
       decimal rentabilidadeTotal = virtualDatabase.VendasProduto.Sum(s => s.Rentabilidade);
-      int quantidadeTotal = virtualDatabase.VendasProduto.Sum(s => s.Quantidade);
+      double quantidadeTotal = virtualDatabase.VendasProduto.Sum(s => s.Quantidade);
 
       // Quilos, Litros and Metros are double sums converted to decimal so the per-class share can
       // divide in decimal; Convert.ToDecimal throws OverflowException if a sum is beyond decimal

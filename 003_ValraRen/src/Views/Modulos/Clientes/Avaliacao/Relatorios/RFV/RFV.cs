@@ -1,16 +1,11 @@
 using Dapper;
 using Serilog;
 using Microsoft.Win32;
-using ValraRen.Compartilharconteudo;
-using ValraRen.Components;
 using ValraRen.Helpers;
 using ValraRen.Helpers.Extensions;
-using ValraRen.Lib;
 using ValraRen.Model;
-using ValraRen.Modulos.Comparativos;
 using ValraRen.Services;
 using ValraRen.VirtualDatabase.DataModel;
-using ValraRen.Widget.Components;
 using Cyreren.Services;
 using System;
 using System.Collections.Generic;
@@ -67,15 +62,15 @@ namespace ValraRen.Views.Modulos.Clientes.Avaliacao.Relatorios.RFV
 
                 Lista = avaliacoes.Select(avaliacao => new ItemListaRFV
                 {
-                    Entidade = avaliacao.Entidade,
-                    NotaGeral = avaliacao.Avaliacao.NotaGeral,
-                    DescricaoGeral = avaliacao.Avaliacao.DescricaoGeral,
-                    NotaAtividade = avaliacao.Avaliacao.NotaAtividade,
-                    DescricaoAtividade = avaliacao.Avaliacao.DescricaoAtividade,
-                    NotaFrequencia = avaliacao.Avaliacao.NotaFrequencia,
-                    DescricaoFrequencia = avaliacao.Avaliacao.DescricaoFrequencia,
-                    NotaTicketMedio = avaliacao.Avaliacao.NotaTicketMedio,
-                    DescricaoTicketMedio = avaliacao.Avaliacao.DescricaoTicketMedio
+                    Entidade = avaliacao.cliente,
+                    NotaGeral = avaliacao.avaliacao.NotaGeral,
+                    DescricaoGeral = avaliacao.avaliacao.DescricaoGeral,
+                    NotaAtividade = avaliacao.avaliacao.NotaAtividade,
+                    DescricaoAtividade = avaliacao.avaliacao.DescricaoAtividade,
+                    NotaFrequencia = avaliacao.avaliacao.NotaFrequencia,
+                    DescricaoFrequencia = avaliacao.avaliacao.DescricaoFrequencia,
+                    NotaTicketMedio = avaliacao.avaliacao.NotaTicketMedio,
+                    DescricaoTicketMedio = avaliacao.avaliacao.DescricaoTicketMedio
                 })
                 .OrderBy(x => x.Entidade)
                 .ToList();
