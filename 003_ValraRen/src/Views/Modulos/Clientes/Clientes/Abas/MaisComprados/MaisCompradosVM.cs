@@ -15,6 +15,8 @@ using ValraRen.Views.Controls;
 using ValraRen.Views.Modulos.Analise.TotaisDeVendas;
 using ValraRen.VirtualDatabase.DataModel;
 using Serilog;
+using Views.Modulos.Clientes.Clientes.Abas.ProdutosRecomendados;
+using Cliente = ValraRen.VirtualDatabase.DataModel.Cliente;
 
 namespace Views.Modulos.Clientes.Clientes.Abas.MaisComprados;
 
@@ -141,8 +143,8 @@ public class MaisCompradosVM : INotifyPropertyChanged
             return;
 
         var itensMaisComprados = RankingServices.GetRanking(
-                TipoSelecionado.Value.Tipo.GetTipoRelatorioFromTipoColuna(),
-                PopupSelecao.eTipoSelecao.Valor,
+                SelecaoHelpers.GetTipoRelatorioFromTipoColuna(TipoSelecionado.Value.Tipo),
+                ValraRen.Views.Controls.PopupSelecao.eTipoSelecao.Valor,
                 _virtualDatabase,
                 _vendas!,
                 _vendasProdutos);
@@ -153,7 +155,7 @@ public class MaisCompradosVM : INotifyPropertyChanged
             return;
 
         // Taken from ranked items only. Unbought rows are worth 0.
-        ValorMaximo = itensMaisComprados.Max(x => x.Item2);
+        ValorMaximo = itensMaisComprados.Max(x => (decimal)x.Item2);
         // Shares are fractions of this sum. For example, values 300 and 100 give a total of 400
         // and shares of 0.75 and 0.25.
         var valorTotal = itensMaisComprados.Sum(x => (decimal)x.Item2);
@@ -172,8 +174,8 @@ public class MaisCompradosVM : INotifyPropertyChanged
                 {
                     ID = x.Item1.ID,
                     Nome = x.Item1.Nome,
-                    Valor = x.Item2,
-                    Percentual = Convert.ToSingle(x.Item2 / valorTotal),
+                    Valor = (decimal)x.Item2,
+                    Percentual = Convert.ToSingle((decimal)x.Item2 / valorTotal),
                     UltimaCompra = ultimaCompra,
                     DescricaoUltimaCompra = DateTimeHelpers.GetEllapsedTimeDescription(ultimaCompra.ToDateTime(default))
                 };

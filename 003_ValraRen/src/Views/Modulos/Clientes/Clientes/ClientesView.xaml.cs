@@ -1,0 +1,153 @@
+using System;
+using System.Collections.Generic;
+using System.ComponentModel;
+using System.Linq;
+using System.Threading.Tasks;
+using System.Windows;
+using System.Windows.Controls;
+using System.Windows.Media;
+using Serilog;
+using ValraRen.Model;
+using ValraRen.Services;
+using ValraRen.Storages;
+using ValraRen.Views.Modulos;
+using ValraRen.VirtualDatabase.DataModel;
+using Views.Modulos.Clientes.Clientes.Abas.MaisComprados;
+
+namespace Views.Modulos.Clientes.Clientes;
+
+/// <summary>
+/// The client screen: one client of the filtered sales, chosen from a list, with its contact
+/// and address tab and its most-bought items tab. The client comes from a
+/// ConfiguracoesRepresentanteView, else the first client of the list. The tab that opens first is
+/// the preference Cliente_AbaInicial, and choosing another tab saves it there.
+/// </summary>
+public partial class ClientesView : UserControl, IModulo, INotifyPropertyChanged
+{
+    private int? _clienteID;
+    private bool _iniciado;
+
+    public Database VirtualDatabase { get; }
+    public List<Cliente> ListaClientes { get; private set; } = [];
+    public MaisCompradosVM MaisComprados { get; }
+
+    private Cliente? _clienteSelecionado;
+    public Cliente? ClienteSelecionado
+    {
+        get => _clienteSelecionado;
+        set
+        {
+            if (Equals(_clienteSelecionado, value)) return;
+            _clienteSelecionado = value;
+            _clienteID = value?.ID;
+            OnPropertyChanged(nameof(ClienteSelecionado));
+            if (_iniciado)
+                _ = CarregaClienteAsync();
+        }
+    }
+
+    public ClientesView(Database virtualDatabase, IConfiguracoesModulo? configuracoes)
+    {
+        VirtualDatabase = virtualDatabase;
+        _clienteID = (configuracoes as ConfiguracoesRepresentanteView)?.ClienteID;
+        InitializeComponent();
+        MaisComprados = new MaisCompradosVM(dataGridMaisComprados);
+        DataContext = this;
+    }
+
+    public eModulo TipoModulo => eModulo.Clientes;
+    public string Nome => "Clientes";
+    public ImageSource? Icone => TryFindResource("IconeMenuClientes") as ImageSource;
+    public bool PermiteFiltros => true;
+    public bool PermiteData => true;
+    public bool TelaGrande { get; set; }
+    public double LarguraMinimaTelaGrande { get; set; } = 800;
+
+    private bool _estaProcessando;
+    public bool EstaProcessando
+    {
+        get => _estaProcessando;
+        set { _estaProcessando = value; OnPropertyChanged(nameof(EstaProcessando)); }
+    }
+
+    public event EventHandler<AdicionarAbaEventArgs>? AdicionarAba;
+    public event EventHandler<NavegarModuloEventArgs>? NavegarParaModulo;
+    public event EventHandler<FiltrosSelecionadosRelatorioEventArgs>? FiltrosRapidosAlterados;
+    public event EventHandler<DataSelecionadaRelatorioEventArgs>? DataSelecionada;
+    public event PropertyChangedEventHandler? PropertyChanged;
+
+    private async void UserControl_Loaded(object sender, RoutedEventArgs e)
+    {
+        try
+        {
+            var abaInicial = Preferencias.GetPreferencias().Cliente_AbaInicial;
+            Abas.SelectedItem = Abas.Items.OfType<TabItem>().FirstOrDefault(aba => Equals(aba.Tag, abaInicial)) ?? Abas.Items[0];
+
+            await Atualiza();
+            TelemetriaStorage.RegistrarEvento("Clientes");
+        }
+        catch (Exception ex)
+        {
+            Log.Error(ex, "Erro ao carregar módulo {Nome}", Nome);
+            TelemetriaStorage.RegistrarErro($"Erro ao carregar módulo {Nome}");
+        }
+        finally
+        {
+            _iniciado = true;
+        }
+    }
+
+    /// <summary>
+    /// Reloads the list of clients from the filtered sales and keeps the chosen client when it is
+    /// still there, else takes the first one.
+    /// </summary>
+    public async Task Atualiza()
+    {
+        EstaProcessando = true;
+        try
+        {
+            var clientesComVendas = VirtualDatabase.Vendas.Select(venda => venda.ClienteID).ToHashSet();
+            ListaClientes = VirtualDatabase.Clientes.Where(cliente => clientesComVendas.Contains(cliente.ID)).OrderBy(cliente => cliente.Nome).ToList();
+            OnPropertyChanged(nameof(ListaClientes));
+
+            _clienteSelecionado = ListaClientes.FirstOrDefault(cliente => cliente.ID == _clienteID) ?? ListaClientes.FirstOrDefault();
+            _clienteID = _clienteSelecionado?.ID;
+            OnPropertyChanged(nameof(ClienteSelecionado));
+
+            await CarregaClienteAsync();
+        }
+        finally
+        {
+            EstaProcessando = false;
+        }
+    }
+
+    private async Task CarregaClienteAsync()
+    {
+        if (ClienteSelecionado is null) return;
+
+        try
+        {
+            await MaisComprados.AtualizaAsync(VirtualDatabase, ClienteSelecionado);
+        }
+        catch (Exception ex)
+        {
+            Log.Error(ex, "[Clientes]: Erro ao carregar o cliente {ClienteID}", ClienteSelecionado.ID);
+        }
+    }
+
+    private void Abas_SelectionChanged(object sender, SelectionChangedEventArgs e)
+    {
+        if (!_iniciado || e.Source != Abas || Abas.SelectedItem is not TabItem { Tag: eTipoAbaCliente aba }) return;
+
+        var preferencias = Preferencias.GetPreferencias();
+        preferencias.Cliente_AbaInicial = aba;
+        preferencias.Salvar();
+    }
+
+    public void Dispose()
+    {
+    }
+
+    private void OnPropertyChanged(string propertyName) => PropertyChanged?.Invoke(this, new PropertyChangedEventArgs(propertyName));
+}
