@@ -1,0 +1,27 @@
+using ValraRen.Model;
+using ValraRen.Services;
+using ValraRen.Views.Modulos.Clientes.CurvaABC.Visualizacoes;
+using ValraRen.VirtualDatabase.DataModel;
+
+namespace ValraRen.Tests;
+
+/// <summary>
+/// The Clientes module's reports, over the small sales file of BancoVendas.
+/// </summary>
+public class ClientesTests
+{
+    [Fact]
+    public async Task CurvaAbcAgrupadaPorClasseSomaClientesValoresEQuantidades()
+    {
+        var db = await Database.GetVirtualDatabase(BancoVendas.Cria(), "", null!, [], null!);
+        var classes = await CurvaABCService.GetClienteClassificacao(db, 20, 30, 50, eTipoClassificacaoABC.Faturamento);
+
+        var linhas = RelatorioCurvaABCClienteStatusList.Lista(db, classes, null!).ToDictionary(x => x.Classificacao);
+
+        // A: Alfa (8 sales of quantity 2); B: Beta and Epsilon; C: Zeta and Gama.
+        Assert.Equal((1, 900m, 16d), (linhas[eClassificacaoABC.ClasseA].QuantidadeClientes, linhas[eClassificacaoABC.ClasseA].Valor, linhas[eClassificacaoABC.ClasseA].Quantidade));
+        Assert.Equal((2, 670m, 8d), (linhas[eClassificacaoABC.ClasseB].QuantidadeClientes, linhas[eClassificacaoABC.ClasseB].Valor, linhas[eClassificacaoABC.ClasseB].Quantidade));
+        Assert.Equal((2, 290m, 8d), (linhas[eClassificacaoABC.ClasseC].QuantidadeClientes, linhas[eClassificacaoABC.ClasseC].Valor, linhas[eClassificacaoABC.ClasseC].Quantidade));
+        Assert.Equal(900f / 1860f, linhas[eClassificacaoABC.ClasseA].PercentualValor, 4);
+    }
+}
