@@ -6,12 +6,15 @@ using System.Threading.Tasks;
 using System.Windows;
 using System.Windows.Controls;
 using System.Windows.Media;
+using System.Threading;
 using Serilog;
 using ValraRen.Model;
 using ValraRen.Services;
 using ValraRen.Storages;
 using ValraRen.Views.Modulos;
 using ValraRen.VirtualDatabase.DataModel;
+using ValraRen.Services.Receita;
+using ValraRen.Views.Modulos.Clientes.Clientes.Abas.Contato;
 using Views.Modulos.Clientes.Clientes.Abas.MaisComprados;
 
 namespace Views.Modulos.Clientes.Clientes;
@@ -30,6 +33,16 @@ public partial class ClientesView : UserControl, IModulo, INotifyPropertyChanged
     public Database VirtualDatabase { get; }
     public List<Cliente> ListaClientes { get; private set; } = [];
     public MaisCompradosVM MaisComprados { get; }
+
+    private DadosReceita? _dadosReceita;
+    /// <summary>
+    /// The company register's data of the chosen client's CNPJ (contacts for the contact tab).
+    /// </summary>
+    public DadosReceita? DadosReceita
+    {
+        get => _dadosReceita;
+        private set { _dadosReceita = value; OnPropertyChanged(nameof(DadosReceita)); }
+    }
 
     private Cliente? _clienteSelecionado;
     public Cliente? ClienteSelecionado
@@ -125,14 +138,29 @@ public partial class ClientesView : UserControl, IModulo, INotifyPropertyChanged
     private async Task CarregaClienteAsync()
     {
         if (ClienteSelecionado is null) return;
+        var cliente = ClienteSelecionado;
 
         try
         {
-            await MaisComprados.AtualizaAsync(VirtualDatabase, ClienteSelecionado);
+            await MaisComprados.AtualizaAsync(VirtualDatabase, cliente);
         }
         catch (Exception ex)
         {
-            Log.Error(ex, "[Clientes]: Erro ao carregar o cliente {ClienteID}", ClienteSelecionado.ID);
+            Log.Error(ex, "[Clientes]: Erro ao carregar o cliente {ClienteID}", cliente.ID);
+        }
+
+        DadosReceita = null;
+        if (string.IsNullOrWhiteSpace(cliente.CnpjTotal)) return;
+        try
+        {
+            var dadosReceita = await ReceitaServices.GetDadosReceita(cliente.CnpjTotal, SessionSettings.Token ?? "", new GetDadosReceitaOptions(), CancellationToken.None);
+            // Another client may have been chosen while the lookup ran.
+            if (ReferenceEquals(cliente, ClienteSelecionado))
+                DadosReceita = dadosReceita;
+        }
+        catch (Exception ex)
+        {
+            Log.Error(ex, "[Clientes]: Erro ao consultar os dados da receita do cliente {ClienteID}", cliente.ID);
         }
     }
 
