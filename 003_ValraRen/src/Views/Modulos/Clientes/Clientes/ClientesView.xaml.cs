@@ -16,12 +16,14 @@ using ValraRen.VirtualDatabase.DataModel;
 using ValraRen.Services.Receita;
 using ValraRen.Views.Modulos.Clientes.Clientes.Abas.Contato;
 using Views.Modulos.Clientes.Clientes.Abas.MaisComprados;
+using Views.Modulos.Clientes.Clientes.Abas.ProdutosRecomendados;
 
 namespace Views.Modulos.Clientes.Clientes;
 
 /// <summary>
 /// The client screen: one client of the filtered sales, chosen from a list, with its contact
-/// and address tab and its most-bought items tab. The client comes from a
+/// and address tab, its most-bought items tab and the products it has not bought that the other
+/// clients of its state buy (recommendations). The client comes from a
 /// ConfiguracoesRepresentanteView, else the first client of the list. The tab that opens first is
 /// the preference Cliente_AbaInicial, and choosing another tab saves it there.
 /// </summary>
@@ -33,6 +35,10 @@ public partial class ClientesView : UserControl, IModulo, INotifyPropertyChanged
     public Database VirtualDatabase { get; }
     public List<Cliente> ListaClientes { get; private set; } = [];
     public MaisCompradosVM MaisComprados { get; }
+    public RecomendacoesVM Recomendacoes { get; } = new();
+    public List<ListaMaisVendidosItem> ListaMaisPopulares { get; private set; } = [];
+    public List<ListaSatisfacaoItem> ListaMaiorSatisfacao { get; private set; } = [];
+    public List<ListaNovosProdutosItem> ListaNovosProdutos { get; private set; } = [];
 
     private DadosReceita? _dadosReceita;
     /// <summary>
@@ -143,6 +149,7 @@ public partial class ClientesView : UserControl, IModulo, INotifyPropertyChanged
         try
         {
             await MaisComprados.AtualizaAsync(VirtualDatabase, cliente);
+            await CarregaRecomendacoesAsync(cliente);
         }
         catch (Exception ex)
         {
@@ -161,6 +168,30 @@ public partial class ClientesView : UserControl, IModulo, INotifyPropertyChanged
         catch (Exception ex)
         {
             Log.Error(ex, "[Clientes]: Erro ao consultar os dados da receita do cliente {ClienteID}", cliente.ID);
+        }
+    }
+
+    private async Task CarregaRecomendacoesAsync(Cliente cliente)
+    {
+        await Recomendacoes.AtualizaAsync(VirtualDatabase, cliente);
+        ListaMaisPopulares = ProdutosRecomendadosListas.MaisPopulares(Recomendacoes.MaisPopulares);
+        ListaMaiorSatisfacao = ProdutosRecomendadosListas.MaiorSatisfacao(Recomendacoes.MaiorSatisfacao);
+        ListaNovosProdutos = ProdutosRecomendadosListas.NovosProdutos(Recomendacoes.NovosProdutos);
+    }
+
+    /// <summary>
+    /// The recommendations read ExibirAdquiridos when they load, so a change reloads them.
+    /// </summary>
+    private async void ExibirAdquiridos_Click(object sender, RoutedEventArgs e)
+    {
+        if (ClienteSelecionado is null) return;
+        try
+        {
+            await CarregaRecomendacoesAsync(ClienteSelecionado);
+        }
+        catch (Exception ex)
+        {
+            Log.Error(ex, "[Clientes]: Erro ao carregar as recomendações do cliente {ClienteID}", ClienteSelecionado.ID);
         }
     }
 
