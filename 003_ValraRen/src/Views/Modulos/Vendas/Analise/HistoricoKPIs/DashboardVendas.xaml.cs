@@ -478,7 +478,7 @@ public partial class DashboardVendas : UserControl, INotifyPropertyChanged, IMod
             return;
         }
 
-        var tipoRelatorio = tipoBanco.GetValueOrDefault().GetTipoRelatorioFromTipoColuna();
+        var tipoRelatorio = SelecaoHelpers.GetTipoRelatorioFromTipoColuna(tipoBanco.GetValueOrDefault());
 
         var configuracoes = new ConfiguracoesRelatorioVendas(tipoRelatorio);
         var filtros = _virtualDatabase.Filtros.ToList();

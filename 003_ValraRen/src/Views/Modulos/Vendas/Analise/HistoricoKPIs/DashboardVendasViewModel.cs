@@ -12,6 +12,15 @@ using ValraRen.Views.Controls.PopupSelecao;
 using ValraRen.Views.Modulos.Vendas.Analise.HistoricoKPIs.TipoHistorico;
 using ValraRen.Views.Modulos.Vendas.Analise.HistoricoKPIs.Totais;
 using Cyreren.Helpers.Datas;
+using Dia = Cyreren.Helpers.Datas.Dia;
+using Mes = Cyreren.Helpers.Datas.Mes;
+using Bimestre = Cyreren.Helpers.Datas.Bimestre;
+using Trimestre = Cyreren.Helpers.Datas.Trimestre;
+using Semestre = Cyreren.Helpers.Datas.Semestre;
+using Ano = Cyreren.Helpers.Datas.Ano;
+using Cliente = ValraRen.Model.Elemento.Cliente;
+using Produto = ValraRen.Model.Elemento.Produto;
+using Representante = ValraRen.Model.Elemento.Representante;
 using Cyreren.Helpers.Extensions;
 using Cyreren.Services.Model;
 using System;
@@ -622,7 +631,7 @@ namespace ValraRen.Views.Modulos.Vendas.Analise.HistoricoKPIs
                     .Select(x => new EntidadeValor(x.Item1, x.Item2, ElementoSelecionado.FormatoTotal((double)x.Item2), Convert.ToSingle((double)x.Item2 / ValorTotal)))
                     .ToList();
 
-                ColunaClienteEntidade = new ColunaTotal("Cliente");
+                ColunaClienteEntidade = new ColunaTotal("Cliente", "");
                 ColunaClienteValor = new ColunaTotal(ElementoSelecionado.NomePlural, "", ElementoSelecionado.EstiloTotalColuna, eCorDestaque.Valor);
 
                 // DefaultIfEmpty makes the maximum 0 for an empty ranking, so Max never sees an
@@ -649,7 +658,7 @@ namespace ValraRen.Views.Modulos.Vendas.Analise.HistoricoKPIs
                     .Select(x => new EntidadeValor(x.Item1, x.Item2, ElementoSelecionado.FormatoTotal((double)x.Item2), Convert.ToSingle((double)x.Item2 / ValorTotal)))
                     .ToList();
 
-                ColunaProdutoEntidade = new ColunaTotal("Produto");
+                ColunaProdutoEntidade = new ColunaTotal("Produto", "");
                 ColunaProdutoValor = new ColunaTotal(ElementoSelecionado.NomePlural, "", ElementoSelecionado.EstiloTotalColuna, eCorDestaque.Valor);
 
                 PercentualMaximoRankingProduto = RankingProdutos.DefaultIfEmpty().Max(x => x?.Percentual ?? 0);
@@ -676,7 +685,7 @@ namespace ValraRen.Views.Modulos.Vendas.Analise.HistoricoKPIs
                     .Select(x => new EntidadeValor(x.Item1, x.Item2, ElementoSelecionado.FormatoTotal((double)x.Item2), Convert.ToSingle((double)x.Item2 / ValorTotal)))
                     .ToList();
 
-                ColunaRepresentanteEntidade = new ColunaTotal("Representante");
+                ColunaRepresentanteEntidade = new ColunaTotal("Representante", "");
                 ColunaRepresentanteValor = new ColunaTotal(ElementoSelecionado.NomePlural, "", ElementoSelecionado.EstiloTotalColuna, eCorDestaque.Valor);
 
                 PercentualMaximoRankingRepresentante = RankingRepresentantes.Any() ? RankingRepresentantes.Max(x => x.Percentual) : 0;
@@ -709,7 +718,7 @@ namespace ValraRen.Views.Modulos.Vendas.Analise.HistoricoKPIs
                         .Take(50)
                         .Select(x => new EntidadeValor(x.Item1, x.Item2, elementoValor.FormatoTotal((double)x.Item2), (float)x.Item2 / total));
 
-                    ColunaTotalEntidade = new ColunaTotal(ElementoSelecionado.NomePlural);
+                    ColunaTotalEntidade = new ColunaTotal(ElementoSelecionado.NomePlural, "");
                     PercentualMaximoRankingTabela = TabelaMaioresVendas.Max(x => x.Percentual);
                 }
                 CarregandoTabelaMaioresVendas = false;
