@@ -13,7 +13,9 @@ namespace ValraRen.Model.Elemento;
 /// </summary>
 public enum eCategoriaElemento
 {
-    // No element reports it; the modules test for it. Its value keeps the others' numbers.
+    // No element reports these; the modules test for them. Their values keep the others' numbers.
+    Indice = -3,
+    Media = -2,
     Nenhuma = -1,
     [System.ComponentModel.Description("Período")]
     Data,

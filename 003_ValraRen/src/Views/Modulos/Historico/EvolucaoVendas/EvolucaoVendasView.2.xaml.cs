@@ -209,13 +209,9 @@ namespace ValraRen.Views.Modulos.Historico.EvolucaoVendas
             // every instance; the last one wins for all GraficoItem charts.
             LiveChartsCore.LiveCharts.Configure(config =>
             {
-                config.HasMap<GraficoItem>((valor, point) =>
-                {
-                    point.PrimaryValue = GetValorGrafico(valor);
-                    // The X value is the item's position in the series, so bars stay evenly spaced
-                    // whatever the period length.
-                    point.SecondaryValue = point.Context.Index;
-                });
+                // The X value is the item's position in the series, so bars stay evenly spaced
+                // whatever the period length.
+                config.HasMap<GraficoItem>((valor, index) => new LiveChartsCore.Kernel.Coordinate(index, GetValorGrafico(valor)));
             });
         }
 
@@ -300,7 +296,7 @@ namespace ValraRen.Views.Modulos.Historico.EvolucaoVendas
             }
             else
             {
-                SkiaSharp.SKColor[] cores = obj.PrimaryValue < 0 ? [new SkiaSharp.SKColor(0xed, 0x3e, 0x3e, 200), new SkiaSharp.SKColor(0xed, 106, 62, 100)] : [new SkiaSharp.SKColor(0x16, 0x9c, 66, 200), new SkiaSharp.SKColor(0x2c, 0xbd,0xf, 100)];
+                SkiaSharp.SKColor[] cores = obj.Coordinate.PrimaryValue < 0 ? [new SkiaSharp.SKColor(0xed, 0x3e, 0x3e, 200), new SkiaSharp.SKColor(0xed, 106, 62, 100)] : [new SkiaSharp.SKColor(0x16, 0x9c, 66, 200), new SkiaSharp.SKColor(0x2c, 0xbd,0xf, 100)];
                 LiveChartsCore.SkiaSharpView.Painting.LinearGradientPaint paint = new LiveChartsCore.SkiaSharpView.Painting.LinearGradientPaint(cores[0],cores[1],new SkiaSharp.SKPoint(0, 0),new SkiaSharp.SKPoint(1,1));
 
                 obj.Visual.Fill = paint;

@@ -45,9 +45,9 @@ namespace ValraRen.Views.Modulos.Historico.EvolucaoVendas
             // full current value. The year-earlier value falls back to zero for display and
             // export.
             Tabela = (from item in evolucao
-                      let diferenca = item.ValorAnterior == null ? valorZero : item.Valor - item.ValorAnterior
-                      let diferencaAno = item.ValorAnoAnterior == null ? valorZero : item.Valor - item.ValorAnoAnterior
-                      select new ItemTabela(item.Periodo, item.Valor, ElementoValor.FormatoTotal((double)item.Valor), item.Evolucao, diferenca, ElementoValor.FormatoTotal((double)diferenca), item.ValorAnoAnterior ?? valorZero, ElementoValor.FormatoTotal((double)(item.ValorAnoAnterior ?? 0)), item.EvolucaoAnoAnterior, diferencaAno, ElementoValor.FormatoTotal((double)diferencaAno))).ToList();
+                      let diferenca = item.ValorAnterior == null ? valorZero : (object)((dynamic)item.Valor - (dynamic)item.ValorAnterior)
+                      let diferencaAno = item.ValorAnoAnterior == null ? valorZero : (object)((dynamic)item.Valor - (dynamic)item.ValorAnoAnterior)
+                      select new ItemTabela(item.Periodo, item.Valor, ElementoValor.FormatoTotal(Convert.ToDouble(item.Valor)), item.Evolucao, diferenca, ElementoValor.FormatoTotal(Convert.ToDouble(diferenca)), item.ValorAnoAnterior ?? valorZero, ElementoValor.FormatoTotal(Convert.ToDouble(item.ValorAnoAnterior ?? 0)), item.EvolucaoAnoAnterior, diferencaAno, ElementoValor.FormatoTotal(Convert.ToDouble(diferencaAno)))).ToList();
         }
 
         private void FormataColunas(List<EvolucaoItemComAno> evolucao)

@@ -28,7 +28,7 @@ namespace ValraRen.Views.Modulos.Historico.EvolucaoVendas
         {
             // Filtrar períodos completos
             var primeiroItem = evolucao
-                .FirstOrDefault(x => x.Valor != 0);
+                .FirstOrDefault(x => Convert.ToDouble(x.Valor) != 0);
 
             if (primeiroItem == null)
                 return new List<EvolucaoItemComAno>();
@@ -64,7 +64,7 @@ namespace ValraRen.Views.Modulos.Historico.EvolucaoVendas
             if (periodosCompletos == null || periodosCompletos.Count <= 1)
                 return 0;
 
-            return periodosCompletos.Skip(1).Select(x => Convert.ToDecimal(x.Valor - x.ValorAnterior)).Average(x => (decimal)x);
+            return periodosCompletos.Skip(1).Select(x => Convert.ToDecimal(x.Valor) - Convert.ToDecimal(x.ValorAnterior)).Average(x => (decimal)x);
         }
 
         private float CalcularPerVariacao(List<EvolucaoItemComAno> periodosCompletos)

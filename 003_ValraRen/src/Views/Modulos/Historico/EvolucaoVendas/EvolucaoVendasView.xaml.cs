@@ -30,7 +30,7 @@ using System.Windows.Media;
 #nullable enable
 namespace ValraRen.Views.Modulos.Historico.EvolucaoVendas
 {
-  public partial class EvolucaoVendasView : System.Windows.Controls.UserControl, ValraRen.Views.Modulos.Historico.IModulo, System.IDisposable, System.ComponentModel.INotifyPropertyChanged, System.Windows.Markup.IComponentConnector
+  public partial class EvolucaoVendasView : System.Windows.Controls.UserControl, IModulo, System.IDisposable, System.ComponentModel.INotifyPropertyChanged
   {
     /// <summary>
     /// Module screen for sales evolution. Most public properties are bound from XAML. Every setter
@@ -69,16 +69,16 @@ namespace ValraRen.Views.Modulos.Historico.EvolucaoVendas
     private bool _evolucaoAnoVisivel;
     private Style? _estiloColunaValor;
     private Style? _estiloColunaValorRight;
-    private bool _dataGridVisivel;
     private double _progressoAtual;
     private bool _avisoPeriodoParcial;
     private string? _nomePeriodoParcial;
     private DataGridClipboardCopyMode _tipoCopiaDatagrid;
     private bool _telaCheia;
     private bool _telaGrande;
-    private bool _graficoVisivel;
     private bool _relatorioVisivel;
-    private bool _contentLoaded;
+    private bool _graficoPermitido;
+    private bool _estaProcessando;
+    private double _larguraMinimaTelaGrande;
 
     public bool PermiteCompartilhar
     {
@@ -141,13 +141,13 @@ namespace ValraRen.Views.Modulos.Historico.EvolucaoVendas
 
     public eTipoSelecao TipoPeriodo
     {
-      get => this.amqf;
+      get => this._tipoPeriodo;
       set
       {
         EvolucaoVendasView vendasView = this;
-        if (this.amqf == value)
+        if (this._tipoPeriodo == value)
           return;
-        this.amqf = value;
+        this._tipoPeriodo = value;
         // Dependents are notified before OnTipoPeriodoChanged runs. That handler is async void, so
         // only the part before its first await finishes before TipoPeriodo itself is announced.
         vendasView.OnPropertyChanged(new PropertyChangedEventArgs("ElementoSelecao"));
@@ -164,13 +164,13 @@ namespace ValraRen.Views.Modulos.Historico.EvolucaoVendas
 
     public eTipoSelecao TipoValor
     {
-      get => this.amqg;
+      get => this._tipoValor;
       set
       {
         EvolucaoVendasView vendasView = this;
-        if (this.amqg == value)
+        if (this._tipoValor == value)
           return;
-        this.amqg = value;
+        this._tipoValor = value;
         // Same order as TipoPeriodo: dependents first, then the async reload, then the property's
         // own name.
         vendasView.OnPropertyChanged(new PropertyChangedEventArgs("ElementoValor"));
@@ -419,13 +419,13 @@ namespace ValraRen.Views.Modulos.Historico.EvolucaoVendas
 
     public bool GraficoPermitido
     {
-      get => this.amqr;
+      get => this._graficoPermitido;
       set
       {
         EvolucaoVendasView vendasView = this;
-        if (this.amqr == value)
+        if (this._graficoPermitido == value)
           return;
-        this.amqr = value;
+        this._graficoPermitido = value;
         vendasView.OnPropertyChanged(new PropertyChangedEventArgs(nameof (GraficoPermitido)));
       }
     }
@@ -477,26 +477,26 @@ namespace ValraRen.Views.Modulos.Historico.EvolucaoVendas
 
     public GridLength TamanhoGrafico
     {
-      get => this.amqv;
+      get => this._tamanhoGrafico;
       private set
       {
         EvolucaoVendasView vendasView = this;
-        if (this.amqv.Equals(value))
+        if (this._tamanhoGrafico.Equals(value))
           return;
-        this.amqv = value;
+        this._tamanhoGrafico = value;
         vendasView.OnPropertyChanged(new PropertyChangedEventArgs(nameof (TamanhoGrafico)));
       }
     }
 
     public List<ItemTabela>? Tabela
     {
-      get => this.amqw;
+      get => this._tabela;
       set
       {
         EvolucaoVendasView vendasView = this;
-        if (object.Equals((object) this.amqw, (object) value))
+        if (object.Equals((object) this._tabela, (object) value))
           return;
-        this.amqw = value;
+        this._tabela = value;
         vendasView.OnPropertyChanged(new PropertyChangedEventArgs(nameof (Tabela)));
       }
     }
@@ -724,13 +724,13 @@ namespace ValraRen.Views.Modulos.Historico.EvolucaoVendas
 
     public bool EstaProcessando
     {
-      get => this.amrn;
+      get => this._estaProcessando;
       set
       {
         EvolucaoVendasView vendasView = this;
-        if (this.amrn == value)
+        if (this._estaProcessando == value)
           return;
-        this.amrn = value;
+        this._estaProcessando = value;
         vendasView.OnPropertyChanged(new PropertyChangedEventArgs(nameof (EstaProcessando)));
       }
     }
@@ -767,13 +767,13 @@ namespace ValraRen.Views.Modulos.Historico.EvolucaoVendas
 
     public double LarguraMinimaTelaGrande
     {
-      get => this.amrp;
+      get => this._larguraMinimaTelaGrande;
       set
       {
         EvolucaoVendasView vendasView = this;
-        if (this.amrp == value)
+        if (this._larguraMinimaTelaGrande == value)
           return;
-        this.amrp = value;
+        this._larguraMinimaTelaGrande = value;
         vendasView.OnPropertyChanged(new PropertyChangedEventArgs(nameof (LarguraMinimaTelaGrande)));
       }
     }
@@ -829,8 +829,8 @@ namespace ValraRen.Views.Modulos.Historico.EvolucaoVendas
       try
       {
         // Runs before the processing check, so chart clicks follow the period type even when the
-        // reload is skipped. Clicking is disabled only for the Data period.
-        this.PermiteClicarGrafico = this.TipoPeriodo != eTipoSelecao.Data;
+        // reload is skipped. Clicking is disabled only for days, which have no finer period.
+        this.PermiteClicarGrafico = this.TipoPeriodo != eTipoSelecao.Dia;
         // A change arriving during processing does not reload, and its preferences are not saved
         // either. The new TipoPeriodo value stays in place without a fresh query.
         if (this.EstaProcessando)
@@ -866,20 +866,5 @@ namespace ValraRen.Views.Modulos.Historico.EvolucaoVendas
         MessageBox.Show("Houve um erro ao carregar a evolução. Se o problema persistir, recomendamos reinstalar o Cyreren.", "Erro", MessageBoxButton.OK, MessageBoxImage.Hand);
       }
     }
-
-    internal EvolucaoVendasView Modulo;
-    internal BotaoSelecao BotaoPeriodo;
-    internal BotaoSelecao BotaoTotal;
-    internal RadioButton ExibirGraficoRelatorio;
-    internal RadioButton ExibirGrafico;
-    internal RadioButton ExibirRelatorio;
-    internal SimpleCheck BotaoCompartilhar;
-    internal PopupCompartilhamentoControl Compartilhar;
-    internal Grid ControleScroll;
-    internal Border ContainerGrafico;
-    internal LiveChartsCore.SkiaSharpView.WPF.CartesianChart Grafico;
-    internal Grid ContainerRelatorio;
-    internal DataGrid dataGrid;
-    internal DataGridTemplateColumn DiferencaAno;
   }
 }
