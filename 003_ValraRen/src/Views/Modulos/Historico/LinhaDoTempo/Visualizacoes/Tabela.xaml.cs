@@ -65,10 +65,13 @@ public partial class Tabela : UserControl
 
     private void DataGrid_AutoGeneratingColumn(object? sender, DataGridAutoGeneratingColumnEventArgs e)
     {
+        // The period, difference and growth columns show their captions, not their unique names.
         if (e.PropertyName == "EntidadeID")
             e.Cancel = true;
         else if (e.PropertyName == "EntidadeNome")
             e.Column.Header = "";
+        else if (_tabela?.Columns[e.PropertyName] is DataColumn coluna)
+            e.Column.Header = coluna.Caption;
     }
 
     private void DataGrid_SelectionChanged(object sender, SelectionChangedEventArgs e)
