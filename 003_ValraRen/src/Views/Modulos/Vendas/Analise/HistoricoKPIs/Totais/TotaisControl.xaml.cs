@@ -259,7 +259,7 @@ public partial class TotaisControl : UserControl, INotifyPropertyChanged {
     /// whether they apply.
     /// </summary>
     private void Atualiza() {
-        void CarregaMediaMensal(IElemento elemento, BI.VirtualDatabase.DataModel.Database virtualDatabase) {
+        void CarregaMediaMensal(IElemento elemento, ValraRen.VirtualDatabase.DataModel.Database virtualDatabase) {
             // Monthly and yearly averages are never shown for these KPI categories, whatever the
             // period.
             if (elemento.CategoriaElemento is eCategoriaElemento.KPIClientes or eCategoriaElemento.KPIPeriodo or eCategoriaElemento.KPIVendas) {
@@ -282,7 +282,7 @@ public partial class TotaisControl : UserControl, INotifyPropertyChanged {
             MediaMensalVisivel = true;
         }
 
-        void CarregaMediaAnual(IElemento elemento, BI.VirtualDatabase.DataModel.Database virtualDatabase) {
+        void CarregaMediaAnual(IElemento elemento, ValraRen.VirtualDatabase.DataModel.Database virtualDatabase) {
             if (elemento.CategoriaElemento is eCategoriaElemento.KPIClientes or eCategoriaElemento.KPIPeriodo or eCategoriaElemento.KPIVendas) {
                 MediaAnualVisivel = false;
                 return;
@@ -302,7 +302,7 @@ public partial class TotaisControl : UserControl, INotifyPropertyChanged {
             MediaAnualVisivel = true;
         }
 
-        void CarregaMediaPorCliente(IElemento elemento, BI.VirtualDatabase.DataModel.Database virtualDatabase) {
+        void CarregaMediaPorCliente(IElemento elemento, ValraRen.VirtualDatabase.DataModel.Database virtualDatabase) {
             // Client-related and KPI categories hide the per-client average, except for the listed
             // selection types.
             eCategoriaElemento[] categoriasPermitidas = { eCategoriaElemento.Cliente, eCategoriaElemento.CaracteristicaDeCliente, eCategoriaElemento.KPIClientes, eCategoriaElemento.KPIPeriodo, eCategoriaElemento.KPIVendas };
