@@ -78,7 +78,7 @@ namespace ValraRen.Views.Modulos.Historico.EvolucaoVendas
     private bool _relatorioVisivel;
     private bool _graficoPermitido;
     private bool _estaProcessando;
-    private double _larguraMinimaTelaGrande;
+    private double _larguraMinimaTelaGrande = 800;
 
     public bool PermiteCompartilhar
     {
