@@ -136,6 +136,10 @@ namespace ValraRen.Views.Modulos.Acompanhamento.Metas.Controls
         public event EventHandler<MetaEditarEventArgs> MetaEditar;
         public event EventHandler<MetaTelaCheiaEventArgs> TelaCheia;
         public event PropertyChangedEventHandler PropertyChanged;
+
+        private void OnPropertyChanged([System.Runtime.CompilerServices.CallerMemberName] string? propertyName = null) =>
+            PropertyChanged?.Invoke(this, new PropertyChangedEventArgs(propertyName));
+
         public event EventHandler PopupFechado;
 
         public MetaCompletaUsuarios()

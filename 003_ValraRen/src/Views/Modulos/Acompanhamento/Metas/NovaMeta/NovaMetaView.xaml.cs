@@ -165,7 +165,7 @@ namespace ValraRen.Views.Modulos.Acompanhamento.Metas.NovaMeta
             Valor = 0,
             Tipo = SessionSettings.Usuario?.PermiteVisualizarValor ?? false ? eTipoMeta.Valor : eTipoMeta.AberturaClientes,
             Segmentacao = eSegmentacaoMeta.Nenhuma,
-            TipoFiltro = Cyreren.Services.Model.eTipo.Produtos
+            TipoFiltro = Cyreren.Services.Model.eTipo.Produto
         };
         private void Window_SourceInitialized(object sender, EventArgs e)
         {

@@ -1,4 +1,5 @@
 using ValraRen.Services.MetaServices;
+using ValraRen.Storages;
 using System;
 using System.ComponentModel;
 using System.Windows;
@@ -15,6 +16,14 @@ namespace ValraRen.Views.Modulos.Acompanhamento.Metas.NovaMeta
         public event PropertyChangedEventHandler PropertyChanged;
         public event EventHandler EtapaAnteriorInvocada;
         public event EventHandler ProximaEtapaInvocada;
+
+        public SegmentacaoView(MetaCreateRequest meta)
+        {
+            _meta = meta;
+            // Goals per user are for the whole team: a user restricted by permissions sets none.
+            PermiteMetaPorUsuario = !(SessionSettings.Permissoes?.Any() ?? false);
+            InitializeComponent();
+        }
 
         private void BotaoAvancar_Click(object sender, RoutedEventArgs e)
         {
