@@ -1,18 +1,11 @@
-using ValraRen.Javascript;
 using ValraRen.Model;
-using ValraRen.Processor.DataProcessing;
 using ValraRen.Storages;
 using ValraRen.VirtualDatabase.DataModel;
-using ValraRen.ViewModel;
-using ValraRen.ViewModel.Analises;
 using ValraRen.Views.Controls;
-using ValraRen.Views.Modulos.Filtros;
 using ValraRen.Views.Modulos.Representantes.Atendimentos.PainelAtendimentos;
 using ValraRen.Views.Pagina;
-using ValraRen.Views.Windows;
 using Cyreren.Helpers.Extensions;
 using Cyreren.Services;
-using Cyreren.Services.Notificacao;
 using System;
 using System.Collections.Generic;
 using System.ComponentModel;
@@ -24,16 +17,13 @@ using System.Windows;
 using System.Windows.Controls;
 using System.Windows.Data;
 using System.Windows.Media;
-using ValraRen.Model.Notificacoes;
 using ValraRen.Services;
 using Cyreren.Helpers.Datas;
 using Cyreren.Services.Model;
 using Serilog;
-using FiltroOptions = Cyreren.Services.Model.FiltroOptions;
 using eModulo = ValraRen.Model.eModulo;
 using eTipo = Cyreren.Services.Model.eTipo;
 using Preferencias = ValraRen.Services.Preferencias;
-using Formatacao = ValraRen.Services.Formatacao;
 using Cyreren.Helpers;
 using ValraRen.Helpers.Extensions;
 using ValraRen.Helpers;
@@ -585,7 +575,7 @@ public partial class AtendimentosView : UserControl, IModulo, IDisposable, INoti
     {
         // One representative filter per selected row, carrying its ID and name.
         var filtros = atendimentosSelecionados
-            .Select(item => new Cyreren.Services.Model.Filtro(eTipo.Repesentante, item.RepresentanteID, item.Representante))
+            .Select(item => new Cyreren.Services.Model.Filtro(eTipo.Representante, item.RepresentanteID, item.Representante))
             .ToList();
         
         // An empty selection raises nothing, so clearing the selection leaves the last quick
@@ -649,12 +639,12 @@ public partial class AtendimentosView : UserControl, IModulo, IDisposable, INoti
         // the clicked ones, and all other filters and the period carry over.
         List<Cyreren.Services.Model.Filtro> filtros = [.. VirtualDatabase.Filtros];
         
-        filtros.RemoveAll(x => x.Tipo == eTipo.Repesentante);
+        filtros.RemoveAll(x => x.Tipo == eTipo.Representante);
         
         
         List<Cyreren.Services.Model.Filtro> filtrosRepresentantes = [.. VirtualDatabase.TodosRepresentantes
             .Where(x => e.RepresentantesIDs.Contains(x.ID))
-            .Select(x => new Cyreren.Services.Model.Filtro(eTipo.Repesentante, x.ID, x.Nome))];
+            .Select(x => new Cyreren.Services.Model.Filtro(eTipo.Representante, x.ID, x.Nome))];
 
         filtros.AddRange(filtrosRepresentantes);
 
