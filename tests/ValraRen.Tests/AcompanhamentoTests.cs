@@ -1,4 +1,7 @@
+using Autofac;
 using Cyreren.Helpers.Datas;
+using ValraRen.Services;
+using ValraRen.Storages;
 using ValraRen.Views.Modulos.Acompanhamento;
 using ValraRen.VirtualDatabase.DataModel;
 
@@ -21,5 +24,37 @@ public class AcompanhamentoTests
 
         Assert.Equal([("Alfa", 200m, 1), ("Epsilon", 120m, 2)], maiores.Select(pedido => (pedido.Cliente, pedido.Valor, pedido.Posicao)));
         Assert.Equal("Campinas - Estado 1", maiores[0].Cidade);
+    }
+
+    [Fact]
+    public async Task NovidadesDaSemanaEDoMes()
+    {
+        // The news read the user's preferences through the container, as the program does.
+        Environment.SetEnvironmentVariable("XDG_CONFIG_HOME", Path.Combine(Path.GetTempPath(), $"valra-{Guid.NewGuid():N}"));
+        var preferencias = Preferencias.LoadPreferencias();
+        preferencias.Atividade_MesesInativo = 6;
+        preferencias.Atividade_MesesQuaseInativo = 3;
+        AppContainer.Build(builder => builder.RegisterInstance<IPreferencias>(preferencias));
+        var db = await Database.GetVirtualDatabase(BancoVendas.Cria(), "", null!, [], null!);
+
+        NovidadesPeriodo Novidades(DateOnly inicio, DateOnly fim)
+        {
+            var periodo = new Periodo(inicio, fim);
+            return NovidadesPeriodo.Calcula(db, periodo, db.VendasForaPeriodo.Where(venda => periodo.PossuiData(venda.Emissao)).ToList());
+        }
+
+        var dezembro = Novidades(new(2024, 12, 1), new(2024, 12, 31));
+        Assert.Equal(["Gama"], dezembro.ClientesNovos.Select(cliente => cliente.Nome));
+        Assert.Empty(dezembro.ClientesRecuperados);
+        // The only city and rep also sold before December.
+        Assert.Empty(dezembro.CidadesNovas);
+        Assert.Empty(dezembro.RepresentantesNovos);
+
+        var novembro = Novidades(new(2024, 11, 1), new(2024, 11, 30));
+        Assert.Equal(["Epsilon"], novembro.ClientesRecuperados.Select(cliente => cliente.Nome));
+
+        // Beta's last sale (15 February) is six months before a day of August.
+        var agosto = Novidades(new(2024, 8, 1), new(2024, 8, 31));
+        Assert.Equal(["Beta"], agosto.ClientesInativos.Select(cliente => cliente.Nome));
     }
 }

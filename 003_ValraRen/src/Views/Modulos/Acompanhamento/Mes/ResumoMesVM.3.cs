@@ -114,6 +114,7 @@ public partial class ResumoMesVM : INotifyPropertyChanged
                 LoadEvolucaoVendasAsync(mes, _vendasDoMes, vendasProdutosDoMes, vendasProdutosMesAnterior),
                 LoadPartnersAsync(vendasProdutosDoMes, vendasProdutosMesAnterior),
                 Task.Run(() => AtualizaMesAnterior()),
+                Task.Run(() => CarregaNovidades(mes, _vendasDoMes)),
                 Task.Run(() => AtualizarIndicadoresDoMes(_vendasDoMes, vendasProdutosDoMes, vendasMesAnterior, vendasProdutosMesAnterior))
             );
 

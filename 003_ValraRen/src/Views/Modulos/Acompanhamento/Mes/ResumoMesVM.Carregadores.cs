@@ -48,6 +48,19 @@ namespace ValraRen.Views.Modulos.Acompanhamento.Mes
             AtualizarRepresentantesMaisAtendimentos(_vendasDoMes);
         });
 
+        private void CarregaNovidades(Periodo periodo, List<Venda> vendasPeriodo)
+        {
+            var novidades = NovidadesPeriodo.Calcula(_virtualDatabase, periodo, vendasPeriodo);
+            ClientesNovos = novidades.ClientesNovos;
+            ClientesRecuperados = novidades.ClientesRecuperados;
+            ClientesInativos = novidades.ClientesInativos;
+            CidadesNovas = novidades.CidadesNovas;
+            EstadosNovos = novidades.EstadosNovos;
+            RepresentantesNovos = novidades.RepresentantesNovos;
+            ConquistasVisivel = ClientesNovos.Count > 0 || ClientesRecuperados.Count > 0 || ClientesInativos.Count > 0
+                || CidadesNovas.Count > 0 || EstadosNovos.Count > 0 || RepresentantesNovos.Count > 0;
+        }
+
         private void AtualizarRotulosUltimosMeses(IEnumerable<string> rotulos)
         {
             XVendasUltimosMeses = [new Axis { Labels = rotulos.ToList(), TextSize = 11 }];

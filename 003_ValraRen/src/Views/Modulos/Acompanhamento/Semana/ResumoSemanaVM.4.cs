@@ -75,6 +75,7 @@ namespace ValraRen.Views.Modulos.Acompanhamento.Semana
                 await Task.WhenAll(
                     CarregarVendasPeriodoAtualAsync(semana, _vendasDaSemana, vendasProdutoDaSemana),
                     Task.Run(() => CarregaRepresentantes(semana, _vendasDaSemana)),
+                    Task.Run(() => CarregaNovidades(semana, _vendasDaSemana)),
                     CarregarIndicadoresAsync(_vendasDaSemana, vendasProdutoDaSemana, vendasSemanaAnterior, vendasProdutosSemanaAnterior)
                 );
 
