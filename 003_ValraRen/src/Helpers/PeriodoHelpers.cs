@@ -65,7 +65,7 @@ public static class PeriodoHelpers
     /// Retorna o periodo calendario referente ao tipo de seleção de data dado
     /// </summary>
 
-    public static Periodo GetPeriodo(DateOnly data, eTipoSelecao tipoSelecao, Database database) =>
+    public static Periodo GetPeriodo(this DateOnly data, eTipoSelecao tipoSelecao, Database database) =>
         tipoSelecao switch
         {
             eTipoSelecao.Dia => new Periodo(data, data),

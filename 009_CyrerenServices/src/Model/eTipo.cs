@@ -207,4 +207,11 @@ public enum eTipo
     Feitos = 54,
     MesAno = 55,
     VendedorContato = 56,
+
+    // Named by 003's activity modules and maps: the customers a report is narrowed to, and the
+    // balance (opened + recovered - lost) column of the activity dashboard.
+    ClientePositivacao = Cliente,
+    AtividadeCliente = Cliente,
+    Favorito = Cliente,
+    Diferenca = 57,
 }

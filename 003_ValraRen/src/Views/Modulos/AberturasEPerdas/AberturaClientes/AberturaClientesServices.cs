@@ -2,13 +2,12 @@ using System.Data;
 using ValraRen.Helpers;
 using ValraRen.Helpers.Extensions;
 using ValraRen.Model.Elemento;
-using ValraRen.Model.TituloSuporte;
-using ValraRen.ViewModels.Paginas.Modulos.AberturasEPerdas.AberturaClientes;
 using ValraRen.Views.Controls.PopupSelecao;
 using ValraRen.Views.Modulos.Historico.EvolucaoVendas;
 using Cyreren.Helpers.Extensions;
 using Cyreren.Helpers.Datas;
 using ValraRen.VirtualDatabase.DataModel;
+using Cliente = ValraRen.VirtualDatabase.DataModel.Cliente;
 
 namespace ValraRen.Views.Modulos.AberturasEPerdas.AberturaClientes;
 	public static class AberturaClientesServices

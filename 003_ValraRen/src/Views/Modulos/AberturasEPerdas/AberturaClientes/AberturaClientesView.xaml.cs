@@ -2,7 +2,6 @@
 
 using ValraRen.Helpers;
 using ValraRen.Model;
-using ValraRen.Model.Caches.ElementoLista;
 using ValraRen.Model.Elemento;
 using ValraRen.Services;
 using ValraRen.Storages;

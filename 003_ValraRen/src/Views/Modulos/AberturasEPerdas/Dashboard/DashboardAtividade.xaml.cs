@@ -1,11 +1,7 @@
 using System;
 using ValraRen.Model;
 using ValraRen.VirtualDatabase.DataModel;
-using ValraRen.VirtualDatabase.Extensions;
-using ValraRen.Models;
 using ValraRen.Storages;
-using ValraRen.Util.Iconografia;
-using ValraRen.ViewModels.Pagina;
 using ValraRen.Views.Modulos.AberturasEPerdas.Dashboard.Visualizacoes;
 using ValraRen.Views.Modulos.AberturasEPerdas.Dashboard.Visualizacoes.Cidade;
 using ValraRen.Views.Modulos.AberturasEPerdas.Dashboard.Visualizacoes.Cliente;

@@ -618,7 +618,7 @@ namespace ValraRen.Views.Modulos.AberturasEPerdas.HistoricoAtividade
 			// built, so type changes use the same list. The city view reuses whatever list was
 			// last computed.
 			var atividades = AtividadeService.GetAtividadeNaData(
-				new Cliente(VirtualDatabase),
+				new ValraRen.Model.Elemento.Cliente(VirtualDatabase),
 				VirtualDatabase.DataFinalSelecionada,
 				VirtualDatabase.PeriodoSelecionado,
 				VirtualDatabase.PeriodoPermitido,

@@ -693,8 +693,8 @@ namespace ValraRen.Views.Modulos.AberturasEPerdas.Movimentacao
                 GeometrySize = 10,
                 DataLabelsSize = 0, // 0 diz que será ocultado.
                 IsVisible = serie.visivel,
-                TooltipLabelFormatter = (tooltip) => GetToolTipValue(serie.tipo, tooltip.PrimaryValue),
-                DataLabelsFormatter = (datalabel) => GetDataLabelValue(serie.tipo, datalabel.PrimaryValue),
+                YToolTipLabelFormatter = (tooltip) => GetToolTipValue(serie.tipo, tooltip.Coordinate.PrimaryValue),
+                DataLabelsFormatter = (datalabel) => GetDataLabelValue(serie.tipo, datalabel.Coordinate.PrimaryValue),
                 ZIndex = 2,
                 Values = serie.valores,
             })];
@@ -716,8 +716,8 @@ namespace ValraRen.Views.Modulos.AberturasEPerdas.Movimentacao
                 MaxBarWidth = 400,
                 DataLabelsPaint = new SolidColorPaint(new SKColor(25, 25, 25)),
                 DataLabelsSize = 0,
-                DataLabelsFormatter = (typedChartPoint) => typedChartPoint.PrimaryValue != 0 ? $"+{typedChartPoint.PrimaryValue}" : "",
-                TooltipLabelFormatter = (tooltip) => "Saldo",
+                DataLabelsFormatter = (typedChartPoint) => typedChartPoint.Coordinate.PrimaryValue != 0 ? $"+{typedChartPoint.Coordinate.PrimaryValue}" : "",
+                YToolTipLabelFormatter = (tooltip) => "Saldo",
                 IgnoresBarPosition = true,
                 Values = _valoresSaldoPositivo,
             };
@@ -739,8 +739,8 @@ namespace ValraRen.Views.Modulos.AberturasEPerdas.Movimentacao
                 MaxBarWidth = 400,
                 DataLabelsPaint = new SolidColorPaint(new SKColor(25, 25, 25)),
                 DataLabelsSize = 0,
-                DataLabelsFormatter = (typedChartPoint) => typedChartPoint.PrimaryValue != 0 ? $"{typedChartPoint.PrimaryValue}" : "",
-                TooltipLabelFormatter = (tooltip) => "Saldo",
+                DataLabelsFormatter = (typedChartPoint) => typedChartPoint.Coordinate.PrimaryValue != 0 ? $"{typedChartPoint.Coordinate.PrimaryValue}" : "",
+                YToolTipLabelFormatter = (tooltip) => "Saldo",
                 IgnoresBarPosition = true,
                 Values = _valoresSaldoNegativo,
             };

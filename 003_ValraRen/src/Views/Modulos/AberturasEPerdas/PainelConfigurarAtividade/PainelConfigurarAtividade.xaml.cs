@@ -1,8 +1,5 @@
-using FiltroClasse;
 using PropertyChanged;
 using ValraRen.Model;
-using ValraRen.Models;
-using ValraRen.Models.Filtros;
 using ValraRen.Services;
 using ValraRen.Storages;
 using ValraRen.Views.Configuracoes.Atividade;

@@ -1,7 +1,6 @@
 using ClosedXML.Excel;
 using ValraRen.Helpers;
 using ValraRen.Model;
-using ValraRen.Source;
 using ValraRen.Storages;
 using ValraRen.VirtualDatabase.DataModel;
 using ValraRen.Views.Controls;

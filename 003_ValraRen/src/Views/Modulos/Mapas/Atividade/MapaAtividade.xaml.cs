@@ -15,7 +15,6 @@ using System.Windows;
 using System.Windows.Controls;
 using System.Windows.Media;
 using Microsoft.Web.WebView2.Core;
-using ValraRen.Views.Controls.Inputs;
 using ValraRen.Views.Modulos.Clientes.Atividade;
 using Cyreren.Helpers.Extensions;
 
@@ -289,7 +288,7 @@ public partial class MapaAtividade : UserControl, IModulo, IDisposable, INotifyP
             // Activity is computed once, at click time, with the current preferences. The list for
             // publishing is built from it only when the delegate is invoked.
             var clientesTipos = AtividadeService.GetAtividadeNaData(
-                new Cliente(_virtualDatabase),
+                new ValraRen.Model.Elemento.Cliente(_virtualDatabase),
                 _virtualDatabase.DataFinalSelecionada,
                 _virtualDatabase.PeriodoSelecionado,
                 _virtualDatabase.PeriodoPermitido,
@@ -301,7 +300,7 @@ public partial class MapaAtividade : UserControl, IModulo, IDisposable, INotifyP
         else
         {
             var cidadesTipos = AtividadeService.GetAtividadeNaData(
-                new Cidade(_virtualDatabase),
+                new ValraRen.Model.Elemento.Cidade(_virtualDatabase),
                 _virtualDatabase.DataFinalSelecionada,
                 _virtualDatabase.PeriodoSelecionado,
                 _virtualDatabase.PeriodoPermitido,

@@ -5,6 +5,7 @@ using ValraRen.Helpers.Extensions;
 using ValraRen.Model;
 using ValraRen.Model.Elemento;
 using ValraRen.Services;
+using ValraRen.Services.MapasOnline;
 using ValraRen.Storages;
 using ValraRen.Views.Controls.PopupSelecao;
 using Serilog;
@@ -283,9 +284,9 @@ namespace ValraRen.Views.Modulos.Mapas.Calor
             var tipoMapa = ElementoFactory.GetElemento(TipoMapa, VirtualDatabase);
             var nomeTipoMapa = tipoMapa.NomeSingular;
             // Quantity columns are shown as plain numbers. Every other style is shown as currency.
-            var formatoValor = tipoMapa.EstiloTotalColuna == eEstiloTotalColuna.Quantidade
+            var formatoValor = tipoMapa.EstiloTotalColuna == eEstiloTotalColuna.Numerico
                               ? eFormatoValor.Numerico
-                              : eFormatoValor.Moeda;
+                              : eFormatoValor.Dinheiro;
 
             // The lambda reads _clientes when it runs, so it shares the most recently loaded list.
             var sharingMapa = new MapSharingCalor(async () => await Task.Run(() => _clientes.Cast<ILocalizavel>()),

@@ -3,6 +3,7 @@ using ValraRen.Helpers;
 using ValraRen.Helpers.Extensions;
 using ValraRen.Model;
 using ValraRen.Services;
+using ValraRen.Services.MapasOnline;
 using ValraRen.Storages;
 using ValraRen.VirtualDatabase.DataModel;
 using ValraRen.Views.Controls.PopupSelecao;
@@ -332,14 +333,14 @@ namespace ValraRen.Views.Modulos.Mapas.CurvaABC
             // thresholds held at the moment it runs, not at the moment the dialog opens.
             var mapSharing = new MapSharingCurvaABC(
                 async () => await MapaCurvaABCCliente.ListaAsync(VirtualDatabase, ClassificarPor, _classeA, _classeB, _classeC),
-                VirtualDatabase.DescricaoTipoPlural(eTipo.TipoClienteDescricao),
-                VirtualDatabase.DescricaoTipoPlural(eTipo.TipoProdutoDescricao),
-                VirtualDatabase.DescricaoTipoPlural(eTipo.TipoCategoriaDescricao),
-                VirtualDatabase.DescricaoTipoPlural(eTipo.TipoUnidadeDeNegocioDescricao),
-                VirtualDatabase.DescricaoTipoPlural(eTipo.TipoRepresentanteDescricao),
-                VirtualDatabase.DescricaoTipoPlural(eTipo.TipoFornecedorDescricao),
-                VirtualDatabase.DescricaoTipoPlural(eTipo.TipoRedeDescricao),
-                VirtualDatabase.DescricaoTipoPlural(eTipo.TipoRegiaoDescricao));
+                VirtualDatabase.DescricaoTipoPlural(eTipo.Quilos),
+                VirtualDatabase.DescricaoTipoPlural(eTipo.Litros),
+                VirtualDatabase.DescricaoTipoPlural(eTipo.Metros),
+                VirtualDatabase.DescricaoTipoPlural(eTipo.Valor1),
+                VirtualDatabase.DescricaoTipoPlural(eTipo.Valor2),
+                VirtualDatabase.DescricaoTipoPlural(eTipo.Valor3),
+                VirtualDatabase.DescricaoTipoPlural(eTipo.Valor4),
+                VirtualDatabase.DescricaoTipoPlural(eTipo.Valor5));
 
             var licencaAtual = await LicencaStorage.GetLicencaAsync();
 

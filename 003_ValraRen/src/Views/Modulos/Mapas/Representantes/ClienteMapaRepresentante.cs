@@ -70,7 +70,7 @@ namespace ValraRen.Views.Modulos.Mapas.Representantes
                              Representante = a.representante.Nome,
                              PrecisaoLocalizacao = a.a.a.a.a.c.PrecisaoLocalizacaoID,
                              a.a.a.a.a.c.GooglePlaceID,
-                             a.a.a.vp,
+                             a.a.a.a.vp,
                              a.a.a.a.a.v
                          })
                          .GroupBy(g => new { g.ClienteID, g.Cliente, g.Latitude, g.Longitude, g.Endereco, g.Cidade, g.Estado, g.Email, g.Telefone, g.Observacoes, g.Representante, g.PrecisaoLocalizacao, g.GooglePlaceID });

@@ -28,7 +28,7 @@ namespace ValraRen.Views.Modulos.AberturasEPerdas.HistoricoAtividade.Visualizaco
         /// </summary>
         private async Task<IEnumerable<HistoricoAtividadeCidadeItem>> GetHistoricoAtividadeCidades(Database virtualDatabase, IProgress<double> progresso, CancellationToken cancellationToken)
         {
-            var atividadeHistorico = await AtividadeService.GetHistoricoElementoAsync(virtualDatabase.PeriodoPermitido, virtualDatabase.PeriodoSelecionado, new Elemento.Cidade(virtualDatabase), ConfiguracoesAtividade.GetFromPreferences(), Services.Preferencias.GetPreferencias().DesconsiderarDevolucoes, progresso, cancellationToken);
+            var atividadeHistorico = await AtividadeService.GetHistoricoElementoAsync(virtualDatabase.PeriodoPermitido, virtualDatabase.PeriodoSelecionado, new ValraRen.Model.Elemento.Cidade(virtualDatabase), ConfiguracoesAtividade.GetFromPreferences(), Services.Preferencias.GetPreferencias().DesconsiderarDevolucoes, progresso, cancellationToken);
             var configuracoesAtividade = ConfiguracoesAtividade.GetFromPreferences();
 
             // Uses the out-of-period collections so cities outside the selected period still

@@ -1,6 +1,5 @@
 using ValraRen.VirtualDatabase.DataModel;
 using ValraRen.Services;
-using ValraRen.Model.Items;
 using Cyreren.Helpers.Extensions;
 using ValraRen.Model;
 
@@ -21,7 +20,7 @@ namespace ValraRen.Views.Modulos.AberturasEPerdas.HistoricoAtividade.Visualizaco
         {
             // The settings are read again below, and that later copy is the one the status texts
             // use.
-            var atividadeHistorico = await AtividadeService.GetHistoricoElementoAsync(virtualDatabase.PeriodoPermitido, virtualDatabase.PeriodoSelecionado, new Elemento.Cliente(virtualDatabase), ConfiguracoesAtividade.GetFromPreferences(), Services.Preferencias.GetPreferencias().DesconsiderarDevolucoes, progresso, cancellationToken);
+            var atividadeHistorico = await AtividadeService.GetHistoricoElementoAsync(virtualDatabase.PeriodoPermitido, virtualDatabase.PeriodoSelecionado, new ValraRen.Model.Elemento.Cliente(virtualDatabase), ConfiguracoesAtividade.GetFromPreferences(), Services.Preferencias.GetPreferencias().DesconsiderarDevolucoes, progresso, cancellationToken);
             var configuracoes = ConfiguracoesAtividade.GetFromPreferences();
 
             // Inner join: history entries for unknown customer IDs are dropped, and a customer

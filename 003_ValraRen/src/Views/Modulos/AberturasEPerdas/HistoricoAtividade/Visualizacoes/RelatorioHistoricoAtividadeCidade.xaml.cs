@@ -2,7 +2,6 @@ using PropertyChanged;
 using ValraRen.Helpers;
 using ValraRen.Helpers.Extensions;
 using ValraRen.Model;
-using ValraRen.Repositorios;
 using ValraRen.Storages;
 using ValraRen.VirtualDatabase.DataModel;
 using Cyreren.Services.Model;

@@ -2,8 +2,6 @@ using PropertyChanged;
 using ValraRen.Helpers;
 using ValraRen.Helpers.Extensions;
 using ValraRen.Model;
-using ValraRen.Models.AberturasEPerdas.EvolucaoStatus;
-using ValraRen.Models.AberturasEPerdas.SeparacaoAtivarInativar.Visualizacoes;
 using ValraRen.Storages;
 using ValraRen.VirtualDatabase.DataModel;
 using Cyreren.Services.Model;
@@ -17,7 +15,6 @@ using System.Threading;
 using System.Threading.Tasks;
 using System.Windows;
 using System.Windows.Controls;
-using ValraRen.Models.AberturasEPerdas.HistoricoAtividade.Visualizacoes.HistoricoAtividadeCliente;
 
 namespace ValraRen.Views.Modulos.AberturasEPerdas.HistoricoAtividade.Visualizacoes
 {

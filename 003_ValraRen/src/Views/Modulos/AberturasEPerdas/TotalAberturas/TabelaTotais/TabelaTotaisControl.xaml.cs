@@ -113,7 +113,7 @@ namespace Views.Modulos.AberturasEPerdas.TotalAberturas.TabelaTotais {
 
             ColunaClientesAbertos = new ColunaTotal(
                 "Clientes abertos",
-                clientesAbertos,
+                clientesAbertos.ToString("N0"),
                 eEstiloTotalColuna.Numerico,
                 eCorDestaque.Valor,
                 $"Quantidade total de clientes abertos por cada {Parametros.Elemento.NomeSingular}");
@@ -127,7 +127,7 @@ namespace Views.Modulos.AberturasEPerdas.TotalAberturas.TabelaTotais {
 
             ColunaClientesFidelizados = new ColunaTotal(
                 "Clientes fidelizados",
-                clientesFidelizados,
+                clientesFidelizados.ToString("N0"),
                 eEstiloTotalColuna.Numerico,
                 eCorDestaque.Valor,
                 $"Clientes que compraram por pelo menos {Parametros.MesesFidelizacao} meses.",

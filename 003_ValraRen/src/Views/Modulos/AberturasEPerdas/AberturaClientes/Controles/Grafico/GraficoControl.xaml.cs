@@ -1,19 +1,16 @@
 using LiveChartsCore;
 using LiveChartsCore.SkiaSharpView;
 using LiveChartsCore.SkiaSharpView.Painting;
-using ValraRen.Config;
 using ValraRen.Model;
 using ValraRen.Services;
 using ValraRen.VirtualDatabase;
 using ValraRen.VirtualDatabase.DataModel;
 using ValraRen.Views.Controls.PopupSelecao;
-using ValraRen.Views.Modulos.Abertura.AberturaCliente.Controles.Grafico;
 using ValraRen.Views.Modulos.AberturasEPerdas.HistoricoAtividade;
 using ValraRen.Views.Modulos.Historico.EvolucaoVendas;
 using ValraRen.Views.Pagina;
 using Cyreren.Helpers.Datas;
 using Cyreren.Services.Model;
-using Cyreren.Services.Utility;
 using SkiaSharp;
 using System;
 using System.Collections.Generic;
@@ -86,8 +83,8 @@ namespace ValraRen.Views.Modulos.AberturasEPerdas.AberturaClientes.Controles.Gra
                                 },
                                 new SkiaSharp.SKPoint(0, 0),
                                 new SkiaSharp.SKPoint(0, 1)),
-                    TooltipLabelFormatter = (value) => $"{Parametros!.TodosOsPeriodos[value.Context.Index]}",
-                    DataLabelsFormatter = (value) => $"{value.PrimaryValue:N0}",
+                    YToolTipLabelFormatter = (value) => $"{Parametros!.TodosOsPeriodos[value.Index]}",
+                    DataLabelsFormatter = (value) => $"{value.Coordinate.PrimaryValue:N0}",
                     DataLabelsPaint = new SolidColorPaint
                     {
                         Color = SKColor.Parse(Convert.ToString(FindResource("TextoSecundario"))),

@@ -19,7 +19,6 @@ using ValraRen.Helpers;
 using ValraRen.Model.Elemento;
 using ValraRen.Helpers.Extensions;
 using Cyreren.Helpers.Datas;
-using ValraRen.Views.Controles.Ajuda;
 using Serilog;
 using Autofac;
 using Cyreren.Services.Model;

@@ -9,19 +9,13 @@ using System.Windows;
 using System.Windows.Controls;
 using Cyreren.Helpers;
 using Cyreren.Helpers.Datas;
-using Cyreren.Helpers.DataExport;
 using ValraRen.Model;
 using ValraRen.VirtualDatabase.DataModel;
 using ValraRen.VirtualDatabase.Model;
-using ValraRen.Fornecedores;
 using ValraRen.Storages;
-using ValraRen.ViewModels.Clientes;
-using ValraRen.Src.Helpers.UI;
 using ValraRen.Views.Modulos.Clientes.Atividade;
 using ValraRen.Views.Pagina;
 using Cyreren.Services.Model;
-using ValraRen.VirtualDatabase.Tables;
-using Cyreren.Services.Model.Argumentos;
 using ValraRen.Views.Modulos.AberturasEPerdas.HistoricoAtividade;
 using Serilog;
 
@@ -98,7 +92,7 @@ namespace ValraRen.Views.Modulos.AberturasEPerdas.Dashboard.Visualizacoes.Cidade
         {
             // Counts as activated every activity state except inactive: active, new, recovered and
             // nearly inactive.
-            ConfiguracoesRelatorioComposicaoCarteira configuracoes = new ConfiguracoesRelatorioComposicaoCarteira(eTipoRelatorio.Cidade, eTipoAtividade.Ativo, eTipoAtividade.Novo, eTipoAtividade.Recuperado, eTipoAtividade.QuaseInativo);
+            ConfiguracoesRelatorioComposicaoCarteira configuracoes = new ConfiguracoesRelatorioComposicaoCarteira(eTipoRelatorio.Cidade, new[] { eTipoAtividade.Ativo, eTipoAtividade.Novo, eTipoAtividade.Recuperado, eTipoAtividade.QuaseInativo });
 
             PaginaView paginaView = new PaginaView(
                 eModulo.RelatorioAtividadeComposicaoCarteira,
@@ -134,7 +128,7 @@ namespace ValraRen.Views.Modulos.AberturasEPerdas.Dashboard.Visualizacoes.Cidade
         private void BotaoVisualizarCidadesAtivados_Click(object sender, RoutedEventArgs e)
         {
             // Uses the same activity set as CidadesAtivados_Click in a different order.
-            ConfiguracoesRelatorioComposicaoCarteira configuracoes = new ConfiguracoesRelatorioComposicaoCarteira(eTipoRelatorio.Cidade, eTipoAtividade.Ativo, eTipoAtividade.Novo, eTipoAtividade.QuaseInativo, eTipoAtividade.Recuperado);
+            ConfiguracoesRelatorioComposicaoCarteira configuracoes = new ConfiguracoesRelatorioComposicaoCarteira(eTipoRelatorio.Cidade, new[] { eTipoAtividade.Ativo, eTipoAtividade.Novo, eTipoAtividade.QuaseInativo, eTipoAtividade.Recuperado });
 
             PaginaView paginaView = new PaginaView(
                 eModulo.RelatorioAtividadeComposicaoCarteira,
@@ -254,8 +248,8 @@ namespace ValraRen.Views.Modulos.AberturasEPerdas.Dashboard.Visualizacoes.Cidade
         {
             // Any city filter already chosen in the side panel is dropped, so the report is
             // limited to the given cities rather than to an intersection with the panel's cities.
-            IEnumerable<Filtro> filtrosLaterais = _virtualDatabase.Filtros.Where(x => x.Tipo != Services.Model.eTipo.Cidade);
-            IEnumerable<Filtro> filtrosCidade = cidades.Select(x => new Filtro(Services.Model.eTipo.Cidade, x.ID, x.Nome));
+            IEnumerable<Filtro> filtrosLaterais = _virtualDatabase.Filtros.Where(x => x.Tipo != Cyreren.Services.Model.eTipo.Cidade);
+            IEnumerable<Filtro> filtrosCidade = cidades.Select(x => new Filtro(Cyreren.Services.Model.eTipo.Cidade, x.ID, x.Nome));
 
             // Union removes duplicates according to Filtro's equality. With an empty city list, no
             // city filter remains and the report covers every city allowed by the other filters.
@@ -310,8 +304,8 @@ namespace ValraRen.Views.Modulos.AberturasEPerdas.Dashboard.Visualizacoes.Cidade
         {
             IEnumerable<VirtualDatabase.DataModel.Cidade> cidades = _vm.CidadesAbertasPeriodo;
 
-            IEnumerable<Filtro> filtrosLaterais = _virtualDatabase.Filtros.Where(filtro => filtro.Tipo != Services.Model.eTipo.Cidade);
-            IEnumerable<Filtro> filtrosCidade = cidades.Select(cidade => new Filtro(Services.Model.eTipo.Cidade, cidade.ID, cidade.Nome));
+            IEnumerable<Filtro> filtrosLaterais = _virtualDatabase.Filtros.Where(filtro => filtro.Tipo != Cyreren.Services.Model.eTipo.Cidade);
+            IEnumerable<Filtro> filtrosCidade = cidades.Select(cidade => new Filtro(Cyreren.Services.Model.eTipo.Cidade, cidade.ID, cidade.Nome));
 
             ConfiguracoesHistoricoAtividade configuracoes = new ConfiguracoesHistoricoAtividade(new eTipoAtividade[] { eTipoAtividade.Novo }, eVisualizacaoHistoricoAtividade.Cidade);
             PaginaView paginaView = new PaginaView(eModulo.RelatorioAtividadeHistorico, configuracoes, filtrosLaterais.Union(filtrosCidade).ToList(), _virtualDatabase.GetPeriodoSelecionado());
@@ -326,8 +320,8 @@ namespace ValraRen.Views.Modulos.AberturasEPerdas.Dashboard.Visualizacoes.Cidade
         {
             IEnumerable<VirtualDatabase.DataModel.Cidade> cidades = _vm.CidadesPerdidasPeriodo;
 
-            IEnumerable<Filtro> filtrosLaterais = _virtualDatabase.Filtros.Where(filtro => filtro.Tipo != Services.Model.eTipo.Cidade);
-            IEnumerable<Filtro> filtrosCidade = cidades.Select(cidade => new Filtro(Services.Model.eTipo.Cidade, cidade.ID, cidade.Nome));
+            IEnumerable<Filtro> filtrosLaterais = _virtualDatabase.Filtros.Where(filtro => filtro.Tipo != Cyreren.Services.Model.eTipo.Cidade);
+            IEnumerable<Filtro> filtrosCidade = cidades.Select(cidade => new Filtro(Cyreren.Services.Model.eTipo.Cidade, cidade.ID, cidade.Nome));
 
             ConfiguracoesHistoricoAtividade configuracoes = new ConfiguracoesHistoricoAtividade(new eTipoAtividade[] { eTipoAtividade.Inativo }, eVisualizacaoHistoricoAtividade.Cidade);
             PaginaView paginaView = new PaginaView(eModulo.RelatorioAtividadeHistorico, configuracoes, filtrosLaterais.Union(filtrosCidade).ToList(), _virtualDatabase.GetPeriodoSelecionado());
@@ -342,8 +336,8 @@ namespace ValraRen.Views.Modulos.AberturasEPerdas.Dashboard.Visualizacoes.Cidade
         {
             IEnumerable<VirtualDatabase.DataModel.Cidade> cidades = _vm.CidadesRecuperadasPeriodo;
 
-            IEnumerable<Filtro> filtrosLaterais = _virtualDatabase.Filtros.Where(filtro => filtro.Tipo != Services.Model.eTipo.Cidade);
-            IEnumerable<Filtro> filtrosCidade = cidades.Select(cidade => new Filtro(Services.Model.eTipo.Cidade, cidade.ID, cidade.Nome));
+            IEnumerable<Filtro> filtrosLaterais = _virtualDatabase.Filtros.Where(filtro => filtro.Tipo != Cyreren.Services.Model.eTipo.Cidade);
+            IEnumerable<Filtro> filtrosCidade = cidades.Select(cidade => new Filtro(Cyreren.Services.Model.eTipo.Cidade, cidade.ID, cidade.Nome));
 
             ConfiguracoesHistoricoAtividade configuracoes = new ConfiguracoesHistoricoAtividade(new eTipoAtividade[] { eTipoAtividade.Recuperado }, eVisualizacaoHistoricoAtividade.Cidade);
             PaginaView paginaView = new PaginaView(eModulo.RelatorioAtividadeHistorico, configuracoes, filtrosLaterais.Union(filtrosCidade).ToList(), _virtualDatabase.GetPeriodoSelecionado());

@@ -7,6 +7,7 @@ using ValraRen.Services;
 using ValraRen.VirtualDatabase.DataModel;
 using Cyreren.Helpers;
 using Cyreren.Helpers.Datas;
+using Mes = Cyreren.Helpers.Datas.Mes;
 using Cyreren.Helpers.Extensions;
 using Cyreren.Services.Model;
 using Serilog;

@@ -149,7 +149,7 @@ namespace Views.Modulos.AberturasEPerdas.Dashboard.Visualizacoes.Cliente.Grafico
                     MaxBarWidth = 100,
                     DataLabelsPaint = new SolidColorPaint(new SKColor(25, 25, 25)),
                     DataLabelsSize = 13,
-                    DataLabelsFormatter = (datalabel) => datalabel.PrimaryValue.ToString("N0"),
+                    DataLabelsFormatter = (datalabel) => datalabel.Coordinate.PrimaryValue.ToString("N0"),
                     Values = serie.Item2
                 };
             });//graficos

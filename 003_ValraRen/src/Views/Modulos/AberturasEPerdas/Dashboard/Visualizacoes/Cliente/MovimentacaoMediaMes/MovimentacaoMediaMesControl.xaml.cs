@@ -285,7 +285,7 @@ public partial class MovimentacaoMediaMesControl : UserControl, INotifyPropertyC
                     DataLabelsPosition = DataLabelsPosition.Top,
                     DataLabelsPaint = new SolidColorPaint(SKColor.Parse(Convert.ToString(FindResource("AtividadeNovo")))),
                     DataLabelsSize = 13,
-                    DataLabelsFormatter = datalabel => $"{(datalabel.PrimaryValue != 0 ? "+" : "")}{datalabel.PrimaryValue:N1}",
+                    DataLabelsFormatter = datalabel => $"{(datalabel.Coordinate.PrimaryValue != 0 ? "+" : "")}{datalabel.Coordinate.PrimaryValue:N1}",
                     Fill = new SolidColorPaint(SKColor.Parse(Convert.ToString(FindResource("AtividadeNovo")))),
                 },
 
@@ -298,7 +298,7 @@ public partial class MovimentacaoMediaMesControl : UserControl, INotifyPropertyC
                     DataLabelsPosition = DataLabelsPosition.Top,
                     DataLabelsPaint = new SolidColorPaint(SKColor.Parse(Convert.ToString(FindResource("AtividadeRecuperado")))),
                     DataLabelsSize = 13,
-                    DataLabelsFormatter = datalabel => (datalabel.PrimaryValue != 0 ? "+" : "") + datalabel.PrimaryValue.ToString("N1"),
+                    DataLabelsFormatter = datalabel => (datalabel.Coordinate.PrimaryValue != 0 ? "+" : "") + datalabel.Coordinate.PrimaryValue.ToString("N1"),
                     Fill = new SolidColorPaint(SKColor.Parse(Convert.ToString(FindResource("AtividadeRecuperado")))),
                 },
 
@@ -311,7 +311,7 @@ public partial class MovimentacaoMediaMesControl : UserControl, INotifyPropertyC
                     DataLabelsPosition = DataLabelsPosition.Top,
                     DataLabelsPaint = new SolidColorPaint(SKColor.Parse(Convert.ToString(FindResource("AtividadeInativo")))),
                     DataLabelsSize = 13,
-                    DataLabelsFormatter = datalabel => datalabel.PrimaryValue.ToString("N1"),
+                    DataLabelsFormatter = datalabel => datalabel.Coordinate.PrimaryValue.ToString("N1"),
                     Fill = new SolidColorPaint(SKColor.Parse(Convert.ToString(FindResource("AtividadeInativo")))),
                 }
             ];
