@@ -1,0 +1,54 @@
+using Autofac;
+using Cyreren.Helpers.Datas;
+using ValraRen.Model.Elemento;
+using ValraRen.Services;
+using ValraRen.Views.Controls.PopupSelecao;
+using ValraRen.Views.Modulos.AberturasEPerdas.AberturaClientes;
+using ValraRen.Views.Modulos.AberturasEPerdas.Dashboard.Visualizacoes.Cidade;
+using ValraRen.Storages;
+using ValraRen.VirtualDatabase.DataModel;
+using Representante = ValraRen.Model.Elemento.Representante;
+
+namespace ValraRen.Tests;
+
+/// <summary>
+/// The customer-opening and activity figures of the AberturasEPerdas modules on the BancoVendas
+/// file (first purchases: Alfa, Beta and Epsilon in January 2024, Zeta in February, Gama in
+/// December; one representative, one city).
+/// </summary>
+public class AberturasTests
+{
+    private static Task<Database> Carrega() => Database.GetVirtualDatabase(BancoVendas.Cria(), "", null!, [], null!);
+
+    [Fact]
+    public async Task AberturasPorRepresentanteEMes()
+    {
+        var db = await Carrega();
+
+        var aberturas = AberturaClientesServices.GetHistoricoDeAberturasPorElemento(new Representante(db), db, eTipoSelecao.Mes).ToList();
+
+        Assert.All(aberturas, x => Assert.Equal(1, x.Entidade.ID));
+        Assert.Equal([(1, 3), (2, 1), (12, 1)], aberturas.OrderBy(x => x.Periodo.Inicial).Select(x => (x.Periodo.Inicial.Month, x.Aberturas)));
+    }
+
+    [Fact]
+    public async Task CidadesAbertasPerdidasERecuperadasNoPeriodo()
+    {
+        Environment.SetEnvironmentVariable("XDG_CONFIG_HOME", Path.Combine(Path.GetTempPath(), $"valra-{Guid.NewGuid():N}"));
+        var preferencias = Preferencias.LoadPreferencias();
+        preferencias.Atividade_MesesInativo = 6;
+        AppContainer.Build(builder => builder.RegisterInstance<IPreferencias>(preferencias));
+        var db = await Carrega();
+
+        var vm = new DashboardAtividadeCidadeViewModel(db);
+        await db.AplicaPeriodoAsync(new Periodo(new DateOnly(2024, 1, 1), new DateOnly(2024, 12, 20)));
+        await vm.Load();
+        Assert.Equal(["Campinas"], vm.CidadesAbertasPeriodo.Select(c => c.Nome));
+        Assert.Empty(vm.CidadesPerdidasPeriodo);
+
+        // Opened before December: not opened in it.
+        await db.AplicaPeriodoAsync(new Periodo(new DateOnly(2024, 12, 1), new DateOnly(2024, 12, 20)));
+        await vm.Load();
+        Assert.Empty(vm.CidadesAbertasPeriodo);
+    }
+}
