@@ -13,6 +13,8 @@ namespace ValraRen.Model.Elemento;
 /// </summary>
 public enum eCategoriaElemento
 {
+    // No element reports it; the modules test for it. Its value keeps the others' numbers.
+    Nenhuma = -1,
     [System.ComponentModel.Description("Período")]
     Data,
     [System.ComponentModel.Description("Produto")]
@@ -47,7 +49,14 @@ public enum eCategoriaElemento
     Premiacao,
     Metas,
     TipoPessoa,
-    Estado
+    Estado,
+    // Percentage categories the module tables test for (their totals show "-", not 100%).
+    Percentual,
+    TaxaDePenetracao,
+    DetalhamentoTaxaDePenetracao,
+    PercentualTotal,
+    MetaPercentual,
+    IndicadorPercentual
 }
 /// <summary>
 /// A measure or dimension that can be totaled over sales, grouped by entity or by period, and
