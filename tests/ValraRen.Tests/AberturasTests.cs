@@ -32,6 +32,18 @@ public class AberturasTests
     }
 
     [Fact]
+    public async Task ClientesAbertosNoSemestrePorRepresentante()
+    {
+        var db = await Carrega();
+
+        var porEntidade = AberturaClientesServices.GetClientesAbertosPorEntidade(new Representante(db), db, new Periodo(new DateOnly(2024, 1, 1), new DateOnly(2024, 6, 30)));
+
+        var clientes = Assert.Single(porEntidade).Value;
+        Assert.Equal(["Alfa", "Beta", "Epsilon", "Zeta"], clientes.Select(c => c.Cliente.Nome).Order());
+        Assert.Equal(new DateOnly(2024, 8, 1), clientes.Single(c => c.Cliente.Nome == "Zeta").UltimaVenda.Emissao);
+    }
+
+    [Fact]
     public async Task CidadesAbertasPerdidasERecuperadasNoPeriodo()
     {
         Environment.SetEnvironmentVariable("XDG_CONFIG_HOME", Path.Combine(Path.GetTempPath(), $"valra-{Guid.NewGuid():N}"));

@@ -208,10 +208,8 @@ public enum eTipo
     MesAno = 55,
     VendedorContato = 56,
 
-    // Named by 003's activity modules and maps: the customers a report is narrowed to, and the
-    // balance (opened + recovered - lost) column of the activity dashboard.
+    // Named by 003's activity modules and maps for the customers a report is narrowed to.
     ClientePositivacao = Cliente,
     AtividadeCliente = Cliente,
     Favorito = Cliente,
-    Diferenca = 57,
 }

@@ -7,6 +7,7 @@ using ValraRen.Views.Modulos.Historico.EvolucaoVendas;
 using Cyreren.Helpers.Extensions;
 using Cyreren.Helpers.Datas;
 using ValraRen.VirtualDatabase.DataModel;
+using Views.Modulos.AberturasEPerdas.TotalAberturas;
 using Cliente = ValraRen.VirtualDatabase.DataModel.Cliente;
 
 namespace ValraRen.Views.Modulos.AberturasEPerdas.AberturaClientes;
@@ -135,6 +136,19 @@ namespace ValraRen.Views.Modulos.AberturasEPerdas.AberturaClientes;
 				});
 			}
 
+
+			/// <summary>
+			/// The customers whose first purchase falls in the period, with their first and last sale,
+			/// per entity of that first purchase (TotalAberturasView). Entities with none are left out.
+			/// </summary>
+			public static Dictionary<Entidade, ClientePrimeiraUltimaVenda[]> GetClientesAbertosPorEntidade(IElementoFiltro elemento, Database virtualDatabase, Periodo periodo) =>
+				(from cliente in GetPrimeiraEUltimaVendaDeClientes(virtualDatabase)
+				 where cliente.primeiraVenda.Emissao >= periodo.Inicial && cliente.primeiraVenda.Emissao <= periodo.Final
+				 join elementoVendaProduto in elemento.GetQueryVendasProdutos() on cliente.primeiraVenda.ID equals elementoVendaProduto.vendaProduto.VendaID
+				 group cliente by elementoVendaProduto.entidade)
+				.ToDictionary(g => g.Key, g => g.DistinctBy(x => x.cliente.ID)
+					.Select(x => new ClientePrimeiraUltimaVenda { Cliente = x.cliente, PrimeiraVenda = x.primeiraVenda, UltimaVenda = x.ultimaVenda })
+					.ToArray());
 
 			public static IEnumerable<(Cliente cliente, Venda primeiraVenda, Venda ultimaVenda)> GetPrimeiraEUltimaVendaDeClientes(Database virtualDatabase)
 			{

@@ -75,17 +75,7 @@ public partial class TotalAberturasView : UserControl, IModulo, INotifyPropertyC
             var elemento = ElementoFactory.GetElementoFiltro(Elemento, _virtualDatabase);
             var periodo = _virtualDatabase.PeriodoSelecionado;
 
-            // Each customer counts for the entity of its first purchase (the entity of each line
-            // of that sale), once per entity.
-            var entidadesAberturas = await Task.Run(() =>
-                (from cliente in AberturaClientesServices.GetPrimeiraEUltimaVendaDeClientes(_virtualDatabase)
-                 where periodo.PossuiData(cliente.primeiraVenda.Emissao)
-                 join entidadeVenda in elemento.GetQueryVendasProdutos() on cliente.primeiraVenda.ID equals entidadeVenda.vendaProduto.VendaID
-                 group cliente by entidadeVenda.entidade into g
-                 select g)
-                .ToDictionary(g => g.Key, g => g.DistinctBy(x => x.cliente.ID)
-                    .Select(x => new ClientePrimeiraUltimaVenda { Cliente = x.cliente, PrimeiraVenda = x.primeiraVenda, UltimaVenda = x.ultimaVenda })
-                    .ToArray()));
+            var entidadesAberturas = await Task.Run(() => AberturaClientesServices.GetClientesAbertosPorEntidade(elemento, _virtualDatabase, periodo));
 
             ParametrosTotais = new TabelaTotaisParams
             {

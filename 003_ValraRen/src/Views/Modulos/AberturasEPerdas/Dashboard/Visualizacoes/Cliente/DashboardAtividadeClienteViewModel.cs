@@ -1138,8 +1138,8 @@ public class DashboardAtividadeClienteViewModel : INotifyPropertyChanged
 
 	/// <summary>
 	/// Each month's net is new + recovered − lost, taken by position; a missing position counts as
-	/// 0. Example: 12 new, 3 recovered and 5 lost give 10. First throws if Tipos has no Diferenca
-	/// column.
+	/// 0. Example: 12 new, 3 recovered and 5 lost give 10. The captions name the customers as the
+	/// Cliente type does; First throws if Tipos has no Cliente column.
 	/// </summary>
 	private void AtualizaGraficoSaldoClientes(List<Mes> meses, IEnumerable<string> labelsMeses)
 	{
@@ -1150,7 +1150,7 @@ public class DashboardAtividadeClienteViewModel : INotifyPropertyChanged
 
 		IEnumerable<GraficoSaldoItem> GetSaldoPorMes()
 		{
-			var tipoDiferenca = _virtualDatabase.Tipos.First(x => x.TipoColuna == eTipo.Diferenca);
+			var tipoDiferenca = _virtualDatabase.Tipos.First(x => x.TipoColuna == eTipo.Cliente);
 
 			for (int i = 0; i < meses.Count; i++)
 			{
