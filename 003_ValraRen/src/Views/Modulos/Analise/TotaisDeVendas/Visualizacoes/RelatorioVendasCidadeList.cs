@@ -165,7 +165,7 @@ namespace ValraRen.Views.Modulos.Analise.TotaisDeVendas.Visualizacoes
                         Valor5Percentual = valor5Total != 0 ? (float)(valor5Cidade / valor5Total) * 100 : 0,
                         Margem = (float)((valorCidade + rentabilidadeCidade) / valorCidade),
                         TicketMedio = pedidos > 0 ? (valorCidade / pedidos) : 0,
-                        DiasEntrePedidos = pedidos > 0 ? ((dataUltimaCompra.DiasAte(dataPrimeiraCompra) * 1.0) / pedidos) : null,
+                        DiasEntrePedidos = pedidos > 0 ? ((dataPrimeiraCompra.DiasAte(dataUltimaCompra) * 1.0) / pedidos) : null,
                         ValorMedioPorDia = valorCidade / diasDesdePrimeiraCompra,
                         DiasUltimaVenda = dataUltimaCompra.DiasAte(dataFinalFiltro),
                         ValorUltimaVenda = CalculaValorUltimaVenda(vendas, vendasProduto, dataUltimaCompra),

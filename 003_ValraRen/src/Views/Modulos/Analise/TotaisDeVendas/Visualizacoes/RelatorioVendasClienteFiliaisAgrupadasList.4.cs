@@ -1,4 +1,5 @@
 using ValraRen.VirtualDatabase.DataModel;
+using ValraRen.VirtualDatabase.VirtualDatabase;
 using Cyreren.Helpers.Extensions;
 
 namespace ValraRen.Views.Modulos.Analise.TotaisDeVendas.Visualizacoes;
