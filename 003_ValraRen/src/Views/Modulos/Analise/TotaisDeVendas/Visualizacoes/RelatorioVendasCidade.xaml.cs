@@ -16,7 +16,7 @@ using Filtro = Cyreren.Services.Model.Filtro;
 
 namespace ValraRen.Views.Modulos.Analise.TotaisDeVendas.Visualizacoes
 {
-    public partial class RelatorioVendasCidade : UserControl, IRelatorioVendas
+    public partial class RelatorioVendasCidade : UserControl, IRelatorioVendas, INotifyPropertyChanged
     {
         private readonly Database _virtualDatabase;
         private List<RelatorioVendasCidadeList> _repositorio;
