@@ -1,12 +1,13 @@
 using ValraRen.Helpers.Extensions;
 using ValraRen.Views.Modulos.Analise.TotaisDeVendas.Visualizacoes;
 using ValraRen.VirtualDatabase.DataModel;
+using Cyreren.Services.Model;
 
 namespace ValraRen.Tests;
 
 /// <summary>
-/// The rows of the sales report by city (RelatorioVendas, Cidade), as the report view builds and
-/// searches them.
+/// The rows of the sales report (RelatorioVendas) by city, by another dimension and by order item,
+/// as the report views build and search them.
 /// </summary>
 public class TotaisDeVendasTests
 {
@@ -26,6 +27,18 @@ public class TotaisDeVendasTests
         Assert.Equal(5, cidade.Clientes);
         // 351 days from the first sale (2024-01-05) to the last (2024-12-20), over 16 orders.
         Assert.Equal(351d / 16, cidade.DiasEntrePedidos);
+    }
+
+    [Fact]
+    public async Task MargemDaLinhaEARentabilidadeSobreOValor()
+    {
+        var db = await Carrega();
+
+        // Every line has a profitability of a quarter of its value, as the totals' margin.
+        Assert.Equal(0.25f, RelatorioVendasCidadeList.Lista(db, new Progress<double>()).Single().Margem);
+        Assert.Equal(0.25f, RelatorioVendasDetalheList.Lista(db, eTipo.Representante, new Progress<double>()).Single().Margem);
+        var item = RelatorioVendasNotaItemList.Lista(db, new Progress<double>()).First(x => x.Nota == "NF1");
+        Assert.Equal((0.25f, 50m, new DateOnly(2024, 1, 10)), (item.Margem, item.PrecoMedioProduto, item.Emissao));
     }
 
     [Fact]

@@ -163,7 +163,7 @@ namespace ValraRen.Views.Modulos.Analise.TotaisDeVendas.Visualizacoes
                         Valor4Percentual = valor4Total != 0 ? (float)(valor4Cidade / valor4Total) * 100 : 0,
                         Valor5 = valor5Cidade,
                         Valor5Percentual = valor5Total != 0 ? (float)(valor5Cidade / valor5Total) * 100 : 0,
-                        Margem = (float)((valorCidade + rentabilidadeCidade) / valorCidade),
+                        Margem = valorCidade == 0 ? 0 : (float)(rentabilidadeCidade / valorCidade),
                         TicketMedio = pedidos > 0 ? (valorCidade / pedidos) : 0,
                         DiasEntrePedidos = pedidos > 0 ? ((dataPrimeiraCompra.DiasAte(dataUltimaCompra) * 1.0) / pedidos) : null,
                         ValorMedioPorDia = valorCidade / diasDesdePrimeiraCompra,

@@ -164,7 +164,7 @@ namespace ValraRen.Views.Modulos.Analise.TotaisDeVendas.Visualizacoes
                     RentabilidadeTotal = rentabilidade,
                     RentabilidadePercentual = (float)((rentabilidade / Math.Max(1, rentabilidadeTotal)) * 100),
                     TicketMedio = valor / vendasDoGrupo.Count(),
-                    Margem = (float)(((rentabilidade / Math.Max(1, valorTotal) * 100)) / Math.Max(1, (valor / Math.Max(1, valorTotal))) * 100),
+                    Margem = valor == 0 ? 0 : (float)(rentabilidade / valor),
                     Quantidade = quantidade,
                     QuantidadePercentual = (float)((quantidade / (float)quantidadeTotal) * 100),
                     Quilos = quilos,

@@ -146,6 +146,7 @@ namespace ValraRen.Views.Modulos.Analise.TotaisDeVendas.Visualizacoes
 			{
 				VendaID = a.a.a.a.a.a.a.a.vendasProduto.VendaID,
 				Nota = a.a.a.a.a.a.a.a.vendas.Nota,
+				Emissao = a.a.a.a.a.a.a.a.vendas.Emissao,
 				Produto = a.a.a.a.a.a.produtos.Nome,
 				Filial = a.a.a.filiais.Nome,
 				Regiao = a.a.regioes.Nome,
@@ -156,6 +157,9 @@ namespace ValraRen.Views.Modulos.Analise.TotaisDeVendas.Visualizacoes
 				Valor = a.a.a.a.a.a.a.a.vendasProduto.Valor,
 				ValorPercentual = valorTotal == 0 ? 0 : (float)(a.a.a.a.a.a.a.a.vendasProduto.Valor / valorTotal) * 100f,
 				Rentabilidade = a.a.a.a.a.a.a.a.vendasProduto.Rentabilidade,
+				// Margin and average price of the line, as the view's totals compute them.
+				Margem = a.a.a.a.a.a.a.a.vendasProduto.Valor == 0 ? 0 : (float)(a.a.a.a.a.a.a.a.vendasProduto.Rentabilidade / a.a.a.a.a.a.a.a.vendasProduto.Valor),
+				PrecoMedioProduto = a.a.a.a.a.a.a.a.vendasProduto.Quantidade == 0 ? 0 : a.a.a.a.a.a.a.a.vendasProduto.Valor / (decimal)a.a.a.a.a.a.a.a.vendasProduto.Quantidade,
 				RentabilidadePercentual = rentabilidadeTotal == 0 ? 0 : (float)(a.a.a.a.a.a.a.a.vendasProduto.Rentabilidade / rentabilidadeTotal) * 100f,
 				Quantidade = a.a.a.a.a.a.a.a.vendasProduto.Quantidade,
 				QuantidadePercentual = quantidadeTotal == 0 ? 0 : ((float)a.a.a.a.a.a.a.a.vendasProduto.Quantidade / (float)quantidadeTotal) * 100f,
