@@ -207,4 +207,9 @@ public enum eTipo
     Feitos = 54,
     MesAno = 55,
     VendedorContato = 56,
+
+    // Named by 003's activity modules and maps for the customers a report is narrowed to.
+    ClientePositivacao = Cliente,
+    AtividadeCliente = Cliente,
+    Favorito = Cliente,
 }
