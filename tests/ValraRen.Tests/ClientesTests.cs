@@ -1,5 +1,6 @@
 using ValraRen.Model;
 using ValraRen.Services;
+using ValraRen.Views.Modulos.Clientes.Atividade.Visualizacoes;
 using ValraRen.Views.Modulos.Clientes.CurvaABC.Visualizacoes;
 using ValraRen.VirtualDatabase.DataModel;
 
@@ -23,5 +24,21 @@ public class ClientesTests
         Assert.Equal((2, 670m, 8d), (linhas[eClassificacaoABC.ClasseB].QuantidadeClientes, linhas[eClassificacaoABC.ClasseB].Valor, linhas[eClassificacaoABC.ClasseB].Quantidade));
         Assert.Equal((2, 290m, 8d), (linhas[eClassificacaoABC.ClasseC].QuantidadeClientes, linhas[eClassificacaoABC.ClasseC].Valor, linhas[eClassificacaoABC.ClasseC].Quantidade));
         Assert.Equal(900f / 1860f, linhas[eClassificacaoABC.ClasseA].PercentualValor, 4);
+    }
+
+    [Fact]
+    public async Task CarteiraAgrupadaPorAtividadeDaMargemTicketETempoDeVida()
+    {
+        var db = await Database.GetVirtualDatabase(BancoVendas.Cria(), "", null!, [], null!);
+        var configuracoes = new ConfiguracoesAtividade { MesesParaSeTornarInativo = 6, MesesParaSeTornarQuaseInativo = 3, MesesConsideradoNovo = 2 };
+        var tipos = AtividadeService.GetAtividadeNaData(new ValraRen.Model.Elemento.Cliente(db), new DateOnly(2024, 12, 20), db.PeriodoSelecionado, db.PeriodoPermitido, configuracoes, false).ToList();
+
+        var ativos = RelatorioAtividadeClienteStatusList.Lista(db, [eTipoAtividade.Ativo], tipos, false, null!).Single();
+
+        // Alfa alone: 8 orders worth 900 with a 25% return, bought from 2024-01-10 to 2024-12-20.
+        Assert.Equal((1, 900m, 8), (ativos.QuantidadeClientes, ativos.Valor, ativos.Pedidos));
+        Assert.Equal(25f, ativos.Margem, 3);
+        Assert.Equal(112.5m, ativos.TicketMedio);
+        Assert.Equal(345d, ativos.TempoDeVida);
     }
 }
