@@ -2,6 +2,7 @@ using ValraRen.Helpers.Extensions;
 using ValraRen.Views.Modulos.Analise.TotaisDeVendas.Visualizacoes;
 using ValraRen.VirtualDatabase.DataModel;
 using Cyreren.Services.Model;
+using System.Data.SQLite;
 
 namespace ValraRen.Tests;
 
@@ -50,5 +51,26 @@ public class TotaisDeVendasTests
         Assert.Single(linhas.Busca("campinas"));
         Assert.Empty(linhas.Busca("sorocaba"));
         Assert.Single(linhas.Busca(" "));
+    }
+
+    [Fact]
+    public async Task FiliaisAgrupadasPelaRaizDoCnpj()
+    {
+        // Alfa and Beta share a tax-ID root; every client gets its five field records.
+        var caminho = BancoVendas.Cria();
+        using (var conexao = new SQLiteConnection($"Data Source={caminho}"))
+        {
+            conexao.Open();
+            var sql = "UPDATE Cliente SET CnpjInicio = '1' WHERE ID IN (1, 2); UPDATE Cliente SET Campo1ID = 1, Campo2ID = 1, Campo3ID = 1, Campo4ID = 1, Campo5ID = 1;"
+                + string.Concat(Enumerable.Range(1, 5).Select(n => $"INSERT INTO ClienteCampo{n} VALUES (1, 'C{n}');"));
+            using var comando = new SQLiteCommand(sql, conexao);
+            comando.ExecuteNonQuery();
+        }
+        var db = await Database.GetVirtualDatabase(caminho, "", null!, [], null!);
+
+        var rede = RelatorioVendasClienteFiliaisAgrupadasList.Lista(db, new Progress<double>()).Single(x => x.CNPJ == "1");
+
+        // The row stands for the group's first client, whose ID a selection looks up.
+        Assert.Equal((1, "Alfa", 2, 1300m, "C1"), (rede.ID, rede.Nome, rede.Filiais, rede.Valor, rede.Campos1));
     }
 }
