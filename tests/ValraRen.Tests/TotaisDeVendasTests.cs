@@ -53,24 +53,48 @@ public class TotaisDeVendasTests
         Assert.Single(linhas.Busca(" "));
     }
 
-    [Fact]
-    public async Task FiliaisAgrupadasPelaRaizDoCnpj()
+    /// <summary>
+    /// The sales file with every client, product and sale linked to its five field records, which
+    /// the reports by client, network, product and order join; extra SQL runs before loading.
+    /// </summary>
+    private static Task<Database> CarregaComCampos(string sqlExtra = "")
     {
-        // Alfa and Beta share a tax-ID root; every client gets its five field records.
         var caminho = BancoVendas.Cria();
         using (var conexao = new SQLiteConnection($"Data Source={caminho}"))
         {
             conexao.Open();
-            var sql = "UPDATE Cliente SET CnpjInicio = '1' WHERE ID IN (1, 2); UPDATE Cliente SET Campo1ID = 1, Campo2ID = 1, Campo3ID = 1, Campo4ID = 1, Campo5ID = 1;"
-                + string.Concat(Enumerable.Range(1, 5).Select(n => $"INSERT INTO ClienteCampo{n} VALUES (1, 'C{n}');"));
+            var sql = sqlExtra + string.Concat(new[] { "Cliente", "Produto", "Venda" }.Select(t =>
+                $"UPDATE {t} SET Campo1ID = 1, Campo2ID = 1, Campo3ID = 1, Campo4ID = 1, Campo5ID = 1;"
+                + string.Concat(Enumerable.Range(1, 5).Select(n => $"INSERT INTO {t}Campo{n} VALUES (1, '{t[0]}{n}');"))));
             using var comando = new SQLiteCommand(sql, conexao);
             comando.ExecuteNonQuery();
         }
-        var db = await Database.GetVirtualDatabase(caminho, "", null!, [], null!);
+        return Database.GetVirtualDatabase(caminho, "", null!, [], null!);
+    }
+
+    [Fact]
+    public async Task FiliaisAgrupadasPelaRaizDoCnpj()
+    {
+        // Alfa and Beta share a tax-ID root.
+        var db = await CarregaComCampos("UPDATE Cliente SET CnpjInicio = '1' WHERE ID IN (1, 2);");
 
         var rede = RelatorioVendasClienteFiliaisAgrupadasList.Lista(db, new Progress<double>()).Single(x => x.CNPJ == "1");
 
         // The row stands for the group's first client, whose ID a selection looks up.
         Assert.Equal((1, "Alfa", 2, 1300m, "C1"), (rede.ID, rede.Nome, rede.Filiais, rede.Valor, rede.Campos1));
+    }
+
+    [Fact]
+    public async Task PorProdutoEPorPedidoComParticipacaoEMargem()
+    {
+        var db = await CarregaComCampos();
+
+        var produto = RelatorioVendasProdutoList.Lista(db, new Progress<double>()).Single();
+        // Five clients bought the product over 16 sales; margin in percent, like its shares.
+        Assert.Equal((5, 25f, 100f), (produto.Clientes, produto.Margem, produto.ValorPercentual));
+
+        var nota = RelatorioVendasNotaList.Lista(db, new Progress<double>()).Single(x => x.Nota == "NF1");
+        // NF1 sold 100 of 1860, two units of 32.
+        Assert.Equal((100f / 1860 * 100, 6.25f, 0.25f, 50m), (nota.ValorPercentual, nota.QuantidadePercentual, nota.Margem, nota.PrecoMedioProduto));
     }
 }
