@@ -1,10 +1,12 @@
 using Autofac;
 using Cyreren.Helpers.Datas;
+using ValraRen.Model;
 using ValraRen.Model.Elemento;
 using ValraRen.Services;
 using ValraRen.Views.Controls.PopupSelecao;
 using ValraRen.Views.Modulos.AberturasEPerdas.AberturaClientes;
 using ValraRen.Views.Modulos.AberturasEPerdas.Dashboard.Visualizacoes.Cidade;
+using ValraRen.Views.Modulos.AberturasEPerdas.HistoricoAtividade.Visualizacoes;
 using ValraRen.Storages;
 using ValraRen.VirtualDatabase.DataModel;
 using Representante = ValraRen.Model.Elemento.Representante;
@@ -19,6 +21,22 @@ namespace ValraRen.Tests;
 public class AberturasTests
 {
     private static Task<Database> Carrega() => Database.GetVirtualDatabase(BancoVendas.Cria(), "", null!, [], null!);
+
+    /// <summary>
+    /// The activity reports read the user's preferences through the container, as the program does
+    /// (the same thresholds as AnaliseTests: inactive after 6 months, almost inactive after 3).
+    /// </summary>
+    private static async Task<Database> CarregaComPreferencias()
+    {
+        Environment.SetEnvironmentVariable("XDG_CONFIG_HOME", Path.Combine(Path.GetTempPath(), $"valra-{Guid.NewGuid():N}"));
+        var preferencias = Preferencias.LoadPreferencias();
+        preferencias.Atividade_MesesInativo = 6;
+        preferencias.Atividade_MesesQuaseInativo = 3;
+        AppContainer.Build(builder => builder.RegisterInstance<IPreferencias>(preferencias));
+        var db = await Carrega();
+        await db.AplicaPeriodoAsync(new Periodo(new DateOnly(2024, 1, 1), new DateOnly(2024, 12, 20)));
+        return db;
+    }
 
     [Fact]
     public async Task AberturasPorRepresentanteEMes()
@@ -46,14 +64,9 @@ public class AberturasTests
     [Fact]
     public async Task CidadesAbertasPerdidasERecuperadasNoPeriodo()
     {
-        Environment.SetEnvironmentVariable("XDG_CONFIG_HOME", Path.Combine(Path.GetTempPath(), $"valra-{Guid.NewGuid():N}"));
-        var preferencias = Preferencias.LoadPreferencias();
-        preferencias.Atividade_MesesInativo = 6;
-        AppContainer.Build(builder => builder.RegisterInstance<IPreferencias>(preferencias));
-        var db = await Carrega();
+        var db = await CarregaComPreferencias();
 
         var vm = new DashboardAtividadeCidadeViewModel(db);
-        await db.AplicaPeriodoAsync(new Periodo(new DateOnly(2024, 1, 1), new DateOnly(2024, 12, 20)));
         await vm.Load();
         Assert.Equal(["Campinas"], vm.CidadesAbertasPeriodo.Select(c => c.Nome));
         Assert.Empty(vm.CidadesPerdidasPeriodo);
@@ -62,5 +75,19 @@ public class AberturasTests
         await db.AplicaPeriodoAsync(new Periodo(new DateOnly(2024, 12, 1), new DateOnly(2024, 12, 20)));
         await vm.Load();
         Assert.Empty(vm.CidadesAbertasPeriodo);
+    }
+
+    [Fact]
+    public async Task HistoricoDeClientesEBusca()
+    {
+        var db = await CarregaComPreferencias();
+        var relatorio = new HistoricoAtividadeCliente();
+
+        await relatorio.AtualizaAsync(db, new Progress<double>(), CancellationToken.None);
+        relatorio.AtualizaVisiveis("beta");
+
+        Assert.Equal([(new DateOnly(2024, 1, 15), eTipoAtividade.Novo), (new DateOnly(2024, 5, 15), eTipoAtividade.QuaseInativo), (new DateOnly(2024, 8, 15), eTipoAtividade.Inativo)],
+                     relatorio.ItemsVisiveis.OrderBy(x => x.Data).Select(x => (x.Data, x.Tipo)));
+        Assert.Equal("Parou de comprar", relatorio.ItemsVisiveis.Last().Status);
     }
 }
