@@ -566,8 +566,7 @@ public partial class ResumoSemanaVM : INotifyPropertyChanged
     }
 
     /// <summary>
-    /// The label paint thickness and the text size both use the same value, 10 * 3 = 30, where 3 is
-    /// used as the divisor.
+    /// The label paint thickness and the text size both use the same value, 10 divided by 3.
     /// </summary>
     private readonly List<Axis> _yAxesVendasSemana = [
         new()
