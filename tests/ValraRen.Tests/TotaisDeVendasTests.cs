@@ -2,6 +2,7 @@ using ValraRen.Helpers.Extensions;
 using ValraRen.Views.Modulos.Analise.TotaisDeVendas.Visualizacoes;
 using ValraRen.VirtualDatabase.DataModel;
 using Cyreren.Services.Model;
+using System.Data.SQLite;
 
 namespace ValraRen.Tests;
 
@@ -50,5 +51,50 @@ public class TotaisDeVendasTests
         Assert.Single(linhas.Busca("campinas"));
         Assert.Empty(linhas.Busca("sorocaba"));
         Assert.Single(linhas.Busca(" "));
+    }
+
+    /// <summary>
+    /// The sales file with every client, product and sale linked to its five field records, which
+    /// the reports by client, network, product and order join; extra SQL runs before loading.
+    /// </summary>
+    private static Task<Database> CarregaComCampos(string sqlExtra = "")
+    {
+        var caminho = BancoVendas.Cria();
+        using (var conexao = new SQLiteConnection($"Data Source={caminho}"))
+        {
+            conexao.Open();
+            var sql = sqlExtra + string.Concat(new[] { "Cliente", "Produto", "Venda" }.Select(t =>
+                $"UPDATE {t} SET Campo1ID = 1, Campo2ID = 1, Campo3ID = 1, Campo4ID = 1, Campo5ID = 1;"
+                + string.Concat(Enumerable.Range(1, 5).Select(n => $"INSERT INTO {t}Campo{n} VALUES (1, '{t[0]}{n}');"))));
+            using var comando = new SQLiteCommand(sql, conexao);
+            comando.ExecuteNonQuery();
+        }
+        return Database.GetVirtualDatabase(caminho, "", null!, [], null!);
+    }
+
+    [Fact]
+    public async Task FiliaisAgrupadasPelaRaizDoCnpj()
+    {
+        // Alfa and Beta share a tax-ID root.
+        var db = await CarregaComCampos("UPDATE Cliente SET CnpjInicio = '1' WHERE ID IN (1, 2);");
+
+        var rede = RelatorioVendasClienteFiliaisAgrupadasList.Lista(db, new Progress<double>()).Single(x => x.CNPJ == "1");
+
+        // The row stands for the group's first client, whose ID a selection looks up.
+        Assert.Equal((1, "Alfa", 2, 1300m, "C1"), (rede.ID, rede.Nome, rede.Filiais, rede.Valor, rede.Campos1));
+    }
+
+    [Fact]
+    public async Task PorProdutoEPorPedidoComParticipacaoEMargem()
+    {
+        var db = await CarregaComCampos();
+
+        var produto = RelatorioVendasProdutoList.Lista(db, new Progress<double>()).Single();
+        // Five clients bought the product over 16 sales; margin in percent, like its shares.
+        Assert.Equal((5, 25f, 100f), (produto.Clientes, produto.Margem, produto.ValorPercentual));
+
+        var nota = RelatorioVendasNotaList.Lista(db, new Progress<double>()).Single(x => x.Nota == "NF1");
+        // NF1 sold 100 of 1860, two units of 32.
+        Assert.Equal((100f / 1860 * 100, 6.25f, 0.25f, 50m), (nota.ValorPercentual, nota.QuantidadePercentual, nota.Margem, nota.PrecoMedioProduto));
     }
 }
