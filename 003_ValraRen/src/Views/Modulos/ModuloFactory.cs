@@ -28,6 +28,8 @@ using ValraRen.Views.Modulos.Mapas.Representantes;
 using ValraRen.Views.Modulos.Representantes.Atendimentos;
 using ValraRen.Views.Modulos.Representantes.ComparativoPerformance;
 using ValraRen.Views.Modulos.Vendas.Analise.HistoricoKPIs;
+using ValraRen.Views.Modulos.Vendas.Pedidos;
+using ValraRen.Views.Modulos.Representantes.Representantes;
 using Views.Modulos.AberturasEPerdas.TotalAberturas;
 using Views.Modulos.Clientes.Clientes;
 
@@ -60,7 +62,7 @@ namespace ValraRen.Views.Modulos
                 eModulo.RelatorioCurvaABC => new RelatorioCurvaABC(virtualDatabase, exportar),
                 eModulo.RelatorioAtividadeComposicaoCarteira => new RelatorioComposicaoCarteira(virtualDatabase, exportar, configuracoes),
                 eModulo.RelatorioVendas => new RelatorioVendas(virtualDatabase, exportar, configuracoes),
-                eModulo.MapaCalor => new MapaCalor(virtualDatabase, exportar),
+                eModulo.MapaCalor => new Mapas.Calor.MapaCalor(virtualDatabase, exportar),
                 eModulo.RelatorioAtividadeHistorico => new RelatorioHistoricoAtividade(virtualDatabase, exportar, configuracoes),
                 eModulo.AberturaClientesView => new AberturaClientesView(virtualDatabase, exportar, configuracoes),
                 eModulo.RelatorioEvolucaoLinhaDoTempo => new EvolucaoDetalhadaView(virtualDatabase, exportar),
