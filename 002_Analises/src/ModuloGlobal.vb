@@ -844,4 +844,56 @@ Module ModuloGlobal
     'VARIÁVEL PARA GUARDAR O ELEMENTO SETADO NO SELETOR DA TELA
     Public yFrequencia_ElementoList As String
 
+    ''' <summary>
+    ''' A click on a filter screen's value list: checks the clicked value (or unchecks it) and adds
+    ''' its filter of the type tipo to filtros (or takes it out). False when no value was clicked.
+    ''' </summary>
+    Public Function AlternaFiltroDaLista(lista As DataGridView, linha As Integer, tipo As Cyreren.Core.Model.eTipoColuna, filtros As List(Of Cyreren.Core.Model.Filtro)) As Boolean
+        If linha < 0 Then Return False
+        Dim item As Cyreren.Analises.Model.ItemLista = CType(lista.Rows(linha).DataBoundItem, Cyreren.Analises.Model.ItemLista)
+        If item Is Nothing Then Return False
+        item.Check = Not item.Check
+        lista.InvalidateRow(linha)
+        Dim filtro As New Cyreren.Core.Model.Filtro(tipo, item.Id, item.Valor)
+        If item.Check Then
+            If Not filtros.Contains(filtro) Then filtros.Add(filtro)
+        Else
+            filtros.Remove(filtro)
+        End If
+        Return True
+    End Function
+
+    ''' <summary>
+    ''' The series of a result screen for the measure chosen in its cmbTipo (Valor when none fits).
+    ''' </summary>
+    Public Function Medida(tipo As String, valor() As Double, rentab() As Double, quant() As Double, litros() As Double, quilos() As Double, metros() As Double) As Double()
+        Select Case tipo
+            Case "Rentabilidade" : Return rentab
+            Case "Quantidades" : Return quant
+            Case "Litros" : Return litros
+            Case "Quilos" : Return quilos
+            Case "Metros" : Return metros
+            Case Else : Return valor
+        End Select
+    End Function
+
+    ''' <summary>
+    ''' Prints a chart image a quarter turn round, fitted to the page's margins with its proportions.
+    ''' </summary>
+    Public Sub ImprimeImagemGirada(e As Printing.PrintPageEventArgs, caminhoImagem As String)
+        Using img As Image = Image.FromFile(caminhoImagem)
+            img.RotateFlip(RotateFlipType.Rotate90FlipNone)
+            Dim w As Integer
+            Dim h As Integer
+            If e.MarginBounds.Width / img.Width < e.MarginBounds.Height / img.Height Then
+                w = e.MarginBounds.Width
+                h = CInt(CDbl(w) / img.Width * img.Height)
+            Else
+                h = e.MarginBounds.Height
+                w = CInt(CDbl(h) / img.Height * img.Width)
+            End If
+            e.Graphics.DrawImage(img, e.MarginBounds.Left, e.MarginBounds.Y, w, h)
+        End Using
+    End Sub
+
 End Module

@@ -146,19 +146,9 @@ Partial Friend Class frmComparacaoFiltro
     ''' out). A value in set 1 opens the second row; values in both sets make Gerar active.
     ''' </summary>
     Private Sub List1_CellClick(sender As Object, e As DataGridViewCellEventArgs) Handles List1.CellClick
-        If e.RowIndex < 0 Then Return
-        Dim item As ItemLista = CType(List1.Rows(e.RowIndex).DataBoundItem, ItemLista)
-        If item Is Nothing OrElse ComparacaoUltimoFiltro1 = 0 Then Return
-        item.Check = Not item.Check
-        List1.InvalidateRow(e.RowIndex)
+        If ComparacaoUltimoFiltro1 = 0 Then Return
         Dim segunda As Boolean = ComparacaoUltimoFiltro2 <> 0
-        Dim lista As List(Of Filtro) = If(segunda, Filtros2, Filtros)
-        Dim filtro As New Filtro(If(segunda, ComparacaoUltimoFiltro2, ComparacaoUltimoFiltro1), item.Id, item.Valor)
-        If item.Check Then
-            If Not lista.Contains(filtro) Then lista.Add(filtro)
-        Else
-            lista.Remove(filtro)
-        End If
+        If Not AlternaFiltroDaLista(List1, e.RowIndex, If(segunda, ComparacaoUltimoFiltro2, ComparacaoUltimoFiltro1), If(segunda, Filtros2, Filtros)) Then Return
         If Not segunda Then
             For Each botao As Control In FlowLayoutPanel2.Controls
                 botao.Enabled = Filtros.Count > 0

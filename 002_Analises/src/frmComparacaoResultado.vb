@@ -10,17 +10,6 @@ Imports ChartDirector
 Public Class frmComparacaoResultado
     Implements iFormFilho
 
-    Private Shared Function Medida(tipo As String, valor() As Double, rentab() As Double, quant() As Double, litros() As Double, quilos() As Double, metros() As Double) As Double()
-        Select Case tipo
-            Case "Rentabilidade" : Return rentab
-            Case "Quantidades" : Return quant
-            Case "Litros" : Return litros
-            Case "Quilos" : Return quilos
-            Case "Metros" : Return metros
-            Case Else : Return valor
-        End Select
-    End Function
-
     Public Sub GeraGrafico(ByVal largura As Integer, ByVal altura As Integer)
         ' The periods of both series, in order, each once.
         Dim periodos As New SortedDictionary(Of Integer, String)

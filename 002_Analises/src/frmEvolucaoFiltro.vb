@@ -77,16 +77,7 @@ Public Class frmEvolucaoFiltro
     ''' Clicking a value checks it and adds it to the filters; clicking again takes it out.
     ''' </summary>
     Private Sub List1_CellClick(sender As Object, e As DataGridViewCellEventArgs) Handles List1.CellClick
-        If e.RowIndex < 0 OrElse EvolucaoUltimoFiltro = 0 Then Return
-        Dim item As ItemLista = CType(List1.Rows(e.RowIndex).DataBoundItem, ItemLista)
-        item.Check = Not item.Check
-        List1.InvalidateRow(e.RowIndex)
-        Dim filtro As New Filtro(EvolucaoUltimoFiltro, item.Id, item.Valor)
-        If item.Check Then
-            If Not Filtros.Contains(filtro) Then Filtros.Add(filtro)
-        Else
-            Filtros.Remove(filtro)
-        End If
+        If EvolucaoUltimoFiltro = 0 OrElse Not AlternaFiltroDaLista(List1, e.RowIndex, EvolucaoUltimoFiltro, Filtros) Then Return
         Help_Evolucao()
     End Sub
 

@@ -398,16 +398,7 @@ Partial Friend Class frmFotografeFiltro
     ''' out); once a value is chosen the second row of buttons opens.
     ''' </summary>
     Private Sub List1_CellClick(sender As Object, e As DataGridViewCellEventArgs) Handles List1.CellClick
-        If e.RowIndex < 0 Then Return
-        Dim item As ItemLista = CType(List1.Rows(e.RowIndex).DataBoundItem, ItemLista)
-        item.Check = Not item.Check
-        List1.InvalidateRow(e.RowIndex)
-        Dim filtro As New Filtro(FotografeUltimoFiltro.Value, item.Id, item.Valor)
-        If item.Check Then
-            If Not Filtros.Contains(filtro) Then Filtros.Add(filtro)
-        Else
-            Filtros.Remove(filtro)
-        End If
+        If Not AlternaFiltroDaLista(List1, e.RowIndex, FotografeUltimoFiltro.Value, Filtros) Then Return
         For Each botao As Control In FlowLayoutPanel2.Controls
             botao.Enabled = Filtros.Count > 0
         Next

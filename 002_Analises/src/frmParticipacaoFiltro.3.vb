@@ -356,18 +356,8 @@ Partial Friend Class frmParticipacaoFiltro
     ''' ones (clicking again takes it out); once a base value is chosen the second row opens.
     ''' </summary>
     Private Sub List1_CellClick(sender As Object, e As DataGridViewCellEventArgs) Handles List1.CellClick
-        If e.RowIndex < 0 Then Return
-        Dim item As Cyreren.Analises.Model.ItemLista = CType(List1.Rows(e.RowIndex).DataBoundItem, Cyreren.Analises.Model.ItemLista)
-        item.Check = Not item.Check
-        List1.InvalidateRow(e.RowIndex)
         Dim segunda As Boolean = ParticipacaoUltimoFiltro2 <> 0
-        Dim lista As List(Of Filtro) = If(segunda, Filtros2, Filtros)
-        Dim filtro As New Filtro(If(segunda, ParticipacaoUltimoFiltro2, ParticipacaoUltimoFiltro1), item.Id, item.Valor)
-        If item.Check Then
-            If Not lista.Contains(filtro) Then lista.Add(filtro)
-        Else
-            lista.Remove(filtro)
-        End If
+        If Not AlternaFiltroDaLista(List1, e.RowIndex, If(segunda, ParticipacaoUltimoFiltro2, ParticipacaoUltimoFiltro1), If(segunda, Filtros2, Filtros)) Then Return
         If Not segunda Then
             For Each botao As Control In FlowLayoutPanel2.Controls
                 botao.Enabled = Filtros.Count > 0

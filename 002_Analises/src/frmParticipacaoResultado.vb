@@ -10,17 +10,6 @@ Imports ChartDirector
 Public Class frmParticipacaoResultado
     Implements iFormFilho
 
-    Private Shared Function Medida(tipo As String, valor() As Double, rentab() As Double, quant() As Double, litros() As Double, quilos() As Double, metros() As Double) As Double()
-        Select Case tipo
-            Case "Rentabilidade" : Return rentab
-            Case "Quantidades" : Return quant
-            Case "Litros" : Return litros
-            Case "Quilos" : Return quilos
-            Case "Metros" : Return metros
-            Case Else : Return valor
-        End Select
-    End Function
-
     Public Sub FazGrafico_Participa1(ByVal largura As Integer, ByVal altura As Integer)
         If yParticipa_Contador = 0 Then Return
         Dim base As Double() = Medida(cmbTipo.Text, Prt1_Valor, Prt1_Rentab, Prt1_Quant, Prt1_QuantLT, Prt1_QuantKG, Prt1_QuantMT)

@@ -143,19 +143,7 @@ Partial Class frmRankingResultado
     ''' Prints the chart image rotated and fitted to the page, as the Movimentos result does.
     ''' </summary>
     Private Sub PrintDocument1_PrintPage(sender As Object, e As Printing.PrintPageEventArgs) Handles PrintDocument1.PrintPage
-        Using img As Image = Image.FromFile(Path.Combine(pastaPadrao, "html", "TelaGrafico2.png"))
-            img.RotateFlip(RotateFlipType.Rotate90FlipNone)
-            Dim w As Integer
-            Dim h As Integer
-            If e.MarginBounds.Width / img.Width < e.MarginBounds.Height / img.Height Then
-                w = e.MarginBounds.Width
-                h = CInt(CDbl(w) / img.Width * img.Height)
-            Else
-                h = e.MarginBounds.Height
-                w = CInt(CDbl(h) / img.Height * img.Width)
-            End If
-            e.Graphics.DrawImage(img, e.MarginBounds.Left, e.MarginBounds.Y, w, h)
-        End Using
+        ImprimeImagemGirada(e, Path.Combine(pastaPadrao, "html", "TelaGrafico2.png"))
     End Sub
 
     Private Sub menuEmail_Click(sender As Object, e As EventArgs) Handles menuEmail.Click

@@ -158,19 +158,7 @@ Partial Friend Class frmTendenciasResultado
     ''' Prints the chart image rotated and fitted to the page, as the other result screens do.
     ''' </summary>
     Private Sub PrintDocument1_PrintPage(sender As Object, e As Printing.PrintPageEventArgs) Handles PrintDocument1.PrintPage
-        Using img As Image = Image.FromFile(Path.Combine(pastaPadrao, "html", "TelaGrafico8.png"))
-            img.RotateFlip(RotateFlipType.Rotate90FlipNone)
-            Dim w As Integer
-            Dim h As Integer
-            If e.MarginBounds.Width / img.Width < e.MarginBounds.Height / img.Height Then
-                w = e.MarginBounds.Width
-                h = CInt(CDbl(w) / img.Width * img.Height)
-            Else
-                h = e.MarginBounds.Height
-                w = CInt(CDbl(h) / img.Height * img.Width)
-            End If
-            e.Graphics.DrawImage(img, e.MarginBounds.Left, e.MarginBounds.Y, w, h)
-        End Using
+        ImprimeImagemGirada(e, Path.Combine(pastaPadrao, "html", "TelaGrafico8.png"))
     End Sub
 
 End Class
