@@ -896,4 +896,14 @@ Module ModuloGlobal
         End Using
     End Sub
 
+    ''' <summary>
+    ''' A result screen's chart (grafico True) or its listing, with the button of the other one enabled.
+    ''' </summary>
+    Public Sub MostraGraficoOuLista(grafico As Boolean, chart As Control, listagem As Control, botaoGrafico As Control, botaoLista As Control)
+        chart.Visible = grafico
+        listagem.Visible = Not grafico
+        botaoGrafico.Enabled = Not grafico
+        botaoLista.Enabled = grafico
+    End Sub
+
 End Module

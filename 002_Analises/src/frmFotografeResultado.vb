@@ -973,18 +973,12 @@ Partial Friend Class frmFotografeResultado
 
     Private Sub imgGrafico_ClickBotao(sender As Object, e As EventArgs) Handles imgGrafico.ClickBotao
         xGrfLst6 = "1"
-        Chart1.Visible = True
-        netControl1.Visible = False
-        imgGrafico.Enabled = False
-        imgLista.Enabled = True
+        MostraGraficoOuLista(True, Chart1, netControl1, imgGrafico, imgLista)
     End Sub
 
     Private Sub imgLista_ClickBotao(sender As Object, e As EventArgs) Handles imgLista.ClickBotao
         xGrfLst6 = "2"
-        Chart1.Visible = False
-        netControl1.Visible = True
-        imgGrafico.Enabled = True
-        imgLista.Enabled = False
+        MostraGraficoOuLista(False, Chart1, netControl1, imgGrafico, imgLista)
     End Sub
 
     Public Sub RedimensionaForm() Implements iFormFilho.RedimensionaForm

@@ -57,18 +57,12 @@ Public Class frmParticipacaoResultado
 
     Private Sub imgGrafico_ClickBotao(sender As Object, e As EventArgs) Handles imgGrafico.ClickBotao
         xGrfLst3 = "1"
-        Chart1.Visible = True
-        netControl1.Visible = False
-        imgGrafico.Enabled = False
-        imgLista.Enabled = True
+        MostraGraficoOuLista(True, Chart1, netControl1, imgGrafico, imgLista)
     End Sub
 
     Private Sub imgLista_ClickBotao(sender As Object, e As EventArgs) Handles imgLista.ClickBotao
         xGrfLst3 = "2"
-        Chart1.Visible = False
-        netControl1.Visible = True
-        imgGrafico.Enabled = True
-        imgLista.Enabled = False
+        MostraGraficoOuLista(False, Chart1, netControl1, imgGrafico, imgLista)
     End Sub
 
     Public Sub RedimensionaForm() Implements iFormFilho.RedimensionaForm

@@ -107,23 +107,17 @@ Partial Class frmRankingResultado
 
     Private Sub imgGrafico_ClickBotao(sender As Object, e As EventArgs) Handles imgGrafico.ClickBotao
         RankingAbaVisivel = "1"
-        Chart1.Visible = True
-        netControl1.Visible = False
+        MostraGraficoOuLista(True, Chart1, netControl1, imgGrafico, imgLista)
         Grid1.Visible = False
         panelDetalhado.Visible = False
-        imgGrafico.Enabled = False
-        imgLista.Enabled = True
         botaoDetalhes.Enabled = True
     End Sub
 
     Private Sub imgLista_ClickBotao(sender As Object, e As EventArgs) Handles imgLista.ClickBotao
         RankingAbaVisivel = "2"
-        Chart1.Visible = False
-        netControl1.Visible = True
+        MostraGraficoOuLista(False, Chart1, netControl1, imgGrafico, imgLista)
         Grid1.Visible = False
         panelDetalhado.Visible = False
-        imgGrafico.Enabled = True
-        imgLista.Enabled = False
         botaoDetalhes.Enabled = True
     End Sub
 

@@ -83,18 +83,12 @@ Partial Friend Class frmTendenciasResultado
 
     Private Sub imgGrafico_ClickBotao(sender As Object, e As EventArgs) Handles imgGrafico.ClickBotao
         xGrfLst8 = "1"
-        Chart1.Visible = True
-        netControl1.Visible = False
-        imgGrafico.Enabled = False
-        imgLista.Enabled = True
+        MostraGraficoOuLista(True, Chart1, netControl1, imgGrafico, imgLista)
     End Sub
 
     Private Sub imgLista_ClickBotao(sender As Object, e As EventArgs) Handles imgLista.ClickBotao
         xGrfLst8 = "2"
-        Chart1.Visible = False
-        netControl1.Visible = True
-        imgGrafico.Enabled = True
-        imgLista.Enabled = False
+        MostraGraficoOuLista(False, Chart1, netControl1, imgGrafico, imgLista)
     End Sub
 
     Private Async Sub frmGrafico8G_Load(sender As Object, e As EventArgs) Handles MyBase.Load
