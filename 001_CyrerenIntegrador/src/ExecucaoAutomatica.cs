@@ -159,7 +159,11 @@ namespace Cyreren.Integrador
             PreferenciasServices.CriaLayoutSeNaoExistir(primeiraAbertura);
         }
 
-        private static void Registra(Action incluiHistorico)
+        /// <summary>
+        /// Records a failure in the history; an error there is logged, not thrown (the screen's
+        /// import records its failures through it too).
+        /// </summary>
+        internal static void Registra(Action incluiHistorico)
         {
             try
             {
@@ -167,7 +171,7 @@ namespace Cyreren.Integrador
             }
             catch (Exception ex)
             {
-                Log.Error(ex, "[Execução automática]: Erro ao gravar histórico");
+                Log.Error(ex, "[Histórico]: Erro ao gravar");
             }
         }
 

@@ -213,7 +213,13 @@ namespace Cyreren.Integrador.Views
         /// </summary>
         private void CarregaTiposBancos()
         {
-            this.TiposBancos = new List<TipoBancoNome>
+            this.TiposBancos = GetTiposBancos();
+        }
+
+        /// <summary>The database types a query import can read from (also the main window's list).</summary>
+        internal static List<TipoBancoNome> GetTiposBancos()
+        {
+            return new List<TipoBancoNome>
             {
                 new TipoBancoNome(eTipoDatabase.Access, "Microsoft Access"),
                 new TipoBancoNome(eTipoDatabase.DB2, "DB2"),

@@ -41,18 +41,7 @@ namespace Cyreren.Integrador.Views
             _cliente = cliente ?? throw new ArgumentNullException(nameof(cliente));
             _token = token;
 
-            TiposBancos = new List<TipoBancoNome>
-            {
-                new TipoBancoNome(eTipoDatabase.Access, "Microsoft Access"),
-                new TipoBancoNome(eTipoDatabase.DB2, "DB2"),
-                new TipoBancoNome(eTipoDatabase.Firebird, "Firebird"),
-                new TipoBancoNome(eTipoDatabase.MySql, "MySQL"),
-                new TipoBancoNome(eTipoDatabase.Oracle, "Oracle"),
-                new TipoBancoNome(eTipoDatabase.PostgreSql, "PostgreSql"),
-                new TipoBancoNome(eTipoDatabase.Sqlite, "Sqlite"),
-                new TipoBancoNome(eTipoDatabase.SQLServer, "Microsoft SQL Server"),
-                new TipoBancoNome(eTipoDatabase.ODBC, "ODBC"),
-            }.OrderBy(x => x.Nome).ToList();
+            TiposBancos = frmAgendamento.GetTiposBancos();
 
             InitializeComponent();
         }
@@ -246,7 +235,7 @@ namespace Cyreren.Integrador.Views
             catch (ValidacaoArquivoImportacaoException ex)
             {
                 Status = "Arquivo com erros";
-                RegistraHistorico(() => HistoricoServices.IncluiHistoricoErroValidacao(caminhoBanco, operacao, fonteDados.Caminho, false, ex.Erros));
+                ExecucaoAutomatica.Registra(() => HistoricoServices.IncluiHistoricoErroValidacao(caminhoBanco, operacao, fonteDados.Caminho, false, ex.Erros));
                 MessageBox.Show(this, $"O arquivo de vendas tem {ex.Erros.Count} erro(s) e nada foi importado.", "Arquivo com erros", MessageBoxButton.OK, MessageBoxImage.Warning);
                 new frmErros(ex.Erros).ShowDialog(this);
             }
@@ -259,7 +248,7 @@ namespace Cyreren.Integrador.Views
             {
                 Status = "Erro na importação";
                 Log.Error(ex, "[Importar vendas]: Erro");
-                RegistraHistorico(() => HistoricoServices.IncluiHistoricoErroGenerico(caminhoBanco, operacao, fonteDados.Caminho, false, ex.Message));
+                ExecucaoAutomatica.Registra(() => HistoricoServices.IncluiHistoricoErroGenerico(caminhoBanco, operacao, fonteDados.Caminho, false, ex.Message));
                 MessageBox.Show(this, "Desculpe, não foi possível importar as vendas.\n\nDetalhes: " + ex.Message, "Erro na importação", MessageBoxButton.OK, MessageBoxImage.Error);
             }
             finally
@@ -286,18 +275,6 @@ namespace Cyreren.Integrador.Views
         private void BotaoCancelar_Click(object sender, RoutedEventArgs e)
         {
             _cancelamento?.Cancel();
-        }
-
-        private static void RegistraHistorico(Action incluiHistorico)
-        {
-            try
-            {
-                incluiHistorico();
-            }
-            catch (Exception ex)
-            {
-                Log.Error(ex, "[Histórico]: Erro ao gravar");
-            }
         }
 
         #endregion
