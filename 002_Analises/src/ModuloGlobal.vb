@@ -906,4 +906,19 @@ Module ModuloGlobal
         botaoLista.Enabled = grafico
     End Sub
 
+    ''' <summary>
+    ''' The second row of a filter screen: its visible buttons share the panel's width in two lines.
+    ''' </summary>
+    Public Sub DistribuiBotoesEmDuasLinhas(painel As FlowLayoutPanel)
+        Dim buttons = From botao As Button In painel.Controls.OfType(Of Button) Where botao.Visible = True
+        Dim c As Integer = buttons.Count
+        If (c Mod 2) = 1 Then c = c + 1
+        If c > 0 Then
+            Dim tamanhoBotao As Integer = Convert.ToInt32(painel.Width / c * 2 - 1)
+            For Each botao As Button In buttons
+                botao.Width = tamanhoBotao
+            Next
+        End If
+    End Sub
+
 End Module

@@ -195,19 +195,8 @@ Partial Friend Class frmComparacaoFiltro
         End Try
     End Sub
 
-    ''' <summary>
-    ''' Two rows of equal-width buttons, as in the other filter screens.
-    ''' </summary>
     Private Sub FlowLayoutPanel2_Resize(sender As Object, e As EventArgs) Handles FlowLayoutPanel2.Resize
-        Dim buttons = From botao As Button In FlowLayoutPanel2.Controls.OfType(Of Button) Where botao.Visible = True
-        Dim c As Integer = buttons.Count
-        If (c Mod 2) = 1 Then c = c + 1
-        If c > 0 Then
-            Dim tamanhoBotao As Integer = Convert.ToInt32(FlowLayoutPanel2.Width / c * 2 - 1)
-            For Each botao As Button In buttons
-                botao.Width = tamanhoBotao
-            Next
-        End If
+        DistribuiBotoesEmDuasLinhas(FlowLayoutPanel2)
     End Sub
 
 End Class
