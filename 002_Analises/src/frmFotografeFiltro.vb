@@ -357,7 +357,7 @@ Partial Friend Class frmFotografeFiltro
     End Sub
 
     ''' <summary>
-    ''' The Grupo button lists NomeDivisao values, despite the handler's name.
+    ''' The Grupo button lists Grupo values, despite the handler's name.
     ''' </summary>
     Private Sub btnDisponivel_Click(sender As Object, e As EventArgs) Handles btnGrupo.Click
         FotografeUltimoFiltro = eTipoColuna.Grupo
@@ -465,7 +465,7 @@ Partial Friend Class frmFotografeFiltro
     End Sub
 
     ''' <summary>
-    ''' The Linha button filters on GrupoProduto1.
+    ''' The Linha button filters on Linha.
     ''' </summary>
     Private Sub btnLinhaProduto1_Click(sender As Object, e As EventArgs) Handles btnLinha.Click
         FotografeUltimoFiltro = eTipoColuna.Linha

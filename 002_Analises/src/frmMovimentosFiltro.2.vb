@@ -173,7 +173,7 @@ Partial Class frmMovimentosFiltro
         preencheListaAsync(eTipoColuna.Cliente)
     End Sub
     Private Sub btnCliente2_Click(eventSender As Object, eventArgs As EventArgs) Handles btnCliente2.Click
-        ' Yes groups customer branches under RazaoSocial. No keeps one row per customer.
+        ' Yes groups customer branches (ClienteFilial). No keeps one row per customer.
         Dim resp As DialogResult = MessageBox.Show("Deseja agrupar as filiais dos clientes?", "Agrupar filiais", MessageBoxButtons.YesNo, MessageBoxIcon.Question)
         If resp = DialogResult.Yes Then
             MovimentosTipo = eTipoColuna.ClienteFilial

@@ -118,7 +118,7 @@ Partial Friend Class frmParticipacaoFiltro
     End Sub
 
     ''' <summary>
-    ''' btnCoringa maps to tNomeColuna1.
+    ''' btnCoringa maps to Coringa.
     ''' </summary>
     Private Sub btnCoringa_Click(eventSender As Object, eventArgs As EventArgs) Handles btnCoringa.Click
         ParticipacaoUltimoFiltro1 = eTipoColuna.Coringa
@@ -132,7 +132,7 @@ Partial Friend Class frmParticipacaoFiltro
 
     ''' <summary>
     ''' The handler name differs from its button. The Handles clause ties this one to btnGrupo,
-    ''' which maps to tNomeDisponivel.
+    ''' which maps to Grupo.
     ''' </summary>
     Private Sub btnDisponivel_Click(eventSender As Object, eventArgs As EventArgs) Handles btnGrupo.Click
         ParticipacaoUltimoFiltro1 = eTipoColuna.Grupo
@@ -244,7 +244,7 @@ Partial Friend Class frmParticipacaoFiltro
             dtPeriodoInicial.Enabled = False
             dtPeriodoFinal.Enabled = False
 
-            ' TESTE00 as the first breakdown is paired here with the caption "Todas as vendas".
+            ' No breakdown (0) as the first one is paired here with the caption "Todas as vendas".
             ParticipacaoUltimoFiltro1 = 0
             yParticipa_ListHelpCampo = "Todas as vendas"
             btnTotal.Enabled = False
@@ -303,7 +303,7 @@ Partial Friend Class frmParticipacaoFiltro
 
     ''' <summary>
     ''' Each call links one column type to its first-row and second-row button. btnSubgrupo and
-    ''' btnSubgrupo2 take tNomeDisponivel2.
+    ''' btnSubgrupo2 take Subgrupo.
     ''' </summary>
     Private Sub carregaBotoes()
         PreparaBotao(Tipos, eTipoColuna.Filial, btnUnidade, btnUnidade2)
@@ -323,7 +323,7 @@ Partial Friend Class frmParticipacaoFiltro
 
     ''' <summary>
     ''' Resets the screen to its first step. The period is loaded from xDataInicio and xDataFim,
-    ''' both breakdowns are cleared to TESTE00, the first row of buttons is enabled and the second
+    ''' both breakdowns are cleared to 0, the first row of buttons is enabled and the second
     ''' row is disabled. In this code only btnTotal_Click enables the second row.
     ''' </summary>
     Public Sub frmGrafico3()

@@ -131,7 +131,7 @@ Partial Friend Class frmTendenciasFiltro
             imgSetaEsquerda1.Visible = False
             imgSetaAcima2.Visible = False
 
-            ' Yes groups the branches under CnpjRaiz. No, or closing the box, analyses each client
+            ' Yes groups the branches under ClienteFilial. No, or closing the box, analyses each client
             ' separately.
             If MessageBox.Show("Deseja analisar os clientes agrupando suas filiais?", "Agrupar clientes", MessageBoxButtons.YesNo, MessageBoxIcon.Question) = System.Windows.Forms.DialogResult.Yes Then
                 TendenciasTipo = eTipoColuna.ClienteFilial
@@ -161,7 +161,7 @@ Partial Friend Class frmTendenciasFiltro
         End If
     End Sub
     ''' <summary>
-    ''' This handler is wired to btnGrupo2 and selects PastaClientes.
+    ''' This handler is wired to btnGrupo2 and selects Grupo.
     ''' </summary>
     Private Sub btnDisponivel2_Click(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles btnGrupo2.Click
         yFrequencia_Prossegue = 0
@@ -213,7 +213,7 @@ Partial Friend Class frmTendenciasFiltro
         End If
     End Sub
     ''' <summary>
-    ''' This handler is wired to btnLinha2 and selects GrupoProduto.
+    ''' This handler is wired to btnLinha2 and selects Linha.
     ''' </summary>
     Private Sub btnLinhaProduto2_Click(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles btnLinha2.Click
         yFrequencia_Prossegue = 0
