@@ -14,6 +14,10 @@ Partial Class frmMovimentosFiltro
     Private WithEvents dtPeriodoFinal As System.Windows.Forms.DateTimePicker
     Private WithEvents cmbFocoAno1 As System.Windows.Forms.ComboBox
 
+    ''' <summary>
+    ''' These properties have no initializer, so each stays Nothing until assigned and must be
+    ''' checked or set before use.
+    ''' </summary>
     Private Property ListaValores As List(Of ItemLista)
 
     Public Property Filtros As List(Of Filtro)

@@ -70,9 +70,4 @@ Partial Friend Class frmMovimentosFiltro
     Friend WithEvents FlowLayoutPanel2 As FlowLayoutPanel
     Friend WithEvents Label4 As Label
 
-    ''' <summary>
-    ''' These properties have no initializer, so each stays Nothing until assigned and must be
-    ''' checked or set before use.
-    ''' </summary>
-
 End Class
