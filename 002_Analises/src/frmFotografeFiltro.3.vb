@@ -79,7 +79,7 @@ Partial Friend Class frmFotografeFiltro
         List1.CurrentCell = Nothing
 
         ' The match is a substring match, with both sides upper-cased, so the search ignores case.
-        ' Every item needs a Nome that is not Nothing, because ToUpper on Nothing throws. ToList
+        ' Every item needs a Valor that is not Nothing, because ToUpper on Nothing throws. ToList
         ' binds a separate copy, so later changes to ListaValores show only after the text changes
         ' again.
         List1.DataSource = ListaValores.Where(Function(valor) valor.Valor.ToUpper.Contains(textoPesquisa)).ToList()

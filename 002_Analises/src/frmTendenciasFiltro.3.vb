@@ -194,7 +194,7 @@ Partial Class frmTendenciasFiltro
             ' ToList builds a new list, so ListaValores is left intact and clearing the search
             ' restores every item. String.Contains is case-sensitive, so the upper-cased text only
             ' matches names held in upper case. Where throws if ListaValores is Nothing, and a
-            ' Nothing Nome throws too.
+            ' Nothing Valor throws too.
             List1.DataSource = ListaValores.Where(Function(i) i.Valor.Contains(txt)).ToList
         End If
     End Sub
