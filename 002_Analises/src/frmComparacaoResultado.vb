@@ -10,17 +10,6 @@ Imports ChartDirector
 Public Class frmComparacaoResultado
     Implements iFormFilho
 
-    Private Shared Function Medida(tipo As String, valor() As Double, rentab() As Double, quant() As Double, litros() As Double, quilos() As Double, metros() As Double) As Double()
-        Select Case tipo
-            Case "Rentabilidade" : Return rentab
-            Case "Quantidades" : Return quant
-            Case "Litros" : Return litros
-            Case "Quilos" : Return quilos
-            Case "Metros" : Return metros
-            Case Else : Return valor
-        End Select
-    End Function
-
     Public Sub GeraGrafico(ByVal largura As Integer, ByVal altura As Integer)
         ' The periods of both series, in order, each once.
         Dim periodos As New SortedDictionary(Of Integer, String)
@@ -79,18 +68,12 @@ Public Class frmComparacaoResultado
 
     Private Sub imgGrafico_ClickBotao(sender As Object, e As EventArgs) Handles imgGrafico.ClickBotao
         xGrfLst4 = "1"
-        Chart1.Visible = True
-        netControl1.Visible = False
-        imgGrafico.Enabled = False
-        imgLista.Enabled = True
+        MostraGraficoOuLista(True, Chart1, netControl1, imgGrafico, imgLista)
     End Sub
 
     Private Sub imgLista_ClickBotao(sender As Object, e As EventArgs) Handles imgLista.ClickBotao
         xGrfLst4 = "2"
-        Chart1.Visible = False
-        netControl1.Visible = True
-        imgGrafico.Enabled = True
-        imgLista.Enabled = False
+        MostraGraficoOuLista(False, Chart1, netControl1, imgGrafico, imgLista)
     End Sub
 
     Public Sub RedimensionaForm() Implements iFormFilho.RedimensionaForm

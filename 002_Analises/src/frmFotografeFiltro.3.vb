@@ -79,7 +79,7 @@ Partial Friend Class frmFotografeFiltro
         List1.CurrentCell = Nothing
 
         ' The match is a substring match, with both sides upper-cased, so the search ignores case.
-        ' Every item needs a Nome that is not Nothing, because ToUpper on Nothing throws. ToList
+        ' Every item needs a Valor that is not Nothing, because ToUpper on Nothing throws. ToList
         ' binds a separate copy, so later changes to ListaValores show only after the text changes
         ' again.
         List1.DataSource = ListaValores.Where(Function(valor) valor.Valor.ToUpper.Contains(textoPesquisa)).ToList()
@@ -398,16 +398,7 @@ Partial Friend Class frmFotografeFiltro
     ''' out); once a value is chosen the second row of buttons opens.
     ''' </summary>
     Private Sub List1_CellClick(sender As Object, e As DataGridViewCellEventArgs) Handles List1.CellClick
-        If e.RowIndex < 0 Then Return
-        Dim item As ItemLista = CType(List1.Rows(e.RowIndex).DataBoundItem, ItemLista)
-        item.Check = Not item.Check
-        List1.InvalidateRow(e.RowIndex)
-        Dim filtro As New Filtro(FotografeUltimoFiltro.Value, item.Id, item.Valor)
-        If item.Check Then
-            If Not Filtros.Contains(filtro) Then Filtros.Add(filtro)
-        Else
-            Filtros.Remove(filtro)
-        End If
+        If Not AlternaFiltroDaLista(List1, e.RowIndex, FotografeUltimoFiltro.Value, Filtros) Then Return
         For Each botao As Control In FlowLayoutPanel2.Controls
             botao.Enabled = Filtros.Count > 0
         Next
@@ -429,19 +420,8 @@ Partial Friend Class frmFotografeFiltro
         End Try
     End Sub
 
-    ''' <summary>
-    ''' Two rows of equal-width buttons, as in the other filter screens.
-    ''' </summary>
     Private Sub FlowLayoutPanel2_Resize(sender As Object, e As EventArgs) Handles FlowLayoutPanel2.Resize
-        Dim buttons = From botao As Button In FlowLayoutPanel2.Controls.OfType(Of Button) Where botao.Visible = True
-        Dim c As Integer = buttons.Count
-        If (c Mod 2) = 1 Then c = c + 1
-        If c > 0 Then
-            Dim tamanhoBotao As Integer = Convert.ToInt32(FlowLayoutPanel2.Width / c * 2 - 1)
-            For Each botao As Button In buttons
-                botao.Width = tamanhoBotao
-            Next
-        End If
+        DistribuiBotoesEmDuasLinhas(FlowLayoutPanel2)
     End Sub
 
     Private Sub btnSubgrupo_Click(sender As Object, e As EventArgs) Handles btnSubgrupo.Click

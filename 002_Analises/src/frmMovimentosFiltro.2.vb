@@ -14,6 +14,10 @@ Partial Class frmMovimentosFiltro
     Private WithEvents dtPeriodoFinal As System.Windows.Forms.DateTimePicker
     Private WithEvents cmbFocoAno1 As System.Windows.Forms.ComboBox
 
+    ''' <summary>
+    ''' These properties have no initializer, so each stays Nothing until assigned and must be
+    ''' checked or set before use.
+    ''' </summary>
     Private Property ListaValores As List(Of ItemLista)
 
     Public Property Filtros As List(Of Filtro)
@@ -173,7 +177,7 @@ Partial Class frmMovimentosFiltro
         preencheListaAsync(eTipoColuna.Cliente)
     End Sub
     Private Sub btnCliente2_Click(eventSender As Object, eventArgs As EventArgs) Handles btnCliente2.Click
-        ' Yes groups customer branches under RazaoSocial. No keeps one row per customer.
+        ' Yes groups customer branches (ClienteFilial). No keeps one row per customer.
         Dim resp As DialogResult = MessageBox.Show("Deseja agrupar as filiais dos clientes?", "Agrupar filiais", MessageBoxButtons.YesNo, MessageBoxIcon.Question)
         If resp = DialogResult.Yes Then
             MovimentosTipo = eTipoColuna.ClienteFilial

@@ -107,23 +107,17 @@ Partial Class frmRankingResultado
 
     Private Sub imgGrafico_ClickBotao(sender As Object, e As EventArgs) Handles imgGrafico.ClickBotao
         RankingAbaVisivel = "1"
-        Chart1.Visible = True
-        netControl1.Visible = False
+        MostraGraficoOuLista(True, Chart1, netControl1, imgGrafico, imgLista)
         Grid1.Visible = False
         panelDetalhado.Visible = False
-        imgGrafico.Enabled = False
-        imgLista.Enabled = True
         botaoDetalhes.Enabled = True
     End Sub
 
     Private Sub imgLista_ClickBotao(sender As Object, e As EventArgs) Handles imgLista.ClickBotao
         RankingAbaVisivel = "2"
-        Chart1.Visible = False
-        netControl1.Visible = True
+        MostraGraficoOuLista(False, Chart1, netControl1, imgGrafico, imgLista)
         Grid1.Visible = False
         panelDetalhado.Visible = False
-        imgGrafico.Enabled = True
-        imgLista.Enabled = False
         botaoDetalhes.Enabled = True
     End Sub
 
@@ -143,19 +137,7 @@ Partial Class frmRankingResultado
     ''' Prints the chart image rotated and fitted to the page, as the Movimentos result does.
     ''' </summary>
     Private Sub PrintDocument1_PrintPage(sender As Object, e As Printing.PrintPageEventArgs) Handles PrintDocument1.PrintPage
-        Using img As Image = Image.FromFile(Path.Combine(pastaPadrao, "html", "TelaGrafico2.png"))
-            img.RotateFlip(RotateFlipType.Rotate90FlipNone)
-            Dim w As Integer
-            Dim h As Integer
-            If e.MarginBounds.Width / img.Width < e.MarginBounds.Height / img.Height Then
-                w = e.MarginBounds.Width
-                h = CInt(CDbl(w) / img.Width * img.Height)
-            Else
-                h = e.MarginBounds.Height
-                w = CInt(CDbl(h) / img.Height * img.Width)
-            End If
-            e.Graphics.DrawImage(img, e.MarginBounds.Left, e.MarginBounds.Y, w, h)
-        End Using
+        ImprimeImagemGirada(e, Path.Combine(pastaPadrao, "html", "TelaGrafico2.png"))
     End Sub
 
     Private Sub menuEmail_Click(sender As Object, e As EventArgs) Handles menuEmail.Click
