@@ -29,15 +29,15 @@ Partial Friend Class frmEvolucaoResultado
         Dim sql As String = "SELECT " & Pesquisa.Nome(campo) & " AS Elemento, " & periodo & " AS Periodo, IFNULL(SUM(VendaProduto.Valor), 0) AS Valor, IFNULL(SUM(VendaProduto.Rentabilidade), 0) AS Rentab, " &
             "IFNULL(SUM(VendaProduto.Quantidade), 0) AS Quant, IFNULL(SUM(VendaProduto.Litros), 0) AS Litros, IFNULL(SUM(VendaProduto.Quilos), 0) AS Quilos, IFNULL(SUM(VendaProduto.Metros), 0) AS Metros " &
             Pesquisa.OrigemVendas(If(filtros, New List(Of Filtro)), parametros) & " AND date(Venda.Emissao) BETWEEN @inicio AND @fim GROUP BY " & Pesquisa.Chave(campo) & ", " & periodo & " ORDER BY Elemento, Periodo"
-        Dim linhas As List(Of LinhaDetalhe)
+        Dim linhas As List(Of LinhaVendas)
         Using conexao As New System.Data.SQLite.SQLiteConnection(StringConexao)
-            linhas = conexao.Query(Of LinhaDetalhe)(sql, parametros).ToList()
+            linhas = conexao.Query(Of LinhaVendas)(sql, parametros).ToList()
         End Using
         Dim n As Integer = linhas.Count
         ReDim Inv2_Elemento(n) : ReDim Inv2_Descricao(n) : ReDim Inv2_Escala2(n) : ReDim Inv2_Escala21(n)
         ReDim Inv2_Valor2(n) : ReDim Inv2_Valor22(n) : ReDim Inv2_Quant2(n) : ReDim Inv2_QuantLT2(n) : ReDim Inv2_QuantKG2(n) : ReDim Inv2_QuantMT2(n)
         For i As Integer = 1 To n
-            Dim linha As LinhaDetalhe = linhas(i - 1)
+            Dim linha As LinhaVendas = linhas(i - 1)
             Dim data As Date = Date.ParseExact(linha.Periodo, "yyyy-MM-dd", Globalization.CultureInfo.InvariantCulture)
             Inv2_Elemento(i) = linha.Elemento
             Inv2_Descricao(i) = linha.Elemento
@@ -49,16 +49,5 @@ Partial Friend Class frmEvolucaoResultado
         yInvestiga_Contador1 = yInvestiga_Contador
         yInvestiga_Contador2 = n
     End Sub
-
-    Private Class LinhaDetalhe
-        Public Property Elemento As String
-        Public Property Periodo As String
-        Public Property Valor As Double
-        Public Property Rentab As Double
-        Public Property Quant As Double
-        Public Property Litros As Double
-        Public Property Quilos As Double
-        Public Property Metros As Double
-    End Class
 
 End Class

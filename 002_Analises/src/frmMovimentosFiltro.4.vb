@@ -9,18 +9,6 @@ Imports Dapper
 ''' </summary>
 Partial Friend Class frmMovimentosFiltro
 
-    Private Class CompraMensal
-        Public Property Chave As String
-        Public Property Descricao As String
-        Public Property Mes As String
-        Public Property Valor As Double
-        Public Property Rentab As Double
-        Public Property Quant As Double
-        Public Property Litros As Double
-        Public Property Quilos As Double
-        Public Property Metros As Double
-    End Class
-
     ''' <summary>
     ''' The months (yyyyMM) from the first to the last date, inclusive.
     ''' </summary>
@@ -59,9 +47,9 @@ Partial Friend Class frmMovimentosFiltro
             "IFNULL(SUM(VendaProduto.Valor), 0) AS Valor, IFNULL(SUM(VendaProduto.Rentabilidade), 0) AS Rentab, IFNULL(SUM(VendaProduto.Quantidade), 0) AS Quant, " &
             "IFNULL(SUM(VendaProduto.Litros), 0) AS Litros, IFNULL(SUM(VendaProduto.Quilos), 0) AS Quilos, IFNULL(SUM(VendaProduto.Metros), 0) AS Metros " &
             Pesquisa.OrigemVendas(Filtros, parametros) & " AND date(Venda.Emissao) BETWEEN @inicio AND @fim GROUP BY " & Pesquisa.Chave(coluna) & ", Mes ORDER BY Chave, Mes"
-        Dim compras As List(Of CompraMensal)
+        Dim compras As List(Of LinhaVendas)
         Using conexao As New System.Data.SQLite.SQLiteConnection(StringConexao)
-            compras = conexao.Query(Of CompraMensal)(sql, parametros).ToList()
+            compras = conexao.Query(Of LinhaVendas)(sql, parametros).ToList()
         End Using
         Barra1.Value = 30
 
@@ -104,7 +92,7 @@ Partial Friend Class frmMovimentosFiltro
             Conq_SimNao(p, Array.IndexOf(Conq_DatasTodas, compra.Mes)) = 1
         Next
         For k As Integer = 1 To noPeriodo.Count
-            Dim compra As CompraMensal = noPeriodo(k - 1)
+            Dim compra As LinhaVendas = noPeriodo(k - 1)
             Conq_ESCALA(k) = "#" & compra.Chave & "#"
             Conq_ESCALA2(k) = compra.Mes
             Conq_Valor(k) = compra.Valor : Conq_Rentab(k) = compra.Rentab : Conq_Quant(k) = compra.Quant

@@ -287,9 +287,9 @@ Partial Friend Class frmRankingFiltro
         Dim sql As String = "SELECT " & Pesquisa.Nome(coluna) & " AS Descricao, IFNULL(SUM(VendaProduto.Valor), 0) AS Valor, IFNULL(SUM(VendaProduto.Rentabilidade), 0) AS Rentab, " &
             "IFNULL(SUM(VendaProduto.Quantidade), 0) AS Quant, IFNULL(SUM(VendaProduto.Litros), 0) AS Litros, IFNULL(SUM(VendaProduto.Quilos), 0) AS Quilos, IFNULL(SUM(VendaProduto.Metros), 0) AS Metros " &
             Pesquisa.OrigemVendas(Filtros, parametros) & " AND date(Venda.Emissao) BETWEEN @inicio AND @fim GROUP BY " & Pesquisa.Chave(coluna) & " ORDER BY Valor DESC"
-        Dim linhas As List(Of ElementoRanking)
+        Dim linhas As List(Of LinhaVendas)
         Using conexao As New System.Data.SQLite.SQLiteConnection(StringConexao)
-            linhas = conexao.Query(Of ElementoRanking)(sql, parametros).ToList()
+            linhas = conexao.Query(Of LinhaVendas)(sql, parametros).ToList()
         End Using
 
         yQuemeQuem_Contador1 = linhas.Count
@@ -355,16 +355,6 @@ Partial Friend Class frmRankingFiltro
         End With
         Barra1.Visible = False
     End Sub
-
-    Private Class ElementoRanking
-        Public Property Descricao As String
-        Public Property Valor As Double
-        Public Property Rentab As Double
-        Public Property Quant As Double
-        Public Property Litros As Double
-        Public Property Quilos As Double
-        Public Property Metros As Double
-    End Class
 
     Private Shared Function Media(total As Double, quantidade As Double) As Double
         Return If(quantidade = 0, 0, total / quantidade)

@@ -40,9 +40,9 @@ Partial Class frmRankingResultado
         Dim sql As String = "SELECT " & Pesquisa.Nome(RankingTipoDetalhe) & " AS Elemento, IFNULL(SUM(VendaProduto.Valor), 0) AS Valor, IFNULL(SUM(VendaProduto.Rentabilidade), 0) AS Rentab, " &
             "IFNULL(SUM(VendaProduto.Quantidade), 0) AS Quant, IFNULL(SUM(VendaProduto.Litros), 0) AS Litros, IFNULL(SUM(VendaProduto.Quilos), 0) AS Quilos, IFNULL(SUM(VendaProduto.Metros), 0) AS Metros " &
             Pesquisa.OrigemVendas(filtros, parametros) & " AND date(Venda.Emissao) BETWEEN @inicio AND @fim GROUP BY " & Pesquisa.Chave(RankingTipoDetalhe) & " ORDER BY Valor DESC"
-        Dim linhas As List(Of ElementoDetalhe)
+        Dim linhas As List(Of LinhaVendas)
         Using conexao As New System.Data.SQLite.SQLiteConnection(StringConexao)
-            linhas = conexao.Query(Of ElementoDetalhe)(sql, parametros).ToList()
+            linhas = conexao.Query(Of LinhaVendas)(sql, parametros).ToList()
         End Using
         Dim n As Integer = linhas.Count
         ReDim R3Elemento(n) : ReDim R3Valor(n) : ReDim R3Rentab(n) : ReDim R3Quant(n) : ReDim R3Litros(n) : ReDim R3Quilos(n) : ReDim R3Metros(n)
@@ -84,16 +84,6 @@ Partial Class frmRankingResultado
             Case Else : Return R3Valor
         End Select
     End Function
-
-    Private Class ElementoDetalhe
-        Public Property Elemento As String
-        Public Property Valor As Double
-        Public Property Rentab As Double
-        Public Property Quant As Double
-        Public Property Litros As Double
-        Public Property Quilos As Double
-        Public Property Metros As Double
-    End Class
 
     Private Sub cmbTipo_SelectedIndexChanged(sender As Object, e As EventArgs) Handles cmbTipo.SelectedIndexChanged
         ' The first change comes from the filter screen filling the combo, before the chart exists.

@@ -10,18 +10,6 @@ Imports Dapper
 ''' </summary>
 Partial Friend Class frmTendenciasFiltro
 
-    Private Class Compra
-        Public Property Chave As String
-        Public Property Descricao As String
-        Public Property Dia As String
-        Public Property Valor As Double
-        Public Property Rentab As Double
-        Public Property Quant As Double
-        Public Property Litros As Double
-        Public Property Quilos As Double
-        Public Property Metros As Double
-    End Class
-
     ''' <summary>
     ''' A purchase is one day with sales of the element. Per element: the number of purchases, the
     ''' average interval in days and the average amounts of the purchases before the last one (the
@@ -44,9 +32,9 @@ Partial Friend Class frmTendenciasFiltro
             "IFNULL(SUM(VendaProduto.Valor), 0) AS Valor, IFNULL(SUM(VendaProduto.Rentabilidade), 0) AS Rentab, IFNULL(SUM(VendaProduto.Quantidade), 0) AS Quant, " &
             "IFNULL(SUM(VendaProduto.Litros), 0) AS Litros, IFNULL(SUM(VendaProduto.Quilos), 0) AS Quilos, IFNULL(SUM(VendaProduto.Metros), 0) AS Metros " &
             Pesquisa.OrigemVendas(Filtros, parametros) & " AND date(Venda.Emissao) BETWEEN @inicio AND @fim GROUP BY " & Pesquisa.Chave(coluna.Value) & ", Dia ORDER BY Chave, Dia"
-        Dim compras As List(Of Compra)
+        Dim compras As List(Of LinhaVendas)
         Using conexao As New System.Data.SQLite.SQLiteConnection(StringConexao)
-            compras = conexao.Query(Of Compra)(sql, parametros).ToList()
+            compras = conexao.Query(Of LinhaVendas)(sql, parametros).ToList()
         End Using
         Barra1.Value = 40
 
@@ -62,9 +50,9 @@ Partial Friend Class frmTendenciasFiltro
         ReDim TendenciaLitros(n) : ReDim TendenciaQuilos(n) : ReDim TendenciaMetros(n)
         Dim totais(6) As Double
         For i As Integer = 1 To n
-            Dim lista As List(Of Compra) = elementos(i - 1).ToList()
-            Dim ultima As Compra = lista.Last()
-            Dim historia As List(Of Compra) = lista.Take(lista.Count - 1).ToList()
+            Dim lista As List(Of LinhaVendas) = elementos(i - 1).ToList()
+            Dim ultima As LinhaVendas = lista.Last()
+            Dim historia As List(Of LinhaVendas) = lista.Take(lista.Count - 1).ToList()
             Dim ultimaData As Date = Date.ParseExact(ultima.Dia, "yyyy-MM-dd", Globalization.CultureInfo.InvariantCulture)
             Dim primeiraData As Date = Date.ParseExact(lista.First().Dia, "yyyy-MM-dd", Globalization.CultureInfo.InvariantCulture)
             Frq3_EscalaEle(i) = ultima.Descricao
