@@ -1,6 +1,5 @@
 Imports Cyreren.Analises.Model.Pesquisas
 Imports Cyreren.Core.Model
-Imports Dapper
 
 ''' <summary>
 ''' The detail reading of the Evolução result: the selected period broken down by one dimension.
@@ -22,17 +21,9 @@ Partial Friend Class frmEvolucaoResultado
     ''' </summary>
     Private Sub FazLiteInvestiga2(campo As eTipoColuna, filtros As List(Of Filtro))
         Dim diario As Boolean = PeriodoInicial.Year = PeriodoFinal.Year AndAlso PeriodoInicial.Month = PeriodoFinal.Month
-        Dim parametros As New DynamicParameters()
-        parametros.Add("inicio", Cyreren.Analises.Utils.RetornaStringDeData(PeriodoInicial))
-        parametros.Add("fim", Cyreren.Analises.Utils.RetornaStringDeData(PeriodoFinal))
         Dim periodo As String = If(diario, "date(Venda.Emissao)", "date(Venda.Emissao, 'start of month')")
-        Dim sql As String = "SELECT " & Pesquisa.Nome(campo) & " AS Elemento, " & periodo & " AS Periodo, IFNULL(SUM(VendaProduto.Valor), 0) AS Valor, IFNULL(SUM(VendaProduto.Rentabilidade), 0) AS Rentab, " &
-            "IFNULL(SUM(VendaProduto.Quantidade), 0) AS Quant, IFNULL(SUM(VendaProduto.Litros), 0) AS Litros, IFNULL(SUM(VendaProduto.Quilos), 0) AS Quilos, IFNULL(SUM(VendaProduto.Metros), 0) AS Metros " &
-            Pesquisa.OrigemVendas(If(filtros, New List(Of Filtro)), parametros) & " AND date(Venda.Emissao) BETWEEN @inicio AND @fim GROUP BY " & Pesquisa.Chave(campo) & ", " & periodo & " ORDER BY Elemento, Periodo"
-        Dim linhas As List(Of LinhaVendas)
-        Using conexao As New System.Data.SQLite.SQLiteConnection(StringConexao)
-            linhas = conexao.Query(Of LinhaVendas)(sql, parametros).ToList()
-        End Using
+        Dim linhas As List(Of LinhaVendas) = LinhaVendas.Le(Pesquisa.Nome(campo) & " AS Elemento, " & periodo & " AS Periodo", If(filtros, New List(Of Filtro)),
+            Cyreren.Analises.Utils.RetornaStringDeData(PeriodoInicial), Cyreren.Analises.Utils.RetornaStringDeData(PeriodoFinal), Pesquisa.Chave(campo) & ", " & periodo, "Elemento, Periodo")
         Dim n As Integer = linhas.Count
         ReDim Inv2_Elemento(n) : ReDim Inv2_Descricao(n) : ReDim Inv2_Escala2(n) : ReDim Inv2_Escala21(n)
         ReDim Inv2_Valor2(n) : ReDim Inv2_Valor22(n) : ReDim Inv2_Quant2(n) : ReDim Inv2_QuantLT2(n) : ReDim Inv2_QuantKG2(n) : ReDim Inv2_QuantMT2(n)

@@ -1,7 +1,6 @@
 Imports Cyreren.Analises.Model
 Imports Cyreren.Analises.Model.Pesquisas
 Imports Cyreren.Core.Model
-Imports Dapper
 
 ''' <summary>
 ''' Gerar of Movimentos: the monthly purchases of each element of the chosen dimension, under the
@@ -40,17 +39,8 @@ Partial Friend Class frmMovimentosFiltro
         Dim inicio As New Date(dtPeriodoInicial.Value.Year, dtPeriodoInicial.Value.Month, 1)
         Dim fim As Date = dtPeriodoFinal.Value.Date
         Dim historico As Date = If(xDataInicio < inicio, xDataInicio, inicio)
-        Dim parametros As New DynamicParameters()
-        parametros.Add("inicio", Cyreren.Analises.Utils.RetornaStringDeData(historico))
-        parametros.Add("fim", Cyreren.Analises.Utils.RetornaStringDeData(fim))
-        Dim sql As String = "SELECT " & Pesquisa.Chave(coluna) & " AS Chave, " & Pesquisa.Nome(coluna) & " AS Descricao, strftime('%Y%m', Venda.Emissao) AS Mes, " &
-            "IFNULL(SUM(VendaProduto.Valor), 0) AS Valor, IFNULL(SUM(VendaProduto.Rentabilidade), 0) AS Rentab, IFNULL(SUM(VendaProduto.Quantidade), 0) AS Quant, " &
-            "IFNULL(SUM(VendaProduto.Litros), 0) AS Litros, IFNULL(SUM(VendaProduto.Quilos), 0) AS Quilos, IFNULL(SUM(VendaProduto.Metros), 0) AS Metros " &
-            Pesquisa.OrigemVendas(Filtros, parametros) & " AND date(Venda.Emissao) BETWEEN @inicio AND @fim GROUP BY " & Pesquisa.Chave(coluna) & ", Mes ORDER BY Chave, Mes"
-        Dim compras As List(Of LinhaVendas)
-        Using conexao As New System.Data.SQLite.SQLiteConnection(StringConexao)
-            compras = conexao.Query(Of LinhaVendas)(sql, parametros).ToList()
-        End Using
+        Dim compras As List(Of LinhaVendas) = LinhaVendas.Le(Pesquisa.Chave(coluna) & " AS Chave, " & Pesquisa.Nome(coluna) & " AS Descricao, strftime('%Y%m', Venda.Emissao) AS Mes",
+            Filtros, Cyreren.Analises.Utils.RetornaStringDeData(historico), Cyreren.Analises.Utils.RetornaStringDeData(fim), Pesquisa.Chave(coluna) & ", Mes", "Chave, Mes")
         Barra1.Value = 30
 
         ' Months: all of the history, and those of the period (with their labels).

@@ -4,7 +4,6 @@ Imports Cyreren.Analises.Model
 Imports Cyreren.Analises.Model.Pesquisas
 Imports Cyreren.Analises.Services
 Imports Cyreren.Core.Model
-Imports Dapper
 
 ''' <summary>
 ''' Filter screen of Ranking (ABC curve): the first row chooses the filters, the second row the
@@ -281,16 +280,7 @@ Partial Friend Class frmRankingFiltro
         MontaData()
 
         Dim coluna As eTipoColuna = RankingTipo.Value
-        Dim parametros As New DynamicParameters()
-        parametros.Add("inicio", DataInicial)
-        parametros.Add("fim", DataFinal)
-        Dim sql As String = "SELECT " & Pesquisa.Nome(coluna) & " AS Descricao, IFNULL(SUM(VendaProduto.Valor), 0) AS Valor, IFNULL(SUM(VendaProduto.Rentabilidade), 0) AS Rentab, " &
-            "IFNULL(SUM(VendaProduto.Quantidade), 0) AS Quant, IFNULL(SUM(VendaProduto.Litros), 0) AS Litros, IFNULL(SUM(VendaProduto.Quilos), 0) AS Quilos, IFNULL(SUM(VendaProduto.Metros), 0) AS Metros " &
-            Pesquisa.OrigemVendas(Filtros, parametros) & " AND date(Venda.Emissao) BETWEEN @inicio AND @fim GROUP BY " & Pesquisa.Chave(coluna) & " ORDER BY Valor DESC"
-        Dim linhas As List(Of LinhaVendas)
-        Using conexao As New System.Data.SQLite.SQLiteConnection(StringConexao)
-            linhas = conexao.Query(Of LinhaVendas)(sql, parametros).ToList()
-        End Using
+        Dim linhas As List(Of LinhaVendas) = LinhaVendas.Le(Pesquisa.Nome(coluna) & " AS Descricao", Filtros, DataInicial, DataFinal, Pesquisa.Chave(coluna), "Valor DESC")
 
         yQuemeQuem_Contador1 = linhas.Count
         Dim n As Integer = linhas.Count

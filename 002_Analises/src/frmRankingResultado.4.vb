@@ -2,7 +2,6 @@ Imports System.IO
 Imports System.Text
 Imports Cyreren.Analises.Model.Pesquisas
 Imports Cyreren.Core.Model
-Imports Dapper
 
 ''' <summary>
 ''' The rest of the Ranking result screen: the spreadsheet export, the detail breakdown of one
@@ -34,16 +33,7 @@ Partial Class frmRankingResultado
     ''' (DataInicial/DataFinal): R3* arrays from index 1, Contando one past the last row.
     ''' </summary>
     Private Sub LiteRanking00(filtros As List(Of Filtro))
-        Dim parametros As New DynamicParameters()
-        parametros.Add("inicio", DataInicial)
-        parametros.Add("fim", DataFinal)
-        Dim sql As String = "SELECT " & Pesquisa.Nome(RankingTipoDetalhe) & " AS Elemento, IFNULL(SUM(VendaProduto.Valor), 0) AS Valor, IFNULL(SUM(VendaProduto.Rentabilidade), 0) AS Rentab, " &
-            "IFNULL(SUM(VendaProduto.Quantidade), 0) AS Quant, IFNULL(SUM(VendaProduto.Litros), 0) AS Litros, IFNULL(SUM(VendaProduto.Quilos), 0) AS Quilos, IFNULL(SUM(VendaProduto.Metros), 0) AS Metros " &
-            Pesquisa.OrigemVendas(filtros, parametros) & " AND date(Venda.Emissao) BETWEEN @inicio AND @fim GROUP BY " & Pesquisa.Chave(RankingTipoDetalhe) & " ORDER BY Valor DESC"
-        Dim linhas As List(Of LinhaVendas)
-        Using conexao As New System.Data.SQLite.SQLiteConnection(StringConexao)
-            linhas = conexao.Query(Of LinhaVendas)(sql, parametros).ToList()
-        End Using
+        Dim linhas As List(Of LinhaVendas) = LinhaVendas.Le(Pesquisa.Nome(RankingTipoDetalhe) & " AS Elemento", filtros, DataInicial, DataFinal, Pesquisa.Chave(RankingTipoDetalhe), "Valor DESC")
         Dim n As Integer = linhas.Count
         ReDim R3Elemento(n) : ReDim R3Valor(n) : ReDim R3Rentab(n) : ReDim R3Quant(n) : ReDim R3Litros(n) : ReDim R3Quilos(n) : ReDim R3Metros(n)
         Contando = 1

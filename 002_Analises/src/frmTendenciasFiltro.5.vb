@@ -1,7 +1,6 @@
 Imports Cyreren.Analises.Model
 Imports Cyreren.Analises.Model.Pesquisas
 Imports Cyreren.Core.Model
-Imports Dapper
 
 ''' <summary>
 ''' Gerar of Tendências: the buying rhythm of each element of the chosen dimension, under the
@@ -25,17 +24,8 @@ Partial Friend Class frmTendenciasFiltro
         Barra1.Value = 10
 
         Dim fim As Date = dtPeriodoFinal.Value.Date
-        Dim parametros As New DynamicParameters()
-        parametros.Add("inicio", Cyreren.Analises.Utils.RetornaStringDeData(dtPeriodoInicial.Value))
-        parametros.Add("fim", Cyreren.Analises.Utils.RetornaStringDeData(fim))
-        Dim sql As String = "SELECT " & Pesquisa.Chave(coluna.Value) & " AS Chave, " & Pesquisa.Nome(coluna.Value) & " AS Descricao, date(Venda.Emissao) AS Dia, " &
-            "IFNULL(SUM(VendaProduto.Valor), 0) AS Valor, IFNULL(SUM(VendaProduto.Rentabilidade), 0) AS Rentab, IFNULL(SUM(VendaProduto.Quantidade), 0) AS Quant, " &
-            "IFNULL(SUM(VendaProduto.Litros), 0) AS Litros, IFNULL(SUM(VendaProduto.Quilos), 0) AS Quilos, IFNULL(SUM(VendaProduto.Metros), 0) AS Metros " &
-            Pesquisa.OrigemVendas(Filtros, parametros) & " AND date(Venda.Emissao) BETWEEN @inicio AND @fim GROUP BY " & Pesquisa.Chave(coluna.Value) & ", Dia ORDER BY Chave, Dia"
-        Dim compras As List(Of LinhaVendas)
-        Using conexao As New System.Data.SQLite.SQLiteConnection(StringConexao)
-            compras = conexao.Query(Of LinhaVendas)(sql, parametros).ToList()
-        End Using
+        Dim compras As List(Of LinhaVendas) = LinhaVendas.Le(Pesquisa.Chave(coluna.Value) & " AS Chave, " & Pesquisa.Nome(coluna.Value) & " AS Descricao, date(Venda.Emissao) AS Dia",
+            Filtros, Cyreren.Analises.Utils.RetornaStringDeData(dtPeriodoInicial.Value), Cyreren.Analises.Utils.RetornaStringDeData(fim), Pesquisa.Chave(coluna.Value) & ", Dia", "Chave, Dia")
         Barra1.Value = 40
 
         Dim elementos = compras.GroupBy(Function(c) c.Chave).ToList()
