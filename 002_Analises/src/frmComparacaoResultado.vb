@@ -1,6 +1,5 @@
 Imports System.IO
 Imports System.Text
-Imports ChartDirector
 
 ''' <summary>
 ''' Result of Comparação: per day or month, the first filter set (ComparacaoPrimeiro*) against the
@@ -45,17 +44,8 @@ Public Class frmComparacaoResultado
         lista.AppendLine("</table></font></body></html>")
         File.WriteAllText(Path.Combine(pastaPadrao, "html", "temp4.htm"), lista.ToString(), Encoding.UTF8)
 
-        Dim grafico As New XYChart(Math.Max(largura, 200), Math.Max(altura, 200))
-        grafico.addTitle("Comparação em " & cmbTipo.Text.ToLower() & vbLf & xDescricaoGrafico44b, "arial.ttf", 9)
-        grafico.setPlotArea(70, 60, largura - 100, altura - 160)
-        grafico.addLegend(0, altura - 60, False, "arial.ttf", 9).setBackground(Chart.Transparent)
-        grafico.xAxis().setLabels(labels)
-        Dim camada As BarLayer = grafico.addBarLayer2(Chart.Side, 0)
-        camada.addDataSet(dados1, COR_GRAFICO_AZUL, "1")
-        camada.addDataSet(dados2, COR_GRAFICO_AMARELO, "2")
-        Chart1.Chart = grafico
-        grafico.makeChart(Path.Combine(pastaPadrao, "html", "TelaGrafico4.png"))
-        Chart1.ImageMap = grafico.getHTMLImageMap("clickable", "", "title='{dataSetName} {xLabel}: {value}'")
+        DesenhaBarrasLadoALado(Chart1, largura, altura, "Comparação em " & cmbTipo.Text.ToLower() & vbLf & xDescricaoGrafico44b, labels,
+                               dados1, "1", dados2, "2", Path.Combine(pastaPadrao, "html", "TelaGrafico4.png"))
 
         netControl1.Navigate(New Uri(Path.Combine(pastaPadrao, "html", "temp4.htm")))
         Chart1.Visible = xGrfLst4 <> "2"

@@ -1,6 +1,5 @@
 Imports System.IO
 Imports System.Text
-Imports ChartDirector
 
 ''' <summary>
 ''' Result of Participação: per day or month, the base (Prt1_*, the first filters) against the part
@@ -34,17 +33,8 @@ Public Class frmParticipacaoResultado
         lista.AppendLine("</table></font></body></html>")
         File.WriteAllText(Path.Combine(pastaPadrao, "html", "temp3.htm"), lista.ToString(), Encoding.UTF8)
 
-        Dim grafico As New XYChart(Math.Max(largura, 200), Math.Max(altura, 200))
-        grafico.addTitle("Participação em " & cmbTipo.Text.ToLower() & vbLf & xDescricaoGrafico33b, "arial.ttf", 9)
-        grafico.setPlotArea(70, 60, largura - 100, altura - 160)
-        grafico.addLegend(0, altura - 60, False, "arial.ttf", 9).setBackground(Chart.Transparent)
-        grafico.xAxis().setLabels(labels)
-        Dim camada As BarLayer = grafico.addBarLayer2(Chart.Side, 0)
-        camada.addDataSet(dadosBase, COR_GRAFICO_AZUL, "Base")
-        camada.addDataSet(dadosParte, COR_GRAFICO_AMARELO, "Parte")
-        Chart1.Chart = grafico
-        grafico.makeChart(Path.Combine(pastaPadrao, "html", "TelaGrafico3.png"))
-        Chart1.ImageMap = grafico.getHTMLImageMap("clickable", "", "title='{dataSetName} {xLabel}: {value}'")
+        DesenhaBarrasLadoALado(Chart1, largura, altura, "Participação em " & cmbTipo.Text.ToLower() & vbLf & xDescricaoGrafico33b, labels,
+                               dadosBase, "Base", dadosParte, "Parte", Path.Combine(pastaPadrao, "html", "TelaGrafico3.png"))
 
         netControl1.Navigate(New Uri(Path.Combine(pastaPadrao, "html", "temp3.htm")))
         Chart1.Visible = xGrfLst3 <> "2"
