@@ -1,25 +1,12 @@
 Imports Cyreren.Analises.Model
 Imports Cyreren.Analises.Model.Pesquisas
 Imports Cyreren.Core.Model
-Imports Dapper
 
 ''' <summary>
 ''' Gerar of Movimentos: the monthly purchases of each element of the chosen dimension, under the
 ''' filters, into the Conq_* arrays that the result screen's GeraGrafico reads.
 ''' </summary>
 Partial Friend Class frmMovimentosFiltro
-
-    Private Class CompraMensal
-        Public Property Chave As String
-        Public Property Descricao As String
-        Public Property Mes As String
-        Public Property Valor As Double
-        Public Property Rentab As Double
-        Public Property Quant As Double
-        Public Property Litros As Double
-        Public Property Quilos As Double
-        Public Property Metros As Double
-    End Class
 
     ''' <summary>
     ''' The months (yyyyMM) from the first to the last date, inclusive.
@@ -52,17 +39,8 @@ Partial Friend Class frmMovimentosFiltro
         Dim inicio As New Date(dtPeriodoInicial.Value.Year, dtPeriodoInicial.Value.Month, 1)
         Dim fim As Date = dtPeriodoFinal.Value.Date
         Dim historico As Date = If(xDataInicio < inicio, xDataInicio, inicio)
-        Dim parametros As New DynamicParameters()
-        parametros.Add("inicio", Cyreren.Analises.Utils.RetornaStringDeData(historico))
-        parametros.Add("fim", Cyreren.Analises.Utils.RetornaStringDeData(fim))
-        Dim sql As String = "SELECT " & Pesquisa.Chave(coluna) & " AS Chave, " & Pesquisa.Nome(coluna) & " AS Descricao, strftime('%Y%m', Venda.Emissao) AS Mes, " &
-            "IFNULL(SUM(VendaProduto.Valor), 0) AS Valor, IFNULL(SUM(VendaProduto.Rentabilidade), 0) AS Rentab, IFNULL(SUM(VendaProduto.Quantidade), 0) AS Quant, " &
-            "IFNULL(SUM(VendaProduto.Litros), 0) AS Litros, IFNULL(SUM(VendaProduto.Quilos), 0) AS Quilos, IFNULL(SUM(VendaProduto.Metros), 0) AS Metros " &
-            Pesquisa.OrigemVendas(Filtros, parametros) & " AND date(Venda.Emissao) BETWEEN @inicio AND @fim GROUP BY " & Pesquisa.Chave(coluna) & ", Mes ORDER BY Chave, Mes"
-        Dim compras As List(Of CompraMensal)
-        Using conexao As New System.Data.SQLite.SQLiteConnection(StringConexao)
-            compras = conexao.Query(Of CompraMensal)(sql, parametros).ToList()
-        End Using
+        Dim compras As List(Of LinhaVendas) = LinhaVendas.Le(Pesquisa.Chave(coluna) & " AS Chave, " & Pesquisa.Nome(coluna) & " AS Descricao, strftime('%Y%m', Venda.Emissao) AS Mes",
+            Filtros, Cyreren.Analises.Utils.RetornaStringDeData(historico), Cyreren.Analises.Utils.RetornaStringDeData(fim), Pesquisa.Chave(coluna) & ", Mes", "Chave, Mes")
         Barra1.Value = 30
 
         ' Months: all of the history, and those of the period (with their labels).
@@ -104,7 +82,7 @@ Partial Friend Class frmMovimentosFiltro
             Conq_SimNao(p, Array.IndexOf(Conq_DatasTodas, compra.Mes)) = 1
         Next
         For k As Integer = 1 To noPeriodo.Count
-            Dim compra As CompraMensal = noPeriodo(k - 1)
+            Dim compra As LinhaVendas = noPeriodo(k - 1)
             Conq_ESCALA(k) = "#" & compra.Chave & "#"
             Conq_ESCALA2(k) = compra.Mes
             Conq_Valor(k) = compra.Valor : Conq_Rentab(k) = compra.Rentab : Conq_Quant(k) = compra.Quant

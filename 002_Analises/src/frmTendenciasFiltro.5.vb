@@ -1,7 +1,6 @@
 Imports Cyreren.Analises.Model
 Imports Cyreren.Analises.Model.Pesquisas
 Imports Cyreren.Core.Model
-Imports Dapper
 
 ''' <summary>
 ''' Gerar of Tendências: the buying rhythm of each element of the chosen dimension, under the
@@ -9,18 +8,6 @@ Imports Dapper
 ''' the result screen lists.
 ''' </summary>
 Partial Friend Class frmTendenciasFiltro
-
-    Private Class Compra
-        Public Property Chave As String
-        Public Property Descricao As String
-        Public Property Dia As String
-        Public Property Valor As Double
-        Public Property Rentab As Double
-        Public Property Quant As Double
-        Public Property Litros As Double
-        Public Property Quilos As Double
-        Public Property Metros As Double
-    End Class
 
     ''' <summary>
     ''' A purchase is one day with sales of the element. Per element: the number of purchases, the
@@ -37,17 +24,8 @@ Partial Friend Class frmTendenciasFiltro
         Barra1.Value = 10
 
         Dim fim As Date = dtPeriodoFinal.Value.Date
-        Dim parametros As New DynamicParameters()
-        parametros.Add("inicio", Cyreren.Analises.Utils.RetornaStringDeData(dtPeriodoInicial.Value))
-        parametros.Add("fim", Cyreren.Analises.Utils.RetornaStringDeData(fim))
-        Dim sql As String = "SELECT " & Pesquisa.Chave(coluna.Value) & " AS Chave, " & Pesquisa.Nome(coluna.Value) & " AS Descricao, date(Venda.Emissao) AS Dia, " &
-            "IFNULL(SUM(VendaProduto.Valor), 0) AS Valor, IFNULL(SUM(VendaProduto.Rentabilidade), 0) AS Rentab, IFNULL(SUM(VendaProduto.Quantidade), 0) AS Quant, " &
-            "IFNULL(SUM(VendaProduto.Litros), 0) AS Litros, IFNULL(SUM(VendaProduto.Quilos), 0) AS Quilos, IFNULL(SUM(VendaProduto.Metros), 0) AS Metros " &
-            Pesquisa.OrigemVendas(Filtros, parametros) & " AND date(Venda.Emissao) BETWEEN @inicio AND @fim GROUP BY " & Pesquisa.Chave(coluna.Value) & ", Dia ORDER BY Chave, Dia"
-        Dim compras As List(Of Compra)
-        Using conexao As New System.Data.SQLite.SQLiteConnection(StringConexao)
-            compras = conexao.Query(Of Compra)(sql, parametros).ToList()
-        End Using
+        Dim compras As List(Of LinhaVendas) = LinhaVendas.Le(Pesquisa.Chave(coluna.Value) & " AS Chave, " & Pesquisa.Nome(coluna.Value) & " AS Descricao, date(Venda.Emissao) AS Dia",
+            Filtros, Cyreren.Analises.Utils.RetornaStringDeData(dtPeriodoInicial.Value), Cyreren.Analises.Utils.RetornaStringDeData(fim), Pesquisa.Chave(coluna.Value) & ", Dia", "Chave, Dia")
         Barra1.Value = 40
 
         Dim elementos = compras.GroupBy(Function(c) c.Chave).ToList()
@@ -62,9 +40,9 @@ Partial Friend Class frmTendenciasFiltro
         ReDim TendenciaLitros(n) : ReDim TendenciaQuilos(n) : ReDim TendenciaMetros(n)
         Dim totais(6) As Double
         For i As Integer = 1 To n
-            Dim lista As List(Of Compra) = elementos(i - 1).ToList()
-            Dim ultima As Compra = lista.Last()
-            Dim historia As List(Of Compra) = lista.Take(lista.Count - 1).ToList()
+            Dim lista As List(Of LinhaVendas) = elementos(i - 1).ToList()
+            Dim ultima As LinhaVendas = lista.Last()
+            Dim historia As List(Of LinhaVendas) = lista.Take(lista.Count - 1).ToList()
             Dim ultimaData As Date = Date.ParseExact(ultima.Dia, "yyyy-MM-dd", Globalization.CultureInfo.InvariantCulture)
             Dim primeiraData As Date = Date.ParseExact(lista.First().Dia, "yyyy-MM-dd", Globalization.CultureInfo.InvariantCulture)
             Frq3_EscalaEle(i) = ultima.Descricao
