@@ -146,7 +146,8 @@ namespace Cyreren.Integrador
 
         /// <summary>
         /// Moves the legacy settings to preferencias.json and makes sure an import layout exists:
-        /// the standard one on a first opening, the legacy one for an install that had settings.
+        /// the standard one on a first opening, the legacy one for an install that had settings;
+        /// and the Excel layout file.
         /// </summary>
         public static void PreparaPreferencias()
         {
@@ -157,6 +158,13 @@ namespace Cyreren.Integrador
 
             PreferenciasServices.MigraPreferenciasParaJson();
             PreferenciasServices.CriaLayoutSeNaoExistir(primeiraAbertura);
+
+            // The column letters the Excel source reads (the installer's file): the shipped copy when missing.
+            var layoutXls = Path.Combine(PastasPadrao.GetPastaIntegrador(), "NewLayoutXLS.txt");
+            if (!File.Exists(layoutXls))
+                using (var recurso = typeof(ExecucaoAutomatica).Assembly.GetManifestResourceStream("Cyreren.Integrador.Services.NewLayoutXLS.txt"))
+                using (var arquivo = File.Create(layoutXls))
+                    recurso.CopyTo(arquivo);
         }
 
         /// <summary>

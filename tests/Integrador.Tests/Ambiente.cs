@@ -1,5 +1,6 @@
 using System.Diagnostics;
 using System.Net.Sockets;
+using Cyreren.Integrador;
 using Cyreren.Integrador.Services;
 
 namespace Integrador.Tests;
@@ -42,12 +43,9 @@ public sealed class Ambiente : IDisposable
             for (var i = 0; i < 100 && !Escutando(); i++) Thread.Sleep(100);
             if (_crm.HasExited) throw new InvalidOperationException("stubs/CrmApi did not start on " + Url);
 
-            // What the program's start does: code pages for ExcelDataReader, first-opening layout.
+            // What the program's start does: code pages for ExcelDataReader, preferences, layouts.
             System.Text.Encoding.RegisterProvider(System.Text.CodePagesEncodingProvider.Instance);
-            PreferenciasServices.CriaLayoutSeNaoExistir(true);
-            // Excel.GetValues requires this layout file next to the preferences (the same path
-            // expression, a backslash path that on Linux names one file).
-            File.WriteAllText(Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData), @"Cyreren\Integrador\NewLayoutXLS.txt"), "A B C D ");
+            ExecucaoAutomatica.PreparaPreferencias();
         }
         catch
         {

@@ -1,3 +1,4 @@
+using Cyreren.Core.Helpers;
 using ExcelDataReader;
 using System;
 using System.Collections.Generic;
@@ -88,7 +89,7 @@ namespace Cyreren.Integrador.Model.FonteDados
         /// </summary>
         private IEnumerable<int> GetPosicoesFromLayout()
         {
-            string arquivoConfig = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData), @"Cyreren\Integrador\NewLayoutXLS.txt");
+            string arquivoConfig = Path.Combine(PastasPadrao.GetPastaIntegrador(), "NewLayoutXLS.txt");
 
             var conteudoLayout = File.ReadAllText(arquivoConfig);
 
