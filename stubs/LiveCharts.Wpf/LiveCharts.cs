@@ -25,7 +25,6 @@ namespace LiveCharts
         public double Y { get; set; }
         public int Key { get; set; }
         public object? Instance { get; set; }
-        public double Participation { get; set; }
     }
 
     public enum TooltipSelectionMode { Auto, OnlySender, SharedXValues, SharedYValues, SharedXInSeries, SharedYInSeries }
@@ -39,8 +38,6 @@ namespace LiveCharts
 
         public static void For<T>(object mapper, SeriesOrientation orientation = SeriesOrientation.All) =>
             _mappers[typeof(T)] = (mapper, orientation);
-
-        public static object? GetMapper<T>() => _mappers.TryGetValue(typeof(T), out var m) ? m.Mapper : null;
     }
 }
 
@@ -64,14 +61,6 @@ namespace LiveCharts.Configurations
         public CartesianMapper<T> Y(Func<T, int, double> fn) { YFn = fn; return this; }
         public CartesianMapper<T> Fill(Func<T, int, object> fn) { FillFn = fn; return this; }
         public CartesianMapper<T> Fill(Func<T, object> fn) { FillFn = (v, _) => fn(v); return this; }
-
-        public ChartPoint Map(T valor, int indice) => new()
-        {
-            X = XFn?.Invoke(valor, indice) ?? indice,
-            Y = YFn?.Invoke(valor, indice) ?? 0,
-            Key = indice,
-            Instance = valor
-        };
     }
 }
 
@@ -81,7 +70,6 @@ namespace LiveCharts.Wpf
     public class TooltipData
     {
         public List<DataPointViewModel> Points { get; set; } = [];
-        public double? SharedValue { get; set; }
     }
 
     public class DataPointViewModel

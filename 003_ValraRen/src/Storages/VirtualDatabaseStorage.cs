@@ -13,8 +13,6 @@ public static class VirtualDatabaseStorage
 
     public static void SetDatabase(Database database) => _base = database;
 
-    public static Database? GetDatabase() => _base;
-
     public static async Task<Database> CreateNewDatabase()
     {
         if (_base == null)
