@@ -6,7 +6,13 @@ using ValraRen.Views.Modulos.Acompanhamento.Mes.TipoComparacao;
 
 namespace ValraRen.Views.Modulos.Acompanhamento.Mes;
 
-public class TipoComparacaoMesItem : INotifyPropertyChanged
+public class TipoComparacaoMesItem : TipoComparacaoItem<eTipoComparacaoMes> { }
+
+/// <summary>
+/// One comparison option of the month, week or day summary (TipoComparacaoMesItem, TipoComparacaoSemanaItem,
+/// TipoComparacaoDiaItem), for its own kind of comparison.
+/// </summary>
+public class TipoComparacaoItem<TTipo> : INotifyPropertyChanged
 {
     public event PropertyChangedEventHandler? PropertyChanged;
 
@@ -14,8 +20,8 @@ public class TipoComparacaoMesItem : INotifyPropertyChanged
     /// Only DataFormatada stays settable; the other three can be written only during object
     /// initialization, where init accessors may pass readonly fields by ref.
     /// </summary>
-    private readonly eTipoComparacaoMes _tipoComparacao;
-    public eTipoComparacaoMes TipoComparacao { get => _tipoComparacao; init => Set(ref _tipoComparacao, value); }
+    private readonly TTipo _tipoComparacao = default!;
+    public TTipo TipoComparacao { get => _tipoComparacao; init => Set(ref _tipoComparacao, value); }
 
     private readonly string _nome = string.Empty;
     public string Nome { get => _nome; init => Set(ref _nome, value); }
