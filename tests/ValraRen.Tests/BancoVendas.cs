@@ -47,18 +47,19 @@ internal static class BancoVendas
             "INSERT INTO Produto (ID, Nome, GrupoID, LinhaID, MarcaID, SubgrupoID) VALUES (1, 'P1', 1, 1, 1, 1);",
             "INSERT INTO Cliente (ID, Nome, CnpjInicio, CnpjTotal, CidadeID) VALUES (1, 'Alfa', '1', '1', 1), (2, 'Beta', '2', '2', 1), (3, 'Gama', '3', '3', 1), (4, 'Delta', '4', '4', 1), (5, 'Epsilon', '5', '5', 1), (6, 'Zeta', '6', '6', 1);",
         };
-        for (int i = 0; i < Tipos.Length; i++)
-            sql.Add($"INSERT INTO X_TIPOS VALUES ({i + 1}, '{Tipos[i]}', '{Tipos[i]}', '{Tipos[i]}s', 0, 1, '{Tipos[i]}', 0);");
-        foreach (var (origem, primeiro) in new[] { ("Venda", 28), ("Produto", 33), ("Cliente", 38) })
-            for (int n = 1; n <= 5; n++)
-            {
-                sql.Add($"CREATE TABLE {origem}Campo{n} (ID INTEGER PRIMARY KEY, Nome VARCHAR(100));");
-                sql.Add($"INSERT INTO X_TIPOS VALUES ({primeiro + n - 1}, '{origem}Campo{n}', 'Campo {n}', 'Campos {n}', 1, 0, '{origem}Campo{n}', 0);");
-            }
-        foreach (var tabela in new[] { "Filial", "Estado", "Regiao", "Gerente", "Representante", "Canal", "Segmento", "Marca", "Linha", "Grupo", "Subgrupo", "Coringa" })
-            sql.Add($"CREATE TABLE {tabela} (ID INTEGER PRIMARY KEY, Nome VARCHAR(100)); INSERT INTO {tabela} VALUES (1, '{tabela} 1');");
+        var campos = new[] { ("Venda", 28), ("Produto", 33), ("Cliente", 38) }.SelectMany(x => Enumerable.Range(1, 5).Select(n => (tabela: $"{x.Item1}Campo{n}", id: x.Item2 + n - 1, n))).ToList();
+        var cadastros = new[] { "Filial", "Estado", "Regiao", "Gerente", "Representante", "Canal", "Segmento", "Marca", "Linha", "Grupo", "Subgrupo", "Coringa" };
+        sql.AddRange(campos.Select(c => c.tabela).Concat(cadastros).Select(tabela => $"CREATE TABLE {tabela} (ID INTEGER PRIMARY KEY, Nome VARCHAR(100));"));
         using (var comando = new SQLiteCommand(string.Join("\n", sql), conexao))
             comando.ExecuteNonQuery();
+
+        const string tipo = "INSERT INTO X_TIPOS VALUES (@id, @nome, @singular, @plural, @genero, @habilitado, @nome, 0)";
+        for (int i = 0; i < Tipos.Length; i++)
+            Executa(conexao, tipo, ("@id", i + 1), ("@nome", Tipos[i]), ("@singular", Tipos[i]), ("@plural", Tipos[i] + "s"), ("@genero", 0), ("@habilitado", 1));
+        foreach (var (tabela, id, n) in campos)
+            Executa(conexao, tipo, ("@id", id), ("@nome", tabela), ("@singular", $"Campo {n}"), ("@plural", $"Campos {n}"), ("@genero", 1), ("@habilitado", 0));
+        foreach (var tabela in cadastros)
+            Executa(conexao, $"INSERT INTO {tabela} VALUES (1, @nome)", ("@nome", $"{tabela} 1"));
 
         for (int id = 1; id <= Vendas.Length; id++)
         {
