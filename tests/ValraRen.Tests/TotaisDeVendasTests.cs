@@ -65,8 +65,11 @@ public class TotaisDeVendasTests
             conexao.Open();
             var sql = sqlExtra + string.Concat(new[] { "Cliente", "Produto", "Venda" }.Select(t =>
                 $"UPDATE {t} SET Campo1ID = 1, Campo2ID = 1, Campo3ID = 1, Campo4ID = 1, Campo5ID = 1;"
-                + string.Concat(Enumerable.Range(1, 5).Select(n => $"INSERT INTO {t}Campo{n} VALUES (1, '{t[0]}{n}');"))));
+                + string.Concat(Enumerable.Range(1, 5).Select(n => $"INSERT INTO {t}Campo{n} VALUES (1, @{t}{n});"))));
             using var comando = new SQLiteCommand(sql, conexao);
+            foreach (var t in new[] { "Cliente", "Produto", "Venda" })
+                for (int n = 1; n <= 5; n++)
+                    comando.Parameters.AddWithValue($"@{t}{n}", $"{t[0]}{n}");
             comando.ExecuteNonQuery();
         }
         return Database.GetVirtualDatabase(caminho, "", null!, [], null!);
