@@ -5,16 +5,17 @@ using Azure.Storage.Blobs;
 namespace Cyreren.Integrador.Services
 {
     /// <summary>
-    /// Uploads the compressed sales database to the company's Azure Blob storage. The account URL
-    /// is read through the CYREREN_AZURE_BLOB setting; the account key is not part of the code.
+    /// Uploads the compressed sales database to the company's Azure Blob storage. The storage
+    /// connection string is read through the CYREREN_AZURE_STORAGE setting; the account key is not
+    /// part of the code.
     /// </summary>
     public static class AzureServices
     {
         private const string CONTAINER_NAME = "bancos-integrador";
 
         private static string ConnectionString =>
-            "DefaultEndpointsProtocol=https;AccountName=cyrerenblogstorage;AccountKey=<ACCOUNT_KEY>;BlobEndpoint="
-            + (Environment.GetEnvironmentVariable("CYREREN_AZURE_BLOB") ?? "https://cyrerenblogstorage.blob.core.windows.net");
+            Environment.GetEnvironmentVariable("CYREREN_AZURE_STORAGE")
+            ?? "DefaultEndpointsProtocol=https;AccountName=cyrerenblogstorage;AccountKey=<ACCOUNT_KEY>;EndpointSuffix=core.windows.net";
 
         /// <summary>
         /// Replaces any blob of the same name and returns the blob's address.

@@ -1,4 +1,3 @@
-using ValraRen.Configuration;
 using Azure.Storage.Blobs;
 using System.Threading.Tasks;
 
@@ -11,6 +10,12 @@ namespace ValraRen.Services
 
         private const string CONNECTION_STRING =
             "DefaultEndpointsProtocol=https;AccountName=cyrerenblogstorage;AccountKey=<ACCOUNT_KEY>;EndpointSuffix=core.windows.net";
+
+        /// <summary>
+        /// The storage account is read through the CYREREN_AZURE_STORAGE setting; CONNECTION_STRING
+        /// is the default.
+        /// </summary>
+        private static string ConnectionString => Environment.GetEnvironmentVariable("CYREREN_AZURE_STORAGE") ?? CONNECTION_STRING;
         #endregion
 
 
@@ -18,14 +23,13 @@ namespace ValraRen.Services
         public static async Task<string> SendFileAsync(string filePath, string newName)
         {
             // UploadAsync without overwrite fails when a blob named newName already exists.
-            await new BlobContainerClient(CONNECTION_STRING, CONTAINER_NAME)
-                .GetBlobClient(newName)
-                .UploadAsync(filePath);
+            var blob = new BlobContainerClient(ConnectionString, CONTAINER_NAME)
+                .GetBlobClient(newName);
+            await blob.UploadAsync(filePath);
 
-            // The link is built by hand from the account and container names, so it must be kept
-            // in step with CONNECTION_STRING; it is only reachable if the container allows public
-            // reads.
-            return Settings.Endereco("https://cyrerenblogstorage.blob.core.windows.net/" + CONTAINER_NAME + "/" + newName);
+            // The link is the blob's own address, of the same account and container; it is only
+            // reachable if the container allows public reads.
+            return blob.Uri.ToString();
         }
         #endregion
     }

@@ -22,7 +22,6 @@ public static class Settings
         host = host switch
         {
             "maps.googleapis.com" => "google_maps",
-            _ when host.EndsWith(".blob.core.windows.net") => "azure_blob",
             _ => host
         };
         var origem = Environment.GetEnvironmentVariable("CYREREN_" + host.ToUpperInvariant().Replace('-', '_').Replace('.', '_'));
