@@ -1,6 +1,7 @@
 #nullable enable
 
 using ValraRen.Helpers;
+using ValraRen.Helpers.Extensions;
 using ValraRen.Model;
 using ValraRen.Model.Elemento;
 using ValraRen.Services;
@@ -91,6 +92,8 @@ namespace ValraRen.Views.Modulos.AberturasEPerdas.AberturaClientes
         /// Exposes SaveExcelFile as a delegate that takes the target path.
         /// </summary>
         public Func<string, Task> CreateExcelFile => SaveExcelFile;
+
+        public Action CopiarConteudo => () => Relatorio.dataGridHistorico.Copiar();
 
         public string? NomeModuloCompartilhamento
             => "Relatório de abertura de clientes por " + ElementoSelecao!.NomeSingular.ToLower();

@@ -60,6 +60,7 @@ namespace ValraRen.Views.Modulos.Historico.ComparacaoDePeriodos
         /// Hands the Excel export to the sharing control, which supplies the target path.
         /// </summary>
         public Func<string, Task> CreateExcelFile => SaveExcelFile;
+        public Action CopiarConteudo => () => dataGrid.Copiar();
         public string NomeModuloCompartilhamento => $"Comparação de {ElementoValor.NomePlural.ToLower()} de {ElementoSelecao.NomePlural.ToLower()} entre períodos";
 
         Database _virtualDatabase;

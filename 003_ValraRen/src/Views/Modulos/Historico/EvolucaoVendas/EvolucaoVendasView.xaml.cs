@@ -3,6 +3,7 @@ using LiveChartsCore.Defaults;
 using LiveChartsCore.SkiaSharpView;
 using LiveChartsCore.SkiaSharpView.SKCharts;
 using ValraRen.Configuration;
+using ValraRen.Helpers.Extensions;
 using ValraRen.Model;
 using ValraRen.Model.Elemento;
 using ValraRen.Services;
@@ -98,6 +99,8 @@ namespace ValraRen.Views.Modulos.Historico.EvolucaoVendas
     /// same one twice.
     /// </summary>
     public Func<string, Task> CreateExcelFile => new Func<string, Task>(this.SaveExcelFile);
+
+    public Action CopiarConteudo => () => this.dataGrid.Copiar();
 
     public string NomeModuloCompartilhamento
     {

@@ -70,6 +70,8 @@ public partial class MetaCompletaFiltros : UserControl, global::Views.Modulos.Ac
     /// </summary>
     public Func<string, Task> CreateExcelFile => SaveExcelFile;
 
+    public Action CopiarConteudo => () => DataGridControl.Copiar();
+
     public string NomeModuloCompartilhamento
     {
         get => _nomeModuloCompartilhamento;

@@ -151,12 +151,16 @@ namespace ValraRen.Views.Modulos.Vendas.Analise.HistoricoKPIs
         /// titled with the indicator's Sigla, and the top sales table with its plural name.
         /// </summary>
         public Func<string, Task> CreateExcelFileMaioresVendas => SaveExcelFileMaioresVendas;
+        public Action CopiarConteudoMaioresVendas => () => _dataGridMaioresVendas.Copiar();
         public string NomeCompartilhamentoMaioresVendas => "Ranking de " + DescricaoTipoPlural + " com maiores vendas";
         public Func<string, Task> CreateExcelFileMaioresClientes => SaveExcelFileMaioresClientes;
+        public Action CopiarConteudoMaioresClientes => () => _dataGridMaioresClientes.Copiar();
         public string NomeCompartilhamentoMaioresClientes => "Ranking de " + DescricaoTipoSigla + " por cliente";
         public Func<string, Task> CreateExcelFileMaioresProdutos => SaveExcelFileMaioresProdutos;
+        public Action CopiarConteudoMaioresProdutos => () => _dataGridMaioresProdutos.Copiar();
         public string NomeCompartilhamentoMaioresProdutos => "Ranking de " + DescricaoTipoSigla + " por produto";
         public Func<string, Task> CreateExcelFileMaioresRepresentantes => SaveExcelFileMaioresRepresentantes;
+        public Action CopiarConteudoMaioresRepresentantes => () => _dataGridMaioresRepresentantes.Copiar();
         public string NomeCompartilhamentoMaioresRepresentantes => "Ranking de " + DescricaoTipoSigla + " por representante";
 
         public bool GraficoHistoricoVisivel { get; set; }
