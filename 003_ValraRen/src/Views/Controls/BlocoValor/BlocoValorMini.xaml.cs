@@ -158,8 +158,8 @@ namespace ValraRen.Views.Controls.BlocoValor
         public double DeslocamentoClick => PossuiLink ? 1 : 0;
 
         /// <summary>
-        /// The XAML only names the root Button "Controle". Values come from the dependency
-        /// properties above.
+        /// The XAML names the root Button "Controle"; its template shows Imagem, Titulo and Valor
+        /// (in the button's Foreground) from the dependency properties above.
         /// </summary>
         public BlocoValorMini()
         {
