@@ -3,14 +3,15 @@ using LiveChartsCore.Kernel;
 using LiveChartsCore.SkiaSharpView;
 using LiveChartsCore.SkiaSharpView.Painting;
 using ValraRen.Helpers.Extensions;
+using ValraRen.Model;
 using ValraRen.Model.Elemento;
-using ValraRen.Model.Elemento.Databases.Internos;
 using ValraRen.Services;
 using ValraRen.Views.Controls.PopupSelecao;
-using ValraRen.Views.Helpers;
+using ValraRen.Helpers;
 using ValraRen.Views.Modulos.Clientes.Clientes.Abas.VisaoGeral.Avaliacao;
 using ValraRen.Views.Modulos.Clientes.Clientes.Abas.VisaoGeral.Status;
 using ValraRen.Views.Modulos.Clientes.Clientes.Abas.VisaoGeral.ValorTotal;
+using ValraRen.Views.Modulos.Representantes.Representantes.TodosOsValores;
 using ValraRen.VirtualDatabase.DataModel;
 using ValraRen.VirtualDatabase.Services;
 using Cyreren.Helpers;
@@ -184,7 +185,7 @@ public partial class HistoricoVM : INotifyPropertyChanged
         }
     }
 
-    public async Task AtualizaAsync(ValraRen.VirtualDatabase.DataModel.Database virtualDatabase, Cliente cliente)
+    public async Task AtualizaAsync(ValraRen.VirtualDatabase.DataModel.Database virtualDatabase, ValraRen.VirtualDatabase.DataModel.Cliente cliente)
     {
         _virtualDatabase = virtualDatabase;
         // The range counts as complete only when both selected dates exactly equal the allowed
@@ -216,6 +217,9 @@ public partial class HistoricoVM : INotifyPropertyChanged
         var dataPrimeiroPedidoCliente = virtualDatabase.TodasVendas
                                                        .Where(x => x.ClienteID == cliente.ID)
                                                        .Min(x => x.Emissao);
+
+        // The indicators' click text reads it.
+        StatusUltimosMeses = StatusMes.UltimosMeses(virtualDatabase, cliente.ID, ConfiguracoesAtividade.GetFromPreferences(), Preferencias.GetPreferencias().DesconsiderarDevolucoes);
 
         // Both loads run at the same time and set their properties from thread-pool threads
         // through Task.Run.
@@ -262,8 +266,8 @@ public partial class HistoricoVM : INotifyPropertyChanged
             Fill = new SolidColorPaint(SkiaSharp.SKColor.Parse(Application.Current.FindResource("CorPadrao").ToString())),
             Padding = 1,
             ZIndex = 2,
-            TooltipLabelFormatter = value => value.PrimaryValue.ToString("C"),
-            DataLabelsFormatter = value => XAxes?[0]?.Labels?[Convert.ToInt32(value.SecondaryValue)] ?? ""
+            YToolTipLabelFormatter = value => value.Coordinate.PrimaryValue.ToString("C"),
+            DataLabelsFormatter = value => XAxes?[0]?.Labels?[Convert.ToInt32(value.Coordinate.SecondaryValue)] ?? ""
         };
 
         return [serie];
@@ -286,18 +290,18 @@ public partial class HistoricoVM : INotifyPropertyChanged
             var evolucao = EvolucaoServices.GetEvolucao(
                                                         vendas,
                                                         vendasProdutos,
-                                                        Mes.GetMes,
+                                                        Cyreren.Helpers.Datas.Mes.GetMes,
                                                         _virtualDatabase.DataInicialSelecionada,
                                                         _virtualDatabase.DataFinalSelecionada,
                                                         valor
                                                        );
 
-            UltimosDias = evolucao.Select(x => x.Periodo).ToArray();
+            UltimosDias = evolucao.Select(x => x.periodo).ToArray();
 
             // The axes are set before the values, so the labels the data-label formatter indexes
             // exist before any column is added.
-            CarregaAxis(evolucao.Select(x => x.Periodo), evolucao.Select(x => x.Valor));
-            CarregaSeries(evolucao.Select(x => x.Valor));
+            CarregaAxis(evolucao.Select(x => x.periodo), evolucao.Select(x => x.valor));
+            CarregaSeries(evolucao.Select(x => x.valor));
 
             GraficoVendasCarregado = true;
         });
@@ -385,7 +389,7 @@ public partial class HistoricoVM : INotifyPropertyChanged
         // order by TipoSelecao, whatever order the parallel work finishes in.
         Indicadores = await Task.Run(() => ElementoFactory.GetElementos(_virtualDatabase)
                                                           .Where(x => x.PossuiAcesso
-                                                              && x.CategoriaElemento != eCategoriaElemento.Nenhum
+                                                              && x.CategoriaElemento != eCategoriaElemento.Nenhuma
                                                               && x.CategoriaElemento != eCategoriaElemento.Cliente
                                                               && x.CategoriaElemento != eCategoriaElemento.CaracteristicaDeCliente
                                                               && !naoExibir.Contains(x.TipoElemento))
