@@ -17,13 +17,17 @@ using ValraRen.Services.Receita;
 using ValraRen.Views.Modulos.Clientes.Clientes.Abas.Contato;
 using Views.Modulos.Clientes.Clientes.Abas.MaisComprados;
 using Views.Modulos.Clientes.Clientes.Abas.ProdutosRecomendados;
+using Views.Modulos.Clientes.Clientes.Abas.VisaoGeral;
+using Views.Modulos.Clientes.Clientes.Abas.VisaoGeral.Avaliacao;
+using ValraRen.Services.AvaliacaoInteligente;
 
 namespace Views.Modulos.Clientes.Clientes;
 
 /// <summary>
-/// The client screen: one client of the filtered sales, chosen from a list, with its contact
-/// and address tab, its most-bought items tab and the products it has not bought that the other
-/// clients of its state buy (recommendations). The client comes from a
+/// The client screen: one client of the filtered sales, chosen from a list, with its overview
+/// (value, status per month, rating, monthly sales, indicators), its contact and address tab, its
+/// notes, its most-bought items tab and the products it has not bought that the other clients of
+/// its state buy (recommendations). The client comes from a
 /// ConfiguracoesRepresentanteView, else the first client of the list. The tab that opens first is
 /// the preference Cliente_AbaInicial, and choosing another tab saves it there.
 /// </summary>
@@ -34,11 +38,22 @@ public partial class ClientesView : UserControl, IModulo, INotifyPropertyChanged
 
     public Database VirtualDatabase { get; }
     public List<Cliente> ListaClientes { get; private set; } = [];
+    public HistoricoVM Historico { get; } = new();
     public MaisCompradosVM MaisComprados { get; }
     public RecomendacoesVM Recomendacoes { get; } = new();
     public List<ListaMaisVendidosItem> ListaMaisPopulares { get; private set; } = [];
     public List<ListaSatisfacaoItem> ListaMaiorSatisfacao { get; private set; } = [];
     public List<ListaNovosProdutosItem> ListaNovosProdutos { get; private set; } = [];
+
+    private List<AvaliacaoItem> _avaliacoes = [];
+    /// <summary>
+    /// The overview's rating card: the client's smart rating, when the overview shows it.
+    /// </summary>
+    public List<AvaliacaoItem> Avaliacoes
+    {
+        get => _avaliacoes;
+        private set { _avaliacoes = value; OnPropertyChanged(nameof(Avaliacoes)); }
+    }
 
     private DadosReceita? _dadosReceita;
     /// <summary>
@@ -148,6 +163,10 @@ public partial class ClientesView : UserControl, IModulo, INotifyPropertyChanged
 
         try
         {
+            await Historico.AtualizaAsync(VirtualDatabase, cliente);
+            Avaliacoes = Historico.ExibeAvaliacao
+                ? await AvaliacaoInteligenteService.GetAvaliacaoClienteAsync(Historico.AvaliacaoParams.VirtualDatabase, ConfiguracoesAtividade.GetFromPreferences(), Historico.AvaliacaoParams.Cliente.ID)
+                : [];
             await MaisComprados.AtualizaAsync(VirtualDatabase, cliente);
             await CarregaRecomendacoesAsync(cliente);
         }
@@ -177,6 +196,9 @@ public partial class ClientesView : UserControl, IModulo, INotifyPropertyChanged
         ListaMaisPopulares = ProdutosRecomendadosListas.MaisPopulares(Recomendacoes.MaisPopulares);
         ListaMaiorSatisfacao = ProdutosRecomendadosListas.MaiorSatisfacao(Recomendacoes.MaiorSatisfacao);
         ListaNovosProdutos = ProdutosRecomendadosListas.NovosProdutos(Recomendacoes.NovosProdutos);
+        OnPropertyChanged(nameof(ListaMaisPopulares));
+        OnPropertyChanged(nameof(ListaMaiorSatisfacao));
+        OnPropertyChanged(nameof(ListaNovosProdutos));
     }
 
     /// <summary>
