@@ -307,15 +307,25 @@ app.MapGet("/observacaoCliente/{id:int}", (int id, HttpRequest r) =>
     var o = Notas(a.Value).FirstOrDefault(o => (int?)o["ID"] == id);
     return o == null ? Results.NotFound() : Results.Json(o);
 });
+// A route value keeps the escaped "/" (%2F) of a formatted CNPJ; the notes hold it unescaped. Each note
+// carries its author (Autor: the user who wrote it), by which the program lets only the author edit it.
 app.MapGet("/observacaoCliente/cnpj/{cnpj}", (string cnpj, HttpRequest r) =>
 {
     var a = Auth(r);
-    return a == null ? Results.Unauthorized() : Results.Json(new JsonArray(Notas(a.Value).Where(o => (string?)o["CNPJ"] == cnpj).Select(o => (JsonNode)o.DeepClone()).ToArray()));
+    if (a == null) return Results.Unauthorized();
+    var usuarios = store.Users(a.Value.Key).OfType<JsonObject>().ToList();
+    return Results.Json(new JsonArray(Notas(a.Value).Where(o => (string?)o["CNPJ"] == Uri.UnescapeDataString(cnpj)).Select(o =>
+    {
+        var nota = (JsonObject)o.DeepClone();
+        var autor = usuarios.FirstOrDefault(u => (int?)u["ID"] == (int?)o["UsuarioClienteID"]);
+        nota["Autor"] = autor == null ? null : new JsonObject { ["UsuarioId"] = (int?)autor["ID"], ["Nome"] = (string?)autor["Nome"], ["Email"] = (string?)autor["Email"] };
+        return (JsonNode)nota;
+    }).ToArray()));
 });
 app.MapGet("/observacaoCliente/count/{cnpj}", (string cnpj, HttpRequest r) =>
 {
     var a = Auth(r);
-    return a == null ? Results.Unauthorized() : Results.Json(Notas(a.Value).Count(o => (string?)o["CNPJ"] == cnpj));
+    return a == null ? Results.Unauthorized() : Results.Json(Notas(a.Value).Count(o => (string?)o["CNPJ"] == Uri.UnescapeDataString(cnpj)));
 });
 app.MapPost("/observacaoCliente", (HttpRequest r) => AddTo(r, "observacoes.json", "UsuarioClienteID"));
 app.MapPut("/observacaoCliente", async (HttpRequest r) =>
