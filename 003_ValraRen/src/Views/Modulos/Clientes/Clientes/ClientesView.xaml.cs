@@ -167,6 +167,14 @@ public partial class ClientesView : UserControl, IModulo, INotifyPropertyChanged
             Avaliacoes = Historico.ExibeAvaliacao
                 ? await AvaliacaoInteligenteService.GetAvaliacaoClienteAsync(Historico.AvaliacaoParams.VirtualDatabase, ConfiguracoesAtividade.GetFromPreferences(), Historico.AvaliacaoParams.Cliente.ID)
                 : [];
+        }
+        catch (Exception ex)
+        {
+            Log.Error(ex, "[Clientes]: Erro ao carregar a visão geral do cliente {ClienteID}", cliente.ID);
+        }
+
+        try
+        {
             await MaisComprados.AtualizaAsync(VirtualDatabase, cliente);
             await CarregaRecomendacoesAsync(cliente);
         }
