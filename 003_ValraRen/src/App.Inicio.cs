@@ -15,7 +15,7 @@ using ValraRen.VirtualDatabase.DataModel;
 namespace ValraRen
 {
     /// <summary>
-    /// The start: logging (and -clean-appdata, asked for by Suporte's "reset"), the container with the
+    /// The start: logging (and -clean-appdata, asked for by Suporte's "reset"), the installed files, the container with the
     /// user's preferences, the theme, the welcome window on the first start, the licence (or the demo),
     /// the sign-in, the database (cloud, local or demo) and then the main window. The program ends
     /// when a step is refused (ShutdownMode is explicit, so the dialogs before the main window do not
@@ -33,6 +33,12 @@ namespace ValraRen
             {
                 if (e.Args.Contains("-clean-appdata"))
                     LimpaAppData();
+
+                // The files the installer puts in the common folder (the demo database, the map pages),
+                // copied to the user's folder when the version changes, as 002's start does.
+                var caminhoConfiguracao = ConfiguracaoStorage.GetCaminhoConfiguracao();
+                var versaoInstalada = File.Exists(caminhoConfiguracao) ? new Helpers.Configuracao.Configuracao(caminhoConfiguracao).Versao : new Version(0, 0, 0, 0);
+                Cyreren.Core.Instalacao.Instalacao.CopiaArquivosPrimeiraUtilizacao(versaoInstalada, Assembly.GetExecutingAssembly().GetName().Version!);
 
                 var preferenciasCarregadas = Preferencias.LoadPreferencias();
                 AppContainer.Build(builder => builder.RegisterInstance<IPreferencias>(preferenciasCarregadas));
