@@ -3,5 +3,7 @@
 set -euo pipefail
 cd "$(dirname "$0")"
 export MONO_IOMAP=all
+# Azurite (the cloud-upload test starts it), where .ci/run installs it.
+export PATH="${AZURITE_DIR:-/opt/azurite}/node_modules/.bin:$PATH"
 dotnet build Cyreren.sln
 dotnet test Cyreren.sln --no-build
