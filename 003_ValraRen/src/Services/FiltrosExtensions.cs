@@ -20,8 +20,8 @@ public static class FiltrosExtensions
         {
             var tipoDescricao = tipos.FirstOrDefault(t => t.TipoColuna == tipoFiltro)?.DescricaoPlural;
             // Falls back to the enum name when no Tipo matches, so a filter is never left without
-            // a label.
-            tipoDescricao ??= tipoFiltro.ToString();
+            // a label: the declared name, as eTipo has other names for one value (ToString may give any).
+            tipoDescricao ??= typeof(eTipo).GetFields().First(f => f.IsLiteral && Equals(f.GetValue(null), tipoFiltro)).Name;
             if (sb.Length > 0)
                 sb.AppendLine("");
 

@@ -18,10 +18,12 @@ namespace Cyreren.Analises.Model.Pesquisas
     {
         /// <summary>
         /// filtros2 adds a second set of filters on top of filtros; pesquisa keeps only the names
-        /// that contain it. Both may be null.
+        /// that contain it. Both may be null. With a second period (Fotografe's two), the values sold
+        /// in either period are listed, totalled over both.
         /// </summary>
         public static Task<List<ItemLista>> RetornaListaAsync(iConexao banco, List<Filtro> filtros, eTipoColuna coluna, List<Tipo> tipos,
-            DateTime periodoInicial, DateTime periodoFinal, List<Filtro> filtros2, string pesquisa)
+            DateTime periodoInicial, DateTime periodoFinal, List<Filtro> filtros2, string pesquisa,
+            DateTime? periodoInicial2 = null, DateTime? periodoFinal2 = null)
         {
             return Task.Run(() =>
             {
@@ -34,7 +36,14 @@ namespace Cyreren.Analises.Model.Pesquisas
                 sql.AppendLine($"SELECT {Id(coluna)} AS Id, {Nome(coluna)} AS Valor, {Cnpj(coluna)} AS Cnpj,");
                 sql.AppendLine("       COUNT(DISTINCT Venda.ClienteID) AS Itens, IFNULL(SUM(VendaProduto.Valor), 0) AS Vendas");
                 sql.AppendLine(OrigemVendas(todos, parametros));
-                sql.AppendLine("AND date(Venda.Emissao) BETWEEN @inicio AND @fim");
+                if (periodoInicial2.HasValue && periodoFinal2.HasValue)
+                {
+                    parametros.Add("inicio2", Utils.RetornaStringDeData(periodoInicial2.Value));
+                    parametros.Add("fim2", Utils.RetornaStringDeData(periodoFinal2.Value));
+                    sql.AppendLine("AND (date(Venda.Emissao) BETWEEN @inicio AND @fim OR date(Venda.Emissao) BETWEEN @inicio2 AND @fim2)");
+                }
+                else
+                    sql.AppendLine("AND date(Venda.Emissao) BETWEEN @inicio AND @fim");
 
                 sql.AppendLine($"GROUP BY {Chave(coluna)}");
                 if (!string.IsNullOrEmpty(pesquisa))
@@ -108,15 +117,26 @@ namespace Cyreren.Analises.Model.Pesquisas
 
         private static string Tabela(eTipoColuna coluna)
         {
+            // Named one by one: eTipoColuna has several names for one value (UF = Estado), so ToString may give any.
             switch (coluna)
             {
-                case eTipoColuna.Filial: case eTipoColuna.Estado: case eTipoColuna.Cidade: case eTipoColuna.Regiao:
-                case eTipoColuna.Gerente: case eTipoColuna.Representante: case eTipoColuna.Canal: case eTipoColuna.Segmento:
-                case eTipoColuna.Coringa: case eTipoColuna.Marca: case eTipoColuna.Linha: case eTipoColuna.Grupo:
-                case eTipoColuna.Subgrupo: case eTipoColuna.Produto: case eTipoColuna.Cliente:
-                    return coluna.ToString();
+                case eTipoColuna.Filial: return "Filial";
+                case eTipoColuna.Estado: return "Estado";
+                case eTipoColuna.Cidade: return "Cidade";
+                case eTipoColuna.Regiao: return "Regiao";
+                case eTipoColuna.Gerente: return "Gerente";
+                case eTipoColuna.Representante: return "Representante";
+                case eTipoColuna.Canal: return "Canal";
+                case eTipoColuna.Segmento: return "Segmento";
+                case eTipoColuna.Coringa: return "Coringa";
+                case eTipoColuna.Marca: return "Marca";
+                case eTipoColuna.Linha: return "Linha";
+                case eTipoColuna.Grupo: return "Grupo";
+                case eTipoColuna.Subgrupo: return "Subgrupo";
+                case eTipoColuna.Produto: return "Produto";
+                case eTipoColuna.Cliente: return "Cliente";
                 default:
-                    throw new ArgumentException($"Sem lista para {coluna}.", nameof(coluna));
+                    throw new ArgumentException($"Sem lista para {(int)coluna}.", nameof(coluna));
             }
         }
     }
