@@ -132,6 +132,7 @@ Partial Friend Class frmComparacaoFiltro
         MontaData()
         LimpaLista()
         txtPesquisa.Text = ""
+        txtPesquisa.Enabled = True
         imgSetaEsquerda1.Visible = False
         imgSetaAbaixo1.Visible = True
         imagemAguarde.Visible = True
@@ -193,6 +194,11 @@ Partial Friend Class frmComparacaoFiltro
         Catch ex As Exception
             MessageBox.Show("Ocorre um problema ao carregar este módulo." & vbNewLine & vbNewLine & "Detalhes: " & ex.Message)
         End Try
+    End Sub
+
+    Private Sub frmGrafico4_FormClosed(sender As Object, e As FormClosedEventArgs) Handles Me.FormClosed
+        ' Closing this form ends the whole application, as on the other screens.
+        Application.Exit()
     End Sub
 
     Private Sub FlowLayoutPanel2_Resize(sender As Object, e As EventArgs) Handles FlowLayoutPanel2.Resize

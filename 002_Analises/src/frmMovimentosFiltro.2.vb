@@ -205,6 +205,15 @@ Partial Class frmMovimentosFiltro
         Desabilita_Botoes()
         Help_Movimentos(Filtros, MovimentosTipo, dtPeriodoInicial.Value, dtPeriodoFinal.Value)
     End Sub
+    Private Sub btnSubgrupo_Click(eventSender As Object, eventArgs As EventArgs) Handles btnSubgrupo.Click
+        MovimentosUltimoFiltro = eTipoColuna.Subgrupo
+        preencheListaAsync(eTipoColuna.Subgrupo)
+    End Sub
+    Private Sub btnSubgrupo2_Click(eventSender As Object, eventArgs As EventArgs) Handles btnSubgrupo2.Click
+        MovimentosTipo = eTipoColuna.Subgrupo
+        Desabilita_Botoes()
+        Help_Movimentos(Filtros, MovimentosTipo, dtPeriodoInicial.Value, dtPeriodoFinal.Value)
+    End Sub
     Private Sub btnEstado_Click(eventSender As Object, eventArgs As EventArgs) Handles btnEstado.Click
         MovimentosUltimoFiltro = eTipoColuna.Estado
         preencheListaAsync(eTipoColuna.Estado)

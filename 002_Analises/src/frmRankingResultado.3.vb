@@ -94,6 +94,11 @@ Partial Class frmRankingResultado
     Public Sub IniciaTela() Implements iFormFilho.IniciaTela
     End Sub
 
+    Private Sub frmGrafico2G_FormClosed(eventSender As Object, eventArgs As FormClosedEventArgs) Handles Me.FormClosed
+        ' Closing this form ends the whole application, as on the other screens.
+        Application.Exit()
+    End Sub
+
     Private Async Sub frmGrafico2G_Load(eventSender As Object, eventArgs As EventArgs) Handles MyBase.Load
         Chart1.Height = 320
         Barra1.Visible = False
