@@ -175,6 +175,7 @@ Partial Friend Class frmRankingFiltro
         RankingUltimoFiltro = coluna
         LimpaLista()
         txtPesquisa.Text = ""
+        txtPesquisa.Enabled = True
         btnTudo.Enabled = Filtros.Count = 0
         imgSetaEsquerda1.Visible = False
         imgSetaAbaixo1.Visible = True
@@ -194,6 +195,7 @@ Partial Friend Class frmRankingFiltro
 
     Private Sub EscolheTipo(coluna As eTipoColuna)
         RankingTipo = coluna
+        yQuemeQuem_Campo3Salva = coluna
         LimpaLista()
         For Each botao As Control In FlowLayoutPanel1.Controls
             botao.Enabled = False
