@@ -108,8 +108,9 @@ Partial Friend Class frmTendenciasFiltro
 
         End If
 
-        ' consiste parametros ...
-        yFrequencia_Prossegue = 0 : Consiste_Parametros()
+        ' consiste parametros ... (both flags cleared, as the second row does, so a period
+        ' refused earlier no longer resets the dimension just chosen)
+        yFrequencia_Prossegue = 0 : yFrequencia_Prossegue5 = 0 : Consiste_Parametros()
 
         ' Loading runs only when yFrequencia_Prossegue is still 0 after Consiste_Parametros; it is
         ' reset just before the call so an earlier result cannot block this one.
