@@ -383,9 +383,8 @@ Partial Friend Class frmFotografeFiltro
             imgSetaEsquerda1.Visible = False
             imgSetaAbaixo1.Visible = True
             imagemAguarde.Visible = True
-            Dim inicio As Date = If(dtPeriodoAInicial.Value < dtPeriodoBInicial.Value, dtPeriodoAInicial.Value, dtPeriodoBInicial.Value)
-            Dim fim As Date = If(dtPeriodoAFinal.Value > dtPeriodoBFinal.Value, dtPeriodoAFinal.Value, dtPeriodoBFinal.Value)
-            ListaValores = Await Pesquisa.RetornaListaAsync(Banco, Filtros, coluna, Tipos, inicio, fim, Nothing, Nothing)
+            ListaValores = Await Pesquisa.RetornaListaAsync(Banco, Filtros, coluna, Tipos, dtPeriodoAInicial.Value, dtPeriodoAFinal.Value, Nothing, Nothing,
+                dtPeriodoBInicial.Value, dtPeriodoBFinal.Value)
             List1.DataSource = ListaValores
             imagemAguarde.Visible = False
 
