@@ -52,7 +52,7 @@ Public Class InicializacaoTests
         Next
     End Function
 
-    Private Shared Sub CopiaPasta(origem As String, destino As String)
+    Friend Shared Sub CopiaPasta(origem As String, destino As String)
         Directory.CreateDirectory(destino)
         For Each arquivo In Directory.GetFiles(origem)
             File.Copy(arquivo, Path.Combine(destino, Path.GetFileName(arquivo)))

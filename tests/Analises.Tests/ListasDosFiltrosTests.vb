@@ -64,18 +64,8 @@ Public Class ListasDosFiltrosTests
     Private Shared Async Function IniciaAsync() As Task
         Dim pastaUsuario As String = Path.Combine(Path.GetTempPath(), "analises-tests-" & Guid.NewGuid().ToString("N"))
         Environment.SetEnvironmentVariable("XDG_CONFIG_HOME", pastaUsuario)
-        CopiaPasta(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Cyreren"), Path.Combine(pastaUsuario, "Cyreren"))
+        InicializacaoTests.CopiaPasta(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Cyreren"), Path.Combine(pastaUsuario, "Cyreren"))
         Assert.True(Await Analises.Inicializacao.IniciaAsync())
     End Function
-
-    Private Shared Sub CopiaPasta(origem As String, destino As String)
-        Directory.CreateDirectory(destino)
-        For Each arquivo In Directory.GetFiles(origem)
-            File.Copy(arquivo, Path.Combine(destino, Path.GetFileName(arquivo)))
-        Next
-        For Each pasta In Directory.GetDirectories(origem)
-            CopiaPasta(pasta, Path.Combine(destino, Path.GetFileName(pasta)))
-        Next
-    End Sub
 
 End Class
