@@ -204,9 +204,6 @@ public partial class ClientesView : UserControl, IModulo, INotifyPropertyChanged
         ListaMaisPopulares = ProdutosRecomendadosListas.MaisPopulares(Recomendacoes.MaisPopulares);
         ListaMaiorSatisfacao = ProdutosRecomendadosListas.MaiorSatisfacao(Recomendacoes.MaiorSatisfacao);
         ListaNovosProdutos = ProdutosRecomendadosListas.NovosProdutos(Recomendacoes.NovosProdutos);
-        OnPropertyChanged(nameof(ListaMaisPopulares));
-        OnPropertyChanged(nameof(ListaMaiorSatisfacao));
-        OnPropertyChanged(nameof(ListaNovosProdutos));
     }
 
     /// <summary>
