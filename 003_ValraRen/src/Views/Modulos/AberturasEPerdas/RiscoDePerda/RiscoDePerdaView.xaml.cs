@@ -571,7 +571,7 @@ namespace ValraRen.Views.Modulos.AberturasEPerdas.RiscoDePerda
 
         private void UserControl_Unloaded(object sender, RoutedEventArgs e)
         {
-            Preferencias.GetPreferencias().Avaliacao_PainelVisivel = PainelClienteVisivel;
+            Preferencias.GetPreferencias().RiscoDePerda_PainelClienteVisivel = PainelClienteVisivel;
         }
 
         private void Busca_BuscaFechada(object sender, EventArgs e)

@@ -283,7 +283,7 @@ namespace ValraRen.Views.Modulos.Clientes.Comportamento.FrequenciaDeCompra
 
         private void UserControl_Unloaded(object sender, RoutedEventArgs e)
         {
-            Preferencias.GetPreferencias().Avaliacao_PainelVisivel = PainelClienteVisivel;
+            Preferencias.GetPreferencias().FrequenciaDeCompras_PainelClienteVisivel = PainelClienteVisivel;
         }
 
         private void Busca_BuscaFechada(object sender, EventArgs e) => BuscaVisivel = false;
