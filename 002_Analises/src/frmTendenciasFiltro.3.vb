@@ -133,7 +133,7 @@ Partial Class frmTendenciasFiltro
             yFrequencia_Prossegue = 1
             yFrequencia_Prossegue5 = 1
         End If
-        ' This flag is set to 1 here and cleared before each check. The reset below puts
+        ' This flag is set to 1 here; a list load and btnTudo clear it before their check. The reset below puts
         ' the buttons, list and filter state back to what frmGrafico8 sets up.
         If yFrequencia_Prossegue5 = 1 Then
             LimpaLista()

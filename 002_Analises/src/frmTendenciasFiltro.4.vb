@@ -108,7 +108,7 @@ Partial Friend Class frmTendenciasFiltro
 
         End If
 
-        ' consiste parametros ... (both flags cleared, as the second row does, so a period
+        ' consiste parametros ... (both flags cleared, as btnTudo does, so a period
         ' refused earlier no longer resets the dimension just chosen)
         yFrequencia_Prossegue = 0 : yFrequencia_Prossegue5 = 0 : Consiste_Parametros()
 
