@@ -24,13 +24,11 @@ public record StatusMes(Periodo Mes, eTipoAtividade Status)
         var vendas = database.VendasForaPeriodo.Where(venda => venda.ClienteID == clienteID).ToList();
         var cliente = new ValraRen.Model.Elemento.Cliente(database);
 
-        return database.DataInicialSelecionada.RangeDias(database.DataFinalSelecionada)
-                       .Select(Cyreren.Helpers.Datas.Mes.GetMes)
-                       .Distinct()
+        // RangeMeses clips the last month to the selected final date.
+        return database.DataInicialSelecionada.RangeMeses(database.DataFinalSelecionada)
                        .Select(mes =>
                        {
-                           var data = mes.Final < database.DataFinalSelecionada ? mes.Final : database.DataFinalSelecionada;
-                           var atividade = AtividadeService.GetAtividadeNaData(vendas, [], cliente, configuracoes, data, desconsiderarDevolucoes).FirstOrDefault();
+                           var atividade = AtividadeService.GetAtividadeNaData(vendas, [], cliente, configuracoes, mes.Final, desconsiderarDevolucoes).FirstOrDefault();
                            return new StatusMes(mes, atividade?.TipoAtividade ?? eTipoAtividade.NaoComprou);
                        })
                        .ToList();
