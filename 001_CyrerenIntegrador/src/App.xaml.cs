@@ -23,6 +23,7 @@ namespace Cyreren.Integrador
         protected override async void OnStartup(StartupEventArgs e)
         {
             base.OnStartup(e);
+            SQLiteWrapper.SQLiteNativo.Configura();
 
             // ExcelDataReader needs the legacy code pages (windows-1252) to read .xls files.
             Encoding.RegisterProvider(CodePagesEncodingProvider.Instance);

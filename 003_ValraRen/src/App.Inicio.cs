@@ -26,6 +26,7 @@ namespace ValraRen
         protected override async void OnStartup(StartupEventArgs e)
         {
             base.OnStartup(e);
+            SQLiteWrapper.SQLiteNativo.Configura();
 
             LogService.IniciaLog();
 

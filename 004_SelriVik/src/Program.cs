@@ -10,6 +10,7 @@ internal partial class Program
 {
     static void Main()
     {
+        SQLiteWrapper.SQLiteNativo.Configura();
         try
         {
             // Logging starts first because every later step, including the catch and finally

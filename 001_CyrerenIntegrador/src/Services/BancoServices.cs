@@ -28,16 +28,7 @@ namespace Cyreren.Integrador.Services
                 conexao.Execute(GetScript());
             }
 
-            try
-            {
-                DatabaseHelpers.AplicaSenha(caminhoBanco, licenca);
-            }
-            catch (SQLiteException ex)
-            {
-                // Without the encryption codec the database stays plain, which BancoSQLite opens
-                // through its passwordless fallback.
-                Log.Warning(ex, "[Cria banco]: Banco criado sem senha");
-            }
+            DatabaseHelpers.AplicaSenha(caminhoBanco, licenca);
         }
 
         private static string GetScript()

@@ -82,6 +82,8 @@ namespace Cyreren.Core.Helpers
                 // encrypted.
                 var conn = new SQLiteConnection(GetConnectionString(caminhoBanco));
                 conn.Open();
+                // sqlite3mc does not rekey a plain database in WAL journal mode.
+                conn.Execute("PRAGMA journal_mode=DELETE;");
                 conn.ChangePassword(senhaCriptografada);
                 conn.Close();
             }

@@ -64,8 +64,6 @@ public static class DatabaseHelpers
 
     /// <summary>
     /// Sets the licence-derived password on the file and returns the connection string with it.
-    /// A SQLite build without encryption refuses the password (SQLiteException): the file then
-    /// stays plain, which GetConnectionString opens, and the plain string is returned.
     /// </summary>
     public static string AplicaSenha(string caminhoBanco, string chaveLicenca)
     {
@@ -76,17 +74,12 @@ public static class DatabaseHelpers
             throw new ArgumentException("Licença de uso obrigatória", nameof(chaveLicenca));
 
         var senha = GetSenhaBanco(chaveLicenca);
-        try
+        using (var connection = new SQLiteConnection(GetConnectionString(caminhoBanco, chaveLicenca)))
         {
-            using (var connection = new SQLiteConnection(GetConnectionString(caminhoBanco, chaveLicenca)))
-            {
-                connection.Open();
-                connection.ChangePassword(senha);
-            }
-        }
-        catch (SQLiteException)
-        {
-            return GetStringConexaoSemSenha(caminhoBanco);
+            connection.Open();
+            // sqlite3mc does not rekey a plain database in WAL journal mode.
+            connection.Execute("PRAGMA journal_mode=DELETE;");
+            connection.ChangePassword(senha);
         }
 
         return new SQLiteConnectionStringBuilder { DataSource = caminhoBanco, Password = senha }.ToString();

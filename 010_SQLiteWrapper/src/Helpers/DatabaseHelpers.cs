@@ -43,6 +43,8 @@ namespace SQLiteWrapper.Helpers
                 using (var connection = new SQLiteConnection(GetConnectionString(caminhoBanco)))
                 {
                     connection.Open();
+                    // sqlite3mc does not rekey a plain database in WAL journal mode.
+                    connection.Execute("PRAGMA journal_mode=DELETE;");
                     connection.ChangePassword(senhaCript);
                     connection.Close();
                 }
