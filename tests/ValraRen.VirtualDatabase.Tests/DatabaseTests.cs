@@ -110,6 +110,16 @@ public class DatabaseTests
     }
 
     [Fact]
+    public async Task BancoCriptografadoAbreSoComAChaveDaLicenca()
+    {
+        var caminho = BancoVendas.Cria();
+        Cyreren.Services.Helpers.DatabaseHelpers.AplicaSenha(caminho, "CHAVE-1");
+
+        Assert.Equal(3, (await Database.GetVirtualDatabase(caminho, "CHAVE-1", null!, [], null!)).TodasVendas.Count());
+        await Assert.ThrowsAsync<Exception>(() => Database.GetVirtualDatabase(caminho, "CHAVE-2", null!, [], null!));
+    }
+
+    [Fact]
     public async Task BancoSemVendasLancaEmptyDatabaseException()
     {
         await Assert.ThrowsAsync<EmptyDatabaseException>(() => Database.GetVirtualDatabase(BancoVendas.Cria(comVendas: false), null!));
