@@ -122,7 +122,7 @@ public sealed class ExecucaoAutomaticaTests
         var codigo = await ExecucaoAutomatica.ExecutarAsync(new[] { "importar-arquivo", "-banco", banco, "-vendas", vendas, "-email-log", "alertas@cliente.example" });
 
         Assert.Equal(1, codigo);
-        using (var conexao = new SQLiteConnection($"Data Source={banco};Version=3;"))
+        using (var conexao = new SQLiteConnection($"Data Source={banco};Version=3;Password={Cyreren.Core.Helpers.DatabaseHelpers.GetSenhaBanco(Chave)}"))
         {
             conexao.Open();
             using var comando = new SQLiteCommand("SELECT COUNT(*) FROM Venda", conexao);

@@ -1,3 +1,4 @@
+using System.Data.SQLite;
 using System.Diagnostics;
 using System.Net;
 using System.Net.Sockets;
@@ -6,6 +7,7 @@ using Azure.Storage.Blobs;
 using Cyreren.Core.Helpers;
 using Cyreren.Integrador.Model;
 using Cyreren.Integrador.Services;
+using Dapper;
 using static Integrador.Tests.Vendas;
 
 namespace Integrador.Tests;
@@ -43,8 +45,15 @@ public class NuvemTests(Ambiente ambiente)
             opcoes.EnviarParaANuvem = p.Cloud;
             var resultado = await Importa(FonteDadosFactory.GetFonteDadosFromParametros(args), p.Banco, opcoes);
 
-            // The upload opens the file with the licence's password (this SQLite has no encryption)
-            // and asks the customer ID by licence (the stand-in refuses): nothing is sent.
+            // The import encrypted the file with the licence's password and enabled security (the
+            // customer has an administrator password): the upload passes its validation and stops at
+            // the customer ID asked by licence (the stand-in refuses), so nothing is sent.
+            using (var semSenha = new SQLiteConnection($"Data Source={banco};Version=3;"))
+                Assert.Contains("file is not a database", Assert.Throws<SQLiteException>(() => semSenha.ExecuteScalar("SELECT COUNT(*) FROM Venda")).Message);
+            Assert.Equal(3, Valor<int>(banco, "SELECT COUNT(*) FROM VendaProduto"));
+            Assert.True(Valor<bool>(banco, "SELECT Seguranca_Habilitada FROM X_Seguranca"));
+            var erro = await Assert.ThrowsAsync<Exception>(() => CloudUploadServices.SendDatabaseAsync(banco, Ambiente.Chave));
+            Assert.Equal("Não foi possível validar a licença. Tenta novamente mais tarde.", erro.Message);
             Assert.Equal(eSincronizacaoBanco.Falha, resultado.Cloud);
             Assert.Empty(container.GetBlobs());
 

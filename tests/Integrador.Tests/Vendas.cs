@@ -1,6 +1,7 @@
 using System.Data.SQLite;
 using System.Text;
 using ClosedXML.Excel;
+using Cyreren.Core.Helpers;
 using Cyreren.Integrador.Model.FonteDados;
 using Cyreren.Integrador.Services;
 using Dapper;
@@ -70,7 +71,8 @@ public static class Vendas
 
     public static T Valor<T>(string banco, string sql)
     {
-        using var c = new SQLiteConnection($"Data Source={banco};Version=3;");
+        // The import encrypts the database with the licence's password.
+        using var c = new SQLiteConnection($"Data Source={banco};Version=3;Password={DatabaseHelpers.GetSenhaBanco(Ambiente.Chave)}");
         return c.ExecuteScalar<T>(sql);
     }
 }
