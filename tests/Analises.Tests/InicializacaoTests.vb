@@ -52,6 +52,28 @@ Public Class InicializacaoTests
         Next
     End Function
 
+    ''' <summary>
+    ''' A customer's database encrypted with its licence key's password (007's AplicaSenha, as 001
+    ''' writes it) goes through the start's steps behind the licence check: ValidaBanco, the connection,
+    ''' Tipos, security and a filter list. Without the key it does not open.
+    ''' </summary>
+    <Fact>
+    Public Async Function BancoCriptografadoAbreComAChaveDaLicenca() As Task
+        Const chave As String = "CHAVE-ANALISES-TESTE"
+        Dim caminho As String = Path.Combine(Path.GetTempPath(), "analises-tests-" & Guid.NewGuid().ToString("N") & ".db")
+        File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Cyreren", "Demonstracao.db"), caminho)
+        Cyreren.Core.Helpers.DatabaseHelpers.AplicaSenha(caminho, chave)
+
+        Assert.Equal(Cyreren.Core.Data.eStatusBanco.CompletoCorrompido, Cyreren.Core.Data.ConexaoSQLite.ValidaBanco(caminho, "", False))
+        Assert.Equal(Cyreren.Core.Data.eStatusBanco.CompletoValido, Cyreren.Core.Data.ConexaoSQLite.ValidaBanco(caminho, chave, False))
+        Dim banco As New Cyreren.Core.Data.ConexaoSQLite(caminho, chave)
+        Dim tipos = Cyreren.Core.Model.Tipo.RetornaTipos(banco.StringConexao).ToList()
+        Assert.False(New Cyreren.Core.Seguranca.Seguranca(banco.StringConexao).SegurancaHabilitada)
+        Dim lista = Await Cyreren.Analises.Model.Pesquisas.Pesquisa.RetornaListaAsync(banco, New List(Of Cyreren.Core.Model.Filtro),
+            Cyreren.Core.Model.eTipoColuna.Regiao, tipos, New Date(2025, 1, 1), New Date(2026, 12, 31), Nothing, Nothing)
+        Assert.Equal(4, lista.Count) ' the demo's four regions
+    End Function
+
     Friend Shared Sub CopiaPasta(origem As String, destino As String)
         Directory.CreateDirectory(destino)
         For Each arquivo In Directory.GetFiles(origem)

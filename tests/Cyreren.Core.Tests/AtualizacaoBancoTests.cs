@@ -41,13 +41,14 @@ public class AtualizacaoBancoTests
         // The Integrador's import refuses databases older than 5 (DatabaseUpgradeService).
         await Assert.ThrowsAsync<Exception>(() => DatabaseUpgradeService.AtualizaBancoSeNecessarioAsync(caminho, "CHAVE"));
 
-        // Every schema step runs first; the last one, the password from the licence key, needs
-        // SQLite's codec, which neither e_sqlite3 nor Debian's libsqlite3 has: ChangePassword throws and the file stays plain.
-        await Assert.ThrowsAnyAsync<Exception>(() => DatabaseServices.AtualizaVersaoBancoAsync(caminho, "CHAVE", false));
+        // Every schema step runs first; the last one sets the password from the licence key (sqlite3mc).
+        await DatabaseServices.AtualizaVersaoBancoAsync(caminho, "CHAVE", false);
 
         Assert.Equal(eStatusBanco.CompletoValido, DatabaseServices.ValidaBanco(caminho, "CHAVE", false));
         await DatabaseUpgradeService.AtualizaBancoSeNecessarioAsync(caminho, "CHAVE");
-        using var conexao = new SQLiteConnection("Data Source=" + caminho);
+        // Refused without the password, opened with the licence key's.
+        Assert.True(Cyreren.Core.Helpers.DatabaseHelpers.BancoPossuiSenha(caminho, "CHAVE"));
+        using var conexao = new SQLiteConnection(new SQLiteConnectionStringBuilder { DataSource = caminho, Password = Cyreren.Core.Helpers.DatabaseHelpers.GetSenhaBanco("CHAVE") }.ToString());
         conexao.Open();
         using var comando = new SQLiteCommand("SELECT Venda.Nota || Cliente.NumeroLocalizado || Produto.Campo1ID || X_Usuario.Permite_Visualizar_Valor_1 FROM Venda, Cliente, Produto, X_Usuario;", conexao);
         Assert.Equal("NF-1" + "10" + "1" + "0", comando.ExecuteScalar());

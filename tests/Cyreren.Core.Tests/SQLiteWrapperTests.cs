@@ -25,7 +25,7 @@ public class SQLiteWrapperTests
             using var command = new SQLiteCommand("CREATE TABLE X_VERSAO (VERSAO INTEGER); INSERT INTO X_VERSAO VALUES (5);", connection);
             command.ExecuteNonQuery();
         }
-        // The hashed password fails here (no codec), the plain string is taken.
+        // The hashed password does not open this plain file; the plain string is taken.
         Assert.DoesNotContain("Password", DatabaseHelpers.GetConnectionString(path, "CHAVE-TESTE"));
     }
 }
