@@ -68,13 +68,16 @@ namespace Cyreren.Integrador.DataModel {
         }
 
         /// <summary>
-        /// Unlike Get by ID, this leaves SalvoNoBanco false on the result, so a later Save on it
-        /// inserts rather than updates.
+        /// Like Get by ID, this sets SalvoNoBanco on the result, so a later Save on it
+        /// updates rather than inserts.
         /// </summary>
         public T Get(string nome, string stringConnection) {
             string selectSql = $@"Select * From {NomeTabela} Where Nome = @Nome Limit 1";
             using var connection = new SQLiteConnection(stringConnection);
-            return connection.QueryFirstOrDefault<T>(selectSql, new { Nome = nome });
+            T entidade = connection.QueryFirstOrDefault<T>(selectSql, new { Nome = nome });
+            if (entidade != null)
+                entidade.SalvoNoBanco = true;
+            return entidade;
         }
 
         public void Save(string stringConnection) {
@@ -92,7 +95,7 @@ namespace Cyreren.Integrador.DataModel {
                     Where ID = @ID";
 
 
-            // SalvoNoBanco is true only after GetAll, Get by ID or a successful Save; objects
+            // SalvoNoBanco is true only after GetAll, either Get or a successful Save; objects
             // built with a constructor start false and go to the insert branch.
             if (SalvoNoBanco) {
                 // atualiza
