@@ -62,10 +62,14 @@ namespace Cyreren.Integrador.Helpers.Extensions
             {
                 foreach (var kvp in colunas)
                 {
-                    // GetProperty only resolves a direct property name; a dotted path returns null
-                    // and the cell is written empty.
-                    System.Reflection.PropertyInfo coluna = itemSource.GetType().GetProperty(kvp.TipoColuna);
-                    var conteudo = coluna?.GetValue(itemSource, null) ?? "";
+                    // A dotted path is followed one property at a time; a missing property or a null
+                    // on the way writes the cell empty.
+                    var partes = kvp.TipoColuna.Split('.');
+                    object dono = itemSource;
+                    for (int p = 0; p < partes.Length - 1 && dono != null; p++)
+                        dono = dono.GetType().GetProperty(partes[p])?.GetValue(dono, null);
+                    System.Reflection.PropertyInfo coluna = dono?.GetType().GetProperty(partes[partes.Length - 1]);
+                    var conteudo = coluna?.GetValue(dono, null) ?? "";
 
                     var valorFormatado = GetConteudoFormatado(coluna,conteudo);
 
@@ -191,6 +195,8 @@ namespace Cyreren.Integrador.Helpers.Extensions
             foreach (var kvp in colunas)
             {
                 var titulo = (kvp.Coluna.Header is ColunaTotal) ? ((ColunaTotal)kvp.Coluna.Header).Titulo : kvp.Coluna.Header?.ToString() ?? "";
+                while (table.Columns.Contains(titulo))
+                    titulo += ' ';
                 table.Columns.Add(titulo);
             }
 
@@ -227,11 +233,11 @@ namespace Cyreren.Integrador.Helpers.Extensions
             return ToDataTable(dataGrid, itemSource, (linha, path) =>
             {
                 // Null rows become an empty cell instead of failing in FollowPropertyPath.
-                if (linha == null) return "";
+                if (linha == null) return DBNull.Value;
 
                 var value = FollowPropertyPath(linha, path);
 
-                return value == null ? "" : value;
+                return value == null ? DBNull.Value : value;
             }
             );
 
@@ -290,18 +296,16 @@ namespace Cyreren.Integrador.Helpers.Extensions
                                 // string column.
                                 var linhaBase = itemSource.First();
 
-                                var teste = FollowPropertyPath(linhaBase, path);
-
                                 return new { Coluna = c, NomeCampo = path, TipoColuna = getConteudo(linhaBase, path)?.GetType() ?? typeof(string) };
 
                             })
                             .Where(c => c.Coluna.Visibility == Visibility.Visible)
                             .ToList();
 
-            // A value that is null still throws at GetType, because getConteudo can return null.
+            // getConteudo can return null, which is stored as DBNull.
             object GetConteudoFormatado(object valor)
             {
-                var type = valor.GetType();
+                var type = valor?.GetType();
 
                 // DateTime.MinValue is treated as "no date" and stored as DBNull.
                 if (type == typeof(DateTime)) return (DateTime)valor == DateTime.MinValue ? DBNull.Value : valor;
@@ -315,6 +319,8 @@ namespace Cyreren.Integrador.Helpers.Extensions
             {
                 var titulo = (kvp.Coluna.Header is ColunaTotal) ? ((ColunaTotal)kvp.Coluna.Header).Titulo : kvp.Coluna.Header?.ToString() ?? "";
                 var tipoColuna = GetColumnType(kvp?.TipoColuna ?? typeof(string));
+                while (table.Columns.Contains(titulo))
+                    titulo += ' ';
 
                 table.Columns.Add(titulo, tipoColuna);
             }
@@ -365,7 +371,7 @@ namespace Cyreren.Integrador.Helpers.Extensions
         {
             StringBuilder sb = new StringBuilder();
 
-            // This list includes hidden columns so that index i stays aligned with Row[i].
+            // This list includes hidden columns so that it has one entry per grid column.
             var colunas = dataGrid
                             .Columns
                             .OrderBy(c => c.DisplayIndex)
@@ -396,7 +402,7 @@ namespace Cyreren.Integrador.Helpers.Extensions
 
                     // The raw value is written without the formatting used by
                     // GetConteudoFormatado.
-                    string conteudo = linha.Row[i].ToString() ?? "";
+                    string conteudo = linha.Row[dataGrid.Columns.IndexOf(colunas[i].Coluna)].ToString() ?? "";
 
                     sb.Append($"\"{conteudo.Replace("\"", "")}\";");
                 }
