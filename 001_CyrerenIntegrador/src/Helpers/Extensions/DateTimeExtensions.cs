@@ -59,35 +59,34 @@ namespace Cyreren.Integrador.Helpers.Extensions
             if (ts.Days >= 2)
                 return string.Format("Há {0:N0} dias", ts.Days);
 
-            // Exactly 1 hour or 1 minute falls through to a lower unit, e.g. 1h20m gives "Há 20
-            // minutos".
-            if (ts.Hours > 1)
-                return string.Format("Há {0:N0} horas", ts.Hours);
+            // Under 2 days is shown in whole hours, e.g. 1 day 5 hours gives "Há 29 horas", and
+            // under 1 hour in whole minutes.
+            if (ts.TotalHours >= 1)
+                return string.Format("Há {0:N0} hora{1}", (int)ts.TotalHours, (int)ts.TotalHours == 1 ? "" : "s");
 
-            if (ts.Minutes > 1)
-                return string.Format("Há {0:N0} minutos", ts.Minutes);
+            if (ts.TotalMinutes >= 1)
+                return string.Format("Há {0:N0} minuto{1}", ts.Minutes, ts.Minutes == 1 ? "" : "s");
 
             if (ts.Seconds > 0)
                 return string.Format("Há {0:N0} segundo{1}", ts.Seconds, ts.Seconds == 1 ? "" : "s");
 
             // Any span under one second, including a future one under a second away, is reported
             // as "Agora".
-            if (ts.Seconds == 0)
+            if (ts.TotalSeconds > -1)
                 return "Agora";
 
-            // Future values have a negative span, so Days <= 2 always holds here; the later
-            // branches are never reached, and "Em -3 dias" style text comes out.
-            if (ts.Days <= 2)
-                return string.Format("Em {0:N0} dias", ts.Days);
+            // Future values have a negative span, so each unit is negated before it is shown.
+            if (ts.Days <= -2)
+                return string.Format("Em {0:N0} dias", -ts.Days);
 
-            if (ts.Hours < 1)
-                return string.Format("Em {0:N0} horas", ts.Hours);
+            if (ts.TotalHours <= -1)
+                return string.Format("Em {0:N0} hora{1}", (int)-ts.TotalHours, (int)-ts.TotalHours == 1 ? "" : "s");
 
-            if (ts.Minutes < 1)
-                return string.Format("Em {0:N0} minutos", ts.Minutes);
+            if (ts.TotalMinutes <= -1)
+                return string.Format("Em {0:N0} minuto{1}", -ts.Minutes, -ts.Minutes == 1 ? "" : "s");
 
             if (ts.Seconds < 0)
-                return string.Format("Em {0:N0} segundo{1}", ts.Seconds, ts.Seconds == 1 ? "" : "s");
+                return string.Format("Em {0:N0} segundo{1}", -ts.Seconds, -ts.Seconds == 1 ? "" : "s");
 
             return value.ToString();
         }
