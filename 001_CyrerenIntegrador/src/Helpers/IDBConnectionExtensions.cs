@@ -20,7 +20,7 @@ namespace Cyreren.Integrador.Helpers
                 connection.Open();
                 using (IDbTransaction tr = connection.BeginTransaction())
                 {
-                    await connection.ExecuteAsync(sql);
+                    await connection.ExecuteAsync(sql, transaction: tr);
                     // If ExecuteAsync throws, Commit is skipped and disposing the transaction
                     // rolls it back.
                     tr.Commit();
@@ -39,7 +39,7 @@ namespace Cyreren.Integrador.Helpers
                 connection.Open();
                 using (IDbTransaction tr = connection.BeginTransaction())
                 {
-                    await connection.ExecuteAsync(sql, param);
+                    await connection.ExecuteAsync(sql, param, tr);
                     tr.Commit();
                 }
             }
