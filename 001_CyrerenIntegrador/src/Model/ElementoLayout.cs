@@ -155,9 +155,9 @@ namespace Cyreren.Integrador.Model
 
         public static IEnumerable<ElementoPosicao> GetPosicoesFromLayout(IEnumerable<ElementoLayout> layout)
         {
-            // Every entry is converted whether enabled or not; Habilitado and NomeCampo are not
+            // Only enabled entries are converted; Habilitado and NomeCampo are not
             // kept.
-            return layout.Select(x => new ElementoPosicao(x.Elemento, x.Posicao, x.Tamanho));
+            return layout.Where(x => x.Habilitado).Select(x => new ElementoPosicao(x.Elemento, x.Posicao, x.Tamanho));
         }
 
         protected void OnPropertyChanged(string propertyName)
