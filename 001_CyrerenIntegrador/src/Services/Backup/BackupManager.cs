@@ -16,6 +16,11 @@ namespace Cyreren.Integrador.Services.Backup
 
         public string[] GetAll()
         {
+            if (!Directory.Exists(_directory))
+            {
+                return new string[0];
+            }
+
             return Directory.GetFiles(_directory);
         }
 
