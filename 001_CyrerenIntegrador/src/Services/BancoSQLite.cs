@@ -722,8 +722,8 @@ namespace Cyreren.Integrador.Services
         /// </summary>
         private async Task ApagaBancoAsync()
         {
-            // Errors are logged but not rethrown. A failed wipe therefore does not stop the import
-            // that called it.
+            // Errors are logged and rethrown. A failed wipe therefore stops the import that called
+            // it.
             try
             {
                 Log.Information("[Apaga banco]: Iniciando");
@@ -769,6 +769,7 @@ namespace Cyreren.Integrador.Services
             catch (Exception e)
             {
                 Log.Error(e, "[Apaga banco]: Erro");
+                throw;
             }
             finally
             {
@@ -1096,6 +1097,7 @@ namespace Cyreren.Integrador.Services
                     DELETE FROM PRODUTO WHERE ID NOT IN (SELECT PRODUTOID FROM VENDAPRODUTO);
                     DELETE FROM CLIENTE WHERE ID NOT IN (SELECT CLIENTEID FROM VENDA);
                     DELETE FROM CANAL WHERE ID NOT IN (SELECT CANALID FROM VENDA);
+                    DELETE FROM CORINGA WHERE ID NOT IN (SELECT CORINGAID FROM VENDA);
                     DELETE FROM CIDADE WHERE ID NOT IN (SELECT CIDADEID FROM CLIENTE);
                     DELETE FROM ESTADO WHERE ID NOT IN (SELECT ESTADOID FROM CIDADE);
                     DELETE FROM FILIAL WHERE ID NOT IN (SELECT FILIALID FROM VENDA);
