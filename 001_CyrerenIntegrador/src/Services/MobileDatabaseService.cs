@@ -28,10 +28,12 @@ namespace Cyreren.Integrador.Services
         {
             Serilog.Log.Information("[Cria banco mobile]: Iniciando...");
 
+            string newFilePath = null;
+            string compactedFilePath = null;
             try
             {
                 // The work is done on a copy, so the desktop database is never changed.
-                var newFilePath = BackupDesktopDatabase();
+                newFilePath = BackupDesktopDatabase();
 
                 var connectionString = DatabaseHelpers.GetConnectionString(newFilePath, licenseKey);
                 using (var connection = new SQLiteConnection(connectionString))
@@ -44,7 +46,7 @@ namespace Cyreren.Integrador.Services
                     await connection.OptimizeDatabase();
 
                     // Compaction reads the file after ApplyPermissions has closed the connection.
-                    var compactedFilePath = await CompactDatabase(newFilePath);
+                    compactedFilePath = await CompactDatabase(newFilePath);
 
                     // The compressed file is uploaded, not the .db copy.
                     await UploadDatabase(compactedFilePath, token);
@@ -57,6 +59,18 @@ namespace Cyreren.Integrador.Services
                 Serilog.Log.Error(ex, "[Cria banco mobile]: Erro");
                 // The error is rethrown after logging so that the caller can react to it.
                 throw;
+            }
+            finally
+            {
+                if (newFilePath != null && File.Exists(newFilePath))
+                {
+                    File.Delete(newFilePath);
+                }
+
+                if (compactedFilePath != null && File.Exists(compactedFilePath))
+                {
+                    File.Delete(compactedFilePath);
+                }
             }
 
             #region Métodos locais
