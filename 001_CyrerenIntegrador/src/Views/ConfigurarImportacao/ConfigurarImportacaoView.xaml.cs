@@ -343,7 +343,15 @@ namespace Cyreren.Integrador.Views.ConfigurarImportacao
         return;
       }
 
-      await this.CarregaModeloImportacao(modal.Retorno);
+      try
+      {
+        await this.CarregaModeloImportacao(modal.Retorno);
+      }
+      catch (Exception ex)
+      {
+        _ = System.Windows.MessageBox.Show($"Desculpe, não foi possível carregar o layout selecionado.\n\nDetalhes: {ex.Message}", "Erro ao carregar.", System.Windows.MessageBoxButton.OK, System.Windows.MessageBoxImage.Error);
+        Log.Error(ex, "[Configuração de importação]: Erro ao carregar layout");
+      }
     }
 
     private async System.Threading.Tasks.Task CarregaModeloImportacao(LayoutPredefinido layout)
@@ -457,7 +465,7 @@ namespace Cyreren.Integrador.Views.ConfigurarImportacao
       List<string> GetObrigatoriosPendentes()
       {
         // Collects the enum members marked ObrigatorioAttribute, leaves out CNPJ, and reports
-        // those used by no column. Any column counts, enabled or not.
+        // those used by no enabled column.
         return [.. typeof(eTipoColunaImportacao).GetFields()
                                                .Select(member => new
                                                {
@@ -469,7 +477,7 @@ namespace Cyreren.Integrador.Views.ConfigurarImportacao
                                                .Cast<eTipoColunaImportacao>()
                                                .ToList()
                                                .Where(x => x != eTipoColunaImportacao.CNPJ)
-                                               .Where(x => !Colunas.Any(coluna => coluna.TipoColuna.TipoColuna == x))
+                                               .Where(x => !Colunas.Any(coluna => coluna.Habilitado && coluna.TipoColuna.TipoColuna == x))
                                                .Select(x => x.ToString())];
       }
 
@@ -611,6 +619,11 @@ namespace Cyreren.Integrador.Views.ConfigurarImportacao
 
     private void Renomear(ColunaArquivoImportacao colunaDestino)
     {
+      if (colunaDestino.TipoColuna.TipoColunaBanco == null)
+      {
+        return;
+      }
+
       // First throws if the column's database type is not among RetornaTipos.
       var RenomearColunaView = new RenomearColunaView(Tipo.RetornaTipos(_stringConexaoBanco).First(x => x.TipoColuna == colunaDestino.TipoColuna.TipoColunaBanco));
       _ = RenomearColunaView.ShowDialog();
