@@ -163,6 +163,7 @@ namespace Cyreren.Integrador.Views
             catch (Exception ex)
             {
                 Log.Error(ex, "[Autenticação]: Erro");
+                MessageBox.Show($"Não foi possível entrar no Cyreren Integrador.\n\nDetalhes: {ex.Message}", "Erro ao entrar", MessageBoxButton.OK, MessageBoxImage.Error);
             }
             finally
             {
