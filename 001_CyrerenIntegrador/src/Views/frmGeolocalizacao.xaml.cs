@@ -153,6 +153,10 @@ namespace Cyreren.Integrador.Views
                     LimpaCliente();
                     return;
                 }
+
+                // Works on a copy, so the item in the list stays unchanged until SalvaCliente saves
+                // and the list is reloaded.
+                Cliente = ((Cliente)e.AddedItems[0]).Clone();
             }
             catch (Exception ex)
             {
@@ -160,10 +164,6 @@ namespace Cyreren.Integrador.Views
                 MessageBox.Show("Desculpe, ocorreu um erro ao selecionar o cliente.", "Erro", MessageBoxButton.OK, MessageBoxImage.Error);
                 Close();
             }
-
-            // Works on a copy, so the item in the list stays unchanged until SalvaCliente saves
-            // and the list is reloaded.
-            Cliente = ((Cliente)e.AddedItems[0]).Clone();
 
             bool UsuarioConfirmaSelecao()
             {
@@ -205,7 +205,7 @@ namespace Cyreren.Integrador.Views
 
             var status = localizacoes.GetStatusLocalizacao();
 
-            if (status != eStatusLocalizacao.Geolocalizado)
+            if (status != eStatusLocalizacao.Geolocalizado && status != eStatusLocalizacao.NaoEncontrado)
             {
                 CarregaGeolocalizacaoLocal();
             }
