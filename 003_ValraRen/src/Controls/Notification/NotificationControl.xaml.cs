@@ -18,6 +18,8 @@ namespace ValraRen.Controls.Notification
         /// </summary>
         private const int SEGUNDOS_EM_EXIBICAO = 2;
 
+        private int _notificacaoAtual;
+
         private string _texto = string.Empty;
         public string Texto
         {
@@ -87,6 +89,8 @@ namespace ValraRen.Controls.Notification
         /// </summary>
         public async void ShowNotification(string texto, eTipoNotificacao tipo)
         {
+            int exibicao = ++_notificacaoAtual;
+
             this.Texto = texto;
 
             this.CorDeFundo = Cores[tipo].Fundo;
@@ -102,6 +106,8 @@ namespace ValraRen.Controls.Notification
             (FindResource("SlideInAnimation") as Storyboard)?.Begin();
 
             await Task.Delay(SEGUNDOS_EM_EXIBICAO * 1000);
+            if(exibicao != _notificacaoAtual)
+                return;
 
             // Inicie a animação de saída
             (FindResource("FadeOutAnimation") as Storyboard)?.Begin();
@@ -109,6 +115,8 @@ namespace ValraRen.Controls.Notification
             // Collapse only after a one-second pause so the fade-out can play before the control
             // leaves the layout.
             await Task.Delay(1000);
+            if(exibicao != _notificacaoAtual)
+                return;
             this.Visibility = Visibility.Collapsed;
         }
 
