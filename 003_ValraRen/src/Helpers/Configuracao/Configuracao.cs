@@ -157,10 +157,6 @@ namespace ValraRen.Helpers.Configuracao
                     });
                 }
             }
-            catch
-            {
-                // ignored
-            }
             finally
             {
                 // Closing in finally leaves the shared connection closed for the next Open, even
