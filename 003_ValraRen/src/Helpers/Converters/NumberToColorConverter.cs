@@ -23,13 +23,13 @@ namespace ValraRen.Helpers.Converters
 			}
 			else if (value is float floatValor)
 			{
-				return GetNumericColor((decimal)floatValor);
+				return GetNumericColor(float.IsNaN(floatValor) ? 0 : Math.Sign(floatValor));
 			}
 			else if (value is double doubleValor)
 			{
-				// Casting NaN, infinity or a double beyond the decimal range to decimal throws
-				// OverflowException.
-				return GetNumericColor((decimal)doubleValor);
+				// Only the sign is used, so infinity and doubles beyond the decimal range are
+				// classified without a cast; NaN is treated as neutral.
+				return GetNumericColor(double.IsNaN(doubleValor) ? 0 : Math.Sign(doubleValor));
 			}
 			else if (value is int intValor)
 			{
