@@ -73,11 +73,11 @@ namespace ValraRen.Helpers.Extensions
                 // Cada propriedade deste objeto
                 foreach (var coluna in columns)
                 {
-                    // GetProperty takes a single name, so a dotted binding path finds no property
-                    // and the cell is exported empty.
-                    var pi = tipoObjeto.GetProperty(coluna.TipoColuna);
-                    var conteudo = pi?.GetValue(linha, null) ?? "";
-                    var conteudoFormatado = GetConteudoFormatado(pi, conteudo);
+                    // A dotted binding path is followed segment by segment; a path that names no
+                    // property exports the cell empty.
+                    var pi = GetPropriedade(tipoObjeto, coluna.TipoColuna);
+                    var conteudo = pi != null ? FollowPropertyPath(linha, coluna.TipoColuna) : null;
+                    var conteudoFormatado = GetConteudoFormatado(conteudo != null ? pi : null, conteudo ?? "");
                     csv.Append($"\"{conteudoFormatado.Replace("\"", "")}\";");
                 }
 
@@ -85,6 +85,23 @@ namespace ValraRen.Helpers.Extensions
             }
 
             return csv.ToString();
+        }
+
+        private static PropertyInfo? GetPropriedade(Type tipo, string path)
+        {
+            PropertyInfo? pi = null;
+            foreach (string parte in path.Split('.'))
+            {
+                pi = tipo.GetProperty(parte);
+                if (pi == null)
+                {
+                    return null;
+                }
+
+                tipo = pi.PropertyType;
+            }
+
+            return pi;
         }
 
         /// <summary>
@@ -274,7 +291,12 @@ namespace ValraRen.Helpers.Extensions
             foreach (string propertyPart in path.Split(separator: '.'))
             {
                 // A missing segment makes propertyInfo null and the next line throws; an
-                // intermediate null value makes GetValue throw as well.
+                // intermediate null value ends the walk with null.
+                if (value is null)
+                {
+                    return null;
+                }
+
                 PropertyInfo propertyInfo = type.GetProperty(propertyPart)!;
                 value = propertyInfo.GetValue(value, null);
                 // The declared property type is used for the next step, so a property declared on
@@ -307,8 +329,13 @@ namespace ValraRen.Helpers.Extensions
                         return null;
                     }
 
-                    // Column types come from the first item only, so an empty itemSource throws
-                    // here, and a null first value makes the column a string.
+                    // Column types come from the first item only; an empty itemSource or a null
+                    // first value makes the column a string.
+                    if (itemSource.Count == 0)
+                    {
+                        return new { Coluna = c, Path = path, TipoColuna = typeof(string) };
+                    }
+
                     T firstItem = itemSource.First();
                     var x = FollowPropertyPath(firstItem, path);
 
@@ -396,8 +423,8 @@ namespace ValraRen.Helpers.Extensions
             csv.Append("\n");
 
             int numeroColunas = dataGrid.Columns.Count;
-            // Row cells are read by position, which assumes grid column i matches column i of the
-            // underlying DataRow.
+            // Row cells are read by each grid column's SortMemberPath, which must name a column of
+            // the underlying DataRow.
             foreach (DataRowView linha in dataGrid.Items)
             {
                 // Cada coluna da linha "linha.Row"
@@ -406,7 +433,7 @@ namespace ValraRen.Helpers.Extensions
                     // Só copia o produto se a coluna estiver visível
                     if (columns[i].Coluna.Visibility == Visibility.Visible)
                     {
-                        string valor = $"{linha.Row[i]}";
+                        string valor = $"{linha.Row[columns[i].Coluna.SortMemberPath]}";
                         csv.Append($"\"{valor.Replace("\"", "")}\";");
                     }
                 }
