@@ -53,7 +53,7 @@ namespace ValraRen.Helpers.Extensions
             {
                 ID = (rowGroup.Key as Entidade)?.ID ?? 0,
                 Nome = (rowGroup.Key as Entidade)?.Nome ?? "",
-                Values = columns.GroupJoin(
+                Values = columns.Where(c => c != null).GroupJoin(
                     rowGroup,
                     c => c,
                     r => columnSelector(r),
@@ -124,7 +124,7 @@ namespace ValraRen.Helpers.Extensions
             var r = source.GroupBy(rowSelector.Compile()).AsParallel().Select(rowGroup => new
             {
                 Key = rowGroup.Key,
-                Values = columns.GroupJoin(
+                Values = columns.Where(c => c != null).GroupJoin(
                     rowGroup,
                     c => c,
                     r => columnSelector(r),
