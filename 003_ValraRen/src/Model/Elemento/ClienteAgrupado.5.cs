@@ -29,7 +29,7 @@ public partial class ClienteAgrupado : IElemento, IElementoFiltro
 	/// used.
 	/// </summary>
 	public Dictionary<Entidade, IEnumerable<VirtualDatabase.DataModel.Cliente>> GetClientesPorEntidade(IEnumerable<Venda> vendas, IEnumerable<VendaProduto> vendasProdutos) =>
-		 _virtualDatabase.ClientesForaPeriodo
+		 _virtualDatabase.TodosClientes
 		 .Join(vendas, cliente => cliente.ID, venda => venda.ClienteID, (cliente, venda) => new { cliente, venda })
 		 .GroupBy(a => a.cliente.CnpjInicio, a => a.cliente)
 		 .Select(g => new { g, primeiroCliente = g.First() })
