@@ -15,12 +15,12 @@ public partial class ClienteAgrupado : IElemento, IElementoFiltro
         var vendas = todasAsVendas ? _virtualDatabase.TodasVendas : _virtualDatabase.VendasForaPeriodo;
 
         // The join yields one row per sale, so each group holds a branch once per sale; the child
-        // array and its count repeat branches that have several sales in range.
+        // array keeps each branch only once.
         var clientesFornecedores = (from cliente in clientes join venda in vendas on cliente.ID equals venda.ClienteID select new { cliente, venda })
             .Where(a => a.venda.Emissao >= dataInicial && a.venda.Emissao <= dataFinal)
             .GroupBy(a => a.cliente.CnpjInicio, a => a.cliente)
             .Select(g => new { g, primeiroCliente = g.First() })
-            .Select(a => new { a, clientesFilhos = a.g.ToArray() })
+            .Select(a => new { a, clientesFilhos = a.g.DistinctBy(x => x.ID).ToArray() })
             .Select(a => new ClienteFilial([.. a.clientesFilhos.Select(x => (x.ID, x.Nome))], a.a.primeiroCliente.Nome, a.a.g.Key, a.clientesFilhos.Count()));
 
         var clientesClocal = todasAsVendas ? _virtualDatabase.TodosClientes : _virtualDatabase.ClientesForaPeriodo;
@@ -40,7 +40,7 @@ public partial class ClienteAgrupado : IElemento, IElementoFiltro
         var clientesFornecedores = (from cliente in _virtualDatabase.ClientesForaPeriodo join venda in vendas on cliente.ID equals venda.ClienteID select new { cliente, venda })
             .GroupBy(a => a.cliente.CnpjInicio, a => a.cliente)
             .Select(g => new { g, primeiroCliente = g.First() })
-            .Select(a => new { a, clientesFilhos = a.g.ToArray() })
+            .Select(a => new { a, clientesFilhos = a.g.DistinctBy(x => x.ID).ToArray() })
             .Select(a => new ClienteFilial([.. a.clientesFilhos.Select(x => (x.ID, x.Nome))], a.a.primeiroCliente.Nome, a.a.g.Key, a.clientesFilhos.Count()));
 
         return from clienteAgrupado in clientesFornecedores
