@@ -57,7 +57,7 @@ namespace ValraRen.Model.Elemento
             // Only states with at least one matching sale become keys, so states with no sales in
             // the range are absent rather than mapped to an empty collection.
             return estadosCidadesClientesVendas
-                .Select(g => new { Estado = g.Key, Clientes = g.Select( x=> x) })
+                .Select(g => new { Estado = g.Key, Clientes = g.GroupBy(x => x.ID).Select(x => x.First()) })
                 .ToDictionary(x => (Entidade)x.Estado, x=> x.Clientes);
         }
         /// <summary>
@@ -89,7 +89,7 @@ namespace ValraRen.Model.Elemento
                 .GroupBy(a => a.a.a.estado, a => a.a.cliente);
 
             return estadosCidadesClientesVendas
-                .Select(g => new { Estado = g.Key, Clientes = g.Select(x => x) })
+                .Select(g => new { Estado = g.Key, Clientes = g.GroupBy(x => x.ID).Select(x => x.First()) })
                 .ToDictionary(x => (Entidade)x.Estado, x => x.Clientes);
         }
         /// <summary>
