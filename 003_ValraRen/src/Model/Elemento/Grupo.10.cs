@@ -74,7 +74,7 @@ namespace ValraRen.Model.Elemento
             // Both bounds are inclusive, so equal dates keep a single day. A start after the end
             // yields nothing.
             var query = query4.Where(a => a.a.venda.Emissao >= dataInicial && a.a.venda.Emissao <= dataFinal)
-                .Select(a => ((Entidade)a.a.a.a.grupo, a.cliente));
+                .Select(a => ((Entidade)a.a.a.a.grupo, a.cliente)).Distinct();
 
             return query;
         }
