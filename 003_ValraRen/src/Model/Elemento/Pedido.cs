@@ -334,7 +334,7 @@ namespace ValraRen.Model.Elemento
         {
             var vendas = todasAsVendas ? _virtualDatabase.TodasVendas : _virtualDatabase.Vendas;
             return (from venda in vendas
-                    join cliente in _virtualDatabase.Clientes on venda.ClienteID equals cliente.ID
+                    join cliente in (todasAsVendas ? _virtualDatabase.TodosClientes : _virtualDatabase.Clientes) on venda.ClienteID equals cliente.ID
                     select (venda as Entidade, cliente));
         }
 
