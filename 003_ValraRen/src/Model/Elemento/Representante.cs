@@ -612,20 +612,20 @@ namespace ValraRen.Model.Elemento
         }
 
         /// <summary>
-        /// Uses the default salesperson and customer tables whatever period the given sales cover,
+        /// Uses the ForaPeriodo salesperson and customer tables whatever period the given sales cover,
         /// and deduplicates pairs like the parameterless overload.
         /// </summary>
         public IEnumerable<(Entidade entidade, VirtualDatabase.DataModel.Cliente cliente)> GetQueryClientes(IEnumerable<Venda> vendas, IEnumerable<VendaProduto> vendasProdutos)
         {
             var query =
-                _virtualDatabase.Representantes
+                _virtualDatabase.RepresentantesForaPeriodo
                     .Join(
                         vendas,
                         representante => representante.ID,
                         venda => venda.RepresentanteID,
                         (representante, venda) => new { representante, venda })
                     .Join(
-                        _virtualDatabase.Clientes,
+                        _virtualDatabase.ClientesForaPeriodo,
                         a => a.venda.ClienteID,
                         cliente => cliente.ID,
                         (a, cliente) => new { a.representante, cliente }
