@@ -852,7 +852,8 @@ namespace ValraRen.Model.Elemento
 
             // Retorno
             return from x in query2
-                   select ((VirtualDatabase.DataModel.Entidade)x.a.segmento, x.cliente);
+                   group x.a.venda by new { x.a.segmento, x.cliente } into g
+                   select ((VirtualDatabase.DataModel.Entidade)g.Key.segmento, g.Key.cliente);
         }
 
 
