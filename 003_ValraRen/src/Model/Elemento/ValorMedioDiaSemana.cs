@@ -155,7 +155,7 @@ public class ValorMedioDiaSemana : IElemento, IElementoNumerico
         return _virtualDatabase.Vendas.Join(_virtualDatabase.VendasProduto, venda => venda.ID, vendaProduto => vendaProduto.VendaID, (venda, vendaProduto) => new {venda, vendaProduto}) // Join agora sim!
             .GroupBy(a => getPeriodo(a.venda.Emissao), a => new {a.vendaProduto, a.venda}) // Agrupar por período
             .Select(g => new
-                { Periodo = g.Key, ValorMedio = CalculadoraKPI.ValorMedioPorDiaDaSemana(g.Select(x => x.vendaProduto), g.Select(x => x.venda)) })
+                { Periodo = g.Key, ValorMedio = CalculadoraKPI.ValorMedioPorDiaDaSemana(g.Select(x => x.vendaProduto), g.Select(x => x.venda).Distinct()) })
             .ToDictionary(x => x.Periodo, object(x) => x.ValorMedio);
     }
 
@@ -167,7 +167,7 @@ public class ValorMedioDiaSemana : IElemento, IElementoNumerico
             .Where(a => a.venda.Emissao >= dataInicial && a.venda.Emissao <= dataFinal)
             .GroupBy(a => getPeriodo(a.venda.Emissao), a => new {a.vendaProduto, a.venda}) // Agrupar por período
             .Select(g => new
-                { Periodo = g.Key, ValorMedio = CalculadoraKPI.ValorMedioPorDiaDaSemana(g.Select(x => x.vendaProduto), g.Select(x => x.venda)) })
+                { Periodo = g.Key, ValorMedio = CalculadoraKPI.ValorMedioPorDiaDaSemana(g.Select(x => x.vendaProduto), g.Select(x => x.venda).Distinct()) })
             .ToDictionary(x => x.Periodo, object(x) => x.ValorMedio);
     }
 
@@ -176,7 +176,7 @@ public class ValorMedioDiaSemana : IElemento, IElementoNumerico
         return vendas.Join(vendasProdutos, venda => venda.ID, vendaProduto => vendaProduto.VendaID, (venda, vendaProduto) => new {venda, vendaProduto}) // Join agora sim!
             .GroupBy(a => getPeriodo(a.venda.Emissao), a => new {a.vendaProduto, a.venda}) // Agrupar por período
             .Select(g => new
-                { Periodo = g.Key, ValorMedio = CalculadoraKPI.ValorMedioPorDiaDaSemana(g.Select(x => x.vendaProduto), g.Select(x => x.venda)) })
+                { Periodo = g.Key, ValorMedio = CalculadoraKPI.ValorMedioPorDiaDaSemana(g.Select(x => x.vendaProduto), g.Select(x => x.venda).Distinct()) })
             .ToDictionary(x => x.Periodo, object(x) => x.ValorMedio);
     }
 
