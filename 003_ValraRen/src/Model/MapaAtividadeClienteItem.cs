@@ -27,8 +27,7 @@ public class MapaAtividadeClienteItem : ILocalizavel
 
     /// <summary>
     /// Runs the whole query on a thread-pool thread so the WPF UI thread is not blocked. The result
-    /// is a deferred LINQ query, so the joins run again each time the caller enumerates it, not
-    /// inside Task.Run.
+    /// is materialized into a list inside Task.Run, so the joins run once, not on each enumeration.
     /// </summary>
     public static async Task<IEnumerable<MapaAtividadeClienteItem>> ListaAsync(Database                          virtualDatabase,
                                                                                IEnumerable<ElementoTipoAtividade> clientesTipos)
@@ -124,7 +123,8 @@ public class MapaAtividadeClienteItem : ILocalizavel
                                                                         Visivel              = true,
                                                                         Cliente              = a.a.g.Key.Cliente,
                                                                         TicketMedio          = a.valor / a.a.pedidos
-                                                                    });
+                                                                    })
+                                                        .ToList();
                               });
     }
 }
