@@ -24,12 +24,14 @@ public static class AvaliacaoInteligenteService
 
         // The PLINQ query runs to completion before this method returns, so the returned task is
         // already finished and the caller is held for the whole computation.
+        // A customer without sales has nothing to rate, as in the single-customer view, so it is left out.
         return await Task.FromResult(virtualDatabase.Clientes
+        .Where(vendasPorCliente.ContainsKey)
         .AsParallel()
         .Select(cliente =>
         {
             var vendasCliente = vendasPorCliente[cliente];
-            var vendasProdutosCliente = vendasProdutosPorCliente[cliente];
+            var vendasProdutosCliente = vendasProdutosPorCliente.GetValueOrDefault(cliente) ?? new List<VendaProduto>();
 
             // The customer's own latest sale date is handed to the average ticket score, so that
             // measure is anchored to this customer's last purchase, not to the period end.
