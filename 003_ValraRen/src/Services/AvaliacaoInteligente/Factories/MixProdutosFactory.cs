@@ -81,12 +81,12 @@ public static class MixProdutosFactory
             if (mixCliente <= mixMenor) return Nota.UmaEstrela;
             if (mixCliente >= mixMaior) return Nota.CincoEstrelas;
 
-            // Interpolates against the unwidened range.First/Last, not the adjusted bounds. The
-            // result is offset by 1 so a value of 0 maps to one star.
+            // Interpolates against the adjusted bounds. The result is offset by 1 so a value of 0
+            // maps to one star.
             return (Nota)(MathHelpers.GetParcela(
                              Convert.ToDouble(mixCliente),
-                             Convert.ToDouble(range.First()),
-                             Convert.ToDouble(range.Last()),
+                             Convert.ToDouble(mixMenor),
+                             Convert.ToDouble(mixMaior),
                              5)
                          + 1);
         }
