@@ -146,6 +146,10 @@ public static class AvaliacaoRFVService
         {
             throw new ArgumentNullException(nameof(clienteID));
         }
+        if (!database.TodasVendas.Any(v => v.ClienteID == clienteID))
+        {
+            return new Avaliacao(Nota.ZeroEstrelas, GetDescricaoGeral(Nota.ZeroEstrelas), Nota.ZeroEstrelas, string.Empty, Nota.ZeroEstrelas, string.Empty, Nota.ZeroEstrelas, string.Empty);
+        }
         var (notaUltimaCompra, justificativaUltimaCompra) = GetNotaUltimaCompra(clienteID, database, configuracoesAtividade);
         var (notaFrequenciaCompra, justificativaFrequenciaCompra) = GetNotaFrequenciaCompra(clienteID, database);
         var (notaTicketMedio, justificativaTicketMedio) = GetNotaTicketMedio(clienteID, database);
