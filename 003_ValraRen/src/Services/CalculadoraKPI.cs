@@ -421,10 +421,10 @@ namespace ValraRen.Services
             // Uses DiasAte over all calendar days, not working days, despite the variable name.
             var diasUteis = primeiroDia.DiasAte(ultimoDia);
 
-            // quantidade / diasUteis is integer division and is truncated before
-            // Convert.ToDecimal. For example, 10 / 4 gives 2.
+            // quantidade is converted to decimal before dividing, so the fraction is kept.
+            // For example, 10 / 4 gives 2.5.
             if (diasUteis != 0)
-                return Convert.ToDecimal(quantidade / diasUteis);
+                return Convert.ToDecimal(quantidade) / diasUteis;
 
             return 0;
         }
@@ -914,6 +914,8 @@ namespace ValraRen.Services
 
             var vendasFiltradas = vendasRecuperadas.Where(x => x.Emissao >= dataInicial && x.Emissao <= dataFinal);
 
+            if (!vendasFiltradas.Any()) return 0;
+
             // The filtered sequence must hold at least one sale, because the working-day span
             // takes its Min and Max.
             var diasUteis = GetPeriodoDeVendasEmDiasUteis(vendasFiltradas);
@@ -1219,6 +1221,9 @@ namespace ValraRen.Services
                     tempoDeVidaDoCliente = g.Min().DiasAte(g.Max())
                 });
 
+            if (!tempoDeVidaPorCliente.Any())
+                return 0;
+
             return tempoDeVidaPorCliente.Average(x => x.tempoDeVidaDoCliente);
         }
 
@@ -1291,9 +1296,8 @@ namespace ValraRen.Services
         /// </summary>
         public static decimal PedidosPorCliente(int quantidadePedidos, int quantidadeClientes)
         {
-            // Integer division happens before the conversion to decimal. For example, 7 orders and
-            // 2 clients give 3, not 3.5.
-            return quantidadeClientes == 0 ? 0 : quantidadePedidos / quantidadeClientes;
+            // The division is done in decimal. For example, 7 orders and 2 clients give 3.5.
+            return quantidadeClientes == 0 ? 0 : (decimal)quantidadePedidos / quantidadeClientes;
         }
 
         /// <summary>
