@@ -29,9 +29,8 @@ namespace ValraRen.Services
             var quantidadeClientesB = Convert.ToInt32(quantidadeTotal * percentualClasseB / 100);
             var quantidadeClientesC = Convert.ToInt32(quantidadeTotal - quantidadeClientesB - quantidadeClientesA);
 
-            // These counters are captured by the lazy Select below, so enumerating the result a
-            // second time continues from the old values and yields different positions and
-            // classes.
+            // These counters are captured by the Select below, which is materialized once inside
+            // Task.Run, so every enumeration of the result sees the same positions and classes.
             var posicaoAtual = 0;
 
             var posicao = 0;
@@ -63,6 +62,7 @@ namespace ValraRen.Services
 
                     return cliente;
                 })
+                .ToList()
             );
         }
 
@@ -102,6 +102,7 @@ namespace ValraRen.Services
 
                     return cliente;
                 })
+                .ToList()
             );
         }
 
