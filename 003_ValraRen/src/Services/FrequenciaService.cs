@@ -105,7 +105,7 @@ public static class FrequenciaService
                {
                    ClienteID = a.a.a.a.g.Key,
                    Dias = a.diasComVendas,
-                   Frequencia = Convert.ToDouble(a.a.dias) / (a.diasComVendas - 1)
+                   Frequencia = Convert.ToDouble(a.a.dias) / Math.Max(1, a.diasComVendas - 1)
                });
     }
 }
