@@ -133,14 +133,14 @@ namespace ValraRen.Services.GooglePlaceService
 
             GooglePlaceResponse? googlePlace = System.Text.Json.JsonSerializer.Deserialize<GooglePlaceResponse>(response);
 
-            if (googlePlace == null)
+            if (googlePlace == null || googlePlace.result == null)
             {
                 AddPlaceDetails(cliente.ID, null);
                 return null;
             }
 
             // The result property can be null, for instance when the response reports a status
-            // without a result; the field reads below would then throw.
+            // without a result; that case is cached above as searched with null details.
             GooglePlaceResponseResult Results = googlePlace.result;
 
             #endregion
@@ -315,8 +315,8 @@ namespace ValraRen.Services.GooglePlaceService
             // The only difference between the two lists is photo/photo_reference. Without it
             // PhotoID stays null, and the photo URL cannot be built.
             string fields = complete
-                ? "formatted_address,business_status,name,url,formatted_phone_number,opening_hours,website,photo/photo_reference"
-                : "business_status,formatted_address,name,formatted_phone_number,url,opening_hours,website";
+                ? "formatted_address,business_status,name,url,formatted_phone_number,opening_hours,website,address_components,photo/photo_reference"
+                : "business_status,formatted_address,name,formatted_phone_number,url,opening_hours,website,address_components";
 
             UrlFactory FactoryUrlDetails = new UrlFactory(new(Settings.Endereco("https://maps.googleapis.com/maps/api/place/details/json")));
             FactoryUrlDetails.AddParameter("key", googleKey);
