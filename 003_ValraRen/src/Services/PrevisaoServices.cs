@@ -131,9 +131,11 @@ namespace ValraRen.Services
       var evolucaoPartesPeriodoAnterior = Math.Min((await mediaVendasAnoAnteriorParte2 / await mediaVendasAnoAnteriorParte1).Value, 2);
       var previsaoEvolucaoDoPeriodo = await mediaVendasPeriodoAtual * evolucaoPartesPeriodoAnterior;
 
-      // Only working days from the current end date to the period's last possible day are
-      // projected, whatever the weekend rule used for the averages.
-      var mediaPartesProximoPeriodo = (decimal)periodo.Final.DiasUteisAte(periodo.GetUltimoDiaPossivelPeriodo(periodo.Final)) * previsaoEvolucaoDoPeriodo;
+      // The days from the current end date to the period's last possible day are projected,
+      // counting weekends only when the averages are per calendar day.
+      var mediaPartesProximoPeriodo = (decimal)(possuiVendasFinalDeSemana
+        ? periodo.Final.DiasAte(periodo.GetUltimoDiaPossivelPeriodo(periodo.Final))
+        : periodo.Final.DiasUteisAte(periodo.GetUltimoDiaPossivelPeriodo(periodo.Final))) * previsaoEvolucaoDoPeriodo;
       var previsao = totalnoPeriodo + mediaPartesProximoPeriodo;
 
       // A zero forecast returns null, so the caller falls back to the simple forecast.
@@ -154,10 +156,11 @@ namespace ValraRen.Services
       periodo.Inicial.DiasUteisAte(periodo.Final) < periodo.MaximoDias / 10;
 
     /// <summary>
-    /// About two years of out-of-period history are required. Min and Max throw if there are no
-    /// such sales.
+    /// About two years of out-of-period history are required. No such sales counts as a short
+    /// history.
     /// </summary>
     private static bool PossuiHistoricoCurto(Database virtualDatabase) =>
+      !virtualDatabase.VendasForaPeriodo.Any() ||
       virtualDatabase.VendasForaPeriodo.Min(x => x.Emissao).DiasAte(virtualDatabase.VendasForaPeriodo.Max(x => x.Emissao)) <= 700;
 
     private static bool PossuiPoucosDiasComVendas(Database virtualDatabase, PeriodoCalendario periodo) =>
