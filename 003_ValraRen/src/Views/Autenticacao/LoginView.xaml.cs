@@ -260,9 +260,11 @@ namespace ValraRen.Views.Autenticacao
             var preferencias = Preferencias.GetPreferencias();
             preferencias.Login = txtCodigo.Text;
             preferencias.SalvarSenha = SalvarSenha;
-            // The password is always stored encrypted for this computer. CarregaLogin puts it back
-            // in the field only when SalvarSenha is true.
-            preferencias.Senha = CriptografiaHelpers.EncriptarParaComputadorAtual(txtSenha.Password);
+            // The password is stored encrypted for this computer only when SalvarSenha is true;
+            // otherwise the stored value is cleared.
+            preferencias.Senha = SalvarSenha
+                ? CriptografiaHelpers.EncriptarParaComputadorAtual(txtSenha.Password)
+                : "";
 
             Usuario = usuario;
             Permissoes = permissoes;
