@@ -37,6 +37,8 @@ public partial class BuscaBox: INotifyPropertyChanged
 
    public static readonly DependencyProperty FocoAoExibirProperty = DependencyProperty.Register(nameof(FocoAoExibir), typeof(bool), typeof(BuscaBox), new FrameworkPropertyMetadata(true));
 
+   public static readonly DependencyProperty ValorProperty = DependencyProperty.Register(nameof(Valor), typeof(string), typeof(BuscaBox), new FrameworkPropertyMetadata(string.Empty, FrameworkPropertyMetadataOptions.BindsTwoWayByDefault, OnValorPropertyChanged));
+
    public bool LimpaControleAoEsconder
    {
       get => limpaControleAoEsconder;
@@ -64,18 +66,18 @@ public partial class BuscaBox: INotifyPropertyChanged
    /// </summary>
    public string Valor
    {
-      get => valor;
-      set
-      {
-         if (string.Equals(valor, value, StringComparison.Ordinal))
-            return;
+      get => (string)GetValue(ValorProperty);
+      set => SetValue(ValorProperty, value);
+   }
 
-         valor = value;
-         // PossuiTexto is derived from Valor, so its change is raised together with Valor's.
-         OnPropertyChanged(new PropertyChangedEventArgs(nameof(PossuiTexto)));
-         OnValorChanged();
-         OnPropertyChanged(new PropertyChangedEventArgs(nameof(Valor)));
-      }
+   private static void OnValorPropertyChanged(DependencyObject d, DependencyPropertyChangedEventArgs e)
+   {
+      var busca = (BuscaBox)d;
+      busca.valor = (string)e.NewValue;
+      // PossuiTexto is derived from Valor, so its change is raised together with Valor's.
+      busca.OnPropertyChanged(new PropertyChangedEventArgs(nameof(PossuiTexto)));
+      busca.OnValorChanged();
+      busca.OnPropertyChanged(new PropertyChangedEventArgs(nameof(Valor)));
    }
 
    /// <summary>
