@@ -427,7 +427,7 @@ namespace ValraRen.Views.Controls.CalendarMenu3
 			EhPeriodoCustomizado = e.PeriodoCustomizado;
 			// Compares the selected dates with PeriodoPermitido as it is now. If the allowed
 			// period changes later, this flag is only recomputed on the next selection change.
-			EhPeriodoCompleto = DataInicialSelecionada == PeriodoPermitido.Inicial && DataFinalSelecionada == PeriodoPermitido.Final;
+			EhPeriodoCompleto = PeriodoPermitido is not null && DataInicialSelecionada == PeriodoPermitido.Inicial && DataFinalSelecionada == PeriodoPermitido.Final;
 			// ExibirDataCompleta is read only here. Changing it afterwards has no effect on these
 			// two flags until the panel reports another change.
 			ExibeDataSecundaria = !EhPeriodoCustomizado && ExibirDataCompleta;
