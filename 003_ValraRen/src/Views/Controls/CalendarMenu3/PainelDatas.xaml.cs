@@ -180,9 +180,13 @@ namespace ValraRen.Views.Controls.CalendarMenu3
       if (GetDataAnterior != null)
       {
         var retorno = GetDataAnterior(DataInicialSelecionada, DataFinalSelecionada);
+        var permitido = PeriodoPermitido;
 
         DataAlterada(this, new DataAlteradaEventArgs(
-          retorno.NomePeriodo, retorno.DataInicial, retorno.DataFinal, GetDataAnterior, GetProximaData,
+          retorno.NomePeriodo,
+          permitido != null && permitido.Inicial > retorno.DataInicial ? permitido.Inicial : retorno.DataInicial,
+          permitido != null && permitido.Final < retorno.DataFinal ? permitido.Final : retorno.DataFinal,
+          GetDataAnterior, GetProximaData,
           retorno.PeriodoCustomizado));
       }
     }
