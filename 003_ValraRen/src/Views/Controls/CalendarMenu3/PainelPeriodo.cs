@@ -403,7 +403,7 @@ public partial class PainelPeriodo : UserControl, INotifyPropertyChanged
     {
         // A MinValue on either end means the period has not been filled in yet, so the selection
         // and event are skipped.
-        if (PeriodoPermitido.Inicial == DateOnly.MinValue)
+        if (PeriodoPermitido is null || PeriodoPermitido.Inicial == DateOnly.MinValue)
             return;
         
         if (PeriodoPermitido.Final == DateOnly.MinValue)
