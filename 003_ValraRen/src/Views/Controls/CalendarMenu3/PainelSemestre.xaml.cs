@@ -124,14 +124,19 @@ public partial class PainelSemestre : UserControl, INotifyPropertyChanged
             {
                 // Retorno Semestral.
                 var semestreAtual = Semestre.GetSemestre(Semestre.GetSemestre(dataInicial).Inicial.AddMonths(-6));
+                if (semestreAtual.Final < PeriodoPermitido.Inicial)
+                    semestreAtual = Semestre.GetSemestre(PeriodoPermitido.Inicial);
                 // Stored before the rebuild so the new list marks the semester just reached.
                 // Stepping back from any day of a semester goes to its start minus six months,
-                // which always lands in the previous semester.
+                // which lands in the previous semester, but never before the allowed period.
                 _numeroSemestreSelecionado = semestreAtual.NumeroSemestre;
                 _numeroAnoSelecionado = semestreAtual.Ano;
                 
                 CarregaListaSemestres();
-                return new RetornoMudancaData(semestreAtual.Inicial, semestreAtual.Final, $"{semestreAtual}");
+                return new RetornoMudancaData(
+                    semestreAtual.Inicial < PeriodoPermitido.Inicial ? PeriodoPermitido.Inicial : semestreAtual.Inicial,
+                    semestreAtual.Final > PeriodoPermitido.Final ? PeriodoPermitido.Final : semestreAtual.Final,
+                    $"{semestreAtual}");
             },
             (dataInicial, dataFinal) =>
             {
