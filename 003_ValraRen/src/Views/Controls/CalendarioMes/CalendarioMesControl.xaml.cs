@@ -14,7 +14,7 @@ public partial class CalendarioMesControl : UserControl, INotifyPropertyChanged
 {
     private int _anoVisivel;
 
-    public string RadioGroupName => new Guid().ToString();
+    public string RadioGroupName { get; } = Guid.NewGuid().ToString();
 
     /// <summary>
     /// Setting the same year does nothing, not even a month rebuild. Otherwise both button flags
@@ -114,6 +114,8 @@ public partial class CalendarioMesControl : UserControl, INotifyPropertyChanged
         // Called explicitly because the AnoVisivel setter skips the rebuild when the year is
         // unchanged, even though the period or selection may have changed.
         CarregaListaMeses();
+        OnPropertyChanged(nameof(AnoAnteriorHabilitado));
+        OnPropertyChanged(nameof(ProximoAnoHabilitado));
     }
 
     public void CarregaListaMeses()
