@@ -12,9 +12,9 @@ namespace ValraRen.Views.Controls.CelulaValor;
 /// </summary>
 public partial class CelulaValor : UserControl, INotifyPropertyChanged
 {
-    public static readonly DependencyProperty EstiloProperty = DependencyProperty.Register(nameof(Estilo), typeof(eEstiloTotalColuna), typeof(CelulaValor), new FrameworkPropertyMetadata(default(eEstiloTotalColuna)));
+    public static readonly DependencyProperty EstiloProperty = DependencyProperty.Register(nameof(Estilo), typeof(eEstiloTotalColuna), typeof(CelulaValor), new FrameworkPropertyMetadata(default(eEstiloTotalColuna), (d, e) => ((CelulaValor)d).OnEstiloChanged()));
 
-    public static readonly DependencyProperty ValorProperty = DependencyProperty.Register(nameof(Valor), typeof(object), typeof(CelulaValor), new FrameworkPropertyMetadata(null));
+    public static readonly DependencyProperty ValorProperty = DependencyProperty.Register(nameof(Valor), typeof(object), typeof(CelulaValor), new FrameworkPropertyMetadata(null, (d, e) => ((CelulaValor)d).OnValorChanged()));
 
     /// <summary>
     /// Application.Current must exist and hold a "Texto" resource when the control is constructed;
@@ -44,12 +44,16 @@ public partial class CelulaValor : UserControl, INotifyPropertyChanged
     {
         AtualizaCor();
         AtualizaValorAExibir();
+        PropertyChanged?.Invoke(this, new PropertyChangedEventArgs(nameof(Cor)));
+        PropertyChanged?.Invoke(this, new PropertyChangedEventArgs(nameof(ValorAExibir)));
     }
 
     public void OnEstiloChanged()
     {
         AtualizaCor();
         AtualizaValorAExibir();
+        PropertyChanged?.Invoke(this, new PropertyChangedEventArgs(nameof(Cor)));
+        PropertyChanged?.Invoke(this, new PropertyChangedEventArgs(nameof(ValorAExibir)));
     }
 
     private void AtualizaCor()
