@@ -92,6 +92,8 @@ namespace ValraRen.Views.Controls.ObservacaoCliente
 
         private bool _carregandoObservacoes;
 
+        private int _versaoCarregamento;
+
         public bool CarregandoObservacoes
         {
             get => _carregandoObservacoes;
@@ -147,10 +149,13 @@ namespace ValraRen.Views.Controls.ObservacaoCliente
             // CarregandoObservacoes is set, so the loading flag is not left on.
             var usuarioId = (SessionSettings.Usuario ?? throw new Exception()).Id;
 
+            var versao = ++_versaoCarregamento;
+
             try
             {
                 CarregandoObservacoes = true;
                 var observacoes = await ObservacaoClienteServices.GetAll(CnpjCliente, token);
+                if (versao != _versaoCarregamento) return;
                 // The current user id is passed to each item, which exposes it as
                 // AutorEhUsuarioAtual for editing. Notes are listed newest first.
                 ObservacoesCliente = observacoes
@@ -160,7 +165,8 @@ namespace ValraRen.Views.Controls.ObservacaoCliente
             }
             finally
             {
-                CarregandoObservacoes = false;
+                if (versao == _versaoCarregamento)
+                    CarregandoObservacoes = false;
             }
         }
 
