@@ -112,6 +112,7 @@ public partial class ObservacaoClienteMultiLineControl : UserControl, INotifyPro
     public bool ListaVazia => ObservacoesCliente == null || ObservacoesCliente.Count == 0;
 
     private bool _carregando;
+    private int _versaoCarga;
 
     /// <summary>
     /// true caso estejamos carregando a lista de observações
@@ -178,17 +179,20 @@ public partial class ObservacaoClienteMultiLineControl : UserControl, INotifyPro
     /// </summary>
     private async Task AtualizaAsync()
     {
+        int versao = ++_versaoCarga;
+        Carregando = false;
         Observacao = "";
         if (string.IsNullOrEmpty(CnpjCliente)) return;
         if (VirtualDatabase == null) return;
         if (SessionSettings.Token is not string token) return;
         // A token with no user is treated as an error. The throw happens before Carregando is set,
-        // so the loading flag is left untouched.
+        // so the loading flag is left off.
         int idUsuarioAtual = SessionSettings.Usuario?.Id ?? throw new Exception();
         try
         {
             Carregando = true;
             var enumObservacoesCliente = await ObservacaoClienteServices.GetAll(CnpjCliente, token);
+            if (versao != _versaoCarga) return;
 
             
             // A new list is built on every reload. The reference check in the setter therefore
@@ -201,7 +205,8 @@ public partial class ObservacaoClienteMultiLineControl : UserControl, INotifyPro
         }
         finally
         {
-            Carregando = false;
+            if (versao == _versaoCarga)
+                Carregando = false;
         }
     }
 
