@@ -210,7 +210,7 @@ namespace ValraRen.Views.Controls.PopupCompartilhamento
             }
         }
 
-        private void EnviarEmail_Click(object sender, RoutedEventArgs e)
+        private async void EnviarEmail_Click(object sender, RoutedEventArgs e)
         {
             // With ExibeFiltros, the mail carries the selected date range and the active filters
             // from VirtualDatabase. Otherwise it carries only the module name and the attachment.
@@ -261,7 +261,7 @@ namespace ValraRen.Views.Controls.PopupCompartilhamento
                 Carregando = true;
 
                 var caminhoAnexo = Path.GetTempFileName() + ".xlsx";
-                _ = CreateExcelFile!(caminhoAnexo);
+                await CreateExcelFile!(caminhoAnexo);
 
                 var mailSender = GetMailSender(caminhoAnexo);
 
