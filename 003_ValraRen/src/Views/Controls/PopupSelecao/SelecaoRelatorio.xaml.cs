@@ -358,8 +358,8 @@ namespace ValraRen.Views.Controls.PopupSelecao
         private void Menu_SelectionChanged(object sender, SelectionChangedEventArgs e)
         {
             if (sender is not ListBox menu) return;
-            if (menu.SelectedItem is not eTipoSelecao tipoSelecao) return;
-            _itemMenuSelecionadoOriginal = tipoSelecao;
+            if (menu.SelectedItem is not ItemMenu itemMenu) return;
+            _itemMenuSelecionadoOriginal = itemMenu.TipoSelecao;
         }
 
         public event PropertyChangedEventHandler? PropertyChanged;
