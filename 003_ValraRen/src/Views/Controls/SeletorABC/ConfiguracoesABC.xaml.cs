@@ -173,7 +173,9 @@ public partial class ConfiguracoesABC : UserControl, INotifyPropertyChanged
                     ClasseC = 99 - ClasseA;
                     break;
                 case eClassificacaoABC.ClasseB when ClasseB + ClasseA >= 100:
+                    _iniciado = false;
                     ClasseA = 99 - ClasseB;
+                    _iniciado = true;
                     break;
                 case eClassificacaoABC.ClasseC when ClasseC + ClasseA >= 100:
                     ClasseA = 99 - ClasseC;
