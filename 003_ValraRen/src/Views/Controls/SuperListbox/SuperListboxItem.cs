@@ -1,6 +1,7 @@
 using System;
 using System.Collections.Generic;
 using System.Collections.ObjectModel;
+using System.Collections.Specialized;
 using System.ComponentModel;
 using System.Windows.Media;
 using ValraRen.Helpers;
@@ -20,7 +21,6 @@ namespace ValraRen.Views.Controls.SuperListbox
         public SuperListboxItem()
         {
             Valores = new ObservableCollection<string>();
-            Valores.CollectionChanged += (_, _) => Notify(nameof(PossuiValores));
         }
 
         /// <summary>
@@ -41,7 +41,6 @@ namespace ValraRen.Views.Controls.SuperListbox
             // Copies the sequence into a new collection, so later changes to the source are not
             // reflected. A null sequence throws.
             Valores = new ObservableCollection<string>(valores);
-            Valores.CollectionChanged += (_, _) => Notify(nameof(PossuiValores));
         }
 
         /// <summary>
@@ -55,7 +54,6 @@ namespace ValraRen.Views.Controls.SuperListbox
             Icone = icone;
 
             Valores = new ObservableCollection<string>(valores);
-            Valores.CollectionChanged += (_, _) => Notify(nameof(PossuiValores));
         }
         
         /// <summary>
@@ -147,7 +145,13 @@ namespace ValraRen.Views.Controls.SuperListbox
                 if (Equals(valores, value))
                     return;
 
+                if (valores != null)
+                    valores.CollectionChanged -= OnValoresCollectionChanged;
+
                 valores = value;
+
+                if (valores != null)
+                    valores.CollectionChanged += OnValoresCollectionChanged;
 
                 Notify(nameof(PossuiValores));
                 Notify(nameof(Valores));
@@ -159,6 +163,8 @@ namespace ValraRen.Views.Controls.SuperListbox
         /// raised by the Valores setter.
         /// </summary>
         public bool PossuiValores => Valores.Count > 0;
+
+        private void OnValoresCollectionChanged(object sender, NotifyCollectionChangedEventArgs e) => Notify(nameof(PossuiValores));
 
         /// <summary>
         /// Null when the item was built from an IElemento.
