@@ -67,8 +67,14 @@ namespace ValraRen.Views.Controls.TagCrescimento
             }
         }
 
+        private static void OnCorTextoChanged(DependencyObject dependencyObject, DependencyPropertyChangedEventArgs e)
+        {
+            if (dependencyObject is TagCrescimentoControl controle)
+                controle.OnCorTextoChanged();
+        }
+
         public static readonly DependencyProperty CorTextoProperty =
-            DependencyProperty.Register("CorTexto", typeof(Brush), typeof(TagCrescimentoControl), new FrameworkPropertyMetadata(null));
+            DependencyProperty.Register("CorTexto", typeof(Brush), typeof(TagCrescimentoControl), new FrameworkPropertyMetadata(null, FrameworkPropertyMetadataOptions.None, OnCorTextoChanged));
 
         public Brush CorTexto
         {
