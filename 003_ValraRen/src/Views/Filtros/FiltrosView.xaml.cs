@@ -465,9 +465,11 @@ namespace ValraRen.Views.Filtros
             var elementoSelecionado = GetElementoSelecionado();
             if (elementoSelecionado != null && elementoSelecionado.TipoBanco.HasValue)
             {
-                FiltrosAtuais = await Task.Run(() => FiltroItem.GetEntidadeLista(_virtualDatabase, elementoSelecionado.TipoBanco.Value).ToList(), token);
+                var listaCarregada = await Task.Run(() => FiltroItem.GetEntidadeLista(_virtualDatabase, elementoSelecionado.TipoBanco.Value).ToList(), token);
                 if (token.IsCancellationRequested)
                     return;
+
+                FiltrosAtuais = listaCarregada;
 
                 ListaView = CollectionViewSource.GetDefaultView(FiltrosAtuais);
                 // FiltrosVisiveis is a snapshot of the rows the view shows now. It must be rebuilt
