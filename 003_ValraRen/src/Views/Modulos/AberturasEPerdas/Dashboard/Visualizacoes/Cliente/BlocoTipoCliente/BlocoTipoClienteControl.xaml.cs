@@ -66,6 +66,7 @@ namespace Views.Modulos.AberturasEPerdas.Dashboard.Visualizacoes.Cliente.BlocoTi
             // A zero count shows the default cursor, and any other count shows the hand. At the
             // default value of 0 this callback never runs.
             Cursor = Quantidade == 0 ? null : Cursors.Hand;
+            PropertyChanged?.Invoke(this, new PropertyChangedEventArgs(nameof(Descricao)));
         }
     }
 }
