@@ -60,6 +60,8 @@ namespace Views.Modulos.AberturasEPerdas.Dashboard.Visualizacoes.Cliente.BlocosC
             // Valores must hold all five eTipoAtividade keys, or the indexers below throw
             // KeyNotFoundException. Because the division is float, a zero total yields NaN instead
             // of throwing.
+            if (Valores == null)
+                return;
             var total = Valores.Sum(x => x.Value);
 
             QuantidadeAtivos = Valores[eTipoAtividade.Ativo];
