@@ -821,8 +821,8 @@ public class DashboardAtividadeClienteViewModel : INotifyPropertyChanged
 		AtualizaKPIs(quantidadeClientes, totalPorAtividade[eTipoAtividade.Inativo], clienteTipoAtividades, ct);
 		AtualizaGraficoAtividadeClientes(totalPorAtividade);
 		AtualizaGraficoAtivacaoClientes(quantidadeClientes, totalPorAtividade[eTipoAtividade.Inativo]);
-		AtualizaGraficosHistoricos(clienteTipoAtividades, atividadePorPeriodo, historicoClientes);
-		AtualizaGraficoChurnRateClientesAsync(atividadePorPeriodo, ct);
+		await AtualizaGraficosHistoricos(clienteTipoAtividades, atividadePorPeriodo, historicoClientes);
+		await AtualizaGraficoChurnRateClientesAsync(atividadePorPeriodo, ct);
 	}
 
 	private void AtualizaDatas()
@@ -888,12 +888,12 @@ public class DashboardAtividadeClienteViewModel : INotifyPropertyChanged
 		LTV = GetLTV();
 
 		ct.ThrowIfCancellationRequested();
-		// This uses the same date and settings as the current-activity query in Load, but without
-		// the last-sale filter. It therefore includes customers whose last sale precedes the
+		// This uses the same settings as the current-activity query in Load, but on the day before
+		// the selected start and without the last-sale filter. It therefore includes customers whose last sale precedes the
 		// selected start, and serves as the earlier state for recovered customers.
 		var clientesTiposAtividadesPeriodoAnterior = AtividadeService.GetAtividadeNaData(
 				new ValraRen.Model.Elemento.Cliente(_virtualDatabase),
-				_virtualDatabase.DataFinalSelecionada,
+				_virtualDatabase.DataInicialSelecionada.AddDays(-1),
 				_virtualDatabase.PeriodoSelecionado,
 				_virtualDatabase.PeriodoPermitido,
 				ConfiguracoesAtividade.GetFromPreferences(),
