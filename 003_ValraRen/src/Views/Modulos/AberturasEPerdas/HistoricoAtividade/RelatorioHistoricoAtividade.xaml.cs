@@ -607,7 +607,7 @@ namespace ValraRen.Views.Modulos.AberturasEPerdas.HistoricoAtividade
 
 		private void Visualizacao_FiltrosSelecionadosAlterados(object sender, FiltrosSelecionadosRelatorioEventArgs e)
 		{
-			FiltrosRapidosAlterados.Invoke(sender, e);
+			FiltrosRapidosAlterados?.Invoke(sender, e);
 
 			ClientesSelecionados = e.Filtros.Select(filtro => filtro.Id.Value).ToArray();
 		}
