@@ -244,10 +244,12 @@ public partial class RelatorioHistoricoAtividadeCidade : UserControl, IRelatorio
         catch (OperationCanceledException)
         {
         }
-
-        // Clearing the source here is what lets a waiting call continue. A cancelled run skips
-        // this block, so Carregando stays true until the newer run ends.
-        _cancellationSource = null;
+        finally
+        {
+            // Clearing the source here is what lets a waiting call continue. A cancelled run skips
+            // setting Carregando to false, so Carregando stays true until the newer run ends.
+            _cancellationSource = null;
+        }
     }
 
     private void AtualizaCabecalhos()
