@@ -172,11 +172,13 @@ namespace ValraRen.Views.Modulos.AberturasEPerdas.HistoricoAtividade.Visualizaco
                 catch (OperationCanceledException)
                 {
                 }
-
-                // Reached both after success and after cancellation, which releases the wait loop
+                // Runs after success, cancellation or error, which releases the wait loop
                 // of a newer call. After a cancellation Carregando stays true, because the newer
                 // call now owns the loading state.
-                _cancellationSource = null;
+                finally
+                {
+                    _cancellationSource = null;
+                }
             }
             catch (Exception ex)
             {
