@@ -59,6 +59,7 @@ namespace ValraRen.Views.Modulos.AberturasEPerdas.Movimentacao
         private bool _dataGridVisivel = false;
         private MovimentacaoPeriodo? _periodoSelecionado = null;
         private IEnumerable<DetalheMovimentacao> _detalhes = [];
+        private int _versaoDetalhes;
         private eTipoSelecao _tipoPeriodo;
 
         private bool _novosVisiveis = true;
@@ -1016,6 +1017,7 @@ namespace ValraRen.Views.Modulos.AberturasEPerdas.Movimentacao
 
         private async Task CarregaListaDetalhes()
         {
+            var versao = ++_versaoDetalhes;
             // When no period is selected, the detail list is empty.
             if (PeriodoSelecionado == null)
             {
@@ -1023,16 +1025,19 @@ namespace ValraRen.Views.Modulos.AberturasEPerdas.Movimentacao
                 return;
             }
 
+            var periodo = PeriodoSelecionado.Value.Periodo;
             var historico = await AtividadeService.GetHistoricoElementoAsync(_virtualDatabase.PeriodoPermitido, _virtualDatabase.PeriodoSelecionado, new Cliente(_virtualDatabase), ConfiguracoesAtividade.GetFromPreferences(), Preferencias.GetPreferencias().DesconsiderarDevolucoes);
+            if (versao != _versaoDetalhes)
+                return;
             // This is materialized once, so the filter uses the checkbox state at the time of this
             // call. With no line checkbox ticked, the list comes out empty.
             var tiposAtividades = TiposAtividadesSelecionados().ToArray();
 
             // Both ends of the period are inclusive. The Join keeps only entries whose EntidadeID
             // matches a client in ClientesForaPeriodo. The result is a deferred query: each
-            // enumeration of Detalhes reruns the filters and the join, and reads
-            // PeriodoSelecionado at that moment.
-            Detalhes = historico.Where(x => x.Data >= PeriodoSelecionado.Value.Periodo.Inicial && x.Data <= PeriodoSelecionado.Value.Periodo.Final)
+            // enumeration of Detalhes reruns the filters and the join, using the period that was
+            // selected when this call started.
+            Detalhes = historico.Where(x => x.Data >= periodo.Inicial && x.Data <= periodo.Final)
                 .Where(x => tiposAtividades.Contains(x.TipoAtividade))
                 .Join(_virtualDatabase.ClientesForaPeriodo, item => item.EntidadeID, cliente => cliente.ID, (item, cliente) => new DetalheMovimentacao()
                 {
