@@ -189,11 +189,14 @@ namespace ValraRen.Views.Modulos.AberturasEPerdas.PainelConfigurarAtividade
 
         private void CarregaCombos()
         {
-            MesInativo = _preferencias.Atividade_MesesInativo;
+            var mesesInativo = _preferencias.Atividade_MesesInativo;
+            var mesesQuaseInativo = _preferencias.Atividade_MesesQuaseInativo;
+            var mesesNovo = _preferencias.Atividade_MesesNovo;
+            MesInativo = mesesInativo;
             // This reverses the offset saved in MesesAlterados, so MesInativo must already be set
             // on the line above.
-            MesQuaseInativo = MesInativo - _preferencias.Atividade_MesesQuaseInativo;
-            MesNovo = _preferencias.Atividade_MesesNovo;
+            MesQuaseInativo = MesInativo - mesesQuaseInativo;
+            MesNovo = mesesNovo;
         }
 
         private void ConfigurarAtividade_Click(object sender, RoutedEventArgs e)
