@@ -584,7 +584,14 @@ namespace ValraRen.Views.Modulos.AberturasEPerdas.RiscoDePerda
         /// </summary>
         private async void PainelConfigurarAtividade_ParametrosAtualizados(object sender, EventArgs e)
         {
-            await Atualiza();
+            try
+            {
+                await Atualiza();
+            }
+            catch (Exception erro)
+            {
+                Log.Error(erro, "[Risco de Perda]: Erro");
+            }
         }
 
         private void PainelConfigurarAtividade_BotaoFecharClicado(object sender, EventArgs e)
