@@ -139,7 +139,7 @@ namespace Views.Modulos.Acompanhamento.Controls.AvisoUtimaVenda
         private static void PropriedadeAlterada(DependencyObject? dependencyObject, DependencyPropertyChangedEventArgs e)
         {
             AvisoUltimaVendaControl a = dependencyObject as AvisoUltimaVendaControl;
-            if (a == null)
+            if (a == null || e.NewValue == null)
             {
                 return;
             }
