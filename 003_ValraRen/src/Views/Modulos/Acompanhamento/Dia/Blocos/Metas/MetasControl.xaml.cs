@@ -42,6 +42,8 @@ public partial class MetasControl : System.Windows.Controls.UserControl
     public bool MetasCarregadas { get; private set; }
     public bool PossuiMetas { get; private set; }
 
+    private int _cargaAtual;
+
     public event EventHandler<AdicionarAbaEventArgs>? AdicionarAba;
     
     private static void OnOptionsChanged(DependencyObject dependencyObject, DependencyPropertyChangedEventArgs e)
@@ -68,8 +70,9 @@ public partial class MetasControl : System.Windows.Controls.UserControl
 
     private async Task CarregaMetas(DateOnly data, Database database)
     {
-        // Stays false while loading. The finally block sets it back to true even when the load
-        // fails.
+        // Stays false while loading. The finally block of the latest load sets it back to true
+        // even when that load fails.
+        var carga = ++_cargaAtual;
         MetasCarregadas = false;
         
         try
@@ -99,6 +102,9 @@ public partial class MetasControl : System.Windows.Controls.UserControl
                             data));
                     }));
 
+            if (carga != _cargaAtual)
+                return;
+
             // The order comes from MetaAndamento's default comparison, not from the order the
             // tasks finished in.
             Metas = unsortedMetas
@@ -110,13 +116,15 @@ public partial class MetasControl : System.Windows.Controls.UserControl
         {
             // Null marks a failed load, which is different from an empty list (no targets for the
             // day).
-            Metas = null;
+            if (carga == _cargaAtual)
+                Metas = null;
             
             Log.Error(ex, "[Metas]: Erro");
         }
         finally
         {
-            MetasCarregadas = true;
+            if (carga == _cargaAtual)
+                MetasCarregadas = true;
         }
     }
 
