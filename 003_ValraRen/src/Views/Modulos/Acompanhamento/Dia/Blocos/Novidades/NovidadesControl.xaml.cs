@@ -321,14 +321,14 @@ public partial class NovidadesControl : INotifyPropertyChanged
                     .Join(_virtualDatabase.CidadesForaPeriodo, a => a.cliente.CidadeID, cidade => cidade.ID, (a, cidade) => cidade).Distinct().ToList();
 
                 // These are the candidate cities that have any sale in VendasForaPeriodo dated
-                // other than the day. Because the test is only Emissao != data, later dates count
-                // too. Example: a city with a sale today and one last month is not new.
+                // before the day. Later dates do not count. Example: a city with a sale today and
+                // one last month is not new.
                 var cidadesComVendasAnteriores = cidadesNovas.Join(_virtualDatabase.ClientesForaPeriodo, cidade => cidade.ID, cliente => cliente.CidadeID, (cidade, cliente) => new { cidade, cliente }).
                     Join(_virtualDatabase.VendasForaPeriodo
-                        .Where(x => x.Emissao != data), a => a.cliente.ID,
+                        .Where(x => x.Emissao < data), a => a.cliente.ID,
                         venda => venda.ClienteID, (a, venda) => a.cidade.ID).Distinct().ToArray();
 
-                // A city is new only if its sales fall solely on the day.
+                // A city is new only if it has no sale before the day.
                 CidadesNovas = cidadesNovas.Where(x => !cidadesComVendasAnteriores.Contains(x.ID)).ToList();
             }),
             Task.Run(() =>
@@ -341,12 +341,12 @@ public partial class NovidadesControl : INotifyPropertyChanged
                     .Join(_virtualDatabase.CidadesForaPeriodo, a => a.cliente.CidadeID, cidade => cidade.ID, (a, cidade) => new { a, cidade })
                     .Join(_virtualDatabase.EstadosForaPeriodo, a => a.cidade.EstadoID, estado => estado.ID, (a, estado) => estado).Distinct().ToList();
 
-                // States with any sale on another date, reached through every city and client of
+                // States with any sale on an earlier date, reached through every city and client of
                 // the state. One earlier sale anywhere in the state excludes it.
                 var estadosComVendasAteriores = estadosNovos.Join(_virtualDatabase.CidadesForaPeriodo, estado => estado.ID, cidade => cidade.EstadoID, (estado, cidade) => new { estado, cidade })
                     .Join(_virtualDatabase.ClientesForaPeriodo, a => a.cidade.ID, cliente => cliente.CidadeID, (a, cliente) => new { a.estado, a.cidade, cliente })
                     .Join(_virtualDatabase.VendasForaPeriodo
-                        .Where(x => x.Emissao != data), a => a.cliente.ID,
+                        .Where(x => x.Emissao < data), a => a.cliente.ID,
                         venda => venda.ClienteID, (a, venda) => a.estado.ID).Distinct().ToArray();
 
                 EstadosNovos = estadosNovos.Where(x => !estadosComVendasAteriores.Contains(x.ID)).ToList();
@@ -360,9 +360,9 @@ public partial class NovidadesControl : INotifyPropertyChanged
                 var representantesNovos = vendasDia.Join(_virtualDatabase.RepresentantesForaPeriodo, venda => venda.RepresentanteID, representante => representante.ID, (venda, representante) => representante).Distinct().ToList();
 
                 // This scans all representatives, not only the candidates, for a sale on a date
-                // other than the day.
+                // before the day.
                 var representantesComVendasAnteriores = _virtualDatabase.RepresentantesForaPeriodo
-                    .Join(_virtualDatabase.VendasForaPeriodo.Where(x => x.Emissao != data), representante => representante.ID,
+                    .Join(_virtualDatabase.VendasForaPeriodo.Where(x => x.Emissao < data), representante => representante.ID,
                         venda => venda.RepresentanteID, (representante, venda) => representante.ID).Distinct().ToArray();
 
                 RepresentantesNovos = representantesNovos.Where(x => !representantesComVendasAnteriores.Contains(x.ID)).ToList();
