@@ -116,7 +116,8 @@ namespace ValraRen.Views.Modulos.Acompanhamento.Dia.Blocos.Valor
             // and ")". A negative difference gets its sign from the "C" format.
             EvolucaoSemanaFormatada = variacao == 0 ? "-" : $"{EvolucaoSemana:P0} ({variacaoFormatada})";
 
-            LoadGraficoEvolucaoDia(Options.Dia, Options.VirtualDatabase!);
+            if (Options.VirtualDatabase is not null)
+                LoadGraficoEvolucaoDia(Options.Dia, Options.VirtualDatabase);
         }
 
         private void LoadGraficoEvolucaoDia(DateOnly dia, Database database)
