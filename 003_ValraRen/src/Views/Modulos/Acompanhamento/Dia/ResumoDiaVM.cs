@@ -83,9 +83,10 @@ public partial class ResumoDiaVM : INotifyPropertyChanged
         // Before the first load only the mirror is synced. LoadData sets Data while TelaCarregada
         // is false and then runs the first load itself.
         if (!TelaCarregada) return;
-        if (DataAnterior is null) return;
 
         AtualizaDataAnterior();
+        if (DataAnterior is null) return;
+
         await LoadDiaAsync(Data.Value, DataAnterior!.Value);
     }
 
@@ -431,12 +432,14 @@ public partial class ResumoDiaVM : INotifyPropertyChanged
 
             // The blocks run concurrently on the thread pool, and each sets its own properties.
             // PropertyChanged can therefore be raised off the UI thread.
+            var kpis = CarregaKpis(dia, _vendasDoDia, vendasProdutoDoDia);
             await Task.WhenAll(
-                CarregaKpis(dia, _vendasDoDia, vendasProdutoDoDia),
+                kpis,
                 Task.Run(() =>
                     {
                         // The totals sum product-line values, not sale headers. A day without
                         // sales gives 0.
+                        token.ThrowIfCancellationRequested();
                         ValorTotal = vendasProdutoDoDia.Sum(vp => vp.Valor);
                         ValorAnterior = vendasProdutosDiaAnterior.Sum(vp => vp.Valor);
                         EvolucaoSemana = CalculadoraKPI.Evolucao(ValorTotal, ValorAnterior);
@@ -449,8 +452,9 @@ public partial class ResumoDiaVM : INotifyPropertyChanged
                             vendasProdutosDiaAnterior);
                     }, token),
                 Task.Run(() => { CarregaMaioresPedidos(_vendasDoDia, vendasProdutoDoDia); }, token),
-                Task.Run(() =>
+                Task.Run(async () =>
                     {
+                        await kpis;
                         CarregaGraficoClientes(_vendasDoDia);
                     },
                     token),
@@ -539,7 +543,7 @@ public partial class ResumoDiaVM : INotifyPropertyChanged
             // covers every sale of the client in VendasForaPeriodo. Since the client has none
             // before the day, that means the day's sales and any later ones. Representatives are
             // joined with ", " using their ToString.
-            ClientesAbertos =
+            var clientesAbertos =
             (
                 from clienteNovoID in clientesNovosSelectionados
                 join cliente in _virtualDatabase.ClientesForaPeriodo on clienteNovoID equals cliente.ID
@@ -556,6 +560,8 @@ public partial class ResumoDiaVM : INotifyPropertyChanged
                     g.Sum(x => x.vendaProduto.Valor),
                     g.Key.cidade.Nome + " - " + g.Key.estado.Nome)
             ).OrderByDescending(x => x.ValorInicial).ToList();
+            token.ThrowIfCancellationRequested();
+            ClientesAbertos = clientesAbertos;
 
             // Singular wording only for exactly one client. Zero uses the plural form, for example
             // "0 clientes".
@@ -570,8 +576,10 @@ public partial class ResumoDiaVM : INotifyPropertyChanged
         void CarregaIndicadoresDoDia(DateOnly data, List<Venda> vendasOntem, List<VendaProduto> vendasProdutoOntem,
             List<Venda> vendasDiaAnterior, List<VendaProduto> vendasProdutoDiaAnterior)
         {
-            IndicadoresDoDia = GetIndicadores(vendasOntem, vendasProdutoOntem, vendasDiaAnterior,
+            var indicadores = GetIndicadores(vendasOntem, vendasProdutoOntem, vendasDiaAnterior,
                 vendasProdutoDiaAnterior);
+            token.ThrowIfCancellationRequested();
+            IndicadoresDoDia = indicadores;
 
             var principais = new[]
             {
@@ -597,7 +605,9 @@ public partial class ResumoDiaVM : INotifyPropertyChanged
             ArgumentNullException.ThrowIfNull(_virtualDatabase);
 
             // Ranks the day's 10 largest orders.
-            MaioresPedidos = PedidoItemRanking.GetMaioresPedidos(_virtualDatabase, vendasMes, vendasProdutosMes, 10);
+            var maioresPedidos = PedidoItemRanking.GetMaioresPedidos(_virtualDatabase, vendasMes, vendasProdutosMes, 10);
+            token.ThrowIfCancellationRequested();
+            MaioresPedidos = maioresPedidos;
         }
 
         async Task CarregaKpis(DateOnly data, List<Venda> vendasDia, List<VendaProduto> vendasProdutosDia)
@@ -610,6 +620,7 @@ public partial class ResumoDiaVM : INotifyPropertyChanged
 
 
             // Built after the three lists are awaited, so it carries this day's values.
+            token.ThrowIfCancellationRequested();
             NovidadesOptions = new NovidadesOptions
             {
                 Data = data,
@@ -641,7 +652,9 @@ public partial class ResumoDiaVM : INotifyPropertyChanged
 
             void CarregaNovidadesClientesInativos()
             {
-                ClientesInativos = GetClientesInativos(data).ToList();
+                var inativos = GetClientesInativos(data).ToList();
+                token.ThrowIfCancellationRequested();
+                ClientesInativos = inativos;
             }
         }
 
@@ -663,6 +676,7 @@ public partial class ResumoDiaVM : INotifyPropertyChanged
 
             // Each series holds a single value in an observable collection, and replacing index 0
             // updates the slice. Indices 0 and 1 follow the series order set in IniciaGraficos.
+            token.ThrowIfCancellationRequested();
             _seriesClientesNovos[0] = d;
             _seriesClientesRecorrentes[0] = c;
             SeriesClientesAtendidos[0].Name = textoNovos;
