@@ -53,9 +53,9 @@ namespace ValraRen.Views.Modulos.Acompanhamento.Mes
             // The month is widened to whole calendar days, from the first of Inicial's month to
             // the last of Final's month, so axis labels and series share one day range.
             var primeiroDiaDoMes = mes.Inicial.PrimeiroDiaDoMes();
-            // Computed but not used by the following steps; Max throws if VendasForaPeriodo is
-            // empty.
-            var ultimaVendaNoSistema = _virtualDatabase.VendasForaPeriodo.Max(x => x.Emissao);
+            // Computed but not used by the following steps; an empty VendasForaPeriodo yields the
+            // default value.
+            var ultimaVendaNoSistema = _virtualDatabase.VendasForaPeriodo.Select(x => x.Emissao).DefaultIfEmpty().Max();
             var ultimoDiaDoMes = mes.Final.UltimoDiaDoMes();
 
             CarregarEixoXGraficoEvolucaoMes(primeiroDiaDoMes, ultimoDiaDoMes);
