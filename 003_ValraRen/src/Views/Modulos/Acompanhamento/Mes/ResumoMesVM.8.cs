@@ -48,28 +48,28 @@ namespace ValraRen.Views.Modulos.Acompanhamento.Mes
 				.Join(asrk.asor._virtualDatabase.CidadesForaPeriodo, a => a.cliente.CidadeID, cidade => cidade.ID, (a, cidade) => new { a, cidade })
 				.Join(asrk.asor._virtualDatabase.EstadosForaPeriodo, a => a.cidade.EstadoID, estado => estado.ID, (a, estado) => estado)
 				.Distinct());
-			// IDs of those states that also have any sale dated on or before the first day of the
-			// month. A sale on that first day therefore counts as earlier, so its state is not
-			// reported as new.
+			// IDs of those states that also have any sale dated strictly before the first day of the
+			// month. A sale on that first day therefore does not count as earlier, so its state can
+			// be reported as new.
 			var estadosComVendasAnteriores = new List<int>(estadosComVendasNavegacao
 				.Join(asrk.asor._virtualDatabase.CidadesForaPeriodo, estado => estado.ID, cidade => cidade.EstadoID, (estado, cidade) => new { estado, cidade })
 				.Join(asrk.asor._virtualDatabase.ClientesForaPeriodo, a => a.cidade.ID, cliente => cliente.CidadeID, (a, cliente) => new { a, cliente })
 				.Join(asrk.asor._virtualDatabase.VendasForaPeriodo
-						.Where(x => x.Emissao <= mes.Inicial)
+						.Where(x => x.Emissao < mes.Inicial)
 					, a => a.cliente.ID, venda => venda.ClienteID, (a, venda) => a.a.estado.ID)
 				.Distinct());
-			// A state is new when it sells this month and has no sale up to the month's first day.
+			// A state is new when it sells this month and has no sale before the month's first day.
 			// The ID list is scanned once per state, which is fine for the small number of states.
 			var estadosNovos = estadosComVendasNavegacao.Where(x => !estadosComVendasAnteriores.Contains(x.ID));
 			asrk.asor.EstadosNovos = new List<Estado>(estadosNovos);
 		}
 
 		/// <summary>
-		/// Same date rule as the filter in asrw: on or before the first day of the month.
+		/// Same strict date rule as the filter in asrw.
 		/// </summary>
 		internal bool asrx(Venda x)
 		{
-			return x.Emissao <= mes.Inicial;
+			return x.Emissao < mes.Inicial;
 		}
 
 		internal void asry()
@@ -79,7 +79,7 @@ namespace ValraRen.Views.Modulos.Acompanhamento.Mes
 				.Join(asrk.asor._virtualDatabase.RepresentantesForaPeriodo, venda => venda.RepresentanteID, representante => representante.ID, (venda, representante) => representante)
 				.Distinct());
 			// Reps with any sale strictly before the first day of the month. Here a sale on the
-			// first day does not count as earlier, unlike the state rule.
+			// first day does not count as earlier, as in the state rule.
 			var representantesComVendasAnteriores = new List<int>(asrk.asor._virtualDatabase.RepresentantesForaPeriodo
 				.Join(asrk.asor._virtualDatabase.VendasForaPeriodo
 						.Where(x => x.Emissao < mes.Inicial)
