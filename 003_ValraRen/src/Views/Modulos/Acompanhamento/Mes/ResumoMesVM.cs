@@ -258,25 +258,37 @@ public partial class ResumoMesVM : INotifyPropertyChanged
     /// </summary>
     public async void OnTipoComparacaoMesChanged()
     {
-        if(TipoComparacaoMes == null) return;
-        
-        AtualizaMesAnterior();
+        try
+        {
+            if(TipoComparacaoMes == null) return;
+            
+            AtualizaMesAnterior();
 
-        if(MesAnterior == null) return;
-        
-        if (!TelaCarregada)
-            return;
-        
-        var preferencias = Preferencias.GetPreferencias();
-        // The preference is saved before the Mes check, so a new mode is kept even when there is
-        // no month to reload.
-        preferencias.ResumoMes_TipoComparacao = TipoComparacaoMes.TipoComparacao;
-        preferencias.Salvar();
-        
-        if (Mes is null)
-            return;
-        
-        await LoadMesAsync(Mes, MesAnterior);
+            if(MesAnterior == null) return;
+            
+            if (!TelaCarregada)
+                return;
+            
+            var preferencias = Preferencias.GetPreferencias();
+            // The preference is saved before the Mes check, so a new mode is kept even when there is
+            // no month to reload.
+            preferencias.ResumoMes_TipoComparacao = TipoComparacaoMes.TipoComparacao;
+            preferencias.Salvar();
+            
+            if (Mes is null)
+                return;
+            
+            await LoadMesAsync(Mes, MesAnterior);
+        }
+        catch (Exception e)
+        {
+            MessageBox.Show("Ocorreu um problema ao carregar o Resumo do Mês. Por favor, tente novamente.",
+                "Erro ao abrir",
+                MessageBoxButton.OK,
+                MessageBoxImage.Error);
+
+            Log.Error(e, "[Resumo de Vendas do Mês]: Erro");
+        }
     }
 
     private List<Cliente> _clientesNovos;
