@@ -240,21 +240,21 @@ namespace ValraRen.Views.Modulos.Acompanhamento.Metas.Andamento
             // Com os mesmos status, verifica as datas
             if (this.Status == eStatusMeta.EmAndamento)
             {
-                // Goals in progress are ordered by deadline, earliest first. An equal deadline
-                // returns 1 instead of 0.
-                if (this.Prazo >= other.Prazo)
-                    return 1;
+                // Goals in progress are ordered by deadline, earliest first, and goals sharing a
+                // deadline are ordered by ID, lowest first.
+                if (this.Prazo != other.Prazo)
+                    return this.Prazo.CompareTo(other.Prazo);
                 else
-                    return -1;
+                    return this.ID.CompareTo(other.ID);
             }
             else if (this.Status == eStatusMeta.NaoIniciada)
             {
                 // Goals not yet started are ordered by start date, latest first. A goal starting
                 // on the 20th sorts ahead of one starting on the 10th.
-                if (this.DataInicio < other.DataInicio)
-                    return 1;
+                if (this.DataInicio != other.DataInicio)
+                    return other.DataInicio.CompareTo(this.DataInicio);
                 else
-                    return -1;
+                    return this.ID.CompareTo(other.ID);
             }
             else
             {
@@ -270,10 +270,7 @@ namespace ValraRen.Views.Modulos.Acompanhamento.Metas.Andamento
 
                 else
                 {
-                    if (this.ID >= other.ID)
-                        return 1;
-                    else
-                        return -1;
+                    return this.ID.CompareTo(other.ID);
                 }
             }
         }
