@@ -109,8 +109,13 @@ public class MetaAndamentoValorFactory : MetaAndamentoFactory
             }
 
             // This is the fraction of the goal's time span already used. For example, 10 days into
-            // a 40-day goal gives 0.25. If the start and end dates are the same day, the divisor
-            // is zero, and float division then yields NaN or infinity instead of throwing.
+            // a 40-day goal gives 0.25. If the start and end dates are the same day, that day is
+            // the end date, so the whole span counts as used.
+            if (metaResponse.DataInicio.DiasAte(metaResponse.DataFim) == 0)
+            {
+                return 1;
+            }
+
             return Convert.ToSingle(metaResponse.DataInicio.DiasAte(data)) / metaResponse.DataInicio.DiasAte(metaResponse.DataFim);
         }
 
