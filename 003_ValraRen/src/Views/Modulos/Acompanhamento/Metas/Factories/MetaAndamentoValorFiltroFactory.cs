@@ -110,7 +110,7 @@ namespace ValraRen.Views.Modulos.Acompanhamento.Metas.Factories
             List<MetaFiltroRealizado> AplicarRealizado(eTipo tipoColuna)
             {
 
-                Dictionary<string, decimal> realizadoPorFiltro = GetDicionarioFiltroComValor(tipoColuna, metaResponse.DataInicio, metaResponse.DataFim);
+                Dictionary<string, decimal> realizadoPorFiltro = GetDicionarioFiltroComValor(tipoColuna, metaResponse.DataInicio, data < metaResponse.DataFim ? data : metaResponse.DataFim);
 
                 return metaResponse.Filtros.Filtros.Select(filtro => new MetaFiltroRealizado()
                 {
