@@ -45,9 +45,10 @@ namespace ValraRen.Views.Modulos.Acompanhamento.Metas.NovaMeta
         {
             get
             {
+                decimal valorDecimal;
                 return !string.IsNullOrWhiteSpace(Valor)
-                && decimal.TryParse(Valor.Replace(",", "."), out _)
-                && Convert.ToDouble(Valor.Replace(",", ".")) > 0;
+                && decimal.TryParse(Valor.Replace(",", "."), NumberStyles.Number, new CultureInfo("en-US"), out valorDecimal)
+                && valorDecimal > 0;
             }
         }
         public string DescricaoPeriodoAnoPassado
@@ -114,7 +115,11 @@ namespace ValraRen.Views.Modulos.Acompanhamento.Metas.NovaMeta
 
         void BotaoVoltar_Click(object sender, RoutedEventArgs e)
         {
-            AtualizarMeta();
+            if (!string.IsNullOrWhiteSpace(Valor)
+                && decimal.TryParse(Valor.Replace(",", "."), NumberStyles.Number, new CultureInfo("en-US"), out _))
+            {
+                AtualizarMeta();
+            }
             EtapaAnteriorInvocada?.Invoke(this, EventArgs.Empty);
         }
 
