@@ -414,9 +414,9 @@ namespace ValraRen.Views.Modulos.Acompanhamento.Semana
 
             var filtros = _virtualDatabase.Filtros.ToList();
 
-            // Keeps only representative filters and discards all others, then adds the clicked
-            // one. A representative already in the filters therefore ends up listed twice.
-            filtros.RemoveAll(filtro => filtro.Tipo != eTipo.Representante);
+            // Replaces any representative filters with the clicked one and keeps every other
+            // active filter.
+            filtros.RemoveAll(filtro => filtro.Tipo == eTipo.Representante);
             filtros.Add(new Filtro(eTipo.Representante, representante.ID, representante.Nome));
 
             var config = new ConfiguracoesEvolucaoVendas(eTipoSelecao.Semana, eTipoSelecao.Cliente);
