@@ -18,14 +18,20 @@ namespace ValraRen.Views.Modulos.Acompanhamento.Semana.TipoComparacao
             }
 
             // The year-earlier window starts on the same calendar date, so it usually falls on a
-            // different weekday. Only its start is checked against the allowed period.
+            // different weekday. Its start is checked against the allowed period and its end is capped by it.
             var dataComparacaoInicial = semana.Inicial.AddYears(-1);
+            var dataComparacaoFinal = semana.Final.AddYears(-1);
 
             // Returns null when the shifted start lies outside the allowed period.
             if (periodoPermitido.Inicial <= dataComparacaoInicial && periodoPermitido.Final >= dataComparacaoInicial)
             {
-                // Always a fixed seven days from the start, whatever length the input week has.
-                return new Periodo(dataComparacaoInicial, dataComparacaoInicial.AddDays(6));
+                // Same length as the input week, ending no later than the allowed period.
+                if (dataComparacaoFinal > periodoPermitido.Final)
+                {
+                    dataComparacaoFinal = periodoPermitido.Final;
+                }
+
+                return new Periodo(dataComparacaoInicial, dataComparacaoFinal);
             }
 
             return null;
