@@ -443,10 +443,22 @@ public partial class TabelaControl : UserControl, INotifyPropertyChanged
 
     private async void UserControl_Loaded(object sender, RoutedEventArgs e)
     {
-        await Atualiza();
-        // Set only after the first load finishes, so callbacks never start a second Atualiza in
-        // parallel with it.
-        _carregado = true;
+        try
+        {
+            await Atualiza();
+        }
+        catch (Exception ex)
+        {
+            Log.Error(ex, "[Funil]: Erro");
+
+            MessageBox.Show("Houve um erro ao carregar a coluna do funil. Se o problema persistir, recomendamos reinstalar o Cyreren.", "Erro", MessageBoxButton.OK, MessageBoxImage.Error);
+        }
+        finally
+        {
+            // Set only after the first load finishes, so callbacks never start a second Atualiza in
+            // parallel with it.
+            _carregado = true;
+        }
     }
 
     internal static string GetTextoPercentualTotal(IElemento elementoValor)
