@@ -212,7 +212,7 @@ namespace ValraRen.Views.Modulos.Analise.TabelaDinamica
         {
             if (dataGrid == null) { throw new ArgumentException("Datagrid obrigatório", nameof(dataGrid)); }
             // Export headers: code, row name, then the value column names in dictionary order.
-            var columnNames = new[] { "Código", ElementoLinha.NomeSingular }.Union(_columnNames.Values).ToArray();
+            var columnNames = new[] { "Código", ElementoLinha.NomeSingular }.Concat(_columnNames.Values).ToArray();
             await Helpers.ExcelHelpers.SaveExcelFileAsync(Lista.ToTable(), columnNames, caminho,
                 columnNumber => columnNumber != 0);
         }
