@@ -1855,7 +1855,7 @@ namespace ValraRen.Views.Modulos.Analise.TotaisDeVendas.Visualizacoes
                 // an int shown without decimals.
                 ColunaLitrosHeader = new ColunaTotal(descricaoLitros, totalLitros.FormatAsNumericWithDecimalPlaces(2), eEstiloTotalColuna.Numerico, eCorDestaque.Valor);
 
-                double totalLitrosPercentual = selecaoTodos ? 1 : repositorio.Sum(r => r.Litros);
+                double totalLitrosPercentual = selecaoTodos ? 1 : repositorio.Sum(r => r.LitrosPercentual);
                 ColunaLitrosPercentualHeader = new ColunaTotal($"% {descricaoLitros}", totalLitrosPercentual.FormatAsPercentage(), eEstiloTotalColuna.Percentual, eCorDestaque.Valor);
             }
 
