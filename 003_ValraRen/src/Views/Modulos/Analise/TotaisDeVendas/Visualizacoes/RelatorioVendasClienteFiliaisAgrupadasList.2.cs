@@ -128,7 +128,7 @@ public partial class RelatorioVendasClienteFiliaisAgrupadasList
 			Valor4 = r.valor4,
 			Valor5 = r.valor5,
 			Pedidos = r.qtdVenda,
-			TicketMedio = r.total / r.vendas.Select(v => v.Emissao).Distinct().Count(),
+			TicketMedio = r.total / r.qtdVenda,
 		});
 	}
 }
