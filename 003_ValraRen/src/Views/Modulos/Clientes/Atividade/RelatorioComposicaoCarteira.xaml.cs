@@ -103,10 +103,11 @@ namespace ValraRen.Views.Modulos.Clientes.Atividade
             // This guard matters during load. IniciaRelatorioPadrao sets TipoRelatorio before
             // _tiposAtividades is filled, and CarregaGrafico would then count over a null list.
             // Once the module has started, a type change redraws the chart and rebuilds the report
-            // from the activity list already loaded.
+            // from an activity list reloaded for the new type.
             if (!_moduloIniciado) return;
             try
             {
+                CarregaTiposAtividades();
                 CarregaGrafico(_tiposAtividades);
                 CarregaRelatorio();
             }
@@ -751,7 +752,7 @@ namespace ValraRen.Views.Modulos.Clientes.Atividade
             // only when both have finished.
             await Task.WhenAll(
                 Task.Run(async () => await Relatorio.AtualizaTiposSelecionadosAsync(GetTiposSelecionados(), _tiposAtividades)),
-                Task.Run(() => CarregaGrafico(_tiposAtividades)));
+                Dispatcher.InvokeAsync(() => CarregaGrafico(_tiposAtividades)).Task);
         }
 
         private void UserControl_Unloaded(object sender, RoutedEventArgs e)
