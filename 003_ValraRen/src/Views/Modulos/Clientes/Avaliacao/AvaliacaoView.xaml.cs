@@ -159,9 +159,12 @@ namespace ValraRen.Views.Modulos.Clientes.Avaliacao
                 // Panel visibility is saved on Unloaded and read back here.
                 PainelVisivel = Preferencias.GetPreferencias().Avaliacao_PainelVisivel;
 
-                // On every load this replaces whatever report the constructor created with an RFV
-                // report, then refreshes it.
-                IniciaRelatorio(eTipoRelatorioAvaliacao.RFV);
+                // With permission, on every load this replaces whatever report the constructor created
+                // with an RFV report, then refreshes it.
+                if (PossuiPermissao)
+                {
+                    IniciaRelatorio(eTipoRelatorioAvaliacao.RFV);
+                }
                 await Atualiza();
 
                 // None stops the grid from copying to the clipboard when sharing is not allowed.
