@@ -197,7 +197,17 @@ namespace ValraRen.Views.Modulos.Clientes.CurvaABC
             if (_relatorio == null) return;
             _relatorio.ClassificarPor = ClassificarPor;
             if (_iniciado)
-                await Atualiza();
+            {
+                try
+                {
+                    await Atualiza();
+                }
+                catch (Exception ex)
+                {
+                    Log.Error(ex, "[Curva ABC]: Erro ao selecionar opção de valor");
+                    MessageBox.Show("Desculpe, houve um erro ao atualizar esse relatório.\n\nCaso o problema persiste, tente reinstalar o Cyreren BI.", "Erro", MessageBoxButton.OK, MessageBoxImage.Error);
+                }
+            }
         }
 
         public void OnExibirPercentuaisChanged()
