@@ -396,7 +396,7 @@ public class RelatorioCurvaABCClienteList
                 g.valorTotalCliente,
                 g.dataPrimeiraVendaCliente,
                 g.dataUltimaVendaCliente,
-                TicketMedio = g.valorTotalCliente / g.vendas.Count,
+                TicketMedio = g.valorTotalCliente / g.vendas.Select(v => v.ID).Distinct().Count(),
                 ValorPorMes = g.dataPrimeiraVendaCliente == g.dataUltimaVendaCliente ? g.valorTotalCliente : g.valorTotalCliente / (decimal)g.dataPrimeiraVendaCliente.DiasAte(g.dataUltimaVendaCliente) * 31m,
                 DiasEntrePedidos = CalculaDiasEntrePedidos(g.vendas, g.dataPrimeiraVendaCliente.DiasAte(g.dataUltimaVendaCliente)),
                 TempoDeVida = g.dataPrimeiraVendaCliente.DiasUteisAte(g.dataUltimaVendaCliente),
