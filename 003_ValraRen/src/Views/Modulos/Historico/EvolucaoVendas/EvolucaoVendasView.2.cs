@@ -53,12 +53,12 @@ namespace ValraRen.Views.Modulos.Historico.EvolucaoVendas
 
                 // Nullable double: stays null with no previous value, so the difference label
                 // below is skipped too.
-                var diferenca = evolucao.ValorAnterior == null ? null : Convert.ToDouble(evolucao.Valor) - Convert.ToDouble(evolucao.ValorAnterior);
+                var diferenca = evolucao.ValorAnterior == null ? (double?)null : Convert.ToDouble(evolucao.Valor) - Convert.ToDouble(evolucao.ValorAnterior);
 
                 // Positive and zero differences get a leading "+", and the space after the sign is
                 // kept. A negative sign comes from FormatoTotal itself, e.g. 1500 - 1200 gives "+
                 // 300".
-                var evolucaoValor = evolucao.ValorAnterior == null ? null : new EvolucaoValor(diferenca, $"{(diferenca >= 0 ? "+" : "")} {ValraRen.Comum.EstadoGlobal.ElementoValor.FormatoTotal(diferenca)}", evolucao.Evolucao);
+                var evolucaoValor = evolucao.ValorAnterior == null ? null : new EvolucaoValor(diferenca.Value, $"{(diferenca >= 0 ? "+" : "")} {ValraRen.Comum.EstadoGlobal.ElementoValor.FormatoTotal(diferenca.Value)}", evolucao.Evolucao);
 
                 // Falls back to 0 rather than null, but the result is unused whenever the
                 // year-earlier value is null or years are selected, because of the same check
