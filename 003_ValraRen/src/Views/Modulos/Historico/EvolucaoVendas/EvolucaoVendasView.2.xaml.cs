@@ -95,7 +95,10 @@ namespace ValraRen.Views.Modulos.Historico.EvolucaoVendas
                 EstaProcessando = false;
                 DataGridVisivel = true;
 
-                (System.Windows.Application.Current as App).TemaAlterado += async(s, a) => await AtualizaGraficoAsync(_evolucao);
+                (System.Windows.Application.Current as App).TemaAlterado -= App_TemaAlterado;
+                (System.Windows.Application.Current as App).TemaAlterado += App_TemaAlterado;
+                Unloaded -= EvolucaoVendasView_Unloaded;
+                Unloaded += EvolucaoVendasView_Unloaded;
 
                 TelemetriaStorage.RegistrarEvento("Relatório de evolução de período por mês");
 
@@ -111,6 +114,16 @@ namespace ValraRen.Views.Modulos.Historico.EvolucaoVendas
                 // Set in finally so the module counts as started even when loading failed.
                 _moduloIniciado = true;
             }
+        }
+
+        private async void App_TemaAlterado(object sender, eCorTema e)
+        {
+            await AtualizaGraficoAsync(_evolucao);
+        }
+
+        private void EvolucaoVendasView_Unloaded(object sender, System.Windows.RoutedEventArgs e)
+        {
+            (System.Windows.Application.Current as App).TemaAlterado -= App_TemaAlterado;
         }
 
         void IniciaTamanhoGrafico()
