@@ -98,17 +98,38 @@ namespace ValraRen.Views.Modulos.Historico.LinhaDoTempo
         /// </summary>
         public async void OnPeriodoAtualChanged()
         {
-            if (Iniciado) await Atualiza();
+            try
+            {
+                if (Iniciado) await Atualiza();
+            }
+            catch (Exception)
+            {
+                // Atualiza has already logged the error.
+            }
         }
 
         public async void OnTotalAtualChanged()
         {
-            if (Iniciado) await Atualiza();
+            try
+            {
+                if (Iniciado) await Atualiza();
+            }
+            catch (Exception)
+            {
+                // Atualiza has already logged the error.
+            }
         }
 
         public async void OnExibirAtualChanged()
         {
-            if (Iniciado) await Atualiza();
+            try
+            {
+                if (Iniciado) await Atualiza();
+            }
+            catch (Exception)
+            {
+                // Atualiza has already logged the error.
+            }
         }
 
         public Model.eModulo TipoModulo => Model.eModulo.RelatorioEvolucaoLinhaDoTempo;
