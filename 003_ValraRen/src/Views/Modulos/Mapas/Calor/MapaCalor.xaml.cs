@@ -288,8 +288,9 @@ namespace ValraRen.Views.Modulos.Mapas.Calor
                               ? eFormatoValor.Numerico
                               : eFormatoValor.Dinheiro;
 
-            // The lambda reads _clientes when it runs, so it shares the most recently loaded list.
-            var sharingMapa = new MapSharingCalor(async () => await Task.Run(() => _clientes.Cast<ILocalizavel>()),
+            // The lambda reads _clientes when it runs, so it shares the most recently loaded list;
+            // before the map has loaded one, it loads the list itself.
+            var sharingMapa = new MapSharingCalor(async () => (_clientes ?? (await Model.MapaCalor.ListaAsync(VirtualDatabase, TipoMapa)).ToList()).Cast<ILocalizavel>(),
                                                     formatoValor, nomeTipoMapa); // Tipo de exportação que deve ser usada
 
             new frmPublicarInternet(
