@@ -372,11 +372,19 @@ namespace ValraRen.Views.Modulos.Mapas.CurvaABC
             // The fields are assigned before Atualiza because CarregaMapaAsync reads them.
             // Preferences are saved only after the rebuild, so a failed rebuild leaves them
             // unsaved.
-            this._classeA = e.ClasseA;
-            this._classeB = e.ClasseB;
-            this._classeC = e.ClasseC;
-            await Atualiza();
-            SalvaPreferencias();
+            try
+            {
+                this._classeA = e.ClasseA;
+                this._classeB = e.ClasseB;
+                this._classeC = e.ClasseC;
+                await Atualiza();
+                SalvaPreferencias();
+            }
+            catch (Exception ex)
+            {
+                Log.Error(ex, "[Mapa de Curva ABC]: Erro ao alterar percentuais");
+                MessageBox.Show("Desculpe, houve um erro ao gerar o Mapa de Curva ABC.\n\nCaso o problema persista, tente reinstalar o Cyreren BI.", "Erro", MessageBoxButton.OK, MessageBoxImage.Error);
+            }
         }
 
         private async void BotaoSelecaoVisualizar_SelecaoAlterada(object sender, EventArgs e)
