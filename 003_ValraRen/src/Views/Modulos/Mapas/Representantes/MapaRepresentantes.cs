@@ -237,7 +237,14 @@ namespace ValraRen.Views.Modulos.Mapas.Representantes {
                 return;
             }
 
-            var mapSharing = GetMapaCompartilhado();
+            MapSharingBase mapSharing;
+            try {
+                mapSharing = GetMapaCompartilhado();
+            }
+            catch (ArgumentException) {
+                MessageBox.Show("Não há clientes para compartilhar no momento.", "Compartilhamento não disponível", MessageBoxButton.OK, MessageBoxImage.Warning);
+                return;
+            }
 
             var licenca = await LicencaStorage.GetLicencaAsync();
 
