@@ -296,7 +296,7 @@ namespace ValraRen.Views.Modulos.Representantes.Atendimentos.PainelAtendimentos
                             {
                                 ConfiguracoesPedidosView configuracoesPedido = new(this.Parametros.VirtualDatabase.Vendas.Where(x => x.RepresentanteID == atendimento.RepresentanteID).OrderByDescending(x => x.Emissao).Select(x => x.ID).FirstOrDefault());
 
-                                PaginaView pagina = new(eModulo.Pedidos, null, filtros, ultimoMes);
+                                PaginaView pagina = new(eModulo.Pedidos, configuracoesPedido, filtros, ultimoMes);
                                 this.AdicionarAba?.Invoke(this, new AdicionarAbaEventArgs(pagina));
                             }
                         },
