@@ -69,8 +69,25 @@ public partial class BlocoValoresControl : UserControl
 
     public void AtualizaParametros()
     {
-        // Setting BlocoValorParams to null therefore throws here.
-        ArgumentNullException.ThrowIfNull(BlocoValorParams, nameof(BlocoValorParams));
+        // Setting BlocoValorParams to null clears the displayed values.
+        if (BlocoValorParams is null)
+        {
+            Imagem = null;
+            Titulo = string.Empty;
+            Subtitulo = string.Empty;
+            Valor = 0;
+            Crescimento = 0;
+            ValorFormatado = string.Empty;
+            Itens = [];
+            CorValor = (SolidColorBrush)Application.Current.FindResource("Texto");
+            ValorMaximo = 0;
+            CorGrafico = Brushes.Transparent;
+            TipoRanking = default;
+            NomePeriodo = string.Empty;
+            NomePeriodoAnterior = string.Empty;
+            Observacao = string.Empty;
+            return;
+        }
 
         Imagem = BlocoValorParams.ValorDados.Imagem;
         Titulo = BlocoValorParams.ValorDados.Titulo;
