@@ -379,13 +379,14 @@ namespace ValraRen.Views.Modulos.Vendas.Analise.HistoricoKPIs
             AtualizaDescricoesEAjudas();
 
             // The history is awaited before the other parts start, because it may change
-            // TipoGraficoHistorico. The totals, rankings and top sales table then load in
-            // parallel.
+            // TipoGraficoHistorico. The totals load next, because the rankings divide by
+            // ValorTotal, and then the rankings and top sales table load in parallel.
             await AtualizaHistoricoAsync();
+
+            await AtualizaTotaisAsync();
 
             await Task.WhenAll(new List<Task>()
             {
-                AtualizaTotaisAsync(),
                 AtualizaRankingsAsync(),
                 AtualizaTabelaMaioresVendasAsync()
             });
@@ -723,7 +724,7 @@ namespace ValraRen.Views.Modulos.Vendas.Analise.HistoricoKPIs
                         .Select(x => new EntidadeValor(x.Item1, x.Item2, elementoValor.FormatoTotal((double)x.Item2), (float)x.Item2 / total));
 
                     ColunaTotalEntidade = new ColunaTotal(ElementoSelecionado.NomePlural, "");
-                    PercentualMaximoRankingTabela = TabelaMaioresVendas.Max(x => x.Percentual);
+                    PercentualMaximoRankingTabela = TabelaMaioresVendas.Any() ? TabelaMaioresVendas.Max(x => x.Percentual) : 0;
                 }
                 CarregandoTabelaMaioresVendas = false;
             });
