@@ -548,6 +548,7 @@ namespace ValraRen.Views.Pagina
         private void ExibirAguardeComAtraso()
         {
             //Configura atraso para exibir o aguarde
+            _timerPesquisa?.Stop();
             _timerPesquisa = new DispatcherTimer() { Interval = new TimeSpan(0, 0, 0, 0, 1500) };
             _timerPesquisa.Tick += (eSender, eArgs) =>
             {
