@@ -175,8 +175,8 @@ internal partial class Program
     private static void ValidateRecentUsage()
     {
         var usoUltimoAcesso = UtilityServices.GetUltimoAcessoAoSistema();
-        // If none of the product folders holds a file, GetUltimoAcessoAoSistema throws and the
-        // general catch in Main ends the run.
+        // If none of the product folders holds a file, the last access is DateTime.MinValue,
+        // which counts as no recent use.
         double diasSemUsar = (DateTime.Now - usoUltimoAcesso).TotalDays;
 
         var ultimaImportacaoOptional = SettingsServices.GetUltimaImportacao();

@@ -18,6 +18,6 @@ public static class UtilityServices
                 .SelectMany(diretorio => new DirectoryInfo(diretorio).GetFiles())
                 .Select(file => file.LastWriteTime)
                 .OrderByDescending(data => data)
-                .First();
+                .FirstOrDefault();
     }
 }
