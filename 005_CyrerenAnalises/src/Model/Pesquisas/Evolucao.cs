@@ -167,7 +167,7 @@ namespace Cyreren.Analises.Model.Pesquisas
             sql.AppendLine("Where ");
             // Rows from the current period and from the same dates a year earlier both come back
             // from one query. They are told apart only by their Emissao year.
-            sql.AppendLine("((Date(Venda.Emissao) Between @DataInicialAtual AND @DataFinalAtual) or (Venda.Emissao Between @DataInicialPassado AND @DataFinalPassado)) ");
+            sql.AppendLine("((Date(Venda.Emissao) Between @DataInicialAtual AND @DataFinalAtual) or (Date(Venda.Emissao) Between @DataInicialPassado AND @DataFinalPassado)) ");
             parametros.Add("DataInicialAtual", strDataInicialAtual);
             parametros.Add("DataFinalAtual", strDataFinalAtual);
             parametros.Add("DataInicialPassado", strDataInicialPassado);
@@ -306,7 +306,7 @@ namespace Cyreren.Analises.Model.Pesquisas
 
             // Only the current period is filled; dates from the year before stay only where the
             // query returned rows.
-            for (DateTime data = periodoInicial; data <= periodoFinal; data = incremento(data))
+            for (DateTime data = considerarMesmoMes ? periodoInicial : new DateTime(periodoInicial.Year, periodoInicial.Month, 1); data <= periodoFinal; data = incremento(data))
             {
                 // A date missing from the query result is filled with zeros, so the chart has a
                 // point for every day or month. The match is an exact DateTime comparison, so a
