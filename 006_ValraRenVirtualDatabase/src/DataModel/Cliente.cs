@@ -155,6 +155,7 @@ public class Cliente : Entidade
             Campo3ID = this.Campo3ID,
             Campo4ID = this.Campo4ID,
             Campo5ID = this.Campo5ID,
+            StatusLocalizacaoID = this.StatusLocalizacaoID,
             
         };
     }
