@@ -198,13 +198,15 @@ namespace ValraRen.VirtualDatabase.DataModel
             ).Distinct();
 
         public override Entidade Clone() =>
-            new Cliente
+            new ClienteFilial
             {
                 ID = ID,
                 Nome = Nome,
                 Visivel = Visivel,
                 VisivelForaDoPeriodo = VisivelForaDoPeriodo,
-                CnpjInicio = CnpjInicio
+                CnpjInicio = CnpjInicio,
+                Clientes = Clientes?.ToArray(),
+                Filiais = Filiais
             };
 
         /// <summary>
