@@ -19,7 +19,8 @@ namespace ValraRen.VirtualDatabase.DataModel
             virtualDatabase.TodosCoringas;
 
         /// <summary>
-        /// This overload reads the current selection sets: VendasProduto, Vendas and Coringas.
+        /// This overload reads the current selection sets (VendasProduto, Vendas and Coringas) when
+        /// apenasFiltrados is set, and the full sets otherwise.
         /// </summary>
         public async override Task<IEnumerable<EntidadeVendaProduto>> GetVendasProdutosAsync(
             Database virtualDatabase,
@@ -27,10 +28,15 @@ namespace ValraRen.VirtualDatabase.DataModel
         ) =>
             await Task.Run(
                 () =>
-                    from vendasProdutos in virtualDatabase.VendasProduto
-                    join vendas in virtualDatabase.Vendas
+                    from vendasProdutos in
+                        apenasFiltrados
+                            ? virtualDatabase.VendasProduto
+                            : virtualDatabase.TodasVendasProduto
+                    join vendas in
+                        apenasFiltrados ? virtualDatabase.Vendas : virtualDatabase.TodasVendas
                         on vendasProdutos.VendaID equals vendas.ID
-                    join coringas in virtualDatabase.Coringas
+                    join coringas in
+                        apenasFiltrados ? virtualDatabase.Coringas : virtualDatabase.TodosCoringas
                         on vendas.CoringaID equals coringas.ID
                     select new EntidadeVendaProduto
                     {
