@@ -241,7 +241,7 @@ namespace ValraRen.VirtualDatabase.DataModel
                     // condition.
                     if (tipoAtual != null)
                     {
-                        if (j > 0)
+                        if (!principalString.EndsWith('('))
                             principalString += " AND ";
 
                         // Collects all values of this type within the current set only; values
@@ -253,6 +253,9 @@ namespace ValraRen.VirtualDatabase.DataModel
                         principalString += $" {tipoAtual.Tabela}.{tipoAtual.NomeColunaValor} IN ({string.Join(",", permissoesFiltradas.Select(f => "'" + Convert.ToString(f.Valor)?.Replace("'", "''") + "'"))}) ";
                     }
                 }
+                // A set whose types all lack a match adds no condition, so its group holds an always-true one.
+                if (principalString.EndsWith('('))
+                    principalString += " 1=1 ";
             }
 
             if (principalString != "")
