@@ -20,7 +20,7 @@ namespace Cyreren.Core.Model
 
         /// <summary>
         /// Two filters are equal when Tipo and Valor match; Id is ignored. Comparing with null or
-        /// with a non-Filtro throws ArgumentException instead of returning false.
+        /// with a non-Filtro returns false.
         /// </summary>
         public override bool Equals(object obj)
         {
@@ -29,7 +29,7 @@ namespace Cyreren.Core.Model
             if (item != null)
                 return this.Tipo.Equals(item.Tipo) && this.Valor.Equals(item.Valor);
             else
-                throw new System.ArgumentException();
+                return false;
         }
 
         /// <summary>
