@@ -149,6 +149,8 @@ public class Ano : PeriodoCalendario, IComparable<Ano>, IComparable
     {
         var inicial = data <= periodoPermitido.Inicial ? data : periodoPermitido.Inicial;
         var final = data >= periodoPermitido.Final ? data : periodoPermitido.Final;
+        inicial = inicial.Year < data.Year ? new DateOnly(data.Year, 1, 1) : inicial;
+        final = final.Year > data.Year ? data.UltimoDiaDoAno() : final;
         return new Ano(new Periodo(inicial, final));
     }
 }
