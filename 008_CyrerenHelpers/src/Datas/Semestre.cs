@@ -228,7 +228,7 @@ namespace Cyreren.Helpers.Datas
             return new Semestre(this.NumeroSemestre, this.Ano - 1);
         }
 
-        public override int MaximoDias => 183;
+        public override int MaximoDias => 184;
 
         public override DateOnly GetUltimoDiaPossivelPeriodo(DateOnly data)
         {
