@@ -1,6 +1,7 @@
 using Cyreren.Core.API;
 using Cyreren.Integrador.Exceptions;
 using Cyreren.Integrador.Model;
+using Cyreren.Integrador.Model.ColunaDestino;
 using Cyreren.Integrador.Repositories;
 using Cyreren.Integrador.Services;
 using Dapper;
@@ -137,6 +138,33 @@ public class ImportacaoTests(Ambiente ambiente)
         Assert.Equal(1, Valor<int>(banco, "SELECT COUNT(*) FROM Cliente"));
         Assert.Equal("Matriz", Valor<string>(banco, "SELECT Nome FROM Filial"));
         await Assert.ThrowsAsync<Exception>(() => IntegracaoServices.ExcluirVendasAsync(banco, Ambiente.Chave, p.DataFinal, p.DataInicial.AddDays(-1)));
+    }
+
+    [Fact]
+    public async Task ExcluirPeriodo_ApagaOCoringaSemVendasEDesligaADimensao()
+    {
+        // A layout and a file with one more column, mapped to Coringa, as the user configures them.
+        var preferencias = PreferenciasServices.GetPreferencias();
+        preferencias.Importacao.LayoutImportacao.Add(new LayoutImportacaoItem(eTipoColunaImportacao.Coringa, 20));
+        PreferenciasServices.SavePreferencias(preferencias);
+        try
+        {
+            var banco = NovoBanco(Pasta);
+            var arquivo = Path.Combine(Pasta, $"vendas-{Guid.NewGuid():N}.csv");
+            File.WriteAllLines(arquivo, Marco().Prepend(Cabecalho).Select((l, i) => string.Join(";", l) + ";" + (i == 0 ? "Coringa" : i < 3 ? "Balcão" : "Entrega")), System.Text.Encoding.Latin1);
+            await Importa(FonteDadosFactory.GetFonteDadosFromArquivo(arquivo), banco, Opcoes());
+            Assert.True(Valor<bool>(banco, "SELECT Habilitado FROM X_TIPOS WHERE Nome = 'Coringa'"));
+
+            await IntegracaoServices.ExcluirVendasAsync(banco, Ambiente.Chave, new DateTime(2024, 3, 6), new DateTime(2024, 3, 6));
+
+            Assert.Equal("Balcão", Valor<string>(banco, "SELECT group_concat(Nome) FROM Coringa"));
+            Assert.False(Valor<bool>(banco, "SELECT Habilitado FROM X_TIPOS WHERE Nome = 'Coringa'"));
+        }
+        finally
+        {
+            preferencias.Importacao.LayoutImportacao.Remove(preferencias.Importacao.LayoutImportacao.Count - 1);
+            PreferenciasServices.SavePreferencias(preferencias);
+        }
     }
 
     [Fact]
