@@ -146,7 +146,14 @@ namespace Cyreren.Integrador.Services
             // Each customer's upload therefore lands under one fixed name.
             string newFilename = customerID.ToString() + "_v2";
 
-            await UploadZipFileToCloudAsyc(localFile, newFilename);
+            try
+            {
+                await UploadZipFileToCloudAsyc(localFile, newFilename);
+            }
+            finally
+            {
+                File.Delete(localFile);
+            }
         }
 
         private async static Task<int> GetCustomerID(string customerKey) => await CrmApiServices.GetIdFromKeyLicenceAsync(customerKey);
@@ -160,6 +167,7 @@ namespace Cyreren.Integrador.Services
                 // the licence key as password.
                 var lzmaFile = await CompactHelpers.CompactLZMAFile(localFile);
                 var zipFile = CompactHelpers.CompactZipFile(lzmaFile, password, true);
+                File.Delete(lzmaFile);
                 Log.Information("[Compacta banco]: Compactado com sucesso");
                 return zipFile;
             }
