@@ -70,11 +70,11 @@ public static class DateTimeHelpers
         if (ts.Days >= 2)
             return GetDescricaoPassado(ts.Days);
 
-        if (ts.Hours > 1)
-            return string.Format("Há {0:N0} horas", ts.Hours);
+        if (ts.TotalHours >= 1)
+            return string.Format("Há {0:N0} hora{1}", (int)ts.TotalHours, (int)ts.TotalHours == 1 ? "" : "s");
 
-        if (ts.Minutes > 1)
-            return string.Format("Há {0:N0} minutos", ts.Minutes);
+        if (ts.TotalMinutes >= 1)
+            return string.Format("Há {0:N0} minuto{1}", ts.Minutes, ts.Minutes == 1 ? "" : "s");
 
         if (ts.Seconds > 0)
             return string.Format("Há {0:N0} segundo{1}", ts.Seconds, ts.Seconds == 1 ? "" : "s");
