@@ -56,7 +56,10 @@ namespace Cyreren.Integrador.DataModel
             string query = @"Select * From Cidade Where Nome = @nomeCidade AND EstadoID = @estadoID Limit 1";
             using (SQLiteConnection connection = new SQLiteConnection(stringConnection))
             {
-                return connection.QueryFirstOrDefault<Cidade>(query, new { nomeCidade, estadoID });
+                Cidade cidade = connection.QueryFirstOrDefault<Cidade>(query, new { nomeCidade, estadoID });
+                if (cidade != null)
+                    cidade.SalvoNoBanco = true;
+                return cidade;
             }
         }
     }
