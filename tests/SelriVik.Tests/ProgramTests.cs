@@ -96,6 +96,14 @@ public class ProgramTests : IClassFixture<CrmApiFixture>, IDisposable
         Call("ValidateRecentUsage");
     }
 
+    [Fact]
+    public void WithoutAnyUsageFileTheRunStopsForLackOfRecentUse()
+    {
+        Assert.False(Directory.Exists(PastasPadrao.GetPastaAnalises()));
+
+        Assert.Throws<SistemaSemUsoException>(() => Call("ValidateRecentUsage"));
+    }
+
     [Theory]
     [InlineData(0.5, 0, true)]
     [InlineData(1.5, 3.9, false)]
