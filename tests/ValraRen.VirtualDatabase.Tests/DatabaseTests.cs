@@ -90,6 +90,19 @@ public class DatabaseTests
     }
 
     [Fact]
+    public async Task CoringaSemApenasFiltradosLeTambemAsVendasForaDoFiltro()
+    {
+        var db = await Carrega();
+        await db.AdicionaFiltrosAsync([new Filtro(eTipo.Cliente, 2, "Alfa Rio")]);
+
+        var todas = await new Coringa().GetVendasProdutosAsync(db, false);
+        var filtradas = await new Coringa().GetVendasProdutosAsync(db, true);
+
+        Assert.Equal([1, 2, 3, 4], todas.Select(e => e.VendaProduto!.ID).Order());
+        Assert.Equal([3], filtradas.Select(e => e.VendaProduto!.ID));
+    }
+
+    [Fact]
     public async Task ConsultaPorRedeDeClientesUsaOsFiltrosDadosETodasAsLinhas()
     {
         var db = await Carrega();
