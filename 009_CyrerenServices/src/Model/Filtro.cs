@@ -20,7 +20,7 @@ public class Filtro
         if (obj is Filtro filtro)
             return this.Tipo.Equals(filtro.Tipo) && Id == filtro.Id && Valor!.Equals(filtro.Valor);
         else
-            throw new ArgumentException();
+            return false;
     }
 
     public override int GetHashCode()
