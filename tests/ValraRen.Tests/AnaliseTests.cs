@@ -76,6 +76,38 @@ public class AnaliseTests
     }
 
     [Fact]
+    public async Task AvaliacaoRfvDeClienteQueNuncaComprou()
+    {
+        var db = await Carrega();
+
+        // Delta never bought: no rating instead of a failure.
+        Assert.Equal(Nota.ZeroEstrelas, AvaliacaoRFVService.GetFromCliente(4, db, Configuracoes).NotaAtividade);
+    }
+
+    [Fact]
+    public async Task KpisDeUmPeriodoSemVendasEMediaComFracao()
+    {
+        var db = await Carrega();
+        DateOnly inicio = new(2023, 1, 1), fim = new(2023, 12, 31);
+
+        Assert.Equal(0d, CalculadoraKPI.PedidosPorDiaDaSemana(db, inicio, fim));
+        Assert.Equal(0d, CalculadoraKPI.TempoDeVidaMedioPorCliente(db, inicio, fim));
+        Assert.Equal(3.5m, CalculadoraKPI.PedidosPorCliente(7, 2));
+    }
+
+    [Fact]
+    public async Task FrequenciaDeClienteDeUmSoDiaDeCompra()
+    {
+        var db = await Carrega();
+
+        // Gama bought on a single day: no gap between purchases, so the frequency is 0.
+        var gama = FrequenciaService.GetFrequenciaCompraClientesEmDias(db, null).Single(x => x.ClienteID == 3);
+
+        Assert.Equal(1, gama.Dias);
+        Assert.Equal(0d, gama.Frequencia);
+    }
+
+    [Fact]
     public async Task ChanceDePerdaDeClienteNovoEInativo()
     {
         // The chance reads the user's preferences through the container, as the program does.
