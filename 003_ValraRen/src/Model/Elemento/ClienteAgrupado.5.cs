@@ -12,14 +12,14 @@ public partial class ClienteAgrupado : IElemento, IElementoFiltro
 		var vendas = todasAsVendas ? _virtualDatabase.TodasVendas : _virtualDatabase.VendasForaPeriodo;
 
 		// The join yields one row per sale, so a customer with several sales in range appears
-		// several times in its group; the count and the ClienteFilial child list include those
-		// repeats.
+		// several times in its group; Distinct keeps each branch once in the ClienteFilial child
+		// list and count.
 		return clientes
 			 .Join(vendas, cliente => cliente.ID, venda => venda.ClienteID, (cliente, venda) => new { cliente, venda })
 			 .Where(a => a.venda.Emissao >= dataInicial && a.venda.Emissao <= dataFinal)
 			 .GroupBy(a => a.cliente.CnpjInicio, a => a.cliente)
 			 .Select(g => new { g, primeiroCliente = g.First() })
-			 .Select(a => new { a, clientesFilhos = a.g.Select(clienteFilho => (clienteId: clienteFilho.ID, clienteNome: clienteFilho.Nome)).ToArray() })
+			 .Select(a => new { a, clientesFilhos = a.g.Select(clienteFilho => (clienteId: clienteFilho.ID, clienteNome: clienteFilho.Nome)).Distinct().ToArray() })
 			 .Select(a => new { ClienteFilial = new ClienteFilial(a.clientesFilhos, a.a.primeiroCliente.Nome, a.a.g.Key, a.clientesFilhos.Count()), Clientes = a.a.g.Select(x => x) })
 			 .ToDictionary(x => (Entidade)x.ClienteFilial, x => x.Clientes);
 	}
@@ -33,7 +33,7 @@ public partial class ClienteAgrupado : IElemento, IElementoFiltro
 		 .Join(vendas, cliente => cliente.ID, venda => venda.ClienteID, (cliente, venda) => new { cliente, venda })
 		 .GroupBy(a => a.cliente.CnpjInicio, a => a.cliente)
 		 .Select(g => new { g, primeiroCliente = g.First() })
-		 .Select(a => new { a, clientesFilhos = a.g.Select(clienteFilho => (clienteId: clienteFilho.ID, clienteNome: clienteFilho.Nome)).ToArray() })
+		 .Select(a => new { a, clientesFilhos = a.g.Select(clienteFilho => (clienteId: clienteFilho.ID, clienteNome: clienteFilho.Nome)).Distinct().ToArray() })
 		 .Select(a => new { ClienteFilial = new ClienteFilial(a.clientesFilhos, a.a.primeiroCliente.Nome, a.a.g.Key, a.clientesFilhos.Count()), Clientes = a.a.g.Select(x => x) })
 		 .ToDictionary(x => (Entidade)x.ClienteFilial, x => x.Clientes);
 
