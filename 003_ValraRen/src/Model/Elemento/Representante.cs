@@ -579,8 +579,8 @@ namespace ValraRen.Model.Elemento
         }
 
         /// <summary>
-        /// Unlike the other overloads, this one does not group, so a pair appears once per matching
-        /// sale in the range. Callers that count customers must deduplicate.
+        /// Like the other overloads, grouping by the pair keeps each (salesperson, customer) pair
+        /// once, however many sales in the range link them.
         /// </summary>
         public IEnumerable<(Entidade entidade, VirtualDatabase.DataModel.Cliente cliente)> GetQueryClientes(DateOnly dataInicial, DateOnly dataFinal, bool todasAsVendas)
         {
@@ -606,7 +606,8 @@ namespace ValraRen.Model.Elemento
                         (a, cliente) => new { a.representante, a.venda, cliente }
                     )
                     .Where(a => a.venda.Emissao >= dataInicial && a.venda.Emissao <= dataFinal)
-                    .Select(a => ((Entidade)a.representante, a.cliente));
+                    .GroupBy(a => new { a.representante, a.cliente })
+                    .Select(g => ((Entidade)g.Key.representante, g.Key.cliente));
 
             return query;
         }
