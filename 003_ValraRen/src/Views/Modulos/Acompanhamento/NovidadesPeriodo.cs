@@ -8,7 +8,7 @@ namespace ValraRen.Views.Modulos.Acompanhamento;
 /// <summary>
 /// The "news" of a week or a month, by the day summary's rules stretched to the period: clients
 /// that became new (first sale) or were recovered (came back) in it, clients whose last sale lies
-/// exactly the inactivity months before a day of it, and the cities, states and reps whose only
+/// exactly the inactivity months before a day of it, and the cities, states and reps whose first
 /// sales fall inside it.
 /// </summary>
 public record NovidadesPeriodo(List<Cliente> ClientesNovos, List<Cliente> ClientesRecuperados, List<Cliente> ClientesInativos,
@@ -35,8 +35,8 @@ public record NovidadesPeriodo(List<Cliente> ClientesNovos, List<Cliente> Client
             .Where(a => a.atividade.TipoAtividade == eTipoAtividade.Inativo && inativacao.PossuiData(a.atividade.UltimaVenda))
             .Select(a => a.cliente).ToList();
 
-        // Sales outside the period: an entity that has any is not new.
-        var vendasFora = database.VendasForaPeriodo.Where(venda => !periodo.PossuiData(venda.Emissao)).ToList();
+        // Sales before the period: an entity that has any is not new.
+        var vendasFora = database.VendasForaPeriodo.Where(venda => venda.Emissao < periodo.Inicial).ToList();
         var clientesFora = vendasFora.Select(venda => venda.ClienteID).ToHashSet();
         var cidadesFora = database.ClientesForaPeriodo.Where(cliente => clientesFora.Contains(cliente.ID)).Select(cliente => cliente.CidadeID).ToHashSet();
         var estadosFora = database.CidadesForaPeriodo.Where(cidade => cidadesFora.Contains(cidade.ID)).Select(cidade => cidade.EstadoID).ToHashSet();
