@@ -6,6 +6,7 @@ using ValraRen.Services;
 using ValraRen.Views.Controls.PopupSelecao;
 using ValraRen.Views.Modulos.AberturasEPerdas.AberturaClientes;
 using ValraRen.Views.Modulos.AberturasEPerdas.Dashboard.Visualizacoes.Cidade;
+using ValraRen.Views.Modulos.AberturasEPerdas.Dashboard.Visualizacoes.Cliente;
 using ValraRen.Views.Modulos.AberturasEPerdas.HistoricoAtividade.Visualizacoes;
 using ValraRen.Storages;
 using ValraRen.VirtualDatabase.DataModel;
@@ -75,6 +76,19 @@ public class AberturasTests
         await db.AplicaPeriodoAsync(new Periodo(new DateOnly(2024, 12, 1), new DateOnly(2024, 12, 20)));
         await vm.Load();
         Assert.Empty(vm.CidadesAbertasPeriodo);
+    }
+
+    [Fact]
+    public async Task ClientesRecuperadosNoPeriodo()
+    {
+        var db = await CarregaComPreferencias();
+        // Epsilon is inactive on 31 July (last sale in January) and buys again on 1 November.
+        await db.AplicaPeriodoAsync(new Periodo(new DateOnly(2024, 8, 1), new DateOnly(2024, 12, 20)));
+
+        var vm = new DashboardAtividadeClienteViewModel(db);
+        await vm.Load(CancellationToken.None);
+
+        Assert.Equal(["Epsilon"], vm.ClientesRecuperadosPeriodo.Select(c => c.Nome));
     }
 
     [Fact]
