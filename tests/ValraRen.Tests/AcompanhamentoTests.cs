@@ -56,5 +56,11 @@ public class AcompanhamentoTests
         // Beta's last sale (15 February) is six months before a day of August.
         var agosto = Novidades(new(2024, 8, 1), new(2024, 8, 31));
         Assert.Equal(["Beta"], agosto.ClientesInativos.Select(cliente => cliente.Nome));
+
+        // The first sales of the file fall in January; later sales do not make them old.
+        var janeiro = Novidades(new(2024, 1, 1), new(2024, 1, 31));
+        Assert.Equal(["Campinas"], janeiro.CidadesNovas.Select(cidade => cidade.Nome));
+        Assert.Single(janeiro.EstadosNovos);
+        Assert.Single(janeiro.RepresentantesNovos);
     }
 }
