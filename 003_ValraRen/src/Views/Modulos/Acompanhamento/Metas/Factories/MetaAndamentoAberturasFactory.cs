@@ -235,8 +235,11 @@ namespace ValraRen.Views.Modulos.Acompanhamento.Metas.Factories
                     return 1;
 
                 // Fraction of elapsed period, e.g. start to end spanning 30 days with 15 days
-                // passed gives 0.5. When start and end fall on the same day the divisor is zero,
-                // which in float arithmetic gives NaN or infinity instead of an exception.
+                // passed gives 0.5. When start and end fall on the same day, that day is the end
+                // date, so the whole span counts as used.
+                if (metaResponse.DataInicio.DiasAte(metaResponse.DataFim) == 0)
+                    return 1;
+
                 return Convert.ToSingle(metaResponse.DataInicio.DiasAte(data)) / metaResponse.DataInicio.DiasAte(metaResponse.DataFim);
             }
         }
