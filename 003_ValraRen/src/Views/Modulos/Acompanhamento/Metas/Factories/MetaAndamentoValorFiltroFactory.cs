@@ -369,6 +369,11 @@ namespace ValraRen.Views.Modulos.Acompanhamento.Metas.Factories
                     return 1;
                 }
 
+                if (metaResponse.DataInicio.DiasAte(metaResponse.DataFim) == 0)
+                {
+                    return 1;
+                }
+
                 return Convert.ToSingle(metaResponse.DataInicio.DiasAte(data)) / metaResponse.DataInicio.DiasAte(metaResponse.DataFim);
             }
         }
