@@ -171,9 +171,9 @@ public class MetaAndamentoValorUsuarioFactory : MetaAndamentoFactory
 
             // Fraction of the goal period elapsed, counted in days from the start. Example: start
             // on day 1, end on day 31, today on day 16 gives 15 / 30 = 0.5. A one-day goal (start
-            // equals end) does not reach this line on its start day, because that day is before or
-            // after nothing and falls through to here with a zero divisor only if start and end
-            // coincide.
+            // equals end) is on its end date here, so the whole span counts as used.
+            if (metaResponse.DataInicio.DiasAte(metaResponse.DataFim) == 0) return 1;
+
             return Convert.ToSingle(metaResponse.DataInicio.DiasAte(data)) / metaResponse.DataInicio.DiasAte(metaResponse.DataFim);
         }
         
