@@ -88,7 +88,7 @@ public class MetaAndamentoValorUsuarioFactory : MetaAndamentoFactory
 
         List<MetaUsuarioRealizado> GetUsuarios()
         {
-            var realizadoPorUsuario = GetRealizadoPorUsuario(metaResponse.DataInicio, metaResponse.DataFim);
+            var realizadoPorUsuario = GetRealizadoPorUsuario(metaResponse.DataInicio, data < metaResponse.DataFim ? data : metaResponse.DataFim);
             
             if (metaResponse.Usuarios == null) return new List<MetaUsuarioRealizado>();
             
@@ -108,11 +108,11 @@ public class MetaAndamentoValorUsuarioFactory : MetaAndamentoFactory
             // step inside must touch the shared database for reading only.
             return _usuarios.Where(usuario => metaResponse.Usuarios.Valores.Any(x => x.UsuarioClienteID == usuario.ID)).AsParallel().Select(usuario =>
             {
-                // A salesperson with no permission sets is credited with the total of all sales in
-                // the goal period.
+                // A salesperson with no permission sets is credited with the total of all sales from
+                // the goal's start up to the reference date.
                 if (usuario.Permissoes == null)
-                    return (usuario.ID, Convert.ToDecimal(new Valor(virtualDatabase).GetTotal(metaResponse.DataInicio,
-                        metaResponse.DataFim, true)));
+                    return (usuario.ID, Convert.ToDecimal(new Valor(virtualDatabase).GetTotal(dataInicial,
+                        dataFinal, true)));
                 
                 // Each permission set becomes one filter group; a sale matching any group is
                 // counted for this salesperson.
@@ -131,8 +131,8 @@ public class MetaAndamentoValorUsuarioFactory : MetaAndamentoFactory
                     return conjuntoFiltro;
                 }).ToList();
 
-                decimal realizado = virtualDatabase.GetVendasProdutoFromFiltrosTodasAsVendas(conjuntosFiltros, metaResponse.DataInicio, 
-                    metaResponse.DataFim).Sum(x => x.Valor);
+                decimal realizado = virtualDatabase.GetVendasProdutoFromFiltrosTodasAsVendas(conjuntosFiltros, dataInicial, 
+                    dataFinal).Sum(x => x.Valor);
 
                 return (usuario.ID, realizado);
                 
