@@ -382,30 +382,41 @@ public partial class ResumoSemanaVM : INotifyPropertyChanged
     /// </summary>
     public async void OnTipoComparacaoSemanaChanged()
     {
-        if (TipoComparacaoSemana == null)
-            return;
+        try
+        {
+            if (TipoComparacaoSemana == null)
+                return;
 
-        AtualizaSemanaAnterior();
+            AtualizaSemanaAnterior();
 
-        // A comparison type that yields no earlier week stops here. In that case the preference is
-        // not saved and the previously loaded figures stay on screen.
-        if (SemanaAnterior == null)
-            return;
+            // A comparison type that yields no earlier week stops here. In that case the preference is
+            // not saved and the previously loaded figures stay on screen.
+            if (SemanaAnterior == null)
+                return;
 
-        if (!TelaCarregada)
-            return;
+            if (!TelaCarregada)
+                return;
 
-        // The chosen comparison is saved to preferences as soon as it changes, so the next session
-        // opens with the same comparison.
-        var preferencias = Preferencias.GetPreferencias();
-        preferencias.ResumoSemana_TipoComparacao = TipoComparacaoSemana.TipoComparacao;
-        preferencias.Salvar();
+            // The chosen comparison is saved to preferences as soon as it changes, so the next session
+            // opens with the same comparison.
+            var preferencias = Preferencias.GetPreferencias();
+            preferencias.ResumoSemana_TipoComparacao = TipoComparacaoSemana.TipoComparacao;
+            preferencias.Salvar();
 
-        if (Semana == null)
-            return;
+            if (Semana == null)
+                return;
 
-        await LoadSemanaAsync(Semana, SemanaAnterior);
+            await LoadSemanaAsync(Semana, SemanaAnterior);
+        }
+        catch (Exception e)
+        {
+            System.Windows.MessageBox.Show("Ocorreu um problema ao carregar o Resumo da Semana. Por favor, tente novamente.",
+                "Erro ao abrir",
+                System.Windows.MessageBoxButton.OK,
+                System.Windows.MessageBoxImage.Error);
 
+            Serilog.Log.Error(e, "[Resumo da semana]: Erro");
+        }
     }
 
     private decimal? _valorTotal;
