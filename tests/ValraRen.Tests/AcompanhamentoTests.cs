@@ -3,6 +3,7 @@ using Cyreren.Helpers.Datas;
 using ValraRen.Services;
 using ValraRen.Storages;
 using ValraRen.Views.Modulos.Acompanhamento;
+using ValraRen.Views.Modulos.Acompanhamento.Semana.TipoComparacao;
 using ValraRen.VirtualDatabase.DataModel;
 
 namespace ValraRen.Tests;
@@ -62,5 +63,18 @@ public class AcompanhamentoTests
         Assert.Equal(["Campinas"], janeiro.CidadesNovas.Select(cidade => cidade.Nome));
         Assert.Single(janeiro.EstadosNovos);
         Assert.Single(janeiro.RepresentantesNovos);
+    }
+
+    [Fact]
+    public void AnoAnteriorComparaOsMesmosDiasDaSemanaTruncada()
+    {
+        // The last week of the file ends on its last sale, a Friday: the same five dates a year
+        // earlier, not seven days.
+        var semana = new Periodo(new(2024, 12, 16), new(2024, 12, 20));
+        var permitido = new Periodo(new(2023, 1, 2), new(2024, 12, 20));
+
+        var anterior = new TipoComparacaoAnoAnterior().GetSemanaAnterior(semana, permitido);
+
+        Assert.Equal((new DateOnly(2023, 12, 16), new DateOnly(2023, 12, 20)), (anterior.Inicial, anterior.Final));
     }
 }
