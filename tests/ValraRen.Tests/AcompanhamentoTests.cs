@@ -2,7 +2,11 @@ using Autofac;
 using Cyreren.Helpers.Datas;
 using ValraRen.Services;
 using ValraRen.Storages;
+using ValraRen.Services.MetaServices;
 using ValraRen.Views.Modulos.Acompanhamento;
+using ValraRen.Views.Modulos.Acompanhamento.Metas;
+using ValraRen.Views.Modulos.Acompanhamento.Metas.Andamento;
+using ValraRen.Views.Modulos.Acompanhamento.Metas.Factories;
 using ValraRen.Views.Modulos.Acompanhamento.Semana.TipoComparacao;
 using ValraRen.VirtualDatabase.DataModel;
 
@@ -76,5 +80,22 @@ public class AcompanhamentoTests
         var anterior = new TipoComparacaoAnoAnterior().GetSemanaAnterior(semana, permitido);
 
         Assert.Equal((new DateOnly(2023, 12, 16), new DateOnly(2023, 12, 20)), (anterior.Inicial, anterior.Final));
+    }
+
+    [Fact]
+    public async Task MetaPorFiltroNaoContaVendasDepoisDaData()
+    {
+        var db = await Database.GetVirtualDatabase(BancoVendas.Cria(), "", null!, [], null!);
+        var meta = new MetaResponse
+        {
+            ID = 1, Nome = "Novembro", Valor = 1, DataInicio = new(2024, 11, 1), DataFim = new(2024, 11, 30),
+            MetaTipoID = eTipoMeta.Valor, Segmentacao = eSegmentacaoMeta.PorFiltro,
+            Filtros = new MetaResponseFiltro { TipoFiltro = Cyreren.Services.Model.eTipo.Cliente, Filtros = [new() { ID = 1, Filtro = "Alfa", Valor = 150m }] },
+        };
+
+        // On 31 October nothing of November has been sold yet.
+        var andamento = (MetaAndamentoValorFiltro)new MetaAndamentoValorFiltroFactory().GetFromMetaResponse(meta, db, new(2024, 10, 31));
+
+        Assert.Equal(0m, andamento.Filtros.Single().Realizado);
     }
 }
