@@ -501,7 +501,15 @@ namespace ValraRen.Views.Modulos.Clientes.CurvaABC
             _classeB = e.ClasseB;
             _classeC = e.ClasseC;
 
-            await Atualiza();
+            try
+            {
+                await Atualiza();
+            }
+            catch (Exception ex)
+            {
+                Log.Error(ex, "[Curva ABC]: Erro ao alterar percentuais");
+                MessageBox.Show("Desculpe, houve um erro ao atualizar esse relatório.\n\nCaso o problema persiste, tente reinstalar o Cyreren BI.", "Erro", MessageBoxButton.OK, MessageBoxImage.Error);
+            }
         }
 
         private void Busca_BuscaFechada(object sender, EventArgs e)
