@@ -88,6 +88,18 @@ public class TotaisDeVendasTests
     }
 
     [Fact]
+    public async Task TicketMedioDaRedeDivideOValorPelosPedidos()
+    {
+        // Beta's first sale falls on the day of Alfa's first: ten orders of the network on nine dates.
+        var db = await CarregaComCampos("UPDATE Cliente SET CnpjInicio = '1' WHERE ID IN (1, 2);"
+            + "UPDATE Venda SET Emissao = (SELECT Emissao FROM Venda WHERE ID = 1) WHERE ID = 9;");
+
+        var rede = RelatorioVendasClienteFiliaisAgrupadasList.Lista(db, new Progress<double>()).Single(x => x.CNPJ == "1");
+
+        Assert.Equal((10, 130m), (rede.Pedidos, rede.TicketMedio));
+    }
+
+    [Fact]
     public async Task PorProdutoEPorPedidoComParticipacaoEMargem()
     {
         var db = await CarregaComCampos();
