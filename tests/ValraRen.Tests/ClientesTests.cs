@@ -3,6 +3,7 @@ using ValraRen.Services;
 using ValraRen.Views.Modulos.Clientes.Atividade.Visualizacoes;
 using ValraRen.Views.Modulos.Clientes.CurvaABC.Visualizacoes;
 using ValraRen.VirtualDatabase.DataModel;
+using System.Data.SQLite;
 
 namespace ValraRen.Tests;
 
@@ -24,6 +25,26 @@ public class ClientesTests
         Assert.Equal((2, 670m, 8d), (linhas[eClassificacaoABC.ClasseB].QuantidadeClientes, linhas[eClassificacaoABC.ClasseB].Valor, linhas[eClassificacaoABC.ClasseB].Quantidade));
         Assert.Equal((2, 290m, 8d), (linhas[eClassificacaoABC.ClasseC].QuantidadeClientes, linhas[eClassificacaoABC.ClasseC].Valor, linhas[eClassificacaoABC.ClasseC].Quantidade));
         Assert.Equal(900f / 1860f, linhas[eClassificacaoABC.ClasseA].PercentualValor, 4);
+    }
+
+    [Fact]
+    public async Task CurvaAbcPorClienteTicketMedioPorPedidoENaoPorItem()
+    {
+        var caminho = BancoVendas.Cria();
+        using (var conexao = new SQLiteConnection($"Data Source={caminho}"))
+        {
+            conexao.Open();
+            // Alfa's first order gets a second product line of 100.
+            using var comando = new SQLiteCommand("INSERT INTO VendaProduto VALUES (100, 1, 1, 2, 0, 0, 0, 100, 25, 0, 0, 0, 0, 0);", conexao);
+            comando.ExecuteNonQuery();
+        }
+        var db = await Database.GetVirtualDatabase(caminho, "", null!, [], null!);
+        var classes = await CurvaABCService.GetClienteClassificacao(db, 20, 30, 50, eTipoClassificacaoABC.Faturamento);
+
+        var alfa = RelatorioCurvaABCClienteList.Lista(db, classes, null!)!.Single(x => x.ClienteID == 1);
+
+        // 1000 over 8 orders of 9 product lines.
+        Assert.Equal((8, 125m), (alfa.Pedidos, alfa.TicketMedio));
     }
 
     [Fact]
