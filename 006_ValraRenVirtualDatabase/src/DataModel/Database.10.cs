@@ -1,7 +1,0 @@
-using System;
-
-namespace ValraRen.VirtualDatabase.DataModel;
-
-public partial class Database : IDisposable
-{
-}
