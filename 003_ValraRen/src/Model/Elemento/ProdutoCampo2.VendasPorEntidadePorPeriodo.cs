@@ -41,8 +41,8 @@ namespace ValraRen.Model.Elemento
 		/// </summary>
 		public Dictionary<Entidade, IEnumerable<Venda>> GetVendasPorEntidade(IEnumerable<Venda> vendas, IEnumerable<VendaProduto> vendasProdutos)
 		{
-			var assd = _virtualDatabase.TodosProdutosCampos2.Join(_virtualDatabase.TodosProdutos, ProdutoCampo2 => ProdutoCampo2.ID, produto => produto.Campo2ID, (ProdutoCampo2, produto) => new { ProdutoCampo2, produto }).Join(vendasProdutos, a => a.produto.ID, vendaProduto => vendaProduto.ProdutoID, (a, vendaProduto) => new { a, vendaProduto }).Join(vendas, a => a.vendaProduto.VendaID, venda => venda.ID, (a, venda) => new { a, venda});
-			return assd.GroupBy(a => a.a.a.ProdutoCampo2, a => a.venda)
+			return _virtualDatabase.TodosProdutosCampos2.Join(_virtualDatabase.TodosProdutos, ProdutoCampo2 => ProdutoCampo2.ID, produto => produto.Campo2ID, (ProdutoCampo2, produto) => new { ProdutoCampo2, produto }).Join(vendasProdutos, a => a.produto.ID, vendaProduto => vendaProduto.ProdutoID, (a, vendaProduto) => new { a, vendaProduto }).Join(vendas, a => a.vendaProduto.VendaID, venda => venda.ID, (a, venda) => new { a, venda})
+				   .GroupBy(a => a.a.a.ProdutoCampo2, a => a.venda)
 				   .Select(g => new { ProdutoCampo2 = g.Key, Vendas = g.Select(x => x) })
 				   .ToDictionary(x => (Entidade)x.ProdutoCampo2, x => x.Vendas);
 		}
