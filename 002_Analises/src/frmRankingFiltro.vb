@@ -9,7 +9,7 @@ Imports Cyreren.Core.Model
 ''' Filter screen of Ranking (ABC curve): the first row chooses the filters, the second row the
 ''' dimension whose elements are ranked ("Entre si" ranks the filtered dimension itself), Faixa 1
 ''' and Faixa 2 the values that split classes C, B and A. Its designer part is
-''' frmRankingFiltro.2.Designer.vb; this file holds the rest of the form.
+''' frmRankingFiltro.InitializeComponent.Designer.vb; this file holds the rest of the form.
 ''' </summary>
 <Global.Microsoft.VisualBasic.CompilerServices.DesignerGenerated()>
 Partial Friend Class frmRankingFiltro

@@ -18,7 +18,7 @@ namespace ValraRen.Views.Modulos.Historico.EvolucaoVendas
     {
         /// <summary>
         /// What the module shows: chart and table, chart only or table only. (Also in
-        /// EvolucaoVendasView.5.xaml.cs, which stays out of the build.)
+        /// EvolucaoVendasView.MontarGrafico.cs, which stays out of the build.)
         /// </summary>
         enum eTipoExibicao
         {
@@ -126,7 +126,7 @@ namespace ValraRen.Views.Modulos.Historico.EvolucaoVendas
 
     /// <summary>
     /// One column: the current, previous and year-before periods with the two comparisons. (Also
-    /// in EvolucaoVendasView.5.xaml.cs, which stays out of the build.)
+    /// in EvolucaoVendasView.MontarGrafico.cs, which stays out of the build.)
     /// </summary>
     public class GraficoItem
     {
