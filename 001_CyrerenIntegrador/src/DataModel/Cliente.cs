@@ -315,16 +315,16 @@ namespace Cyreren.Integrador.DataModel
             // no rows.
             string sql = "Select * From " + this.NomeTabela + " Where CnpjTotal IN @cnpjs";
             using (SQLiteConnection connection = new SQLiteConnection(stringConnection))
-                return connection.Query<Cliente>(sql, (object)new
+                return connection.Query<Cliente>(sql, new
                 {
                     cnpjs = cnpjs
-                }, (IDbTransaction)null, true, new int?(), new CommandType?()).Select<Cliente, Cliente>((Func<Cliente, Cliente>)(entidade =>
+                }, null, true, new int?(), new CommandType?()).Select<Cliente, Cliente>(entidade =>
                 {
                     // Rows that came from the table are marked as stored, so the base entity can
                     // tell them apart from new ones.
                     entidade.SalvoNoBanco = true;
                     return entidade;
-                }));
+                });
         }
     }
 }
