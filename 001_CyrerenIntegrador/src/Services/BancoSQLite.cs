@@ -1039,8 +1039,7 @@ namespace Cyreren.Integrador.Services
         {
             using (var conexao = new SQLiteConnection(_stringConexao))
             {
-                var retorno = await conexao.ExecuteScalarAsync<DateTime?>("SELECT Ultima_Integracao FROM X_VERSAO");
-                return retorno;
+                return await conexao.ExecuteScalarAsync<DateTime?>("SELECT Ultima_Integracao FROM X_VERSAO");
             }
         }
     
