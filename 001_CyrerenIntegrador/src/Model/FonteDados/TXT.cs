@@ -70,8 +70,8 @@ namespace Cyreren.Integrador.Model.FonteDados
             {
                 yield return new LayoutTXT
                 {
-                    Posicao = Convert.ToInt32(conteudoLayout.Substring(posicaoInicial + 0, 3)) - 1,
-                    Tamanho = Convert.ToInt32(conteudoLayout.Substring(posicaoInicial + 3, 3)),
+                    Posicao = Convert.ToInt32(conteudoLayout.Substring(posicaoInicial + 0, TAMANHO_CAMPO)) - 1,
+                    Tamanho = Convert.ToInt32(conteudoLayout.Substring(posicaoInicial + TAMANHO_CAMPO, TAMANHO_CAMPO)),
                 };
             }
         }
