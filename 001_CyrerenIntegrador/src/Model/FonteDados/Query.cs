@@ -23,10 +23,9 @@ namespace Cyreren.Integrador.Model.FonteDados
     public class Query : FonteDados
     {
         /// <summary>
-        /// Despite the name, DbCommand.CommandTimeout is measured in seconds, so this value allows
-        /// 90000 seconds.
+        /// DbCommand.CommandTimeout is measured in seconds, so this value allows 90000 seconds.
         /// </summary>
-        private const int TIMEOUT_MILESSECONDS = 90000;
+        private const int TIMEOUT_SECONDS = 90000;
         private string _stringDeConexao;
         private string _caminhoQuery;
         private eTipoDatabase _tipoBanco;
@@ -70,7 +69,7 @@ namespace Cyreren.Integrador.Model.FonteDados
                     // in that encoding.
                     cmdCommand.CommandText = File.ReadAllText(_caminhoQuery, Encoding.GetEncoding("ISO-8859-1"));
                     cmdCommand.Connection = cnConnection;
-                    cmdCommand.CommandTimeout = TIMEOUT_MILESSECONDS;
+                    cmdCommand.CommandTimeout = TIMEOUT_SECONDS;
 
                     using DbDataReader dr = cmdCommand.ExecuteReader();
 
@@ -155,7 +154,7 @@ namespace Cyreren.Integrador.Model.FonteDados
                 {
                     cmdCommand.CommandText = File.ReadAllText(_caminhoQuery, Encoding.GetEncoding("ISO-8859-1"));
                     cmdCommand.Connection = cnConnection;
-                    cmdCommand.CommandTimeout = TIMEOUT_MILESSECONDS;
+                    cmdCommand.CommandTimeout = TIMEOUT_SECONDS;
 
                     using DbDataReader dr = cmdCommand.ExecuteReader();
 
