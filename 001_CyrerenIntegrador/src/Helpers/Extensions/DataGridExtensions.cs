@@ -135,12 +135,12 @@ namespace Cyreren.Integrador.Helpers.Extensions
 
                 // Keeps only table columns whose name equals some grid column's SortMemberPath;
                 // the grid's Visibility is not checked here.
-                var sortePaths = dataGrid.Columns.Select(x => x.SortMemberPath);
+                var sortMemberPaths = dataGrid.Columns.Select(x => x.SortMemberPath);
 
                 List<DataColumn> colsToDelete = new List<DataColumn>();
                 foreach (DataColumn column in table.Columns)
                 {
-                    if (!sortePaths.Contains(column.ColumnName))
+                    if (!sortMemberPaths.Contains(column.ColumnName))
                         colsToDelete.Add(column);
                 }
 
