@@ -110,15 +110,15 @@ namespace Cyreren.Integrador.Views
         {
             // The stored sales range bounds both calendars through DisplayDateStart and
             // DisplayDateEnd.
-            var r = _bancoDestino.GetPeriodoVendas();
+            var periodoVendas = _bancoDestino.GetPeriodoVendas();
 
-            DataInicialPermitida = r.Inicial;
-            DataFinalPermitida = r.Final;
+            DataInicialPermitida = periodoVendas.Inicial;
+            DataFinalPermitida = periodoVendas.Final;
 
             // Both pickers start on the last day with stored sales, so confirming without changes
             // deletes a single day.
-            DataInicial = r.Final;
-            DataFinal = r.Final;
+            DataInicial = periodoVendas.Final;
+            DataFinal = periodoVendas.Final;
         }
 
         private bool ValidaPreenchimentoDatas()
