@@ -17,7 +17,7 @@ namespace Cyreren.Integrador.Services
         /// projections are deferred, so names are projected only when the caller enumerates the
         /// result.
         /// </summary>
-        public static IEnumerable<string> GelValoresFromTipo(eTipoColuna tipo, string connectionString)
+        public static IEnumerable<string> GetValoresFromTipo(eTipoColuna tipo, string connectionString)
         {
             // Measure columns are all read from VendaProduto by Getvalores. Every other kind
             // delegates to its entity's GetAll.
