@@ -6,31 +6,31 @@ Imports Cyreren.Core.Model
 Partial Friend Class frmComparacaoFiltro
     Inherits Form
 
-    Partial Friend NotInheritable Class bc
+    Partial Friend NotInheritable Class CnpjItemComparador
         ''' <summary>
         ''' Id of the current item, so CnpjEmOutroItem skips that item and matches only other items
         ''' with the same Cnpj.
         ''' </summary>
-        Public uu As Integer
-        Public uv As ItemLista
+        Public IdItem As Integer
+        Public Item As ItemLista
 
         Friend Function MesmoCnpj(ByVal f As ItemLista) As Boolean
             ' The Option Compare Text at the top of the file makes this Cnpj comparison ignore
             ' case.
-            Return f.Cnpj = Me.uv.Cnpj
+            Return f.Cnpj = Me.Item.Cnpj
         End Function
 
         Friend Function MesmoCnpjItem(ByVal f As ItemLista) As Boolean
-            Return f.Cnpj = Me.uv.Cnpj
+            Return f.Cnpj = Me.Item.Cnpj
         End Function
 
         Friend Function CnpjEmOutroItem(ByVal c As ItemLista) As Boolean
             ' And, unlike AndAlso, evaluates both comparisons every time.
-            Return c.Cnpj = Me.uv.Cnpj And c.Id <> Me.uu
+            Return c.Cnpj = Me.Item.Cnpj And c.Id <> Me.IdItem
         End Function
 
         Friend Function CnpjEmOutroItemLista(ByVal c As ItemLista) As Boolean
-            Return c.Cnpj = Me.uv.Cnpj And c.Id <> Me.uu
+            Return c.Cnpj = Me.Item.Cnpj And c.Id <> Me.IdItem
         End Function
     End Class
 
