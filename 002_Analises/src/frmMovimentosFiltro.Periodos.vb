@@ -258,8 +258,8 @@ Partial Friend Class frmMovimentosFiltro
     Private Sub Text1_TextChanged(eventSender As System.Object, eventArgs As System.EventArgs) Handles txtPesquisa.TextChanged
         ' The text is trimmed and upper-cased, and each item's Texto gets the same treatment, so
         ' matching is a case-insensitive substring test under the current culture.
-        Dim agr As String = txtPesquisa.Text.Trim.ToUpper
-        If String.IsNullOrWhiteSpace(agr) Then
+        Dim busca As String = txtPesquisa.Text.Trim.ToUpper
+        If String.IsNullOrWhiteSpace(busca) Then
 
             ' Garantir que todas as linhas fiquem visíveis novamente
             For Each row As DataGridViewRow In List1.Rows
@@ -276,7 +276,7 @@ Partial Friend Class frmMovimentosFiltro
             List1.CurrentCell = Nothing
             ' ToList builds a new list on each keystroke, so the grid shows only a filtered
             ' snapshot. Clearing the search text rebinds to ListaValores.
-            List1.DataSource = ListaValores.Where(Function(x) x.Valor.Trim.ToUpper.Contains(agr)).ToList
+            List1.DataSource = ListaValores.Where(Function(x) x.Valor.Trim.ToUpper.Contains(busca)).ToList
 
 
         End If
