@@ -101,33 +101,33 @@ Partial Friend Class frmFotografeResultado
 
         ' The spreadsheet content is built entirely in memory. It is written to disk only after
         ' both HTML files are finished and closed.
-        Dim periodoAnteriorString As StringBuilder = New StringBuilder
+        Dim planilha As StringBuilder = New StringBuilder
 
-        Dim streamWriterPeriodoNaoVendidoExcel As StreamWriter = Nothing
+        Dim arquivoPlanilha As StreamWriter = Nothing
 
         ' The spreadsheet file is an HTML table, even though it is saved with a .dat extension.
-        periodoAnteriorString.AppendLine("<html><body><table>")
-        periodoAnteriorString.AppendLine("<tr style=""font-weight: bold;"">")
+        planilha.AppendLine("<html><body><table>")
+        planilha.AppendLine("<tr style=""font-weight: bold;"">")
 
         If cmbTipo.Text = "Valores" Then
-            periodoAnteriorString.AppendLine("<td style=""width: 600px;"">Cyreren Análises  -  FOTOGRAFE em valores</td></tr>")
+            planilha.AppendLine("<td style=""width: 600px;"">Cyreren Análises  -  FOTOGRAFE em valores</td></tr>")
         ElseIf cmbTipo.Text = "Rentabilidade" Then
-            periodoAnteriorString.AppendLine("<td style=""width: 600px;"">Cyreren Análises  -  FOTOGRAFE em rentabilidade</td></tr>")
+            planilha.AppendLine("<td style=""width: 600px;"">Cyreren Análises  -  FOTOGRAFE em rentabilidade</td></tr>")
         ElseIf cmbTipo.Text = "Quantidades" Then
-            periodoAnteriorString.AppendLine("<td style=""width: 600px;"">Cyreren Análises  -  FOTOGRAFE em quantidades</td></tr>")
+            planilha.AppendLine("<td style=""width: 600px;"">Cyreren Análises  -  FOTOGRAFE em quantidades</td></tr>")
         ElseIf cmbTipo.Text = "Litros" Then
-            periodoAnteriorString.AppendLine("<td style=""width: 600px;"">Cyreren Análises  -  FOTOGRAFE em litros</td></tr>")
+            planilha.AppendLine("<td style=""width: 600px;"">Cyreren Análises  -  FOTOGRAFE em litros</td></tr>")
         ElseIf cmbTipo.Text = "Quilos" Then
-            periodoAnteriorString.AppendLine("<td style=""width: 600px;"">Cyreren Análises  -  FOTOGRAFE em quilos</td></tr>")
+            planilha.AppendLine("<td style=""width: 600px;"">Cyreren Análises  -  FOTOGRAFE em quilos</td></tr>")
         ElseIf cmbTipo.Text = "Metros" Then
-            periodoAnteriorString.AppendLine("<td style=""width: 600px;"">Cyreren Análises  -  FOTOGRAFE em metros</td></tr>")
+            planilha.AppendLine("<td style=""width: 600px;"">Cyreren Análises  -  FOTOGRAFE em metros</td></tr>")
         End If
 
-        periodoAnteriorString.AppendLine("<tr></tr>")
+        planilha.AppendLine("<tr></tr>")
 
-        periodoAnteriorString.AppendLine("<tr><td>" & xDescricaoGrafico66a & "</td></tr>")
-        periodoAnteriorString.AppendLine("<tr><td>" & xDescricaoGrafico66b & "</td></tr>")
-        periodoAnteriorString.AppendLine("<tr><td>" & xDescricaoGrafico66c & "</td></tr>")
+        planilha.AppendLine("<tr><td>" & xDescricaoGrafico66a & "</td></tr>")
+        planilha.AppendLine("<tr><td>" & xDescricaoGrafico66b & "</td></tr>")
+        planilha.AppendLine("<tr><td>" & xDescricaoGrafico66c & "</td></tr>")
 
         ' First() throws InvalidOperationException when no entry in ModuloGlobal.Tipos has the
         ' selected TipoColuna. This happens before the section headers that use Abrangencia are
@@ -142,17 +142,17 @@ Partial Friend Class frmFotografeResultado
         PrintLine(1, "<tr><td nowrap><strong><font size='1' face='verdana'>" & Abrangencia & "</font></strong></td><td nowrap><strong><font size='1' face='verdana'>Período A</font></strong></td><td><strong><font size='1' face='verdana'>Período B</font></strong></td><td><strong><font size='1' face='verdana'>Diferença</font></strong></td><td><strong><font size='1' face='verdana'>Variação</font></strong></td></tr>")
         PrintLine(2, "<tr><td nowrap><strong><font size='1' face='verdana'>" & Abrangencia & "</font></strong></td><td nowrap><strong><font size='1' face='verdana'>Período A</font></strong></td><td><strong><font size='1' face='verdana'>Período B</font></strong></td><td><strong><font size='1' face='verdana'>Diferença</font></strong></td><td><strong><font size='1' face='verdana'>Variação</font></strong></td></tr>")
 
-        periodoAnteriorString.AppendLine("<tr></tr>")
+        planilha.AppendLine("<tr></tr>")
 
-        periodoAnteriorString.AppendLine("<tr style=""font-weight: bold;"">")
-        periodoAnteriorString.AppendLine("<td>EVOLUÇÃO NAS VENDAS</td></tr>")
-        periodoAnteriorString.AppendLine("<tr><td><b><p align=Left>" & Abrangencia & "</p></b></td>")
-        periodoAnteriorString.AppendLine("<td><b>Período A</b></td>")
-        periodoAnteriorString.AppendLine("<td><b>Período B</b></td>")
-        periodoAnteriorString.AppendLine("<td><b>Diferença</b></td>")
-        periodoAnteriorString.AppendLine("<td><b>Variação</b></td></tr>")
+        planilha.AppendLine("<tr style=""font-weight: bold;"">")
+        planilha.AppendLine("<td>EVOLUÇÃO NAS VENDAS</td></tr>")
+        planilha.AppendLine("<tr><td><b><p align=Left>" & Abrangencia & "</p></b></td>")
+        planilha.AppendLine("<td><b>Período A</b></td>")
+        planilha.AppendLine("<td><b>Período B</b></td>")
+        planilha.AppendLine("<td><b>Diferença</b></td>")
+        planilha.AppendLine("<td><b>Variação</b></td></tr>")
 
-        periodoAnteriorString.AppendLine("<tr></tr>")
+        planilha.AppendLine("<tr></tr>")
 
         ' The item arrays are read from index 1 up to and including yDetecta_Contador, so index 0
         ' is never used. With yDetecta_Contador at 0, both sections are empty and only their
@@ -167,7 +167,7 @@ Partial Friend Class frmFotografeResultado
             If (((cmbTipo.Text = "Valores") And (Fto_Valor_Per(IndMatriz2) > 0)) Or ((cmbTipo.Text = "Rentabilidade") And (Fto_Rentab_Per(IndMatriz2) > 0)) Or ((cmbTipo.Text = "Quantidades") And (Fto_Quant_Per(IndMatriz2) > 0)) Or ((cmbTipo.Text = "Litros") And (Fto_QuantLT_Per(IndMatriz2) > 0)) Or ((cmbTipo.Text = "Quilos") And (Fto_QuantKG_Per(IndMatriz2) > 0)) Or ((cmbTipo.Text = "Metros") And (Fto_QuantMT_Per(IndMatriz2) > 0))) Then
                 PrintLine(1, "<tr><td><font size='1' face='verdana'>" & Fto_Descricao(IndMatriz2) & "</font></td>")
                 PrintLine(2, "<tr><td><font size='1' face='verdana'>" & Fto_Descricao(IndMatriz2) & "</font></td>")
-                periodoAnteriorString.AppendLine("<tr><td>" & Fto_Descricao(IndMatriz2) & "</td>")
+                planilha.AppendLine("<tr><td>" & Fto_Descricao(IndMatriz2) & "</td>")
 
                 If cmbTipo.Text = "Valores" Then
                     ' VB's Format with "#" placeholders prints nothing for the integer part of
@@ -203,10 +203,10 @@ Partial Friend Class frmFotografeResultado
 
                     ' The spreadsheet cells carry no "R$" or "%", so each cell holds only the
                     ' formatted number.
-                    periodoAnteriorString.AppendLine("<td>" & Format(Fto_Valor_Atu(IndMatriz2), "###,###,###,###.00") & "</td>")
-                    periodoAnteriorString.AppendLine("<td>" & Format(Fto_Valor_Ant(IndMatriz2), "###,###,###,###.00") & "</td>")
-                    periodoAnteriorString.AppendLine("<td>" & Format(Fto_Valor_Atu(IndMatriz2) - Fto_Valor_Ant(IndMatriz2), "###,###,###,###.00") & "</td>")
-                    periodoAnteriorString.AppendLine("<td>" & Format(Fto_Valor_Per(IndMatriz2), "####.00") & "</td></tr>")
+                    planilha.AppendLine("<td>" & Format(Fto_Valor_Atu(IndMatriz2), "###,###,###,###.00") & "</td>")
+                    planilha.AppendLine("<td>" & Format(Fto_Valor_Ant(IndMatriz2), "###,###,###,###.00") & "</td>")
+                    planilha.AppendLine("<td>" & Format(Fto_Valor_Atu(IndMatriz2) - Fto_Valor_Ant(IndMatriz2), "###,###,###,###.00") & "</td>")
+                    planilha.AppendLine("<td>" & Format(Fto_Valor_Per(IndMatriz2), "####.00") & "</td></tr>")
 
                     yDetecta_TotalFotografado = yDetecta_TotalFotografado + Fto_Valor_Atu(IndMatriz2)
                     yDetecta_TotalComparado = yDetecta_TotalComparado + Fto_Valor_Ant(IndMatriz2)
@@ -235,10 +235,10 @@ Partial Friend Class frmFotografeResultado
                         PrintLine(2, "<td><font size='1' face='verdana'></font></td></tr>")
                     End If
 
-                    periodoAnteriorString.AppendLine("<td>" & Format(Fto_Rentab_Atu(IndMatriz2), "###,###,###,###.00") & "</td>")
-                    periodoAnteriorString.AppendLine("<td>" & Format(Fto_Rentab_Ant(IndMatriz2), "###,###,###,###.00") & "</td>")
-                    periodoAnteriorString.AppendLine("<td>" & Format(Fto_Rentab_Atu(IndMatriz2) - Fto_Rentab_Ant(IndMatriz2), "###,###,###,###.00") & "</td>")
-                    periodoAnteriorString.AppendLine("<td>" & Format(Fto_Rentab_Per(IndMatriz2), "####.00") & "</td></tr>")
+                    planilha.AppendLine("<td>" & Format(Fto_Rentab_Atu(IndMatriz2), "###,###,###,###.00") & "</td>")
+                    planilha.AppendLine("<td>" & Format(Fto_Rentab_Ant(IndMatriz2), "###,###,###,###.00") & "</td>")
+                    planilha.AppendLine("<td>" & Format(Fto_Rentab_Atu(IndMatriz2) - Fto_Rentab_Ant(IndMatriz2), "###,###,###,###.00") & "</td>")
+                    planilha.AppendLine("<td>" & Format(Fto_Rentab_Per(IndMatriz2), "####.00") & "</td></tr>")
 
                     yDetecta_TotalFotografado = yDetecta_TotalFotografado + Fto_Rentab_Atu(IndMatriz2)
                     yDetecta_TotalComparado = yDetecta_TotalComparado + Fto_Rentab_Ant(IndMatriz2)
@@ -271,10 +271,10 @@ Partial Friend Class frmFotografeResultado
 
                     ' The spreadsheet uses "##0" where the HTML uses "###". A zero then prints as
                     ' 0 rather than as an empty cell.
-                    periodoAnteriorString.AppendLine("<td>" & Format(Fto_Quant_Atu(IndMatriz2), "###,###,###,##0") & "</td>")
-                    periodoAnteriorString.AppendLine("<td>" & Format(Fto_Quant_Ant(IndMatriz2), "###,###,###,##0") & "</td>")
-                    periodoAnteriorString.AppendLine("<td>" & Format(Fto_Quant_Atu(IndMatriz2) - Fto_Quant_Ant(IndMatriz2), "###,###,###,##0") & "</td>")
-                    periodoAnteriorString.AppendLine("<td>" & Format(Fto_Quant_Per(IndMatriz2), "####.00") & "</td></tr>")
+                    planilha.AppendLine("<td>" & Format(Fto_Quant_Atu(IndMatriz2), "###,###,###,##0") & "</td>")
+                    planilha.AppendLine("<td>" & Format(Fto_Quant_Ant(IndMatriz2), "###,###,###,##0") & "</td>")
+                    planilha.AppendLine("<td>" & Format(Fto_Quant_Atu(IndMatriz2) - Fto_Quant_Ant(IndMatriz2), "###,###,###,##0") & "</td>")
+                    planilha.AppendLine("<td>" & Format(Fto_Quant_Per(IndMatriz2), "####.00") & "</td></tr>")
 
                     yDetecta_TotalFotografado = yDetecta_TotalFotografado + Fto_Quant_Atu(IndMatriz2)
                     yDetecta_TotalComparado = yDetecta_TotalComparado + Fto_Quant_Ant(IndMatriz2)
@@ -305,10 +305,10 @@ Partial Friend Class frmFotografeResultado
 
                     ' Litres are rounded to whole units in the spreadsheet, while both HTML files
                     ' show three decimals. The kilos and metres branches below do the same.
-                    periodoAnteriorString.AppendLine("<td>" & Format(Fto_QuantLT_Atu(IndMatriz2), "###,###,###,##0") & "</td>")
-                    periodoAnteriorString.AppendLine("<td>" & Format(Fto_QuantLT_Ant(IndMatriz2), "###,###,###,##0") & "</td>")
-                    periodoAnteriorString.AppendLine("<td>" & Format(Fto_QuantLT_Atu(IndMatriz2) - Fto_QuantLT_Ant(IndMatriz2), "###,###,###,##0") & "</td>")
-                    periodoAnteriorString.AppendLine("<td>" & Format(Fto_QuantLT_Per(IndMatriz2), "####.00") & "</td></tr>")
+                    planilha.AppendLine("<td>" & Format(Fto_QuantLT_Atu(IndMatriz2), "###,###,###,##0") & "</td>")
+                    planilha.AppendLine("<td>" & Format(Fto_QuantLT_Ant(IndMatriz2), "###,###,###,##0") & "</td>")
+                    planilha.AppendLine("<td>" & Format(Fto_QuantLT_Atu(IndMatriz2) - Fto_QuantLT_Ant(IndMatriz2), "###,###,###,##0") & "</td>")
+                    planilha.AppendLine("<td>" & Format(Fto_QuantLT_Per(IndMatriz2), "####.00") & "</td></tr>")
 
                     yDetecta_TotalFotografado = yDetecta_TotalFotografado + Fto_QuantLT_Atu(IndMatriz2)
                     yDetecta_TotalComparado = yDetecta_TotalComparado + Fto_QuantLT_Ant(IndMatriz2)
@@ -337,10 +337,10 @@ Partial Friend Class frmFotografeResultado
                         PrintLine(2, "<td><font size='1' face='verdana'></font></td></tr>")
                     End If
 
-                    periodoAnteriorString.AppendLine("<td>" & Format(Fto_QuantKG_Atu(IndMatriz2), "###,###,###,##0") & "</td>")
-                    periodoAnteriorString.AppendLine("<td>" & Format(Fto_QuantKG_Ant(IndMatriz2), "###,###,###,##0") & "</td>")
-                    periodoAnteriorString.AppendLine("<td>" & Format(Fto_QuantKG_Atu(IndMatriz2) - Fto_QuantKG_Ant(IndMatriz2), "###,###,###,##0") & "</td>")
-                    periodoAnteriorString.AppendLine("<td>" & Format(Fto_QuantKG_Per(IndMatriz2), "####.00") & "</td></tr>")
+                    planilha.AppendLine("<td>" & Format(Fto_QuantKG_Atu(IndMatriz2), "###,###,###,##0") & "</td>")
+                    planilha.AppendLine("<td>" & Format(Fto_QuantKG_Ant(IndMatriz2), "###,###,###,##0") & "</td>")
+                    planilha.AppendLine("<td>" & Format(Fto_QuantKG_Atu(IndMatriz2) - Fto_QuantKG_Ant(IndMatriz2), "###,###,###,##0") & "</td>")
+                    planilha.AppendLine("<td>" & Format(Fto_QuantKG_Per(IndMatriz2), "####.00") & "</td></tr>")
 
                     yDetecta_TotalFotografado = yDetecta_TotalFotografado + Fto_QuantKG_Atu(IndMatriz2)
                     yDetecta_TotalComparado = yDetecta_TotalComparado + Fto_QuantKG_Ant(IndMatriz2)
@@ -369,10 +369,10 @@ Partial Friend Class frmFotografeResultado
                         PrintLine(2, "<td><font size='1' face='verdana'></font></td></tr>")
                     End If
 
-                    periodoAnteriorString.AppendLine("<td>" & Format(Fto_QuantMT_Atu(IndMatriz2), "###,###,###,##0") & "</td>")
-                    periodoAnteriorString.AppendLine("<td>" & Format(Fto_QuantMT_Ant(IndMatriz2), "###,###,###,##0") & "</td>")
-                    periodoAnteriorString.AppendLine("<td>" & Format(Fto_QuantMT_Atu(IndMatriz2) - Fto_QuantMT_Ant(IndMatriz2), "###,###,###,##0") & "</td>")
-                    periodoAnteriorString.AppendLine("<td>" & Format(Fto_QuantMT_Per(IndMatriz2), "####.00") & "</td></tr>")
+                    planilha.AppendLine("<td>" & Format(Fto_QuantMT_Atu(IndMatriz2), "###,###,###,##0") & "</td>")
+                    planilha.AppendLine("<td>" & Format(Fto_QuantMT_Ant(IndMatriz2), "###,###,###,##0") & "</td>")
+                    planilha.AppendLine("<td>" & Format(Fto_QuantMT_Atu(IndMatriz2) - Fto_QuantMT_Ant(IndMatriz2), "###,###,###,##0") & "</td>")
+                    planilha.AppendLine("<td>" & Format(Fto_QuantMT_Per(IndMatriz2), "####.00") & "</td></tr>")
 
                     yDetecta_TotalFotografado = yDetecta_TotalFotografado + Fto_QuantMT_Atu(IndMatriz2)
                     yDetecta_TotalComparado = yDetecta_TotalComparado + Fto_QuantMT_Ant(IndMatriz2)
@@ -431,23 +431,23 @@ Partial Friend Class frmFotografeResultado
         PrintLine(1, "<td nowrap><font size='1' face='verdana'><b> " & Format(100 - (yDetecta_TotalComparado * 100 / yDetecta_TotalFotografado), "####.00") & "%</b></font></td></tr>")
         PrintLine(2, "<td nowrap><font size='1' face='verdana'><b> " & Format(100 - (yDetecta_TotalComparado * 100 / yDetecta_TotalFotografado), "####.00") & "%</b></font></td></tr>")
 
-        periodoAnteriorString.AppendLine("<tr></tr>")
-        periodoAnteriorString.AppendLine("<tr><td><b>totais</b></td>")
+        planilha.AppendLine("<tr></tr>")
+        planilha.AppendLine("<tr><td><b>totais</b></td>")
         If cmbTipo.Text = "Valores" Or cmbTipo.Text = "Rentabilidade" Then
-            periodoAnteriorString.AppendLine("<td><b>" & Format(yDetecta_TotalFotografado, "###,###,###.00") & "</b></td>")
-            periodoAnteriorString.AppendLine("<td><b>" & Format(yDetecta_TotalComparado, "###,###,###.00") & "</b></td>")
-            periodoAnteriorString.AppendLine("<td><b>" & Format(yDetecta_TotalFotografado - yDetecta_TotalComparado, "###,###,###.00") & "</b></td>")
+            planilha.AppendLine("<td><b>" & Format(yDetecta_TotalFotografado, "###,###,###.00") & "</b></td>")
+            planilha.AppendLine("<td><b>" & Format(yDetecta_TotalComparado, "###,###,###.00") & "</b></td>")
+            planilha.AppendLine("<td><b>" & Format(yDetecta_TotalFotografado - yDetecta_TotalComparado, "###,###,###.00") & "</b></td>")
         Else
-            periodoAnteriorString.AppendLine("<td><b>" & Format(yDetecta_TotalFotografado, "###,###,###,###") & "</b></td>")
-            periodoAnteriorString.AppendLine("<td><b>" & Format(yDetecta_TotalComparado, "###,###,###,###") & "</b></td>")
-            periodoAnteriorString.AppendLine("<td><b>" & Format(yDetecta_TotalFotografado - yDetecta_TotalComparado, "###,###,###,###") & "</b></td>")
+            planilha.AppendLine("<td><b>" & Format(yDetecta_TotalFotografado, "###,###,###,###") & "</b></td>")
+            planilha.AppendLine("<td><b>" & Format(yDetecta_TotalComparado, "###,###,###,###") & "</b></td>")
+            planilha.AppendLine("<td><b>" & Format(yDetecta_TotalFotografado - yDetecta_TotalComparado, "###,###,###,###") & "</b></td>")
         End If
         ' Only the spreadsheet copy of the growth variation checks the Período A total first. When
         ' that total is not positive, it writes 0 as the variation.
         If yDetecta_TotalFotografado > 0 Then
-            periodoAnteriorString.AppendLine("<td><b>" & Format(100 - (yDetecta_TotalComparado * 100 / yDetecta_TotalFotografado), "####.00") & "</b></td></tr>")
+            planilha.AppendLine("<td><b>" & Format(100 - (yDetecta_TotalComparado * 100 / yDetecta_TotalFotografado), "####.00") & "</b></td></tr>")
         Else
-            periodoAnteriorString.AppendLine("<td>0<td></tr>")
+            planilha.AppendLine("<td>0<td></tr>")
         End If
 
         ' The growth totals seed the grand totals before the accumulators are reset. The
@@ -470,16 +470,16 @@ Partial Friend Class frmFotografeResultado
         PrintLine(1, "<tr><td nowrap><strong><font size='1' face='verdana'>" & Abrangencia & "</font></strong></td><td nowrap><strong><font size='1' face='verdana'>Período A</font></strong></td><td><strong><font size='1' face='verdana'>Período B</font></strong></td><td><strong><font size='1' face='verdana'>Diferença</font></strong></td><td><strong><font size='1' face='verdana'>Variação</font></strong></td></tr>")
         PrintLine(2, "<tr><td nowrap><strong><font size='1' face='verdana'>" & Abrangencia & "</font></strong></td><td nowrap><strong><font size='1' face='verdana'>Período A</font></strong></td><td><strong><font size='1' face='verdana'>Período B</font></strong></td><td><strong><font size='1' face='verdana'>Diferença</font></strong></td><td><strong><font size='1' face='verdana'>Variação</font></strong></td></tr>")
 
-        periodoAnteriorString.AppendLine("<tr></tr>")
-        periodoAnteriorString.AppendLine("<tr style=""font-weight: bold;"">")
-        periodoAnteriorString.AppendLine("<td>REGRESSÃO NAS VENDAS</td></tr>")
-        periodoAnteriorString.AppendLine("<tr><td><b>" & Abrangencia & "</b></td>")
-        periodoAnteriorString.AppendLine("<td><b>Período A</b></td>")
-        periodoAnteriorString.AppendLine("<td><b>Período B</b></td>")
-        periodoAnteriorString.AppendLine("<td><b>Diferença</b></td>")
-        periodoAnteriorString.AppendLine("<td><b>Variação</b></td></tr>")
+        planilha.AppendLine("<tr></tr>")
+        planilha.AppendLine("<tr style=""font-weight: bold;"">")
+        planilha.AppendLine("<td>REGRESSÃO NAS VENDAS</td></tr>")
+        planilha.AppendLine("<tr><td><b>" & Abrangencia & "</b></td>")
+        planilha.AppendLine("<td><b>Período A</b></td>")
+        planilha.AppendLine("<td><b>Período B</b></td>")
+        planilha.AppendLine("<td><b>Diferença</b></td>")
+        planilha.AppendLine("<td><b>Variação</b></td></tr>")
 
-        periodoAnteriorString.AppendLine("<tr></tr>")
+        planilha.AppendLine("<tr></tr>")
 
         ' The loop restarts from index 1, because both sections walk the same item list and differ
         ' only in the sign test.
@@ -498,7 +498,7 @@ Partial Friend Class frmFotografeResultado
 
                 PrintLine(1, "<tr><td><font size='1' face='verdana'>" & Fto_Descricao(IndMatriz2) & "</font></td>")
                 PrintLine(2, "<tr><td><font size='1' face='verdana'>" & Fto_Descricao(IndMatriz2) & "</font></td>")
-                periodoAnteriorString.AppendLine("<tr><td>" & Fto_Descricao(IndMatriz2) & "</td>")
+                planilha.AppendLine("<tr><td>" & Fto_Descricao(IndMatriz2) & "</td>")
 
                 If cmbTipo.Text = "Valores" Then
                     If Not Fto_Valor_Atu(IndMatriz2) = 0 Then
@@ -531,10 +531,10 @@ Partial Friend Class frmFotografeResultado
                     ' calling Format. The text therefore follows the current culture's default
                     ' conversion, with no thousands grouping and full precision, unlike the growth
                     ' rows.
-                    periodoAnteriorString.AppendLine("<td>" & Fto_Valor_Atu(IndMatriz2) & "</td>")
-                    periodoAnteriorString.AppendLine("<td>" & Fto_Valor_Ant(IndMatriz2) & "</td>")
-                    periodoAnteriorString.AppendLine("<td>" & Fto_Valor_Atu(IndMatriz2) - Fto_Valor_Ant(IndMatriz2) & "</td>")
-                    periodoAnteriorString.AppendLine("<td><font color='#FF0000'>" & Format(Fto_Valor_Per(IndMatriz2), "####.00") & "</font></td></tr>")
+                    planilha.AppendLine("<td>" & Fto_Valor_Atu(IndMatriz2) & "</td>")
+                    planilha.AppendLine("<td>" & Fto_Valor_Ant(IndMatriz2) & "</td>")
+                    planilha.AppendLine("<td>" & Fto_Valor_Atu(IndMatriz2) - Fto_Valor_Ant(IndMatriz2) & "</td>")
+                    planilha.AppendLine("<td><font color='#FF0000'>" & Format(Fto_Valor_Per(IndMatriz2), "####.00") & "</font></td></tr>")
 
                     yDetecta_TotalFotografado = yDetecta_TotalFotografado + Fto_Valor_Atu(IndMatriz2)
                     yDetecta_TotalComparado = yDetecta_TotalComparado + Fto_Valor_Ant(IndMatriz2)
@@ -563,10 +563,10 @@ Partial Friend Class frmFotografeResultado
                         PrintLine(2, "<td><font size='1' face='verdana' color='#FF0000'></font></td></tr>")
                     End If
 
-                    periodoAnteriorString.AppendLine("<td>" & Fto_Rentab_Atu(IndMatriz2) & "</td>")
-                    periodoAnteriorString.AppendLine("<td>" & Fto_Rentab_Ant(IndMatriz2) & "</td>")
-                    periodoAnteriorString.AppendLine("<td>" & Fto_Rentab_Atu(IndMatriz2) - Fto_Rentab_Ant(IndMatriz2) & "</td>")
-                    periodoAnteriorString.AppendLine("<td><font color='#FF0000'>" & Format(Fto_Rentab_Per(IndMatriz2), "####.00") & "</font></td></tr>")
+                    planilha.AppendLine("<td>" & Fto_Rentab_Atu(IndMatriz2) & "</td>")
+                    planilha.AppendLine("<td>" & Fto_Rentab_Ant(IndMatriz2) & "</td>")
+                    planilha.AppendLine("<td>" & Fto_Rentab_Atu(IndMatriz2) - Fto_Rentab_Ant(IndMatriz2) & "</td>")
+                    planilha.AppendLine("<td><font color='#FF0000'>" & Format(Fto_Rentab_Per(IndMatriz2), "####.00") & "</font></td></tr>")
 
                     yDetecta_TotalFotografado = yDetecta_TotalFotografado + Fto_Rentab_Atu(IndMatriz2)
                     yDetecta_TotalComparado = yDetecta_TotalComparado + Fto_Rentab_Ant(IndMatriz2)
@@ -596,10 +596,10 @@ Partial Friend Class frmFotografeResultado
                         PrintLine(1, "<td><font size='1' face='verdana' color='#FF0000'></font></td></tr>")
                         PrintLine(2, "<td><font size='1' face='verdana' color='#FF0000'></font></td></tr>")
                     End If
-                    periodoAnteriorString.AppendLine("<td>" & Fto_Quant_Atu(IndMatriz2) & "</td>")
-                    periodoAnteriorString.AppendLine("<td>" & Fto_Quant_Ant(IndMatriz2) & "</td>")
-                    periodoAnteriorString.AppendLine("<td>" & Fto_Quant_Atu(IndMatriz2) - Fto_Quant_Ant(IndMatriz2) & "</td>")
-                    periodoAnteriorString.AppendLine("<td><font color='#FF0000'>" & Format(Fto_Quant_Per(IndMatriz2), "####.00") & "</font></td></tr>")
+                    planilha.AppendLine("<td>" & Fto_Quant_Atu(IndMatriz2) & "</td>")
+                    planilha.AppendLine("<td>" & Fto_Quant_Ant(IndMatriz2) & "</td>")
+                    planilha.AppendLine("<td>" & Fto_Quant_Atu(IndMatriz2) - Fto_Quant_Ant(IndMatriz2) & "</td>")
+                    planilha.AppendLine("<td><font color='#FF0000'>" & Format(Fto_Quant_Per(IndMatriz2), "####.00") & "</font></td></tr>")
 
                     yDetecta_TotalFotografado = yDetecta_TotalFotografado + Fto_Quant_Atu(IndMatriz2)
                     yDetecta_TotalComparado = yDetecta_TotalComparado + Fto_Quant_Ant(IndMatriz2)
@@ -628,10 +628,10 @@ Partial Friend Class frmFotografeResultado
                         PrintLine(2, "<td><font size='1' face='verdana' color='#FF0000'></font></td></tr>")
                     End If
 
-                    periodoAnteriorString.AppendLine("<td>" & Fto_QuantLT_Atu(IndMatriz2) & "</td>")
-                    periodoAnteriorString.AppendLine("<td>" & Fto_QuantLT_Ant(IndMatriz2) & "</td>")
-                    periodoAnteriorString.AppendLine("<td>" & Fto_QuantLT_Atu(IndMatriz2) - Fto_QuantLT_Ant(IndMatriz2) & "</td>")
-                    periodoAnteriorString.AppendLine("<td><font color='#FF0000'>" & Format(Fto_QuantLT_Per(IndMatriz2), "####.00") & "</font></td></tr>")
+                    planilha.AppendLine("<td>" & Fto_QuantLT_Atu(IndMatriz2) & "</td>")
+                    planilha.AppendLine("<td>" & Fto_QuantLT_Ant(IndMatriz2) & "</td>")
+                    planilha.AppendLine("<td>" & Fto_QuantLT_Atu(IndMatriz2) - Fto_QuantLT_Ant(IndMatriz2) & "</td>")
+                    planilha.AppendLine("<td><font color='#FF0000'>" & Format(Fto_QuantLT_Per(IndMatriz2), "####.00") & "</font></td></tr>")
 
                     yDetecta_TotalFotografado = yDetecta_TotalFotografado + Fto_QuantLT_Atu(IndMatriz2)
                     yDetecta_TotalComparado = yDetecta_TotalComparado + Fto_QuantLT_Ant(IndMatriz2)
@@ -660,10 +660,10 @@ Partial Friend Class frmFotografeResultado
                         PrintLine(2, "<td><font size='1' face='verdana' color='#FF0000'></font></td></tr>")
                     End If
 
-                    periodoAnteriorString.AppendLine("<td>" & Fto_QuantKG_Atu(IndMatriz2) & "</td>")
-                    periodoAnteriorString.AppendLine("<td>" & Fto_QuantKG_Ant(IndMatriz2) & "</td>")
-                    periodoAnteriorString.AppendLine("<td>" & Fto_QuantKG_Atu(IndMatriz2) - Fto_QuantKG_Ant(IndMatriz2) & "</td>")
-                    periodoAnteriorString.AppendLine("<td><font color='#FF0000'>" & Format(Fto_QuantKG_Per(IndMatriz2), "####.00") & "</font></td></tr>")
+                    planilha.AppendLine("<td>" & Fto_QuantKG_Atu(IndMatriz2) & "</td>")
+                    planilha.AppendLine("<td>" & Fto_QuantKG_Ant(IndMatriz2) & "</td>")
+                    planilha.AppendLine("<td>" & Fto_QuantKG_Atu(IndMatriz2) - Fto_QuantKG_Ant(IndMatriz2) & "</td>")
+                    planilha.AppendLine("<td><font color='#FF0000'>" & Format(Fto_QuantKG_Per(IndMatriz2), "####.00") & "</font></td></tr>")
 
                     yDetecta_TotalFotografado = yDetecta_TotalFotografado + Fto_QuantKG_Atu(IndMatriz2)
                     yDetecta_TotalComparado = yDetecta_TotalComparado + Fto_QuantKG_Ant(IndMatriz2)
@@ -692,10 +692,10 @@ Partial Friend Class frmFotografeResultado
                         PrintLine(2, "<td><font size='1' face='verdana' color='#FF0000'></font></td></tr>")
                     End If
 
-                    periodoAnteriorString.AppendLine("<td>" & Fto_QuantMT_Atu(IndMatriz2) & "</td>")
-                    periodoAnteriorString.AppendLine("<td>" & Fto_QuantMT_Ant(IndMatriz2) & "</td>")
-                    periodoAnteriorString.AppendLine("<td>" & Fto_QuantMT_Atu(IndMatriz2) - Fto_QuantMT_Ant(IndMatriz2) & "</td>")
-                    periodoAnteriorString.AppendLine("<td><font color='#FF0000'>" & Format(Fto_QuantMT_Per(IndMatriz2), "####.00") & "</font></td></tr>")
+                    planilha.AppendLine("<td>" & Fto_QuantMT_Atu(IndMatriz2) & "</td>")
+                    planilha.AppendLine("<td>" & Fto_QuantMT_Ant(IndMatriz2) & "</td>")
+                    planilha.AppendLine("<td>" & Fto_QuantMT_Atu(IndMatriz2) - Fto_QuantMT_Ant(IndMatriz2) & "</td>")
+                    planilha.AppendLine("<td><font color='#FF0000'>" & Format(Fto_QuantMT_Per(IndMatriz2), "####.00") & "</font></td></tr>")
 
                     yDetecta_TotalFotografado = yDetecta_TotalFotografado + Fto_QuantMT_Atu(IndMatriz2)
                     yDetecta_TotalComparado = yDetecta_TotalComparado + Fto_QuantMT_Ant(IndMatriz2)
@@ -750,19 +750,19 @@ Partial Friend Class frmFotografeResultado
         PrintLine(1, "<td nowrap><font size='1' face='verdana'><b> " & Format(100 - (yDetecta_TotalComparado * 100 / yDetecta_TotalFotografado), "####.00") & "%</b></font></td></tr>")
         PrintLine(2, "<td nowrap><font size='1' face='verdana'><b> " & Format(100 - (yDetecta_TotalComparado * 100 / yDetecta_TotalFotografado), "####.00") & "%</b></font></td></tr>")
 
-        periodoAnteriorString.AppendLine("<tr></tr>")
-        periodoAnteriorString.AppendLine("<tr><td><b>Totais</b></td>")
+        planilha.AppendLine("<tr></tr>")
+        planilha.AppendLine("<tr><td><b>Totais</b></td>")
         ' The regression totals in the spreadsheet are also written unformatted, in the same way
         ' as the regression rows.
-        periodoAnteriorString.AppendLine("<td><b>" & yDetecta_TotalFotografado & "</b></td>")
-        periodoAnteriorString.AppendLine("<td><b>" & yDetecta_TotalComparado & "</b></td>")
-        periodoAnteriorString.AppendLine("<td><b>" & yDetecta_TotalFotografado - yDetecta_TotalComparado & "</b></td>")
+        planilha.AppendLine("<td><b>" & yDetecta_TotalFotografado & "</b></td>")
+        planilha.AppendLine("<td><b>" & yDetecta_TotalComparado & "</b></td>")
+        planilha.AppendLine("<td><b>" & yDetecta_TotalFotografado - yDetecta_TotalComparado & "</b></td>")
         ' When the Período B total is not above zero, the spreadsheet gets a fixed 100 instead of
         ' the formula. That matches the formula whenever B is exactly 0.
         If yDetecta_TotalComparado > 0 Then
-            periodoAnteriorString.AppendLine("<td><font color='#FF0000'><b>" & Format(100 - (yDetecta_TotalComparado * 100 / yDetecta_TotalFotografado), "####.00") & "</b></font></td></tr>")
+            planilha.AppendLine("<td><font color='#FF0000'><b>" & Format(100 - (yDetecta_TotalComparado * 100 / yDetecta_TotalFotografado), "####.00") & "</b></font></td></tr>")
         Else
-            periodoAnteriorString.AppendLine("<td><font color='#FF0000'><b>100</b></font></td></tr>")
+            planilha.AppendLine("<td><font color='#FF0000'><b>100</b></font></td></tr>")
 
         End If
 
@@ -890,15 +890,15 @@ Partial Friend Class frmFotografeResultado
         FileClose(1)
         FileClose(2)
 
-        periodoAnteriorString.AppendLine("<tr></tr>")
+        planilha.AppendLine("<tr></tr>")
 
         If xNomeUsuario <> "" Then
-            periodoAnteriorString.AppendLine("<tr><td><b><font  size='1'>Relatório gerado pelo Cyreren Análises para - " & xNomeUsuario & "</font></b></td>")
+            planilha.AppendLine("<tr><td><b><font  size='1'>Relatório gerado pelo Cyreren Análises para - " & xNomeUsuario & "</font></b></td>")
         Else
-            periodoAnteriorString.AppendLine("<tr><td><b><font  size='1'>Relatório gerado pelo Cyreren Análises</font></b></td>")
+            planilha.AppendLine("<tr><td><b><font  size='1'>Relatório gerado pelo Cyreren Análises</font></b></td>")
         End If
 
-        periodoAnteriorString.AppendLine("</table></body></html>")
+        planilha.AppendLine("</table></body></html>")
 
         ' Any previous spreadsheet file is removed before the new one is written, so only the
         ' output of this run remains.
@@ -907,11 +907,11 @@ Partial Friend Class frmFotografeResultado
         End If
         ' The spreadsheet is written as ISO-8859-1, which stores accented letters such as Ç and Ã
         ' as single bytes. Characters outside that set are written as '?'.
-        streamWriterPeriodoNaoVendidoExcel = New StreamWriter(Environ("AppData") & "\Cyreren\Análises\html\tempxls6.dat", False, System.Text.Encoding.GetEncoding("ISO-8859-1"))
-        streamWriterPeriodoNaoVendidoExcel.Write(periodoAnteriorString.ToString)
-        streamWriterPeriodoNaoVendidoExcel.Flush()
-        streamWriterPeriodoNaoVendidoExcel.Close()
-        streamWriterPeriodoNaoVendidoExcel.Dispose()
+        arquivoPlanilha = New StreamWriter(Environ("AppData") & "\Cyreren\Análises\html\tempxls6.dat", False, System.Text.Encoding.GetEncoding("ISO-8859-1"))
+        arquivoPlanilha.Write(planilha.ToString)
+        arquivoPlanilha.Flush()
+        arquivoPlanilha.Close()
+        arquivoPlanilha.Dispose()
 
         netControl1.Navigate(New System.Uri((Environ("AppData") & "\Cyreren\Análises\html\temp.htm")))
 
