@@ -214,10 +214,10 @@ Partial Friend Class frmEvolucaoResultado
         ' proportions. With margins of 650x900 and a rotated image of 600x1200, the ratios are
         ' 1.08 and 0.75, so h = 900 and w = 450.
         If (CDbl(e.MarginBounds.Width) / CDbl(img.Width)) < (CDbl(e.MarginBounds.Height) / CDbl(img.Height)) Then
-            w = CInt(e.MarginBounds.Width)
+            w = e.MarginBounds.Width
             h = CInt((CDbl(w) / CDbl(img.Width)) * img.Height)
         Else
-            h = CInt(e.MarginBounds.Height)
+            h = e.MarginBounds.Height
             w = CInt((CDbl(h) / CDbl(img.Height)) * img.Width)
         End If
         e.Graphics.DrawImage(img, e.MarginBounds.Left, e.MarginBounds.Y, w, h)
