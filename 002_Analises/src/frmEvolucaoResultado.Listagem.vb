@@ -68,9 +68,8 @@ Partial Friend Class frmEvolucaoResultado
             If Inv2_Elemento(i) <> yInvestiga_ComparaDt Or i = 1 Then
                 yInvestiga_ComparaDt = Inv2_Elemento(i)
                 Linha = Linha + 1
-                ' Code 14 is the client breakdown, which shows the description instead of the
-                ' code.
-                If yInvestiga_Campo2 = 14 Then
+                ' The client breakdown shows the description instead of the code.
+                If yInvestiga_Campo2 = eTipoColuna.Cliente Then
                     gridDetalhes.Rows.Add(Inv2_Descricao(i))
                 Else
                     gridDetalhes.Rows.Add(Inv2_Elemento(i))
@@ -248,39 +247,39 @@ Partial Friend Class frmEvolucaoResultado
 
         Else
             ' An empty yInvestiga_PrimeiroGrid means the detailed grid was never built, so the
-            ' breakdown code is taken from the combo here. Code 12 is never assigned, and both
-            ' client options map to 14.
+            ' breakdown code is taken from the combo here. Subgrupo is never assigned, and both
+            ' client options map to Cliente.
             If yInvestiga_PrimeiroGrid = "" Then
                 yInvestiga_PrimeiroGrid = "x"
                 Select Case comboDetalhes.Text
                     Case "Filiais"
-                        yInvestiga_Campo2 = 1
+                        yInvestiga_Campo2 = eTipoColuna.Filial
                     Case "Estados"
-                        yInvestiga_Campo2 = 2
+                        yInvestiga_Campo2 = eTipoColuna.Estado
                     Case "Cidades"
-                        yInvestiga_Campo2 = 3
+                        yInvestiga_Campo2 = eTipoColuna.Cidade
                     Case "Regiões"
-                        yInvestiga_Campo2 = 4
+                        yInvestiga_Campo2 = eTipoColuna.Regiao
                     Case "Gerentes"
-                        yInvestiga_Campo2 = 5
+                        yInvestiga_Campo2 = eTipoColuna.Gerente
                     Case "Representantes"
-                        yInvestiga_Campo2 = 6
+                        yInvestiga_Campo2 = eTipoColuna.Representante
                     Case "Canais"
-                        yInvestiga_Campo2 = 7
+                        yInvestiga_Campo2 = eTipoColuna.Canal
                     Case "Segmentos"
-                        yInvestiga_Campo2 = 8
+                        yInvestiga_Campo2 = eTipoColuna.Segmento
                     Case "Marcas"
-                        yInvestiga_Campo2 = 9
+                        yInvestiga_Campo2 = eTipoColuna.Marca
                     Case "Linhas"
-                        yInvestiga_Campo2 = 10
+                        yInvestiga_Campo2 = eTipoColuna.Linha
                     Case "Grupos"
-                        yInvestiga_Campo2 = 11
+                        yInvestiga_Campo2 = eTipoColuna.Grupo
                     Case "Produtos"
-                        yInvestiga_Campo2 = 13
+                        yInvestiga_Campo2 = eTipoColuna.Produto
                     Case "Clientes"
-                        yInvestiga_Campo2 = 14
+                        yInvestiga_Campo2 = eTipoColuna.Cliente
                     Case "Clientes agrupando filiais"
-                        yInvestiga_Campo2 = 14
+                        yInvestiga_Campo2 = eTipoColuna.Cliente
                 End Select
             End If
             FazExcel()

@@ -252,9 +252,9 @@ Partial Friend Class frmTendenciasFiltro
     ''' new one.
     ''' </summary>
     Private Sub btnNenhum2_Click(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles btnTudo.Click
-        ' When the last filter equals 14, the same grouping question as the client button is
+        ' When the last filter is Cliente, the same grouping question as the client button is
         ' asked. Otherwise the type is copied from TendenciasUltimoFiltro.
-        If TendenciasUltimoFiltro = 14 Then
+        If TendenciasUltimoFiltro = eTipoColuna.Cliente Then
             imgSetaAcima1.Visible = False
 
             If MessageBox.Show("Deseja analisar os clientes agrupando suas filiais?", "Agrupar clientes", MessageBoxButtons.YesNo, MessageBoxIcon.Question) = System.Windows.Forms.DialogResult.Yes Then
