@@ -109,7 +109,7 @@ Partial Friend Class frmTendenciasFiltro
         End If
 
         ' consiste parametros ... (both flags cleared, as btnTudo does, so a period
-        ' refused earlier no longer resets the dimension just chosen)
+        ' refused earlier does not reset the dimension just chosen)
         yFrequencia_Prossegue = 0 : yFrequencia_Prossegue5 = 0 : Consiste_Parametros()
 
         ' Loading runs only when yFrequencia_Prossegue is still 0 after Consiste_Parametros; it is
