@@ -91,13 +91,13 @@ public partial class Estado(Database virtualDatabase) : IElemento, IElementoFilt
 		// Joins city to client on CidadeID, then to sale on ClienteID, keeps sales whose Emissao
 		// lies in the inclusive range, and counts distinct EstadoID values. A state whose cities
 		// had no client with a sale in range is not counted.
-		IEnumerable<VirtualDatabase.DataModel.Cidade> first = (!todasAsVendas) ? _virtualDatabase.CidadesForaPeriodo : _virtualDatabase.TodasCidades;
-		IEnumerable<VirtualDatabase.DataModel.Cliente> second = (!todasAsVendas) ? _virtualDatabase.ClientesForaPeriodo : _virtualDatabase.TodosClientes;
-		IEnumerable<(VirtualDatabase.DataModel.Cidade cidade, VirtualDatabase.DataModel.Cliente cliente)> enumerable = first.Join(second, (VirtualDatabase.DataModel.Cidade cidade) => cidade.ID, (VirtualDatabase.DataModel.Cliente cliente) => cliente.CidadeID, (VirtualDatabase.DataModel.Cidade cidade, VirtualDatabase.DataModel.Cliente cliente) => (cidade, cliente));
-		IEnumerable<Venda> second2 = (!todasAsVendas) ? _virtualDatabase.VendasForaPeriodo : _virtualDatabase.TodasVendas;
+		IEnumerable<VirtualDatabase.DataModel.Cidade> cidades = (!todasAsVendas) ? _virtualDatabase.CidadesForaPeriodo : _virtualDatabase.TodasCidades;
+		IEnumerable<VirtualDatabase.DataModel.Cliente> clientes = (!todasAsVendas) ? _virtualDatabase.ClientesForaPeriodo : _virtualDatabase.TodosClientes;
+		IEnumerable<(VirtualDatabase.DataModel.Cidade cidade, VirtualDatabase.DataModel.Cliente cliente)> cidadesClientes = cidades.Join(clientes, (VirtualDatabase.DataModel.Cidade cidade) => cidade.ID, (VirtualDatabase.DataModel.Cliente cliente) => cliente.CidadeID, (VirtualDatabase.DataModel.Cidade cidade, VirtualDatabase.DataModel.Cliente cliente) => (cidade, cliente));
+		IEnumerable<Venda> vendas = (!todasAsVendas) ? _virtualDatabase.VendasForaPeriodo : _virtualDatabase.TodasVendas;
 		// Both date bounds are inclusive, so dataInicial equal to dataFinal covers that single
 		// day. If dataInicial is after dataFinal the count is zero.
-		return enumerable.Join(second2, ((VirtualDatabase.DataModel.Cidade cidade, VirtualDatabase.DataModel.Cliente cliente) result) => result.cliente.ID, (Venda venda) => venda.ClienteID, ((VirtualDatabase.DataModel.Cidade cidade, VirtualDatabase.DataModel.Cliente cliente) left, Venda venda) => new
+		return cidadesClientes.Join(vendas, ((VirtualDatabase.DataModel.Cidade cidade, VirtualDatabase.DataModel.Cliente cliente) result) => result.cliente.ID, (Venda venda) => venda.ClienteID, ((VirtualDatabase.DataModel.Cidade cidade, VirtualDatabase.DataModel.Cliente cliente) left, Venda venda) => new
 		{
 			left.cidade,
 			left.cliente,
@@ -135,17 +135,17 @@ public partial class Estado(Database virtualDatabase) : IElemento, IElementoFilt
 	/// </summary>
 	public Dictionary<Entidade, IEnumerable<VendaProduto>> GetVendasProdutosPorEntidade(bool todasAsVendas)
 	{
-		IEnumerable<EstadoEntidade> first = (!todasAsVendas) ? _virtualDatabase.Estados : _virtualDatabase.TodosEstados;
-		IEnumerable<VirtualDatabase.DataModel.Cidade> second = (!todasAsVendas) ? _virtualDatabase.Cidades : _virtualDatabase.TodasCidades;
-		IEnumerable<(EstadoEntidade estado, VirtualDatabase.DataModel.Cidade cidade)> first2 = first.Join(second, (EstadoEntidade estado) => estado.ID, (VirtualDatabase.DataModel.Cidade cidade) => cidade.EstadoID, (EstadoEntidade estado, VirtualDatabase.DataModel.Cidade cidade) => (estado, cidade));
-		IEnumerable<VirtualDatabase.DataModel.Cliente> second2 = (!todasAsVendas) ? _virtualDatabase.Clientes : _virtualDatabase.TodosClientes;
-		IEnumerable<(EstadoEntidade estado, VirtualDatabase.DataModel.Cidade cidade, VirtualDatabase.DataModel.Cliente cliente)> first3 = first2.Join(second2, ((EstadoEntidade estado, VirtualDatabase.DataModel.Cidade cidade) result) => result.cidade.ID, (VirtualDatabase.DataModel.Cliente cliente) => cliente.CidadeID, ((EstadoEntidade estado, VirtualDatabase.DataModel.Cidade cidade) result, VirtualDatabase.DataModel.Cliente cliente) => (result.estado, result.cidade, cliente));
-		IEnumerable<Venda> second3 = (!todasAsVendas) ? _virtualDatabase.Vendas : _virtualDatabase.TodasVendas;
-		IEnumerable<(EstadoEntidade estado, VirtualDatabase.DataModel.Cidade cidade, VirtualDatabase.DataModel.Cliente cliente, Venda venda)> first4 = first3.Join(second3, result => result.cliente.ID, (Venda venda) => venda.ClienteID, (result, venda) => (result.estado, result.cidade, result.cliente, venda));
-		IEnumerable<VendaProduto> second4 = (!todasAsVendas) ? _virtualDatabase.VendasProduto : _virtualDatabase.TodasVendasProduto;
+		IEnumerable<EstadoEntidade> estados = (!todasAsVendas) ? _virtualDatabase.Estados : _virtualDatabase.TodosEstados;
+		IEnumerable<VirtualDatabase.DataModel.Cidade> cidades = (!todasAsVendas) ? _virtualDatabase.Cidades : _virtualDatabase.TodasCidades;
+		IEnumerable<(EstadoEntidade estado, VirtualDatabase.DataModel.Cidade cidade)> estadosCidades = estados.Join(cidades, (EstadoEntidade estado) => estado.ID, (VirtualDatabase.DataModel.Cidade cidade) => cidade.EstadoID, (EstadoEntidade estado, VirtualDatabase.DataModel.Cidade cidade) => (estado, cidade));
+		IEnumerable<VirtualDatabase.DataModel.Cliente> clientes = (!todasAsVendas) ? _virtualDatabase.Clientes : _virtualDatabase.TodosClientes;
+		IEnumerable<(EstadoEntidade estado, VirtualDatabase.DataModel.Cidade cidade, VirtualDatabase.DataModel.Cliente cliente)> estadosCidadesClientes = estadosCidades.Join(clientes, ((EstadoEntidade estado, VirtualDatabase.DataModel.Cidade cidade) result) => result.cidade.ID, (VirtualDatabase.DataModel.Cliente cliente) => cliente.CidadeID, ((EstadoEntidade estado, VirtualDatabase.DataModel.Cidade cidade) result, VirtualDatabase.DataModel.Cliente cliente) => (result.estado, result.cidade, cliente));
+		IEnumerable<Venda> vendas = (!todasAsVendas) ? _virtualDatabase.Vendas : _virtualDatabase.TodasVendas;
+		IEnumerable<(EstadoEntidade estado, VirtualDatabase.DataModel.Cidade cidade, VirtualDatabase.DataModel.Cliente cliente, Venda venda)> estadosCidadesClientesVendas = estadosCidadesClientes.Join(vendas, result => result.cliente.ID, (Venda venda) => venda.ClienteID, (result, venda) => (result.estado, result.cidade, result.cliente, venda));
+		IEnumerable<VendaProduto> vendasProduto = (!todasAsVendas) ? _virtualDatabase.VendasProduto : _virtualDatabase.TodasVendasProduto;
 		// ToDictionary uses Estado entities as keys. Each state appears once because GroupBy
 		// already grouped by it, so no duplicate-key error arises here.
-		return first4.Join(second4, result => result.venda.ID, (VendaProduto vendaProduto) => vendaProduto.VendaID, (result, vendaProduto) => new
+		return estadosCidadesClientesVendas.Join(vendasProduto, result => result.venda.ID, (VendaProduto vendaProduto) => vendaProduto.VendaID, (result, vendaProduto) => new
 		{
 			result,
 			vendaProduto
