@@ -70,12 +70,12 @@ public partial class TabelaInformacoesControl : UserControl, INotifyPropertyChan
     /// </summary>
     private void Botao_Click(object sender, RoutedEventArgs e)
     {
-        Button? obj = sender as Button;
-        if (obj == null)
+        Button? botao = sender as Button;
+        if (botao == null)
         {
             return;
         }
-        object dataContext = obj.DataContext;
+        object dataContext = botao.DataContext;
         ItemValor? itemValor = dataContext as ItemValor;
         if (itemValor != null)
         {

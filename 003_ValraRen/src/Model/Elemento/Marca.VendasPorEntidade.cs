@@ -7,7 +7,7 @@ using DataModel = ValraRen.VirtualDatabase.DataModel;
 namespace ValraRen.Model.Elemento
 {
     /// <summary>
-    /// Implementação de BI para marches.
+    /// Implementação de BI para marcas.
     /// </summary>
     public partial class Marca : IElemento, IElementoFiltro
     {
@@ -21,14 +21,14 @@ namespace ValraRen.Model.Elemento
             // date range apply to both before the join.
             var (vendas, vendasProduto) = options.GetTabelasVendasEVendasProdutos(_virtualDatabase);
 
-            var marches = options.GetTabela<DataModel.Marca>(_virtualDatabase);
+            var marcas = options.GetTabela<DataModel.Marca>(_virtualDatabase);
             var produtos = options.GetTabela<DataModel.Produto>(_virtualDatabase);
 
             // Inner joins: a sale reaches a brand only through a sale item whose product belongs
             // to that brand. A sale with items from several products of one brand appears once per
             // item in that brand's value.
             IEnumerable<(DataModel.Marca marca, DataModel.Venda venda)> vendasPorMarca =
-                from marca in marches
+                from marca in marcas
                 join produto in produtos on marca.ID equals produto.MarcaID
                 join vendaProduto in vendasProduto on produto.ID equals vendaProduto.ProdutoID
                 join venda in vendas on vendaProduto.VendaID equals venda.ID
@@ -58,9 +58,9 @@ namespace ValraRen.Model.Elemento
         {
             // The flag selects the full or active table at each of the four steps; mixing them
             // would drop or keep cancelled rows inconsistently.
-            var marches = todasAsVendas ? _virtualDatabase.TodasMarcas : _virtualDatabase.Marcas;
+            var marcas = todasAsVendas ? _virtualDatabase.TodasMarcas : _virtualDatabase.Marcas;
             var produtos = todasAsVendas ? _virtualDatabase.TodosProdutos : _virtualDatabase.Produtos;
-            var marcaJoinProdutos = from marca in marches
+            var marcaJoinProdutos = from marca in marcas
                                     join produto in produtos on marca.ID equals produto.MarcaID
                                     select new { marca, produto };
             var vendasProduto = todasAsVendas ? _virtualDatabase.TodasVendasProduto : _virtualDatabase.VendasProduto;
@@ -81,7 +81,7 @@ namespace ValraRen.Model.Elemento
         }
 
         /// <summary>
-        /// Retorna um dicionário com as marches e suas respectivas vendas, considerando as datas inicial e final 
+        /// Retorna um dicionário com as marcas e suas respectivas vendas, considerando as datas inicial e final 
         /// </summary>
         /// <param name="dataInicial">Data Inicial</param>
         /// <param name="dataFinal">Data Final</param>

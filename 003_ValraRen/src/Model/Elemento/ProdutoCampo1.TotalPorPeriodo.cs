@@ -63,21 +63,21 @@ namespace ValraRen.Model.Elemento
         {
             // Singular is chosen only when total is exactly 1.0; 0 and fractions such as 1.5 take
             // the plural.
-            string text = ((total == 1.0) ? NomeSingular : NomePlural);
-            return $"Houve vendas de {FormatoTotal(total)} {text.ToLower()} no período.";
+            string nome = ((total == 1.0) ? NomeSingular : NomePlural);
+            return $"Houve vendas de {FormatoTotal(total)} {nome.ToLower()} no período.";
         }
 
         public string GetAjudaMediaPorPeriodo(double total, string nomePeriodo)
         {
             // The average is compared exactly, so 0.99 or 1.01 still reads as plural.
-            string text = ((total == 1.0) ? NomeSingular : NomePlural);
-            return $"Há vendas de {FormatoMedia(total)} {text.ToLower()} por {nomePeriodo}, em média.";
+            string nome = ((total == 1.0) ? NomeSingular : NomePlural);
+            return $"Há vendas de {FormatoMedia(total)} {nome.ToLower()} por {nomePeriodo}, em média.";
         }
 
         public string GetAjudaMediaPorCliente(double total)
         {
-            string text = ((total == 1.0) ? NomeSingular : NomePlural).ToLower();
-            return $"Cada cliente compra, em média, {FormatoMedia(total)} {text.ToLower()}.";
+            string nome = ((total == 1.0) ? NomeSingular : NomePlural).ToLower();
+            return $"Cada cliente compra, em média, {FormatoMedia(total)} {nome.ToLower()}.";
         }
     }
 }

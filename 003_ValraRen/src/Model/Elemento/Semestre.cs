@@ -191,11 +191,11 @@ public class Semestre(Database virtualDatabase) : IElemento, IElementoFiltro
     {
         // Only an exact total of 1 takes the singular; 0 and fractional totals take the plural,
         // e.g. 0 gives "Há 0 semestres no período."
-        var lTexoto = total == 1 ? NomeSingular : NomePlural;
-        lTexoto = lTexoto.ToLower();
+        var nome = total == 1 ? NomeSingular : NomePlural;
+        nome = nome.ToLower();
         // FormatoTotal uses N0, so a total like 2.6 is shown rounded as "3" while the noun was
         // chosen from the unrounded value.
-        return $"Há {FormatoTotal(total)} {lTexoto} no período.";
+        return $"Há {FormatoTotal(total)} {nome} no período.";
     }
 
     /// <summary>
