@@ -41,7 +41,7 @@ namespace ValraRen.Services
             return await Task.Run(() => database.Clientes
                 .Join(database.Vendas, a => a.ID, b => b.ClienteID, (clientes, vendas) => new { clientes, vendas })
                 .Join(database.VendasProduto, a => a.vendas.ID, vendasProduto => vendasProduto.VendaID, (a, vendasProduto) => new { a, vendasProduto })
-                .GroupBy(dmg => dmg.a.clientes.ID, x => new { x.vendasProduto, x.a.vendas })
+                .GroupBy(a => a.a.clientes.ID, x => new { x.vendasProduto, x.a.vendas })
                 .Select(g => new { g, valor = g.Sum(x => (double)Convert.ToDouble(SelecaoHelpers.GetValor(tipoClassificacao, x.vendasProduto))) })
                 .OrderByDescending(a => a.valor)
                 .Select(a =>
@@ -85,7 +85,7 @@ namespace ValraRen.Services
             return await Task.Run(() => database.Clientes
                 .Join(database.Vendas, a => a.ID, b => b.ClienteID, (clientes, vendas) => new { clientes, vendas })
                 .Join(database.VendasProduto, a => a.vendas.ID, vendasProduto => vendasProduto.VendaID, (a, vendasProduto) => new { a, vendasProduto })
-                .GroupBy(dmg => dmg.a.clientes.ID, x => new { x.vendasProduto, x.a.vendas })
+                .GroupBy(a => a.a.clientes.ID, x => new { x.vendasProduto, x.a.vendas })
                 .Select(g => new { g, valor = Convert.ToDouble(GetValor(g.Select(x => x.vendasProduto), tipoClassificacao)) })
                 .OrderByDescending(a => a.valor)
                 .Select(a =>

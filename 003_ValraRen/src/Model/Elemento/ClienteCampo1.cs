@@ -223,9 +223,9 @@ namespace ValraRen.Model.Elemento
             ).Join
             (
                 todasAsVendas ? _virtualDatabase.TodasVendasProduto : _virtualDatabase.VendasProduto,
-                crmj => crmj.venda.ID,
+                a => a.venda.ID,
                 vendaProduto => vendaProduto.VendaID,
-                (crmj, vendaProduto) => new { crmj.venda, crmj.cliente, crmj.clienteCampo1, vendaProduto }
+                (a, vendaProduto) => new { a.venda, a.cliente, a.clienteCampo1, vendaProduto }
             ).GroupBy(a => a.clienteCampo1, a => a.vendaProduto)
             .Select(g => new { ClienteCampo1 = g.Key, VendasProdutos = g.Select(x => x) })
             .ToDictionary(x => (Entidade)x.ClienteCampo1, x => x.VendasProdutos);
@@ -258,9 +258,9 @@ namespace ValraRen.Model.Elemento
             ).Join
             (
                 todasAsVendas ? _virtualDatabase.TodasVendasProduto : _virtualDatabase.VendasProdutoForaPeriodo,
-                crmj => crmj.venda.ID,
+                a => a.venda.ID,
                 vendaProduto => vendaProduto.VendaID,
-                (crmj, vendaProduto) => new { crmj.venda, crmj.cliente, crmj.clienteCampo1, vendaProduto }
+                (a, vendaProduto) => new { a.venda, a.cliente, a.clienteCampo1, vendaProduto }
             ).Where(a => a.venda.Emissao >= dataInicial && a.venda.Emissao <= dataFinal)
             .GroupBy(a => a.clienteCampo1, a => a.vendaProduto)
             .Select(g => new { ClienteCampo1 = g.Key, VendasProdutos = g.Select(x => x) })
@@ -288,9 +288,9 @@ namespace ValraRen.Model.Elemento
             ).Join
             (
                 vendasProdutos,
-                crmj => crmj.venda.ID,
+                a => a.venda.ID,
                 vendaProduto => vendaProduto.VendaID,
-                (crmj, vendaProduto) => new { crmj.venda, crmj.cliente, crmj.clienteCampo1, vendaProduto }
+                (a, vendaProduto) => new { a.venda, a.cliente, a.clienteCampo1, vendaProduto }
             ).GroupBy(a => a.clienteCampo1, a => a.vendaProduto)
             .Select(g => new { ClienteCampo1 = g.Key, VendasProdutos = g.Select(x => x) })
             .ToDictionary(x => (Entidade)x.ClienteCampo1, x => x.VendasProdutos);
@@ -346,7 +346,7 @@ namespace ValraRen.Model.Elemento
                 todasAsVendas ? _virtualDatabase.TodasVendas : _virtualDatabase.Vendas,
                 a => a.cliente.ID,
                 venda => venda.ClienteID,
-                (crj, venda) => new { venda, crj.cliente, crj.clienteCampo1 }
+                (a, venda) => new { venda, a.cliente, a.clienteCampo1 }
             ).GroupBy(a => a.clienteCampo1, a => a.venda)
             .Select(g => new { ClienteCampo1 = g.Key, Vendas = g.Select(x => x) })
             .ToDictionary(x => (Entidade)x.ClienteCampo1, x => x.Vendas);
@@ -396,7 +396,7 @@ namespace ValraRen.Model.Elemento
                 vendas,
                 a => a.cliente.ID,
                 venda => venda.ClienteID,
-                (crj, venda) => new { venda, crj.cliente, crj.clienteCampo1 }
+                (a, venda) => new { venda, a.cliente, a.clienteCampo1 }
             ).GroupBy(a => a.clienteCampo1, a => a.venda)
             .Select(g => new { ClienteCampo1 = g.Key, Vendas = g.Select(x => x) })
             .ToDictionary(x => (Entidade)x.ClienteCampo1, x => x.Vendas);
@@ -538,13 +538,13 @@ namespace ValraRen.Model.Elemento
                 todasAsVendas ? _virtualDatabase.TodasVendas : _virtualDatabase.Vendas,
                 a => a.cliente.ID,
                 venda => venda.ClienteID,
-                (crj, venda) => new { venda, crj.cliente, crj.clienteCampo1 }
+                (a, venda) => new { venda, a.cliente, a.clienteCampo1 }
             ).Join
             (
                 todasAsVendas ? _virtualDatabase.TodasVendasProduto : _virtualDatabase.VendasProduto,
-                crm => crm.venda.ID,
+                a => a.venda.ID,
                 vendaProduto => vendaProduto.VendaID,
-                (crm, vendaProduto) => new { crm.venda, crm.cliente, crm.clienteCampo1, vendaProduto }
+                (a, vendaProduto) => new { a.venda, a.cliente, a.clienteCampo1, vendaProduto }
             ).Select(a => ((Entidade)a.clienteCampo1, a.vendaProduto));
         }
 
@@ -572,9 +572,9 @@ namespace ValraRen.Model.Elemento
             ).Join
             (
                 todasAsVendas ? _virtualDatabase.TodasVendasProduto : _virtualDatabase.VendasProdutoForaPeriodo,
-                crm => crm.venda.ID,
+                a => a.venda.ID,
                 vendaProduto => vendaProduto.VendaID,
-                (crm, vendaProduto) => new { crm.venda, crm.cliente, crm.clienteCampo1, vendaProduto }
+                (a, vendaProduto) => new { a.venda, a.cliente, a.clienteCampo1, vendaProduto }
             ).Where(a => a.venda.Emissao >= dataInicial && a.venda.Emissao <= dataFinal)
             .Select(a => ((Entidade)a.clienteCampo1, a.vendaProduto));
         }
@@ -600,9 +600,9 @@ namespace ValraRen.Model.Elemento
             ).Join
             (
                 vendasProdutos,
-                crm => crm.venda.ID,
+                a => a.venda.ID,
                 vendaProduto => vendaProduto.VendaID,
-                (crm, vendaProduto) => new { crm.venda, crm.cliente, crm.clienteCampo1, vendaProduto }
+                (a, vendaProduto) => new { a.venda, a.cliente, a.clienteCampo1, vendaProduto }
             ).Select(a => ((Entidade)a.clienteCampo1, a.vendaProduto));
         }
 

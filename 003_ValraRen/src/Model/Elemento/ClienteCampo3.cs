@@ -343,7 +343,7 @@ namespace ValraRen.Model.Elemento
                                                                                                                                         : _virtualDatabase!.VendasProduto
                                                                                                                               on venda.ID equals vendaProduto.VendaID
                                                                                                                           select new { clienteCampo3, venda, vendaProduto })
-                                                                                                                             .Select(crm => (crm.clienteCampo3 as Entidade, crm.vendaProduto));
+                                                                                                                             .Select(a => (a.clienteCampo3 as Entidade, a.vendaProduto));
         public IEnumerable<(Entidade entidade, VendaProduto vendaProduto)> GetQueryVendasProdutos(DateOnly dataInicial, DateOnly dataFinal) => GetQueryVendasProdutos(dataInicial, dataFinal, false);
         /// <summary>
         /// Same flat pairs restricted to sales in the inclusive date range, taken from the
@@ -366,7 +366,7 @@ namespace ValraRen.Model.Elemento
                                                                                                                                                              on venda.ID equals vendaProduto.VendaID
                                                                                                                      where venda.Emissao >= dataInicial && venda.Emissao <= dataFinal
                                                                                                                      select new { clienteCampo3, venda, vendaProduto })
-                                                                                                                     .Select(crm => (crm.clienteCampo3 as Entidade, crm.vendaProduto));
+                                                                                                                     .Select(a => (a.clienteCampo3 as Entidade, a.vendaProduto));
         public IEnumerable<(Entidade entidade, VendaProduto vendaProduto)> GetQueryVendasProdutos(IEnumerable<Venda> vendas, IEnumerable<VendaProduto> vendasProdutos) => (from clienteCampo3 in _virtualDatabase.ClientesCampos3ForaPeriodo
                                                                                                                                                                            join cliente in _virtualDatabase.ClientesForaPeriodo
                                                                                                                                                                                on clienteCampo3.ID equals cliente.Campo3ID
@@ -375,7 +375,7 @@ namespace ValraRen.Model.Elemento
                                                                                                                                                                            join vendaProduto in vendasProdutos
                                                                                                                                                                                on venda.ID equals vendaProduto.VendaID
                                                                                                                                                                            select new { clienteCampo3, venda, vendaProduto })
-                                                                                                                                                                           .Select(crm => (crm.clienteCampo3 as Entidade, crm.vendaProduto));
+                                                                                                                                                                           .Select(a => (a.clienteCampo3 as Entidade, a.vendaProduto));
         public IEnumerable<(Entidade entidade, VirtualDatabase.DataModel.Cliente cliente)> GetQueryClientes() => GetQueryClientes(false);
         /// <summary>
         /// One pair per customer that has a matching field value. No sales are involved.
@@ -388,7 +388,7 @@ namespace ValraRen.Model.Elemento
                                                                                                                           : _virtualDatabase!.Clientes
                                                                                                                     on clienteCampo3.ID equals cliente.Campo3ID
                                                                                                           select new { clienteCampo3, cliente })
-                                                                                                          .Select(crm => (crm.clienteCampo3 as Entidade, crm.cliente));
+                                                                                                          .Select(a => (a.clienteCampo3 as Entidade, a.cliente));
         public IEnumerable<(Entidade entidade, VirtualDatabase.DataModel.Cliente cliente)> GetQueryClientes(DateOnly dataInicial, DateOnly dataFinal) => GetQueryClientes(dataInicial, dataFinal, false);
         /// <summary>
         /// Reduces the in-range sales to a distinct set of customer IDs first, then joins on that
@@ -418,7 +418,7 @@ namespace ValraRen.Model.Elemento
                          join clienteID in clientesIds
                              on cliente.ID equals clienteID
                          select new { clienteCampo3, cliente })
-                         .Select(crm => (crm.clienteCampo3 as Entidade, crm.cliente));
+                         .Select(a => (a.clienteCampo3 as Entidade, a.cliente));
 
             return query;
         }
@@ -437,7 +437,7 @@ namespace ValraRen.Model.Elemento
                          join clienteID in clientesIds
                              on cliente.ID equals clienteID
                          select new { clienteCampo3, cliente })
-                         .Select(crm => (crm.clienteCampo3 as Entidade, crm.cliente));
+                         .Select(a => (a.clienteCampo3 as Entidade, a.cliente));
 
             return query;
         }
@@ -460,11 +460,11 @@ namespace ValraRen.Model.Elemento
         /// is why the per-period values cannot be summed to get the GetTotal figure for the same
         /// range: a value seen in March and in April counts 1 in each month but only 1 overall.
         /// </summary>
-        public Dictionary<Periodo, object> GetTotalPorPeriodo(Func<DateOnly, Periodo> getPeriodo, DateOnly dataInicial, DateOnly dataFinal) => (from crm in _virtualDatabase.VendasForaPeriodo
+        public Dictionary<Periodo, object> GetTotalPorPeriodo(Func<DateOnly, Periodo> getPeriodo, DateOnly dataInicial, DateOnly dataFinal) => (from venda in _virtualDatabase.VendasForaPeriodo
                                                                                                                                                 join cliente in _virtualDatabase.ClientesForaPeriodo
-                                                                                                                                                    on crm.ClienteID equals cliente.ID
-                                                                                                                                                where crm.Emissao >= dataInicial && crm.Emissao <= dataFinal
-                                                                                                                                                select new { venda = crm, cliente })
+                                                                                                                                                    on venda.ClienteID equals cliente.ID
+                                                                                                                                                where venda.Emissao >= dataInicial && venda.Emissao <= dataFinal
+                                                                                                                                                select new { venda, cliente })
                                                                                                                                                             .GroupBy(a => getPeriodo(a.venda.Emissao))
                                                                                                                                                             .Select(g => new { Periodo = g.Key, Campo3 = g.Select(x => x.cliente.Campo3ID).Distinct().Count() })
                                                                                                                                                             .ToDictionary(x => x.Periodo, x => x.Campo3 as object);

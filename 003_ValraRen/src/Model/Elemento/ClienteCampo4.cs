@@ -206,7 +206,7 @@ namespace ValraRen.Model.Elemento
                     (clienteCampo4, cliente) => new { clienteCampo4, cliente }
                 );
             var vendas = todasAsVendas == false ? _virtualDatabase.Vendas : _virtualDatabase.TodasVendas;
-            var ccc4Vs = clientesCc4.Join(
+            var clientesCc4Vendas = clientesCc4.Join(
                     vendas,
                     a => a.cliente.ID,
                     venda => venda.ClienteID,
@@ -216,7 +216,7 @@ namespace ValraRen.Model.Elemento
 
             // Each item appears once per matching sale, so a sale with three items contributes
             // three entries to its field value's list.
-            return ccc4Vs.Join(
+            return clientesCc4Vendas.Join(
                     vendasProds,
                     a => a.venda.ID,
                     vendaProduto => vendaProduto.VendaID,
@@ -251,14 +251,14 @@ namespace ValraRen.Model.Elemento
                     (clienteCampo4, cliente) => new { clienteCampo4, cliente }
                 );
             var vendas = todasAsVendas == false ? _virtualDatabase.VendasForaPeriodo : _virtualDatabase.TodasVendas;
-            var ccc4Vs = clientesCc4.Join(
+            var clientesCc4Vendas = clientesCc4.Join(
                     vendas,
                     a => a.cliente.ID,
                     venda => venda.ClienteID,
                     (a, venda) => new { a.clienteCampo4, a.cliente, venda }
                 );
             var vendasProds = todasAsVendas == false ? _virtualDatabase.VendasProdutoForaPeriodo : _virtualDatabase.TodasVendasProduto;
-            return ccc4Vs.Join(
+            return clientesCc4Vendas.Join(
                     vendasProds,
                     a => a.venda.ID,
                     vendaProduto => vendaProduto.VendaID,
@@ -538,14 +538,14 @@ namespace ValraRen.Model.Elemento
                     (clienteCampo4, cliente) => new { clienteCampo4, cliente }
                 );
             var vendas = todasAsVendas == false ? _virtualDatabase.Vendas : _virtualDatabase.TodasVendas;
-            var ccc4Vs = clientesCc4.Join(
+            var clientesCc4Vendas = clientesCc4.Join(
                 vendas,
                 a => a.cliente.ID,
                 venda => venda.ClienteID,
                 (a, venda) => new { a.clienteCampo4, a.cliente, venda }
             );
             var vendasProds = todasAsVendas == false ? _virtualDatabase.VendasProduto : _virtualDatabase.TodasVendasProduto;
-            return ccc4Vs.Join(
+            return clientesCc4Vendas.Join(
                     vendasProds,
                     a => a.venda.ID,
                     vendaProduto => vendaProduto.VendaID,
@@ -574,14 +574,14 @@ namespace ValraRen.Model.Elemento
                     (clienteCampo4, cliente) => new { clienteCampo4, cliente }
                 );
             var vendas = todasAsVendas == false ? _virtualDatabase.VendasForaPeriodo : _virtualDatabase.TodasVendas;
-            var ccc4Vs = clientesCc4.Join(
+            var clientesCc4Vendas = clientesCc4.Join(
                     vendas,
                     a => a.cliente.ID,
                     venda => venda.ClienteID,
                     (a, venda) => new { a.clienteCampo4, a.cliente, venda }
                 );
             var vendasProds = todasAsVendas == false ? _virtualDatabase.VendasProdutoForaPeriodo : _virtualDatabase.TodasVendasProduto;
-            return ccc4Vs.Join(
+            return clientesCc4Vendas.Join(
                     vendasProds,
                     a => a.venda.ID,
                     vendaProduto => vendaProduto.VendaID,

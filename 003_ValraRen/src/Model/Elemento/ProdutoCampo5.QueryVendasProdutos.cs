@@ -38,9 +38,9 @@ namespace ValraRen.Model.Elemento
                     a => a.produto.ID,
                     entidade => entidade.vendaProduto.ProdutoID,
                     (a, entidade) => new { a, entidade })
-                .Select(a => new { elemento = a.entidade.Item1, cwv = a.a.ProdutoCampo5 })
+                .Select(a => new { elemento = a.entidade.Item1, produtoCampo5 = a.a.ProdutoCampo5 })
                 .GroupBy(a => a.elemento)
-                .Select(g => new { Elemento = g.Key, ProdutosCampos5 = g.Select(x => x.cwv.ID).Distinct().Count() })
+                .Select(g => new { Elemento = g.Key, ProdutosCampos5 = g.Select(x => x.produtoCampo5.ID).Distinct().Count() })
                 .ToDictionary(x => x.Elemento, x => (object)x.ProdutosCampos5);
         }
 
@@ -57,9 +57,9 @@ namespace ValraRen.Model.Elemento
                     a => a.produto.ID,
                     entidade => entidade.vendaProduto.ProdutoID,
                     (a, entidade) => new { a, entidade })
-                .Select(a => new { elemento = a.entidade.Item1, cwv = a.a.ProdutoCampo5 })
+                .Select(a => new { elemento = a.entidade.Item1, produtoCampo5 = a.a.ProdutoCampo5 })
                 .GroupBy(a => a.elemento)
-                .Select(g => new { Elemento = g.Key, ProdutosCampos5 = g.Select(x => x.cwv.ID).Distinct().Count() })
+                .Select(g => new { Elemento = g.Key, ProdutosCampos5 = g.Select(x => x.produtoCampo5.ID).Distinct().Count() })
                 .ToDictionary(x => x.Elemento, x => (object)x.ProdutosCampos5);
         }
 
