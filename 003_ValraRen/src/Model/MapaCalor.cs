@@ -40,7 +40,7 @@ namespace ValraRen.Model
 								Estado = a.g.Key,
 								Latitude = a.coordenadas?.Latitude ?? "0",//volta 0
 								Longitude = a.coordenadas?.Longitude ?? "0",//volta 0
-								Valor = a.g.Sum(v => (decimal)Convert.ToDecimal(SelecaoHelpers.GetValor(tipoMapa, v.vendaProduto))),
+								Valor = a.g.Sum(v => Convert.ToDecimal(SelecaoHelpers.GetValor(tipoMapa, v.vendaProduto))),
 								Clientes = (from c in a.g
 										   group c by c.cliente into g
 										   select new MapaCalorCliente()
@@ -50,7 +50,7 @@ namespace ValraRen.Model
 											   // does that.
 											   Latitude = g.Key.Latitude,
 											   Longitude = g.Key.Longitude,
-											   Valor = g.Sum(x => (decimal)Convert.ToDecimal(SelecaoHelpers.GetValor(tipoMapa, x.vendaProduto))),
+											   Valor = g.Sum(x => Convert.ToDecimal(SelecaoHelpers.GetValor(tipoMapa, x.vendaProduto))),
 											   Nome = g.Key.Nome,
 										   }).Where(cliente => cliente.Latitude != "0" && !string.IsNullOrEmpty(cliente.Latitude))
 							});

@@ -42,7 +42,7 @@ namespace ValraRen.Services
                 .Join(database.Vendas, a => a.ID, b => b.ClienteID, (clientes, vendas) => new { clientes, vendas })
                 .Join(database.VendasProduto, a => a.vendas.ID, vendasProduto => vendasProduto.VendaID, (a, vendasProduto) => new { a, vendasProduto })
                 .GroupBy(a => a.a.clientes.ID, x => new { x.vendasProduto, x.a.vendas })
-                .Select(g => new { g, valor = g.Sum(x => (double)Convert.ToDouble(SelecaoHelpers.GetValor(tipoClassificacao, x.vendasProduto))) })
+                .Select(g => new { g, valor = g.Sum(x => Convert.ToDouble(SelecaoHelpers.GetValor(tipoClassificacao, x.vendasProduto))) })
                 .OrderByDescending(a => a.valor)
                 .Select(a =>
                 {
