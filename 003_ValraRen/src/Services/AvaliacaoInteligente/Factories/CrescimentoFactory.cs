@@ -106,8 +106,8 @@ public static class CrescimentoFactory
             ""
         }[(int)nota];
 
-        var valorStr = (int)nota == 0 ? "" : notaDescricao;
-        var subTitulo = (int)nota == 0 ? "" : $"Nos últimos {mesesInatividade} meses";
+        var valorStr = nota == Nota.ZeroEstrelas ? "" : notaDescricao;
+        var subTitulo = nota == Nota.ZeroEstrelas ? "" : $"Nos últimos {mesesInatividade} meses";
 
         return new()
         {
@@ -120,7 +120,7 @@ public static class CrescimentoFactory
             Legenda = "",
             Icone = (ImageSource)Application.Current.TryFindResource("IconeClienteCrescimento"),
             SemResultado = nota == Nota.ZeroEstrelas,
-            MensagemSemResultado = (int)nota == 0 ? mensagemFalha : "",
+            MensagemSemResultado = nota == Nota.ZeroEstrelas ? mensagemFalha : "",
             ToolTip = GetToolTipAvaliacao(nota, valor, valorAnterior, mesesInatividade)
         };
     }

@@ -31,7 +31,7 @@ public static partial class FrequenciaFactory
         return new()
         {
             Titulo = "Frequência",
-            Valor = (int)nota == 0 ? "" : mensagemFalha,
+            Valor = nota == Nota.ZeroEstrelas ? "" : mensagemFalha,
             Nota = nota,
             NotaDescricao = notaDescricao,
             Observacao = observacao,
