@@ -113,7 +113,7 @@ public static class EvolucaoServices
                 // The running total is kept in decimal; with monthly values 10, 0 and 5 it yields
                 // 10, 10, 15.
                 acumulado += (decimal)valor;
-                yield return (periodo, (decimal)acumulado);
+                yield return (periodo, acumulado);
             }
             else
             {

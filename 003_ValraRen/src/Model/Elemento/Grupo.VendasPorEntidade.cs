@@ -23,7 +23,7 @@ namespace ValraRen.Model.Elemento
                 .Join(vendas, a => a.vendaProduto.VendaID, venda => venda.ID, (a, venda) => new { a.grupo, a.produto, a.vendaProduto, venda })
                 .GroupBy(a => a.grupo, a => a.venda)
                 .Select(g => new { Grupo = g.Key, Vendas = g.Select(x => x) })
-                .ToDictionary(x => x.Grupo as Entidade, x => x.Vendas as IEnumerable<Venda>);
+                .ToDictionary(x => x.Grupo as Entidade, x => x.Vendas);
         }
 
         public Dictionary<Entidade, IEnumerable<Venda>> GetVendasPorEntidade()
@@ -73,7 +73,7 @@ namespace ValraRen.Model.Elemento
                 )
                 .GroupBy(a => a.grupo, a => a.venda)
                 .Select(g => new { Grupo = g.Key, Vendas = g.Select(x => x) })
-                .ToDictionary(x => x.Grupo as Entidade, x => x.Vendas as IEnumerable<Venda>);
+                .ToDictionary(x => x.Grupo as Entidade, x => x.Vendas);
         }
 
         /// <summary>

@@ -55,7 +55,7 @@ namespace ValraRen.Model.Elemento
             return joinedData
                 .GroupBy(a => a.a.a.a.linha, a => a.cliente)
                 .Select(g => new { Linha = g.Key, Clientes = g.Select(x => x) })
-                .ToDictionary(x => x.Linha as ValraRen.VirtualDatabase.DataModel.Entidade, x => x.Clientes as IEnumerable<ValraRen.VirtualDatabase.DataModel.Cliente>);
+                .ToDictionary(x => x.Linha as ValraRen.VirtualDatabase.DataModel.Entidade, x => x.Clientes);
         }
     }
 }

@@ -35,7 +35,7 @@ namespace ValraRen.Model.Elemento
                                    .GroupBy(a => a.a.a.a.marca,
                                             a => a.cliente)
                                    .Select(g => new { Marca = g.Key, Clientes = g.Select(x => x) })
-                                   .ToDictionary(x => x.Marca as Entidade, x => x.Clientes as IEnumerable<VirtualDatabase.DataModel.Cliente>);
+                                   .ToDictionary(x => x.Marca as Entidade, x => x.Clientes);
         }
 
         public Dictionary<Entidade, object> GetTotalPorEntidade(IElementoFiltro elemento)

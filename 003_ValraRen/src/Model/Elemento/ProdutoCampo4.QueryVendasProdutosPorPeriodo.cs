@@ -22,11 +22,11 @@ namespace ValraRen.Model.Elemento
         public IEnumerable<(Entidade entidade, VendaProduto vendaProduto)> GetQueryVendasProdutos(DateOnly dataInicial, DateOnly dataFinal, bool todasAsVendas)
             => (todasAsVendas ? _virtualDatabase.TodosProdutosCampos4 : _virtualDatabase.ProdutosCampos4ForaPeriodo)
             .Join(todasAsVendas ? _virtualDatabase.TodosProdutos : _virtualDatabase.ProdutosForaPeriodo,
-                  ProdutoCampo4 => (int)ProdutoCampo4.ID,
+                  ProdutoCampo4 => ProdutoCampo4.ID,
                   produto => produto.Campo4ID,
                   (ProdutoCampo4, produto) => new { ProdutoCampo4, produto })
             .Join(todasAsVendas ? _virtualDatabase.TodasVendasProduto : _virtualDatabase.VendasProdutoForaPeriodo,
-                   produto => (int)produto.produto.ID,
+                   produto => produto.produto.ID,
                    vendaProduto => vendaProduto.ProdutoID,
                    (produto, vendaProduto) => new { produto, vendaProduto })
             .Join(todasAsVendas ? _virtualDatabase.TodasVendas : _virtualDatabase.VendasForaPeriodo,
@@ -42,11 +42,11 @@ namespace ValraRen.Model.Elemento
         public IEnumerable<(Entidade entidade, VendaProduto vendaProduto)> GetQueryVendasProdutos(IEnumerable<Venda> vendas, IEnumerable<VendaProduto> vendasProdutos)
             => _virtualDatabase.ProdutosCampos4ForaPeriodo
        .Join(_virtualDatabase.ProdutosForaPeriodo,
-             ProdutoCampo4 => (int)ProdutoCampo4.ID,
+             ProdutoCampo4 => ProdutoCampo4.ID,
              produto => produto.Campo4ID,
              (ProdutoCampo4, produto) => new { ProdutoCampo4, produto })
        .Join(vendasProdutos,
-              produto => (int)produto.produto.ID,
+              produto => produto.produto.ID,
               vendaProduto => vendaProduto.ProdutoID,
               (produto, vendaProduto) => new { produto, vendaProduto })
        .Join(vendas,

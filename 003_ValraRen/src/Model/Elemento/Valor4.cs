@@ -162,7 +162,7 @@ namespace ValraRen.Model.Elemento
                     a => a.vendaProduto,
                     (key, g) => new
                     {
-                        Periodo = (Periodo)key,
+                        Periodo = key,
                         Valor4 = g.Sum(x => x.Valor4)
                     }
                 )
@@ -184,7 +184,7 @@ namespace ValraRen.Model.Elemento
                     a => a.vendaProduto,
                     (key, g) => new
                     {
-                        Periodo = (Periodo)key,
+                        Periodo = key,
                         Valor = g.Sum(x => x.Valor4)
                     }
                 )
@@ -205,7 +205,7 @@ namespace ValraRen.Model.Elemento
                     a => a.vendaProduto,
                     (key, g) => new
                     {
-                        Periodo = (Periodo)key,
+                        Periodo = key,
                         Valor = g.Sum(x => x.Valor4)
                     }
                 )
