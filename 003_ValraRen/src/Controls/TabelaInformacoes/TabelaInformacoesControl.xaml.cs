@@ -29,7 +29,7 @@ public partial class TabelaInformacoesControl : UserControl, INotifyPropertyChan
         {
             // PropertyChanged is raised only on an actual change, so repeating the same value does
             // not refresh bindings.
-            if (_visualizacaoVertical is var privateVisualizacaoVertical && privateVisualizacaoVertical == value)
+            if (_visualizacaoVertical == value)
             {
                 return;
             }
@@ -75,8 +75,7 @@ public partial class TabelaInformacoesControl : UserControl, INotifyPropertyChan
         {
             return;
         }
-        object dataContext = botao.DataContext;
-        ItemValor? itemValor = dataContext as ItemValor;
+        ItemValor? itemValor = botao.DataContext as ItemValor;
         if (itemValor != null)
         {
             Action? acaoClick = itemValor.AcaoClick;

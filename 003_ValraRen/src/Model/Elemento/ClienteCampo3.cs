@@ -76,14 +76,12 @@ namespace ValraRen.Model.Elemento
         /// </summary>
         public double GetTotal(List<Venda> vendas, List<VendaProduto> vendasProdutos)
         {
-            var q = (from venda in vendas
+            return (from venda in vendas
                      join cliente in _virtualDatabase.ClientesForaPeriodo
                          on venda.ClienteID equals cliente.ID
                      select cliente.Campo3ID)
                      .Distinct()
                      .Count();
-
-            return q;
         }
         public Dictionary<Entidade, IEnumerable<VendaProduto>> GetVendasProdutosPorEntidade() => GetVendasProdutosPorEntidade(false);
         /// <summary>
