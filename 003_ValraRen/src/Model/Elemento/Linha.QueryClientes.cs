@@ -21,31 +21,31 @@ public partial class Linha : IElemento, IElementoFiltro
         IEnumerable<VirtualDatabase.DataModel.Produto> produtos = todasAsVendas ? _virtualDatabase.TodosProdutos : _virtualDatabase.Produtos;
         // Inner joins drop lines without products, products never sold, and sales whose customer
         // is missing from the chosen set.
-        IEnumerable<(VirtualDatabase.DataModel.Linha linha, VirtualDatabase.DataModel.Produto produto)> j1 = linhas.Join(produtos,
+        IEnumerable<(VirtualDatabase.DataModel.Linha linha, VirtualDatabase.DataModel.Produto produto)> linhasProdutos = linhas.Join(produtos,
             linha => linha.ID,
             produto => produto.LinhaID,
             (linha, produto) => (linha, produto));
         IEnumerable<VirtualDatabase.DataModel.VendaProduto> vendasProduto = todasAsVendas ? _virtualDatabase.TodasVendasProduto : _virtualDatabase.VendasProduto;
-        IEnumerable<((VirtualDatabase.DataModel.Linha linha, VirtualDatabase.DataModel.Produto produto) linhaProduto, VirtualDatabase.DataModel.VendaProduto vendaProduto)> j2 = j1.Join(vendasProduto,
+        IEnumerable<((VirtualDatabase.DataModel.Linha linha, VirtualDatabase.DataModel.Produto produto) linhaProduto, VirtualDatabase.DataModel.VendaProduto vendaProduto)> linhasProdutosVendasProduto = linhasProdutos.Join(vendasProduto,
             a => a.produto.ID,
             vendaProduto => vendaProduto.ProdutoID,
             (a, vendaProduto) => (a, vendaProduto));
         IEnumerable<VirtualDatabase.DataModel.Venda> vendas = todasAsVendas ? _virtualDatabase.TodasVendas : _virtualDatabase.Vendas;
-        IEnumerable<(((VirtualDatabase.DataModel.Linha linha, VirtualDatabase.DataModel.Produto produto) linhaProduto, VirtualDatabase.DataModel.VendaProduto vendaProduto) linhaProdutoVendaProduto, VirtualDatabase.DataModel.Venda venda)> j3 = j2.Join(vendas,
+        IEnumerable<(((VirtualDatabase.DataModel.Linha linha, VirtualDatabase.DataModel.Produto produto) linhaProduto, VirtualDatabase.DataModel.VendaProduto vendaProduto) linhaProdutoVendaProduto, VirtualDatabase.DataModel.Venda venda)> linhasProdutosVendasProdutoVendas = linhasProdutosVendasProduto.Join(vendas,
            a => a.vendaProduto.VendaID,
            venda => venda.ID,
            (a, venda) => (a, venda));
         IEnumerable<VirtualDatabase.DataModel.Cliente> clientes = todasAsVendas ? _virtualDatabase.TodosClientes : _virtualDatabase.Clientes;
-        IEnumerable<((((VirtualDatabase.DataModel.Linha linha, VirtualDatabase.DataModel.Produto produto) linhaProduto, VirtualDatabase.DataModel.VendaProduto vendaProduto) linhaProdutoVendaProduto, VirtualDatabase.DataModel.Venda venda) linhaProdutoVendaProdutoVenda, VirtualDatabase.DataModel.Cliente cliente)> j4 = j3.Join(clientes,
+        IEnumerable<((((VirtualDatabase.DataModel.Linha linha, VirtualDatabase.DataModel.Produto produto) linhaProduto, VirtualDatabase.DataModel.VendaProduto vendaProduto) linhaProdutoVendaProduto, VirtualDatabase.DataModel.Venda venda) linhaProdutoVendaProdutoVenda, VirtualDatabase.DataModel.Cliente cliente)> linhasProdutosVendasProdutoVendasClientes = linhasProdutosVendasProdutoVendas.Join(clientes,
             a => a.venda.ClienteID,
             cliente => cliente.ID,
             (a, cliente) => (a, cliente));
 
         // Only the line and customer are kept; product and sale details are no longer needed.
-        IEnumerable<(VirtualDatabase.DataModel.Linha linha, VirtualDatabase.DataModel.Cliente cliente)> j5 = j4.Select(a => (a.linhaProdutoVendaProdutoVenda.linhaProdutoVendaProduto.linhaProduto.linha, a.cliente));
+        IEnumerable<(VirtualDatabase.DataModel.Linha linha, VirtualDatabase.DataModel.Cliente cliente)> linhasClientes = linhasProdutosVendasProdutoVendasClientes.Select(a => (a.linhaProdutoVendaProdutoVenda.linhaProdutoVendaProduto.linhaProduto.linha, a.cliente));
         // Grouping by line and customer collapses repeats, so each pair appears once however many
         // products or sales connect them.
-        return j5.GroupBy(a => new
+        return linhasClientes.GroupBy(a => new
         {
             a.linha,
             a.cliente
@@ -69,7 +69,7 @@ public partial class Linha : IElemento, IElementoFiltro
         IEnumerable<VirtualDatabase.DataModel.Produto> produtos = todasAsVendas ? _virtualDatabase.TodosProdutos : _virtualDatabase.ProdutosForaPeriodo;
         IEnumerable<(VirtualDatabase.DataModel.Linha linha,
                 VirtualDatabase.DataModel.Produto produto)
-            > j1 = linhas.Join(produtos,
+            > linhasProdutos = linhas.Join(produtos,
             linha => linha.ID,
             produto => produto.LinhaID,
             (linha, produto) => (linha, produto));
@@ -77,7 +77,7 @@ public partial class Linha : IElemento, IElementoFiltro
         IEnumerable<((VirtualDatabase.DataModel.Linha linha,
                 VirtualDatabase.DataModel.Produto produto) linhaProduto,
                 VirtualDatabase.DataModel.VendaProduto vendaProduto)
-            > j2 = j1.Join(vendasProduto,
+            > linhasProdutosVendasProduto = linhasProdutos.Join(vendasProduto,
                 a => a.produto.ID,
                 vendaProduto => vendaProduto.ProdutoID,
                 (a, vendaProduto) => (a, vendaProduto));
@@ -86,7 +86,7 @@ public partial class Linha : IElemento, IElementoFiltro
                 VirtualDatabase.DataModel.Produto produto) linhaProduto,
                 VirtualDatabase.DataModel.VendaProduto vendaProduto) linhaProdutoVendaProduto,
                 VirtualDatabase.DataModel.Venda venda)
-            > j3 = j2.Join(vendas,
+            > linhasProdutosVendasProdutoVendas = linhasProdutosVendasProduto.Join(vendas,
                a => a.vendaProduto.VendaID,
                venda => venda.ID,
                (a, venda) => (a, venda));
@@ -98,16 +98,16 @@ public partial class Linha : IElemento, IElementoFiltro
                 VirtualDatabase.DataModel.VendaProduto vendaProduto) linhaProdutoVendaProduto,
                 VirtualDatabase.DataModel.Venda venda) linhaProdutoVendaProdutoVenda,
                 VirtualDatabase.DataModel.Cliente cliente)
-            > j4 = j3.Join(clientes,
+            > linhasProdutosVendasProdutoVendasClientes = linhasProdutosVendasProdutoVendas.Join(clientes,
             a => a.venda.ClienteID,
             cliente => cliente.ID,
             (a, cliente) => (linhaProdutoVendaProdutoVenda: a, cliente)
             ).Where(a => (a.linhaProdutoVendaProdutoVenda.venda.Emissao >= dataInicial) && (a.linhaProdutoVendaProdutoVenda.venda.Emissao <= dataFinal));
-        IEnumerable<(VirtualDatabase.DataModel.Linha linha, VirtualDatabase.DataModel.Cliente cliente)> j5 = j4.Select(a => (a.linhaProdutoVendaProdutoVenda.linhaProdutoVendaProduto.linhaProduto.linha, a.cliente));
+        IEnumerable<(VirtualDatabase.DataModel.Linha linha, VirtualDatabase.DataModel.Cliente cliente)> linhasClientes = linhasProdutosVendasProdutoVendasClientes.Select(a => (a.linhaProdutoVendaProdutoVenda.linhaProdutoVendaProduto.linhaProduto.linha, a.cliente));
         // No grouping here, unlike the overload without dates: the same line and customer pair
         // repeats once per matching sale line, so callers that need distinct pairs must
         // deduplicate.
-        return j5.Select(g => (((VirtualDatabase.DataModel.Entidade)g.linha, g.cliente)));
+        return linhasClientes.Select(g => (((VirtualDatabase.DataModel.Entidade)g.linha, g.cliente)));
     }
     #endregion
 }
