@@ -744,8 +744,7 @@ namespace ValraRen.Model.Elemento
         public string GetAjudaMediaPorCliente(double total)
         {
             // Same rule: singular only for exactly 1.
-            var nome0 = total != 1 ? NomePlural : NomeSingular;
-            var nome = nome0.ToLower();
+            var nome = (total != 1 ? NomePlural : NomeSingular).ToLower();
 
             // The text has no final period, unlike the other help texts, and the name is lowered
             // again although nome is already in lower case.
