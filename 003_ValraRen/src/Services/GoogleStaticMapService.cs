@@ -58,7 +58,7 @@ public static class GoogleStaticMapService
         url.AddParameter("key",      apiKey);
         url.AddParameter("map_id",   mapId);
         var pins     = string.Join("|", locations.Select(location => location.lat + "," + location.lng));
-        // Any size other than Small is sent as "mid".
+        // Any size other than Tiny is sent as "mid".
         var size     = markerSize == eMarkerSize.Tiny ? "tiny" : "mid";
         url.AddParameter("markers", $"size:{size}|{pins}");
         return url.GetFullUrl();
