@@ -86,11 +86,10 @@ namespace ValraRen.Views.Modulos.Historico.EvolucaoVendas
       get => this._permiteCompartilhar;
       private set
       {
-        EvolucaoVendasView vendasView = this;
         if (this._permiteCompartilhar == value)
           return;
         this._permiteCompartilhar = value;
-        vendasView.OnPropertyChanged(new PropertyChangedEventArgs("PermiteCompartilhar"));
+        this.OnPropertyChanged(new PropertyChangedEventArgs("PermiteCompartilhar"));
       }
     }
 
@@ -117,7 +116,6 @@ namespace ValraRen.Views.Modulos.Historico.EvolucaoVendas
       get => this._virtualDatabase;
       private set
       {
-        EvolucaoVendasView vendasView1 = this;
         // Reference equality: assigning the same Database instance again raises nothing, even if
         // its contents have changed.
         if (object.Equals((object) this._virtualDatabase, (object) value))
@@ -126,19 +124,19 @@ namespace ValraRen.Views.Modulos.Historico.EvolucaoVendas
         // ElementoSelecao and ElementoValor are rebuilt from the database on every read, so every
         // title and formatted value derived from them must be re-announced here. A property added
         // later that reads either one needs its name added to this list.
-        vendasView1.OnPropertyChanged(new PropertyChangedEventArgs("ElementoSelecao"));
-        vendasView1.OnPropertyChanged(new PropertyChangedEventArgs("NomeModuloCompartilhamento"));
-        vendasView1.OnPropertyChanged(new PropertyChangedEventArgs("TituloMedia"));
-        vendasView1.OnPropertyChanged(new PropertyChangedEventArgs("TituloCrescimento"));
-        vendasView1.OnPropertyChanged(new PropertyChangedEventArgs("TituloValorUltimoPeriodo"));
-        vendasView1.OnPropertyChanged(new PropertyChangedEventArgs("TituloPrevisao"));
-        vendasView1.OnPropertyChanged(new PropertyChangedEventArgs("ElementoValor"));
-        vendasView1.OnPropertyChanged(new PropertyChangedEventArgs("TituloValor"));
-        vendasView1.OnPropertyChanged(new PropertyChangedEventArgs("CrescimentoMedioFormatado"));
-        vendasView1.OnPropertyChanged(new PropertyChangedEventArgs("PrevisaoFormatada"));
-        vendasView1.OnPropertyChanged(new PropertyChangedEventArgs("NaoExibirTotais"));
-        vendasView1.OnPropertyChanged(new PropertyChangedEventArgs("PossuiResultado"));
-        vendasView1.OnPropertyChanged(new PropertyChangedEventArgs(nameof (VirtualDatabase)));
+        this.OnPropertyChanged(new PropertyChangedEventArgs("ElementoSelecao"));
+        this.OnPropertyChanged(new PropertyChangedEventArgs("NomeModuloCompartilhamento"));
+        this.OnPropertyChanged(new PropertyChangedEventArgs("TituloMedia"));
+        this.OnPropertyChanged(new PropertyChangedEventArgs("TituloCrescimento"));
+        this.OnPropertyChanged(new PropertyChangedEventArgs("TituloValorUltimoPeriodo"));
+        this.OnPropertyChanged(new PropertyChangedEventArgs("TituloPrevisao"));
+        this.OnPropertyChanged(new PropertyChangedEventArgs("ElementoValor"));
+        this.OnPropertyChanged(new PropertyChangedEventArgs("TituloValor"));
+        this.OnPropertyChanged(new PropertyChangedEventArgs("CrescimentoMedioFormatado"));
+        this.OnPropertyChanged(new PropertyChangedEventArgs("PrevisaoFormatada"));
+        this.OnPropertyChanged(new PropertyChangedEventArgs("NaoExibirTotais"));
+        this.OnPropertyChanged(new PropertyChangedEventArgs("PossuiResultado"));
+        this.OnPropertyChanged(new PropertyChangedEventArgs(nameof (VirtualDatabase)));
       }
     }
 
@@ -147,21 +145,20 @@ namespace ValraRen.Views.Modulos.Historico.EvolucaoVendas
       get => this._tipoPeriodo;
       set
       {
-        EvolucaoVendasView vendasView = this;
         if (this._tipoPeriodo == value)
           return;
         this._tipoPeriodo = value;
         // Dependents are notified before OnTipoPeriodoChanged runs. That handler is async void, so
         // only the part before its first await finishes before TipoPeriodo itself is announced.
-        vendasView.OnPropertyChanged(new PropertyChangedEventArgs("ElementoSelecao"));
-        vendasView.OnPropertyChanged(new PropertyChangedEventArgs("NomeModuloCompartilhamento"));
-        vendasView.OnPropertyChanged(new PropertyChangedEventArgs("TituloMedia"));
-        vendasView.OnPropertyChanged(new PropertyChangedEventArgs("TituloCrescimento"));
-        vendasView.OnPropertyChanged(new PropertyChangedEventArgs("TituloValorUltimoPeriodo"));
-        vendasView.OnPropertyChanged(new PropertyChangedEventArgs("TituloPrevisao"));
-        vendasView.OnPropertyChanged(new PropertyChangedEventArgs("DescricaoDetalhamento"));
-        vendasView.OnTipoPeriodoChanged();
-        vendasView.OnPropertyChanged(new PropertyChangedEventArgs(nameof (TipoPeriodo)));
+        this.OnPropertyChanged(new PropertyChangedEventArgs("ElementoSelecao"));
+        this.OnPropertyChanged(new PropertyChangedEventArgs("NomeModuloCompartilhamento"));
+        this.OnPropertyChanged(new PropertyChangedEventArgs("TituloMedia"));
+        this.OnPropertyChanged(new PropertyChangedEventArgs("TituloCrescimento"));
+        this.OnPropertyChanged(new PropertyChangedEventArgs("TituloValorUltimoPeriodo"));
+        this.OnPropertyChanged(new PropertyChangedEventArgs("TituloPrevisao"));
+        this.OnPropertyChanged(new PropertyChangedEventArgs("DescricaoDetalhamento"));
+        this.OnTipoPeriodoChanged();
+        this.OnPropertyChanged(new PropertyChangedEventArgs(nameof (TipoPeriodo)));
       }
     }
 
@@ -170,19 +167,18 @@ namespace ValraRen.Views.Modulos.Historico.EvolucaoVendas
       get => this._tipoValor;
       set
       {
-        EvolucaoVendasView vendasView = this;
         if (this._tipoValor == value)
           return;
         this._tipoValor = value;
         // Same order as TipoPeriodo: dependents first, then the async reload, then the property's
         // own name.
-        vendasView.OnPropertyChanged(new PropertyChangedEventArgs("ElementoValor"));
-        vendasView.OnPropertyChanged(new PropertyChangedEventArgs("NomeModuloCompartilhamento"));
-        vendasView.OnPropertyChanged(new PropertyChangedEventArgs("TituloValor"));
-        vendasView.OnPropertyChanged(new PropertyChangedEventArgs("CrescimentoMedioFormatado"));
-        vendasView.OnPropertyChanged(new PropertyChangedEventArgs("PrevisaoFormatada"));
-        vendasView.OnTipoValorChanged();
-        vendasView.OnPropertyChanged(new PropertyChangedEventArgs(nameof (TipoValor)));
+        this.OnPropertyChanged(new PropertyChangedEventArgs("ElementoValor"));
+        this.OnPropertyChanged(new PropertyChangedEventArgs("NomeModuloCompartilhamento"));
+        this.OnPropertyChanged(new PropertyChangedEventArgs("TituloValor"));
+        this.OnPropertyChanged(new PropertyChangedEventArgs("CrescimentoMedioFormatado"));
+        this.OnPropertyChanged(new PropertyChangedEventArgs("PrevisaoFormatada"));
+        this.OnTipoValorChanged();
+        this.OnPropertyChanged(new PropertyChangedEventArgs(nameof (TipoValor)));
       }
     }
 
@@ -207,11 +203,10 @@ namespace ValraRen.Views.Modulos.Historico.EvolucaoVendas
       get => this._sugestoes;
       private set
       {
-        EvolucaoVendasView vendasView = this;
         if (object.Equals((object) this._sugestoes, (object) value))
           return;
         this._sugestoes = value;
-        vendasView.OnPropertyChanged(new PropertyChangedEventArgs(nameof (Sugestoes)));
+        this.OnPropertyChanged(new PropertyChangedEventArgs(nameof (Sugestoes)));
       }
     }
 
@@ -222,12 +217,11 @@ namespace ValraRen.Views.Modulos.Historico.EvolucaoVendas
       get => this._tipoGrafico;
       set
       {
-        EvolucaoVendasView evolucaoVendasView = this;
         if (this._tipoGrafico == value)
           return;
         this._tipoGrafico = value;
-        evolucaoVendasView.OnTipoGraficoChanged();
-        evolucaoVendasView.OnPropertyChanged(new PropertyChangedEventArgs(nameof (TipoGrafico)));
+        this.OnTipoGraficoChanged();
+        this.OnPropertyChanged(new PropertyChangedEventArgs(nameof (TipoGrafico)));
       }
     }
 
@@ -256,11 +250,10 @@ namespace ValraRen.Views.Modulos.Historico.EvolucaoVendas
       get => this._valorTotalFormatado;
       private set
       {
-        EvolucaoVendasView vendasView = this;
         if (string.Equals(this._valorTotalFormatado, value, StringComparison.Ordinal))
           return;
         this._valorTotalFormatado = value;
-        vendasView.OnPropertyChanged(new PropertyChangedEventArgs(nameof (ValorTotalFomatado)));
+        this.OnPropertyChanged(new PropertyChangedEventArgs(nameof (ValorTotalFomatado)));
       }
     }
 
@@ -271,11 +264,10 @@ namespace ValraRen.Views.Modulos.Historico.EvolucaoVendas
       get => this._mediaFormatada;
       private set
       {
-        EvolucaoVendasView vendasView = this;
         if (string.Equals(this._mediaFormatada, value, StringComparison.Ordinal))
           return;
         this._mediaFormatada = value;
-        vendasView.OnPropertyChanged(new PropertyChangedEventArgs(nameof (MediaFormatada)));
+        this.OnPropertyChanged(new PropertyChangedEventArgs(nameof (MediaFormatada)));
       }
     }
 
@@ -292,15 +284,14 @@ namespace ValraRen.Views.Modulos.Historico.EvolucaoVendas
       get => this._crescimentoMedio;
       private set
       {
-        EvolucaoVendasView vendasView = this;
         // Decimal.Equals ignores scale, so 1.0M and 1.00M count as equal and raise nothing.
         if (Decimal.Equals(this._crescimentoMedio, value))
           return;
         this._crescimentoMedio = value;
         // CrescimentoMedioFormatado combines this value and the percentage, so either setter must
         // re-announce it.
-        vendasView.OnPropertyChanged(new PropertyChangedEventArgs("CrescimentoMedioFormatado"));
-        vendasView.OnPropertyChanged(new PropertyChangedEventArgs(nameof (CrescimentoMedio)));
+        this.OnPropertyChanged(new PropertyChangedEventArgs("CrescimentoMedioFormatado"));
+        this.OnPropertyChanged(new PropertyChangedEventArgs(nameof (CrescimentoMedio)));
       }
     }
 
@@ -309,14 +300,13 @@ namespace ValraRen.Views.Modulos.Historico.EvolucaoVendas
       get => this._crescimentoPercentualMedio;
       private set
       {
-        EvolucaoVendasView vendasView = this;
         // Exact float equality. A recomputed value differing only in the last bit still raises a
         // change.
         if ((double) this._crescimentoPercentualMedio == (double) value)
           return;
         this._crescimentoPercentualMedio = value;
-        vendasView.OnPropertyChanged(new PropertyChangedEventArgs("CrescimentoMedioFormatado"));
-        vendasView.OnPropertyChanged(new PropertyChangedEventArgs(nameof (CrescimentoPercentualMedio)));
+        this.OnPropertyChanged(new PropertyChangedEventArgs("CrescimentoMedioFormatado"));
+        this.OnPropertyChanged(new PropertyChangedEventArgs(nameof (CrescimentoPercentualMedio)));
       }
     }
 
@@ -345,11 +335,10 @@ namespace ValraRen.Views.Modulos.Historico.EvolucaoVendas
       get => this._valorUltimoPeriodo;
       private set
       {
-        EvolucaoVendasView vendasView = this;
         if (string.Equals(this._valorUltimoPeriodo, value, StringComparison.Ordinal))
           return;
         this._valorUltimoPeriodo = value;
-        vendasView.OnPropertyChanged(new PropertyChangedEventArgs(nameof (ValorUltimoPeriodo)));
+        this.OnPropertyChanged(new PropertyChangedEventArgs(nameof (ValorUltimoPeriodo)));
       }
     }
 
@@ -384,13 +373,12 @@ namespace ValraRen.Views.Modulos.Historico.EvolucaoVendas
       get => this._series;
       set
       {
-        EvolucaoVendasView vendasView = this;
         // Reference comparison, like XAxes, YAxes and Tabela: replacing the contents of the same
         // list never notifies bindings, so a new list must be assigned.
         if (object.Equals((object) this._series, (object) value))
           return;
         this._series = value;
-        vendasView.OnPropertyChanged(new PropertyChangedEventArgs(nameof (Series)));
+        this.OnPropertyChanged(new PropertyChangedEventArgs(nameof (Series)));
       }
     }
 
@@ -399,11 +387,10 @@ namespace ValraRen.Views.Modulos.Historico.EvolucaoVendas
       get => this._xAxes;
       set
       {
-        EvolucaoVendasView vendasView = this;
         if (object.Equals((object) this._xAxes, (object) value))
           return;
         this._xAxes = value;
-        vendasView.OnPropertyChanged(new PropertyChangedEventArgs(nameof (XAxes)));
+        this.OnPropertyChanged(new PropertyChangedEventArgs(nameof (XAxes)));
       }
     }
 
@@ -412,11 +399,10 @@ namespace ValraRen.Views.Modulos.Historico.EvolucaoVendas
       get => this._yAxes;
       set
       {
-        EvolucaoVendasView vendasView = this;
         if (object.Equals((object) this._yAxes, (object) value))
           return;
         this._yAxes = value;
-        vendasView.OnPropertyChanged(new PropertyChangedEventArgs(nameof (YAxes)));
+        this.OnPropertyChanged(new PropertyChangedEventArgs(nameof (YAxes)));
       }
     }
 
@@ -425,11 +411,10 @@ namespace ValraRen.Views.Modulos.Historico.EvolucaoVendas
       get => this._graficoPermitido;
       set
       {
-        EvolucaoVendasView vendasView = this;
         if (this._graficoPermitido == value)
           return;
         this._graficoPermitido = value;
-        vendasView.OnPropertyChanged(new PropertyChangedEventArgs(nameof (GraficoPermitido)));
+        this.OnPropertyChanged(new PropertyChangedEventArgs(nameof (GraficoPermitido)));
       }
     }
 
@@ -438,11 +423,10 @@ namespace ValraRen.Views.Modulos.Historico.EvolucaoVendas
       get => this._graficoCarregado;
       set
       {
-        EvolucaoVendasView vendasView = this;
         if (this._graficoCarregado == value)
           return;
         this._graficoCarregado = value;
-        vendasView.OnPropertyChanged(new PropertyChangedEventArgs(nameof (GraficoCarregado)));
+        this.OnPropertyChanged(new PropertyChangedEventArgs(nameof (GraficoCarregado)));
       }
     }
 
@@ -453,11 +437,10 @@ namespace ValraRen.Views.Modulos.Historico.EvolucaoVendas
       get => this._permiteClicarGrafico;
       set
       {
-        EvolucaoVendasView vendasView = this;
         if (this._permiteClicarGrafico == value)
           return;
         this._permiteClicarGrafico = value;
-        vendasView.OnPropertyChanged(new PropertyChangedEventArgs(nameof (PermiteClicarGrafico)));
+        this.OnPropertyChanged(new PropertyChangedEventArgs(nameof (PermiteClicarGrafico)));
       }
     }
 
@@ -466,15 +449,14 @@ namespace ValraRen.Views.Modulos.Historico.EvolucaoVendas
       get => this._previsao;
       private set
       {
-        EvolucaoVendasView vendasView = this;
         // Nullable Equals treats null and null as equal, and null against any value as different,
         // so clearing the prediction still raises a change.
         if (value.Equals(this._previsao))
           return;
         this._previsao = value;
         // PrevisaoFormatada reads this value, so it is announced alongside it.
-        vendasView.OnPropertyChanged(new PropertyChangedEventArgs("PrevisaoFormatada"));
-        vendasView.OnPropertyChanged(new PropertyChangedEventArgs(nameof (Previsao)));
+        this.OnPropertyChanged(new PropertyChangedEventArgs("PrevisaoFormatada"));
+        this.OnPropertyChanged(new PropertyChangedEventArgs(nameof (Previsao)));
       }
     }
 
@@ -483,11 +465,10 @@ namespace ValraRen.Views.Modulos.Historico.EvolucaoVendas
       get => this._tamanhoGrafico;
       private set
       {
-        EvolucaoVendasView vendasView = this;
         if (this._tamanhoGrafico.Equals(value))
           return;
         this._tamanhoGrafico = value;
-        vendasView.OnPropertyChanged(new PropertyChangedEventArgs(nameof (TamanhoGrafico)));
+        this.OnPropertyChanged(new PropertyChangedEventArgs(nameof (TamanhoGrafico)));
       }
     }
 
@@ -496,11 +477,10 @@ namespace ValraRen.Views.Modulos.Historico.EvolucaoVendas
       get => this._tabela;
       set
       {
-        EvolucaoVendasView vendasView = this;
         if (object.Equals((object) this._tabela, (object) value))
           return;
         this._tabela = value;
-        vendasView.OnPropertyChanged(new PropertyChangedEventArgs(nameof (Tabela)));
+        this.OnPropertyChanged(new PropertyChangedEventArgs(nameof (Tabela)));
       }
     }
 
@@ -509,11 +489,10 @@ namespace ValraRen.Views.Modulos.Historico.EvolucaoVendas
       get => this._periodoHeader;
       set
       {
-        EvolucaoVendasView vendasView = this;
         if (object.Equals((object) this._periodoHeader, (object) value))
           return;
         this._periodoHeader = value;
-        vendasView.OnPropertyChanged(new PropertyChangedEventArgs(nameof (PeriodoHeader)));
+        this.OnPropertyChanged(new PropertyChangedEventArgs(nameof (PeriodoHeader)));
       }
     }
 
@@ -522,11 +501,10 @@ namespace ValraRen.Views.Modulos.Historico.EvolucaoVendas
       get => this._valorHeader;
       set
       {
-        EvolucaoVendasView vendasView = this;
         if (object.Equals((object) this._valorHeader, (object) value))
           return;
         this._valorHeader = value;
-        vendasView.OnPropertyChanged(new PropertyChangedEventArgs(nameof (ValorHeader)));
+        this.OnPropertyChanged(new PropertyChangedEventArgs(nameof (ValorHeader)));
       }
     }
 
@@ -535,11 +513,10 @@ namespace ValraRen.Views.Modulos.Historico.EvolucaoVendas
       get => this._evolucaoHeader;
       set
       {
-        EvolucaoVendasView vendasView = this;
         if (object.Equals((object) this._evolucaoHeader, (object) value))
           return;
         this._evolucaoHeader = value;
-        vendasView.OnPropertyChanged(new PropertyChangedEventArgs(nameof (EvolucaoHeader)));
+        this.OnPropertyChanged(new PropertyChangedEventArgs(nameof (EvolucaoHeader)));
       }
     }
 
@@ -548,11 +525,10 @@ namespace ValraRen.Views.Modulos.Historico.EvolucaoVendas
       get => this._diferencaHeader;
       set
       {
-        EvolucaoVendasView vendasView = this;
         if (object.Equals((object) this._diferencaHeader, (object) value))
           return;
         this._diferencaHeader = value;
-        vendasView.OnPropertyChanged(new PropertyChangedEventArgs(nameof (DiferencaHeader)));
+        this.OnPropertyChanged(new PropertyChangedEventArgs(nameof (DiferencaHeader)));
       }
     }
 
@@ -561,11 +537,10 @@ namespace ValraRen.Views.Modulos.Historico.EvolucaoVendas
       get => this._valorAnoAnteriorHeader;
       set
       {
-        EvolucaoVendasView vendasView = this;
         if (object.Equals((object) this._valorAnoAnteriorHeader, (object) value))
           return;
         this._valorAnoAnteriorHeader = value;
-        vendasView.OnPropertyChanged(new PropertyChangedEventArgs(nameof (ValorAnoAnteriorHeader)));
+        this.OnPropertyChanged(new PropertyChangedEventArgs(nameof (ValorAnoAnteriorHeader)));
       }
     }
 
@@ -574,11 +549,10 @@ namespace ValraRen.Views.Modulos.Historico.EvolucaoVendas
       get => this._evolucaoAnoAnteriorHeader;
       set
       {
-        EvolucaoVendasView vendasView = this;
         if (object.Equals((object) this._evolucaoAnoAnteriorHeader, (object) value))
           return;
         this._evolucaoAnoAnteriorHeader = value;
-        vendasView.OnPropertyChanged(new PropertyChangedEventArgs(nameof (EvolucaoAnoAnteriorHeader)));
+        this.OnPropertyChanged(new PropertyChangedEventArgs(nameof (EvolucaoAnoAnteriorHeader)));
       }
     }
 
@@ -587,11 +561,10 @@ namespace ValraRen.Views.Modulos.Historico.EvolucaoVendas
       get => this._diferencaAnoHeader;
       set
       {
-        EvolucaoVendasView vendasView = this;
         if (object.Equals((object) this._diferencaAnoHeader, (object) value))
           return;
         this._diferencaAnoHeader = value;
-        vendasView.OnPropertyChanged(new PropertyChangedEventArgs(nameof (DiferencaAnoHeader)));
+        this.OnPropertyChanged(new PropertyChangedEventArgs(nameof (DiferencaAnoHeader)));
       }
     }
 
@@ -600,11 +573,10 @@ namespace ValraRen.Views.Modulos.Historico.EvolucaoVendas
       get => this._evolucaoAnoVisivel;
       set
       {
-        EvolucaoVendasView vendasView = this;
         if (this._evolucaoAnoVisivel == value)
           return;
         this._evolucaoAnoVisivel = value;
-        vendasView.OnPropertyChanged(new PropertyChangedEventArgs(nameof (EvolucaoAnoVisivel)));
+        this.OnPropertyChanged(new PropertyChangedEventArgs(nameof (EvolucaoAnoVisivel)));
       }
     }
 
@@ -613,11 +585,10 @@ namespace ValraRen.Views.Modulos.Historico.EvolucaoVendas
       get => this._estiloColunaValor;
       set
       {
-        EvolucaoVendasView vendasView = this;
         if (object.Equals((object) this._estiloColunaValor, (object) value))
           return;
         this._estiloColunaValor = value;
-        vendasView.OnPropertyChanged(new PropertyChangedEventArgs(nameof (EstiloColunaValor)));
+        this.OnPropertyChanged(new PropertyChangedEventArgs(nameof (EstiloColunaValor)));
       }
     }
 
@@ -626,11 +597,10 @@ namespace ValraRen.Views.Modulos.Historico.EvolucaoVendas
       get => this._estiloColunaValorRight;
       set
       {
-        EvolucaoVendasView vendasView = this;
         if (object.Equals((object) this._estiloColunaValorRight, (object) value))
           return;
         this._estiloColunaValorRight = value;
-        vendasView.OnPropertyChanged(new PropertyChangedEventArgs(nameof (EstiloColunaValorRight)));
+        this.OnPropertyChanged(new PropertyChangedEventArgs(nameof (EstiloColunaValorRight)));
       }
     }
 
@@ -639,11 +609,10 @@ namespace ValraRen.Views.Modulos.Historico.EvolucaoVendas
       get => this._dataGridVisivel;
       set
       {
-        EvolucaoVendasView vendasView = this;
         if (this._dataGridVisivel == value)
           return;
         this._dataGridVisivel = value;
-        vendasView.OnPropertyChanged(new PropertyChangedEventArgs(nameof (DataGridVisivel)));
+        this.OnPropertyChanged(new PropertyChangedEventArgs(nameof (DataGridVisivel)));
       }
     }
 
@@ -652,11 +621,10 @@ namespace ValraRen.Views.Modulos.Historico.EvolucaoVendas
       get => this._progressoAtual;
       set
       {
-        EvolucaoVendasView vendasView = this;
         if (this._progressoAtual == value)
           return;
         this._progressoAtual = value;
-        vendasView.OnPropertyChanged(new PropertyChangedEventArgs(nameof (Progresso)));
+        this.OnPropertyChanged(new PropertyChangedEventArgs(nameof (Progresso)));
       }
     }
 
@@ -665,11 +633,10 @@ namespace ValraRen.Views.Modulos.Historico.EvolucaoVendas
       get => this._avisoPeriodoParcial;
       set
       {
-        EvolucaoVendasView vendasView = this;
         if (this._avisoPeriodoParcial == value)
           return;
         this._avisoPeriodoParcial = value;
-        vendasView.OnPropertyChanged(new PropertyChangedEventArgs(nameof (AvisoPeriodoParcial)));
+        this.OnPropertyChanged(new PropertyChangedEventArgs(nameof (AvisoPeriodoParcial)));
       }
     }
 
@@ -678,11 +645,10 @@ namespace ValraRen.Views.Modulos.Historico.EvolucaoVendas
       get => this._nomePeriodoParcial;
       set
       {
-        EvolucaoVendasView vendasView = this;
         if (string.Equals(this._nomePeriodoParcial, value, StringComparison.Ordinal))
           return;
         this._nomePeriodoParcial = value;
-        vendasView.OnPropertyChanged(new PropertyChangedEventArgs(nameof (NomePeriodoParcial)));
+        this.OnPropertyChanged(new PropertyChangedEventArgs(nameof (NomePeriodoParcial)));
       }
     }
 
@@ -691,11 +657,10 @@ namespace ValraRen.Views.Modulos.Historico.EvolucaoVendas
       get => this._tipoCopiaDatagrid;
       set
       {
-        EvolucaoVendasView vendasView = this;
         if (this._tipoCopiaDatagrid == value)
           return;
         this._tipoCopiaDatagrid = value;
-        vendasView.OnPropertyChanged(new PropertyChangedEventArgs(nameof (TipoCopiaDatagrid)));
+        this.OnPropertyChanged(new PropertyChangedEventArgs(nameof (TipoCopiaDatagrid)));
       }
     }
 
@@ -717,11 +682,10 @@ namespace ValraRen.Views.Modulos.Historico.EvolucaoVendas
       get => this._telaCheia;
       set
       {
-        EvolucaoVendasView vendasView = this;
         if (this._telaCheia == value)
           return;
         this._telaCheia = value;
-        vendasView.OnPropertyChanged(new PropertyChangedEventArgs(nameof (TelaCheia)));
+        this.OnPropertyChanged(new PropertyChangedEventArgs(nameof (TelaCheia)));
       }
     }
 
@@ -730,11 +694,10 @@ namespace ValraRen.Views.Modulos.Historico.EvolucaoVendas
       get => this._estaProcessando;
       set
       {
-        EvolucaoVendasView vendasView = this;
         if (this._estaProcessando == value)
           return;
         this._estaProcessando = value;
-        vendasView.OnPropertyChanged(new PropertyChangedEventArgs(nameof (EstaProcessando)));
+        this.OnPropertyChanged(new PropertyChangedEventArgs(nameof (EstaProcessando)));
       }
     }
 
@@ -747,11 +710,10 @@ namespace ValraRen.Views.Modulos.Historico.EvolucaoVendas
       get => this._telaGrande;
       set
       {
-        EvolucaoVendasView vendasView = this;
         if (this._telaGrande == value)
           return;
         this._telaGrande = value;
-        vendasView.OnPropertyChanged(new PropertyChangedEventArgs(nameof (TelaGrande)));
+        this.OnPropertyChanged(new PropertyChangedEventArgs(nameof (TelaGrande)));
       }
     }
 
@@ -773,11 +735,10 @@ namespace ValraRen.Views.Modulos.Historico.EvolucaoVendas
       get => this._larguraMinimaTelaGrande;
       set
       {
-        EvolucaoVendasView vendasView = this;
         if (this._larguraMinimaTelaGrande == value)
           return;
         this._larguraMinimaTelaGrande = value;
-        vendasView.OnPropertyChanged(new PropertyChangedEventArgs(nameof (LarguraMinimaTelaGrande)));
+        this.OnPropertyChanged(new PropertyChangedEventArgs(nameof (LarguraMinimaTelaGrande)));
       }
     }
 
@@ -786,14 +747,13 @@ namespace ValraRen.Views.Modulos.Historico.EvolucaoVendas
       get => this._graficoVisivel;
       private set
       {
-        EvolucaoVendasView vendasView = this;
         if (this._graficoVisivel == value)
           return;
         this._graficoVisivel = value;
         // SeparadorVisivel needs both the chart and the report, so each of the two visibility
         // setters must re-announce it.
-        vendasView.OnPropertyChanged(new PropertyChangedEventArgs("SeparadorVisivel"));
-        vendasView.OnPropertyChanged(new PropertyChangedEventArgs(nameof (GraficoVisivel)));
+        this.OnPropertyChanged(new PropertyChangedEventArgs("SeparadorVisivel"));
+        this.OnPropertyChanged(new PropertyChangedEventArgs(nameof (GraficoVisivel)));
       }
     }
 
@@ -802,12 +762,11 @@ namespace ValraRen.Views.Modulos.Historico.EvolucaoVendas
       get => this._relatorioVisivel;
       private set
       {
-        EvolucaoVendasView vendasView = this;
         if (this._relatorioVisivel == value)
           return;
         this._relatorioVisivel = value;
-        vendasView.OnPropertyChanged(new PropertyChangedEventArgs("SeparadorVisivel"));
-        vendasView.OnPropertyChanged(new PropertyChangedEventArgs(nameof (RelatorioVisivel)));
+        this.OnPropertyChanged(new PropertyChangedEventArgs("SeparadorVisivel"));
+        this.OnPropertyChanged(new PropertyChangedEventArgs(nameof (RelatorioVisivel)));
       }
     }
 

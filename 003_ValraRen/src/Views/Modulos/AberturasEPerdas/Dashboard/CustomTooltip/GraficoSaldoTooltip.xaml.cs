@@ -23,13 +23,12 @@ public partial class GraficoSaldoTooltip : UserControl, IChartTooltip, INotifyPr
 		}
 		set
 		{
-			GraficoSaldoTooltip graficoSaldoTooltip = this;
 			// PropertyChanged is raised only when the value differs, so assigning the same data
 			// again triggers no binding update.
 			if (!object.Equals(_data, value))
 			{
 				_data = value;
-				graficoSaldoTooltip.OnPropertyChanged(new PropertyChangedEventArgs(nameof(Data)));
+				OnPropertyChanged(new PropertyChangedEventArgs(nameof(Data)));
 			}
 		}
 	}
@@ -42,11 +41,10 @@ public partial class GraficoSaldoTooltip : UserControl, IChartTooltip, INotifyPr
 		}
 		set
 		{
-			GraficoSaldoTooltip graficoSaldoTooltip = this;
 			if (!System.Nullable.Equals<TooltipSelectionMode>(_selectionMode, value))
 			{
 				_selectionMode = value;
-				graficoSaldoTooltip.OnPropertyChanged(new PropertyChangedEventArgs(nameof(SelectionMode)));
+				OnPropertyChanged(new PropertyChangedEventArgs(nameof(SelectionMode)));
 			}
 		}
 	}

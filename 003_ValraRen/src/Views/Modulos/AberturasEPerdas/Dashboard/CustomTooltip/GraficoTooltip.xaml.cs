@@ -25,13 +25,12 @@ public partial class GraficoTooltip : UserControl, IChartTooltip, INotifyPropert
 		}
 		set
 		{
-			GraficoTooltip graficoTooltip = this;
 			// object.Equals uses TooltipData's own Equals when overridden, otherwise reference
 			// identity.
 			if (!object.Equals(_data, value))
 			{
 				_data = value;
-				graficoTooltip.OnPropertyChanged(new PropertyChangedEventArgs(nameof(Data)));
+				OnPropertyChanged(new PropertyChangedEventArgs(nameof(Data)));
 			}
 		}
 	}
@@ -44,12 +43,11 @@ public partial class GraficoTooltip : UserControl, IChartTooltip, INotifyPropert
 		}
 		set
 		{
-			GraficoTooltip graficoTooltip = this;
 			// Two nulls compare equal here, so clearing an already empty mode raises no event.
 			if (!System.Nullable.Equals<TooltipSelectionMode>(_selectionMode, value))
 			{
 				_selectionMode = value;
-				graficoTooltip.OnPropertyChanged(new PropertyChangedEventArgs(nameof(SelectionMode)));
+				OnPropertyChanged(new PropertyChangedEventArgs(nameof(SelectionMode)));
 			}
 		}
 	}

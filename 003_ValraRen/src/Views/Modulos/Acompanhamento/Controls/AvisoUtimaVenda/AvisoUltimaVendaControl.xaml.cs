@@ -39,13 +39,12 @@ namespace Views.Modulos.Acompanhamento.Controls.AvisoUtimaVenda
             }
             private set
             {
-                AvisoUltimaVendaControl avisoUltimaVendaControl = this;
                 if (_controleVisivel == value)
                 {
                     return;
                 }
                 _controleVisivel = value;
-                avisoUltimaVendaControl.OnPropertyChanged(new PropertyChangedEventArgs("ControleVisivel"));
+                OnPropertyChanged(new PropertyChangedEventArgs("ControleVisivel"));
             }
         }
         public DateTime UltimaAtualizacao
@@ -56,15 +55,14 @@ namespace Views.Modulos.Acompanhamento.Controls.AvisoUtimaVenda
             }
             private set
             {
-                AvisoUltimaVendaControl avisoUltimaVendaControl = this;
                 if (DateTime.Equals(_ultimaAtualizacao, value))
                 {
                     return;
                 }
                 _ultimaAtualizacao = value;
-                avisoUltimaVendaControl.OnPropertyChanged(new PropertyChangedEventArgs("UltimaAtualizacaoAntiga"));
-                avisoUltimaVendaControl.OnPropertyChanged(new PropertyChangedEventArgs("InstrucoesVisiveis"));
-                avisoUltimaVendaControl.OnPropertyChanged(new PropertyChangedEventArgs("UltimaAtualizacao"));
+                OnPropertyChanged(new PropertyChangedEventArgs("UltimaAtualizacaoAntiga"));
+                OnPropertyChanged(new PropertyChangedEventArgs("InstrucoesVisiveis"));
+                OnPropertyChanged(new PropertyChangedEventArgs("UltimaAtualizacao"));
             }
         }
         public string DescricaoCompleta
@@ -75,13 +73,12 @@ namespace Views.Modulos.Acompanhamento.Controls.AvisoUtimaVenda
             }
             private set
             {
-                AvisoUltimaVendaControl avisoUltimaVendaControl = this;
                 if (string.Equals(_descricaoCompleta, value, StringComparison.Ordinal))
                 {
                     return;
                 }
                 _descricaoCompleta = value;
-                avisoUltimaVendaControl.OnPropertyChanged(new PropertyChangedEventArgs("DescricaoCompleta"));
+                OnPropertyChanged(new PropertyChangedEventArgs("DescricaoCompleta"));
             }
         }
         public string DescricaoResumida
@@ -92,13 +89,12 @@ namespace Views.Modulos.Acompanhamento.Controls.AvisoUtimaVenda
             }
             private set
             {
-                AvisoUltimaVendaControl avisoUltimaVendaControl = this;
                 if (string.Equals(_descricaoResumida, value, StringComparison.Ordinal))
                 {
                     return;
                 }
                 _descricaoResumida = value;
-                avisoUltimaVendaControl.OnPropertyChanged(new PropertyChangedEventArgs("DescricaoResumida"));
+                OnPropertyChanged(new PropertyChangedEventArgs("DescricaoResumida"));
             }
         }
         public bool UltimaAtualizacaoAntiga
@@ -123,13 +119,12 @@ namespace Views.Modulos.Acompanhamento.Controls.AvisoUtimaVenda
             }
             private set
             {
-                AvisoUltimaVendaControl avisoUltimaVendaControl = this;
                 if (_ehBancoNuvem == value)
                 {
                     return;
                 }
                 _ehBancoNuvem = value;
-                avisoUltimaVendaControl.OnPropertyChanged(new PropertyChangedEventArgs("EhBancoNuvem"));
+                OnPropertyChanged(new PropertyChangedEventArgs("EhBancoNuvem"));
             }
         }
         public AvisoUltimaVendaControl()

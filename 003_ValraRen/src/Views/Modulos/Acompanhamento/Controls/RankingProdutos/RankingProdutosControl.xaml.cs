@@ -32,7 +32,6 @@ namespace Views.Modulos.Acompanhamento.Controls.RankingProdutos
             }
             private set
             {
-                RankingProdutosControl rankingProdutosControl = this;
                 object? right = Linhas;
                 object? right2 = value;
                 if ((object?)right == right2 || ((right != null) ? right.Equals(right2) : (((int?)right2?.GetHashCode()) == null)))
@@ -40,7 +39,7 @@ namespace Views.Modulos.Acompanhamento.Controls.RankingProdutos
                     return;
                 }
                 _linhas = value;
-                rankingProdutosControl.OnPropertyChanged(new PropertyChangedEventArgs("Linhas"));
+                OnPropertyChanged(new PropertyChangedEventArgs("Linhas"));
             }
         }
         public decimal ValorMaximo
@@ -51,14 +50,13 @@ namespace Views.Modulos.Acompanhamento.Controls.RankingProdutos
             }
             private set
             {
-                RankingProdutosControl rankingProdutosControl = this;
                 decimal num = ValorMaximo;
                 if (num.Equals(value))
                 {
                     return;
                 }
                 _valorMaximo = value;
-                rankingProdutosControl.OnPropertyChanged(new PropertyChangedEventArgs("ValorMaximo"));
+                OnPropertyChanged(new PropertyChangedEventArgs("ValorMaximo"));
             }
         }
         public event PropertyChangedEventHandler? PropertyChanged;
