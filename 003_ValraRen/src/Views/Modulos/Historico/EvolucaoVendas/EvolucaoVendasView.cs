@@ -52,7 +52,7 @@ namespace ValraRen.Views.Modulos.Historico.EvolucaoVendas
             if (!periodosCompletos.Any())
                 return 0;
 
-            return periodosCompletos.Select(x => Convert.ToDouble(x.Valor)).Average(x => (double)x);
+            return periodosCompletos.Select(x => Convert.ToDouble(x.Valor)).Average(x => x);
         }
 
         private decimal CalcularVariacao(List<EvolucaoItemComAno> periodosCompletos)
@@ -64,7 +64,7 @@ namespace ValraRen.Views.Modulos.Historico.EvolucaoVendas
             if (periodosCompletos == null || periodosCompletos.Count <= 1)
                 return 0;
 
-            return periodosCompletos.Skip(1).Select(x => Convert.ToDecimal(x.Valor) - Convert.ToDecimal(x.ValorAnterior)).Average(x => (decimal)x);
+            return periodosCompletos.Skip(1).Select(x => Convert.ToDecimal(x.Valor) - Convert.ToDecimal(x.ValorAnterior)).Average(x => x);
         }
 
         private float CalcularPerVariacao(List<EvolucaoItemComAno> periodosCompletos)
@@ -76,7 +76,7 @@ namespace ValraRen.Views.Modulos.Historico.EvolucaoVendas
             if (periodosCompletos == null || periodosCompletos.Count <= 1)
                 return 0;
 
-            return periodosCompletos.Skip(1).Select(x => Convert.ToSingle(x.Evolucao)).Average(x => (float)x);
+            return periodosCompletos.Skip(1).Select(x => Convert.ToSingle(x.Evolucao)).Average(x => x);
         }
 
         private void ConfigurarEixos(IList<PeriodoCalendario> periodos)

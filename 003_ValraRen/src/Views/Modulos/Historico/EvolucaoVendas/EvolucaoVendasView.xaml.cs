@@ -118,7 +118,7 @@ namespace ValraRen.Views.Modulos.Historico.EvolucaoVendas
       {
         // Reference equality: assigning the same Database instance again raises nothing, even if
         // its contents have changed.
-        if (object.Equals((object) this._virtualDatabase, (object) value))
+        if (object.Equals(this._virtualDatabase, value))
           return;
         this._virtualDatabase = value;
         // ElementoSelecao and ElementoValor are rebuilt from the database on every read, so every
@@ -194,7 +194,7 @@ namespace ValraRen.Views.Modulos.Historico.EvolucaoVendas
     {
       get
       {
-        return ((IEnumerable<IElemento>) ElementoFactory.GetElementos((Database) this.VirtualDatabase)).Where<IElemento>((Func<IElemento, bool>) (x => !x.PermiteHistorico)).Select<IElemento, eTipoSelecao>((Func<IElemento, eTipoSelecao>) (x => x.TipoElemento)).ToList<eTipoSelecao>();
+        return ElementoFactory.GetElementos(this.VirtualDatabase).Where<IElemento>(x => !x.PermiteHistorico).Select<IElemento, eTipoSelecao>(x => x.TipoElemento).ToList<eTipoSelecao>();
       }
     }
 
@@ -203,7 +203,7 @@ namespace ValraRen.Views.Modulos.Historico.EvolucaoVendas
       get => this._sugestoes;
       private set
       {
-        if (object.Equals((object) this._sugestoes, (object) value))
+        if (object.Equals(this._sugestoes, value))
           return;
         this._sugestoes = value;
         this.OnPropertyChanged(new PropertyChangedEventArgs(nameof (Sugestoes)));
@@ -318,7 +318,7 @@ namespace ValraRen.Views.Modulos.Historico.EvolucaoVendas
         // for zero or positive values; a negative sign, if any, comes from FormatoMedia. The
         // percentage is a fraction: P1 turns 0.125 into 12.5% with one decimal, using the current
         // culture's separators.
-        return !(this.CrescimentoMedio == 0M) ? string.Format("{0} {1} ({2:P1})", (object) (this.CrescimentoMedio < 0M ? "" : "+"), (object) this.ElementoValor.FormatoMedia(Convert.ToDouble(this.CrescimentoMedio)), (object) this.CrescimentoPercentualMedio) : "-";
+        return !(this.CrescimentoMedio == 0M) ? string.Format("{0} {1} ({2:P1})", (this.CrescimentoMedio < 0M ? "" : "+"), this.ElementoValor.FormatoMedia(Convert.ToDouble(this.CrescimentoMedio)), this.CrescimentoPercentualMedio) : "-";
       }
     }
 
@@ -362,7 +362,7 @@ namespace ValraRen.Views.Modulos.Historico.EvolucaoVendas
           // Inside the HasValue branch this reduces to "value is not zero". So the prediction is
           // formatted only when it exists and is non-zero; null and 0 both show "-".
           if (previsao.GetValueOrDefault() != num | !previsao.HasValue)
-            return this.ElementoValor.FormatoTotal(Convert.ToDouble((object) this.Previsao));
+            return this.ElementoValor.FormatoTotal(Convert.ToDouble(this.Previsao));
         }
         return "-";
       }
@@ -375,7 +375,7 @@ namespace ValraRen.Views.Modulos.Historico.EvolucaoVendas
       {
         // Reference comparison, like XAxes, YAxes and Tabela: replacing the contents of the same
         // list never notifies bindings, so a new list must be assigned.
-        if (object.Equals((object) this._series, (object) value))
+        if (object.Equals(this._series, value))
           return;
         this._series = value;
         this.OnPropertyChanged(new PropertyChangedEventArgs(nameof (Series)));
@@ -387,7 +387,7 @@ namespace ValraRen.Views.Modulos.Historico.EvolucaoVendas
       get => this._xAxes;
       set
       {
-        if (object.Equals((object) this._xAxes, (object) value))
+        if (object.Equals(this._xAxes, value))
           return;
         this._xAxes = value;
         this.OnPropertyChanged(new PropertyChangedEventArgs(nameof (XAxes)));
@@ -399,7 +399,7 @@ namespace ValraRen.Views.Modulos.Historico.EvolucaoVendas
       get => this._yAxes;
       set
       {
-        if (object.Equals((object) this._yAxes, (object) value))
+        if (object.Equals(this._yAxes, value))
           return;
         this._yAxes = value;
         this.OnPropertyChanged(new PropertyChangedEventArgs(nameof (YAxes)));
@@ -477,7 +477,7 @@ namespace ValraRen.Views.Modulos.Historico.EvolucaoVendas
       get => this._tabela;
       set
       {
-        if (object.Equals((object) this._tabela, (object) value))
+        if (object.Equals(this._tabela, value))
           return;
         this._tabela = value;
         this.OnPropertyChanged(new PropertyChangedEventArgs(nameof (Tabela)));
@@ -489,7 +489,7 @@ namespace ValraRen.Views.Modulos.Historico.EvolucaoVendas
       get => this._periodoHeader;
       set
       {
-        if (object.Equals((object) this._periodoHeader, (object) value))
+        if (object.Equals(this._periodoHeader, value))
           return;
         this._periodoHeader = value;
         this.OnPropertyChanged(new PropertyChangedEventArgs(nameof (PeriodoHeader)));
@@ -501,7 +501,7 @@ namespace ValraRen.Views.Modulos.Historico.EvolucaoVendas
       get => this._valorHeader;
       set
       {
-        if (object.Equals((object) this._valorHeader, (object) value))
+        if (object.Equals(this._valorHeader, value))
           return;
         this._valorHeader = value;
         this.OnPropertyChanged(new PropertyChangedEventArgs(nameof (ValorHeader)));
@@ -513,7 +513,7 @@ namespace ValraRen.Views.Modulos.Historico.EvolucaoVendas
       get => this._evolucaoHeader;
       set
       {
-        if (object.Equals((object) this._evolucaoHeader, (object) value))
+        if (object.Equals(this._evolucaoHeader, value))
           return;
         this._evolucaoHeader = value;
         this.OnPropertyChanged(new PropertyChangedEventArgs(nameof (EvolucaoHeader)));
@@ -525,7 +525,7 @@ namespace ValraRen.Views.Modulos.Historico.EvolucaoVendas
       get => this._diferencaHeader;
       set
       {
-        if (object.Equals((object) this._diferencaHeader, (object) value))
+        if (object.Equals(this._diferencaHeader, value))
           return;
         this._diferencaHeader = value;
         this.OnPropertyChanged(new PropertyChangedEventArgs(nameof (DiferencaHeader)));
@@ -537,7 +537,7 @@ namespace ValraRen.Views.Modulos.Historico.EvolucaoVendas
       get => this._valorAnoAnteriorHeader;
       set
       {
-        if (object.Equals((object) this._valorAnoAnteriorHeader, (object) value))
+        if (object.Equals(this._valorAnoAnteriorHeader, value))
           return;
         this._valorAnoAnteriorHeader = value;
         this.OnPropertyChanged(new PropertyChangedEventArgs(nameof (ValorAnoAnteriorHeader)));
@@ -549,7 +549,7 @@ namespace ValraRen.Views.Modulos.Historico.EvolucaoVendas
       get => this._evolucaoAnoAnteriorHeader;
       set
       {
-        if (object.Equals((object) this._evolucaoAnoAnteriorHeader, (object) value))
+        if (object.Equals(this._evolucaoAnoAnteriorHeader, value))
           return;
         this._evolucaoAnoAnteriorHeader = value;
         this.OnPropertyChanged(new PropertyChangedEventArgs(nameof (EvolucaoAnoAnteriorHeader)));
@@ -561,7 +561,7 @@ namespace ValraRen.Views.Modulos.Historico.EvolucaoVendas
       get => this._diferencaAnoHeader;
       set
       {
-        if (object.Equals((object) this._diferencaAnoHeader, (object) value))
+        if (object.Equals(this._diferencaAnoHeader, value))
           return;
         this._diferencaAnoHeader = value;
         this.OnPropertyChanged(new PropertyChangedEventArgs(nameof (DiferencaAnoHeader)));
@@ -585,7 +585,7 @@ namespace ValraRen.Views.Modulos.Historico.EvolucaoVendas
       get => this._estiloColunaValor;
       set
       {
-        if (object.Equals((object) this._estiloColunaValor, (object) value))
+        if (object.Equals(this._estiloColunaValor, value))
           return;
         this._estiloColunaValor = value;
         this.OnPropertyChanged(new PropertyChangedEventArgs(nameof (EstiloColunaValor)));
@@ -597,7 +597,7 @@ namespace ValraRen.Views.Modulos.Historico.EvolucaoVendas
       get => this._estiloColunaValorRight;
       set
       {
-        if (object.Equals((object) this._estiloColunaValorRight, (object) value))
+        if (object.Equals(this._estiloColunaValorRight, value))
           return;
         this._estiloColunaValorRight = value;
         this.OnPropertyChanged(new PropertyChangedEventArgs(nameof (EstiloColunaValorRight)));
@@ -672,7 +672,7 @@ namespace ValraRen.Views.Modulos.Historico.EvolucaoVendas
     {
       // FindResource throws if the key is not found in the element's or the application's
       // resources.
-      get => (ImageSource) this.FindResource((object) "IconeMenuEvolucaoDeVendas");
+      get => (ImageSource) this.FindResource("IconeMenuEvolucaoDeVendas");
     }
 
     public bool PermiteFiltros => true;

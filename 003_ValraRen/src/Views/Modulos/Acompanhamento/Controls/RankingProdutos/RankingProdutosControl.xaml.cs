@@ -34,7 +34,7 @@ namespace Views.Modulos.Acompanhamento.Controls.RankingProdutos
             {
                 object? right = Linhas;
                 object? right2 = value;
-                if ((object?)right == right2 || ((right != null) ? right.Equals(right2) : (((int?)right2?.GetHashCode()) == null)))
+                if (right == right2 || ((right != null) ? right.Equals(right2) : (right2?.GetHashCode() == null)))
                 {
                     return;
                 }

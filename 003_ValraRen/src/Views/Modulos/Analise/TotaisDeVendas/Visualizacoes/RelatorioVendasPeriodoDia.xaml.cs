@@ -70,7 +70,7 @@ namespace ValraRen.Views.Modulos.Analise.TotaisDeVendas.Visualizacoes
             {
                 // List<T> does not override Equals, so this compares references. Replacing the
                 // list always notifies, but changing the current list in place does not.
-                if (object.Equals((object)_repositorio_visivel, value))
+                if (object.Equals(_repositorio_visivel, value))
                     return;
                 _repositorio_visivel = value;
                 OnPropertyChanged();
@@ -107,7 +107,7 @@ namespace ValraRen.Views.Modulos.Analise.TotaisDeVendas.Visualizacoes
             get => _data_header;
             set
             {
-                if (object.Equals((object)_data_header, value))
+                if (object.Equals(_data_header, value))
                     return;
                 _data_header = value;
                 OnPropertyChanged();
@@ -119,7 +119,7 @@ namespace ValraRen.Views.Modulos.Analise.TotaisDeVendas.Visualizacoes
             get => _dia_semana_header;
             set
             {
-                if (object.Equals((object)_dia_semana_header, value))
+                if (object.Equals(_dia_semana_header, value))
                     return;
                 _dia_semana_header = value;
                 OnPropertyChanged();
@@ -131,7 +131,7 @@ namespace ValraRen.Views.Modulos.Analise.TotaisDeVendas.Visualizacoes
             get => _valor_header;
             private set
             {
-                if (object.Equals((object)_valor_header, value))
+                if (object.Equals(_valor_header, value))
                     return;
                 _valor_header = value;
                 OnPropertyChanged();
@@ -143,7 +143,7 @@ namespace ValraRen.Views.Modulos.Analise.TotaisDeVendas.Visualizacoes
             get => _valor_percentual_header;
             private set
             {
-                if (object.Equals((object)_valor_percentual_header, value))
+                if (object.Equals(_valor_percentual_header, value))
                     return;
                 _valor_percentual_header = value;
                 OnPropertyChanged();
@@ -155,7 +155,7 @@ namespace ValraRen.Views.Modulos.Analise.TotaisDeVendas.Visualizacoes
             get => _margem_header;
             private set
             {
-                if (object.Equals((object)_margem_header, value))
+                if (object.Equals(_margem_header, value))
                     return;
                 _margem_header = value;
                 OnPropertyChanged();
@@ -167,7 +167,7 @@ namespace ValraRen.Views.Modulos.Analise.TotaisDeVendas.Visualizacoes
             get => _ticket_medio_header;
             private set
             {
-                if (object.Equals((object)_ticket_medio_header, value))
+                if (object.Equals(_ticket_medio_header, value))
                     return;
                 _ticket_medio_header = value;
                 OnPropertyChanged();
@@ -179,7 +179,7 @@ namespace ValraRen.Views.Modulos.Analise.TotaisDeVendas.Visualizacoes
             get => _preco_medio_header;
             private set
             {
-                if (object.Equals((object)_preco_medio_header, value))
+                if (object.Equals(_preco_medio_header, value))
                     return;
                 _preco_medio_header = value;
                 OnPropertyChanged();
@@ -191,7 +191,7 @@ namespace ValraRen.Views.Modulos.Analise.TotaisDeVendas.Visualizacoes
             get => _rentabilidade_header;
             private set
             {
-                if (object.Equals((object)_rentabilidade_header, value))
+                if (object.Equals(_rentabilidade_header, value))
                     return;
                 _rentabilidade_header = value;
                 OnPropertyChanged();
@@ -203,7 +203,7 @@ namespace ValraRen.Views.Modulos.Analise.TotaisDeVendas.Visualizacoes
             get => _rentabilidade_percentual_header;
             private set
             {
-                if (object.Equals((object)_rentabilidade_percentual_header, value))
+                if (object.Equals(_rentabilidade_percentual_header, value))
                     return;
                 _rentabilidade_percentual_header = value;
                 OnPropertyChanged();
@@ -215,7 +215,7 @@ namespace ValraRen.Views.Modulos.Analise.TotaisDeVendas.Visualizacoes
             get => _quantidade_header;
             private set
             {
-                if (object.Equals((object)_quantidade_header, value))
+                if (object.Equals(_quantidade_header, value))
                     return;
                 _quantidade_header = value;
                 OnPropertyChanged();
@@ -227,7 +227,7 @@ namespace ValraRen.Views.Modulos.Analise.TotaisDeVendas.Visualizacoes
             get => _quantidade_percentual_header;
             private set
             {
-                if (object.Equals((object)_quantidade_percentual_header, value))
+                if (object.Equals(_quantidade_percentual_header, value))
                     return;
                 _quantidade_percentual_header = value;
                 OnPropertyChanged();
@@ -239,7 +239,7 @@ namespace ValraRen.Views.Modulos.Analise.TotaisDeVendas.Visualizacoes
             get => _litros_header;
             private set
             {
-                if (object.Equals((object)_litros_header, value))
+                if (object.Equals(_litros_header, value))
                     return;
                 _litros_header = value;
                 OnPropertyChanged();
@@ -251,7 +251,7 @@ namespace ValraRen.Views.Modulos.Analise.TotaisDeVendas.Visualizacoes
             get => _litros_percentual_header;
             private set
             {
-                if (object.Equals((object)_litros_percentual_header, value))
+                if (object.Equals(_litros_percentual_header, value))
                     return;
                 _litros_percentual_header = value;
                 OnPropertyChanged();
@@ -263,7 +263,7 @@ namespace ValraRen.Views.Modulos.Analise.TotaisDeVendas.Visualizacoes
             get => _quilos_header;
             private set
             {
-                if (object.Equals((object)_quilos_header, value))
+                if (object.Equals(_quilos_header, value))
                     return;
                 _quilos_header = value;
                 OnPropertyChanged();
@@ -275,7 +275,7 @@ namespace ValraRen.Views.Modulos.Analise.TotaisDeVendas.Visualizacoes
             get => _quilos_percentual_header;
             private set
             {
-                if (object.Equals((object)_quilos_percentual_header, value))
+                if (object.Equals(_quilos_percentual_header, value))
                     return;
                 _quilos_percentual_header = value;
                 OnPropertyChanged();
@@ -287,7 +287,7 @@ namespace ValraRen.Views.Modulos.Analise.TotaisDeVendas.Visualizacoes
             get => _metros_header;
             private set
             {
-                if (object.Equals((object)_metros_header, value))
+                if (object.Equals(_metros_header, value))
                     return;
                 _metros_header = value;
                 OnPropertyChanged();
@@ -299,7 +299,7 @@ namespace ValraRen.Views.Modulos.Analise.TotaisDeVendas.Visualizacoes
             get => _metros_percentual_header;
             private set
             {
-                if (object.Equals((object)_metros_percentual_header, value))
+                if (object.Equals(_metros_percentual_header, value))
                     return;
                 _metros_percentual_header = value;
                 OnPropertyChanged();
@@ -311,7 +311,7 @@ namespace ValraRen.Views.Modulos.Analise.TotaisDeVendas.Visualizacoes
             get => _valor_1_header;
             private set
             {
-                if (object.Equals((object)_valor_1_header, value))
+                if (object.Equals(_valor_1_header, value))
                     return;
                 _valor_1_header = value;
                 OnPropertyChanged();
@@ -323,7 +323,7 @@ namespace ValraRen.Views.Modulos.Analise.TotaisDeVendas.Visualizacoes
             get => _valor_1_percentual_header;
             private set
             {
-                if (object.Equals((object)_valor_1_percentual_header, value))
+                if (object.Equals(_valor_1_percentual_header, value))
                     return;
                 _valor_1_percentual_header = value;
                 OnPropertyChanged();
@@ -335,7 +335,7 @@ namespace ValraRen.Views.Modulos.Analise.TotaisDeVendas.Visualizacoes
             get => _valor_2_header;
             private set
             {
-                if (object.Equals((object)_valor_2_header, value))
+                if (object.Equals(_valor_2_header, value))
                     return;
                 _valor_2_header = value;
                 OnPropertyChanged();
@@ -347,7 +347,7 @@ namespace ValraRen.Views.Modulos.Analise.TotaisDeVendas.Visualizacoes
             get => _valor_2_percentual_header;
             private set
             {
-                if (object.Equals((object)_valor_2_percentual_header, value))
+                if (object.Equals(_valor_2_percentual_header, value))
                     return;
                 _valor_2_percentual_header = value;
                 OnPropertyChanged();
@@ -359,7 +359,7 @@ namespace ValraRen.Views.Modulos.Analise.TotaisDeVendas.Visualizacoes
             get => _valor_3_header;
             private set
             {
-                if (object.Equals((object)_valor_3_header, value))
+                if (object.Equals(_valor_3_header, value))
                     return;
                 _valor_3_header = value;
                 OnPropertyChanged();
@@ -371,7 +371,7 @@ namespace ValraRen.Views.Modulos.Analise.TotaisDeVendas.Visualizacoes
             get => _valor_3_percentual_header;
             private set
             {
-                if (object.Equals((object)_valor_3_percentual_header, value))
+                if (object.Equals(_valor_3_percentual_header, value))
                     return;
                 _valor_3_percentual_header = value;
                 OnPropertyChanged();
@@ -383,7 +383,7 @@ namespace ValraRen.Views.Modulos.Analise.TotaisDeVendas.Visualizacoes
             get => _valor_4_header;
             private set
             {
-                if (object.Equals((object)_valor_4_header, value))
+                if (object.Equals(_valor_4_header, value))
                     return;
                 _valor_4_header = value;
                 OnPropertyChanged();
@@ -395,7 +395,7 @@ namespace ValraRen.Views.Modulos.Analise.TotaisDeVendas.Visualizacoes
             get => _valor_4_percentual_header;
             private set
             {
-                if (object.Equals((object)_valor_4_percentual_header, value))
+                if (object.Equals(_valor_4_percentual_header, value))
                     return;
                 _valor_4_percentual_header = value;
                 OnPropertyChanged();
@@ -407,7 +407,7 @@ namespace ValraRen.Views.Modulos.Analise.TotaisDeVendas.Visualizacoes
             get => _valor_5_header;
             private set
             {
-                if (object.Equals((object)_valor_5_header, value))
+                if (object.Equals(_valor_5_header, value))
                     return;
                 _valor_5_header = value;
                 OnPropertyChanged();
@@ -419,7 +419,7 @@ namespace ValraRen.Views.Modulos.Analise.TotaisDeVendas.Visualizacoes
             get => _valor_5_percentual_header;
             private set
             {
-                if (object.Equals((object)_valor_5_percentual_header, value))
+                if (object.Equals(_valor_5_percentual_header, value))
                     return;
                 _valor_5_percentual_header = value;
                 OnPropertyChanged();
@@ -431,7 +431,7 @@ namespace ValraRen.Views.Modulos.Analise.TotaisDeVendas.Visualizacoes
             get => _pedidos_header;
             private set
             {
-                if (object.Equals((object)_pedidos_header, value))
+                if (object.Equals(_pedidos_header, value))
                     return;
                 _pedidos_header = value;
                 OnPropertyChanged();
@@ -443,7 +443,7 @@ namespace ValraRen.Views.Modulos.Analise.TotaisDeVendas.Visualizacoes
             get => _produtos_header;
             private set
             {
-                if (object.Equals((object)_produtos_header, value))
+                if (object.Equals(_produtos_header, value))
                     return;
                 _produtos_header = value;
                 OnPropertyChanged();
@@ -455,7 +455,7 @@ namespace ValraRen.Views.Modulos.Analise.TotaisDeVendas.Visualizacoes
             get => _clientes_header;
             private set
             {
-                if (object.Equals((object)_clientes_header, value))
+                if (object.Equals(_clientes_header, value))
                     return;
                 _clientes_header = value;
                 OnPropertyChanged();
