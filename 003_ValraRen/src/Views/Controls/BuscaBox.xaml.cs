@@ -185,9 +185,9 @@ public partial class BuscaBox: INotifyPropertyChanged
 
       // The continuation runs on the current UI synchronization context because Focus touches WPF
       // elements. The 50 ms delay lets the show finish first.
-      var flag = TaskScheduler.FromCurrentSynchronizationContext();
+      var agendadorUi = TaskScheduler.FromCurrentSynchronizationContext();
 
-      Task.Delay(50).ContinueWith(_ => buscaControl.Focus(), flag);
+      Task.Delay(50).ContinueWith(_ => buscaControl.Focus(), agendadorUi);
    }
 
    /// <summary>

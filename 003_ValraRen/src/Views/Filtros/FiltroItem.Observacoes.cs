@@ -62,13 +62,13 @@ namespace ValraRen.Views.Filtros {
 
             // Trim runs before the blank check, so whitespace-only fields are dropped as empty. A
             // null field throws here, since Trim is called on it.
-            var parameters2 = parameters.Select(x => x.Trim());
-            var parameters3 = parameters2.Where(x => !string.IsNullOrEmpty(x));
+            var aparados = parameters.Select(x => x.Trim());
+            var preenchidos = aparados.Where(x => !string.IsNullOrEmpty(x));
             // Only the exact uppercase "ND" is dropped, compared after trimming, so " ND " is
             // removed too while "nd" or "N/D" stay in the note.
-            var parameters4 = parameters3.Where(x => x != "ND");
+            var semND = preenchidos.Where(x => x != "ND");
 
-            return string.Join(" • ", parameters4);
+            return string.Join(" • ", semND);
         }
 
         #region [ GET ENTITY ]

@@ -662,39 +662,40 @@ public partial class ResumoDiaVM : INotifyPropertyChanged
         {
             var clientesDoDia = vendasUltimoDia.Select(venda => venda.ClienteID).Distinct().ToArray();
 
-            // c counts the day's distinct clients with a sale before the day (recurrent), and d
-            // counts the rest (new). Example: 5 distinct clients, 2 with earlier sales, gives c =
-            // 2, d = 3, a new share of 0.6 and a recurrent share of 0.4.
-            var c = clientesDoDia
+            // quantidadeRecorrentes counts the day's distinct clients with a sale before the day
+            // (recurrent), and quantidadeNovos counts the rest (new). Example: 5 distinct clients, 2
+            // with earlier sales, gives quantidadeRecorrentes = 2, quantidadeNovos = 3, a new share of
+            // 0.6 and a recurrent share of 0.4.
+            var quantidadeRecorrentes = clientesDoDia
                                     .Where(cliente => PossuiVendasAntesDa(cliente))
                                     .Count();
 
-            var d = clientesDoDia.Length - c;
+            var quantidadeNovos = clientesDoDia.Length - quantidadeRecorrentes;
 
-            var textoNovos = d == 1 ? "1 novo" : $"{d} novos";
-            var textoRecorrentes = c == 1 ? "1 recorrente" : $"{c} recorrentes";
+            var textoNovos = quantidadeNovos == 1 ? "1 novo" : $"{quantidadeNovos} novos";
+            var textoRecorrentes = quantidadeRecorrentes == 1 ? "1 recorrente" : $"{quantidadeRecorrentes} recorrentes";
 
             // Each series holds a single value in an observable collection, and replacing index 0
             // updates the slice. Indices 0 and 1 follow the series order set in IniciaGraficos.
             token.ThrowIfCancellationRequested();
-            _seriesClientesNovos[0] = d;
-            _seriesClientesRecorrentes[0] = c;
+            _seriesClientesNovos[0] = quantidadeNovos;
+            _seriesClientesRecorrentes[0] = quantidadeRecorrentes;
             SeriesClientesAtendidos[0].Name = textoNovos;
             SeriesClientesAtendidos[1].Name = textoRecorrentes;
-            GraficoClientesNovosDescricao = d switch
+            GraficoClientesNovosDescricao = quantidadeNovos switch
             {
                 1 => "1 novo",
                 0 => "Nenhum novo",
-                _ => $"{d} novos"
+                _ => $"{quantidadeNovos} novos"
             };
-            GraficoClientesJaCompraramDescricao = c switch
+            GraficoClientesJaCompraramDescricao = quantidadeRecorrentes switch
             {
                 1 => "1 já comprava",
                 0 => "Nenhum recorrente",
-                _ => $"{c} já compravam"
+                _ => $"{quantidadeRecorrentes} já compravam"
             };
             // With no sales that day the divisor is 0, so both shares are NaN.
-            GraficoClientesPercentualNovos = Convert.ToSingle(d) / clientesDoDia.Length;
+            GraficoClientesPercentualNovos = Convert.ToSingle(quantidadeNovos) / clientesDoDia.Length;
             GraficoClientesPercentualJaCompraram = 1 - GraficoClientesPercentualNovos;
             GraficoClientesJaCompraram = [.. clientesDoDia
                                                     .Except(ClientesNovos.Select(x => x.ID).ToArray())
@@ -705,8 +706,8 @@ public partial class ResumoDiaVM : INotifyPropertyChanged
                                                             (clienteID, cliente) => cliente
                                                     )];
 
-            GraficoBotaoNovosHabilitado = d != 0;
-            GraficoBotaoRecorretesHabilitado = c != 0;
+            GraficoBotaoNovosHabilitado = quantidadeNovos != 0;
+            GraficoBotaoRecorretesHabilitado = quantidadeRecorrentes != 0;
         }
 
         #endregion

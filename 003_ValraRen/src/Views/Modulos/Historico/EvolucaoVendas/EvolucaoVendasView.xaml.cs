@@ -358,10 +358,10 @@ namespace ValraRen.Views.Modulos.Historico.EvolucaoVendas
         if (previsao.HasValue)
         {
           previsao = this.Previsao;
-          Decimal num = 0M;
+          Decimal zero = 0M;
           // Inside the HasValue branch this reduces to "value is not zero". So the prediction is
           // formatted only when it exists and is non-zero; null and 0 both show "-".
-          if (previsao.GetValueOrDefault() != num | !previsao.HasValue)
+          if (previsao.GetValueOrDefault() != zero | !previsao.HasValue)
             return this.ElementoValor.FormatoTotal(Convert.ToDouble(this.Previsao));
         }
         return "-";

@@ -32,9 +32,9 @@ namespace Views.Modulos.Acompanhamento.Controls.RankingProdutos
             }
             private set
             {
-                object? right = Linhas;
-                object? right2 = value;
-                if (right == right2 || ((right != null) ? right.Equals(right2) : (right2?.GetHashCode() == null)))
+                object? atual = Linhas;
+                object? novo = value;
+                if (atual == novo || ((atual != null) ? atual.Equals(novo) : (novo?.GetHashCode() == null)))
                 {
                     return;
                 }
@@ -50,8 +50,8 @@ namespace Views.Modulos.Acompanhamento.Controls.RankingProdutos
             }
             private set
             {
-                decimal num = ValorMaximo;
-                if (num.Equals(value))
+                decimal atual = ValorMaximo;
+                if (atual.Equals(value))
                 {
                     return;
                 }

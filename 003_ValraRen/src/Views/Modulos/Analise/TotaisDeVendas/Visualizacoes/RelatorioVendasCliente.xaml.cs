@@ -32,7 +32,7 @@ public partial class RelatorioVendasCliente : IRelatorioVendas, INotifyPropertyC
     private List<RelatorioVendasClienteList> _repositorioVisivel;
     private bool _carregando;
     private bool _dataGridVisivel;
-    private double _progresso1;
+    private double _progressoAtual;
     private DataGridClipboardCopyMode _tipoCopiaDatagrid;
     private int[] _clientesSelecionados;
     private ColunaTotal _colunaClientesHeader;
@@ -167,13 +167,13 @@ public partial class RelatorioVendasCliente : IRelatorioVendas, INotifyPropertyC
 
     public double Progresso
     {
-        get => _progresso1;
+        get => _progressoAtual;
         set
         {
-            if (_progresso1 == value)
+            if (_progressoAtual == value)
                 return;
 
-            _progresso1 = value;
+            _progressoAtual = value;
         }
     }
 

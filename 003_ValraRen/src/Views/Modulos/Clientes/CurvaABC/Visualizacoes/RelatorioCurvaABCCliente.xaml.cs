@@ -47,7 +47,7 @@ namespace ValraRen.Views.Modulos.Clientes.CurvaABC.Visualizacoes
         /// </summary>
         private readonly Progress<double> _progresso; // Progress tem que ser do UI Thread
 
-        private double _progresso1;
+        private double _progressoAtual;
         private bool _carregando;
         private List<RelatorioCurvaABCClienteList> _repositorioVisivel;
         private bool _dataGridVisivel;
@@ -131,11 +131,11 @@ namespace ValraRen.Views.Modulos.Clientes.CurvaABC.Visualizacoes
 
         public double Progresso
         {
-            get => _progresso1;
+            get => _progressoAtual;
             set
             {
-                if (_progresso1 == value) return;
-                _progresso1 = value;
+                if (_progressoAtual == value) return;
+                _progressoAtual = value;
                 OnPropertyChanged();
             }
         }

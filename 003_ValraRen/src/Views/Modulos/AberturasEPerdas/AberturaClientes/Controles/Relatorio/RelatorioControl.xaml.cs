@@ -131,7 +131,7 @@ namespace ValraRen.Views.Modulos.AberturasEPerdas.AberturaClientes.Controles.Rel
                 Entidade[] entidades = aberturas.Select(x => x.Entidade).Distinct().OrderBy(x => x.Nome).ToArray();
                 // Grand total of openings over all entities, used as the denominator of each
                 // share.
-                var aux = aberturas.Sum(x => x.Aberturas);
+                var totalAberturas = aberturas.Sum(x => x.Aberturas);
 
                 foreach (Entidade entidade in entidades)
                 {
@@ -144,7 +144,7 @@ namespace ValraRen.Views.Modulos.AberturasEPerdas.AberturaClientes.Controles.Rel
                     linha["Total"] = total;
                     // Division is done in float, so a grand total of 0 yields NaN instead of
                     // throwing. For example, 30 of 120 gives 0.25, shown as 25.0%.
-                    linha["Percentual"] = Convert.ToSingle(total) / aux;
+                    linha["Percentual"] = Convert.ToSingle(total) / totalAberturas;
 
                     for (int i = 0; i < periodos.Length; i++)
                     {
