@@ -866,13 +866,11 @@ public partial class ResumoDiaVM : INotifyPropertyChanged
         // Returns only inactive clients whose last sale was exactly mesesSemAtividade months
         // before the day. With 3 configured, that is a last sale exactly three months earlier. The
         // query is lazy and runs when the caller calls ToList.
-        var ret = _virtualDatabase.ClientesForaPeriodo
+        return _virtualDatabase.ClientesForaPeriodo
             .Join(atividades, cliente => cliente.ID, atividade => atividade.ElementoID, (cliente, atividade) => new { Cliente = cliente, Atividade = atividade })
             .Where(a => a.Atividade.UltimaVenda == dataInatividade &&
                         a.Atividade.TipoAtividade == eTipoAtividade.Inativo)
             .Select(a => a.Cliente);
-
-        return ret;
     }
 
     private Dictionary<eTipoAtividade, IEnumerable<Cliente>> GetClientesAtividade(DateOnly data)

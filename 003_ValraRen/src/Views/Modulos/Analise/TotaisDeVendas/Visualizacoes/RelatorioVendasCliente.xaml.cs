@@ -1377,8 +1377,7 @@ public partial class RelatorioVendasCliente : IRelatorioVendas, INotifyPropertyC
             var total = clientes.Select(getValorFromVM).Distinct().Count();
             var singular = _virtualDatabase.DescricaoTipoSingular(tipo);
             var plural = _virtualDatabase.DescricaoTipoPlural(tipo);
-            var tituloColuna = singular;
-            return new ColunaTotal(tituloColuna, $"{total} {(total == 1 ? singular : plural).ToLower()}", eEstiloTotalColuna.Texto, eCorDestaque.Informacao);
+            return new ColunaTotal(singular, $"{total} {(total == 1 ? singular : plural).ToLower()}", eEstiloTotalColuna.Texto, eCorDestaque.Informacao);
         }
     }
 

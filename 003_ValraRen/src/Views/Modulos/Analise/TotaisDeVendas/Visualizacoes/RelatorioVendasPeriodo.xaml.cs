@@ -935,7 +935,7 @@ namespace ValraRen.Views.Modulos.Analise.TotaisDeVendas.Visualizacoes
         {
             var lista = RepositorioVisivel;
 
-            var aba = lista.Count;
+            var periodos = lista.Count;
 
             var valorTotal = lista.Sum(v => v.ValorTotal);
             var rentabilidade = lista.Sum(v => v.RentabilidadeTotal);
@@ -948,7 +948,6 @@ namespace ValraRen.Views.Modulos.Analise.TotaisDeVendas.Visualizacoes
             var valor3 = lista.Sum(v => v.Valor3);
             var valor4 = lista.Sum(v => v.Valor4);
             var valor5 = lista.Sum(v => v.Valor5);
-            var periodos = aba;
             var elementoFiltro = ElementoFactory.GetElemento(_tipoPeriodo, _virtualDatabase);
             // The plural name is used only for more than one period; zero and one both take the
             // singular.

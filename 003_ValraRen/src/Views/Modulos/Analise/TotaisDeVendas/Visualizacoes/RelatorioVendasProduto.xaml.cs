@@ -1282,8 +1282,7 @@ public partial class RelatorioVendasProduto : IRelatorioVendas, INotifyPropertyC
                 var quantidade = repositorioVisivel.Select(getValorFromVM).Distinct().Count();
                 var textoCampoSingular = _virtualDatabase.DescricaoTipoSingular(tipo);
                 var textoCampoPlural = _virtualDatabase.DescricaoTipoPlural(tipo);
-                var nome = textoCampoSingular;
-                return new ColunaTotal(nome,
+                return new ColunaTotal(textoCampoSingular,
                     $"{quantidade} {(quantidade == 1 ? textoCampoSingular : textoCampoPlural).ToLower()}",
                     eEstiloTotalColuna.Texto,
                     eCorDestaque.Informacao);
