@@ -115,5 +115,5 @@ public class ProdutoCampo1 : Entidade
     /// The sales list is ignored; only the line items decide which values are listed.
     /// </summary>
     public override IEnumerable<Entidade> Lista(Database virtualDatabase, List<VendaProduto> vendasProduto, List<Venda> vendas)
-        => Lista(virtualDatabase, (IEnumerable<VendaProduto>)vendasProduto);
+        => Lista(virtualDatabase, vendasProduto);
 }

@@ -114,6 +114,6 @@ namespace ValraRen.VirtualDatabase.DataModel
         /// The vendas argument plays no part; the result depends only on the line items passed.
         /// </summary>
         public override IEnumerable<Entidade> Lista(Database virtualDatabase, List<VendaProduto> vendasProduto, List<Venda> vendas)
-            => Lista(virtualDatabase, (IEnumerable<VendaProduto>)vendasProduto);
+            => Lista(virtualDatabase, vendasProduto);
     }
 }

@@ -160,8 +160,8 @@ public class Venda : Entidade
     /// </summary>
     public override async Task<IEnumerable<EntidadeVendaProduto>> GetVendasProdutosAsync(Database virtualDatabase, bool apenasFiltrados) =>
         await Task.Run(() =>
-            (apenasFiltrados ? virtualDatabase.VendasProduto : (IEnumerable<VendaProduto>)virtualDatabase.TodasVendasProduto).Join(
-                apenasFiltrados ? virtualDatabase.Vendas : (IEnumerable<Venda>)virtualDatabase.TodasVendas,
+            (apenasFiltrados ? virtualDatabase.VendasProduto : virtualDatabase.TodasVendasProduto).Join(
+                apenasFiltrados ? virtualDatabase.Vendas : virtualDatabase.TodasVendas,
                 vp => vp.VendaID, v => v.ID,
                 (vendasProdutos, vendas) => new EntidadeVendaProduto { Entidade = new Venda { ID = vendas.ID, Nome = vendas.Nome }, VendaProduto = vendasProdutos }));
 
@@ -171,8 +171,8 @@ public class Venda : Entidade
     /// </summary>
     public override async Task<IEnumerable<EntidadeVendaProduto>> GetVendasProdutosAsync(Database virtualDatabase, bool apenasFiltrados, DateOnly inicio, DateOnly fim) =>
         await Task.Run(() =>
-            (apenasFiltrados ? virtualDatabase.VendasProduto : (IEnumerable<VendaProduto>)virtualDatabase.TodasVendasProduto).Join(
-                apenasFiltrados ? virtualDatabase.Vendas : (IEnumerable<Venda>)virtualDatabase.TodasVendas,
+            (apenasFiltrados ? virtualDatabase.VendasProduto : virtualDatabase.TodasVendasProduto).Join(
+                apenasFiltrados ? virtualDatabase.Vendas : virtualDatabase.TodasVendas,
                 vp => vp.VendaID, v => v.ID, (vendasProdutos, vendas) => new { vendasProdutos, vendas })
             .Where(a => a.vendas.Emissao >= inicio && a.vendas.Emissao <= fim)
             .Select(a => new EntidadeVendaProduto { Entidade = new Venda { ID = a.vendas.ID, Nome = a.vendas.Nome }, VendaProduto = a.vendasProdutos }));

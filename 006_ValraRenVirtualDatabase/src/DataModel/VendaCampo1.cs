@@ -19,9 +19,9 @@ public class VendaCampo1 : Entidade
     /// </summary>
     public override async Task<IEnumerable<EntidadeVendaProduto>> GetVendasProdutosAsync(Database virtualDatabase, bool apenasFiltrados) =>
         await Task.Run(() =>
-            (apenasFiltrados ? virtualDatabase.VendasProduto : (IEnumerable<VendaProduto>)virtualDatabase.TodasVendasProduto).Join(
-                apenasFiltrados ? virtualDatabase.Vendas : (IEnumerable<Venda>)virtualDatabase.TodasVendas, vp => vp.VendaID, v => v.ID, (vendasProdutos, vendas) => new { vendasProdutos, vendas })
-           .Join(apenasFiltrados ? virtualDatabase.VendasCampos1 : (IEnumerable<VendaCampo1>)virtualDatabase.TodasVendasCampos1, a => a.vendas.Campo1ID, campos1 => campos1.ID,
+            (apenasFiltrados ? virtualDatabase.VendasProduto : virtualDatabase.TodasVendasProduto).Join(
+                apenasFiltrados ? virtualDatabase.Vendas : virtualDatabase.TodasVendas, vp => vp.VendaID, v => v.ID, (vendasProdutos, vendas) => new { vendasProdutos, vendas })
+           .Join(apenasFiltrados ? virtualDatabase.VendasCampos1 : virtualDatabase.TodasVendasCampos1, a => a.vendas.Campo1ID, campos1 => campos1.ID,
                (a, campos1) => new EntidadeVendaProduto { Entidade = new VendaCampo1 { ID = campos1.ID, Nome = campos1.Nome }, VendaProduto = a.vendasProdutos }));
 
     /// <summary>
@@ -30,9 +30,9 @@ public class VendaCampo1 : Entidade
     /// </summary>
     public override async Task<IEnumerable<EntidadeVendaProduto>> GetVendasProdutosAsync(Database virtualDatabase, bool apenasFiltrados, DateOnly inicio, DateOnly fim) =>
         await Task.Run(() =>
-            (apenasFiltrados ? virtualDatabase.VendasProduto : (IEnumerable<VendaProduto>)virtualDatabase.TodasVendasProduto).Join(
-                apenasFiltrados ? virtualDatabase.Vendas : (IEnumerable<Venda>)virtualDatabase.TodasVendas, vp => vp.VendaID, v => v.ID, (vendasProdutos, vendas) => new { vendasProdutos, vendas })
-           .Join(apenasFiltrados ? virtualDatabase.VendasCampos1 : (IEnumerable<VendaCampo1>)virtualDatabase.TodasVendasCampos1, a => a.vendas.Campo1ID, campos1 => campos1.ID, (a, campos1) => new { a, campos1 })
+            (apenasFiltrados ? virtualDatabase.VendasProduto : virtualDatabase.TodasVendasProduto).Join(
+                apenasFiltrados ? virtualDatabase.Vendas : virtualDatabase.TodasVendas, vp => vp.VendaID, v => v.ID, (vendasProdutos, vendas) => new { vendasProdutos, vendas })
+           .Join(apenasFiltrados ? virtualDatabase.VendasCampos1 : virtualDatabase.TodasVendasCampos1, a => a.vendas.Campo1ID, campos1 => campos1.ID, (a, campos1) => new { a, campos1 })
            .Where(a => a.a.vendas.Emissao >= inicio && a.a.vendas.Emissao <= fim)
            .Select(a => new EntidadeVendaProduto { Entidade = new VendaCampo1 { ID = a.campos1.ID, Nome = a.campos1.Nome }, VendaProduto = a.a.vendasProdutos }));
 
@@ -42,7 +42,7 @@ public class VendaCampo1 : Entidade
     /// itself, not a copy.
     /// </summary>
     public override IEnumerable<EntidadeVendaProduto> GetVendasProdutos(Database virtualDatabase, List<Venda> vendas, List<VendaProduto> vendasProdutos, bool apenasFiltrados) =>
-        (apenasFiltrados ? virtualDatabase.VendasCampos1 : (IEnumerable<VendaCampo1>)virtualDatabase.TodasVendasCampos1).Join(vendas, vendaCampo1 => vendaCampo1.ID, venda => venda.Campo1ID, (vendaCampo1, venda) => new { vendaCampo1, venda })
+        (apenasFiltrados ? virtualDatabase.VendasCampos1 : virtualDatabase.TodasVendasCampos1).Join(vendas, vendaCampo1 => vendaCampo1.ID, venda => venda.Campo1ID, (vendaCampo1, venda) => new { vendaCampo1, venda })
             .Join(vendasProdutos, a => a.venda.ID, vendaProduto => vendaProduto.VendaID, (a, vendaProduto) => new EntidadeVendaProduto { Entidade = a.vendaCampo1, VendaProduto = vendaProduto });
 
     /// <summary>

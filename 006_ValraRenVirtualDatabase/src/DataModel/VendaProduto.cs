@@ -87,7 +87,7 @@ namespace ValraRen.VirtualDatabase.DataModel
         /// </summary>
         public override async Task<IEnumerable<EntidadeVendaProduto>> GetVendasProdutosAsync(Database virtualDatabase, bool apenasFiltrados) =>
             await Task.Run(() =>
-                (apenasFiltrados ? virtualDatabase.VendasProduto : (IEnumerable<VendaProduto>)virtualDatabase.TodasVendasProduto)
+                (apenasFiltrados ? virtualDatabase.VendasProduto : virtualDatabase.TodasVendasProduto)
                 .Select(vendaProduto => new EntidadeVendaProduto { Entidade = vendaProduto, VendaProduto = vendaProduto }));
 
         /// <summary>
@@ -96,8 +96,8 @@ namespace ValraRen.VirtualDatabase.DataModel
         /// </summary>
         public override async Task<IEnumerable<EntidadeVendaProduto>> GetVendasProdutosAsync(Database virtualDatabase, bool apenasFiltrados, DateOnly inicio, DateOnly fim) =>
             await Task.Run(() =>
-                (apenasFiltrados ? virtualDatabase.VendasProduto : (IEnumerable<VendaProduto>)virtualDatabase.TodasVendasProduto).Join(
-                    apenasFiltrados ? virtualDatabase.Vendas : (IEnumerable<Venda>)virtualDatabase.TodasVendas,
+                (apenasFiltrados ? virtualDatabase.VendasProduto : virtualDatabase.TodasVendasProduto).Join(
+                    apenasFiltrados ? virtualDatabase.Vendas : virtualDatabase.TodasVendas,
                     vp => vp.VendaID, v => v.ID, (vendaProduto, venda) => new { vendaProduto, venda })
                 .Where(a => a.venda.Emissao >= inicio && a.venda.Emissao <= fim)
                 .Select(a => new EntidadeVendaProduto { Entidade = a.vendaProduto, VendaProduto = a.vendaProduto }));

@@ -14,7 +14,7 @@ namespace ValraRen.VirtualDatabase.Services
         /// </summary>
         public static Entidade GetNovaInstanciaDeEntidade<T>() where T : Entidade
         {
-            return (Entidade)Activator.CreateInstance<T>();
+            return Activator.CreateInstance<T>();
         }
 
         /// <summary>
