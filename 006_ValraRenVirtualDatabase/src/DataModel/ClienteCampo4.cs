@@ -27,13 +27,13 @@ public class ClienteCampo4 : Entidade
 		{
 			var vendasProdutos = apenasFiltrados ? virtualDatabase.VendasProduto : virtualDatabase.TodasVendasProduto;
 			var vendas = apenasFiltrados ? virtualDatabase.Vendas : virtualDatabase.TodasVendas;
-			var autalizacaoVendasProdutosEhVendas = vendasProdutos.Join(vendas, vendasProdutos => vendasProdutos.VendaID, vendas => vendas.ID,
+			var ligacaoVendasProdutosEhVendas = vendasProdutos.Join(vendas, vendasProdutos => vendasProdutos.VendaID, vendas => vendas.ID,
 					(vendasProdutos, vendas) => new { vendasProdutos, vendas });
 			var clientes = apenasFiltrados ? virtualDatabase.Clientes : virtualDatabase.TodosClientes;
-			var autalizacaoVendasProdutosEhVendasEhClientes = autalizacaoVendasProdutosEhVendas.Join(clientes, a => a.vendas.ClienteID, clientes => clientes.ID,
+			var ligacaoVendasProdutosEhVendasEhClientes = ligacaoVendasProdutosEhVendas.Join(clientes, a => a.vendas.ClienteID, clientes => clientes.ID,
 					(a, clientes) => new { a.vendasProdutos, a.vendas, clientes });
 			var ligacaoCamposEhClientes = apenasFiltrados ? virtualDatabase.ClientesCampos4 : virtualDatabase.TodosClientesCampos4;
-			return autalizacaoVendasProdutosEhVendasEhClientes.Join(ligacaoCamposEhClientes, a => a.clientes.Campo4ID, campos4 => campos4.ID, (a, campos4) =>
+			return ligacaoVendasProdutosEhVendasEhClientes.Join(ligacaoCamposEhClientes, a => a.clientes.Campo4ID, campos4 => campos4.ID, (a, campos4) =>
 				new
 				{
 					vendasLigacoesEhCliente = a,
@@ -48,13 +48,13 @@ public class ClienteCampo4 : Entidade
 		{
 			var vendasProdutos = apenasFiltrados ? virtualDatabase.VendasProduto : virtualDatabase.TodasVendasProduto;
 			var vendas = apenasFiltrados ? virtualDatabase.Vendas : virtualDatabase.TodasVendas;
-			var autalizacaoVendasProdutosEhVendas = vendasProdutos.Join(vendas, vendasProdutos => vendasProdutos.VendaID, vendas => vendas.ID,
+			var ligacaoVendasProdutosEhVendas = vendasProdutos.Join(vendas, vendasProdutos => vendasProdutos.VendaID, vendas => vendas.ID,
 					(vendasProdutos, vendas) => new { vendasProdutos, vendas });
 			var clientes = apenasFiltrados ? virtualDatabase.Clientes : virtualDatabase.TodosClientes;
-			var autalizacaoVendasProdutosEhVendasEhClientes = autalizacaoVendasProdutosEhVendas.Join(clientes, a => a.vendas.ClienteID, clientes => clientes.ID,
+			var ligacaoVendasProdutosEhVendasEhClientes = ligacaoVendasProdutosEhVendas.Join(clientes, a => a.vendas.ClienteID, clientes => clientes.ID,
 					(a, clientes) => new { vendasLigacoesEhCliente = a, clientes });
 			var ligacaoCamposEhClientes = apenasFiltrados ? virtualDatabase.ClientesCampos4 : virtualDatabase.TodosClientesCampos4;
-			return autalizacaoVendasProdutosEhVendasEhClientes.Join(ligacaoCamposEhClientes, a => a.clientes.Campo4ID, campos4 => campos4.ID, (a, campos4) => new
+			return ligacaoVendasProdutosEhVendasEhClientes.Join(ligacaoCamposEhClientes, a => a.clientes.Campo4ID, campos4 => campos4.ID, (a, campos4) => new
 			{
 				vendasLigacoesEhCliente = a,
 				campos4

@@ -45,16 +45,16 @@ public class TipoOperacao : Entidade
                          select new { vendasProdutos, vendas };
 
             return from a in lista1
-                   join TiposOperacoes in (apenasFiltrados ? virtualDatabase.TiposOperacoes : virtualDatabase.TodosTiposOperacoes) on
-                   a.vendas.TipoOperacaoID equals TiposOperacoes.ID
+                   join tipoOperacao in (apenasFiltrados ? virtualDatabase.TiposOperacoes : virtualDatabase.TodosTiposOperacoes) on
+                   a.vendas.TipoOperacaoID equals tipoOperacao.ID
                    select new EntidadeVendaProduto
                    {
                        // A new TipoOperacao is created for each row with only ID and Nome, so the
                        // visibility flags keep their defaults.
                        Entidade = new TipoOperacao
                        {
-                           ID = TiposOperacoes.ID,
-                           Nome = TiposOperacoes.Nome,
+                           ID = tipoOperacao.ID,
+                           Nome = tipoOperacao.Nome,
                        },
                        VendaProduto = a.vendasProdutos
                    };
@@ -81,8 +81,8 @@ public class TipoOperacao : Entidade
                          select new { vendasProdutos, vendas };
 
             var lista2 = from a in lista1
-                         join TiposOperacoes in (apenasFiltrados ? virtualDatabase.TiposOperacoes : virtualDatabase.TodosTiposOperacoes) on a.vendas.TipoOperacaoID equals TiposOperacoes.ID
-                         select new { a, TiposOperacoes };
+                         join tipoOperacao in (apenasFiltrados ? virtualDatabase.TiposOperacoes : virtualDatabase.TodosTiposOperacoes) on a.vendas.TipoOperacaoID equals tipoOperacao.ID
+                         select new { a, tipoOperacao };
 
             // Both ends are inclusive: a sale issued exactly on inicio or on fim is kept. If
             // inicio is later than fim, the result is empty.
@@ -96,8 +96,8 @@ public class TipoOperacao : Entidade
                        // Only ID and Nome are copied into the result.
                        Entidade = new TipoOperacao
                        {
-                           ID = a.TiposOperacoes.ID,
-                           Nome = a.TiposOperacoes.Nome
+                           ID = a.tipoOperacao.ID,
+                           Nome = a.tipoOperacao.Nome
                        },
                        VendaProduto = a.a.vendasProdutos
                    };
@@ -114,10 +114,10 @@ public class TipoOperacao : Entidade
     public override IEnumerable<EntidadeVendaProduto> GetVendasProdutos(Database virtualDatabase, List<Venda> vendas, List<VendaProduto> vendasProdutos, bool apenasFiltrados)
     {
         // Realiza os joins
-        var lista1 = from TipoOperacao in (apenasFiltrados ? virtualDatabase.TiposOperacoes : virtualDatabase.TodosTiposOperacoes)
+        var lista1 = from tipoOperacao in (apenasFiltrados ? virtualDatabase.TiposOperacoes : virtualDatabase.TodosTiposOperacoes)
                      join venda in vendas
-                     on TipoOperacao.ID equals venda.TipoOperacaoID
-                     select new { TipoOperacao, venda };
+                     on tipoOperacao.ID equals venda.TipoOperacaoID
+                     select new { tipoOperacao, venda };
 
         // Each sale in vendas with a known operation type is matched to its lines in
         // vendasProdutos. A line whose sale is not in vendas is left out, and a duplicated sale
@@ -128,7 +128,7 @@ public class TipoOperacao : Entidade
                select new EntidadeVendaProduto
                {
                    // This holds the shared instance from the operation type list, not a copy.
-                   Entidade = a.TipoOperacao,
+                   Entidade = a.tipoOperacao,
                    VendaProduto = vendaProduto
                };
     }
@@ -149,8 +149,8 @@ public class TipoOperacao : Entidade
         // Segunda junção: (VendaProduto, Venda) -> TipoOperacao
         var lista2 = lista1.Join(virtualDatabase.TodosTiposOperacoes, // Acessando todos os tipos de operação
                                  a => a.v.TipoOperacaoID, // Chave de junção para Venda
-                                 ge => ge.ID, // Chave de junção para TipoOperacao
-                                 (a, ge) => ge);
+                                 tipoOperacao => tipoOperacao.ID, // Chave de junção para TipoOperacao
+                                 (a, tipoOperacao) => tipoOperacao);
 
         // Remove duplicatas e retorna o resultado
         return lista2.Distinct();
@@ -179,8 +179,8 @@ public class TipoOperacao : Entidade
         // through the full list, whatever the filter state.
         var lista1 = vendas.Join(virtualDatabase.TodosTiposOperacoes, // Acessando todos os tipos de operação
                                         v => v.TipoOperacaoID, // Chave de junção para Venda
-                                        ge => ge.ID, // Chave de junção para TipoOperacao
-                                        (v, ge) => ge);
+                                        tipoOperacao => tipoOperacao.ID, // Chave de junção para TipoOperacao
+                                        (v, tipoOperacao) => tipoOperacao);
 
         // Remove duplicatas e retorna o resultado
         return lista1.Distinct();
