@@ -30,9 +30,9 @@ namespace SQLiteWrapper
         /// </summary>
         public ConexaoSQLite(string caminhoBanco)
         {
-            string strconAttached = $"Data Source={caminhoBanco};";
-            this._conexao = new SQLiteConnection(strconAttached);
-            this.StringConexao = strconAttached;
+            string stringConexao = $"Data Source={caminhoBanco};";
+            this._conexao = new SQLiteConnection(stringConexao);
+            this.StringConexao = stringConexao;
         }
 
         public ConexaoSQLite(string caminhoBanco, string chaveLicenca)
@@ -163,8 +163,8 @@ namespace SQLiteWrapper
                 comando.CommandType = CommandType.Text;
 
                 comando.Prepare();
-                var paramsClone = parametros[0];
-                foreach (var item in paramsClone)
+                var parametrosPrimeiraLinha = parametros[0];
+                foreach (var item in parametrosPrimeiraLinha)
                 {
                     var parametroComando = comando.CreateParameter();
                     parametroComando.ParameterName = item.ParameterName;

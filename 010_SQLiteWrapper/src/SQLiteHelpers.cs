@@ -10,14 +10,14 @@ namespace SQLiteWrapper
     {
         public static IDbConnection GetConnection(string caminhoBanco, string senha)
         {
-            var strconAttached = new SQLiteConnectionStringBuilder
+            var stringConexao = new SQLiteConnectionStringBuilder
             {
                 DataSource = caminhoBanco,
                 Version = 3,
                 Password = senha,
             }.ToString();
 
-            var sqliteConnection = new SQLiteConnection(strconAttached);
+            var sqliteConnection = new SQLiteConnection(stringConexao);
             return sqliteConnection;
         }
     }

@@ -61,8 +61,8 @@ namespace SQLiteWrapper.Helpers
                 comando.CommandType = CommandType.Text;
 
                 comando.Prepare();
-                var paramsClone = parametros[0];
-                foreach (var item in paramsClone)
+                var parametrosPrimeiraLinha = parametros[0];
+                foreach (var item in parametrosPrimeiraLinha)
                 {
                     var parametroComando = comando.CreateParameter();
                     parametroComando.ParameterName = item.ParameterName;
