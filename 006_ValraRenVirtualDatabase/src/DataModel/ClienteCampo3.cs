@@ -60,7 +60,7 @@ namespace ValraRen.VirtualDatabase.DataModel
                 // A new ClienteCampo3 is built per line with only ID and Nome. Visivel and
                 // VisivelForaDoPeriodo keep their defaults, and lines with the same classification
                 // get separate instances.
-                var evp2 = evp.Select(a => new EntidadeVendaProduto
+                return evp.Select(a => new EntidadeVendaProduto
                 {
                     Entidade = new ClienteCampo3
                     {
@@ -69,8 +69,6 @@ namespace ValraRen.VirtualDatabase.DataModel
                     },
                     VendaProduto = a.vendasProdutos
                 });
-
-                return evp2;
             });
         }
 
@@ -108,7 +106,7 @@ namespace ValraRen.VirtualDatabase.DataModel
                     campos3
                 }).Where(a => a.vendas.Emissao >= inicio && a.vendas.Emissao <= fim);
 
-                var vpvc2 = vpvc1.Select(a => new EntidadeVendaProduto
+                return vpvc1.Select(a => new EntidadeVendaProduto
                 {
                     Entidade = new ClienteCampo3
                     {
@@ -117,8 +115,6 @@ namespace ValraRen.VirtualDatabase.DataModel
                     },
                     VendaProduto = a.vendasProdutos
                 });
-
-                return vpvc2;
             });
         }
 
