@@ -227,7 +227,7 @@ namespace Cyreren.Core.Services
                         var versao = Convert.ToInt32(banco.RetornarValor("SELECT VERSAO FROM X_VERSAO LIMIT 1;"));
 
                         // Versions below 5 count as out of date, while 5 and above count as valid.
-                        if (versao < 5)
+                        if (versao < VERSAO_ESPERADA_BANCO)
                         {
                             return Data.eStatusBanco.CompletoDesatualizado; // Banco de dados desatualizado
                         }
