@@ -71,8 +71,8 @@ public static class CRMServices
         using var http = GetApi();
         http.DefaultRequestHeaders.Add("Authorization", "Bearer " + token);
 
-        var resposta = $"v3/clientes/usuarios";
-        string usuariosJson = await (await http.GetAsync(resposta)).Content.ReadAsStringAsync();
+        var urlAPI = $"v3/clientes/usuarios";
+        string usuariosJson = await (await http.GetAsync(urlAPI)).Content.ReadAsStringAsync();
         // A body of "null" deserializes to null, so the caller gets an empty list instead.
         return JsonConvert.DeserializeObject<IEnumerable<UsuarioCliente>>(usuariosJson) ?? [];
     }
@@ -85,8 +85,8 @@ public static class CRMServices
         using var http = GetApi();
         http.DefaultRequestHeaders.Add("Authorization", "Bearer " + token);
 
-        var resposta = $"v3/clientes/usuarios/completo";
-        string usuariosJson = await (await http.GetAsync(resposta)).Content.ReadAsStringAsync();
+        var urlAPI = $"v3/clientes/usuarios/completo";
+        string usuariosJson = await (await http.GetAsync(urlAPI)).Content.ReadAsStringAsync();
         return JsonConvert.DeserializeObject<IEnumerable<UsuarioClienteResponse>>(usuariosJson) ?? [];
     }
 
@@ -98,8 +98,8 @@ public static class CRMServices
         using var http = GetApi();
         http.DefaultRequestHeaders.Add("Authorization", "Bearer " + token);
 
-        var resposta = $"clientes/usuarios/count";
-        string quantidade = await (await http.GetAsync(resposta)).Content.ReadAsStringAsync();
+        var urlAPI = $"clientes/usuarios/count";
+        string quantidade = await (await http.GetAsync(urlAPI)).Content.ReadAsStringAsync();
         // The body must be a bare integer. Any other text makes Convert.ToInt32 throw
         // FormatException.
         return Convert.ToInt32(quantidade);
@@ -109,8 +109,8 @@ public static class CRMServices
     {
         using var http = GetApi();
 
-        var resposta = $"clientes/{licenca}/geolocalizacoes";
-        string retornoLocalizacoesString = await (await http.GetAsync(resposta)).Content.ReadAsStringAsync();
+        var urlAPI = $"clientes/{licenca}/geolocalizacoes";
+        string retornoLocalizacoesString = await (await http.GetAsync(urlAPI)).Content.ReadAsStringAsync();
 
         return JsonConvert.DeserializeObject<RetornoLocalizacoes>(retornoLocalizacoesString);
     }
@@ -119,8 +119,8 @@ public static class CRMServices
     {
         using var http = GetApi();
 
-        var resposta = $"clientes/{licenca}/geolocalizacoes/{quantidade}";
-        var retorno = await http.PostAsync(resposta, null);
+        var urlAPI = $"clientes/{licenca}/geolocalizacoes/{quantidade}";
+        var retorno = await http.PostAsync(urlAPI, null);
 
         // The quota is only counted as consumed on a success status. Callers get an exception
         // otherwise.
