@@ -125,8 +125,8 @@ namespace Cyreren.Core.Services
             {
                 var response = await http.GetAsync("clientes/" + key + "/database/5.0.0.0");
                 var strRetorno = await response.Content.ReadAsStringAsync();
-                var cliente = JsonConvert.DeserializeObject<CloudDatabaseFile>(strRetorno);
-                return cliente;
+                var arquivo = JsonConvert.DeserializeObject<CloudDatabaseFile>(strRetorno);
+                return arquivo;
             }
         }
 
