@@ -177,21 +177,33 @@ public partial class ResumoDiaVM : INotifyPropertyChanged
 
     public async void OnTipoComparacaoDiaChanged()
     {
-        if (TipoComparacaoDia == null) return;
-        if (!Data.HasValue) return;
+        try
+        {
+            if (TipoComparacaoDia == null) return;
+            if (!Data.HasValue) return;
 
-        AtualizaDataAnterior();
+            AtualizaDataAnterior();
 
-        if (DataAnterior is null) return;
-        if (!TelaCarregada) return;
+            if (DataAnterior is null) return;
+            if (!TelaCarregada) return;
 
-        await LoadDiaAsync(Data!.Value, DataAnterior!.Value);
+            await LoadDiaAsync(Data!.Value, DataAnterior!.Value);
 
-        // The preference is saved only after a load. The initial selection made in LoadData never
-        // overwrites it, and neither does a type that yields no comparison day.
-        var preferencias = Preferencias.GetPreferencias();
-        preferencias.ResumoDia_TipoComparacao = TipoComparacaoDia.TipoComparacao;
-        preferencias.Salvar();
+            // The preference is saved only after a load. The initial selection made in LoadData never
+            // overwrites it, and neither does a type that yields no comparison day.
+            var preferencias = Preferencias.GetPreferencias();
+            preferencias.ResumoDia_TipoComparacao = TipoComparacaoDia.TipoComparacao;
+            preferencias.Salvar();
+        }
+        catch (Exception e)
+        {
+            MessageBox.Show("Ocorreu um problema ao carregar o Resumo do Dia. Por favor, tente novamente.",
+                "Erro ao abrir",
+                MessageBoxButton.OK,
+                MessageBoxImage.Error);
+
+            Log.Error(e, "[Resumo do dia]: Erro");
+        }
     }
         
     public string TituloBanner
