@@ -49,7 +49,7 @@ namespace ValraRen.Views.Modulos.Acompanhamento.Metas.Factories
                 ValorPendente = aberturasMeta - totalAberto,
                 DataInicio = metaResponse.DataInicio,
                 Prazo = metaResponse.DataFim,
-                PercentualPrazoAtingido = GetPercentualPrazoAtingido(),
+                PercentualPrazoAtingido = MetaAndamentoFactory.GetPercentualPrazoAtingido(metaResponse, data),
                 DiasParaPrazoFinal = data.DiasAte(metaResponse.DataFim),
                 StatusPrazo = data < metaResponse.DataInicio ? eStatusPrazo.NaoIniciado : data <= metaResponse.DataFim ? eStatusPrazo.EmAndamento : eStatusPrazo.Finalizado,
                 GraficoSeries = plotarGrafico == null ? null : plotarGrafico.Value.Item1,
@@ -222,25 +222,6 @@ namespace ValraRen.Views.Modulos.Acompanhamento.Metas.Factories
                     return eStatusMeta.EmAndamento;
 
                 return eStatusMeta.NaoAlcancada;
-            }
-
-            float GetPercentualPrazoAtingido()
-            {
-                if (data < metaResponse.DataInicio)
-                    return 0;
-
-                // After the end date the deadline progress is pinned at 1 so it never exceeds
-                // 100%.
-                if (data > metaResponse.DataFim)
-                    return 1;
-
-                // Fraction of elapsed period, e.g. start to end spanning 30 days with 15 days
-                // passed gives 0.5. When start and end fall on the same day, that day is the end
-                // date, so the whole span counts as used.
-                if (metaResponse.DataInicio.DiasAte(metaResponse.DataFim) == 0)
-                    return 1;
-
-                return Convert.ToSingle(metaResponse.DataInicio.DiasAte(data)) / metaResponse.DataInicio.DiasAte(metaResponse.DataFim);
             }
         }
 

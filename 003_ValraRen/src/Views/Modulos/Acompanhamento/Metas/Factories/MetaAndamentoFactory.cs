@@ -4,6 +4,7 @@ using ValraRen.VirtualDatabase.DataModel;
 using ValraRen.Views.Modulos.Acompanhamento.Metas.Andamento;
 using Cyreren.Services;
 using Cyreren.Services.Model;
+using Cyreren.Helpers.Extensions;
 using System;
 using System.Linq;
 using System.Threading.Tasks;
@@ -39,6 +40,23 @@ namespace ValraRen.Views.Modulos.Acompanhamento.Metas.Factories
             // Reached for any other goal type, and for value goals whose segmentation matches no
             // case above.
             throw new Exception("Tipo de meta não suportada");
+        }
+
+        /// <summary>
+        /// The fraction of the goal's time span used on the given date: 0 before the start, 1 after
+        /// the end, and otherwise the days elapsed over the span's days (start on day 1, end on day
+        /// 31, date on day 16 gives 15 / 30 = 0.5). A one-day goal is on its end date, so the whole
+        /// span counts as used.
+        /// </summary>
+        public static float GetPercentualPrazoAtingido(MetaResponse metaResponse, DateOnly data)
+        {
+            if (data < metaResponse.DataInicio) return 0;
+
+            if (data > metaResponse.DataFim) return 1;
+
+            if (metaResponse.DataInicio.DiasAte(metaResponse.DataFim) == 0) return 1;
+
+            return Convert.ToSingle(metaResponse.DataInicio.DiasAte(data)) / metaResponse.DataInicio.DiasAte(metaResponse.DataFim);
         }
 
         MetaAndamento GetFromMetaResponse(MetaResponse metaResponse, Database virtualDatabase);

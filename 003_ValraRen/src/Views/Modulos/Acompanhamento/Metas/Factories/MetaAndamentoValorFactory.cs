@@ -50,7 +50,7 @@ public class MetaAndamentoValorFactory : MetaAndamentoFactory
             ValorPendente = valorDaMeta - valorNoPeriodo,
             DataInicio = metaResponse.DataInicio,
             Prazo = metaResponse.DataFim,
-            PercentualPrazoAtingido = GetPercentualPrazoAtingido(),
+            PercentualPrazoAtingido = MetaAndamentoFactory.GetPercentualPrazoAtingido(metaResponse, data),
             DiasParaPrazoFinal = data.DiasAte(metaResponse.DataFim),
             StatusPrazo = data < metaResponse.DataInicio ? eStatusPrazo.NaoIniciado : data <= metaResponse.DataFim ? eStatusPrazo.EmAndamento : eStatusPrazo.Finalizado,
             GraficoSeries = grafico == null ? null : grafico.Value.gSeries,
@@ -94,29 +94,6 @@ public class MetaAndamentoValorFactory : MetaAndamentoFactory
 
             // The end date itself still counts as in progress.
             return data <= metaResponse.DataFim ? eStatusMeta.EmAndamento : eStatusMeta.NaoAlcancada;
-        }
-
-        float GetPercentualPrazoAtingido()
-        {
-            if (data < metaResponse.DataInicio)
-            {
-                return 0;
-            }
-
-            if (data > metaResponse.DataFim)
-            {
-                return 1;
-            }
-
-            // This is the fraction of the goal's time span already used. For example, 10 days into
-            // a 40-day goal gives 0.25. If the start and end dates are the same day, that day is
-            // the end date, so the whole span counts as used.
-            if (metaResponse.DataInicio.DiasAte(metaResponse.DataFim) == 0)
-            {
-                return 1;
-            }
-
-            return Convert.ToSingle(metaResponse.DataInicio.DiasAte(data)) / metaResponse.DataInicio.DiasAte(metaResponse.DataFim);
         }
 
         ChartParams? GetGrafico()

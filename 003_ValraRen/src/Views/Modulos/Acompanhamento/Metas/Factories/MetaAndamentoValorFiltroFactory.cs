@@ -84,7 +84,7 @@ namespace ValraRen.Views.Modulos.Acompanhamento.Metas.Factories
                 // Prazo
                 Prazo = metaResponse.DataFim,
                 // % do prazo já alcançado
-                PercentualPrazoAtingido = GetPercentualPrazoAtingido(),
+                PercentualPrazoAtingido = MetaAndamentoFactory.GetPercentualPrazoAtingido(metaResponse, data),
                 // Dias restantes
                 DiasParaPrazoFinal = data.DiasAte(metaResponse.DataFim),
                 StatusPrazo = data < metaResponse.DataInicio ? eStatusPrazo.NaoIniciado : data <= metaResponse.DataFim ? eStatusPrazo.EmAndamento : eStatusPrazo.Finalizado,
@@ -352,29 +352,6 @@ namespace ValraRen.Views.Modulos.Acompanhamento.Metas.Factories
                 {
                     return eStatusMeta.NaoAlcancada;
                 }
-            }
-
-            // The result is clamped to 0 before the start and to 1 after the end. In between it is
-            // elapsed days over total days: from the 1st to the 31st is 30 days, so on the 16th it
-            // is 15 / 30 = 0.5.
-            float GetPercentualPrazoAtingido()
-            {
-                if (data < metaResponse.DataInicio)
-                {
-                    return 0;
-                }
-
-                if (data > metaResponse.DataFim)
-                {
-                    return 1;
-                }
-
-                if (metaResponse.DataInicio.DiasAte(metaResponse.DataFim) == 0)
-                {
-                    return 1;
-                }
-
-                return Convert.ToSingle(metaResponse.DataInicio.DiasAte(data)) / metaResponse.DataInicio.DiasAte(metaResponse.DataFim);
             }
         }
     }

@@ -71,7 +71,7 @@ public class MetaAndamentoValorUsuarioFactory : MetaAndamentoFactory
             ValorPendente = quantidadeUsuarios - quantidadeUsuariosMetaAtingida,
             DataInicio = metaResponse.DataInicio,
             Prazo = metaResponse.DataFim,
-            PercentualPrazoAtingido = GetPercentualPrazoAtingido(),
+            PercentualPrazoAtingido = MetaAndamentoFactory.GetPercentualPrazoAtingido(metaResponse, data),
             DiasParaPrazoFinal = data.DiasAte(metaResponse.DataFim),
             StatusPrazo = (eStatusPrazo)(data < metaResponse.DataInicio ? 0 : 
                 data <= metaResponse.DataFim ? 1 : 2),
@@ -161,20 +161,6 @@ public class MetaAndamentoValorUsuarioFactory : MetaAndamentoFactory
             if (data <= metaResponse.DataFim) return eStatusMeta.EmAndamento;
 
             return eStatusMeta.NaoAlcancada;
-        }
-
-        float GetPercentualPrazoAtingido()
-        {
-            if (data < metaResponse.DataInicio) return 0;
-
-            if (data > metaResponse.DataFim) return 1;
-
-            // Fraction of the goal period elapsed, counted in days from the start. Example: start
-            // on day 1, end on day 31, today on day 16 gives 15 / 30 = 0.5. A one-day goal (start
-            // equals end) is on its end date here, so the whole span counts as used.
-            if (metaResponse.DataInicio.DiasAte(metaResponse.DataFim) == 0) return 1;
-
-            return Convert.ToSingle(metaResponse.DataInicio.DiasAte(data)) / metaResponse.DataInicio.DiasAte(metaResponse.DataFim);
         }
         
         (List<ISeries>, List<Axis>, List<Axis>, List<Periodo>)? GetGrafico()
