@@ -96,7 +96,13 @@ namespace ValraRen.Views.Modulos.Historico.LinhaDoTempo
         /// is set, such as restoring saved selections in Loaded, do not refresh; Loaded runs
         /// Atualiza once itself.
         /// </summary>
-        public async void OnPeriodoAtualChanged()
+        public void OnPeriodoAtualChanged() => AtualizaSeIniciado();
+
+        /// <summary>
+        /// The refresh of the PeriodoAtual, TotalAtual and ExibirAtual handlers. Atualiza logs and
+        /// rethrows, so the error is caught here rather than reaching the dispatcher.
+        /// </summary>
+        private async void AtualizaSeIniciado()
         {
             try
             {
@@ -108,29 +114,9 @@ namespace ValraRen.Views.Modulos.Historico.LinhaDoTempo
             }
         }
 
-        public async void OnTotalAtualChanged()
-        {
-            try
-            {
-                if (Iniciado) await Atualiza();
-            }
-            catch (Exception)
-            {
-                // Atualiza has already logged the error.
-            }
-        }
+        public void OnTotalAtualChanged() => AtualizaSeIniciado();
 
-        public async void OnExibirAtualChanged()
-        {
-            try
-            {
-                if (Iniciado) await Atualiza();
-            }
-            catch (Exception)
-            {
-                // Atualiza has already logged the error.
-            }
-        }
+        public void OnExibirAtualChanged() => AtualizaSeIniciado();
 
         public Model.eModulo TipoModulo => Model.eModulo.RelatorioEvolucaoLinhaDoTempo;
         public string Nome => "Evolução Detalhada";
