@@ -133,10 +133,8 @@ public partial class PainelSemestre : UserControl, INotifyPropertyChanged
                 _numeroAnoSelecionado = semestreAtual.Ano;
                 
                 CarregaListaSemestres();
-                return new RetornoMudancaData(
-                    semestreAtual.Inicial < PeriodoPermitido.Inicial ? PeriodoPermitido.Inicial : semestreAtual.Inicial,
-                    semestreAtual.Final > PeriodoPermitido.Final ? PeriodoPermitido.Final : semestreAtual.Final,
-                    $"{semestreAtual}");
+                // PainelDatas.DataAnterior clips the returned range to the allowed period.
+                return new RetornoMudancaData(semestreAtual.Inicial, semestreAtual.Final, $"{semestreAtual}");
             },
             (dataInicial, dataFinal) =>
             {
