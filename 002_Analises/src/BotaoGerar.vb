@@ -16,7 +16,7 @@ Public Class BotaoGerar
                 Label1.ForeColor = Color.White
             Else
                 Label1.BackColor = Color.White
-                Label1.ForeColor = Color.White
+                Label1.ForeColor = Color.FromArgb(255, 120, 61)
             End If
         End Set
     End Property
