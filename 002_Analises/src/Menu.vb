@@ -1,4 +1,4 @@
-<System.ComponentModel.DefaultEvent("Click")> _
+<System.ComponentModel.DefaultEvent("ClickBotao")> _
 Public Class Menu
 
     Private _ImagemNormal As Bitmap
