@@ -74,6 +74,7 @@ Friend Partial Class frmComparacaoFiltro
         ComparacaoPrimeiroLitrosTotal = New Double(999999) {}
         ComparacaoPrimeiroQuilosTotal = New Double(999999) {}
         ComparacaoPrimeiroMetrosTotal = New Double(999999) {}
+        Try
         Do While Rst.Read() = True
 
             ' Daily mode needs the same month and the same year. In monthly mode the "dia" column
@@ -215,7 +216,9 @@ Friend Partial Class frmComparacaoFiltro
             yCompara_FazGrafQuantMT = yCompara_FazGrafQuantMT + xQuantMT
 
         Loop
-        Rst.Close()
+        Finally
+            Rst.Close()
+        End Try
 
         ' ReDim Preserve sets the upper bound to the counter, so each array's length is the row
         ' count plus one. An empty result leaves arrays holding only slot 0.
@@ -247,6 +250,7 @@ Friend Partial Class frmComparacaoFiltro
         Comando = Cyreren.Analises.Model.Pesquisas.Comparacao.RetornaQueryPesquisa(Me.dtPeriodoInicial.Value, Me.dtPeriodoFinal.Value, Me.Filtros2)
 
         Rst = Banco.RetornarLeitor(Comando)
+        Try
         Do While Rst.Read() = True
 
             If Me.dtPeriodoInicial.Value.Year = Me.dtPeriodoFinal.Value.Year And Me.dtPeriodoInicial.Value.Month = Me.dtPeriodoFinal.Value.Month Then
@@ -368,7 +372,9 @@ Friend Partial Class frmComparacaoFiltro
             yCompara_FazGrafQuantMT = yCompara_FazGrafQuantMT + xQuantMT
 
         Loop
-        Rst.Close()
+        Finally
+            Rst.Close()
+        End Try
 
         ReDim Preserve ComparacaoSegundoDataNumerico(yCompara_Contador2)
         ReDim Preserve ComparacaoSegundoDataTexto(yCompara_Contador2)
@@ -423,7 +429,14 @@ Friend Partial Class frmComparacaoFiltro
         End If
 
         ' This needs at least one item in cmbTipo. If every total is zero or not permitted, the
-        ' list is empty and selecting index 0 raises an exception.
+        ' list is empty and the screen is abandoned as for an empty period.
+        If frmComparacaoResultado.cmbTipo.Items.Count = 0 Then
+            LimpaLista()
+            ListaValores.Add(New ItemLista() With {.Check = False, .Valor = "Não existem informações a serem analisadas no período"})
+            Barra1.Visible = False
+            TelaResultadoComparacaoVisivel = False
+            Exit Sub
+        End If
         frmComparacaoResultado.cmbTipo.SelectedIndex = 0
 
         ' The chart is sized from this form's current dimensions, less fixed margins of 50 in
