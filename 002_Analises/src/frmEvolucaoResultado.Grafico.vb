@@ -257,12 +257,12 @@ Partial Class frmEvolucaoResultado
         Dim textBox As ChartDirector.TextBox
         If cmbTipo.Text = "Valores" Then
             ' Mid returns an empty string when the start lies past the end of the text. These
-            ' tests therefore ask whether yInvestiga_ListHelpCampo is at least 292 or at least 151
+            ' tests therefore ask whether yInvestiga_ListHelpCampo is at least 291 or at least 151
             ' characters long. The text is cut into pieces covering characters 1–150, 151–290 and
-            ' 292–431. Character 291 falls in neither piece, and anything past 431 is not shown.
+            ' 291–430. Anything past 430 is not shown.
             ' For example, a 200-character text gives two lines: 1–150 and 151–200.
-            If Mid(yInvestiga_ListHelpCampo, 292, 140) <> "" Then
-                textBox = graph.addTitle("Evolução das vendas em valores" & vbLf & vbLf & Mid(yInvestiga_ListHelpCampo, 1, 150) & vbLf & Mid(yInvestiga_ListHelpCampo, 151, 140) & vbLf & Mid(yInvestiga_ListHelpCampo, 292, 140) & vbLf & vbLf & xDescricaoGrafico11c, "arial.ttf", 9)
+            If Mid(yInvestiga_ListHelpCampo, 291, 140) <> "" Then
+                textBox = graph.addTitle("Evolução das vendas em valores" & vbLf & vbLf & Mid(yInvestiga_ListHelpCampo, 1, 150) & vbLf & Mid(yInvestiga_ListHelpCampo, 151, 140) & vbLf & Mid(yInvestiga_ListHelpCampo, 291, 140) & vbLf & vbLf & xDescricaoGrafico11c, "arial.ttf", 9)
             Else
                 If Mid(yInvestiga_ListHelpCampo, 151, 140) <> "" Then
                     textBox = graph.addTitle("Evolução das vendas em valores" & vbLf & vbLf & Mid(yInvestiga_ListHelpCampo, 1, 150) & vbLf & Mid(yInvestiga_ListHelpCampo, 151, 140) & vbLf & xDescricaoGrafico11c, "arial.ttf", 9)
@@ -275,8 +275,8 @@ Partial Class frmEvolucaoResultado
             textBox.setMargin2(0, 0, 0, 0)
 
         ElseIf cmbTipo.Text = "Rentabilidade" Then
-            If Mid(yInvestiga_ListHelpCampo, 292, 140) <> "" Then
-                textBox = graph.addTitle("Evolução das vendas em rentabilidade" & vbLf & vbLf & Mid(yInvestiga_ListHelpCampo, 1, 150) & vbLf & Mid(yInvestiga_ListHelpCampo, 151, 140) & vbLf & Mid(yInvestiga_ListHelpCampo, 292, 140) & vbLf & vbLf & xDescricaoGrafico11c, "arial.ttf", 9)
+            If Mid(yInvestiga_ListHelpCampo, 291, 140) <> "" Then
+                textBox = graph.addTitle("Evolução das vendas em rentabilidade" & vbLf & vbLf & Mid(yInvestiga_ListHelpCampo, 1, 150) & vbLf & Mid(yInvestiga_ListHelpCampo, 151, 140) & vbLf & Mid(yInvestiga_ListHelpCampo, 291, 140) & vbLf & vbLf & xDescricaoGrafico11c, "arial.ttf", 9)
             Else
                 If Mid(yInvestiga_ListHelpCampo, 151, 140) <> "" Then
                     textBox = graph.addTitle("Evolução das vendas em rentabilidade" & vbLf & vbLf & Mid(yInvestiga_ListHelpCampo, 1, 150) & vbLf & Mid(yInvestiga_ListHelpCampo, 151, 140) & vbLf & xDescricaoGrafico11c, "arial.ttf", 9)
@@ -287,8 +287,8 @@ Partial Class frmEvolucaoResultado
             textBox.setMargin2(0, 0, 0, 0)
 
         ElseIf cmbTipo.Text = "Quantidades" Then
-            If Mid(yInvestiga_ListHelpCampo, 292, 140) <> "" Then
-                textBox = graph.addTitle("Evolução das vendas em quantidades" & vbLf & vbLf & Mid(yInvestiga_ListHelpCampo, 1, 150) & vbLf & Mid(yInvestiga_ListHelpCampo, 151, 140) & vbLf & Mid(yInvestiga_ListHelpCampo, 292, 140) & vbLf & vbLf & xDescricaoGrafico11c, "arial.ttf", 9)
+            If Mid(yInvestiga_ListHelpCampo, 291, 140) <> "" Then
+                textBox = graph.addTitle("Evolução das vendas em quantidades" & vbLf & vbLf & Mid(yInvestiga_ListHelpCampo, 1, 150) & vbLf & Mid(yInvestiga_ListHelpCampo, 151, 140) & vbLf & Mid(yInvestiga_ListHelpCampo, 291, 140) & vbLf & vbLf & xDescricaoGrafico11c, "arial.ttf", 9)
             Else
                 If Mid(yInvestiga_ListHelpCampo, 151, 140) <> "" Then
                     textBox = graph.addTitle("Evolução das vendas em quantidades" & vbLf & vbLf & Mid(yInvestiga_ListHelpCampo, 1, 150) & vbLf & Mid(yInvestiga_ListHelpCampo, 151, 140) & vbLf & xDescricaoGrafico11c, "arial.ttf", 9)
@@ -300,8 +300,8 @@ Partial Class frmEvolucaoResultado
             End If
             textBox.setMargin2(0, 0, 0, 0)
         ElseIf cmbTipo.Text = "Litros" Then
-            If Mid(yInvestiga_ListHelpCampo, 292, 140) <> "" Then
-                textBox = graph.addTitle("Evolução das vendas em litros" & vbLf & vbLf & Mid(yInvestiga_ListHelpCampo, 1, 150) & vbLf & Mid(yInvestiga_ListHelpCampo, 151, 140) & vbLf & Mid(yInvestiga_ListHelpCampo, 292, 140) & vbLf & vbLf & xDescricaoGrafico11c, "arial.ttf", 9)
+            If Mid(yInvestiga_ListHelpCampo, 291, 140) <> "" Then
+                textBox = graph.addTitle("Evolução das vendas em litros" & vbLf & vbLf & Mid(yInvestiga_ListHelpCampo, 1, 150) & vbLf & Mid(yInvestiga_ListHelpCampo, 151, 140) & vbLf & Mid(yInvestiga_ListHelpCampo, 291, 140) & vbLf & vbLf & xDescricaoGrafico11c, "arial.ttf", 9)
             Else
                 If Mid(yInvestiga_ListHelpCampo, 151, 140) <> "" Then
                     textBox = graph.addTitle("Evolução das vendas em litros" & vbLf & vbLf & Mid(yInvestiga_ListHelpCampo, 1, 150) & vbLf & Mid(yInvestiga_ListHelpCampo, 151, 140) & vbLf & xDescricaoGrafico11c, "arial.ttf", 9)
@@ -311,8 +311,8 @@ Partial Class frmEvolucaoResultado
             End If
             textBox.setMargin2(0, 0, 0, 0)
         ElseIf cmbTipo.Text = "Quilos" Then
-            If Mid(yInvestiga_ListHelpCampo, 292, 140) <> "" Then
-                textBox = graph.addTitle("Evolução das vendas em quilos" & vbLf & vbLf & Mid(yInvestiga_ListHelpCampo, 1, 150) & vbLf & Mid(yInvestiga_ListHelpCampo, 151, 140) & vbLf & Mid(yInvestiga_ListHelpCampo, 292, 140) & vbLf & vbLf & xDescricaoGrafico11c, "arial.ttf", 9)
+            If Mid(yInvestiga_ListHelpCampo, 291, 140) <> "" Then
+                textBox = graph.addTitle("Evolução das vendas em quilos" & vbLf & vbLf & Mid(yInvestiga_ListHelpCampo, 1, 150) & vbLf & Mid(yInvestiga_ListHelpCampo, 151, 140) & vbLf & Mid(yInvestiga_ListHelpCampo, 291, 140) & vbLf & vbLf & xDescricaoGrafico11c, "arial.ttf", 9)
             Else
                 If Mid(yInvestiga_ListHelpCampo, 151, 140) <> "" Then
                     textBox = graph.addTitle("Evolução das vendas em quilos" & vbLf & vbLf & Mid(yInvestiga_ListHelpCampo, 1, 150) & vbLf & Mid(yInvestiga_ListHelpCampo, 151, 140) & vbLf & xDescricaoGrafico11c, "arial.ttf", 9)
@@ -322,8 +322,8 @@ Partial Class frmEvolucaoResultado
             End If
             textBox.setMargin2(0, 0, 0, 0)
         ElseIf cmbTipo.Text = "Metros" Then
-            If Mid(yInvestiga_ListHelpCampo, 292, 140) <> "" Then
-                textBox = graph.addTitle("Evolução das vendas em metros" & vbLf & vbLf & Mid(yInvestiga_ListHelpCampo, 1, 150) & vbLf & Mid(yInvestiga_ListHelpCampo, 151, 140) & vbLf & Mid(yInvestiga_ListHelpCampo, 292, 140) & vbLf & vbLf & xDescricaoGrafico11c, "arial.ttf", 9)
+            If Mid(yInvestiga_ListHelpCampo, 291, 140) <> "" Then
+                textBox = graph.addTitle("Evolução das vendas em metros" & vbLf & vbLf & Mid(yInvestiga_ListHelpCampo, 1, 150) & vbLf & Mid(yInvestiga_ListHelpCampo, 151, 140) & vbLf & Mid(yInvestiga_ListHelpCampo, 291, 140) & vbLf & vbLf & xDescricaoGrafico11c, "arial.ttf", 9)
             Else
                 If Mid(yInvestiga_ListHelpCampo, 151, 140) <> "" Then
                     textBox = graph.addTitle("Evolução das vendas em metros" & vbLf & vbLf & Mid(yInvestiga_ListHelpCampo, 1, 150) & vbLf & Mid(yInvestiga_ListHelpCampo, 151, 140) & vbLf & xDescricaoGrafico11c, "arial.ttf", 9)
@@ -659,6 +659,7 @@ Partial Class frmEvolucaoResultado
 
                 yInvestiga_List3Data = ""
                 yInvestiga_List3Periodo = 0
+                yInvestiga_List3Anterior = 0
                 yInvestiga_List3Rentab = 0
                 yInvestiga_List3RentabMargem = 0
 
@@ -1427,8 +1428,8 @@ Partial Class frmEvolucaoResultado
                     PrintLine(2, "<td><font size='1' face='verdana'>" & Format(yInvestiga_List3Periodo, "##,###,###.000") & " </font></td>")
                     PrintLine(2, "<td><font size='1' face='verdana'>0 </font></td>")
                     If yInvestiga_List3Porcentagem < 0 Then
-                        PrintLine(1, "<td><font size='1' face='verdana' color='#FF0000'>" & "</font></td></tr>")
-                        PrintLine(2, "<td><font size='1' face='verdana' color='#FF0000'>" & "</font></td></tr>")
+                        PrintLine(1, "<td><font size='1' face='verdana' color='#FF0000'>" & "-" & "</font></td></tr>")
+                        PrintLine(2, "<td><font size='1' face='verdana' color='#FF0000'>" & "-" & "</font></td></tr>")
                     Else
                         PrintLine(1, "<td><font size='1' face='verdana'>-</font></td></tr>")
                         PrintLine(2, "<td><font size='1' face='verdana'>-</font></td></tr>")
@@ -1443,8 +1444,8 @@ Partial Class frmEvolucaoResultado
                     PrintLine(2, "<td><font size='1' face='verdana'>0 </font></td>")
                     PrintLine(2, "<td><font size='1' face='verdana'>0 </font></td>")
                     If yInvestiga_List3Porcentagem < 0 Then
-                        PrintLine(1, "<td><font size='1' face='verdana' color='#FF0000'>" & "</font></td></tr>")
-                        PrintLine(2, "<td><font size='1' face='verdana' color='#FF0000'>" & "</font></td></tr>")
+                        PrintLine(1, "<td><font size='1' face='verdana' color='#FF0000'>" & "-" & "</font></td></tr>")
+                        PrintLine(2, "<td><font size='1' face='verdana' color='#FF0000'>" & "-" & "</font></td></tr>")
                     Else
                         PrintLine(1, "<td><font size='1' face='verdana'>-</font></td></tr>")
                         PrintLine(2, "<td><font size='1' face='verdana'>-</font></td></tr>")
