@@ -137,13 +137,13 @@ Partial Friend Class frmEvolucaoResultado
                         sb.AppendLine("<td>" & Format(ValuesRI(i, 3), "###,###,###.00") & "</td>")
                         ' Margin is profitability over sold value. For example, 30 on 200 gives
                         ' 15.00.
-                        sb.AppendLine("<td>" & Format(ValuesRI(i, 3) * 100 / ValuesRI(i, 2), "###,###.00") & "</td></tr>")
+                        sb.AppendLine("<td>" & If(ValuesRI(i, 2) <> 0, Format(ValuesRI(i, 3) * 100 / ValuesRI(i, 2), "###,###.00"), "0") & "</td></tr>")
                     End If
                 Else
-                    St1 = St1 + Values(i, 2)
-                    St2 = St2 + Values(i, 3)
-                    Dim stA As Double = Values(i, 2)
-                    Dim stC As Double = Values(i, 3)
+                    St1 = St1 + If(Values(i, 2) = "", 0, CDbl(Values(i, 2)))
+                    St2 = St2 + If(Values(i, 3) = "", 0, CDbl(Values(i, 3)))
+                    Dim stA As Double = If(Values(i, 2) = "", 0, CDbl(Values(i, 2)))
+                    Dim stC As Double = If(Values(i, 3) = "", 0, CDbl(Values(i, 3)))
                     ' Here an empty string, not zero, marks a missing period, and only the
                     ' non-numeric label branch below formats column 1.
                     If Values(i, 2) = "" And Values(i, 3) <> "" Then
@@ -192,23 +192,23 @@ Partial Friend Class frmEvolucaoResultado
             sb.AppendLine("<td><b>" & Format(St1, "###,###,###.00") & "</b></td>")
             sb.AppendLine("<td><b>" & Format(St2, "###,###,###.00") & "</b></td>")
         Else
-            sb.AppendLine("<td><b>" & Format(St1, "###,###,###,000") & "</b></td>")
-            sb.AppendLine("<td><b>" & Format(St2, "###,###,###,000") & "</b></td>")
+            sb.AppendLine("<td><b>" & Format(St1, "###,###,##0") & "</b></td>")
+            sb.AppendLine("<td><b>" & Format(St2, "###,###,##0") & "</b></td>")
         End If
         ' The total column repeats the row rule: for Rentabilidade it is the overall margin,
         ' otherwise the overall evolution. The sums are used, so a large item weighs more than a
         ' small one.
         If cmbTipo.Text = "Rentabilidade" Then
             If St1 < St2 Then
-                sb.AppendLine("<td><font color='#FF0000'><b>" & Format(St2 * 100 / St1, "###,###,###.00") & "</b></font></td></tr>")
+                sb.AppendLine("<td><font color='#FF0000'><b>" & If(St1 <> 0, Format(St2 * 100 / St1, "###,###,###.00"), "0") & "</b></font></td></tr>")
             Else
-                sb.AppendLine("<td><b>" & Format(St2 * 100 / St1, "###,###,###.00") & "</b></td></tr>")
+                sb.AppendLine("<td><b>" & If(St1 <> 0, Format(St2 * 100 / St1, "###,###,###.00"), "0") & "</b></td></tr>")
             End If
         Else
             If St1 < St2 Then
-                sb.AppendLine("<td><font color='#FF0000'><b>" & Format(St1 * 100 / St2 - 100, "###,###,###.00") & "</b></font></td></tr>")
+                sb.AppendLine("<td><font color='#FF0000'><b>" & If(St2 <> 0, Format(St1 * 100 / St2 - 100, "###,###,###.00"), "0") & "</b></font></td></tr>")
             Else
-                sb.AppendLine("<td><b>" & Format(St1 * 100 / St2 - 100, "###,###,###.00") & "</b></td></tr>")
+                sb.AppendLine("<td><b>" & If(St2 <> 0, Format(St1 * 100 / St2 - 100, "###,###,###.00"), "0") & "</b></td></tr>")
             End If
         End If
         sb.AppendLine("<tr></tr>")
