@@ -204,7 +204,7 @@ Partial Friend Class frmEvolucaoResultado
         Dim AppCaminho As String
         AppCaminho = Environ$("AppData") & "\Cyreren\Análises\html\TelaGrafico1.png"
         ' The chart image must already be on disk, or FromFile throws and nothing prints.
-        Dim img As Image = Image.FromFile(AppCaminho)
+        Using img As Image = Image.FromFile(AppCaminho)
         ' The image is turned a quarter turn so a wide chart uses the length of the page.
         img.RotateFlip(RotateFlipType.Rotate90FlipNone)
         Dim w As Integer
@@ -220,6 +220,7 @@ Partial Friend Class frmEvolucaoResultado
             w = CInt((CDbl(h) / CDbl(img.Height)) * img.Width)
         End If
         e.Graphics.DrawImage(img, e.MarginBounds.Left, e.MarginBounds.Y, w, h)
+        End Using
     End Sub
 
     Private Sub botaoExportar_MouseEnter(sender As Object, e As EventArgs) Handles botaoExportar.MouseEnter
@@ -315,7 +316,7 @@ Partial Friend Class frmEvolucaoResultado
         'manda para o excel
         FazExcel()
 
-        Caixa1Save.ShowDialog()
+        If Caixa1Save.ShowDialog() <> Windows.Forms.DialogResult.OK Then Exit Sub
         ' An empty FileName means no file was chosen, and the failure message is shown instead.
         If Caixa1Save.FileName <> "" Then
             FileCopy(Environ$("AppData") & "\Cyreren\Análises\html\tempxls1.dat", Caixa1Save.FileName)
