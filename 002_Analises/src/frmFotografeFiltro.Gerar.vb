@@ -150,25 +150,38 @@ Partial Class frmFotografeFiltro
                 ' The description comes from the first row of each group.
                 Fto_Descricao(yDetecta_Contador) = elemento
 
-                ' Per and Var are cleared here and filled only after all rows are read. The
-                ' percentage needs both periods of the entry to be known.
+                ' All four are cleared here, as the arrays may keep an earlier run's values. Per and
+                ' Var are filled only after all rows are read. The percentage needs both periods of
+                ' the entry to be known.
                 Fto_Valor_Per(yDetecta_Contador) = 0
                 Fto_Valor_Var(yDetecta_Contador) = 0
+                Fto_Valor_Atu(yDetecta_Contador) = 0
+                Fto_Valor_Ant(yDetecta_Contador) = 0
 
                 Fto_Rentab_Per(yDetecta_Contador) = 0
                 Fto_Rentab_Var(yDetecta_Contador) = 0
+                Fto_Rentab_Atu(yDetecta_Contador) = 0
+                Fto_Rentab_Ant(yDetecta_Contador) = 0
 
                 Fto_Quant_Per(yDetecta_Contador) = 0
                 Fto_Quant_Var(yDetecta_Contador) = 0
+                Fto_Quant_Atu(yDetecta_Contador) = 0
+                Fto_Quant_Ant(yDetecta_Contador) = 0
 
                 Fto_QuantLT_Per(yDetecta_Contador) = 0
                 Fto_QuantLT_Var(yDetecta_Contador) = 0
+                Fto_QuantLT_Atu(yDetecta_Contador) = 0
+                Fto_QuantLT_Ant(yDetecta_Contador) = 0
 
                 Fto_QuantKG_Per(yDetecta_Contador) = 0
                 Fto_QuantKG_Var(yDetecta_Contador) = 0
+                Fto_QuantKG_Atu(yDetecta_Contador) = 0
+                Fto_QuantKG_Ant(yDetecta_Contador) = 0
 
                 Fto_QuantMT_Per(yDetecta_Contador) = 0
                 Fto_QuantMT_Var(yDetecta_Contador) = 0
+                Fto_QuantMT_Atu(yDetecta_Contador) = 0
+                Fto_QuantMT_Ant(yDetecta_Contador) = 0
 
             End If
 
@@ -313,9 +326,11 @@ Partial Class frmFotografeFiltro
                     .Items.Add("Metros")
                 End If
 
-                ' At least one measure must have been added above, since setting index 0 on an
+                ' Index 0 is set only when a measure was added above, since setting index 0 on an
                 ' empty list raises ArgumentOutOfRangeException.
-                .SelectedIndex = 0
+                If .Items.Count > 0 Then
+                    .SelectedIndex = 0
+                End If
 
                 frmFotografeResultado.GeraGrafico(Width, Height)
 
