@@ -38,6 +38,7 @@ Partial Friend Class frmFotografeFiltro
         Filtros = New List(Of Filtro)
         ' FotografeTipo is cleared first so the help text does not reach the final step.
         FotografeTipo = Nothing
+        FotografeUltimoFiltro = Nothing
         Help_Fotografe(Filtros, dtPeriodoAInicial.Value, dtPeriodoAFinal.Value)
         LimpaLista()
         txtPesquisa.Text = ""
