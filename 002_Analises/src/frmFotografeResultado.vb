@@ -428,8 +428,13 @@ Partial Friend Class frmFotografeResultado
         End If
         ' The total variation is 100 minus Período B as a percentage of Período A. For example, A
         ' = 200 and B = 150 give 100 - 75 = 25.00%.
-        PrintLine(1, "<td nowrap><font size='1' face='verdana'><b> " & Format(100 - (yDetecta_TotalComparado * 100 / yDetecta_TotalFotografado), "####.00") & "%</b></font></td></tr>")
-        PrintLine(2, "<td nowrap><font size='1' face='verdana'><b> " & Format(100 - (yDetecta_TotalComparado * 100 / yDetecta_TotalFotografado), "####.00") & "%</b></font></td></tr>")
+        If Not yDetecta_TotalFotografado = 0 Then
+            PrintLine(1, "<td nowrap><font size='1' face='verdana'><b> " & Format(100 - (yDetecta_TotalComparado * 100 / yDetecta_TotalFotografado), "####.00") & "%</b></font></td></tr>")
+            PrintLine(2, "<td nowrap><font size='1' face='verdana'><b> " & Format(100 - (yDetecta_TotalComparado * 100 / yDetecta_TotalFotografado), "####.00") & "%</b></font></td></tr>")
+        Else
+            PrintLine(1, "<td nowrap><font size='1' face='verdana'><b>-</b></font></td></tr>")
+            PrintLine(2, "<td nowrap><font size='1' face='verdana'><b>-</b></font></td></tr>")
+        End If
 
         planilha.AppendLine("<tr></tr>")
         planilha.AppendLine("<tr><td><b>totais</b></td>")
@@ -442,7 +447,7 @@ Partial Friend Class frmFotografeResultado
             planilha.AppendLine("<td><b>" & Format(yDetecta_TotalComparado, "###,###,###,###") & "</b></td>")
             planilha.AppendLine("<td><b>" & Format(yDetecta_TotalFotografado - yDetecta_TotalComparado, "###,###,###,###") & "</b></td>")
         End If
-        ' Only the spreadsheet copy of the growth variation checks the Período A total first. When
+        ' The spreadsheet copy of the growth variation also checks the Período A total first. When
         ' that total is not positive, it writes 0 as the variation.
         If yDetecta_TotalFotografado > 0 Then
             planilha.AppendLine("<td><b>" & Format(100 - (yDetecta_TotalComparado * 100 / yDetecta_TotalFotografado), "####.00") & "</b></td></tr>")
@@ -747,8 +752,13 @@ Partial Friend Class frmFotografeResultado
 
         ' The same formula applies to the regression totals. For example, A = 80 and B = 100 give
         ' 100 - 125 = -25.00%.
-        PrintLine(1, "<td nowrap><font size='1' face='verdana'><b> " & Format(100 - (yDetecta_TotalComparado * 100 / yDetecta_TotalFotografado), "####.00") & "%</b></font></td></tr>")
-        PrintLine(2, "<td nowrap><font size='1' face='verdana'><b> " & Format(100 - (yDetecta_TotalComparado * 100 / yDetecta_TotalFotografado), "####.00") & "%</b></font></td></tr>")
+        If Not yDetecta_TotalFotografado = 0 Then
+            PrintLine(1, "<td nowrap><font size='1' face='verdana'><b> " & Format(100 - (yDetecta_TotalComparado * 100 / yDetecta_TotalFotografado), "####.00") & "%</b></font></td></tr>")
+            PrintLine(2, "<td nowrap><font size='1' face='verdana'><b> " & Format(100 - (yDetecta_TotalComparado * 100 / yDetecta_TotalFotografado), "####.00") & "%</b></font></td></tr>")
+        Else
+            PrintLine(1, "<td nowrap><font size='1' face='verdana'><b>-</b></font></td></tr>")
+            PrintLine(2, "<td nowrap><font size='1' face='verdana'><b>-</b></font></td></tr>")
+        End If
 
         planilha.AppendLine("<tr></tr>")
         planilha.AppendLine("<tr><td><b>Totais</b></td>")
@@ -757,9 +767,9 @@ Partial Friend Class frmFotografeResultado
         planilha.AppendLine("<td><b>" & yDetecta_TotalFotografado & "</b></td>")
         planilha.AppendLine("<td><b>" & yDetecta_TotalComparado & "</b></td>")
         planilha.AppendLine("<td><b>" & yDetecta_TotalFotografado - yDetecta_TotalComparado & "</b></td>")
-        ' When the Período B total is not above zero, the spreadsheet gets a fixed 100 instead of
-        ' the formula. That matches the formula whenever B is exactly 0.
-        If yDetecta_TotalComparado > 0 Then
+        ' When the Período A total is zero, the spreadsheet gets a fixed 100 instead of
+        ' the formula, which would otherwise divide by zero.
+        If Not yDetecta_TotalFotografado = 0 Then
             planilha.AppendLine("<td><font color='#FF0000'><b>" & Format(100 - (yDetecta_TotalComparado * 100 / yDetecta_TotalFotografado), "####.00") & "</b></font></td></tr>")
         Else
             planilha.AppendLine("<td><font color='#FF0000'><b>100</b></font></td></tr>")
@@ -799,19 +809,19 @@ Partial Friend Class frmFotografeResultado
 
         If cmbTipo.Text = "Valores" Then
             ' Mid returns at most 140 characters from each start position and an empty string past
-            ' the end. Short descriptions leave empty title lines, and text beyond position 421 is
+            ' the end. Short descriptions leave empty title lines, and text beyond position 420 is
             ' not shown.
-            c2.addTitle(Mid(xDescricaoGrafico66a, 1, 140) & vbLf & Mid(xDescricaoGrafico66a, 141, 140) & vbLf & Mid(xDescricaoGrafico66a, 282, 140) & "(expresso em valores)" & vbLf & xDescricaoGrafico66b & vbLf & xDescricaoGrafico66c, "arial.ttf", 9)
+            c2.addTitle(Mid(xDescricaoGrafico66a, 1, 140) & vbLf & Mid(xDescricaoGrafico66a, 141, 140) & vbLf & Mid(xDescricaoGrafico66a, 281, 140) & "(expresso em valores)" & vbLf & xDescricaoGrafico66b & vbLf & xDescricaoGrafico66c, "arial.ttf", 9)
         ElseIf cmbTipo.Text = "Rentabilidade" Then
-            c2.addTitle(Mid(xDescricaoGrafico66a, 1, 140) & vbLf & Mid(xDescricaoGrafico66a, 141, 140) & vbLf & Mid(xDescricaoGrafico66a, 282, 140) & "(expresso em rentabilidade)" & vbLf & xDescricaoGrafico66b & vbLf & xDescricaoGrafico66c, "arial.ttf", 9)
+            c2.addTitle(Mid(xDescricaoGrafico66a, 1, 140) & vbLf & Mid(xDescricaoGrafico66a, 141, 140) & vbLf & Mid(xDescricaoGrafico66a, 281, 140) & "(expresso em rentabilidade)" & vbLf & xDescricaoGrafico66b & vbLf & xDescricaoGrafico66c, "arial.ttf", 9)
         ElseIf cmbTipo.Text = "Quantidades" Then
-            c2.addTitle(Mid(xDescricaoGrafico66a, 1, 140) & vbLf & Mid(xDescricaoGrafico66a, 141, 140) & vbLf & Mid(xDescricaoGrafico66a, 282, 140) & "(expresso em quantidades)" & vbLf & xDescricaoGrafico66b & vbLf & xDescricaoGrafico66c, "arial.ttf", 9)
+            c2.addTitle(Mid(xDescricaoGrafico66a, 1, 140) & vbLf & Mid(xDescricaoGrafico66a, 141, 140) & vbLf & Mid(xDescricaoGrafico66a, 281, 140) & "(expresso em quantidades)" & vbLf & xDescricaoGrafico66b & vbLf & xDescricaoGrafico66c, "arial.ttf", 9)
         ElseIf cmbTipo.Text = "Litros" Then
-            c2.addTitle(Mid(xDescricaoGrafico66a, 1, 140) & vbLf & Mid(xDescricaoGrafico66a, 141, 140) & vbLf & Mid(xDescricaoGrafico66a, 282, 140) & "(expresso em litros)" & vbLf & xDescricaoGrafico66b & vbLf & xDescricaoGrafico66c, "arial.ttf", 9)
+            c2.addTitle(Mid(xDescricaoGrafico66a, 1, 140) & vbLf & Mid(xDescricaoGrafico66a, 141, 140) & vbLf & Mid(xDescricaoGrafico66a, 281, 140) & "(expresso em litros)" & vbLf & xDescricaoGrafico66b & vbLf & xDescricaoGrafico66c, "arial.ttf", 9)
         ElseIf cmbTipo.Text = "Quilos" Then
-            c2.addTitle(Mid(xDescricaoGrafico66a, 1, 140) & vbLf & Mid(xDescricaoGrafico66a, 141, 140) & vbLf & Mid(xDescricaoGrafico66a, 282, 140) & "(expresso em quilos)" & vbLf & xDescricaoGrafico66b & vbLf & xDescricaoGrafico66c, "arial.ttf", 9)
+            c2.addTitle(Mid(xDescricaoGrafico66a, 1, 140) & vbLf & Mid(xDescricaoGrafico66a, 141, 140) & vbLf & Mid(xDescricaoGrafico66a, 281, 140) & "(expresso em quilos)" & vbLf & xDescricaoGrafico66b & vbLf & xDescricaoGrafico66c, "arial.ttf", 9)
         ElseIf cmbTipo.Text = "Metros" Then
-            c2.addTitle(Mid(xDescricaoGrafico66a, 1, 140) & vbLf & Mid(xDescricaoGrafico66a, 141, 140) & vbLf & Mid(xDescricaoGrafico66a, 282, 140) & "(expresso em metros)" & vbLf & xDescricaoGrafico66b & vbLf & xDescricaoGrafico66c, "arial.ttf", 9)
+            c2.addTitle(Mid(xDescricaoGrafico66a, 1, 140) & vbLf & Mid(xDescricaoGrafico66a, 141, 140) & vbLf & Mid(xDescricaoGrafico66a, 281, 140) & "(expresso em metros)" & vbLf & xDescricaoGrafico66b & vbLf & xDescricaoGrafico66c, "arial.ttf", 9)
         End If
 
         ' The plot area leaves room on the right for the legend. For example, width 1000 gives a
