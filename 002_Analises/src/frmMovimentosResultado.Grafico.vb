@@ -366,11 +366,10 @@ Partial Friend Class frmMovimentosResultado
 
         Chart.setLicenseCode("YOUR-CHARTDIRECTOR-LICENSE-CODE")
 
-        ' ReDim takes an upper bound, so each array gets Numpoints + 1 slots. The loop fills
-        ' slots 0 to Numpoints - 1. The last slot of each series stays 0, and the last label
-        ' stays Nothing.
-        ReDim x1(Numpoints), x2(Numpoints), y1(Numpoints), y2(Numpoints)
-        ReDim labels(Numpoints)
+        ' ReDim takes an upper bound, so each array gets Numpoints slots. The loop fills
+        ' slots 0 to Numpoints - 1.
+        ReDim x1(Numpoints - 1), x2(Numpoints - 1), y1(Numpoints - 1), y2(Numpoints - 1)
+        ReDim labels(Numpoints - 1)
         ' Five slots, one per bar. data(3) is filled only when yConquista_TipoGrafico is 1. If
         ' the focus month is not in Conq_DatasPeriodo, every bar stays 0.
         ReDim data(4)
@@ -549,9 +548,9 @@ Partial Friend Class frmMovimentosResultado
         ' the plot area.
         c.addLegend(20, altura_grafico1 - 40, False, "arial.ttf", 9).setBackground(&HFF000000)
         ' yConquista_ListHelpCampo is split over three title lines: characters 1-120, 121-260
-        ' and 262-401. Mid returns an empty string for a start past the end, so short text
-        ' gives empty lines. Text past character 401 is not shown.
-        c.addTitle(xDescricaoGrafico7a & Mid(yConquista_ListHelpCampo, 1, 120) & vbLf & Mid(yConquista_ListHelpCampo, 121, 140) & vbLf & Mid(yConquista_ListHelpCampo, 262, 140), "arial.ttf", 9)
+        ' and 261-400. Mid returns an empty string for a start past the end, so short text
+        ' gives empty lines. Text past character 400 is not shown.
+        c.addTitle(xDescricaoGrafico7a & Mid(yConquista_ListHelpCampo, 1, 120) & vbLf & Mid(yConquista_ListHelpCampo, 121, 140) & vbLf & Mid(yConquista_ListHelpCampo, 261, 140), "arial.ttf", 9)
 
         c.xAxis().setLabels(labels)
         ' Only every fifth month gets an x-axis label. All points are still drawn.
