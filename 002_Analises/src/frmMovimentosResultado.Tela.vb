@@ -20,11 +20,10 @@ Partial Friend Class frmMovimentosResultado
 
             Dim dt As New DateTime(yMovimentos_FocoAno, yMovimentos_FocoMes, 1)
 
-            ' The start month itself fails this check, because its first day is not greater than
-            ' the period's first day. A month passes only when it lies after the start month and
-            ' no later than the final month. Both sides are always evaluated, since And does not
+            ' A month passes when it lies anywhere from the start month through the final month.
+            ' Both sides are always evaluated, since And does not
             ' short-circuit.
-            If dt > New DateTime(yMovimentos_PeriodoInicial.Year, yMovimentos_PeriodoInicial.Month, 1) And dt < New DateTime(yMovimentos_PeriodoFinal.Year, yMovimentos_PeriodoFinal.Month, DateTime.DaysInMonth(yMovimentos_PeriodoFinal.Year, yMovimentos_PeriodoFinal.Month)) Then
+            If dt >= New DateTime(yMovimentos_PeriodoInicial.Year, yMovimentos_PeriodoInicial.Month, 1) And dt < New DateTime(yMovimentos_PeriodoFinal.Year, yMovimentos_PeriodoFinal.Month, DateTime.DaysInMonth(yMovimentos_PeriodoFinal.Year, yMovimentos_PeriodoFinal.Month)) Then
 
                 yMovimentos_FocoAno = Convert.ToInt32(cmbFocoAno1.Text)
                 yMovimentos_FocoMes = comboFocoMes.SelectedIndex + 1
@@ -51,7 +50,7 @@ Partial Friend Class frmMovimentosResultado
 
             dt = New DateTime(yMovimentos_FocoAno, yMovimentos_FocoMes, 1)
 
-            If dt > New DateTime(yMovimentos_PeriodoInicial.Year, yMovimentos_PeriodoInicial.Month, 1) And dt < New DateTime(yMovimentos_PeriodoFinal.Year, yMovimentos_PeriodoFinal.Month, DateTime.DaysInMonth(yMovimentos_PeriodoFinal.Year, yMovimentos_PeriodoFinal.Month)) Then
+            If dt >= New DateTime(yMovimentos_PeriodoInicial.Year, yMovimentos_PeriodoInicial.Month, 1) And dt < New DateTime(yMovimentos_PeriodoFinal.Year, yMovimentos_PeriodoFinal.Month, DateTime.DaysInMonth(yMovimentos_PeriodoFinal.Year, yMovimentos_PeriodoFinal.Month)) Then
 
                 If yConquista_Gerando = 0 Then
 
@@ -60,6 +59,7 @@ Partial Friend Class frmMovimentosResultado
                     If Not IsNumeric(cmbInativos.Text) Then
                         cmbInativos.Text = "1"
                     Else
+                        If CDbl(cmbInativos.Text) = 0 Then cmbInativos.Text = "1"
                         yConquista_Inativos = cmbInativos.Text
                         GeraGrafico(Chart1.Width, Chart1.Height,
                               Chart2.Width, Chart2.Height,
@@ -93,7 +93,7 @@ Partial Friend Class frmMovimentosResultado
         If yConquista_PrimeiroGrafico = "x" Then
             dt = New DateTime(yMovimentos_FocoAno, yMovimentos_FocoMes, 1)
 
-            If dt > New DateTime(yMovimentos_PeriodoInicial.Year, yMovimentos_PeriodoInicial.Month, 1) And dt < New DateTime(yMovimentos_PeriodoFinal.Year, yMovimentos_PeriodoFinal.Month, DateTime.DaysInMonth(yMovimentos_PeriodoFinal.Year, yMovimentos_PeriodoFinal.Month)) Then
+            If dt >= New DateTime(yMovimentos_PeriodoInicial.Year, yMovimentos_PeriodoInicial.Month, 1) And dt < New DateTime(yMovimentos_PeriodoFinal.Year, yMovimentos_PeriodoFinal.Month, DateTime.DaysInMonth(yMovimentos_PeriodoFinal.Year, yMovimentos_PeriodoFinal.Month)) Then
 
                 ' Index 0 is matched by position and the other measures by their text. Text that
                 ' matches none leaves yConquista_TipoGrafico unchanged.
@@ -221,6 +221,7 @@ Partial Friend Class frmMovimentosResultado
             End If
 
             e.Graphics.DrawImage(img, e.MarginBounds.Left, e.MarginBounds.Y, w, h)
+            img.Dispose()
             ' Asks the print job for a second page, which prints TelaGrafico7b.png.
             e.HasMorePages = True
 
@@ -245,6 +246,7 @@ Partial Friend Class frmMovimentosResultado
             End If
 
             e.Graphics.DrawImage(img, e.MarginBounds.Left, e.MarginBounds.Y, w, h)
+            img.Dispose()
             e.HasMorePages = False
 
             ' Resets the state so the next print job starts again at page 1.
@@ -318,7 +320,7 @@ Partial Friend Class frmMovimentosResultado
         ' Any error from the dialog or the copy jumps to Erro and shows the failure message.
         On Error GoTo Erro
 
-        Caixa1Save.ShowDialog()
+        If Caixa1Save.ShowDialog() <> DialogResult.OK Then Exit Sub
 
         ' An empty FileName skips the copy.
         If Caixa1Save.FileName <> "" Then
