@@ -67,6 +67,7 @@ Partial Friend Class frmParticipacaoFiltro
         'Filtra Data  e Grafico  -----------------------
         Dim sql = Participacao.RetornaQueryPesquisa(dtPeriodoInicial.Value, dtPeriodoFinal.Value, Filtros)
         Dim dr = Banco.RetornarLeitor(sql)
+        Try
         While dr.Read
 
             Dim yAno, yData, yDia, yValor, yRentab, yQuant, yLitros, yQuilos, yMetros As String
@@ -119,10 +120,10 @@ Partial Friend Class frmParticipacaoFiltro
             If dtPeriodoInicial.Value.Year = dtPeriodoFinal.Value.Year And dtPeriodoInicial.Value.Month = dtPeriodoFinal.Value.Month Then
                 ' yDiaBarra is only set in daily mode. In monthly mode the key below leaves it
                 ' out.
-                yDiaBarra = yDia
+                yDiaBarra = yDia.PadLeft(2, "0"c)
             End If
 
-            yMesTraco = yData
+            yMesTraco = yData.PadLeft(2, "0"c)
 
             Prt1_Valor(yParticipa_Contador) = CType(yValor, Double)
             Prt1_Rentab(yParticipa_Contador) = CType(yRentab, Double)
@@ -174,8 +175,9 @@ Partial Friend Class frmParticipacaoFiltro
             yParticipa_FazGrafQuantKG = yParticipa_FazGrafQuantKG + CType(yQuilos, Double)
             yParticipa_FazGrafQuantMT = yParticipa_FazGrafQuantMT + CType(yMetros, Double)
         End While
-
-        dr.Close()
+        Finally
+            dr.Close()
+        End Try
 
         Barra1.Value = 20
 
@@ -195,6 +197,7 @@ Partial Friend Class frmParticipacaoFiltro
 
         sql = Participacao.RetornaQueryPesquisa(dtPeriodoInicial.Value, dtPeriodoFinal.Value, listaFiltros)
         dr = Banco.RetornarLeitor(sql)
+        Try
         While dr.Read
 
             If dtPeriodoInicial.Value.Year = dtPeriodoFinal.Value.Year And dtPeriodoInicial.Value.Month = dtPeriodoFinal.Value.Month Then
@@ -300,7 +303,9 @@ Partial Friend Class frmParticipacaoFiltro
             yParticipa_FazGrafQuantMT = yParticipa_FazGrafQuantMT + CType(yMetros2, Double)
 
         End While
-        dr.Close()
+        Finally
+            dr.Close()
+        End Try
 
         Barra1.Value = 30
 
