@@ -402,6 +402,8 @@ Partial Friend Class frmParticipacaoFiltro
         Filtros2 = New List(Of Filtro)
         Help_Participa(Filtros, Filtros2, dtPeriodoInicial.Value, dtPeriodoFinal.Value)
         ' The first row is enabled and the second disabled, matching the cleared breakdowns above.
+        dtPeriodoInicial.Enabled = True
+        dtPeriodoFinal.Enabled = True
         btnTotal.Enabled = True
         btnUnidade.Enabled = True
         btnEstado.Enabled = True
