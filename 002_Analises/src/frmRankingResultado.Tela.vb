@@ -10,9 +10,7 @@ Partial Class frmRankingResultado
         Barra1.Value = 50
         GeraExcel()
         Barra1.Visible = False
-        Caixa1Save.ShowDialog()
-
-        If Caixa1Save.FileName <> "" Then
+        If Caixa1Save.ShowDialog() = System.Windows.Forms.DialogResult.OK AndAlso Caixa1Save.FileName <> "" Then
             Try
                 ' Copies the file that GeraExcel wrote. An empty file name skips the copy.
                 FileCopy(Environ("AppData") & "\Cyreren\Análises\html\tempxls2.dat", Caixa1Save.FileName)
