@@ -133,7 +133,15 @@ Partial Friend Class frmTendenciasFiltro
 
             MontaData() : Me.imagemAguarde.Visible = True
 
-            ListaValores = Await Pesquisa.RetornaListaAsync(ModuloGlobal.Banco, Me.Filtros, coluna, ModuloGlobal.Tipos, Me.dtPeriodoInicial.Value, Me.dtPeriodoFinal.Value, Nothing, Nothing)
+            Try
+                ListaValores = Await Pesquisa.RetornaListaAsync(ModuloGlobal.Banco, Me.Filtros, coluna, ModuloGlobal.Tipos, Me.dtPeriodoInicial.Value, Me.dtPeriodoFinal.Value, Nothing, Nothing)
+            Catch ex As Exception
+                Me.imagemAguarde.Visible = False
+                Me.dtPeriodoInicial.Enabled = True
+                Me.dtPeriodoFinal.Enabled = True
+                MessageBox.Show("Ocorreu um problema ao carregar a lista." & vbNewLine & vbNewLine & "Detalhes: " & ex.Message)
+                Return
+            End Try
 
             Me.List1.DataSource = Me.ListaValores
 
