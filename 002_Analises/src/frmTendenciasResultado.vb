@@ -22,8 +22,10 @@ Partial Friend Class frmTendenciasResultado
         xDescricaoGrafico8b = "Tolerância da variação do histórico de vendas  (-" & TendenciaToleraMenos & "%   +" & yFrequencia_ToleraMais & "%)"
 
         ' OpenMode.Output replaces any earlier content. The html folder under AppData must already
-        ' exist, and file numbers 1 and 2 must not already be open, or FileOpen raises an error.
+        ' exist, or FileOpen raises an error. File numbers 1 and 2 left open by an earlier call
+        ' that stopped part way are closed first.
         ' Both files stay open through all four passes and are closed only at the end.
+        FileClose(1, 2)
         FileOpen(1, Environ("AppData") & "\Cyreren\Análises\html\TelaValores.htm", OpenMode.Output)
 
         PrintLine(1, "<html><head><style type='text/css'><!-- a {color: #666666;} --></style></head><body leftmargin='0' topmargin='0' marginwidth='0' rightmargin='0'>")
