@@ -383,8 +383,18 @@ Partial Friend Class frmFotografeFiltro
             imgSetaEsquerda1.Visible = False
             imgSetaAbaixo1.Visible = True
             imagemAguarde.Visible = True
-            ListaValores = Await Pesquisa.RetornaListaAsync(Banco, Filtros, coluna, Tipos, dtPeriodoAInicial.Value, dtPeriodoAFinal.Value, Nothing, Nothing,
-                dtPeriodoBInicial.Value, dtPeriodoBFinal.Value)
+            Try
+                ListaValores = Await Pesquisa.RetornaListaAsync(Banco, Filtros, coluna, Tipos, dtPeriodoAInicial.Value, dtPeriodoAFinal.Value, Nothing, Nothing,
+                    dtPeriodoBInicial.Value, dtPeriodoBFinal.Value)
+            Catch ex As Exception
+                imagemAguarde.Visible = False
+                dtPeriodoAInicial.Enabled = True
+                dtPeriodoAFinal.Enabled = True
+                dtPeriodoBInicial.Enabled = True
+                dtPeriodoBFinal.Enabled = True
+                MessageBox.Show("Ocorreu um problema ao carregar a lista." & vbNewLine & vbNewLine & "Detalhes: " & ex.Message)
+                Return
+            End Try
             List1.DataSource = ListaValores
             imagemAguarde.Visible = False
 
