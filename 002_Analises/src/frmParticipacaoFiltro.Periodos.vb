@@ -194,7 +194,15 @@ Partial Friend Class frmParticipacaoFiltro
             imgSetaEsquerda1.Visible = False
             imgSetaAbaixo1.Visible = True
             imagemAguarde.Visible = True
-            ListaValores = Await Pesquisa.RetornaListaAsync(Banco, Filtros, coluna, Tipos, dtPeriodoInicial.Value, dtPeriodoFinal.Value, Filtros2, Nothing)
+            Try
+                ListaValores = Await Pesquisa.RetornaListaAsync(Banco, Filtros, coluna, Tipos, dtPeriodoInicial.Value, dtPeriodoFinal.Value, Filtros2, Nothing)
+            Catch ex As Exception
+                imagemAguarde.Visible = False
+                dtPeriodoInicial.Enabled = True
+                dtPeriodoFinal.Enabled = True
+                MessageBox.Show("Ocorreu um problema ao carregar a lista." & vbNewLine & vbNewLine & "Detalhes: " & ex.Message)
+                Return
+            End Try
             List1.DataSource = ListaValores
             imagemAguarde.Visible = False
 
