@@ -180,7 +180,15 @@ Partial Friend Class frmRankingFiltro
         imgSetaEsquerda1.Visible = False
         imgSetaAbaixo1.Visible = True
         imagemAguarde.Visible = True
-        ListaValores = Await Pesquisa.RetornaListaAsync(Banco, Filtros, coluna, Tipos, dtPeriodoInicial.Value, dtPeriodoFinal.Value, Nothing, Nothing)
+        Try
+            ListaValores = Await Pesquisa.RetornaListaAsync(Banco, Filtros, coluna, Tipos, dtPeriodoInicial.Value, dtPeriodoFinal.Value, Nothing, Nothing)
+        Catch ex As Exception
+            imagemAguarde.Visible = False
+            dtPeriodoInicial.Enabled = True
+            dtPeriodoFinal.Enabled = True
+            MessageBox.Show("Ocorreu um problema ao carregar a lista." & vbNewLine & vbNewLine & "Detalhes: " & ex.Message)
+            Return
+        End Try
         List1.DataSource = ListaValores
         imagemAguarde.Visible = False
         Help_Ranking()
