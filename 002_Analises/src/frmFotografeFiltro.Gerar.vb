@@ -65,6 +65,7 @@ Partial Class frmFotografeFiltro
         Dim periodo As String
 
         Dim reader As IDataReader = Banco.RetornarLeitor(strSql)
+        Try
         While reader.Read
 
             If (FotografeTipo Is Nothing AndAlso FotografeUltimoFiltro = eTipoColuna.Cliente) OrElse FotografeTipo = eTipoColuna.Cliente Then
@@ -228,7 +229,9 @@ Partial Class frmFotografeFiltro
             yDetecta_FazGrafQuantMT = yDetecta_FazGrafQuantMT + CDbl(metros)
 
         End While
-        reader.Close()
+        Finally
+            reader.Close()
+        End Try
         ' The loop runs from 1 to match the array indexing above. With no rows it does not run at
         ' all.
         i = 1
