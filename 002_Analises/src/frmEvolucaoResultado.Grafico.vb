@@ -391,6 +391,8 @@ Partial Class frmEvolucaoResultado
             ' Output mode creates or truncates the file, so each call rewrites the screen table.
             ' File numbers 1 and 2 stay open together until the end of the branch, so they must
             ' differ. FileOpen fails if either number is already open.
+            ' File numbers 1 and 2 left open by an earlier call that stopped part way are closed first.
+            FileClose(1, 2)
             FileOpen(1, Environ("AppData") & "\Cyreren\Análises\html\TelaValores.htm", OpenMode.Output)
 
             ' Grafico
@@ -614,6 +616,7 @@ Partial Class frmEvolucaoResultado
 
         ElseIf cmbTipo.Text = "Rentabilidade" Then
 
+            FileClose(1, 2)
             FileOpen(1, Environ("AppData") & "\Cyreren\Análises\html\TelaValores.htm", OpenMode.Output)
 
             ' Grafico
@@ -734,6 +737,7 @@ Partial Class frmEvolucaoResultado
 
             ' The quantity kinds show the table from temp.htm. TelaValores.htm keeps whatever the
             ' last Valores or Rentabilidade run wrote.
+            FileClose(1, 2)
             FileOpen(1, Environ("AppData") & "\Cyreren\Análises\html\temp.htm", OpenMode.Output)
             PrintLine(1, "<html><head><style type='text/css'><!-- a {color: #666666;} --></style></head><body leftmargin='0' topmargin='0' marginwidth='0' rightmargin='0'>")
             PrintLine(1, "<table width='100%' border='0' cellspacing='0' cellpadding='0'><tr>" _
@@ -941,6 +945,7 @@ Partial Class frmEvolucaoResultado
 
         ElseIf cmbTipo.Text = "Litros" Then
 
+            FileClose(1, 2)
             FileOpen(1, Environ("AppData") & "\Cyreren\Análises\html\temp.htm", OpenMode.Output)
             PrintLine(1, "<html><head><style type='text/css'><!-- a {color: #666666;} --></style></head><body leftmargin='0' topmargin='0' marginwidth='0' rightmargin='0'>")
             PrintLine(1, "<table width='100%' border='0' cellspacing='0' cellpadding='0'><tr>" _
@@ -1137,6 +1142,7 @@ Partial Class frmEvolucaoResultado
 
         ElseIf cmbTipo.Text = "Quilos" Then
 
+            FileClose(1, 2)
             FileOpen(1, Environ("AppData") & "\Cyreren\Análises\html\temp.htm", OpenMode.Output)
             PrintLine(1, "<html><head><style type='text/css'><!-- a {color: #666666;} --></style></head><body leftmargin='0' topmargin='0' marginwidth='0' rightmargin='0'>")
             PrintLine(1, "<table width='100%' border='0' cellspacing='0' cellpadding='0'><tr>" _
@@ -1329,6 +1335,7 @@ Partial Class frmEvolucaoResultado
 
         ElseIf cmbTipo.Text = "Metros" Then
 
+            FileClose(1, 2)
             FileOpen(1, Environ("AppData") & "\Cyreren\Análises\html\temp.htm", OpenMode.Output)
             PrintLine(1, "<html><head><style type='text/css'><!-- a {color: #666666;} --></style></head><body leftmargin='0' topmargin='0' marginwidth='0' rightmargin='0'>")
             PrintLine(1, "<table width='100%' border='0' cellspacing='0' cellpadding='0'><tr>" _
