@@ -23,6 +23,8 @@ Partial Friend Class frmFotografeResultado
         barraProgresso.Value = 20
         ' File number 2 is the standalone report. OpenMode.Output truncates any previous content,
         ' and FileOpen throws when the folder does not exist.
+        ' File numbers 1 and 2 left open by an earlier call that stopped part way are closed first.
+        FileClose(1, 2)
         FileOpen(2, Environ("AppData") & "\Cyreren\Análises\html\relatorio6.htm", OpenMode.Output)
 
         PrintLine(2, "<html><head><style type='text/css'><!-- a {color: #666666;} --></style></head><body leftmargin='0' topmargin='0' marginwidth='0'>")
