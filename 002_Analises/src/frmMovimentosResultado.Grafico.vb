@@ -272,6 +272,8 @@ Partial Friend Class frmMovimentosResultado
         Numpoints = ModuloGlobal.yConquista_ContaDatasPeriodo
 
         'GERA EM HTML
+        ' File numbers 1 and 2 left open by an earlier call that stopped part way are closed first.
+        FileClose(1, 2)
         FileOpen(1, Environ("AppData") & "\Cyreren\Análises\html\TelaValores.htm", OpenMode.Output)
 
         ' File number 1 is the page shown in netControl1. File number 2 is the printable
