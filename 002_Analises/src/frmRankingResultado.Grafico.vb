@@ -155,6 +155,8 @@ Partial Friend Class frmRankingResultado
         ' OpenMode.Output creates or truncates the file, and the html folder under AppData must
         ' already exist. File numbers 1 and 2 are fixed, so neither number may be open elsewhere
         ' while this runs.
+        ' File numbers 1 and 2 left open by an earlier call that stopped part way are closed first.
+        FileClose(1, 2)
         FileOpen(1, Environ("AppData") & "\Cyreren\Análises\html\temp.htm", OpenMode.Output)
         PrintLine(1, "<html><head><style type='text/css'><!-- a {color: #666666;} --></style></head><body leftmargin='0' topmargin='0' marginwidth='0' rightmargin='0'>")
         PrintLine(1, "<table width='100%' border='0' cellspacing='0' cellpadding='0'><tr><td colspan='2'><table width='100%' border='0' cellspacing='0' cellpadding='0'><tr> <td><table width='100%' border='0' cellspacing='0' cellpadding='3'>")
