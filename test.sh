@@ -6,4 +6,5 @@ export MONO_IOMAP=all
 # Azurite (the cloud-upload test starts it), where .ci/run installs it.
 export PATH="${AZURITE_DIR:-/opt/azurite}/node_modules/.bin:$PATH"
 dotnet build Cyreren.sln
-dotnet test Cyreren.sln --no-build
+# The Visual Basic tests open WinForms screens, which Mono draws on an X display.
+xvfb-run -a dotnet test Cyreren.sln --no-build

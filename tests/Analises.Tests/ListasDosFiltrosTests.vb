@@ -61,7 +61,7 @@ Public Class ListasDosFiltrosTests
         Return resultado
     End Function
 
-    Private Shared Async Function IniciaAsync() As Task
+    Friend Shared Async Function IniciaAsync() As Task
         Dim pastaUsuario As String = Path.Combine(Path.GetTempPath(), "analises-tests-" & Guid.NewGuid().ToString("N"))
         Environment.SetEnvironmentVariable("XDG_CONFIG_HOME", pastaUsuario)
         InicializacaoTests.CopiaPasta(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Cyreren"), Path.Combine(pastaUsuario, "Cyreren"))
