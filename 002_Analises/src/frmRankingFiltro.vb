@@ -338,6 +338,11 @@ Partial Friend Class frmRankingFiltro
             If yQuemeQuem_FazGrafQuantLT <> 0 Then .cmbTipo.Items.Add("Litros")
             If yQuemeQuem_FazGrafQuantKG <> 0 Then .cmbTipo.Items.Add("Quilos")
             If yQuemeQuem_FazGrafQuantMT <> 0 Then .cmbTipo.Items.Add("Metros")
+            If .cmbTipo.Items.Count = 0 Then
+                Barra1.Visible = False
+                MsgBox("Não existem informações a serem analisadas no período.", MsgBoxStyle.Information, "Ranking")
+                Return
+            End If
             .cmbTipo.SelectedIndex = 0
             .comboDetalhe1.Items.Clear()
             For i As Integer = 1 To n
