@@ -94,6 +94,11 @@ Partial Friend Class frmTendenciasFiltro
             If totais(4) <> 0 Then .cmbTipo.Items.Add("Litros")
             If totais(5) <> 0 Then .cmbTipo.Items.Add("Quilos")
             If totais(6) <> 0 Then .cmbTipo.Items.Add("Metros")
+            If .cmbTipo.Items.Count = 0 Then
+                Barra1.Visible = False
+                MsgBox("Não existem informações a serem analisadas no período.", MsgBoxStyle.Information, "Tendências")
+                Return
+            End If
             frmIndex.AbreFormulario(frmTendenciasResultado)
             .cmbTipo.SelectedIndex = 0
         End With
