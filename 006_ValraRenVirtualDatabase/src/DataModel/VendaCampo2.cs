@@ -39,7 +39,7 @@ public class VendaCampo2 : Entidade
             // apenasFiltrados a hidden field value also removes its items.
             IEnumerable<VendaCampo2> campos2Temp = apenasFiltrados ? virtualDatabase.VendasCampos2 : virtualDatabase.TodasVendasCampos2;
 
-            var temp = produtosVendas.Join(
+            return produtosVendas.Join(
                 campos2Temp,
                 a => a.vendas.Campo2ID,
                 campos2 => campos2.ID,
@@ -49,8 +49,6 @@ public class VendaCampo2 : Entidade
                     VendaProduto = a.vendasProdutos
                 }
             );
-
-            return temp;
         });
     }
 
@@ -76,7 +74,7 @@ public class VendaCampo2 : Entidade
 
             IEnumerable<VendaCampo2> campos2Temp = apenasFiltrados ? virtualDatabase.VendasCampos2 : virtualDatabase.TodasVendasCampos2;
 
-            var temp = produtosVendas.Join(
+            var vendasCampos2 = produtosVendas.Join(
                 campos2Temp,
                 a => a.vendas.Campo2ID,
                 campos2 => campos2.ID,
@@ -85,9 +83,9 @@ public class VendaCampo2 : Entidade
 
             // Both bounds are inclusive: inicio 2024-01-01 and fim 2024-01-31 keep sales issued on
             // either day. If inicio is after fim, nothing passes.
-            var temp2 = temp.Where(a => a.a.vendas.Emissao >= inicio && a.a.vendas.Emissao <= fim);
+            var vendasCampos2Periodo = vendasCampos2.Where(a => a.a.vendas.Emissao >= inicio && a.a.vendas.Emissao <= fim);
 
-            return temp2.Select(a => new EntidadeVendaProduto()
+            return vendasCampos2Periodo.Select(a => new EntidadeVendaProduto()
             {
                 Entidade = new VendaCampo2() { ID = a.campos2.ID, Nome = a.campos2.Nome },
                 VendaProduto = a.a.vendasProdutos

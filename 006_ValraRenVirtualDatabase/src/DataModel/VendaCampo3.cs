@@ -35,7 +35,7 @@ public class VendaCampo3 : Entidade
             // Sales whose Campo3ID has no entry in this set are excluded from the result.
             IEnumerable<VendaCampo3> campos3Temp = apenasFiltrados ? virtualDatabase.VendasCampos3 : virtualDatabase.TodasVendasCampos3;
 
-            var temp = produtosVendas.Join(
+            return produtosVendas.Join(
                 campos3Temp,
                 a => a.vendas.Campo3ID,
                 campos3 => campos3.ID,
@@ -45,8 +45,6 @@ public class VendaCampo3 : Entidade
                     VendaProduto = a.vendasProdutos
                 }
             );
-
-            return temp;
         });
     }
 
@@ -71,7 +69,7 @@ public class VendaCampo3 : Entidade
 
             IEnumerable<VendaCampo3> campos3Temp = apenasFiltrados ? virtualDatabase.VendasCampos3 : virtualDatabase.TodasVendasCampos3;
 
-            var temp = produtosVendas.Join(
+            var vendasCampos3 = produtosVendas.Join(
                 campos3Temp,
                 a => a.vendas.Campo3ID,
                 campos3 => campos3.ID,
@@ -79,9 +77,9 @@ public class VendaCampo3 : Entidade
             );
 
             // Inclusive on both ends; an inverted range yields an empty result.
-            var temp2 = temp.Where(a => a.a.vendas.Emissao >= inicio && a.a.vendas.Emissao <= fim);
+            var vendasCampos3Periodo = vendasCampos3.Where(a => a.a.vendas.Emissao >= inicio && a.a.vendas.Emissao <= fim);
 
-            return temp2.Select(a => new EntidadeVendaProduto()
+            return vendasCampos3Periodo.Select(a => new EntidadeVendaProduto()
             {
                 Entidade = new VendaCampo3() { ID = a.campos3.ID, Nome = a.campos3.Nome },
                 VendaProduto = a.a.vendasProdutos
