@@ -48,7 +48,7 @@ namespace ValraRen.VirtualDatabase.DataModel
                 clientes => clientes.ID,
                 (a, clientes) => (a, clientes));
 
-            var join3 = join2.Join<((VendaProduto vendasProdutos, Venda vendas) vendaProduto, Cliente clientes), ClienteCampo1, int, EntidadeVendaProduto>(qClientesCampos1,
+            return join2.Join<((VendaProduto vendasProdutos, Venda vendas) vendaProduto, Cliente clientes), ClienteCampo1, int, EntidadeVendaProduto>(qClientesCampos1,
                 a => a.clientes.Campo1ID,
                 campos1 => campos1.ID,
                 (a, campos1) => new EntidadeVendaProduto
@@ -56,8 +56,6 @@ namespace ValraRen.VirtualDatabase.DataModel
                     Entidade = new ClienteCampo1 { ID = campos1.ID, Nome = campos1.Nome },
                     VendaProduto = a.vendaProduto.vendasProdutos
                 });
-
-            return join3;
         });
 
         /// <summary>
@@ -89,17 +87,15 @@ namespace ValraRen.VirtualDatabase.DataModel
                 (a, campos1) => (a, campos1));
 
             // Filtrando pelo período informado
-            var where = join3.Where(a => a.a.vendaProduto.vendas.Emissao >= inicio && a.a.vendaProduto.vendas.Emissao <= fim);
+            var noPeriodo = join3.Where(a => a.a.vendaProduto.vendas.Emissao >= inicio && a.a.vendaProduto.vendas.Emissao <= fim);
 
             // A fresh ClienteCampo1 with only ID and Nome is built for every joined row, so
             // Visivel and VisivelForaDoPeriodo keep their defaults on these instances.
-            var select = where.Select(a => new EntidadeVendaProduto
+            return noPeriodo.Select(a => new EntidadeVendaProduto
             {
                 Entidade = new ClienteCampo1 { ID = a.campos1.ID, Nome = a.campos1.Nome },
                 VendaProduto = a.a.vendaProduto.vendasProdutos
             });
-
-            return select;
         });
 
         /// <summary>
@@ -125,7 +121,7 @@ namespace ValraRen.VirtualDatabase.DataModel
                 venda => venda.ClienteID,
                 (a, venda) => new { a.clienteCampo1, a.cliente, venda });
 
-            var join3 = join2.Join(vendasProdutos,
+            return join2.Join(vendasProdutos,
                 a => a.venda.ID,
                 vendaProduto => vendaProduto.VendaID,
                 (a, vendaProduto) => new EntidadeVendaProduto
@@ -133,13 +129,11 @@ namespace ValraRen.VirtualDatabase.DataModel
                     Entidade = a.clienteCampo1,
                     VendaProduto = vendaProduto
                 });
-
-            return join3;
         }
 
         public override IEnumerable<Entidade> Lista(Database virtualDatabase, IEnumerable<VendaProduto> vendasProduto)
         {
-            var distinct = vendasProduto
+            return vendasProduto
                 .Join(virtualDatabase.TodasVendas,
                       a => a.VendaID,
                       venda => venda.ID,
@@ -153,8 +147,6 @@ namespace ValraRen.VirtualDatabase.DataModel
                       campo1 => campo1.ID,
                       (a, campo1) => campo1)
                 .Distinct();
-
-            return distinct;
         }
 
         /// <summary>
@@ -163,7 +155,7 @@ namespace ValraRen.VirtualDatabase.DataModel
         /// </summary>
         public override IEnumerable<Entidade> Lista(Database virtualDatabase, List<VendaProduto> vendasProduto, List<Venda> vendas)
         {
-            var distinct = vendas
+            return vendas
                 .Join(virtualDatabase.TodosClientes,
                       venda => venda.ClienteID,
                       cliente => cliente.ID,
@@ -173,8 +165,6 @@ namespace ValraRen.VirtualDatabase.DataModel
                       campo1 => campo1.ID,
                       (a, campo1) => campo1)
                 .Distinct();
-
-            return distinct;
         }
 
         /// <summary>
