@@ -57,7 +57,7 @@ namespace Cyreren.Core.Services
                 };
 
                 var response = await http.SendAsync(request);
-                var strr = await response.Content.ReadAsStringAsync();
+                var strRetorno = await response.Content.ReadAsStringAsync();
                 if (!response.IsSuccessStatusCode)
                 {
                     throw new Exception("Não foi possível atualizar o cliente");
@@ -216,8 +216,8 @@ namespace Cyreren.Core.Services
 
                 if (!response.IsSuccessStatusCode)
                 {
-                    var strr = await response.Content.ReadAsStringAsync();
-                    throw new Exception("Erro ao contratar usuários: " + strr);
+                    var strRetorno = await response.Content.ReadAsStringAsync();
+                    throw new Exception("Erro ao contratar usuários: " + strRetorno);
                 }
 
                 return Convert.ToInt32(await response.Content.ReadAsStringAsync());
