@@ -17,8 +17,7 @@ namespace SQLiteWrapper
                 Password = senha,
             }.ToString();
 
-            var sqliteConnection = new SQLiteConnection(stringConexao);
-            return sqliteConnection;
+            return new SQLiteConnection(stringConexao);
         }
     }
 }
