@@ -44,16 +44,16 @@ namespace Cyreren.Core.Data
             {
                 //Passo 1: Abre a conexão com o banco em disco....
                 StringConexao = @"Data Source=:memory:;Version=3;";
-                SQLiteConnection conexaoSQLiteMemoria = new SQLiteConnection(DatabaseHelpers.GetConnectionString(caminhoBanco, chaveLicenca));
-                conexaoSQLiteMemoria.Open();
+                SQLiteConnection conexaoSQLiteDisco = new SQLiteConnection(DatabaseHelpers.GetConnectionString(caminhoBanco, chaveLicenca));
+                conexaoSQLiteDisco.Open();
 
                 //Passo 2: Cria um banco em memória...
                 SqlConexao = new SQLiteConnection(StringConexao);
                 SqlConexao.Open();
 
                 //Passo 3: Copia todos os itens do banco em disco para o banco em memória...
-                conexaoSQLiteMemoria.BackupDatabase(SqlConexao, "main", "main", -1, null, 0);
-                conexaoSQLiteMemoria.Close();
+                conexaoSQLiteDisco.BackupDatabase(SqlConexao, "main", "main", -1, null, 0);
+                conexaoSQLiteDisco.Close();
             }
             else
             {
