@@ -27,11 +27,11 @@ namespace Cyreren.Analises.Model.Pesquisas
         public static string RetornaHtmlHelp(PassoAjudaFotografe passo, DateTime periodoInicial, DateTime periodoFinal, List<Filtro> filtros1, eTipoColuna? tipo, List<Tipo> tipos)
         {
             const string NomeArquivoAjuda = "fotografe.html";
-            const string NomoPastaAjuda = "help\\";
+            const string NomePastaAjuda = "help\\";
 
             string pastaAnalises = Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) + "\\Cyreren\\Análises\\";
-            string caminho = pastaAnalises + NomoPastaAjuda + NomeArquivoAjuda;
-            string caminhoTemp = pastaAnalises + NomoPastaAjuda + "fotografe_temp.html";
+            string caminho = pastaAnalises + NomePastaAjuda + NomeArquivoAjuda;
+            string caminhoTemp = pastaAnalises + NomePastaAjuda + "fotografe_temp.html";
 
             string filtros = Help.JsonDeFiltros(filtros1, tipos);
             string tipoSelecionado = tipo == null ? "" : tipos.First(t => t.TipoColuna == tipo).DescricaoPlural;

@@ -26,11 +26,11 @@ namespace Cyreren.Analises.Model.Pesquisas
         public static string RetornaHtmlHelp(PassoAjudaInatividade passo, List<Filtro> filtros, eTipoColuna? tipo, List<Tipo> tipos)
         {
             const string NomeArquivoAjuda = "inatividade.html";
-            const string NomoPastaAjuda = "help\\";
+            const string NomePastaAjuda = "help\\";
 
             string pastaAnalises = Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) + "\\" + "Cyreren\\Análises\\";
-            string caminho = pastaAnalises + NomoPastaAjuda + NomeArquivoAjuda;
-            string caminhoTemp = pastaAnalises + NomoPastaAjuda + "inatividade_temp.html";
+            string caminho = pastaAnalises + NomePastaAjuda + NomeArquivoAjuda;
+            string caminhoTemp = pastaAnalises + NomePastaAjuda + "inatividade_temp.html";
 
             string filtrosJson = Help.JsonDeFiltros(filtros, tipos);
             string tipoSelecionado = tipo == null ? "" : tipos.First(t => t.TipoColuna == tipo).DescricaoPlural;
