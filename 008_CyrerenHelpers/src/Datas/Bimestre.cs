@@ -149,8 +149,8 @@ public class Bimestre : PeriodoCalendario, IComparable<Bimestre>, IComparable
         {
             // The first month is 2n−1, which relies on eBimestre values 1–6. Terceiro (3) gives
             // May, so the block runs from 1 May to 30 June.
-            var diferenca = (int)numeroBimestre + ((int)numeroBimestre - 1);
-            var inicial = new DateOnly(ano, diferenca, 1);
+            var mesInicial = (int)numeroBimestre + ((int)numeroBimestre - 1);
+            var inicial = new DateOnly(ano, mesInicial, 1);
             var final = inicial.AddMonths(1).UltimoDiaDoMes();
             return new(inicial, final);
         }
