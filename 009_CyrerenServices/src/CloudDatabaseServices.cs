@@ -38,7 +38,7 @@ public static class CloudDatabaseServices
 
         // Unpacking runs before the config is saved. If it throws, the old date and key stay
         // recorded, and the next call tries again.
-        CompactarDB(compactedFilePath, key);
+        DescompactarDB(compactedFilePath, key);
         GravarConfig(compactedFilePath, key);
 
         return databasePath;
@@ -96,7 +96,7 @@ public static class CloudDatabaseServices
 
     #region Helpers
 
-    internal static void CompactarDB(string compactedFilePath, string licenceKey)
+    internal static void DescompactarDB(string compactedFilePath, string licenceKey)
     {
         // A fresh GUID subfolder keeps parallel or repeated unpacks from colliding.
         string tempFolder = Path.Combine(PastasPadrao.GetPastaTemporariaExclusiva(), Guid.NewGuid().ToString());
