@@ -57,7 +57,7 @@ public class Cliente : Entidade
     }
     public override async Task<IEnumerable<EntidadeVendaProduto>> GetVendasProdutosAsync(Database virtualDatabase, bool apenasFiltrados)
     {
-        var tarefaDeListaDeClientes = await Task.Run(() =>
+        return await Task.Run(() =>
         {
             IEnumerable<VendaProduto> vendasProdutos = apenasFiltrados ? virtualDatabase.VendasProduto : virtualDatabase.TodasVendasProduto;
             IEnumerable<Venda> vendas = apenasFiltrados ? virtualDatabase.Vendas : virtualDatabase.TodasVendas;
@@ -67,12 +67,10 @@ public class Cliente : Entidade
 
             return vendasProdutosEvendas.Join(clientes, vendaProdutoEVendas => vendaProdutoEVendas.venda.ClienteID, cliente => cliente.ID, (vendaProdutoEVendas, cliente) => new EntidadeVendaProduto { Entidade = cliente, VendaProduto = vendaProdutoEVendas.vendasProdutos});
         });
-
-        return tarefaDeListaDeClientes;
     }
     public override async Task<IEnumerable<EntidadeVendaProduto>> GetVendasProdutosAsync(Database virtualDatabase, bool apenasFiltrados, DateOnly inicio, DateOnly fim)
     {
-        var tarefaDeListaDeClientes = await Task.Run(() =>
+        return await Task.Run(() =>
         {
             IEnumerable<VendaProduto> vendasProdutos = apenasFiltrados ? virtualDatabase.VendasProduto : virtualDatabase.TodasVendasProduto;
             IEnumerable<Venda> vendas = apenasFiltrados ? virtualDatabase.Vendas : virtualDatabase.TodasVendas;
@@ -85,8 +83,6 @@ public class Cliente : Entidade
                 .Where(a => a.vendaProdutoEVendas.venda.Emissao >= inicio && a.vendaProdutoEVendas.venda.Emissao <= fim)
                 .Select(a => new EntidadeVendaProduto { Entidade = a.cliente, VendaProduto = a.vendaProdutoEVendas.vendasProdutos});
         });
-
-        return tarefaDeListaDeClientes;
     }
 
     /// <summary>
