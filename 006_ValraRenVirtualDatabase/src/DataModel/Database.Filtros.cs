@@ -107,9 +107,8 @@ namespace ValraRen.VirtualDatabase.DataModel
                 throw new ArgumentNullException("caminhoBanco");
             }
 
-            var caminhoBancoFisico = caminhoBanco;
             var stringConexao = DatabaseServices.GetConnectionString(caminhoBanco, chaveLicenca);
-            var novoDatabase = new Database(caminhoBancoFisico, stringConexao, chaveLicenca);
+            var novoDatabase = new Database(caminhoBanco, stringConexao, chaveLicenca);
 
             // Entities must be loaded before anything below runs, because the dates and measure
             // flags are read from the loaded sets.
