@@ -928,9 +928,9 @@ Module ModuloGlobal
     Public Sub DesenhaBarrasLadoALado(viewer As ChartDirector.WinChartViewer, largura As Integer, altura As Integer, titulo As String, labels As String(),
                                       dados1 As Double(), nome1 As String, dados2 As Double(), nome2 As String, imagem As String)
         Dim grafico As New ChartDirector.XYChart(Math.Max(largura, 200), Math.Max(altura, 200))
-        grafico.addTitle(titulo, "arial.ttf", 9)
+        grafico.addTitle(titulo, "arial.ttf", TAMANHO_FONTE_GRAFICO)
         grafico.setPlotArea(70, 60, largura - 100, altura - 160)
-        grafico.addLegend(0, altura - 60, False, "arial.ttf", 9).setBackground(ChartDirector.Chart.Transparent)
+        grafico.addLegend(0, altura - 60, False, "arial.ttf", TAMANHO_FONTE_GRAFICO).setBackground(ChartDirector.Chart.Transparent)
         grafico.xAxis().setLabels(labels)
         Dim camada As ChartDirector.BarLayer = grafico.addBarLayer2(ChartDirector.Chart.Side, 0)
         camada.addDataSet(dados1, COR_GRAFICO_AZUL, nome1)

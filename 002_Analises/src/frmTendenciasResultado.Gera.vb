@@ -37,7 +37,7 @@ Partial Friend Class frmTendenciasResultado
             End If
         Next
         Dim grafico As New XYChart(Math.Max(Chart1.Width, 200), Math.Max(Chart1.Height, 200))
-        grafico.addTitle(xDescricaoGrafico8a & vbLf & xDescricaoGrafico8b, "arial.ttf", 9)
+        grafico.addTitle(xDescricaoGrafico8a & vbLf & xDescricaoGrafico8b, "arial.ttf", TAMANHO_FONTE_GRAFICO)
         grafico.setPlotArea(70, 60, Chart1.Width - 100, Chart1.Height - 120)
         grafico.xAxis().setLabels({"Abaixo", "Dentro", "Acima", "Sem histórico"})
         grafico.addBarLayer3(bandas, {COR_GRAFICO_VERMELHO, COR_GRAFICO_AZUL, COR_GRAFICO_VERDE, COR_GRAFICO_AMARELO})
