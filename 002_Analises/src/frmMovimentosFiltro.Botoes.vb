@@ -71,8 +71,7 @@ Partial Class frmMovimentosFiltro
 
         ' The help is rendered from the step, the period, the filters and the chosen column, then
         ' shown in NetControl1.
-        Dim keyWords As String = RetornaHtmlHelp(passo, dataInicial, dataFinal, filtros1, tipo, ModuloGlobal.Tipos)
-        NetControl1.Navigate(keyWords)
+        NetControl1.Navigate(RetornaHtmlHelp(passo, dataInicial, dataFinal, filtros1, tipo, ModuloGlobal.Tipos))
 
     End Sub
     ''' <summary>

@@ -107,8 +107,7 @@ Partial Friend Class frmTendenciasFiltro
             passo = PassoAjudaTendencias.TipoSelecionado
         End If
 
-        Dim mensagem = Cyreren.Analises.Model.Pesquisas.Tendencias.RetornaHtmlHelp(passo, dataInicial, dataFinal, filtros1, tipo, Tipos)
-        NetControl1.Navigate(mensagem)
+        NetControl1.Navigate(Cyreren.Analises.Model.Pesquisas.Tendencias.RetornaHtmlHelp(passo, dataInicial, dataFinal, filtros1, tipo, Tipos))
     End Sub
 
     ''' <summary>
