@@ -887,10 +887,10 @@ Module ModuloGlobal
             Dim h As Integer
             If e.MarginBounds.Width / img.Width < e.MarginBounds.Height / img.Height Then
                 w = e.MarginBounds.Width
-                h = CInt(CDbl(w) / img.Width * img.Height)
+                h = CInt(w / img.Width * img.Height)
             Else
                 h = e.MarginBounds.Height
-                w = CInt(CDbl(h) / img.Height * img.Width)
+                w = CInt(h / img.Height * img.Width)
             End If
             e.Graphics.DrawImage(img, e.MarginBounds.Left, e.MarginBounds.Y, w, h)
         End Using

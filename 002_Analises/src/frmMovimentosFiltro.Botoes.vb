@@ -146,7 +146,7 @@ Partial Class frmMovimentosFiltro
         ' SelectedIndex is zero-based, so month 1 maps to index 0. A value outside 1 to 12 throws
         ' ArgumentOutOfRangeException. Setting it raises cmbFocoMes_SelectedIndexChanged, which
         ' stores the month.
-        cmbFocoMes.SelectedIndex = Convert.ToInt32(mesFoco - 1)
+        cmbFocoMes.SelectedIndex = mesFoco - 1
         cmbFocoAno1.Text = anoFoco.ToString
 
     End Sub
