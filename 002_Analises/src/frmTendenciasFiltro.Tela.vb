@@ -185,8 +185,8 @@ Partial Class frmTendenciasFiltro
         Dim txt = txtPesquisa.Text.Trim.ToUpper
         ' An empty or blank search binds the full list again.
         If String.IsNullOrWhiteSpace(txt) Then
-            For Each linhas As DataGridViewRow In List1.Rows
-                linhas.Visible = True
+            For Each linha As DataGridViewRow In List1.Rows
+                linha.Visible = True
             Next
             List1.DataSource = ListaValores
         Else
