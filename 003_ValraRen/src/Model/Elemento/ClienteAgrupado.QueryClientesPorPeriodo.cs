@@ -23,12 +23,12 @@ public partial class ClienteAgrupado : IElemento, IElementoFiltro
             .Select(a => new { a, clientesFilhos = a.g.DistinctBy(x => x.ID).ToArray() })
             .Select(a => new ClienteFilial([.. a.clientesFilhos.Select(x => (x.ID, x.Nome))], a.a.primeiroCliente.Nome, a.a.g.Key, a.clientesFilhos.Count()));
 
-        var clientesClocal = todasAsVendas ? _virtualDatabase.TodosClientes : _virtualDatabase.ClientesForaPeriodo;
+        var clientesFiliais = todasAsVendas ? _virtualDatabase.TodosClientes : _virtualDatabase.ClientesForaPeriodo;
 
         // Joins each group back to every customer sharing the same tax root, so one group yields
         // one pair per branch, including branches with no sale in the range.
         return from clienteAgrupado in clientesFornecedores
-               join cliente in clientesClocal
+               join cliente in clientesFiliais
                on clienteAgrupado.CnpjInicio equals cliente.CnpjInicio
                select ((Entidade)clienteAgrupado, cliente);
     }

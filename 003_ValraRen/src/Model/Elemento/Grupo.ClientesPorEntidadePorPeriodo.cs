@@ -20,7 +20,7 @@ namespace ValraRen.Model.Elemento
 
 			var produtosSelecionados = (todasAsVendas ? _virtualDatabase.TodosProdutos : _virtualDatabase.ProdutosForaPeriodo);
 			
-			var prodcutsGroups = gruposSelecionados.Join(
+			var gruposProdutos = gruposSelecionados.Join(
 				produtosSelecionados,
 				grupo => grupo.ID,
 				produto => produto.GrupoID,
@@ -28,7 +28,7 @@ namespace ValraRen.Model.Elemento
 			
             var vendasProdutoSelecionadas = (todasAsVendas ? _virtualDatabase.TodasVendasProduto : _virtualDatabase.VendasProdutoForaPeriodo);
 
-            var productsGroupsSales = prodcutsGroups.Join(
+            var gruposProdutosVendasProduto = gruposProdutos.Join(
                 vendasProdutoSelecionadas,
                 a => a.produto.ID,
                 vendaProduto => vendaProduto.ProdutoID,
@@ -37,7 +37,7 @@ namespace ValraRen.Model.Elemento
 
             var vendasSelecionadas = (todasAsVendas ? _virtualDatabase.TodasVendas : _virtualDatabase.VendasForaPeriodo);
 
-            var productsGroupsSalesClients = productsGroupsSales.Join(
+            var gruposProdutosVendasProdutoVendas = gruposProdutosVendasProduto.Join(
                 vendasSelecionadas,
                 a => a.vendaProduto.VendaID,
                 venda => venda.ID,
@@ -47,7 +47,7 @@ namespace ValraRen.Model.Elemento
 
             // A customer is listed once per matching sale line, not once overall: two lines for
             // one group give that customer twice.
-            var clientesPorGrupo = productsGroupsSalesClients
+            var clientesPorGrupo = gruposProdutosVendasProdutoVendas
                 .Join(clientesSelecionados, 
                     a => a.venda.ClienteID, 
                     cliente => cliente.ID, 

@@ -14,13 +14,13 @@ public partial class ProdutoCampo2 : IElemento, IElementoFiltro
     {
         // The flag picks all four sources together, either all sales or only those outside the
         // current period, so the joins never mix the two sets.
-        var produtinhos = todasAsVendas ? _virtualDatabase.TodosProdutosCampos2 : _virtualDatabase.ProdutosCampos2ForaPeriodo;
+        var produtosCampos2 = todasAsVendas ? _virtualDatabase.TodosProdutosCampos2 : _virtualDatabase.ProdutosCampos2ForaPeriodo;
 
         var produtos = todasAsVendas ? _virtualDatabase.TodosProdutos : _virtualDatabase.ProdutosForaPeriodo;
 
         // This is an inner join, so products without a matching Campo2ID, and categories with no
         // products, drop out here.
-        var produtos_and_produtinhos = produtinhos.Join(
+        var produtosCampos2Produtos = produtosCampos2.Join(
             produtos,
             ProdutoCampo2 => ProdutoCampo2.ID,
             produto => produto.Campo2ID,
@@ -32,7 +32,7 @@ public partial class ProdutoCampo2 : IElemento, IElementoFiltro
 
         var vendasProdutos = todasAsVendas ? _virtualDatabase.TodasVendasProduto : _virtualDatabase.VendasProdutoForaPeriodo;
 
-        var produtinhos_and_vendasProdutos = produtos_and_produtinhos.Join(
+        var produtosCampos2VendasProdutos = produtosCampos2Produtos.Join(
             vendasProdutos,
             a => a.produto.ID,
             vendaProduto => vendaProduto.ProdutoID,
@@ -44,7 +44,7 @@ public partial class ProdutoCampo2 : IElemento, IElementoFiltro
 
         var vendas = todasAsVendas ? _virtualDatabase.TodasVendas : _virtualDatabase.VendasForaPeriodo;
 
-        var produtinhos_and_vendasProdutos_and_vendas = produtinhos_and_vendasProdutos.Join(
+        var produtosCampos2VendasProdutosVendas = produtosCampos2VendasProdutos.Join(
             vendas,
             a => a.vendaProduto.VendaID,
             venda => venda.ID,
@@ -57,7 +57,7 @@ public partial class ProdutoCampo2 : IElemento, IElementoFiltro
         // Both ends of the range are inclusive: with dataInicial = dataFinal = 2024-03-01 only
         // sales issued that day are kept. If dataInicial is after dataFinal, nothing passes and
         // the dictionary comes back empty.
-        var grouppy = produtinhos_and_vendasProdutos_and_vendas.Where(a => a.venda.Emissao >= dataInicial && a.venda.Emissao <= dataFinal).GroupBy(
+        var vendasProdutosPorCampo2 = produtosCampos2VendasProdutosVendas.Where(a => a.venda.Emissao >= dataInicial && a.venda.Emissao <= dataFinal).GroupBy(
             a =>
             {
                 return a.a.a.ProdutoCampo2;
@@ -72,7 +72,7 @@ public partial class ProdutoCampo2 : IElemento, IElementoFiltro
         // re-evaluated only if the grouping itself is. ToDictionary throws on a duplicate key,
         // which would take two groups with the same ProdutoCampo2 instance; GroupBy already merges
         // equal keys.
-        return grouppy.Select(g => new
+        return vendasProdutosPorCampo2.Select(g => new
         {
             ProdutoCampo2 = g.Key,
             VendasProdutos = g.Select(x => x)
@@ -84,7 +84,7 @@ public partial class ProdutoCampo2 : IElemento, IElementoFiltro
         IEnumerable<Venda> vendas,
         IEnumerable<VendaProduto> vendasProdutos)
     {
-        var produtos_and_produtinhos = _virtualDatabase.TodosProdutosCampos2.Join(
+        var produtosCampos2Produtos = _virtualDatabase.TodosProdutosCampos2.Join(
             _virtualDatabase.TodosProdutos,
             ProdutoCampo2 => ProdutoCampo2.ID,
             produto => produto.Campo2ID,
@@ -94,7 +94,7 @@ public partial class ProdutoCampo2 : IElemento, IElementoFiltro
                 produto
             });
 
-        var produtinhos_and_vendasProdutos = produtos_and_produtinhos.Join(
+        var produtosCampos2VendasProdutos = produtosCampos2Produtos.Join(
             vendasProdutos,
             a => a.produto.ID,
             vendaProduto => vendaProduto.ProdutoID,
@@ -104,7 +104,7 @@ public partial class ProdutoCampo2 : IElemento, IElementoFiltro
                 vendaProduto
             });
 
-        var produtinhos_and_vendasProdutos_and_vendas = produtinhos_and_vendasProdutos.Join(
+        var produtosCampos2VendasProdutosVendas = produtosCampos2VendasProdutos.Join(
             vendas,
             a => a.vendaProduto.VendaID,
             venda => venda.ID,
@@ -116,7 +116,7 @@ public partial class ProdutoCampo2 : IElemento, IElementoFiltro
 
         // No date filter here: the caller's sales and items decide the scope. A line item whose
         // VendaID is not among the given sales is dropped by the join above.
-        var grouppy = produtinhos_and_vendasProdutos_and_vendas.GroupBy(
+        var vendasProdutosPorCampo2 = produtosCampos2VendasProdutosVendas.GroupBy(
             a =>
             {
                 return a.a.a.ProdutoCampo2;
@@ -126,7 +126,7 @@ public partial class ProdutoCampo2 : IElemento, IElementoFiltro
                 return a.a.vendaProduto;
             });
 
-        return grouppy.Select(g => new
+        return vendasProdutosPorCampo2.Select(g => new
         {
             ProdutoCampo2 = g.Key,
             VendasProdutos = g.Select(x => x)

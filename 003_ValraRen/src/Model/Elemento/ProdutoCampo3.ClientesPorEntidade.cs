@@ -27,18 +27,18 @@ namespace ValraRen.Model.Elemento
                                                   select new { a, vendaProduto };
 
             var vendas = !todasAsVendas ? _virtualDatabase.Vendas : _virtualDatabase.TodasVendas;
-            var vendasPdoutosComProdutosCampos3 = from a in vendaProdutosComProdutosCampos3
+            var vendasComProdutosCampos3 = from a in vendaProdutosComProdutosCampos3
                                                   join venda in vendas on a.vendaProduto.VendaID equals venda.ID
                                                   select new { a, venda };
 
             var clientes = !todasAsVendas ? _virtualDatabase.Clientes : _virtualDatabase.TodosClientes;
-            var clientes2 = from a in vendasPdoutosComProdutosCampos3
+            var clientesComProdutosCampos3 = from a in vendasComProdutosCampos3
                             join cliente in clientes on a.venda.ClienteID equals cliente.ID
                             select new { a, cliente };
 
             // Grouping keys on the category object itself. Categories with no matching sale are
             // absent, and an empty input yields an empty dictionary.
-            return clientes2
+            return clientesComProdutosCampos3
                 .GroupBy(a => a.a.a.a.ProdutoCampo3, a => a.cliente)
                 .Select(g => new
                 {
