@@ -56,11 +56,11 @@ namespace ValraRen.Model.Elemento
                 .Join(produtos, grupo => grupo.ID, produto => produto.GrupoID, (grupo, produto) => new { grupo, produto });
 
             var produtosPorGrupoDetalhados = produtosPorGrupo
-                .Join(vendasProdutos, a => ((Entidade)a.produto).ID, vendaProduto => vendaProduto.ProdutoID,
+                .Join(vendasProdutos, a => a.produto.ID, vendaProduto => vendaProduto.ProdutoID,
                     (a, vendaProduto) => new { a, vendaProduto });
 
             // The grouped lists stay lazy and are enumerated again on each read.
-            var vendasPorGrupo = produtosPorGrupoDetalhados.Join(vendas, a => a.vendaProduto.VendaID, venda => ((Entidade)venda).ID,
+            var vendasPorGrupo = produtosPorGrupoDetalhados.Join(vendas, a => a.vendaProduto.VendaID, venda => venda.ID,
                     (a, venda) => new { a, venda })
                 .GroupBy(a => a.a.a.grupo, a => a.venda)
                 .Select(g => new { Grupo = g.Key, Vendas = g.Select(x => x) })

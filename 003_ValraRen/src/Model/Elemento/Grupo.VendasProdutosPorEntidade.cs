@@ -18,10 +18,10 @@ namespace ValraRen.Model.Elemento
         {
             var grupos = !todasAsVendas ? _virtualDatabase.GruposForaPeriodo : _virtualDatabase.TodosGrupos;
             var produtos = !todasAsVendas ? _virtualDatabase.ProdutosForaPeriodo : _virtualDatabase.TodosProdutos;
-            var gruposPordutosJoinResult = grupos.Join(produtos, grupo => ((Entidade)(grupo)).ID, produto => produto.GrupoID, (grupo, produto) => new { grupo, produto });
+            var gruposProdutosJoin = grupos.Join(produtos, grupo => grupo.ID, produto => produto.GrupoID, (grupo, produto) => new { grupo, produto });
             var vendasProdutos = !todasAsVendas ? _virtualDatabase.VendasProdutoForaPeriodo : _virtualDatabase.TodasVendasProduto;
 
-            var grupoProdutoVendaProdutoJoin = gruposPordutosJoinResult.Join(vendasProdutos, a => a.produto.ID, vendaProduto => vendaProduto.ProdutoID, (a, vendaProduto) => new { a, vendaProduto });
+            var grupoProdutoVendaProdutoJoin = gruposProdutosJoin.Join(vendasProdutos, a => a.produto.ID, vendaProduto => vendaProduto.ProdutoID, (a, vendaProduto) => new { a, vendaProduto });
             var vendas = !todasAsVendas ? _virtualDatabase.VendasForaPeriodo : _virtualDatabase.TodasVendas;
 
             // Inner joins drop sale lines whose product, category or sale is missing. ToDictionary
@@ -43,8 +43,8 @@ namespace ValraRen.Model.Elemento
 		/// </summary>
 		public Dictionary<Entidade, System.Collections.Generic.IEnumerable<VendasProduto>> GetVendasProdutosPorEntidade(IEnumerable<Venda> vendas, IEnumerable<VendasProduto> vendasProdutos)
         {
-            var gruposPordutosJoinResult = _virtualDatabase.TodosGrupos.Join(_virtualDatabase.TodosProdutos, grupo => ((Entidade)(grupo)).ID, produto => produto.GrupoID, (grupo, produto) => new { grupo, produto });
-            return gruposPordutosJoinResult.Join(vendasProdutos, a => a.produto.ID, vendaProduto => vendaProduto.ProdutoID, (a, vendaProduto) => new { a, vendaProduto })
+            var gruposProdutosJoin = _virtualDatabase.TodosGrupos.Join(_virtualDatabase.TodosProdutos, grupo => grupo.ID, produto => produto.GrupoID, (grupo, produto) => new { grupo, produto });
+            return gruposProdutosJoin.Join(vendasProdutos, a => a.produto.ID, vendaProduto => vendaProduto.ProdutoID, (a, vendaProduto) => new { a, vendaProduto })
                 .Join(vendas, a => a.vendaProduto.VendaID, venda => venda.ID, (a, venda) => new { a, venda })
                 .GroupBy(a => a.a.a.grupo, a => a.a.vendaProduto)
                 .Select(g => new

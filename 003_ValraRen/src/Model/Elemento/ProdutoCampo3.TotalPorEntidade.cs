@@ -21,13 +21,13 @@ namespace ValraRen.Model.Elemento
                 (
                     from produtoCampo3 in _virtualDatabase.ProdutosCampos3ForaPeriodo
                     join produto in _virtualDatabase.ProdutosForaPeriodo
-                        on ((Entidade)produtoCampo3).ID equals produto.Campo3ID
+                        on produtoCampo3.ID equals produto.Campo3ID
                     join vendaProduto in vendasProdutos
-                        on ((Entidade) produto).ID equals vendaProduto.ProdutoID
+                        on produto.ID equals vendaProduto.ProdutoID
                     join venda in vendas
-                        on vendaProduto.VendaID equals ((Entidade) venda).ID
+                        on vendaProduto.VendaID equals venda.ID
                     join cliente in _virtualDatabase.ClientesForaPeriodo
-                        on venda.ClienteID equals ((Entidade) cliente).ID
+                        on venda.ClienteID equals cliente.ID
                     select new
                     {
                         // A customer appears once per matching sale line, so the same customer can
@@ -69,9 +69,9 @@ namespace ValraRen.Model.Elemento
                 (
                     from produtoCampo3 in produtosCampos3
                     join produto in produtos
-                        on ((Entidade)produtoCampo3).ID equals produto.Campo3ID
+                        on produtoCampo3.ID equals produto.Campo3ID
                     join entidade in elemento.GetQueryVendasProdutos(todasAsVendas)
-                        on ((Entidade) produto).ID equals entidade.Item2.ProdutoID
+                        on produto.ID equals entidade.Item2.ProdutoID
                     select new
                     {
                         // Item1 is the other element's entity and becomes the key of the resulting
@@ -84,7 +84,7 @@ namespace ValraRen.Model.Elemento
                  {
                      Elemento = g.Key,
                      ProdutosCampos3 = g
-                        .Select(x => ((Entidade)x).ID)
+                        .Select(x => x.ID)
                         .Distinct()
                         .Count()
                  })
