@@ -522,17 +522,17 @@ namespace ValraRen.Model.Elemento
         {
             // The singular name is used only when the total is exactly 1, so 0 and fractional
             // totals take the plural form.
-            string singular_plural = total != 1 ? NomePlural : NomeSingular;
+            string nome = total != 1 ? NomePlural : NomeSingular;
 
-            return $"Houve vendas em {FormatoTotal(total)} {singular_plural.ToLower()} no período.";
+            return $"Houve vendas em {FormatoTotal(total)} {nome.ToLower()} no período.";
         }
         public string GetAjudaMediaPorPeriodo(double total, string nomePeriodo)
         {
             // Averages are rarely exactly 1, so the plural form is almost always chosen. A total
             // of exactly 1.00 gives the singular.
-            string singular_plural = total != 1 ? NomePlural : NomeSingular;
+            string nome = total != 1 ? NomePlural : NomeSingular;
 
-            return $"Há vendas em {FormatoMedia(total)} {singular_plural.ToLower()} diferentes por {nomePeriodo}, em média.";
+            return $"Há vendas em {FormatoMedia(total)} {nome.ToLower()} diferentes por {nomePeriodo}, em média.";
         }
         public string GetAjudaMediaPorCliente(double total)
         {

@@ -483,19 +483,19 @@ namespace ValraRen.Model.Elemento
         {
             // Any total other than exactly 1, including 0 and fractional averages, takes the
             // plural name. For example, 1 gives the singular, 0 and 1.5 give the plural.
-            string txtCliente = total != 1 ? NomePlural : NomeSingular;
+            string nome = total != 1 ? NomePlural : NomeSingular;
 
             // FormatoTotal rounds to whole numbers with group separators in the current culture.
             // For example, 1234.6 prints as 1,235 in an English culture.
-            return $"Houve vendas para {FormatoTotal(total)} {txtCliente.ToLower()} no período.";
+            return $"Houve vendas para {FormatoTotal(total)} {nome.ToLower()} no período.";
         }
         public string GetAjudaMediaPorPeriodo(double total, string nomePeriodo)
         {
-            string txtCliente = total != 1 ? NomePlural : NomeSingular;
+            string nome = total != 1 ? NomePlural : NomeSingular;
 
             // FormatoMedia keeps two decimals, so 2.5 prints as 2.50. The singular form appears
             // only when the average is exactly 1.
-            return $"Há vendas para {FormatoMedia(total)} {txtCliente.ToLower()} por {nomePeriodo}, em média.";
+            return $"Há vendas para {FormatoMedia(total)} {nome.ToLower()} por {nomePeriodo}, em média.";
         }
         /// <summary>
         /// Returns an empty string, so no per-customer average help text is produced for this
