@@ -160,8 +160,7 @@ public static class AvaliacaoRFVService
         int mediaNotas = (int)Math.Round(Convert.ToDouble((int)notaUltimaCompra +
                                                           (int)notaFrequenciaCompra +
                                                           (int)notaTicketMedio) / 3);
-        var avaliacao = new Avaliacao((Nota)mediaNotas, GetDescricaoGeral((Nota)mediaNotas), notaUltimaCompra, justificativaUltimaCompra, notaFrequenciaCompra, justificativaFrequenciaCompra, notaTicketMedio, justificativaTicketMedio);
-        return avaliacao;
+        return new Avaliacao((Nota)mediaNotas, GetDescricaoGeral((Nota)mediaNotas), notaUltimaCompra, justificativaUltimaCompra, notaFrequenciaCompra, justificativaFrequenciaCompra, notaTicketMedio, justificativaTicketMedio);
     }
 
     /// <summary>
@@ -204,8 +203,7 @@ public static class AvaliacaoRFVService
     {
         // Rounding the mean keeps the result a valid star value as long as every partial rating
         // lies between 1 and 5.
-        var mediaNota = (Nota)(int)Math.Round(Convert.ToDouble(notas.Sum(nota => (int)nota)) / notas.Length);
-        return mediaNota;
+        return (Nota)(int)Math.Round(Convert.ToDouble(notas.Sum(nota => (int)nota)) / notas.Length);
     }
     private static (Nota nota, string justificativa) GetNotaUltimaCompra(int diasParaSeTornarInativo, int diasDesdeAUltimaCompra, DateOnly dataUltimaCompra)
     {

@@ -466,8 +466,7 @@ namespace ValraRen.Model.Elemento
                    .Count()
                 });
             // The count is boxed as object to fit the shared return type. Readers unbox it as int.
-            var dic = items.ToDictionary(x => x.Key, x => (object)x.Canais);
-            return dic;
+            return items.ToDictionary(x => x.Key, x => (object)x.Canais);
         }
 
         public Dictionary<Entidade, object> GetTotalPorEntidade(IElementoFiltro elemento, DateOnly dataInicial, DateOnly dataFinal)
@@ -486,8 +485,7 @@ namespace ValraRen.Model.Elemento
                    .Distinct()
                    .Count()
                 });
-            var dic = items.ToDictionary(x => x.Key, x => (object)x.Canais);
-            return dic;
+            return items.ToDictionary(x => x.Key, x => (object)x.Canais);
         }
 
         public Dictionary<Entidade, object> GetTotalPorEntidade(IElementoFiltro elemento, IEnumerable<Venda> vendas, IEnumerable<VendaProduto> vendasProdutos)
@@ -501,8 +499,7 @@ namespace ValraRen.Model.Elemento
                    .Distinct()
                    .Count()
                 });
-            var dic = items.ToDictionary(x => x.Key, x => (object)x.Canais);
-            return dic;
+            return items.ToDictionary(x => x.Key, x => (object)x.Canais);
         }
 
         public IEnumerable<(Entidade entidade, VendaProduto vendaProduto)> GetQueryVendasProdutos()

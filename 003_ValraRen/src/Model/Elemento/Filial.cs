@@ -502,8 +502,7 @@ namespace ValraRen.Model.Elemento
                 Filiais = g.Distinct().Count()
             });
 
-            var listaConvertida = lista.ToDictionary(x => x.Periodo, x => (object)x.Filiais);
-            return listaConvertida;
+            return lista.ToDictionary(x => x.Periodo, x => (object)x.Filiais);
         }
 
         public Dictionary<Periodo, object> GetTotalPorPeriodo(Func<DateOnly, Periodo> getPeriodo, DateOnly dataInicial, DateOnly dataFinal)
@@ -518,8 +517,7 @@ namespace ValraRen.Model.Elemento
                 Filiais = g.Distinct().Count()
             });
 
-            var listaConvertida = lista.ToDictionary(x => x.Periodo, x => (object)x.Filiais);
-            return listaConvertida;
+            return lista.ToDictionary(x => x.Periodo, x => (object)x.Filiais);
         }
 
         public Dictionary<Periodo, object> GetTotalPorPeriodo(Func<DateOnly, Periodo> getPeriodo, List<Venda> vendas, List<VendaProduto> vendasProdutos)
@@ -532,8 +530,7 @@ namespace ValraRen.Model.Elemento
                 Filiais = g.Distinct().Count()
             });
 
-            var listaConvertida = lista.ToDictionary(x => x.Periodo, x => (object)x.Filiais);
-            return listaConvertida;
+            return lista.ToDictionary(x => x.Periodo, x => (object)x.Filiais);
         }
 
         public string GetAjudaTotal(double total)
@@ -541,8 +538,7 @@ namespace ValraRen.Model.Elemento
             // Only exactly 1 takes the singular; 0 and fractions such as 1.5 use the plural.
             // ToLower uses the current culture.
             string nome = total != 1 ? NomePlural : NomeSingular;
-            string mensagem = $"Há {FormatoTotal(total)} {nome.ToLower()} com vendas no período.";
-            return mensagem;
+            return $"Há {FormatoTotal(total)} {nome.ToLower()} com vendas no período.";
         }
 
         public string GetAjudaMediaPorPeriodo(double total, string nomePeriodo)
@@ -550,16 +546,14 @@ namespace ValraRen.Model.Elemento
             // Averages are compared unrounded, so 0.999 prints as "1.00" yet still takes the
             // plural.
             string nome = total != 1 ? NomePlural : NomeSingular;
-            string mensagem = $"Há vendas de {FormatoMedia(total)} {nome.ToLower()} por {nomePeriodo}, em média.";
-            return mensagem;
+            return $"Há vendas de {FormatoMedia(total)} {nome.ToLower()} por {nomePeriodo}, em média.";
         }
 
         public string GetAjudaMediaPorCliente(double total)
         {
             string nome = total != 1 ? NomePlural : NomeSingular;
             // The sentence has no closing period, unlike the other help texts.
-            string mensagem = $"Cada cliente compra, em média, de {FormatoMedia(total)} {nome.ToLower()}";
-            return mensagem;
+            return $"Cada cliente compra, em média, de {FormatoMedia(total)} {nome.ToLower()}";
         }
     }
 }

@@ -29,8 +29,7 @@ namespace ValraRen.Model.Elemento
             // The filter runs after the joins, so a date range that matches nothing yields an
             // empty sequence, not an error.
             var produtosCampos2ProdutosVendasProdutoVendasClientesWhereVendas = produtosCampos2ProdutosVendasProdutoVendasClientes.Where(a => a.venda.Emissao >= dataInicial && a.venda.Emissao <= dataFinal);
-            var produtosCampos2ProdutosVendasProdutoVendasClientesSelect = produtosCampos2ProdutosVendasProdutoVendasClientesWhereVendas.Select(a => ((Entidade)a.a.a.ProdutoCampo2, a.cliente));
-            return produtosCampos2ProdutosVendasProdutoVendasClientesSelect;
+            return produtosCampos2ProdutosVendasProdutoVendasClientesWhereVendas.Select(a => ((Entidade)a.a.a.ProdutoCampo2, a.cliente));
         }
         /// <summary>
         /// Takes caller-supplied sales and sale lines with no date filter. Products, attributes and
@@ -42,8 +41,7 @@ namespace ValraRen.Model.Elemento
             var produtosCampos2ProdutosVendasProduto = produtosCampos2Produtos.Join(vendasProdutos, a => a.produto.ID, vendaProduto => vendaProduto.ProdutoID, (a, vendaProduto) => new { a, vendaProduto });
             var produtosCampos2ProdutosVendasProdutoVendas = produtosCampos2ProdutosVendasProduto.Join(vendas, a => a.vendaProduto.VendaID, venda => venda.ID, (a, venda) => new { a, venda });
             var produtosCampos2ProdutosVendasProdutoVendasClientes = produtosCampos2ProdutosVendasProdutoVendas.Join(_virtualDatabase.ClientesForaPeriodo, a => a.venda.ClienteID, cliente => cliente.ID, (a, cliente) => new { a.a, a.venda, cliente });
-            var produtosCampos2ProdutosVendasProdutoVendasClientesSelect = produtosCampos2ProdutosVendasProdutoVendasClientes.Select(a => ((Entidade)a.a.a.ProdutoCampo2, a.cliente));
-            return produtosCampos2ProdutosVendasProdutoVendasClientesSelect;
+            return produtosCampos2ProdutosVendasProdutoVendasClientes.Select(a => ((Entidade)a.a.a.ProdutoCampo2, a.cliente));
         }
     }
 }

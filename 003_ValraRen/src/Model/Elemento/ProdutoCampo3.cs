@@ -57,8 +57,7 @@ namespace ValraRen.Model.Elemento
                 return _virtualDatabase.ProdutosCampos3;
             else
             {
-                var produtosCampos3 = _virtualDatabase.TodosProdutosCampos3;
-                return produtosCampos3;
+                return _virtualDatabase.TodosProdutosCampos3;
             }
         }
 

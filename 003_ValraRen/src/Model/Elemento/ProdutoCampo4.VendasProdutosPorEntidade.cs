@@ -29,8 +29,7 @@ namespace ValraRen.Model.Elemento
             // GroupBy keys on the classification object itself, so two instances with the same ID
             // count as separate keys unless the type overrides equality. The inner groups are not
             // materialized.
-            var result =produtosCampos4ProdutosVendasProdutosVendasFiltradas.GroupBy(a => a.a.a.ProdutoCampo4, a => a.a.vendaProduto).Select(g => new { ProdutoCampo4 = g.Key, VendasProdutos = g.Select(x => x) }).ToDictionary(x => (Entidade)x.ProdutoCampo4, x => x.VendasProdutos);
-            return result;
+            return produtosCampos4ProdutosVendasProdutosVendasFiltradas.GroupBy(a => a.a.a.ProdutoCampo4, a => a.a.vendaProduto).Select(g => new { ProdutoCampo4 = g.Key, VendasProdutos = g.Select(x => x) }).ToDictionary(x => (Entidade)x.ProdutoCampo4, x => x.VendasProdutos);
         }
 
         /// <summary>
