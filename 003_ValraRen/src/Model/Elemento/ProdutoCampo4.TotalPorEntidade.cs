@@ -13,7 +13,7 @@ namespace ValraRen.Model.Elemento
         /// </summary>
         public Dictionary<Entidade, IEnumerable<VirtualDatabase.DataModel.Cliente>> GetClientesPorEntidade(IEnumerable<Venda> vendas, IEnumerable<VendaProduto> vendasProdutos)
         {
-            var clientesPorProdutoCarecteristica = _virtualDatabase.ProdutosCampos4ForaPeriodo
+            return _virtualDatabase.ProdutosCampos4ForaPeriodo
                 .Join(_virtualDatabase.ProdutosForaPeriodo, produtoCampo4 => produtoCampo4.ID, produto => produto.Campo4ID, (produtoCampo4, produto) => new { produtoCampo4, produto })
                 .Join(vendasProdutos, a => a.produto.ID, vendaProduto => vendaProduto.ProdutoID, (a, vendaProduto) => new { a, vendaProduto })
                 .Join(vendas, a => a.vendaProduto.VendaID, venda => venda.ID, (a, venda) => new { a, venda })
@@ -28,8 +28,6 @@ namespace ValraRen.Model.Elemento
                     x => (Entidade)x.ProdutoCampo4,
                     x => x.Clientes
                 );
-
-            return clientesPorProdutoCarecteristica;
 
         }
 

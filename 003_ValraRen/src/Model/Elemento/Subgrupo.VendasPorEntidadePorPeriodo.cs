@@ -49,11 +49,9 @@ public partial class Subgrupo : IElemento, IElementoFiltro
         var produtosSelecionados = _virtualDatabase.TodosProdutos;
         var subgrupoProdutoJoin = subgruposSelecionados.Join(produtosSelecionados, subgrupo => subgrupo.ID, produto => produto.SubgrupoID, (subgrupo, produto) => (subgrupo, produto));
 
-        var vendasProdutosSelecionados = vendasProdutos;
-        var subgrupoVendaProdutoJoin = subgrupoProdutoJoin.Join(vendasProdutosSelecionados, a => a.produto.ID, vendaProduto => vendaProduto.ProdutoID, (a, vendaProduto) => (a, vendaProduto));
+        var subgrupoVendaProdutoJoin = subgrupoProdutoJoin.Join(vendasProdutos, a => a.produto.ID, vendaProduto => vendaProduto.ProdutoID, (a, vendaProduto) => (a, vendaProduto));
 
-        var vendasSelecionadas = vendas;
-        var subgrupoVendasProdutosVendasJoin = subgrupoVendaProdutoJoin.Join(vendasSelecionadas, a => a.vendaProduto.VendaID, venda => venda.ID, (a, venda) => (a, venda));
+        var subgrupoVendasProdutosVendasJoin = subgrupoVendaProdutoJoin.Join(vendas, a => a.vendaProduto.VendaID, venda => venda.ID, (a, venda) => (a, venda));
 
         return
         (

@@ -44,8 +44,7 @@ public static class TicketMedioFactory
         int clienteID,
         DateOnly dataUltimaVenda)
     {
-        var ultimaEmissao = dataUltimaVenda;
-        var dataInicio = ultimaEmissao.AddYears(-1);
+        var dataInicio = dataUltimaVenda.AddYears(-1);
 
         decimal CalcularValorInterno(DateOnly dataInicio, DateOnly dataFim)
         {
@@ -69,7 +68,7 @@ public static class TicketMedioFactory
         }
 
         var ticketMedioCliente = CalcularValorInterno(
-            dataInicio, ultimaEmissao);
+            dataInicio, dataUltimaVenda);
 
         Nota ObterNotaInterno(decimal ticketMedioCliente, DateOnly dataInicial, DateOnly dataFinal)
         {
@@ -115,7 +114,7 @@ public static class TicketMedioFactory
                            + 1);
         }
 
-        var notaTicketMedio = ObterNotaInterno(ticketMedioCliente, dataInicio, ultimaEmissao);
+        var notaTicketMedio = ObterNotaInterno(ticketMedioCliente, dataInicio, dataUltimaVenda);
         
         var notaDescr = NotasDescricoes[(int)notaTicketMedio];
         // NotasObservacoes has no entry for ZeroEstrelas, so it is indexed at Nota-1. One star
