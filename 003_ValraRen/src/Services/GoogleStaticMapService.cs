@@ -25,7 +25,7 @@ public static class GoogleStaticMapService
     {
         var zoom = options?.Zoom ?? 3;
         var markerSize = options?.MarkerSize ?? eMarkerSize.Tiny;
-        var milisecondsBeforeCallApi = options?.MillisecondsBeforeCallApi ?? 1000;
+        var millisecondsBeforeCallApi = options?.MillisecondsBeforeCallApi ?? 1000;
 
         var mapFromCache = GoogleStaticMapCacheService.GetMapFromCache(locations, mapWidth, mapHeight, zoom, markerSize);
         if (mapFromCache != null)
@@ -35,7 +35,7 @@ public static class GoogleStaticMapService
         }
         
         // The delay honours ct, so a cancelled request throws here before any API call is made.
-        await Task.Delay(milisecondsBeforeCallApi, ct);
+        await Task.Delay(millisecondsBeforeCallApi, ct);
         var apiMap = GetMapFromApi(locations, mapWidth, mapHeight, zoom, markerSize);
         var savedMapInCache = await GoogleStaticMapCacheService.SaveMapInCache(apiMap.ToString(), locations, mapWidth, mapHeight, zoom, markerSize);
 

@@ -251,8 +251,8 @@ namespace ValraRen.Services.Receita
                     var responseStr = await response.Content.ReadAsStringAsync();
                     // Parsed with Newtonsoft even though System.Text.Json is imported, so naming
                     // rules follow Newtonsoft defaults.
-                    var dadosReceitaScapi = Newtonsoft.Json.JsonConvert.DeserializeObject<Services.Receita.ReceitaResponse>(responseStr);
-                    var dadosReceita = DadosReceita.FromReceitaResponse(dadosReceitaScapi);
+                    var receitaResponse = Newtonsoft.Json.JsonConvert.DeserializeObject<Services.Receita.ReceitaResponse>(responseStr);
+                    var dadosReceita = DadosReceita.FromReceitaResponse(receitaResponse);
 
                     return dadosReceita;
                 }

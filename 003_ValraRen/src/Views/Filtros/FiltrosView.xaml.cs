@@ -547,8 +547,8 @@ namespace ValraRen.Views.Filtros
             // rows are added back. Adding first would let the removal wipe the new filters.
             await _virtualDatabase.RemoveFiltrosAsync(filtro => filtro.Tipo == tipoColunaSelecionada);
 
-            var filtrasSelecionados = FiltrosAtuais.Where(f => f.Selecionado).Select(f => new Filtro(f.Entidade.Tipo, f.Entidade.ID, f.Entidade.Nome));
-            await _virtualDatabase.AdicionaFiltrosAsync(filtrasSelecionados);
+            var filtrosSelecionados = FiltrosAtuais.Where(f => f.Selecionado).Select(f => new Filtro(f.Entidade.Tipo, f.Entidade.ID, f.Entidade.Nome));
+            await _virtualDatabase.AdicionaFiltrosAsync(filtrosSelecionados);
 
             AtualizaBotaoSalvarFiltros();
             AtualizaBotaoDesmarcarTodos();

@@ -234,7 +234,7 @@ public partial class ToolTipPedidoControl: System.Windows.Controls.ToolTip, INot
       // checkpoint instead of overwriting the later order.
       _cancellationTokenSource?.Cancel();
       _cancellationTokenSource = new CancellationTokenSource();
-      var _cancellationToken = _cancellationTokenSource.Token;
+      var cancellationToken = _cancellationTokenSource.Token;
 
       // Locals keep the background work on the database and ID that were current when this load
       // started.
@@ -243,7 +243,7 @@ public partial class ToolTipPedidoControl: System.Windows.Controls.ToolTip, INot
 
       Carregando = true;
 
-      _cancellationToken.ThrowIfCancellationRequested();
+      cancellationToken.ThrowIfCancellationRequested();
 
       try
       {
@@ -251,15 +251,15 @@ public partial class ToolTipPedidoControl: System.Windows.Controls.ToolTip, INot
          {
             // An ID missing from Vendas ends the load without error and leaves the previous values
             // in place.
-            if (virtualDatabase.Vendas.FirstOrDefault(Pedido => Pedido.ID == pedidoID) is null)
+            if (virtualDatabase.Vendas.FirstOrDefault(venda => venda.ID == pedidoID) is null)
                return;
 
-            _cancellationToken.ThrowIfCancellationRequested();
+            cancellationToken.ThrowIfCancellationRequested();
 
             var pedido = virtualDatabase.Vendas.First(venda => venda.ID == pedidoID);
             var produtosPedido = virtualDatabase.VendasProduto.Where(x => x.VendaID == pedidoID).ToList();
 
-            _cancellationToken.ThrowIfCancellationRequested();
+            cancellationToken.ThrowIfCancellationRequested();
 
             NumeroPedido = pedido.Nota;
             // The total is the sum of the item values. For example, items of 10.50 and 4.50 give
@@ -273,13 +273,13 @@ public partial class ToolTipPedidoControl: System.Windows.Controls.ToolTip, INot
             QuantidadeProdutos = produtosPedido.Count;
             EhDevolucao = pedido.Devolucao;
 
-            _cancellationToken.ThrowIfCancellationRequested();
+            cancellationToken.ThrowIfCancellationRequested();
 
             // One name is listed per matching order item, in the order of Produtos, joined with ",
             // ". A product on two items appears twice.
             Produtos = string.Join(", ", virtualDatabase.Produtos.Join(produtosPedido, produto => produto.ID, vendaProduto => vendaProduto.ProdutoID, (produto, vendaProduto) => produto.Nome));
 
-            _cancellationToken.ThrowIfCancellationRequested();
+            cancellationToken.ThrowIfCancellationRequested();
          });
 
          // Carregando is cleared only when the load completes. Cancellation and errors leave it
