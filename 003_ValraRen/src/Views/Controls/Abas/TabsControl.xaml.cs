@@ -209,7 +209,7 @@ namespace ValraRen.Views.Controls.Abas
 
             foreach (Control controle in gridConteudo.Children)
             {
-                if ((object)controle == novaAba.ControleAssociado)
+                if (controle == novaAba.ControleAssociado)
                 {
                     continue;
                 }
