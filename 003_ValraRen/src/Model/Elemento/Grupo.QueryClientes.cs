@@ -15,28 +15,28 @@ namespace ValraRen.Model.Elemento
             var grupos = todasAsVendas ? _virtualDatabase.TodosGrupos : _virtualDatabase.Grupos;
             var produtos = todasAsVendas ? _virtualDatabase.TodosProdutos : _virtualDatabase.Produtos;
 
-            var query1 = grupos.Join(produtos, grupo => grupo.ID, produto => produto.GrupoID, 
+            var gruposProdutos = grupos.Join(produtos, grupo => grupo.ID, produto => produto.GrupoID, 
                 (grupo, produto) => new { grupo, produto });
 
             var vendasProdutos = todasAsVendas ? _virtualDatabase.TodasVendasProduto : _virtualDatabase.VendasProduto;
                         
-            var query2 = query1.Join(vendasProdutos, a => a.produto.ID, vendaProduto => vendaProduto.ProdutoID,
+            var gruposProdutosVendasProduto = gruposProdutos.Join(vendasProdutos, a => a.produto.ID, vendaProduto => vendaProduto.ProdutoID,
                 (a, vendaProduto) => new { a, vendaProduto });
 
             var vendas = todasAsVendas ? _virtualDatabase.TodasVendas : _virtualDatabase.Vendas;
 
-            var query3 = query2.Join(vendas, a => a.vendaProduto.VendaID, venda => venda.ID,
+            var gruposProdutosVendas = gruposProdutosVendasProduto.Join(vendas, a => a.vendaProduto.VendaID, venda => venda.ID,
                 (a, venda) => new { a, venda });
 
             var clientes = todasAsVendas ? _virtualDatabase.TodosClientes : _virtualDatabase.Clientes;
 
-            var query4 = query3.Join(clientes, a => a.venda.ClienteID, cliente => cliente.ID,
+            var gruposProdutosVendasClientes = gruposProdutosVendas.Join(clientes, a => a.venda.ClienteID, cliente => cliente.ID,
                 (a, cliente) => new { a, cliente });
 
             // Grouping on the group and customer pair collapses repeated purchases, so each pair
             // appears once however many sale items link them. The grouped sales themselves are
             // discarded.
-            var query = query4.GroupBy(a => new { a.a.a.a.grupo, a.cliente }, a => a.a.venda)
+            var query = gruposProdutosVendasClientes.GroupBy(a => new { a.a.a.a.grupo, a.cliente }, a => a.a.venda)
                 .Select(g => ((Entidade)g.Key.grupo, g.Key.cliente));
 
             return query;
@@ -53,27 +53,27 @@ namespace ValraRen.Model.Elemento
             var grupos = todasAsVendas ? _virtualDatabase.TodosGrupos : _virtualDatabase.GruposForaPeriodo;
             var produtos = todasAsVendas ? _virtualDatabase.TodosProdutos : _virtualDatabase.ProdutosForaPeriodo;
 
-            var query1 = grupos.Join(produtos, grupo => grupo.ID, produto => produto.GrupoID,
+            var gruposProdutos = grupos.Join(produtos, grupo => grupo.ID, produto => produto.GrupoID,
                 (grupo, produto) => new { grupo, produto });
                         
             var vendasProdutos = todasAsVendas ? _virtualDatabase.TodasVendasProduto : _virtualDatabase.VendasProdutoForaPeriodo;
                         
-            var query2 = query1.Join(vendasProdutos, a => a.produto.ID, vendaProduto => vendaProduto.ProdutoID,
+            var gruposProdutosVendasProduto = gruposProdutos.Join(vendasProdutos, a => a.produto.ID, vendaProduto => vendaProduto.ProdutoID,
                 (a, vendaProduto) => new { a, vendaProduto });
 
             var vendas = todasAsVendas ? _virtualDatabase.TodasVendas : _virtualDatabase.VendasForaPeriodo;
 
-            var query3 = query2.Join(vendas, a => a.vendaProduto.VendaID, venda => venda.ID,
+            var gruposProdutosVendas = gruposProdutosVendasProduto.Join(vendas, a => a.vendaProduto.VendaID, venda => venda.ID,
                 (a, venda) => new { a, venda });
 
             var clientes = todasAsVendas ? _virtualDatabase.TodosClientes : _virtualDatabase.ClientesForaPeriodo;
 
-            var query4 = query3.Join(clientes, a => a.venda.ClienteID, cliente => cliente.ID,
+            var gruposProdutosVendasClientes = gruposProdutosVendas.Join(clientes, a => a.venda.ClienteID, cliente => cliente.ID,
                 (a, cliente) => new { a, cliente });
             
             // Both bounds are inclusive, so equal dates keep a single day. A start after the end
             // yields nothing.
-            var query = query4.Where(a => a.a.venda.Emissao >= dataInicial && a.a.venda.Emissao <= dataFinal)
+            var query = gruposProdutosVendasClientes.Where(a => a.a.venda.Emissao >= dataInicial && a.a.venda.Emissao <= dataFinal)
                 .Select(a => ((Entidade)a.a.a.a.grupo, a.cliente)).Distinct();
 
             return query;

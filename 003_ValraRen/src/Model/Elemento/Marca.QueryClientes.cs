@@ -21,28 +21,28 @@ public partial class Marca : IElemento, IElementoFiltro
 
         // Every step is an inner join, so brands without products, and products, lines or sales
         // without a match further along, drop out.
-        var queryResultante1 = queryMarca.Join(queryProduto,
+        var marcasProdutos = queryMarca.Join(queryProduto,
                         marca => marca.ID,
                         produto => produto.MarcaID,
                         (marca, produto) => new { marca, produto });
 
         var queryVendaProduto = todasAsVendas ? _virtualDatabase.TodasVendasProduto : _virtualDatabase.VendasProduto;
 
-        var queryResultante2 = queryResultante1.Join(queryVendaProduto,
+        var marcasVendasProduto = marcasProdutos.Join(queryVendaProduto,
                a => a.produto.ID,
                vendaProduto => vendaProduto.ProdutoID,
                (a, vendaProduto) => new { a, vendaProduto });
 
         var queryVenda = todasAsVendas ? _virtualDatabase.TodasVendas : _virtualDatabase.Vendas;
 
-        var queryResultante3 = queryResultante2.Join(queryVenda,
+        var marcasVendas = marcasVendasProduto.Join(queryVenda,
                 a => a.vendaProduto.VendaID,
                 venda => venda.ID,
                 (a, venda) => new { a, venda });
 
         var queryCliente = todasAsVendas ? _virtualDatabase.TodosClientes : _virtualDatabase.Clientes;
 
-        var queryResultante4 = queryResultante3.Join(queryCliente,
+        var marcasClientes = marcasVendas.Join(queryCliente,
                 a => a.venda.ClienteID,
                 cliente => cliente.ID,
                 (a, cliente) => new { a, cliente });
@@ -51,10 +51,8 @@ public partial class Marca : IElemento, IElementoFiltro
         // lines link them. Key equality uses the Equals of Cliente and Marca, so duplicates
         // collapse only where those compare equal. The sale selected as group element is never
         // read.
-        var queryResultante5 = queryResultante4.GroupBy(a => new { a.cliente, a.a.a.a.marca }, a => a.a.venda)
+        return marcasClientes.GroupBy(a => new { a.cliente, a.a.a.a.marca }, a => a.a.venda)
                                             .Select(g => ((Entidade)g.Key.marca, g.Key.cliente));
-
-        return queryResultante5;
     }
 
     public IEnumerable<(Entidade entidade, VirtualDatabase.DataModel.Cliente cliente)> GetQueryClientes(DateOnly dataInicial, DateOnly dataFinal)
@@ -68,21 +66,21 @@ public partial class Marca : IElemento, IElementoFiltro
         var queryMarca = todasAsVendas ? _virtualDatabase.TodasMarcas : _virtualDatabase.MarcasForaPeriodo;
         var queryProduto = todasAsVendas ? _virtualDatabase.TodosProdutos : _virtualDatabase.ProdutosForaPeriodo;
 
-        var queryResultante1 = queryMarca.Join(queryProduto,
+        var marcasProdutos = queryMarca.Join(queryProduto,
                         marca => marca.ID,
                         produto => produto.MarcaID,
                         (marca, produto) => new { marca, produto });
 
         var queryVendaProduto = todasAsVendas ? _virtualDatabase.TodasVendasProduto : _virtualDatabase.VendasProdutoForaPeriodo;
 
-        var queryResultante2 = queryResultante1.Join(queryVendaProduto,
+        var marcasVendasProduto = marcasProdutos.Join(queryVendaProduto,
                a => a.produto.ID,
                vendaProduto => vendaProduto.ProdutoID,
                (a, vendaProduto) => new { a, vendaProduto });
 
         var queryVenda = todasAsVendas ? _virtualDatabase.TodasVendas : _virtualDatabase.VendasForaPeriodo;
 
-        var queryResultante3 = queryResultante2.Join(queryVenda,
+        var marcasVendas = marcasVendasProduto.Join(queryVenda,
                 a => a.vendaProduto.VendaID,
                 venda => venda.ID,
                 (a, venda) => new { a, venda });
@@ -91,7 +89,7 @@ public partial class Marca : IElemento, IElementoFiltro
 
         // The date filter runs after all joins and includes both ends, so a sale issued on
         // dataInicial or dataFinal counts. If dataInicial is after dataFinal, nothing is returned.
-        var queryResultante4 = queryResultante3.Join(queryCliente,
+        var marcasClientes = marcasVendas.Join(queryCliente,
                 a => a.venda.ClienteID,
                 cliente => cliente.ID,
                 (a, cliente) => new { a, cliente })
@@ -99,9 +97,7 @@ public partial class Marca : IElemento, IElementoFiltro
 
         // With no grouping here, a client and brand pair repeats once for every matching sale line
         // in the range.
-        var queryResultante5 = queryResultante4.Select(g => ((Entidade)g.a.a.a.marca, g.cliente));
-
-        return queryResultante5;
+        return marcasClientes.Select(g => ((Entidade)g.a.a.a.marca, g.cliente));
     }
 
 }

@@ -26,32 +26,32 @@ namespace ValraRen.Model
 
 				// Inner joins drop categories with no products, products never sold, and sales
 				// with no matching customer.
-				var queryPC1x = from pc1 in produtosCampos1
+				var produtosCampos1Produtos = from pc1 in produtosCampos1
 								join p in produtos on pc1.ID equals p.Campo1ID
 								select new { produtoCampo1 = pc1, produto = p };
 
 				IEnumerable<global::ValraRen.VirtualDatabase.DataModel.VendaProduto> vendasProduto = todasAsVendas ? _virtualDatabase.TodasVendasProduto : _virtualDatabase.VendasProduto;
 
-				var queryPxVP = from px in queryPC1x
+				var produtosCampos1VendasProduto = from px in produtosCampos1Produtos
 								join vp in vendasProduto on px.produto.ID equals vp.ProdutoID
 								select new { px, vendaProduto = vp };
 
 				IEnumerable<global::ValraRen.VirtualDatabase.DataModel.Venda> baseVendas = todasAsVendas ? _virtualDatabase.TodasVendas : _virtualDatabase.Vendas;
 
-				var queryVxC = from pxvp in queryPxVP
+				var produtosCampos1Vendas = from pxvp in produtosCampos1VendasProduto
 							   join v in baseVendas on pxvp.vendaProduto.VendaID equals v.ID
 							   select new { pxvp, venda = v };
 
 				IEnumerable<VirtualDatabase.DataModel.Cliente> clientes = todasAsVendas ? _virtualDatabase.TodosClientes : _virtualDatabase.Clientes;
 
-				var queryVCx = from vxc in queryVxC
+				var produtosCampos1Clientes = from vxc in produtosCampos1Vendas
 							   join c in clientes on vxc.venda.ClienteID equals c.ID
 							   select new { vxc, cliente = c };
 
 				// Grouping collapses repeated purchases, so a customer who bought several items in
 				// one category appears once for it; keys compare by the category and customer
 				// references.
-				var queryGroupBy = from rvc in queryVCx
+				var queryGroupBy = from rvc in produtosCampos1Clientes
 								   group rvc.vxc.venda by new
 								   {
 									   produtoCampo1 = rvc.vxc.pxvp.px.produtoCampo1,

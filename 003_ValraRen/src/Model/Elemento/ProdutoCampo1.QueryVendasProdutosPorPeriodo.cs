@@ -17,13 +17,13 @@ public partial class ProdutoCampo1 : IElemento, IElementoFiltro
 
         // Inner joins drop products without a matching Campo1ID and classifications with no
         // products.
-        var query1 = produtosCampos1
+        var produtosCampos1Produtos = produtosCampos1
             .Join(produtos, ProdutoCampo1 => ProdutoCampo1.ID, produto => produto.Campo1ID,
             (ProdutoCampo1, produto) => new { ProdutoCampo1, produto });
 
         IEnumerable<VendaProduto> vendasProdutos = !todasAsVendas ? _virtualDatabase.VendasProdutoForaPeriodo : _virtualDatabase.TodasVendasProduto;
 
-        var query2 = query1
+        var produtosCampos1VendasProduto = produtosCampos1Produtos
             .Join(vendasProdutos, a => a.produto.ID, vendaProduto => vendaProduto.ProdutoID,
             (a, vendaProduto) => new { a, vendaProduto });
 
@@ -32,35 +32,31 @@ public partial class ProdutoCampo1 : IElemento, IElementoFiltro
         // The date filter applies in both modes, so with todasAsVendas true only sales whose
         // Emissao lies between dataInicial and dataFinal inclusive are returned; both bounds are
         // compared as DateOnly, so whole days count.
-        var query3 = query2
+        return produtosCampos1VendasProduto
             .Join(vendas, a => a.vendaProduto.VendaID, venda => venda.ID,
             (a, venda) => new { a, venda })
             .Where(a => a.venda.Emissao >= dataInicial && a.venda.Emissao <= dataFinal)
             .Select(a => ((ValraRen.VirtualDatabase.DataModel.Entidade)a.a.a.ProdutoCampo1, a.a.vendaProduto));
-
-        return query3;
     }
 
     public IEnumerable<(Entidade entidade, VendaProduto vendaProduto)> GetQueryVendasProdutos(IEnumerable<Venda> vendas, IEnumerable<VendaProduto> vendasProdutos)
     {
         // The classification and product sources are always the ForaPeriodo sets here, whatever
         // the given sales cover.
-        var query1 = _virtualDatabase.ProdutosCampos1ForaPeriodo
+        var produtosCampos1Produtos = _virtualDatabase.ProdutosCampos1ForaPeriodo
             .Join(_virtualDatabase.ProdutosForaPeriodo, ProdutoCampo1 => ProdutoCampo1.ID, produto => produto.Campo1ID,
             (ProdutoCampo1, produto) => new { ProdutoCampo1, produto });
 
-        var query2 = query1
+        var produtosCampos1VendasProduto = produtosCampos1Produtos
             .Join(vendasProdutos, a => a.produto.ID, vendaProduto => vendaProduto.ProdutoID,
             (a, vendaProduto) => new { a, vendaProduto });
 
         // Unlike the other overload, no date filter is applied; the caller's sales decide the
         // range.
-        var query3 = query2
+        return produtosCampos1VendasProduto
             .Join(vendas, a => a.vendaProduto.VendaID, venda => venda.ID,
             (a, venda) => new { a, venda })
             .Select(a => ((ValraRen.VirtualDatabase.DataModel.Entidade)a.a.a.ProdutoCampo1, a.a.vendaProduto));
-
-        return query3;
     }
 
     public IEnumerable<(Entidade entidade, VirtualDatabase.DataModel.Cliente cliente)> GetQueryClientes()
