@@ -954,15 +954,13 @@ public class TipoOperacao : IElemento, IElementoFiltro
                 (a, cliente) => new { a, cliente }
             );
 
-        var query2 = query
+        return query
             .Select(a => new
             {
                 entidade = (Entidade)a.a.TipoOperacao,
                 cliente = a.cliente
             })
             .Select(a => (a.entidade, a.cliente));
-    
-        return query2;
     }
 
     #endregion
