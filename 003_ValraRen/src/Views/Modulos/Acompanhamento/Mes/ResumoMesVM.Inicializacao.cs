@@ -234,7 +234,7 @@ namespace ValraRen.Views.Modulos.Acompanhamento.Mes
         return;
       }
 
-      (obj.Visual as RoundedRectangleGeometry)!.Fill = new SolidColorPaint(SKColor.Parse(Convert.ToString(Application.Current.FindResource(
+      obj.Visual.Fill = new SolidColorPaint(SKColor.Parse(Convert.ToString(Application.Current.FindResource(
         obj.Index == _seriesVendasUltimosMeses.Count - 1 ? "CorPadrao" : "CorPadraoLight"))));
     }
 

@@ -214,7 +214,7 @@ namespace ValraRen.Views.Modulos.Acompanhamento.Metas
             {
                 var token = SessionSettings.Token ?? throw new Exception("Token obrigatório");
                 await MetaServices.Delete(e.MetaID, token);
-                (Window.GetWindow(sender as DependencyObject) as Window)?.Close();
+                Window.GetWindow(sender as DependencyObject)?.Close();
                 await Atualiza();
             }
             catch (Exception ex)

@@ -302,7 +302,7 @@ namespace ValraRen.Views.Modulos.Historico.EvolucaoVendas
       {
         // Exact float equality. A recomputed value differing only in the last bit still raises a
         // change.
-        if ((double) this._crescimentoPercentualMedio == (double) value)
+        if (this._crescimentoPercentualMedio == value)
           return;
         this._crescimentoPercentualMedio = value;
         this.OnPropertyChanged(new PropertyChangedEventArgs("CrescimentoMedioFormatado"));

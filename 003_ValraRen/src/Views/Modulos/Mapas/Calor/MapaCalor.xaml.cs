@@ -194,7 +194,7 @@ namespace ValraRen.Views.Modulos.Mapas.Calor
                 // are then reset with null, and the choice is saved as the default for the next
                 // start.
                 TipoMapa = BotaoSelecaoVisualizar.TipoSelecao;
-                FiltrosRapidosAlterados?.Invoke(this, new FiltrosSelecionadosRelatorioEventArgs((List<Cyreren.Services.Model.Filtro>)null));
+                FiltrosRapidosAlterados?.Invoke(this, new FiltrosSelecionadosRelatorioEventArgs(null));
                 
                 var prefs = Preferencias.GetPreferencias();
                 prefs.Desempenho_Mapa_Calor_Tipo = TipoMapa;

@@ -133,7 +133,7 @@ namespace ValraRen.Views.Modulos.Acompanhamento.Metas.Factories
 
                 // Cálculo do total das vendas dos elementos fornecidos.
                 return valorElemento.GetTotalPorEntidade(elementoFiltro, dataInicial, dataFinal, true)
-                    .ToDictionary(x => x.Key.Nome, x => (decimal)Convert.ToDecimal(x.Value));
+                    .ToDictionary(x => x.Key.Nome, x => Convert.ToDecimal(x.Value));
 
             } 
             

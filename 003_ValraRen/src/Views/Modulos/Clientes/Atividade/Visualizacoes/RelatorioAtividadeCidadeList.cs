@@ -185,7 +185,7 @@ public class RelatorioAtividadeCidadeList
                 Margem = (float)g.SomaRentabilidade / (float)g.SomaValor,
                 TicketMedio = g.SomaValor / g.ContagemVendas,
                 PrecoMedioProduto = g.SomaValor / (decimal)g.SomaQuantidade,
-                TempoDeVida = (int)(g.UltimaVenda.DayNumber - g.PrimeiraVenda.DayNumber)
+                TempoDeVida = g.UltimaVenda.DayNumber - g.PrimeiraVenda.DayNumber
             })
             .OrderBy(g => g.UltimaVenda);
     }
