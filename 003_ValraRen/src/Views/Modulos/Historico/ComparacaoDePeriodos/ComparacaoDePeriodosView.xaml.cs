@@ -725,9 +725,7 @@ namespace ValraRen.Views.Modulos.Historico.ComparacaoDePeriodos
                     List<Filtro> filtroDataGrid = new List<Filtro>();
                     foreach ((int ObjetoId, string Nome) filtro in item.Entidade.Filtros)
                     {
-                        var objetoId = (int)filtro.ObjetoId;
-                        var nome = (string)filtro.Nome;
-                        filtroDataGrid.Add(new Filtro(tipoBanco.Value, objetoId, nome));
+                        filtroDataGrid.Add(new Filtro(tipoBanco.Value, filtro.ObjetoId, filtro.Nome));
                     }
                     return filtroDataGrid;
                 })
