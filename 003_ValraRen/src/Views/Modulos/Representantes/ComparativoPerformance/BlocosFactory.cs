@@ -298,7 +298,7 @@ public class BlocosFactory
         // across 40 orders gives 300. How a zero count is handled is left to
         // CalculadoraKPI.TicketMedio.
         var ticketMedioGeral = CalculadoraKPI.TicketMedio(VendasProdutosSemDevolucao.Sum(x => x.Valor), VendasSemDevolucao.Count);
-        var tickerMedioGeralPeriodoAnterior = CalculadoraKPI.TicketMedio(VendasProdutosPeriodoAnteriorSemDevolucao.Sum(x => x.Valor), VendasPeriodoAnteriorSemDevolucao.Count);
+        var ticketMedioGeralPeriodoAnterior = CalculadoraKPI.TicketMedio(VendasProdutosPeriodoAnteriorSemDevolucao.Sum(x => x.Valor), VendasPeriodoAnteriorSemDevolucao.Count);
 
         // The per-rep ranking takes the same filtered sets, so each rep's ticket uses the same
         // base as the overall figure.
@@ -325,7 +325,7 @@ public class BlocosFactory
             Imagem = Application.Current.TryFindResource("IconeTicketMedio") as ImageSource,
             Titulo = "Ticket Médio",
             Valor = Convert.ToDouble(ticketMedioGeral),
-            Crescimento = CalculadoraKPI.Evolucao(ticketMedioGeral, tickerMedioGeralPeriodoAnterior),
+            Crescimento = CalculadoraKPI.Evolucao(ticketMedioGeral, ticketMedioGeralPeriodoAnterior),
             FormatoValor = eFormatoValor.Dinheiro,
             Itens = itens.ToList(),
             CorGrafico = "#FF33C4B5".ToBrush(),

@@ -255,8 +255,8 @@ namespace ValraRen.Views.Modulos.Analise.TotaisDeVendas.Visualizacoes
             {
                 RentabilidadeHeader = new ColunaTotal("Rentabilidade", totalRentabilidade.FormatAsMoney(), eEstiloTotalColuna.Dinheiro, eCorDestaque.Valor);
 
-                var percentualTotalRentabiblidade = exibeFiltrado ? repositorioVisivel.Sum(r => r.RentabilidadePercentual) : 1;
-                RentabilidadePercentualHeader = new ColunaTotal("% Rentabilidade", percentualTotalRentabiblidade.FormatAsPercentage(), eEstiloTotalColuna.Percentual, eCorDestaque.Valor);
+                var percentualTotalRentabilidade = exibeFiltrado ? repositorioVisivel.Sum(r => r.RentabilidadePercentual) : 1;
+                RentabilidadePercentualHeader = new ColunaTotal("% Rentabilidade", percentualTotalRentabilidade.FormatAsPercentage(), eEstiloTotalColuna.Percentual, eCorDestaque.Valor);
             }
 
             // Margin needs both valor and rentabilidade.

@@ -224,9 +224,9 @@ namespace ValraRen.Views.Modulos.Analise.TotaisDeVendas.Visualizacoes
 
             int pedidos = list.Count;
             // Only exactly one uses the singular, so zero orders reads as plural.
-            string descPedidosDesc = pedidos == 1 ? "pedido" : "pedidos";
+            string descricaoPedidos = pedidos == 1 ? "pedido" : "pedidos";
 
-            NotaHeader = new ColunaTotal("Pedido", $"{pedidos.FormatAsNumeric()} {descPedidosDesc}");
+            NotaHeader = new ColunaTotal("Pedido", $"{pedidos.FormatAsNumeric()} {descricaoPedidos}");
 
             int clientes = list.Select(r => r.ClienteID).Distinct().Count();
             // DescricaoTipo gets plural only for more than one, so zero and one both use the
@@ -272,11 +272,11 @@ namespace ValraRen.Views.Modulos.Analise.TotaisDeVendas.Visualizacoes
 
             if (VirtualDatabase.PossuiQuilos)
             {
-                string quilosDescricaoDescricao = VirtualDatabase.DescricaoTipoPlural(Cyreren.Services.Model.eTipo.Quilos);
+                string quilosDescricao = VirtualDatabase.DescricaoTipoPlural(Cyreren.Services.Model.eTipo.Quilos);
                 double quilosTotal = VirtualDatabase.PossuiQuilos ? list.Sum(r => r.Quilos) : 0;
-                QuilosHeader = new ColunaTotal(quilosDescricaoDescricao, quilosTotal.FormatAsNumericWithDecimalPlaces(2), eEstiloTotalColuna.Numerico, eCorDestaque.Valor);
+                QuilosHeader = new ColunaTotal(quilosDescricao, quilosTotal.FormatAsNumericWithDecimalPlaces(2), eEstiloTotalColuna.Numerico, eCorDestaque.Valor);
                 float quilosPercentual = MostraPercentual ? list.Sum(r => r.QuilosPercentual) : 1;
-                QuilosPercentualHeader = new ColunaTotal($"% {quilosDescricaoDescricao}", quilosPercentual.FormatAsPercentage(), eEstiloTotalColuna.Percentual, eCorDestaque.Valor);
+                QuilosPercentualHeader = new ColunaTotal($"% {quilosDescricao}", quilosPercentual.FormatAsPercentage(), eEstiloTotalColuna.Percentual, eCorDestaque.Valor);
             }
 
             if (VirtualDatabase.PossuiLitros)

@@ -144,11 +144,11 @@ public partial class AberturasControl : INotifyPropertyChanged
 
         // A customer counts as retained when their sales fall on more than one distinct emission
         // date; several sales on the same day still count as one day.
-        var quantidadeRentencoes = (from clienteBanco in database.TodosClientes join clienteRepresentante in clientesAbertos on clienteBanco.ID equals clienteRepresentante.ID join venda in database.TodasVendas on clienteBanco.ID equals venda.ClienteID group venda.Emissao by clienteBanco into g select new { cliente = g.Key, Dias = g.Distinct().Count() } into g where g.Dias > 1 select g).Count();
+        var quantidadeRetencoes = (from clienteBanco in database.TodosClientes join clienteRepresentante in clientesAbertos on clienteBanco.ID equals clienteRepresentante.ID join venda in database.TodasVendas on clienteBanco.ID equals venda.ClienteID group venda.Emissao by clienteBanco into g select new { cliente = g.Key, Dias = g.Distinct().Count() } into g where g.Dias > 1 select g).Count();
 
         // The rate is a fraction from 0 to 1, not a percentage: 3 retained out of 12 opened gives
         // 0.25.
-        return Convert.ToSingle(quantidadeRentencoes) / totalClientesAbertos;
+        return Convert.ToSingle(quantidadeRetencoes) / totalClientesAbertos;
     }
 
     private async Task<List<(Cliente, DateOnly UltimoDiaPositivado)>> GetClientesAbertos(int representanteID)

@@ -343,13 +343,13 @@ public partial class NovidadesControl : INotifyPropertyChanged
 
                 // States with any sale on an earlier date, reached through every city and client of
                 // the state. One earlier sale anywhere in the state excludes it.
-                var estadosComVendasAteriores = estadosNovos.Join(_virtualDatabase.CidadesForaPeriodo, estado => estado.ID, cidade => cidade.EstadoID, (estado, cidade) => new { estado, cidade })
+                var estadosComVendasAnteriores = estadosNovos.Join(_virtualDatabase.CidadesForaPeriodo, estado => estado.ID, cidade => cidade.EstadoID, (estado, cidade) => new { estado, cidade })
                     .Join(_virtualDatabase.ClientesForaPeriodo, a => a.cidade.ID, cliente => cliente.CidadeID, (a, cliente) => new { a.estado, a.cidade, cliente })
                     .Join(_virtualDatabase.VendasForaPeriodo
                         .Where(x => x.Emissao < data), a => a.cliente.ID,
                         venda => venda.ClienteID, (a, venda) => a.estado.ID).Distinct().ToArray();
 
-                EstadosNovos = estadosNovos.Where(x => !estadosComVendasAteriores.Contains(x.ID)).ToList();
+                EstadosNovos = estadosNovos.Where(x => !estadosComVendasAnteriores.Contains(x.ID)).ToList();
             }),
             Task.Run(() =>
             {
