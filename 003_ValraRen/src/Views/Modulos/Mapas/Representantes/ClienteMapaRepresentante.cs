@@ -78,7 +78,7 @@ namespace ValraRen.Views.Modulos.Mapas.Representantes
 
                 // Each group holds one row per product line, not per order, so the order count
                 // must use distinct sale IDs.
-                var clientesM = clientes
+                var clientesMapa = clientes
                     .Select(g => new
                         {
                             g,
@@ -125,7 +125,7 @@ namespace ValraRen.Views.Modulos.Mapas.Representantes
                             DiasEntrePedidos = Convert.ToInt32(CalculadoraKPI.FrequenciaCompraEmDias(a.a.a.pedidos, a.dataPrimeiraVenda, a.a.a.a.dataUltimaVenda))
                     
                 });
-                return clientesM;
+                return clientesMapa;
             });
         }
 

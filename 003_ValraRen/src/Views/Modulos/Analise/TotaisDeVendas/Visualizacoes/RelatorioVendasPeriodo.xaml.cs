@@ -1125,11 +1125,11 @@ namespace ValraRen.Views.Modulos.Analise.TotaisDeVendas.Visualizacoes
 
         private void DataGrid_SelectionChanged(object sender, SelectionChangedEventArgs e)
         {
-            var o = sender as DataGrid;
-            if (o == null)
+            var grid = sender as DataGrid;
+            if (grid == null)
                 return;
 
-            var selecionados = o.SelectedItems.Cast<RelatorioVendasPeriodoList>()?.ToList();
+            var selecionados = grid.SelectedItems.Cast<RelatorioVendasPeriodoList>()?.ToList();
 
             if (selecionados == null || selecionados.Count == 0)
             {

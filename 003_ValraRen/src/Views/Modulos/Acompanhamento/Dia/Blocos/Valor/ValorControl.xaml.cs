@@ -130,12 +130,12 @@ namespace ValraRen.Views.Modulos.Acompanhamento.Dia.Blocos.Valor
             // The window runs from 20 days before dia through dia itself, so it covers 21 days
             // (three weeks), and each day is its own Periodo because the selector maps a date to a
             // one-day range.
-            var last2Month = EvolucaoServices.GetEvolucao(database, dia.AddDays(-20), dia, data => new Periodo(data, data), valor).ToList();
+            var evolucaoUltimosDias = EvolucaoServices.GetEvolucao(database, dia.AddDays(-20), dia, data => new Periodo(data, data), valor).ToList();
 
-            UltimosDias = last2Month.Select(x => x.periodo).ToArray();
+            UltimosDias = evolucaoUltimosDias.Select(x => x.periodo).ToArray();
 
-            CarregaLabels(last2Month.Select(x => x.periodo));
-            CarregaSeries(last2Month.Select(x => x.valor));
+            CarregaLabels(evolucaoUltimosDias.Select(x => x.periodo));
+            CarregaSeries(evolucaoUltimosDias.Select(x => x.valor));
 
             void CarregaLabels(IEnumerable<Periodo> periodos)
             {
