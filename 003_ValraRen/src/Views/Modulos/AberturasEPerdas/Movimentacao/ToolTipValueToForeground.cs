@@ -14,19 +14,19 @@ namespace ValraRen.Views.Modulos.AberturasEPerdas.Movimentacao
             if (value == null)
                 return System.Windows.Application.Current.FindResource("Texto") as System.Windows.Media.SolidColorBrush;
 
-            string mytext = value.ToString();
+            string texto = value.ToString();
 
-            if (mytext == null)
+            if (texto == null)
                 return System.Windows.Application.Current.FindResource("Texto") as System.Windows.Media.SolidColorBrush;
 
-            if (mytext.Length == 0)
+            if (texto.Length == 0)
                 return System.Windows.Application.Current.FindResource("Texto") as System.Windows.Media.SolidColorBrush;
 
             // Only the first character is checked, so a value like "-0" still gets the negative
             // brush.
-            if (mytext.Substring(0, 1) == "-")
+            if (texto.Substring(0, 1) == "-")
                 return System.Windows.Application.Current.FindResource("CorEvolucaoNegativaSolid") as System.Windows.Media.SolidColorBrush;
-            else if (mytext.Substring(0, 1) == "+")
+            else if (texto.Substring(0, 1) == "+")
                 return System.Windows.Application.Current.FindResource("CorEvolucaoPositivaSolid") as System.Windows.Media.SolidColorBrush;
             else
                 return System.Windows.Application.Current.FindResource("CorEvolucaoNeutraSolid") as System.Windows.Media.SolidColorBrush;
