@@ -73,8 +73,8 @@ public class MetaAndamentoValorUsuarioFactory : MetaAndamentoFactory
             Prazo = metaResponse.DataFim,
             PercentualPrazoAtingido = MetaAndamentoFactory.GetPercentualPrazoAtingido(metaResponse, data),
             DiasParaPrazoFinal = data.DiasAte(metaResponse.DataFim),
-            StatusPrazo = (eStatusPrazo)(data < metaResponse.DataInicio ? 0 : 
-                data <= metaResponse.DataFim ? 1 : 2),
+            StatusPrazo = (data < metaResponse.DataInicio ? eStatusPrazo.NaoIniciado : 
+                data <= metaResponse.DataFim ? eStatusPrazo.EmAndamento : eStatusPrazo.Finalizado),
             GraficoSeries = grafico.HasValue ? grafico.Value.Item1 : null,
             GraficoXAxes = grafico.HasValue ? grafico.Value.Item2 : null,
             GraficoYAxes = grafico.HasValue ? grafico.Value.Item3 : null,
