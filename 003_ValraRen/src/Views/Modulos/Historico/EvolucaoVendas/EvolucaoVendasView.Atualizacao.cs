@@ -104,9 +104,9 @@ namespace ValraRen.Views.Modulos.Historico.EvolucaoVendas
 
                 Log.Information("[Evolução de Vendas]: Carregado com sucesso");
             }
-            catch (Exception r)
+            catch (Exception ex)
             {
-                Log.Error(r, "[Evolução de Vendas]: Erro");
+                Log.Error(ex, "[Evolução de Vendas]: Erro");
             }
             finally
             {

@@ -329,10 +329,10 @@ public partial class DadosContatoControl              : UserControl,
     private static string[] GetTelefones(string telefone)
     {
 #pragma warning disable MA0147
-        string FormatarTelefone(string d)
+        string FormatarTelefone(string numero)
         {
             // Leading zeros are stripped before the digits are counted.
-            var digits = d.RemoveNonNumeric().Replace(" ", "").TrimStart('0');
+            var digits = numero.RemoveNonNumeric().Replace(" ", "").TrimStart('0');
 
             // Ten digits use "00 0000-0000", e.g. "1133334444" gives "11 3333-4444". Eleven digits
             // use "00 00000-0000", e.g. "11987654321" gives "11 98765-4321".
@@ -342,7 +342,7 @@ public partial class DadosContatoControl              : UserControl,
                 return Convert.ToUInt64(digits).ToString("00 00000-0000");
             // Any other length keeps the original text, only turning parentheses into spaces: "+55
             // (11) 3333-4444" gives "+55 11 3333-4444".
-            return d.Replace("(", " ")
+            return numero.Replace("(", " ")
                     .Replace(")", " ")
                     .Replace("  ", " ")
                     .Trim();
