@@ -1316,13 +1316,13 @@ namespace ValraRen.Views.Modulos.Clientes.CurvaABC.Visualizacoes
                 var pesquisaveis = typeof(RelatorioCurvaABCClienteList).GetProperties()
                    .Where(p => Attribute.IsDefined(p, typeof(PesquisavelNaView)));
 
-                var bh = new BuscaHelper(termo);
+                var busca = new BuscaHelper(termo);
                 foreach (var item in _repositorio)
                 {
                     // Null property values become empty strings, so a missing field never throws
                     // and simply does not match.
                     var valores = pesquisaveis.Select(x => x.GetValue(item)?.ToString() ?? "").ToArray();
-                    item.Visivel = bh.EhVisivel(valores);
+                    item.Visivel = busca.EhVisivel(valores);
                 }
             }
 

@@ -185,8 +185,8 @@ namespace ValraRen.Views.Modulos.AberturasEPerdas.AberturaClientes.Controles.Gra
                 // openings joins to null and sums to 0. A period with several openings sums them
                 // all.
                 return from periodo in todosOsPeriodos
-                       join abertura in aberturas on periodo equals abertura.Periodo into tmp
-                       from final in tmp.DefaultIfEmpty()
+                       join abertura in aberturas on periodo equals abertura.Periodo into aberturasDoPeriodo
+                       from final in aberturasDoPeriodo.DefaultIfEmpty()
                        group final by periodo into g
                        select new AberturasPorPeriodo
                        {
