@@ -248,8 +248,7 @@ public partial class MapaAtividade : UserControl, IModulo, IDisposable, INotifyP
             return false;
 
         var dataPermitida = DateTime.Today.AddDays(-1).ToDateOnly();
-        var isOldDatetime = dateTime < dataPermitida;
-        return isOldDatetime;
+        return dateTime < dataPermitida;
     }
 
     private void UserControl_Unloaded(object sender, RoutedEventArgs e)
