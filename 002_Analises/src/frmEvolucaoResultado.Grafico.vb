@@ -262,12 +262,12 @@ Partial Class frmEvolucaoResultado
             ' 291–430. Anything past 430 is not shown.
             ' For example, a 200-character text gives two lines: 1–150 and 151–200.
             If Mid(yInvestiga_ListHelpCampo, 291, 140) <> "" Then
-                textBox = graph.addTitle("Evolução das vendas em valores" & vbLf & vbLf & Mid(yInvestiga_ListHelpCampo, 1, 150) & vbLf & Mid(yInvestiga_ListHelpCampo, 151, 140) & vbLf & Mid(yInvestiga_ListHelpCampo, 291, 140) & vbLf & vbLf & xDescricaoGrafico11c, "arial.ttf", 9)
+                textBox = graph.addTitle("Evolução das vendas em valores" & vbLf & vbLf & Mid(yInvestiga_ListHelpCampo, 1, 150) & vbLf & Mid(yInvestiga_ListHelpCampo, 151, 140) & vbLf & Mid(yInvestiga_ListHelpCampo, 291, 140) & vbLf & vbLf & xDescricaoGrafico11c, "arial.ttf", TAMANHO_FONTE_GRAFICO)
             Else
                 If Mid(yInvestiga_ListHelpCampo, 151, 140) <> "" Then
-                    textBox = graph.addTitle("Evolução das vendas em valores" & vbLf & vbLf & Mid(yInvestiga_ListHelpCampo, 1, 150) & vbLf & Mid(yInvestiga_ListHelpCampo, 151, 140) & vbLf & xDescricaoGrafico11c, "arial.ttf", 9)
+                    textBox = graph.addTitle("Evolução das vendas em valores" & vbLf & vbLf & Mid(yInvestiga_ListHelpCampo, 1, 150) & vbLf & Mid(yInvestiga_ListHelpCampo, 151, 140) & vbLf & xDescricaoGrafico11c, "arial.ttf", TAMANHO_FONTE_GRAFICO)
                 Else
-                    textBox = graph.addTitle("Evolução das vendas em valores" & vbLf & vbLf & Mid(yInvestiga_ListHelpCampo, 1, 150) & vbLf & xDescricaoGrafico11c, "arial.ttf", 9)
+                    textBox = graph.addTitle("Evolução das vendas em valores" & vbLf & vbLf & Mid(yInvestiga_ListHelpCampo, 1, 150) & vbLf & xDescricaoGrafico11c, "arial.ttf", TAMANHO_FONTE_GRAFICO)
                 End If
             End If
             ' textBox is set only inside these branches, so this call must stay inside them.
@@ -276,59 +276,59 @@ Partial Class frmEvolucaoResultado
 
         ElseIf cmbTipo.Text = "Rentabilidade" Then
             If Mid(yInvestiga_ListHelpCampo, 291, 140) <> "" Then
-                textBox = graph.addTitle("Evolução das vendas em rentabilidade" & vbLf & vbLf & Mid(yInvestiga_ListHelpCampo, 1, 150) & vbLf & Mid(yInvestiga_ListHelpCampo, 151, 140) & vbLf & Mid(yInvestiga_ListHelpCampo, 291, 140) & vbLf & vbLf & xDescricaoGrafico11c, "arial.ttf", 9)
+                textBox = graph.addTitle("Evolução das vendas em rentabilidade" & vbLf & vbLf & Mid(yInvestiga_ListHelpCampo, 1, 150) & vbLf & Mid(yInvestiga_ListHelpCampo, 151, 140) & vbLf & Mid(yInvestiga_ListHelpCampo, 291, 140) & vbLf & vbLf & xDescricaoGrafico11c, "arial.ttf", TAMANHO_FONTE_GRAFICO)
             Else
                 If Mid(yInvestiga_ListHelpCampo, 151, 140) <> "" Then
-                    textBox = graph.addTitle("Evolução das vendas em rentabilidade" & vbLf & vbLf & Mid(yInvestiga_ListHelpCampo, 1, 150) & vbLf & Mid(yInvestiga_ListHelpCampo, 151, 140) & vbLf & xDescricaoGrafico11c, "arial.ttf", 9)
+                    textBox = graph.addTitle("Evolução das vendas em rentabilidade" & vbLf & vbLf & Mid(yInvestiga_ListHelpCampo, 1, 150) & vbLf & Mid(yInvestiga_ListHelpCampo, 151, 140) & vbLf & xDescricaoGrafico11c, "arial.ttf", TAMANHO_FONTE_GRAFICO)
                 Else
-                    textBox = graph.addTitle("Evolução das vendas em rentabilidade" & vbLf & vbLf & Mid(yInvestiga_ListHelpCampo, 1, 150) & vbLf & xDescricaoGrafico11c, "arial.ttf", 9)
+                    textBox = graph.addTitle("Evolução das vendas em rentabilidade" & vbLf & vbLf & Mid(yInvestiga_ListHelpCampo, 1, 150) & vbLf & xDescricaoGrafico11c, "arial.ttf", TAMANHO_FONTE_GRAFICO)
                 End If
             End If
             textBox.setMargin2(0, 0, 0, 0)
 
         ElseIf cmbTipo.Text = "Quantidades" Then
             If Mid(yInvestiga_ListHelpCampo, 291, 140) <> "" Then
-                textBox = graph.addTitle("Evolução das vendas em quantidades" & vbLf & vbLf & Mid(yInvestiga_ListHelpCampo, 1, 150) & vbLf & Mid(yInvestiga_ListHelpCampo, 151, 140) & vbLf & Mid(yInvestiga_ListHelpCampo, 291, 140) & vbLf & vbLf & xDescricaoGrafico11c, "arial.ttf", 9)
+                textBox = graph.addTitle("Evolução das vendas em quantidades" & vbLf & vbLf & Mid(yInvestiga_ListHelpCampo, 1, 150) & vbLf & Mid(yInvestiga_ListHelpCampo, 151, 140) & vbLf & Mid(yInvestiga_ListHelpCampo, 291, 140) & vbLf & vbLf & xDescricaoGrafico11c, "arial.ttf", TAMANHO_FONTE_GRAFICO)
             Else
                 If Mid(yInvestiga_ListHelpCampo, 151, 140) <> "" Then
-                    textBox = graph.addTitle("Evolução das vendas em quantidades" & vbLf & vbLf & Mid(yInvestiga_ListHelpCampo, 1, 150) & vbLf & Mid(yInvestiga_ListHelpCampo, 151, 140) & vbLf & xDescricaoGrafico11c, "arial.ttf", 9)
+                    textBox = graph.addTitle("Evolução das vendas em quantidades" & vbLf & vbLf & Mid(yInvestiga_ListHelpCampo, 1, 150) & vbLf & Mid(yInvestiga_ListHelpCampo, 151, 140) & vbLf & xDescricaoGrafico11c, "arial.ttf", TAMANHO_FONTE_GRAFICO)
                 Else
                     ' In the single-line case the quantity kinds put a blank line before the
                     ' description, unlike Valores and Rentabilidade.
-                    textBox = graph.addTitle("Evolução das vendas em quantidades" & vbLf & vbLf & Mid(yInvestiga_ListHelpCampo, 1, 150) & vbLf & vbLf & xDescricaoGrafico11c, "arial.ttf", 9)
+                    textBox = graph.addTitle("Evolução das vendas em quantidades" & vbLf & vbLf & Mid(yInvestiga_ListHelpCampo, 1, 150) & vbLf & vbLf & xDescricaoGrafico11c, "arial.ttf", TAMANHO_FONTE_GRAFICO)
                 End If
             End If
             textBox.setMargin2(0, 0, 0, 0)
         ElseIf cmbTipo.Text = "Litros" Then
             If Mid(yInvestiga_ListHelpCampo, 291, 140) <> "" Then
-                textBox = graph.addTitle("Evolução das vendas em litros" & vbLf & vbLf & Mid(yInvestiga_ListHelpCampo, 1, 150) & vbLf & Mid(yInvestiga_ListHelpCampo, 151, 140) & vbLf & Mid(yInvestiga_ListHelpCampo, 291, 140) & vbLf & vbLf & xDescricaoGrafico11c, "arial.ttf", 9)
+                textBox = graph.addTitle("Evolução das vendas em litros" & vbLf & vbLf & Mid(yInvestiga_ListHelpCampo, 1, 150) & vbLf & Mid(yInvestiga_ListHelpCampo, 151, 140) & vbLf & Mid(yInvestiga_ListHelpCampo, 291, 140) & vbLf & vbLf & xDescricaoGrafico11c, "arial.ttf", TAMANHO_FONTE_GRAFICO)
             Else
                 If Mid(yInvestiga_ListHelpCampo, 151, 140) <> "" Then
-                    textBox = graph.addTitle("Evolução das vendas em litros" & vbLf & vbLf & Mid(yInvestiga_ListHelpCampo, 1, 150) & vbLf & Mid(yInvestiga_ListHelpCampo, 151, 140) & vbLf & xDescricaoGrafico11c, "arial.ttf", 9)
+                    textBox = graph.addTitle("Evolução das vendas em litros" & vbLf & vbLf & Mid(yInvestiga_ListHelpCampo, 1, 150) & vbLf & Mid(yInvestiga_ListHelpCampo, 151, 140) & vbLf & xDescricaoGrafico11c, "arial.ttf", TAMANHO_FONTE_GRAFICO)
                 Else
-                    textBox = graph.addTitle("Evolução das vendas em litros" & vbLf & vbLf & Mid(yInvestiga_ListHelpCampo, 1, 150) & vbLf & vbLf & xDescricaoGrafico11c, "arial.ttf", 9)
+                    textBox = graph.addTitle("Evolução das vendas em litros" & vbLf & vbLf & Mid(yInvestiga_ListHelpCampo, 1, 150) & vbLf & vbLf & xDescricaoGrafico11c, "arial.ttf", TAMANHO_FONTE_GRAFICO)
                 End If
             End If
             textBox.setMargin2(0, 0, 0, 0)
         ElseIf cmbTipo.Text = "Quilos" Then
             If Mid(yInvestiga_ListHelpCampo, 291, 140) <> "" Then
-                textBox = graph.addTitle("Evolução das vendas em quilos" & vbLf & vbLf & Mid(yInvestiga_ListHelpCampo, 1, 150) & vbLf & Mid(yInvestiga_ListHelpCampo, 151, 140) & vbLf & Mid(yInvestiga_ListHelpCampo, 291, 140) & vbLf & vbLf & xDescricaoGrafico11c, "arial.ttf", 9)
+                textBox = graph.addTitle("Evolução das vendas em quilos" & vbLf & vbLf & Mid(yInvestiga_ListHelpCampo, 1, 150) & vbLf & Mid(yInvestiga_ListHelpCampo, 151, 140) & vbLf & Mid(yInvestiga_ListHelpCampo, 291, 140) & vbLf & vbLf & xDescricaoGrafico11c, "arial.ttf", TAMANHO_FONTE_GRAFICO)
             Else
                 If Mid(yInvestiga_ListHelpCampo, 151, 140) <> "" Then
-                    textBox = graph.addTitle("Evolução das vendas em quilos" & vbLf & vbLf & Mid(yInvestiga_ListHelpCampo, 1, 150) & vbLf & Mid(yInvestiga_ListHelpCampo, 151, 140) & vbLf & xDescricaoGrafico11c, "arial.ttf", 9)
+                    textBox = graph.addTitle("Evolução das vendas em quilos" & vbLf & vbLf & Mid(yInvestiga_ListHelpCampo, 1, 150) & vbLf & Mid(yInvestiga_ListHelpCampo, 151, 140) & vbLf & xDescricaoGrafico11c, "arial.ttf", TAMANHO_FONTE_GRAFICO)
                 Else
-                    textBox = graph.addTitle("Evolução das vendas em quilos" & vbLf & vbLf & Mid(yInvestiga_ListHelpCampo, 1, 150) & vbLf & vbLf & xDescricaoGrafico11c, "arial.ttf", 9)
+                    textBox = graph.addTitle("Evolução das vendas em quilos" & vbLf & vbLf & Mid(yInvestiga_ListHelpCampo, 1, 150) & vbLf & vbLf & xDescricaoGrafico11c, "arial.ttf", TAMANHO_FONTE_GRAFICO)
                 End If
             End If
             textBox.setMargin2(0, 0, 0, 0)
         ElseIf cmbTipo.Text = "Metros" Then
             If Mid(yInvestiga_ListHelpCampo, 291, 140) <> "" Then
-                textBox = graph.addTitle("Evolução das vendas em metros" & vbLf & vbLf & Mid(yInvestiga_ListHelpCampo, 1, 150) & vbLf & Mid(yInvestiga_ListHelpCampo, 151, 140) & vbLf & Mid(yInvestiga_ListHelpCampo, 291, 140) & vbLf & vbLf & xDescricaoGrafico11c, "arial.ttf", 9)
+                textBox = graph.addTitle("Evolução das vendas em metros" & vbLf & vbLf & Mid(yInvestiga_ListHelpCampo, 1, 150) & vbLf & Mid(yInvestiga_ListHelpCampo, 151, 140) & vbLf & Mid(yInvestiga_ListHelpCampo, 291, 140) & vbLf & vbLf & xDescricaoGrafico11c, "arial.ttf", TAMANHO_FONTE_GRAFICO)
             Else
                 If Mid(yInvestiga_ListHelpCampo, 151, 140) <> "" Then
-                    textBox = graph.addTitle("Evolução das vendas em metros" & vbLf & vbLf & Mid(yInvestiga_ListHelpCampo, 1, 150) & vbLf & Mid(yInvestiga_ListHelpCampo, 151, 140) & vbLf & xDescricaoGrafico11c, "arial.ttf", 9)
+                    textBox = graph.addTitle("Evolução das vendas em metros" & vbLf & vbLf & Mid(yInvestiga_ListHelpCampo, 1, 150) & vbLf & Mid(yInvestiga_ListHelpCampo, 151, 140) & vbLf & xDescricaoGrafico11c, "arial.ttf", TAMANHO_FONTE_GRAFICO)
                 Else
-                    textBox = graph.addTitle("Evolução das vendas em metros" & vbLf & vbLf & Mid(yInvestiga_ListHelpCampo, 1, 150) & vbLf & vbLf & xDescricaoGrafico11c, "arial.ttf", 9)
+                    textBox = graph.addTitle("Evolução das vendas em metros" & vbLf & vbLf & Mid(yInvestiga_ListHelpCampo, 1, 150) & vbLf & vbLf & xDescricaoGrafico11c, "arial.ttf", TAMANHO_FONTE_GRAFICO)
                 End If
             End If
             textBox.setMargin2(0, 0, 0, 0)
@@ -338,7 +338,7 @@ Partial Class frmEvolucaoResultado
         ' and 130 px at the bottom for the axis labels and the legend. For example, an 800 by 600
         ' chart gives a 700 by 390 plot ending at y = 470, with the legend at y = 540.
         graph.setPlotArea(70, 80, largura - 100, altura - 210)
-        Dim legendObj As LegendBox = graph.addLegend(0, altura - 60, False, "arial.ttf", 9)
+        Dim legendObj As LegendBox = graph.addLegend(0, altura - 60, False, "arial.ttf", TAMANHO_FONTE_GRAFICO)
         ' In ChartDirector a colour with FF in the alpha byte is transparent, so the legend has no
         ' background box. The same value removes the bar borders below.
         legendObj.setBackground(&HFF000000)

@@ -813,17 +813,17 @@ Partial Friend Class frmFotografeResultado
             ' Mid returns at most 140 characters from each start position and an empty string past
             ' the end. Short descriptions leave empty title lines, and text beyond position 420 is
             ' not shown.
-            c2.addTitle(Mid(xDescricaoGrafico66a, 1, 140) & vbLf & Mid(xDescricaoGrafico66a, 141, 140) & vbLf & Mid(xDescricaoGrafico66a, 281, 140) & "(expresso em valores)" & vbLf & xDescricaoGrafico66b & vbLf & xDescricaoGrafico66c, "arial.ttf", 9)
+            c2.addTitle(Mid(xDescricaoGrafico66a, 1, 140) & vbLf & Mid(xDescricaoGrafico66a, 141, 140) & vbLf & Mid(xDescricaoGrafico66a, 281, 140) & "(expresso em valores)" & vbLf & xDescricaoGrafico66b & vbLf & xDescricaoGrafico66c, "arial.ttf", TAMANHO_FONTE_GRAFICO)
         ElseIf cmbTipo.Text = "Rentabilidade" Then
-            c2.addTitle(Mid(xDescricaoGrafico66a, 1, 140) & vbLf & Mid(xDescricaoGrafico66a, 141, 140) & vbLf & Mid(xDescricaoGrafico66a, 281, 140) & "(expresso em rentabilidade)" & vbLf & xDescricaoGrafico66b & vbLf & xDescricaoGrafico66c, "arial.ttf", 9)
+            c2.addTitle(Mid(xDescricaoGrafico66a, 1, 140) & vbLf & Mid(xDescricaoGrafico66a, 141, 140) & vbLf & Mid(xDescricaoGrafico66a, 281, 140) & "(expresso em rentabilidade)" & vbLf & xDescricaoGrafico66b & vbLf & xDescricaoGrafico66c, "arial.ttf", TAMANHO_FONTE_GRAFICO)
         ElseIf cmbTipo.Text = "Quantidades" Then
-            c2.addTitle(Mid(xDescricaoGrafico66a, 1, 140) & vbLf & Mid(xDescricaoGrafico66a, 141, 140) & vbLf & Mid(xDescricaoGrafico66a, 281, 140) & "(expresso em quantidades)" & vbLf & xDescricaoGrafico66b & vbLf & xDescricaoGrafico66c, "arial.ttf", 9)
+            c2.addTitle(Mid(xDescricaoGrafico66a, 1, 140) & vbLf & Mid(xDescricaoGrafico66a, 141, 140) & vbLf & Mid(xDescricaoGrafico66a, 281, 140) & "(expresso em quantidades)" & vbLf & xDescricaoGrafico66b & vbLf & xDescricaoGrafico66c, "arial.ttf", TAMANHO_FONTE_GRAFICO)
         ElseIf cmbTipo.Text = "Litros" Then
-            c2.addTitle(Mid(xDescricaoGrafico66a, 1, 140) & vbLf & Mid(xDescricaoGrafico66a, 141, 140) & vbLf & Mid(xDescricaoGrafico66a, 281, 140) & "(expresso em litros)" & vbLf & xDescricaoGrafico66b & vbLf & xDescricaoGrafico66c, "arial.ttf", 9)
+            c2.addTitle(Mid(xDescricaoGrafico66a, 1, 140) & vbLf & Mid(xDescricaoGrafico66a, 141, 140) & vbLf & Mid(xDescricaoGrafico66a, 281, 140) & "(expresso em litros)" & vbLf & xDescricaoGrafico66b & vbLf & xDescricaoGrafico66c, "arial.ttf", TAMANHO_FONTE_GRAFICO)
         ElseIf cmbTipo.Text = "Quilos" Then
-            c2.addTitle(Mid(xDescricaoGrafico66a, 1, 140) & vbLf & Mid(xDescricaoGrafico66a, 141, 140) & vbLf & Mid(xDescricaoGrafico66a, 281, 140) & "(expresso em quilos)" & vbLf & xDescricaoGrafico66b & vbLf & xDescricaoGrafico66c, "arial.ttf", 9)
+            c2.addTitle(Mid(xDescricaoGrafico66a, 1, 140) & vbLf & Mid(xDescricaoGrafico66a, 141, 140) & vbLf & Mid(xDescricaoGrafico66a, 281, 140) & "(expresso em quilos)" & vbLf & xDescricaoGrafico66b & vbLf & xDescricaoGrafico66c, "arial.ttf", TAMANHO_FONTE_GRAFICO)
         ElseIf cmbTipo.Text = "Metros" Then
-            c2.addTitle(Mid(xDescricaoGrafico66a, 1, 140) & vbLf & Mid(xDescricaoGrafico66a, 141, 140) & vbLf & Mid(xDescricaoGrafico66a, 281, 140) & "(expresso em metros)" & vbLf & xDescricaoGrafico66b & vbLf & xDescricaoGrafico66c, "arial.ttf", 9)
+            c2.addTitle(Mid(xDescricaoGrafico66a, 1, 140) & vbLf & Mid(xDescricaoGrafico66a, 141, 140) & vbLf & Mid(xDescricaoGrafico66a, 281, 140) & "(expresso em metros)" & vbLf & xDescricaoGrafico66b & vbLf & xDescricaoGrafico66c, "arial.ttf", TAMANHO_FONTE_GRAFICO)
         End If
 
         ' The plot area leaves room on the right for the legend. For example, width 1000 gives a

@@ -548,11 +548,11 @@ Partial Friend Class frmMovimentosResultado
 
         ' The legend sits 40 pixels above the bottom edge, inside the 100-pixel margin left by
         ' the plot area.
-        c.addLegend(20, altura_grafico1 - 40, False, "arial.ttf", 9).setBackground(&HFF000000)
+        c.addLegend(20, altura_grafico1 - 40, False, "arial.ttf", TAMANHO_FONTE_GRAFICO).setBackground(&HFF000000)
         ' yConquista_ListHelpCampo is split over three title lines: characters 1-120, 121-260
         ' and 261-400. Mid returns an empty string for a start past the end, so short text
         ' gives empty lines. Text past character 400 is not shown.
-        c.addTitle(xDescricaoGrafico7a & Mid(yConquista_ListHelpCampo, 1, 120) & vbLf & Mid(yConquista_ListHelpCampo, 121, 140) & vbLf & Mid(yConquista_ListHelpCampo, 261, 140), "arial.ttf", 9)
+        c.addTitle(xDescricaoGrafico7a & Mid(yConquista_ListHelpCampo, 1, 120) & vbLf & Mid(yConquista_ListHelpCampo, 121, 140) & vbLf & Mid(yConquista_ListHelpCampo, 261, 140), "arial.ttf", TAMANHO_FONTE_GRAFICO)
 
         c.xAxis().setLabels(labels)
         ' Only every fifth month gets an x-axis label. All points are still drawn.
@@ -592,7 +592,7 @@ Partial Friend Class frmMovimentosResultado
         c2.setRoundedFrame(&HFFFFFF, 30, 0, 30, 0)
         ' The bar chart title uses mesBase and anoBase. The bar values come from the
         ' yMovimentos_FocoAno and yMovimentos_FocoMes month.
-        Dim title As ChartDirector.TextBox = c2.addTitle("em " & Cyreren.Analises.Utils.RetornaMesDeNumero(mesBase) & "/" & anoBase.ToString, "arial.ttf", 9)
+        Dim title As ChartDirector.TextBox = c2.addTitle("em " & Cyreren.Analises.Utils.RetornaMesDeNumero(mesBase) & "/" & anoBase.ToString, "arial.ttf", TAMANHO_FONTE_GRAFICO)
 
         ' Add a subtitles
         title = c2.addTitle("", "arial.ttf", 1)

@@ -1089,17 +1089,17 @@ Partial Friend Class frmRankingResultado
             ' add nothing extra. Only the first 420 characters of xDescricaoGrafico2b are shown. A
             ' line break follows the first 140 characters, and the next two chunks are joined
             ' directly.
-            pieChart.addTitle(xDescricaoGrafico2a & vbLf & vbLf & Mid(xDescricaoGrafico2b, 1, 140) & vbLf & Mid(xDescricaoGrafico2b, 141, 140) & Mid(xDescricaoGrafico2b, 281, 140) & xDescricaoGrafico22b & " em valores", "arial.ttf", 9)
+            pieChart.addTitle(xDescricaoGrafico2a & vbLf & vbLf & Mid(xDescricaoGrafico2b, 1, 140) & vbLf & Mid(xDescricaoGrafico2b, 141, 140) & Mid(xDescricaoGrafico2b, 281, 140) & xDescricaoGrafico22b & " em valores", "arial.ttf", TAMANHO_FONTE_GRAFICO)
         ElseIf cmbTipo.Text = "Rentabilidade" Then
-            pieChart.addTitle(xDescricaoGrafico2a & vbLf & vbLf & Mid(xDescricaoGrafico2b, 1, 140) & vbLf & Mid(xDescricaoGrafico2b, 141, 140) & Mid(xDescricaoGrafico2b, 281, 140) & xDescricaoGrafico22b & " em rentabilidade", "arial.ttf", 9)
+            pieChart.addTitle(xDescricaoGrafico2a & vbLf & vbLf & Mid(xDescricaoGrafico2b, 1, 140) & vbLf & Mid(xDescricaoGrafico2b, 141, 140) & Mid(xDescricaoGrafico2b, 281, 140) & xDescricaoGrafico22b & " em rentabilidade", "arial.ttf", TAMANHO_FONTE_GRAFICO)
         ElseIf cmbTipo.Text = "Quantidades" Then
-            pieChart.addTitle(xDescricaoGrafico2a & vbLf & vbLf & Mid(xDescricaoGrafico2b, 1, 140) & vbLf & Mid(xDescricaoGrafico2b, 141, 140) & Mid(xDescricaoGrafico2b, 281, 140) & xDescricaoGrafico22b & " em quantidades", "arial.ttf", 9)
+            pieChart.addTitle(xDescricaoGrafico2a & vbLf & vbLf & Mid(xDescricaoGrafico2b, 1, 140) & vbLf & Mid(xDescricaoGrafico2b, 141, 140) & Mid(xDescricaoGrafico2b, 281, 140) & xDescricaoGrafico22b & " em quantidades", "arial.ttf", TAMANHO_FONTE_GRAFICO)
         ElseIf cmbTipo.Text = "Litros" Then
-            pieChart.addTitle(xDescricaoGrafico2a & vbLf & vbLf & Mid(xDescricaoGrafico2b, 1, 140) & vbLf & Mid(xDescricaoGrafico2b, 141, 140) & Mid(xDescricaoGrafico2b, 281, 140) & xDescricaoGrafico22b & " em litros", "arial.ttf", 9)
+            pieChart.addTitle(xDescricaoGrafico2a & vbLf & vbLf & Mid(xDescricaoGrafico2b, 1, 140) & vbLf & Mid(xDescricaoGrafico2b, 141, 140) & Mid(xDescricaoGrafico2b, 281, 140) & xDescricaoGrafico22b & " em litros", "arial.ttf", TAMANHO_FONTE_GRAFICO)
         ElseIf cmbTipo.Text = "Quilos" Then
-            pieChart.addTitle(xDescricaoGrafico2a & vbLf & vbLf & Mid(xDescricaoGrafico2b, 1, 140) & vbLf & Mid(xDescricaoGrafico2b, 141, 140) & Mid(xDescricaoGrafico2b, 281, 140) & xDescricaoGrafico22b & " em quilos", "arial.ttf", 9)
+            pieChart.addTitle(xDescricaoGrafico2a & vbLf & vbLf & Mid(xDescricaoGrafico2b, 1, 140) & vbLf & Mid(xDescricaoGrafico2b, 141, 140) & Mid(xDescricaoGrafico2b, 281, 140) & xDescricaoGrafico22b & " em quilos", "arial.ttf", TAMANHO_FONTE_GRAFICO)
         ElseIf cmbTipo.Text = "Metros" Then
-            pieChart.addTitle(xDescricaoGrafico2a & vbLf & vbLf & Mid(xDescricaoGrafico2b, 1, 140) & vbLf & Mid(xDescricaoGrafico2b, 141, 140) & Mid(xDescricaoGrafico2b, 281, 140) & xDescricaoGrafico22b & " em metros", "arial.ttf", 9)
+            pieChart.addTitle(xDescricaoGrafico2a & vbLf & vbLf & Mid(xDescricaoGrafico2b, 1, 140) & vbLf & Mid(xDescricaoGrafico2b, 141, 140) & Mid(xDescricaoGrafico2b, 281, 140) & xDescricaoGrafico22b & " em metros", "arial.ttf", TAMANHO_FONTE_GRAFICO)
         End If
 
         pieChart.setData(data, labels)
