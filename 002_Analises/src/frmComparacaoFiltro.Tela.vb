@@ -8,7 +8,7 @@ Imports Cyreren.Core.Model
 ''' <summary>
 ''' The rest of the Comparação filter screen: the two filter sets, the buttons of both rows, the
 ''' list, the period and the help. Set 1 is chosen in the first row, set 2 in the second; Gerar
-''' (Command1_Click) compares them over the same period.
+''' (botaoGerar_Click) compares them over the same period.
 ''' </summary>
 Partial Friend Class frmComparacaoFiltro
 

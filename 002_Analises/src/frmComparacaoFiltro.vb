@@ -12,7 +12,7 @@ Friend Partial Class frmComparacaoFiltro
     ''' and opens the result screen. Results are grouped by day when both pickers fall in the same
     ''' month and year, and by month otherwise.
     ''' </summary>
-    Private Sub Command1_Click(sender As System.Object, e As EventArgs) Handles botaoGerar.ClickBotao
+    Private Sub botaoGerar_Click(sender As System.Object, e As EventArgs) Handles botaoGerar.ClickBotao
         frmIndex.menuVoltar.Visible = True
         FormularioAtual = "frmGrafico4G"
         Barra1.Visible = True

@@ -12,7 +12,7 @@ Partial Friend Class frmFotografeFiltro
     ''' report type, then refreshes with period A's dates and disables every first-level dimension
     ''' button.
     ''' </summary>
-    Private Sub btnNenhum2_Click(ByVal eventSender As Object, ByVal eventArgs As EventArgs) Handles btnTodos.Click
+    Private Sub btnTodos_Click(ByVal eventSender As Object, ByVal eventArgs As EventArgs) Handles btnTodos.Click
         LimpaLista()
         ' For the customer dimension the user chooses: Yes groups branches under
         ' eTipoColuna.ClienteFilial, No keeps eTipoColuna.Cliente.

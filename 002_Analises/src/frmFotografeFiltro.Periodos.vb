@@ -55,7 +55,7 @@ Partial Friend Class frmFotografeFiltro
         btnCoringa2.Enabled = False
     End Sub
 
-    Private Sub Text1_TextChanged(ByVal eventSender As Object, ByVal eventArgs As EventArgs) Handles txtPesquisa.TextChanged
+    Private Sub txtPesquisa_TextChanged(ByVal eventSender As Object, ByVal eventArgs As EventArgs) Handles txtPesquisa.TextChanged
 
         ' Leading and trailing spaces are ignored, so " abc " searches the same as "ABC".
         Dim textoPesquisa = txtPesquisa.Text.Trim().ToUpper()
@@ -86,7 +86,7 @@ Partial Friend Class frmFotografeFiltro
 
     End Sub
 
-    Private Sub Text1_KeyPress(ByVal eventSender As Object, ByVal eventArgs As System.Windows.Forms.KeyPressEventArgs) Handles txtPesquisa.KeyPress
+    Private Sub txtPesquisa_KeyPress(ByVal eventSender As Object, ByVal eventArgs As System.Windows.Forms.KeyPressEventArgs) Handles txtPesquisa.KeyPress
         Dim KeyAscii As Short = CShort(Asc(eventArgs.KeyChar))
         ' Esc clears the search box. That raises TextChanged, which brings back the full list.
         If KeyAscii = 27 Then

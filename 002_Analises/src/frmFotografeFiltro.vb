@@ -360,12 +360,12 @@ Partial Friend Class frmFotografeFiltro
     ''' <summary>
     ''' The Grupo button lists Grupo values, despite the handler's name.
     ''' </summary>
-    Private Sub btnDisponivel_Click(sender As Object, e As EventArgs) Handles btnGrupo.Click
+    Private Sub btnGrupo_Click(sender As Object, e As EventArgs) Handles btnGrupo.Click
         FotografeUltimoFiltro = eTipoColuna.Grupo
         preencheListaAsync(eTipoColuna.Grupo)
     End Sub
 
-    Private Sub btnDisponivel2_Click(sender As Object, e As EventArgs) Handles btnGrupo2.Click
+    Private Sub btnGrupo2_Click(sender As Object, e As EventArgs) Handles btnGrupo2.Click
 
         yDetecta_Prossegue = 0
 
@@ -468,12 +468,12 @@ Partial Friend Class frmFotografeFiltro
     ''' <summary>
     ''' The Linha button filters on Linha.
     ''' </summary>
-    Private Sub btnLinhaProduto1_Click(sender As Object, e As EventArgs) Handles btnLinha.Click
+    Private Sub btnLinha_Click(sender As Object, e As EventArgs) Handles btnLinha.Click
         FotografeUltimoFiltro = eTipoColuna.Linha
         preencheListaAsync(eTipoColuna.Linha)
     End Sub
 
-    Private Sub btnLinhaProduto2_Click(sender As Object, e As EventArgs) Handles btnLinha2.Click
+    Private Sub btnLinha2_Click(sender As Object, e As EventArgs) Handles btnLinha2.Click
 
 
         yDetecta_Prossegue = 0

@@ -195,11 +195,11 @@ Partial Class frmMovimentosFiltro
         Desabilita_Botoes()
         Help_Movimentos(Filtros, MovimentosTipo, dtPeriodoInicial.Value, dtPeriodoFinal.Value)
     End Sub
-    Private Sub btnDisponivel_Click(eventSender As Object, eventArgs As EventArgs) Handles btnGrupo.Click
+    Private Sub btnGrupo_Click(eventSender As Object, eventArgs As EventArgs) Handles btnGrupo.Click
         MovimentosUltimoFiltro = eTipoColuna.Grupo
         preencheListaAsync(eTipoColuna.Grupo)
     End Sub
-    Private Sub btnDisponivel2_Click(eventSender As Object, eventArgs As EventArgs) Handles btnGrupo2.Click
+    Private Sub btnGrupo2_Click(eventSender As Object, eventArgs As EventArgs) Handles btnGrupo2.Click
         MovimentosTipo = eTipoColuna.Grupo
         Desabilita_Botoes()
         Help_Movimentos(Filtros, MovimentosTipo, dtPeriodoInicial.Value, dtPeriodoFinal.Value)
@@ -231,11 +231,11 @@ Partial Class frmMovimentosFiltro
         Desabilita_Botoes()
         Help_Movimentos(Filtros, MovimentosTipo, dtPeriodoInicial.Value, dtPeriodoFinal.Value)
     End Sub
-    Private Sub btnLinhaProduto1_Click(eventSender As Object, eventArgs As EventArgs) Handles btnLinha.Click
+    Private Sub btnLinha_Click(eventSender As Object, eventArgs As EventArgs) Handles btnLinha.Click
         MovimentosUltimoFiltro = eTipoColuna.Linha
         preencheListaAsync(eTipoColuna.Linha)
     End Sub
-    Private Sub btnLinhaProduto2_Click(eventSender As Object, eventArgs As EventArgs) Handles btnLinha2.Click
+    Private Sub btnLinha2_Click(eventSender As Object, eventArgs As EventArgs) Handles btnLinha2.Click
         MovimentosTipo = eTipoColuna.Linha
         Desabilita_Botoes()
         Help_Movimentos(Filtros, MovimentosTipo, dtPeriodoInicial.Value, dtPeriodoFinal.Value)
@@ -252,7 +252,7 @@ Partial Class frmMovimentosFiltro
     ''' <summary>
     ''' "All" uses the first breakdown itself as the detail level instead of a second choice.
     ''' </summary>
-    Private Sub btnNenhum2_Click(eventSender As Object, eventArgs As EventArgs) Handles btnTudo.Click
+    Private Sub btnTudo_Click(eventSender As Object, eventArgs As EventArgs) Handles btnTudo.Click
 
         LimpaLista()
 

@@ -255,7 +255,7 @@ Partial Friend Class frmMovimentosFiltro
 
 
 #Region "Pesquisa"
-    Private Sub Text1_TextChanged(eventSender As System.Object, eventArgs As System.EventArgs) Handles txtPesquisa.TextChanged
+    Private Sub txtPesquisa_TextChanged(eventSender As System.Object, eventArgs As System.EventArgs) Handles txtPesquisa.TextChanged
         ' The text is trimmed and upper-cased, and each item's Texto gets the same treatment, so
         ' matching is a case-insensitive substring test under the current culture.
         Dim busca As String = txtPesquisa.Text.Trim.ToUpper
@@ -284,7 +284,7 @@ Partial Friend Class frmMovimentosFiltro
 
     End Sub
 
-    Private Sub Text1_KeyPress(eventSender As System.Object, eventArgs As System.Windows.Forms.KeyPressEventArgs) Handles txtPesquisa.KeyPress
+    Private Sub txtPesquisa_KeyPress(eventSender As System.Object, eventArgs As System.Windows.Forms.KeyPressEventArgs) Handles txtPesquisa.KeyPress
         Dim KeyAscii As Short = CShort(Asc(eventArgs.KeyChar))
         ' Escape (27) empties the box, and TextChanged then restores the full list.
         If KeyAscii = 27 Then

@@ -332,7 +332,7 @@ Partial Friend Class frmParticipacaoFiltro
 
     End Sub
 
-    Private Sub btnDisponivela_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnSubgrupo.Click
+    Private Sub btnSubgrupo_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnSubgrupo.Click
         ' The last filter type is stored before the list is filled.
         ParticipacaoUltimoFiltro1 = eTipoColuna.Subgrupo
         PreencheListaAsync(eTipoColuna.Subgrupo)

@@ -42,7 +42,7 @@ Partial Friend Class frmParticipacaoFiltro
 #End Region
 
 #Region "Inicialização"
-	Private Sub Text1_TextChanged(ByVal eventSender As Object, ByVal eventArgs As System.EventArgs) Handles txtPesquisa.TextChanged
+	Private Sub txtPesquisa_TextChanged(ByVal eventSender As Object, ByVal eventArgs As System.EventArgs) Handles txtPesquisa.TextChanged
         ' The query is trimmed and uppercased, and Contains compares ordinally, so it only matches
         ' uppercase text in Descricao.
         Dim busca As String = txtPesquisa.Text.Trim().ToUpper()
@@ -60,7 +60,7 @@ Partial Friend Class frmParticipacaoFiltro
         End If
 	End Sub
 
-	Private Sub Text1_KeyPress(ByVal eventSender As Object, ByVal eventArgs As System.Windows.Forms.KeyPressEventArgs) Handles txtPesquisa.KeyPress
+	Private Sub txtPesquisa_KeyPress(ByVal eventSender As Object, ByVal eventArgs As System.Windows.Forms.KeyPressEventArgs) Handles txtPesquisa.KeyPress
 		Dim KeyAscii As Short = Asc(eventArgs.KeyChar)
 		' Escape clears the search, which fires TextChanged and shows all items again.
 		If KeyAscii = 27 Then

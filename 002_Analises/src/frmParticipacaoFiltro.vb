@@ -134,7 +134,7 @@ Partial Friend Class frmParticipacaoFiltro
     ''' The handler name differs from its button. The Handles clause ties this one to btnGrupo,
     ''' which maps to Grupo.
     ''' </summary>
-    Private Sub btnDisponivel_Click(eventSender As Object, eventArgs As EventArgs) Handles btnGrupo.Click
+    Private Sub btnGrupo_Click(eventSender As Object, eventArgs As EventArgs) Handles btnGrupo.Click
         ParticipacaoUltimoFiltro1 = eTipoColuna.Grupo
         PreencheListaAsync(eTipoColuna.Grupo)
     End Sub
@@ -142,7 +142,7 @@ Partial Friend Class frmParticipacaoFiltro
     ''' <summary>
     ''' Second-row counterpart, tied to btnGrupo2.
     ''' </summary>
-    Private Sub btnDisponivel2_Click(eventSender As Object, eventArgs As EventArgs) Handles btnGrupo2.Click
+    Private Sub btnGrupo2_Click(eventSender As Object, eventArgs As EventArgs) Handles btnGrupo2.Click
         ParticipacaoUltimoFiltro2 = eTipoColuna.Grupo
         PreencheListaAsync(eTipoColuna.Grupo)
     End Sub
@@ -166,12 +166,12 @@ Partial Friend Class frmParticipacaoFiltro
         PreencheListaAsync(eTipoColuna.Gerente)
     End Sub
 
-    Private Sub btnLinhaProduto1_Click(eventSender As Object, eventArgs As EventArgs) Handles btnLinha.Click
+    Private Sub btnLinha_Click(eventSender As Object, eventArgs As EventArgs) Handles btnLinha.Click
         ParticipacaoUltimoFiltro1 = eTipoColuna.Linha
         PreencheListaAsync(eTipoColuna.Linha)
     End Sub
 
-    Private Sub btnLinhaProduto2_Click(eventSender As Object, eventArgs As EventArgs) Handles btnLinha2.Click
+    Private Sub btnLinha2_Click(eventSender As Object, eventArgs As EventArgs) Handles btnLinha2.Click
         ParticipacaoUltimoFiltro2 = eTipoColuna.Linha
         PreencheListaAsync(eTipoColuna.Linha)
     End Sub

@@ -162,7 +162,7 @@ Partial Friend Class frmTendenciasFiltro
     ''' <summary>
     ''' This handler is wired to btnGrupo2 and selects Grupo.
     ''' </summary>
-    Private Sub btnDisponivel2_Click(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles btnGrupo2.Click
+    Private Sub btnGrupo2_Click(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles btnGrupo2.Click
         yFrequencia_Prossegue = 0
         Consiste_Parametros()
         If yFrequencia_Prossegue = 0 Then
@@ -214,7 +214,7 @@ Partial Friend Class frmTendenciasFiltro
     ''' <summary>
     ''' This handler is wired to btnLinha2 and selects Linha.
     ''' </summary>
-    Private Sub btnLinhaProduto2_Click(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles btnLinha2.Click
+    Private Sub btnLinha2_Click(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles btnLinha2.Click
         yFrequencia_Prossegue = 0
         Consiste_Parametros()
         If yFrequencia_Prossegue = 0 Then
@@ -250,7 +250,7 @@ Partial Friend Class frmTendenciasFiltro
     ''' Wired to btnTudo. It reuses the last filter as the breakdown type instead of asking for a
     ''' new one.
     ''' </summary>
-    Private Sub btnNenhum2_Click(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles btnTudo.Click
+    Private Sub btnTudo_Click(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles btnTudo.Click
         ' When the last filter is Cliente, the same grouping question as the client button is
         ' asked. Otherwise the type is copied from TendenciasUltimoFiltro.
         If TendenciasUltimoFiltro = eTipoColuna.Cliente Then

@@ -153,7 +153,7 @@ Partial Friend Class frmTendenciasFiltro
 
     End Function
 
-    Private Async Sub btnDisponivela_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles btnSubgrupo.Click
+    Private Async Sub btnSubgrupo_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles btnSubgrupo.Click
 
         TendenciasUltimoFiltro = eTipoColuna.Subgrupo
 

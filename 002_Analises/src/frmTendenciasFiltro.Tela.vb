@@ -181,7 +181,7 @@ Partial Class frmTendenciasFiltro
         End If
 
     End Sub
-    Private Sub Text1_TextChanged(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles txtPesquisa.TextChanged
+    Private Sub txtPesquisa_TextChanged(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles txtPesquisa.TextChanged
         Dim txt = txtPesquisa.Text.Trim.ToUpper
         ' An empty or blank search binds the full list again.
         If String.IsNullOrWhiteSpace(txt) Then
