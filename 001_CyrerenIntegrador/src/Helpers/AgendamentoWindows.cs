@@ -1,11 +1,6 @@
 using Microsoft.Win32.TaskScheduler;
 using Newtonsoft.Json;
 using Cyreren.Integrador.Helpers;
-using Cyreren.Core.Integrador;
-using Cyreren.Core.Repository.Integrador;
-using Cyreren.Library.Helpers;
-using Cyreren.Library.Utilities;
-using Cyreren.Library.Utilities.Crypto;
 using Serilog;
 using System;
 

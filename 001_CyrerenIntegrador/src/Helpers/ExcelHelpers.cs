@@ -1,10 +1,6 @@
 using ClosedXML.Excel;
 using Newtonsoft.Json;
 using Cyreren.Integrador.Helpers.Extensions;
-using Cyreren.Core.Repository.Integrador;
-using Cyreren.Library.Helpers;
-using Cyreren.Library.Utilities;
-using Cyreren.Library.Utilities.Crypto;
 using System;
 using System.Data;
 using System.Linq;

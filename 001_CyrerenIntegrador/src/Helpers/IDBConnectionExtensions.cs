@@ -1,7 +1,6 @@
 using System;
 using System.Data;
 using System.Threading.Tasks;
-using Cyreren.Library.Helpers;
 using Dapper;
 using Serilog;
 

@@ -1,5 +1,3 @@
-using Cyreren.Integrador.Controller;
-
 namespace Cyreren.Integrador.Model
 {
     /// <summary>

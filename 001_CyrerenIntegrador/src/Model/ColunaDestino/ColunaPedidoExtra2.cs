@@ -1,6 +1,4 @@
 using Cyreren.Core.Model;
-using Cyreren.Library.Model;
-using Cyreren.Library.Utilities;
 
 namespace Cyreren.Integrador.Model.ColunaDestino
 {
