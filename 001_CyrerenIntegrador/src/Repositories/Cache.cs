@@ -62,9 +62,7 @@ namespace Cyreren.Integrador.Repositories
             using (var connection = Connection)
             {
                 var sql = "SELECT * FROM Geolocalizacao";
-                var parametrosCache = await connection.QueryAsync<CacheGeolocalizacao>(sql);
-
-                return parametrosCache;
+                return await connection.QueryAsync<CacheGeolocalizacao>(sql);
             }
         }
 
@@ -79,9 +77,7 @@ namespace Cyreren.Integrador.Repositories
                 var sql = "SELECT * FROM Geolocalizacao Where CNPJ IN @Cnpjs";
                 // Dapper expands the array into one parameter per item for IN; an empty array
                 // matches no rows, and a null array throws before the query.
-                var parametrosCache = await connection.QueryAsync<CacheGeolocalizacao>(sql, new { Cnpjs = cnpjs.Select(x => x.Replace("'", "")).ToArray() });
-
-                return parametrosCache;
+                return await connection.QueryAsync<CacheGeolocalizacao>(sql, new { Cnpjs = cnpjs.Select(x => x.Replace("'", "")).ToArray() });
             }
         }
 
