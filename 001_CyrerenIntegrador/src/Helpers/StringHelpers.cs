@@ -31,8 +31,7 @@ namespace Cyreren.Integrador.Helpers
                 break;
             }
 
-            // An empty array passed to TrimEnd trims whitespace.
-            return new string(commonChars, 0, commonLength).TrimEnd(Array.Empty<char>());
+            return new string(commonChars, 0, commonLength).TrimEnd();
         }
     }
 }
