@@ -105,7 +105,7 @@ namespace Cyreren.Integrador.Model.FonteDados
         {
             // Turns a column letter into a zero-based index in base 26: "A" is 0, "Z" is 25, "AB"
             // is 27.
-            return Enumerable.Sum(Enumerable.Select(Enumerable.Reverse(Enumerable.Select(nomeColuna.Trim().ToUpper().ToCharArray(), c => c - 'A' + 1)), (v, i) => v * (int)Math.Pow(26, i))) - 1;
+            return nomeColuna.Trim().ToUpper().Select(c => c - 'A' + 1).Reverse().Select((v, i) => v * (int)Math.Pow(26, i)).Sum() - 1;
         }
 
         /// <summary>
