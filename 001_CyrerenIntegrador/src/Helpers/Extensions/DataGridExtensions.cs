@@ -43,35 +43,35 @@ namespace Cyreren.Integrador.Helpers.Extensions
             var colunas = dataGrid
                             .Columns
                             .OrderBy(c => c.DisplayIndex)
-                            .Select(c => new { Coluna = c, TipoColuna = GetBindingPath(c) })
+                            .Select(c => new { Coluna = c, NomeCampo = GetBindingPath(c) })
                             .Where(c => c.Coluna.Visibility == Visibility.Visible)
                             .ToList();
 
-            foreach (var kvp in colunas)
+            foreach (var coluna in colunas)
             {
                 // Every visible column header must be a ColunaTotal, otherwise the cast throws.
-                var coluna = (ColunaTotal)kvp.Coluna.Header;
+                var cabecalho = (ColunaTotal)coluna.Coluna.Header;
                 // Double quotes are removed rather than escaped, so no cell can close its quoting
                 // early.
-                sb.Append($"\"{coluna.Titulo.Replace("\"","")}\";");
+                sb.Append($"\"{cabecalho.Titulo.Replace("\"","")}\";");
             }
 
             sb.Append("\n");
 
             foreach (var itemSource in dataGrid.Items)
             {
-                foreach (var kvp in colunas)
+                foreach (var coluna in colunas)
                 {
                     // A dotted path is followed one property at a time; a missing property or a null
                     // on the way writes the cell empty.
-                    var partes = kvp.TipoColuna.Split('.');
+                    var partes = coluna.NomeCampo.Split('.');
                     object dono = itemSource;
                     for (int p = 0; p < partes.Length - 1 && dono != null; p++)
                         dono = dono.GetType().GetProperty(partes[p])?.GetValue(dono, null);
-                    System.Reflection.PropertyInfo coluna = dono?.GetType().GetProperty(partes[partes.Length - 1]);
-                    var conteudo = coluna?.GetValue(dono, null) ?? "";
+                    System.Reflection.PropertyInfo propriedade = dono?.GetType().GetProperty(partes[partes.Length - 1]);
+                    var conteudo = propriedade?.GetValue(dono, null) ?? "";
 
-                    var valorFormatado = GetConteudoFormatado(coluna,conteudo);
+                    var valorFormatado = GetConteudoFormatado(propriedade,conteudo);
 
                     sb.Append($"\"{valorFormatado.Replace("\"", "")}\";");
                 }
@@ -164,15 +164,15 @@ namespace Cyreren.Integrador.Helpers.Extensions
             if (dataGrid == null)
                 throw new ArgumentException("DataGrid obrigatório", "dataGrid");
             // ItemsSource must be a DataView, otherwise the cast throws.
-            DataTable customerDataTable = ((DataView)dataGrid.ItemsSource).ToTable();
+            DataTable dataTable = ((DataView)dataGrid.ItemsSource).ToTable();
 
             // Columns are removed before captions are assigned, so the duplicate check only
             // compares against columns that stay.
-            RemoveInvisibleColumns(customerDataTable);
+            RemoveInvisibleColumns(dataTable);
 
-            CorrigeTitulos(customerDataTable);
+            CorrigeTitulos(dataTable);
 
-            return customerDataTable;
+            return dataTable;
         }
         
         /// <summary>
@@ -188,13 +188,13 @@ namespace Cyreren.Integrador.Helpers.Extensions
             var colunas = dataGrid
                             .Columns
                             .OrderBy(c => c.DisplayIndex)
-                            .Select(c => new { Coluna = c, TipoColuna = GetBindingPath(c) })
+                            .Select(c => new { Coluna = c, NomeCampo = GetBindingPath(c) })
                             .Where(c => c.Coluna.Visibility == Visibility.Visible)
                             .ToList();
 
-            foreach (var kvp in colunas)
+            foreach (var coluna in colunas)
             {
-                var titulo = (kvp.Coluna.Header is ColunaTotal) ? ((ColunaTotal)kvp.Coluna.Header).Titulo : kvp.Coluna.Header?.ToString() ?? "";
+                var titulo = (coluna.Coluna.Header is ColunaTotal) ? ((ColunaTotal)coluna.Coluna.Header).Titulo : coluna.Coluna.Header?.ToString() ?? "";
                 while (table.Columns.Contains(titulo))
                     titulo += ' ';
                 table.Columns.Add(titulo);
@@ -209,10 +209,10 @@ namespace Cyreren.Integrador.Helpers.Extensions
                 {
                     var coluna = colunas[i];
 
-                    var tipo = (itemSource.GetType().GetProperty(coluna.TipoColuna));
-                    var conteudo = tipo?.GetValue(itemSource, null) ?? "";
+                    var propriedade = itemSource.GetType().GetProperty(coluna.NomeCampo);
+                    var conteudo = propriedade?.GetValue(itemSource, null) ?? "";
 
-                    var valorFormatado = GetConteudoFormatado(tipo, conteudo);
+                    var valorFormatado = GetConteudoFormatado(propriedade, conteudo);
                     row[i] = valorFormatado;
                 }
 
@@ -315,10 +315,10 @@ namespace Cyreren.Integrador.Helpers.Extensions
                 return valor ?? DBNull.Value;
             }
 
-            foreach (var kvp in colunas)
+            foreach (var coluna in colunas)
             {
-                var titulo = (kvp.Coluna.Header is ColunaTotal) ? ((ColunaTotal)kvp.Coluna.Header).Titulo : kvp.Coluna.Header?.ToString() ?? "";
-                var tipoColuna = GetColumnType(kvp?.TipoColuna ?? typeof(string));
+                var titulo = (coluna.Coluna.Header is ColunaTotal) ? ((ColunaTotal)coluna.Coluna.Header).Titulo : coluna.Coluna.Header?.ToString() ?? "";
+                var tipoColuna = GetColumnType(coluna?.TipoColuna ?? typeof(string));
                 while (table.Columns.Contains(titulo))
                     titulo += ' ';
 
@@ -375,16 +375,16 @@ namespace Cyreren.Integrador.Helpers.Extensions
             var colunas = dataGrid
                             .Columns
                             .OrderBy(c => c.DisplayIndex)
-                            .Select(c => new { Coluna = c, TipoColuna = GetBindingPath(c) })                            
+                            .Select(c => new { Coluna = c, NomeCampo = GetBindingPath(c) })                            
                             .ToList();
 
-            foreach (var kvp in colunas)
+            foreach (var coluna in colunas)
             {
-                if (kvp.Coluna.Visibility != Visibility.Visible)
+                if (coluna.Coluna.Visibility != Visibility.Visible)
                     continue;
 
-                var coluna = (ColunaTotal)kvp.Coluna.Header;
-                sb.Append($"\"{coluna.Titulo.Replace("\"","")}\";");
+                var cabecalho = (ColunaTotal)coluna.Coluna.Header;
+                sb.Append($"\"{cabecalho.Titulo.Replace("\"","")}\";");
             }
 
             sb.Append("\n");
@@ -418,12 +418,12 @@ namespace Cyreren.Integrador.Helpers.Extensions
         /// a percentage, so 0.125f becomes about "12.50%", int as N0. Separators follow the current
         /// culture.
         /// </summary>
-        private static string GetConteudoFormatado(PropertyInfo tipo, object conteudo)
+        private static string GetConteudoFormatado(PropertyInfo propriedade, object conteudo)
         {
-            if (tipo == null) return "";
+            if (propriedade == null) return "";
 
             string s;
-            switch (tipo.PropertyType.Name)
+            switch (propriedade.PropertyType.Name)
             {
                 case "DateTime":
                     // Nullable properties report the name "Nullable`1", so they fall to the
