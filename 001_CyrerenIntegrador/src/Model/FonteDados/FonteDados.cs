@@ -247,7 +247,7 @@ namespace Cyreren.Integrador.Model.FonteDados
             var dataInicial = DateTime.MaxValue;
             var dataFinal = DateTime.MinValue;
             var numeroColunas = layout.NumeroColunas;
-            foreach (var linhas in GetValues(layout))
+            foreach (var linha in GetValues(layout))
             {
                 // Cancellation is checked every 100 rows, before i is incremented, so the first
                 // check happens before the first row.
@@ -264,32 +264,31 @@ namespace Cyreren.Integrador.Model.FonteDados
                 }
                 // Only columns that fall within both the layout count and this row are
                 // de-accented. The row array is modified in place.
-                var colunasNaLinha = Math.Min(numeroColunas, linhas.Length);
+                var colunasNaLinha = Math.Min(numeroColunas, linha.Length);
                 for (int c = 0; c < colunasNaLinha; c++)
                 {
-                    linhas[c] = linhas[c].RemoveAcentos();
+                    linha[c] = linha[c].RemoveAcentos();
                 }
-                var valorNF = PossuiColuna(posicaoNF, colunasNaLinha) ? linhas[posicaoNF.Value] : "";
-                var valorProduto = PossuiColuna(posicaoProduto, colunasNaLinha) ? linhas[posicaoProduto.Value] : "";
-                var valorCliente = PossuiColuna(posicaoCliente, colunasNaLinha) ? linhas[posicaoCliente.Value] : "";
-                var valorDia = PossuiColuna(posicaoDia, colunasNaLinha) ? linhas[posicaoDia.Value] : "";
-                var valorMes = PossuiColuna(posicaoMes, colunasNaLinha) ? linhas[posicaoMes.Value] : "";
-                var valorAno = PossuiColuna(posicaoAno, colunasNaLinha) ? linhas[posicaoAno.Value] : "";
-                var valor = PossuiColuna(posicaoValor, colunasNaLinha) ? linhas[posicaoValor.Value] : "";
-                var rentabilidade = PossuiColuna(posicaoRentabilidade, colunasNaLinha) ? linhas[posicaoRentabilidade.Value] : "";
-                var quantidade = PossuiColuna(posicaoQuantidade, colunasNaLinha) ? linhas[posicaoQuantidade.Value] : "";
-                var quilos = PossuiColuna(posicaoQuilos, colunasNaLinha) ? linhas[posicaoQuilos.Value] : "";
-                var litros = PossuiColuna(posicaoLitros, colunasNaLinha) ? linhas[posicaoLitros.Value] : "";
-                var metros = PossuiColuna(posicaoMetros, colunasNaLinha) ? linhas[posicaoMetros.Value] : "";
-                var cnpj1 = PossuiColuna(posicaoCNPJParte1, colunasNaLinha) ? linhas[posicaoCNPJParte1.Value] : "";
-                // cnpj2 holds the full-CNPJ column here, not part 2. Below, it only serves to
-                // accept a row whose part 1 is blank.
-                var cnpj2 = PossuiColuna(posicaoCNPJCompleto, colunasNaLinha) ? linhas[posicaoCNPJCompleto.Value] : "";
-                var valor1 = PossuiColuna(posicaoValor1, colunasNaLinha) ? linhas[posicaoValor1.Value] : "";
-                var valor2 = PossuiColuna(posicaoValor2, colunasNaLinha) ? linhas[posicaoValor2.Value] : "";
-                var valor3 = PossuiColuna(posicaoValor3, colunasNaLinha) ? linhas[posicaoValor3.Value] : "";
-                var valor4 = PossuiColuna(posicaoValor4, colunasNaLinha) ? linhas[posicaoValor4.Value] : "";
-                var valor5 = PossuiColuna(posicaoValor5, colunasNaLinha) ? linhas[posicaoValor5.Value] : "";
+                var valorNF = PossuiColuna(posicaoNF, colunasNaLinha) ? linha[posicaoNF.Value] : "";
+                var valorProduto = PossuiColuna(posicaoProduto, colunasNaLinha) ? linha[posicaoProduto.Value] : "";
+                var valorCliente = PossuiColuna(posicaoCliente, colunasNaLinha) ? linha[posicaoCliente.Value] : "";
+                var valorDia = PossuiColuna(posicaoDia, colunasNaLinha) ? linha[posicaoDia.Value] : "";
+                var valorMes = PossuiColuna(posicaoMes, colunasNaLinha) ? linha[posicaoMes.Value] : "";
+                var valorAno = PossuiColuna(posicaoAno, colunasNaLinha) ? linha[posicaoAno.Value] : "";
+                var valor = PossuiColuna(posicaoValor, colunasNaLinha) ? linha[posicaoValor.Value] : "";
+                var rentabilidade = PossuiColuna(posicaoRentabilidade, colunasNaLinha) ? linha[posicaoRentabilidade.Value] : "";
+                var quantidade = PossuiColuna(posicaoQuantidade, colunasNaLinha) ? linha[posicaoQuantidade.Value] : "";
+                var quilos = PossuiColuna(posicaoQuilos, colunasNaLinha) ? linha[posicaoQuilos.Value] : "";
+                var litros = PossuiColuna(posicaoLitros, colunasNaLinha) ? linha[posicaoLitros.Value] : "";
+                var metros = PossuiColuna(posicaoMetros, colunasNaLinha) ? linha[posicaoMetros.Value] : "";
+                var cnpj1 = PossuiColuna(posicaoCNPJParte1, colunasNaLinha) ? linha[posicaoCNPJParte1.Value] : "";
+                // Below, the full CNPJ only serves to accept a row whose part 1 is blank.
+                var cnpjCompleto = PossuiColuna(posicaoCNPJCompleto, colunasNaLinha) ? linha[posicaoCNPJCompleto.Value] : "";
+                var valor1 = PossuiColuna(posicaoValor1, colunasNaLinha) ? linha[posicaoValor1.Value] : "";
+                var valor2 = PossuiColuna(posicaoValor2, colunasNaLinha) ? linha[posicaoValor2.Value] : "";
+                var valor3 = PossuiColuna(posicaoValor3, colunasNaLinha) ? linha[posicaoValor3.Value] : "";
+                var valor4 = PossuiColuna(posicaoValor4, colunasNaLinha) ? linha[posicaoValor4.Value] : "";
+                var valor5 = PossuiColuna(posicaoValor5, colunasNaLinha) ? linha[posicaoValor5.Value] : "";
 
                 // The date is built as year-month-day and parsed with the current culture. Parts
                 // missing from the row leave empty segments, which then fail to parse.
@@ -375,7 +374,7 @@ namespace Cyreren.Integrador.Model.FonteDados
                     erros.Add(new ErroImportacao(i, eTipoErro.ClienteObrigatorio, valorCliente));
                 }
                 // The error is raised only when both part 1 and the full CNPJ column are blank.
-                if (String.IsNullOrWhiteSpace(cnpj1) && String.IsNullOrWhiteSpace(cnpj2))
+                if (String.IsNullOrWhiteSpace(cnpj1) && String.IsNullOrWhiteSpace(cnpjCompleto))
                 {
                     erros.Add(new ErroImportacao(i, eTipoErro.CNPJInicialObrigatorio, cnpj1));
                 }
