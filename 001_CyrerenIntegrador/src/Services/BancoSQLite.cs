@@ -314,17 +314,17 @@ namespace Cyreren.Integrador.Services
             var representantes = await GetListaSalvaRepresentantes();
             var segmentos = await GetListaSalvaSegmentos();
             var subgrupos = await GetListaSalvaSubgrupos();
-            var estados = await GetListaSavaEstados();
+            var estados = await GetListaSalvaEstados();
             // Cities need the state IDs just saved, because a city is identified by name plus
             // state.
-            var cidades = await GetListaSavaCidades(estados);
+            var cidades = await GetListaSalvaCidades(estados);
 
             progresso?.Report(new ProgressoIntegracao(0.5, eStatusIntegracao.Importando));
 
             cancellationToken.ThrowIfCancellationRequested();
 
             // Customers need city and customer extra-field IDs, so this call must follow both.
-            var clientes = await GetListaSavaClientes(cidades, estados, clientesCampos1, clientesCampos2, clientesCampos3, clientesCampos4, clientesCampos5);
+            var clientes = await GetListaSalvaClientes(cidades, estados, clientesCampos1, clientesCampos2, clientesCampos3, clientesCampos4, clientesCampos5);
 
             progresso?.Report(new ProgressoIntegracao(0.55, eStatusIntegracao.Importando));
 
@@ -332,7 +332,7 @@ namespace Cyreren.Integrador.Services
 
             #region Obtém Cidades/Estados
 
-            async Task<List<Cidade>> GetListaSavaCidades(List<Estado> listaEstados)
+            async Task<List<Cidade>> GetListaSalvaCidades(List<Estado> listaEstados)
             {
                 // A city row carries its state ID. First throws if a row's state did not reach the
                 // state table, which the previous step prevents.
@@ -348,7 +348,7 @@ namespace Cyreren.Integrador.Services
                 return await Task.Run(() => new Cidade().GetAll(_stringConexao).ToList());
             }
 
-            async Task<List<Estado>> GetListaSavaEstados()
+            async Task<List<Estado>> GetListaSalvaEstados()
             {
                 await new Estado().SaveAllAsync(elementos.Select(elemento => new Estado(elemento.Estado)).Distinct(), _stringConexao);
                 return await Task.Run(() => new Estado().GetAll(_stringConexao).ToList());
@@ -368,7 +368,7 @@ namespace Cyreren.Integrador.Services
 
             #region Obtém Clientes
 
-            async Task<List<Cliente>> GetListaSavaClientes(List<Cidade> listaCidades, List<Estado> listaEstados, List<ClienteCampo1> listaClientesCampos1,
+            async Task<List<Cliente>> GetListaSalvaClientes(List<Cidade> listaCidades, List<Estado> listaEstados, List<ClienteCampo1> listaClientesCampos1,
                 List<ClienteCampo2> listaClientesCampos2, List<ClienteCampo3> listaClientesCampos3, List<ClienteCampo4> listaClientesCampos4,
                 List<ClienteCampo5> listaClientesCampos5)
             {
