@@ -625,10 +625,10 @@ namespace Cyreren.Integrador.Views.ConfigurarImportacao
       }
 
       // First throws if the column's database type is not among RetornaTipos.
-      var RenomearColunaView = new RenomearColunaView(Tipo.RetornaTipos(_stringConexaoBanco).First(x => x.TipoColuna == colunaDestino.TipoColuna.TipoColunaBanco));
-      _ = RenomearColunaView.ShowDialog();
+      var renomearColunaView = new RenomearColunaView(Tipo.RetornaTipos(_stringConexaoBanco).First(x => x.TipoColuna == colunaDestino.TipoColuna.TipoColunaBanco));
+      _ = renomearColunaView.ShowDialog();
 
-      if (RenomearColunaView.Retorno == null)
+      if (renomearColunaView.Retorno == null)
       {
         return;
       }
@@ -641,7 +641,7 @@ namespace Cyreren.Integrador.Views.ConfigurarImportacao
 
       // This renames the column on screen only. The name reaches the database when Salvar runs
       // SalvaNomeCamposBanco.
-      AtualizaNomeCampo(tipoColuna.Value, RenomearColunaView.Retorno);
+      AtualizaNomeCampo(tipoColuna.Value, renomearColunaView.Retorno);
     }
 
   }
