@@ -59,7 +59,7 @@ public class NuvemTests(Ambiente ambiente)
 
             // Behind those checks: the steps UploadLocalFileAsync joins, under the customer's ID (7).
             var zip = await (Task<string>)Passo("CompactDatabaseWithPassword").Invoke(null, [banco, Ambiente.Chave])!;
-            await (Task)Passo("UploadZipFileToCloudAsyc").Invoke(null, [zip, "7_v2"])!;
+            await (Task)Passo("UploadZipFileToCloudAsync").Invoke(null, [zip, "7_v2"])!;
 
             var baixado = Path.Combine(ambiente.Pasta, "7_v2.zip");
             await container.GetBlobClient("7_v2").DownloadToAsync(baixado);

@@ -148,7 +148,7 @@ namespace Cyreren.Integrador.Services
 
             try
             {
-                await UploadZipFileToCloudAsyc(localFile, newFilename);
+                await UploadZipFileToCloudAsync(localFile, newFilename);
             }
             finally
             {
@@ -182,7 +182,7 @@ namespace Cyreren.Integrador.Services
             }
         }
 
-        private async static Task UploadZipFileToCloudAsyc(string localFile, string newFileName)
+        private async static Task UploadZipFileToCloudAsync(string localFile, string newFileName)
         {
             Log.Information("[Upload para a nuvem]: Iniciando...");
             try
