@@ -87,12 +87,12 @@ namespace Cyreren.Integrador.Views
             CarregaDadosLicenca();
         }
 
-        private void Button_Click(object sender, RoutedEventArgs e)
+        private void BotaoFechar_Click(object sender, RoutedEventArgs e)
         {
             Close();
         }
 
-        private void Button_Click_1(object sender, RoutedEventArgs e)
+        private void BotaoVisitarSite_Click(object sender, RoutedEventArgs e)
         {
             System.Diagnostics.Process.Start(new System.Diagnostics.ProcessStartInfo("https://www.exemplo.example/") { UseShellExecute = true });
         }

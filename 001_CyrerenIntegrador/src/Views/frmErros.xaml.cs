@@ -26,7 +26,7 @@ namespace Cyreren.Integrador.Views
             GridErros.ItemsSource = _erros;
         }
 
-        private void Button_Click(object sender, RoutedEventArgs e)
+        private void BotaoFechar_Click(object sender, RoutedEventArgs e)
         {
             Close();
         }
