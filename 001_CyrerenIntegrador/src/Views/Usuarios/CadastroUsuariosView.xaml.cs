@@ -391,7 +391,7 @@ namespace Cyreren.Integrador.Views.Usuarios
 
                 ValidaDadosObrigatorios();
 
-                ValidaSeExisteAdmininistrador();
+                ValidaSeExisteAdministrador();
 
                 if (usuarioNovo && (MessageBox.Show("Deseja enviar um email ao usuário informando seu login e senha?", "Enviar email com dados de acesso", MessageBoxButton.YesNo, MessageBoxImage.Question) == MessageBoxResult.Yes))
                 {
@@ -433,7 +433,7 @@ namespace Cyreren.Integrador.Views.Usuarios
             }
         }
 
-        private void ValidaSeExisteAdmininistrador()
+        private void ValidaSeExisteAdministrador()
         {
             if (Perfil == eUsuarioClientePerfil.Administrador)
             {
@@ -511,7 +511,7 @@ namespace Cyreren.Integrador.Views.Usuarios
             return await UsuarioCliente.UpdateAsync(usuario, ID, Token);
         }
 
-        private void ValidaSeExisteAdmininistradorParaExclusao()
+        private void ValidaSeExisteAdministradorParaExclusao()
         {
             if (Usuarios.Any(x => x.ID != ID && x.Administrador))
             {
@@ -566,7 +566,7 @@ namespace Cyreren.Integrador.Views.Usuarios
 
                 Carregando = true;
 
-                ValidaSeExisteAdmininistradorParaExclusao();
+                ValidaSeExisteAdministradorParaExclusao();
 
                 await UsuarioCliente.DeleteAsync(ID, Token);
 
