@@ -19,7 +19,7 @@ namespace Cyreren.Integrador.Services
         /// </summary>
         public static IEnumerable<string> GetValoresFromTipo(eTipoColuna tipo, string connectionString)
         {
-            // Measure columns are all read from VendaProduto by Getvalores. Every other kind
+            // Measure columns are all read from VendaProduto by GetValores. Every other kind
             // delegates to its entity's GetAll.
             switch (tipo)
             {
@@ -55,11 +55,11 @@ namespace Cyreren.Integrador.Services
                     // GROUP BY leaves one row per distinct stored value, and ORDER BY sorts them
                     // ascending. Rows whose value is NULL collapse into a single NULL entry, which
                     // SQLite sorts first.
-                    return Getvalores("Select Litros From VendaProduto Group By Litros Order By Litros", connectionString);
+                    return GetValores("Select Litros From VendaProduto Group By Litros Order By Litros", connectionString);
                 case eTipoColuna.Marca:
                     return new Marca().GetAll(connectionString).Select(x => x.Nome);
                 case eTipoColuna.Metros:
-                    return Getvalores("Select Metros From VendaProduto Group By Metros Order By Metros", connectionString);
+                    return GetValores("Select Metros From VendaProduto Group By Metros Order By Metros", connectionString);
                 case eTipoColuna.Produto:
                     return new Produto().GetAll(connectionString).Select(x => x.Nome);
                 case eTipoColuna.ProdutoCampo1:
@@ -73,9 +73,9 @@ namespace Cyreren.Integrador.Services
                 case eTipoColuna.ProdutoCampo5:
                     return new ProdutoCampo5().GetAll(connectionString).Select(x => x.Nome);
                 case eTipoColuna.Quantidade:
-                    return Getvalores("Select Quantidade From VendaProduto Group By Quantidade Order By Quantidade", connectionString);
+                    return GetValores("Select Quantidade From VendaProduto Group By Quantidade Order By Quantidade", connectionString);
                 case eTipoColuna.Quilos:
-                    return Getvalores("Select Quilos From VendaProduto Group By Quilos Order By Quilos", connectionString);
+                    return GetValores("Select Quilos From VendaProduto Group By Quilos Order By Quilos", connectionString);
                 case eTipoColuna.Regiao:
                     return new Regiao().GetAll(connectionString).Select(x => x.Nome);
                 case eTipoColuna.Representante:
@@ -85,15 +85,15 @@ namespace Cyreren.Integrador.Services
                 case eTipoColuna.Subgrupo:
                     return new Subgrupo().GetAll(connectionString).Select(x => x.Nome);
                 case eTipoColuna.Valor1:
-                    return Getvalores("Select Valor1 From VendaProduto Group By Valor1 Order By Valor1", connectionString);
+                    return GetValores("Select Valor1 From VendaProduto Group By Valor1 Order By Valor1", connectionString);
                 case eTipoColuna.Valor2:
-                    return Getvalores("Select Valor2 From VendaProduto Group By Valor2 Order By Valor2", connectionString);
+                    return GetValores("Select Valor2 From VendaProduto Group By Valor2 Order By Valor2", connectionString);
                 case eTipoColuna.Valor3:
-                    return Getvalores("Select Valor3 From VendaProduto Group By Valor3 Order By Valor3", connectionString);
+                    return GetValores("Select Valor3 From VendaProduto Group By Valor3 Order By Valor3", connectionString);
                 case eTipoColuna.Valor4:
-                    return Getvalores("Select Valor4 From VendaProduto Group By Valor4 Order By Valor4", connectionString);
+                    return GetValores("Select Valor4 From VendaProduto Group By Valor4 Order By Valor4", connectionString);
                 case eTipoColuna.Valor5:
-                    return Getvalores("Select Valor5 From VendaProduto Group By Valor5 Order By Valor5", connectionString);
+                    return GetValores("Select Valor5 From VendaProduto Group By Valor5 Order By Valor5", connectionString);
                 case eTipoColuna.Venda:
                     // Sales are the one entity listed by invoice number through a static call,
                     // instead of by name through an instance.
@@ -120,7 +120,7 @@ namespace Cyreren.Integrador.Services
         /// connection itself and closes it again after the query. An empty table yields an empty
         /// sequence rather than null.
         /// </summary>
-        private static IEnumerable<string> Getvalores(string query, string connectionString)
+        private static IEnumerable<string> GetValores(string query, string connectionString)
         {
             using (var c = new SQLiteConnection(connectionString))
             {
