@@ -940,4 +940,16 @@ Module ModuloGlobal
         viewer.ImageMap = grafico.getHTMLImageMap("clickable", "", "title='{dataSetName} {xLabel}: {value}'")
     End Sub
 
+    ''' <summary>
+    ''' Ends a filter screen's list load that failed: hides the wait image, unlocks the period
+    ''' controls that the load had locked and shows the error.
+    ''' </summary>
+    Public Sub AvisaFalhaAoCarregarLista(ex As Exception, imagemAguarde As Control, ParamArray periodo As Control())
+        imagemAguarde.Visible = False
+        For Each controle In periodo
+            controle.Enabled = True
+        Next
+        MessageBox.Show("Ocorreu um problema ao carregar a lista." & vbNewLine & vbNewLine & "Detalhes: " & ex.Message)
+    End Sub
+
 End Module

@@ -387,12 +387,7 @@ Partial Friend Class frmFotografeFiltro
                 ListaValores = Await Pesquisa.RetornaListaAsync(Banco, Filtros, coluna, Tipos, dtPeriodoAInicial.Value, dtPeriodoAFinal.Value, Nothing, Nothing,
                     dtPeriodoBInicial.Value, dtPeriodoBFinal.Value)
             Catch ex As Exception
-                imagemAguarde.Visible = False
-                dtPeriodoAInicial.Enabled = True
-                dtPeriodoAFinal.Enabled = True
-                dtPeriodoBInicial.Enabled = True
-                dtPeriodoBFinal.Enabled = True
-                MessageBox.Show("Ocorreu um problema ao carregar a lista." & vbNewLine & vbNewLine & "Detalhes: " & ex.Message)
+                AvisaFalhaAoCarregarLista(ex, imagemAguarde, dtPeriodoAInicial, dtPeriodoAFinal, dtPeriodoBInicial, dtPeriodoBFinal)
                 Return
             End Try
             List1.DataSource = ListaValores

@@ -356,12 +356,7 @@ Partial Friend Class frmMovimentosFiltro
             Try
                 ListaValores = Await Pesquisa.RetornaListaAsync(Banco, Filtros, coluna, Tipos, dtPeriodoInicial.Value, dtPeriodoFinal.Value, Nothing, Nothing)
             Catch ex As Exception
-                imagemAguarde.Visible = False
-                dtPeriodoInicial.Enabled = True
-                dtPeriodoFinal.Enabled = True
-                cmbFocoMes.Enabled = True
-                cmbFocoAno1.Enabled = True
-                MessageBox.Show("Ocorreu um problema ao carregar a lista." & vbNewLine & vbNewLine & "Detalhes: " & ex.Message)
+                AvisaFalhaAoCarregarLista(ex, imagemAguarde, dtPeriodoInicial, dtPeriodoFinal, cmbFocoMes, cmbFocoAno1)
                 Return
             End Try
             List1.DataSource = ListaValores

@@ -183,10 +183,7 @@ Partial Friend Class frmRankingFiltro
         Try
             ListaValores = Await Pesquisa.RetornaListaAsync(Banco, Filtros, coluna, Tipos, dtPeriodoInicial.Value, dtPeriodoFinal.Value, Nothing, Nothing)
         Catch ex As Exception
-            imagemAguarde.Visible = False
-            dtPeriodoInicial.Enabled = True
-            dtPeriodoFinal.Enabled = True
-            MessageBox.Show("Ocorreu um problema ao carregar a lista." & vbNewLine & vbNewLine & "Detalhes: " & ex.Message)
+            AvisaFalhaAoCarregarLista(ex, imagemAguarde, dtPeriodoInicial, dtPeriodoFinal)
             Return
         End Try
         List1.DataSource = ListaValores

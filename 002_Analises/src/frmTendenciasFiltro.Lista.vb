@@ -136,10 +136,7 @@ Partial Friend Class frmTendenciasFiltro
             Try
                 ListaValores = Await Pesquisa.RetornaListaAsync(ModuloGlobal.Banco, Me.Filtros, coluna, ModuloGlobal.Tipos, Me.dtPeriodoInicial.Value, Me.dtPeriodoFinal.Value, Nothing, Nothing)
             Catch ex As Exception
-                Me.imagemAguarde.Visible = False
-                Me.dtPeriodoInicial.Enabled = True
-                Me.dtPeriodoFinal.Enabled = True
-                MessageBox.Show("Ocorreu um problema ao carregar a lista." & vbNewLine & vbNewLine & "Detalhes: " & ex.Message)
+                AvisaFalhaAoCarregarLista(ex, imagemAguarde, dtPeriodoInicial, dtPeriodoFinal)
                 Return
             End Try
 
