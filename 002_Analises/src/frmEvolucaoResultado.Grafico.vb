@@ -386,13 +386,14 @@ Partial Class frmEvolucaoResultado
         ' i is reused as the group index for the table writers, so it must start again at the
         ' first group.
         i = 1
+        ' The table writers of every type use file numbers 1 and 2; numbers left open by an earlier
+        ' call that stopped part way are closed first.
+        FileClose(1, 2)
         If cmbTipo.Text = "Valores" Then
 
             ' Output mode creates or truncates the file, so each call rewrites the screen table.
             ' File numbers 1 and 2 stay open together until the end of the branch, so they must
             ' differ. FileOpen fails if either number is already open.
-            ' File numbers 1 and 2 left open by an earlier call that stopped part way are closed first.
-            FileClose(1, 2)
             FileOpen(1, Environ("AppData") & "\Cyreren\Análises\html\TelaValores.htm", OpenMode.Output)
 
             ' Grafico
@@ -616,7 +617,6 @@ Partial Class frmEvolucaoResultado
 
         ElseIf cmbTipo.Text = "Rentabilidade" Then
 
-            FileClose(1, 2)
             FileOpen(1, Environ("AppData") & "\Cyreren\Análises\html\TelaValores.htm", OpenMode.Output)
 
             ' Grafico
@@ -737,7 +737,6 @@ Partial Class frmEvolucaoResultado
 
             ' The quantity kinds show the table from temp.htm. TelaValores.htm keeps whatever the
             ' last Valores or Rentabilidade run wrote.
-            FileClose(1, 2)
             FileOpen(1, Environ("AppData") & "\Cyreren\Análises\html\temp.htm", OpenMode.Output)
             PrintLine(1, "<html><head><style type='text/css'><!-- a {color: #666666;} --></style></head><body leftmargin='0' topmargin='0' marginwidth='0' rightmargin='0'>")
             PrintLine(1, "<table width='100%' border='0' cellspacing='0' cellpadding='0'><tr>" _
@@ -945,7 +944,6 @@ Partial Class frmEvolucaoResultado
 
         ElseIf cmbTipo.Text = "Litros" Then
 
-            FileClose(1, 2)
             FileOpen(1, Environ("AppData") & "\Cyreren\Análises\html\temp.htm", OpenMode.Output)
             PrintLine(1, "<html><head><style type='text/css'><!-- a {color: #666666;} --></style></head><body leftmargin='0' topmargin='0' marginwidth='0' rightmargin='0'>")
             PrintLine(1, "<table width='100%' border='0' cellspacing='0' cellpadding='0'><tr>" _
@@ -1142,7 +1140,6 @@ Partial Class frmEvolucaoResultado
 
         ElseIf cmbTipo.Text = "Quilos" Then
 
-            FileClose(1, 2)
             FileOpen(1, Environ("AppData") & "\Cyreren\Análises\html\temp.htm", OpenMode.Output)
             PrintLine(1, "<html><head><style type='text/css'><!-- a {color: #666666;} --></style></head><body leftmargin='0' topmargin='0' marginwidth='0' rightmargin='0'>")
             PrintLine(1, "<table width='100%' border='0' cellspacing='0' cellpadding='0'><tr>" _
@@ -1335,7 +1332,6 @@ Partial Class frmEvolucaoResultado
 
         ElseIf cmbTipo.Text = "Metros" Then
 
-            FileClose(1, 2)
             FileOpen(1, Environ("AppData") & "\Cyreren\Análises\html\temp.htm", OpenMode.Output)
             PrintLine(1, "<html><head><style type='text/css'><!-- a {color: #666666;} --></style></head><body leftmargin='0' topmargin='0' marginwidth='0' rightmargin='0'>")
             PrintLine(1, "<table width='100%' border='0' cellspacing='0' cellpadding='0'><tr>" _
