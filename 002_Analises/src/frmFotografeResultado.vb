@@ -430,13 +430,8 @@ Partial Friend Class frmFotografeResultado
         End If
         ' The total variation is 100 minus Período B as a percentage of Período A. For example, A
         ' = 200 and B = 150 give 100 - 75 = 25.00%.
-        If Not yDetecta_TotalFotografado = 0 Then
-            PrintLine(1, "<td nowrap><font size='1' face='verdana'><b> " & Format(100 - (yDetecta_TotalComparado * 100 / yDetecta_TotalFotografado), "####.00") & "%</b></font></td></tr>")
-            PrintLine(2, "<td nowrap><font size='1' face='verdana'><b> " & Format(100 - (yDetecta_TotalComparado * 100 / yDetecta_TotalFotografado), "####.00") & "%</b></font></td></tr>")
-        Else
-            PrintLine(1, "<td nowrap><font size='1' face='verdana'><b>-</b></font></td></tr>")
-            PrintLine(2, "<td nowrap><font size='1' face='verdana'><b>-</b></font></td></tr>")
-        End If
+        PrintLine(1, CelulaVariacaoTotal())
+        PrintLine(2, CelulaVariacaoTotal())
 
         planilha.AppendLine("<tr></tr>")
         planilha.AppendLine("<tr><td><b>totais</b></td>")
@@ -754,13 +749,8 @@ Partial Friend Class frmFotografeResultado
 
         ' The same formula applies to the regression totals. For example, A = 80 and B = 100 give
         ' 100 - 125 = -25.00%.
-        If Not yDetecta_TotalFotografado = 0 Then
-            PrintLine(1, "<td nowrap><font size='1' face='verdana'><b> " & Format(100 - (yDetecta_TotalComparado * 100 / yDetecta_TotalFotografado), "####.00") & "%</b></font></td></tr>")
-            PrintLine(2, "<td nowrap><font size='1' face='verdana'><b> " & Format(100 - (yDetecta_TotalComparado * 100 / yDetecta_TotalFotografado), "####.00") & "%</b></font></td></tr>")
-        Else
-            PrintLine(1, "<td nowrap><font size='1' face='verdana'><b>-</b></font></td></tr>")
-            PrintLine(2, "<td nowrap><font size='1' face='verdana'><b>-</b></font></td></tr>")
-        End If
+        PrintLine(1, CelulaVariacaoTotal())
+        PrintLine(2, CelulaVariacaoTotal())
 
         planilha.AppendLine("<tr></tr>")
         planilha.AppendLine("<tr><td><b>Totais</b></td>")
@@ -950,6 +940,15 @@ Partial Friend Class frmFotografeResultado
         barraProgresso.Visible = False
 
     End Sub
+
+    ''' <summary>
+    ''' The total variation cell of a section: 100 minus the Período B total as a percentage of the
+    ''' Período A total, or a dash when the Período A total is zero.
+    ''' </summary>
+    Private Function CelulaVariacaoTotal() As String
+        If yDetecta_TotalFotografado = 0 Then Return "<td nowrap><font size='1' face='verdana'><b>-</b></font></td></tr>"
+        Return "<td nowrap><font size='1' face='verdana'><b> " & Format(100 - (yDetecta_TotalComparado * 100 / yDetecta_TotalFotografado), "####.00") & "%</b></font></td></tr>"
+    End Function
 
 
     ''' <summary>
