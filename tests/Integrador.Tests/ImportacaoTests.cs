@@ -50,6 +50,15 @@ public class ImportacaoTests(Ambiente ambiente)
     }
 
     [Fact]
+    public void ColunaNF_LeANotaDaLinhaImportada()
+    {
+        var linha = FonteDadosFactory.GetFonteDadosFromArquivo(Escreve(Pasta, "csv", Marco()[..1]))
+            .GetLinhas(LayoutRepository.Get(), true, eSeparadorDecimal.Virgula, false).Single();
+
+        Assert.Equal("1001", ColunaDestinoFactory.GetColunaDestino(eTipoColunaImportacao.NF).ValorFromFonte(linha));
+    }
+
+    [Fact]
     public async Task Query_PostgreSql_PelaLinhaDeComando_GravaVendasEHistorico()
     {
         const string conexao = "Host=127.0.0.1;Username=cyreren;Password=cyreren;Database=cyreren";

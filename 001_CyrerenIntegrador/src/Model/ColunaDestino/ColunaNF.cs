@@ -17,7 +17,7 @@ namespace Cyreren.Integrador.Model.ColunaDestino
 
         public string ValorFromFonte(LinhaFonteDados linhaFonteDados)
         {
-            return linhaFonteDados.Dia.ToString();
+            return linhaFonteDados.Nota;
         }
     }
 }
