@@ -393,6 +393,8 @@ namespace Cyreren.Integrador.Views.Usuarios
 
                 ValidaSeExisteAdministrador();
 
+                await SalvaDadosAsync();
+
                 if (usuarioNovo && (MessageBox.Show("Deseja enviar um email ao usuário informando seu login e senha?", "Enviar email com dados de acesso", MessageBoxButton.YesNo, MessageBoxImage.Question) == MessageBoxResult.Yes))
                 {
                     try
@@ -404,8 +406,6 @@ namespace Cyreren.Integrador.Views.Usuarios
                         MessageBox.Show("Desculpe, houve um problema ao enviar o email ao usuário.\n\n" + ex.Message, "Erro ao enviar", MessageBoxButton.OK, MessageBoxImage.Exclamation);
                     }
                 }
-
-                await SalvaDadosAsync();
 
                 Salvando = false;
 
