@@ -62,7 +62,10 @@ namespace ValraRen.Model.Elemento
 		/// </summary>
 		public double GetTotal() => (double)CalculadoraKPI.TempoDeVidaMedioPorCliente(_virtualDatabase.Vendas);
 		public double GetTotal(DateOnly dataInicial, DateOnly dataFinal) => GetTotal(dataInicial, dataFinal, false);
-		public double GetTotal(DateOnly dataInicial, DateOnly dataFinal, bool todasVendas) => GetTotal(dataInicial, dataFinal, todasVendas);
+		/// <summary>
+		/// todasVendas is accepted for the interface but the range total takes no such flag.
+		/// </summary>
+		public double GetTotal(DateOnly dataInicial, DateOnly dataFinal, bool todasVendas) => CalculadoraKPI.TempoDeVidaMedioPorCliente(_virtualDatabase, dataInicial, dataFinal);
 		/// <summary>
 		/// vendasProdutos is not read here, because lifetime depends only on the sales themselves.
 		/// </summary>
