@@ -23,6 +23,17 @@ public class ElementosTests
     }
 
     [Fact]
+    public async Task EstadosPorClienteComTodasAsVendasContamTodosOsCompradores()
+    {
+        var db = await Carrega(filtraAlfa: true);
+
+        var totais = new Estado(db).GetTotalPorEntidade(new Cliente(db), Inicio, Fim, true);
+
+        Assert.Equal([1, 2, 3, 5, 6], totais.Keys.Select(x => x.ID).Order());
+        Assert.All(totais.Values, estados => Assert.Equal(1, estados));
+    }
+
+    [Fact]
     public async Task TempoDeVidaNoPeriodoEAMediaDosClientes()
     {
         var db = await Carrega();

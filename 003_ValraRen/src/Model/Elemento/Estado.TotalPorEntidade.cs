@@ -42,9 +42,9 @@ public partial class Estado : IElemento, IElementoFiltro
     {
         var entidades = elemento.GetQueryClientes(dataInicial, dataFinal, todasAsVendas);
         // Both bounds are inclusive, so equal dates select a single day.
-        var vendas = _virtualDatabase.VendasForaPeriodo.Where(x => x.Emissao >= dataInicial && x.Emissao <= dataFinal);
+        var vendas = (todasAsVendas ? _virtualDatabase.TodasVendas : _virtualDatabase.VendasForaPeriodo).Where(x => x.Emissao >= dataInicial && x.Emissao <= dataFinal);
 
-        return _virtualDatabase.EstadosForaPeriodo.Join(_virtualDatabase.CidadesForaPeriodo, 
+        return (todasAsVendas ? _virtualDatabase.TodosEstados : _virtualDatabase.EstadosForaPeriodo).Join(todasAsVendas ? _virtualDatabase.TodasCidades : _virtualDatabase.CidadesForaPeriodo, 
                                                         estado => estado.ID, 
                                                         cidade => cidade.EstadoID, 
                                                         (estado, cidade) => new { estado, cidade })
