@@ -42,4 +42,12 @@ public class ElementosTests
         Assert.Equal(172.8, new TempoDeVidaCliente(db).GetTotal(Inicio, Fim), 6);
     }
 
+    [Fact]
+    public async Task ValorMensalComTodasAsVendasIgnoraOFiltro()
+    {
+        var db = await Carrega(filtraAlfa: true);
+
+        // January and February: Alfa 100, Beta 400 in 32 days (375 a month), Epsilon 150, Zeta 80.
+        Assert.Equal(176.25, new ValorMensalPorCliente(db).GetTotal(Inicio, new DateOnly(2024, 2, 29), true), 6);
+    }
 }

@@ -53,7 +53,7 @@ public class ValorMensalPorCliente(VirtualDB.Database virtualDatabase) : IElemen
 
 	public double GetTotal() => (double)CalculadoraKPI.ValorMensalPorCliente(_virtualDatabase);
 	public double GetTotal(DateOnly dataInicial, DateOnly dataFinal) => GetTotal(dataInicial, dataFinal, false);
-	public double GetTotal(DateOnly dataInicial, DateOnly dataFinal, bool todasVendas) => (double)CalculadoraKPI.ValorMensalPorCliente(_virtualDatabase, dataInicial, dataFinal);
+	public double GetTotal(DateOnly dataInicial, DateOnly dataFinal, bool todasVendas) => (double)CalculadoraKPI.ValorMensalPorCliente(_virtualDatabase, dataInicial, dataFinal, todasVendas);
 
 	public double GetTotal(List<Venda> vendas, List<VendaProduto> vendasProdutos) => (double)CalculadoraKPI.ValorMensalPorCliente(vendas, vendasProdutos);
 
