@@ -34,6 +34,14 @@ public class ElementosTests
     }
 
     [Fact]
+    public async Task LinhasPorRedeDeClientesComTodasAsVendasTrazemTodasAsLinhas()
+    {
+        var db = await Carrega(filtraAlfa: true);
+
+        Assert.Equal(BancoVendas.Vendas.Length, new ClienteAgrupado(db).GetQueryVendasProdutos(true).Count());
+    }
+
+    [Fact]
     public async Task TempoDeVidaNoPeriodoEAMediaDosClientes()
     {
         var db = await Carrega();

@@ -59,7 +59,9 @@ public partial class ClienteAgrupado : IElemento, IElementoFiltro
                                     venda => venda.ClienteID,
                                     (a, venda) => (a, venda));
 
-        var queryVendaProduto = _virtualDatabase.VendasProduto;
+        var queryVendaProduto = todasAsVendas
+                ? _virtualDatabase.TodasVendasProduto
+                : _virtualDatabase.VendasProduto;
                         
         // Distinct drops repeated (group, product line) pairs, so each product line is counted
         // once per group.
