@@ -100,6 +100,17 @@ public class TotaisDeVendasTests
     }
 
     [Fact]
+    public async Task MesSemValorVendidoTemMargemZero()
+    {
+        // February's two sales (Beta's second, Zeta's first) were given away.
+        var db = await CarregaComCampos("UPDATE VendaProduto SET Valor = 0, Rentabilidade = 0 WHERE VendaID IN (10, 14);");
+
+        var fevereiro = RelatorioVendasPeriodoList.Lista(db, Cyreren.Helpers.Datas.Mes.GetMes, new Progress<double>()).Single(x => x.Periodo.Inicial == new DateOnly(2024, 2, 1));
+
+        Assert.Equal((2, 0m, 0f), (fevereiro.Pedidos, fevereiro.ValorTotal, fevereiro.Margem));
+    }
+
+    [Fact]
     public async Task PorProdutoEPorPedidoComParticipacaoEMargem()
     {
         var db = await CarregaComCampos();

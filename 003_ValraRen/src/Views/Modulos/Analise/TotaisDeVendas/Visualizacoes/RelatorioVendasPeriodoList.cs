@@ -163,7 +163,7 @@ namespace ValraRen.Views.Modulos.Analise.TotaisDeVendas.Visualizacoes
                                                     Valor3Percentual = valor3Total == 0 ? 0 : (float)(a.a.a.a.Valor3 / valor3Total),
                                                     Valor4Percentual = valor4Total == 0 ? 0 : (float)(a.a.a.Valor4 / valor4Total),
                                                     Valor5Percentual = valor5Total == 0 ? 0 : (float)(a.a.Valor5 / valor5Total),
-                                                    Margem = (float)(a.a.a.a.a.a.a.a.a.a.a.RentabilidadeTotal / a.a.a.a.a.a.a.a.a.a.a.a.ValorTotal),
+                                                    Margem = a.a.a.a.a.a.a.a.a.a.a.a.ValorTotal == 0 ? 0 : (float)(a.a.a.a.a.a.a.a.a.a.a.RentabilidadeTotal / a.a.a.a.a.a.a.a.a.a.a.a.ValorTotal),
                                                     TicketMedio = a.a.a.a.a.a.a.a.a.a.a.a.ValorTotal / a.Pedidos,
                                                     PrecoMedioProduto = a.a.a.a.a.a.a.a.a.a.a.a.ValorTotal / (decimal)a.a.a.a.a.a.a.a.a.a.Quantidade
                                                 });
