@@ -62,4 +62,18 @@ public class ClientesTests
         Assert.Equal(112.5m, ativos.TicketMedio);
         Assert.Equal(345d, ativos.TempoDeVida);
     }
+
+    [Fact]
+    public async Task CarteiraDeCidadesPorAtividadeComPercentuais()
+    {
+        var db = await Database.GetVirtualDatabase(BancoVendas.Cria(), "", null!, [], null!);
+        var configuracoes = new ConfiguracoesAtividade { MesesParaSeTornarInativo = 6, MesesParaSeTornarQuaseInativo = 3, MesesConsideradoNovo = 2 };
+        var tipos = AtividadeService.GetAtividadeNaData(new ValraRen.Model.Elemento.Cidade(db), new DateOnly(2024, 12, 20), db.PeriodoSelecionado, db.PeriodoPermitido, configuracoes, false).ToList();
+
+        var linha = RelatorioAtividadeCidadeStatusList.Lista(db, Enum.GetValues<eTipoAtividade>(), tipos, true, null!).Single();
+
+        // Campinas, the only city, holds all five buyers of the six clients and every sale.
+        Assert.Equal((100f, 100f, 100f, 100f), (linha.PercentualCidades, linha.PercentualValor, linha.PercentualQuantidade, linha.PedidosPercentual));
+        Assert.Equal(500f / 6, linha.PercentualClientes, 3);
+    }
 }

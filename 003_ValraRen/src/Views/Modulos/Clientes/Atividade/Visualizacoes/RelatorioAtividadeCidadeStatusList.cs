@@ -8,8 +8,8 @@ using System.Linq;
 namespace ValraRen.Views.Modulos.Clientes.Atividade.Visualizacoes
 {
     /// <summary>
-    /// One row of the activity-type report. Only the counts and sums are set by Lista; the
-    /// percentage, average, margin, ticket, price and Visivel fields keep their defaults.
+    /// One row of the activity-type report. Lista sets the counts and sums, and the percentages
+    /// when asked; the average, margin, ticket, price and Visivel fields keep their defaults.
     /// </summary>
     public class RelatorioAtividadeCidadeStatusList
     {
@@ -79,7 +79,7 @@ namespace ValraRen.Views.Modulos.Clientes.Atividade.Visualizacoes
             if(virtualDatabase == null)
                 throw new ArgumentException("Database obrigatório", nameof(virtualDatabase));
             // The totals here cover the whole database, not only the selected types. The
-            // percentage fields are never filled here, and calculaPercentual is not read.
+            // percentage fields are filled only when calculaPercentual is true.
             var totalCidades = virtualDatabase.Cidades.Count();
             // A total of zero, either because the database has no value column or because the
             // sales sum to zero, makes every row's Valor zero below. Rentabilidade follows the
@@ -135,19 +135,33 @@ namespace ValraRen.Views.Modulos.Clientes.Atividade.Visualizacoes
                    {
                        Tipo = g.Key,
                        QuantidadeCidades = quantidadeCidades,
+                       PercentualCidades = calculaPercentual ? (float)quantidadeCidades / totalCidades * 100 : 0,
                        QuantidadeClientes = quantidadeClientes,
+                       PercentualClientes = calculaPercentual ? (float)quantidadeClientes / clientesTotal * 100 : 0,
                        Valor = valor,
+                       PercentualValor = calculaPercentual && valorTotal != 0 ? (float)valor / (float)valorTotal * 100 : 0,
                        Rentabilidade = rentabilidade,
+                       PercentualRentabilidade = calculaPercentual && rentabilidadeTotal != 0 ? (float)rentabilidade / (float)rentabilidadeTotal * 100 : 0,
                        Quantidade = quantidade,
+                       PercentualQuantidade = calculaPercentual && quantidadeTotal != 0 ? (float)quantidade / (float)quantidadeTotal * 100 : 0,
                        Litros = litros,
+                       PercentualLitros = calculaPercentual && litrosTotal != 0 ? (float)litros / (float)litrosTotal * 100 : 0,
                        Quilos = quilos,
+                       PercentualQuilos = calculaPercentual && quilosTotal != 0 ? (float)quilos / (float)quilosTotal * 100 : 0,
                        Metros = metros,
+                       PercentualMetros = calculaPercentual && metrosTotal != 0 ? (float)metros / (float)metrosTotal * 100 : 0,
                        Valor1 = valor1,
+                       Valor1Percentual = calculaPercentual && valor1Total != 0 ? (float)valor1 / (float)valor1Total * 100 : 0,
                        Valor2 = valor2,
+                       Valor2Percentual = calculaPercentual && valor2Total != 0 ? (float)valor2 / (float)valor2Total * 100 : 0,
                        Valor3 = valor3,
+                       Valor3Percentual = calculaPercentual && valor3Total != 0 ? (float)valor3 / (float)valor3Total * 100 : 0,
                        Valor4 = valor4,
+                       Valor4Percentual = calculaPercentual && valor4Total != 0 ? (float)valor4 / (float)valor4Total * 100 : 0,
                        Valor5 = valor5,
+                       Valor5Percentual = calculaPercentual && valor5Total != 0 ? (float)valor5 / (float)valor5Total * 100 : 0,
                        Pedidos = pedidos,
+                       PedidosPercentual = calculaPercentual ? (float)pedidos / pedidosTotal * 100 : 0,
                    };
         }
     }
