@@ -130,6 +130,8 @@ public class MaisCompradosVM : INotifyPropertyChanged
                 ListaTipo.Any(x => x.Tipo == tipoInicial)
                     ? ListaTipo.FirstOrDefault(x => x.Tipo == tipoInicial)
                     : ListaTipo.First();
+
+            CarregaTabela();
         }
 
         // Set only after the first selection is made, so changes made during the first load are
