@@ -37,6 +37,10 @@ namespace ValraRen.Views.Modulos.Historico.ComparacaoDePeriodos
         /// later type or period changes never refresh the table.
         /// </summary>
         bool _carregado = false;
+        /// <summary>
+        /// Counts the refreshes started; only the latest one fills the table and headers.
+        /// </summary>
+        volatile int _atualizacao;
         private readonly IConfiguracoesModulo _configuracoesModulo;
 
         private string _nomePeriodo1;
@@ -599,12 +603,15 @@ namespace ValraRen.Views.Modulos.Historico.ComparacaoDePeriodos
         public async Task Atualiza()
         {
             // The aggregation and table build run off the UI thread. Awaiting the task rethrows
-            // any failure into the caller's catch block.
+            // any failure into the caller's catch block. A refresh started meanwhile makes this
+            // one drop its result.
+            var atualizacao = ++_atualizacao;
             await Task.Run(() =>
             {
                 FormatLegendaGrafico = ElementoValor.FormatoTotal;
-                var evolucao = EvolucaoServices.GetEvolucaoPeriodos(TipoSelecao, TipoValor, Periodo1, Periodo2, VirtualDatabase);
-                PreencheTabela(evolucao.ToList());
+                var evolucao = EvolucaoServices.GetEvolucaoPeriodos(TipoSelecao, TipoValor, Periodo1, Periodo2, VirtualDatabase).ToList();
+                if (atualizacao == _atualizacao)
+                    PreencheTabela(evolucao);
             });
         }
 
