@@ -51,6 +51,8 @@ public partial class UltimasVendasControl : UserControl, INotifyPropertyChanged
 
         var vendas = Options.VendasDoRepresentante;
         var vendasProdutos = Options.VendasProdutosDoRepresentante;
+        // Resources are read on the control's thread, before the list is built off it.
+        var corDinheiro = (SolidColorBrush)FindResource("DinheiroPositivo");
 
         await Task.Run(() =>
         {
@@ -65,8 +67,6 @@ public partial class UltimasVendasControl : UserControl, INotifyPropertyChanged
             var ultimasVendas = joined
                 .OrderByDescending(g => g.Key.venda.Emissao)
                 .Select(g => new { g.Key.venda, Valor = g.Sum(x => x.Valor), g.Key.NomeCliente });
-
-            var corDinheiro = (SolidColorBrush)FindResource("DinheiroPositivo");
 
             // PropertyChanged.Fody raises PropertyChanged on this assignment so the bound list
             // refreshes.
