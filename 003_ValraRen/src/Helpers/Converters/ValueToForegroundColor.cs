@@ -46,9 +46,9 @@ namespace ValraRen.Helpers.Converters
 
 		private SolidColorBrush GetNumericBrush(object valor)
 		{
-			// ToInt32 rounds, so -0.4 becomes 0 and is not negative; values beyond the int range
-			// throw OverflowException.
-			if (System.Convert.ToInt32(valor) < 0)
+			// Compared as a double, so -0.4 is negative and no number overflows; NaN is not
+			// negative.
+			if (System.Convert.ToDouble(valor) < 0)
 			{
 				return (SolidColorBrush)Application.Current.FindResource("DinheiroNegativo");
 			}
