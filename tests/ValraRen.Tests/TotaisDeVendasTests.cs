@@ -111,6 +111,16 @@ public class TotaisDeVendasTests
     }
 
     [Fact]
+    public async Task SemRentabilidadeAsParticipacoesDaRentabilidadeSaoZero()
+    {
+        // A sales file that brings no profitability.
+        var db = await CarregaComCampos("UPDATE VendaProduto SET Rentabilidade = 0;");
+
+        Assert.Equal(0f, RelatorioVendasCidadeList.Lista(db, new Progress<double>()).Single().RentabilidadePercentual);
+        Assert.All(RelatorioVendasPeriodoList.Lista(db, Cyreren.Helpers.Datas.Mes.GetMes, new Progress<double>()), x => Assert.Equal(0f, x.RentabilidadePercentual));
+    }
+
+    [Fact]
     public async Task PorProdutoEPorPedidoComParticipacaoEMargem()
     {
         var db = await CarregaComCampos();

@@ -142,7 +142,7 @@ namespace ValraRen.Views.Modulos.Analise.TotaisDeVendas.Visualizacoes
                         ValorPercentual = (float)(valorCidade / valorTotal) * 100,
 
                         RentabilidadeTotal = rentabilidadeCidade,
-                        RentabilidadePercentual = (float)(rentabilidadeCidade / rentabilidadeTotal) * 100,
+                        RentabilidadePercentual = rentabilidadeTotal == 0 ? 0 : (float)(rentabilidadeCidade / rentabilidadeTotal) * 100,
 
                         Quantidade = (int)quantidadeCidade,
                         QuantidadePercentual = (float)(quantidadeCidade / Convert.ToDouble(quantidadeTotal)) * 100,

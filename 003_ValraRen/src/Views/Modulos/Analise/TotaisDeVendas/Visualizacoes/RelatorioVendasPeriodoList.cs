@@ -153,7 +153,7 @@ namespace ValraRen.Views.Modulos.Analise.TotaisDeVendas.Visualizacoes
                                                     Produtos = a.a.a.a.a.a.a.a.a.a.a.a.a.a.g.Select(v => v.vendasProduto.ProdutoID).Distinct().Count(),
                                                     Clientes = a.a.a.a.a.a.a.a.a.a.a.a.a.a.g.Select(v => v.vendas.ClienteID).Distinct().Count(),
                                                     ValorPercentual = (float)(a.a.a.a.a.a.a.a.a.a.a.a.ValorTotal / valorTotal),
-                                                    RentabilidadePercentual = (float)(a.a.a.a.a.a.a.a.a.a.a.RentabilidadeTotal / rentabilidadeTotal),
+                                                    RentabilidadePercentual = rentabilidadeTotal == 0 ? 0 : (float)(a.a.a.a.a.a.a.a.a.a.a.RentabilidadeTotal / rentabilidadeTotal),
                                                     QuantidadePercentual = (float)(a.a.a.a.a.a.a.a.a.a.Quantidade / quantidadeTotal),
                                                     QuilosPercentual = (float)(a.a.a.a.a.a.a.a.a.Quilos / quilosTotal),
                                                     LitrosPercentual = (float)(a.a.a.a.a.a.a.a.Litros / litrosTotal),
