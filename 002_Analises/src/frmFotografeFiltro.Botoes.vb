@@ -186,7 +186,8 @@ Partial Friend Class frmFotografeFiltro
         PreparaBotao(Tipos, eTipoColuna.Linha, btnLinha, btnLinha2)
         PreparaBotao(Tipos, eTipoColuna.Grupo, btnGrupo, btnGrupo2)
         PreparaBotao(Tipos, eTipoColuna.Subgrupo, btnSubgrupo, btnSubgrupo2)
-
+        PreparaBotao(Tipos, eTipoColuna.Produto, btnProduto, btnProduto2)
+        PreparaBotao(Tipos, eTipoColuna.Cliente, btnCliente, btnCliente2)
         PreparaBotao(Tipos, eTipoColuna.Coringa, btnCoringa, btnCoringa2)
 
     End Sub

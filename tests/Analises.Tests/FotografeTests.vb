@@ -28,6 +28,20 @@ Public Class FotografeTests
         Assert.All(Analises.Fto_Valor_Ant.Skip(1), Sub(v) Assert.True(v > 0))
     End Function
 
+    ''' <summary>
+    ''' The Produtos and Clientes buttons, like the other dimensions' buttons, show the names the
+    ''' types carry.
+    ''' </summary>
+    <Fact>
+    Public Async Function BotoesDeProdutoEClienteLevamONomeDoTipo() As Task
+        Await ListasDosFiltrosTests.IniciaAsync()
+        Analises.Tipos.First(Function(t) t.TipoColuna = eTipoColuna.Produto).DescricaoPlural = "Itens"
+        Analises.Tipos.First(Function(t) t.TipoColuna = eTipoColuna.Cliente).DescricaoPlural = "Pacientes"
+        Dim tela As New Analises.frmFotografeFiltro
+        GetType(Analises.frmFotografeFiltro).GetMethod("carregaBotoes", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(tela, Nothing)
+        Assert.Equal({"Itens", "Itens", "Pacientes", "Pacientes"}, {tela.btnProduto.Text, tela.btnProduto2.Text, tela.btnCliente.Text, tela.btnCliente2.Text})
+    End Function
+
     Private Shared Sub Gera(tela As Analises.frmFotografeFiltro, inicioA As Date, fimA As Date)
         Dim datas As New Dictionary(Of String, Date) From {{"dtPeriodoAInicial", inicioA}, {"dtPeriodoAFinal", fimA},
             {"dtPeriodoBInicial", New Date(2025, 10, 1)}, {"dtPeriodoBFinal", New Date(2025, 10, 31)}}
