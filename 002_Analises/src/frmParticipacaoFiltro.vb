@@ -318,6 +318,8 @@ Partial Friend Class frmParticipacaoFiltro
         PreparaBotao(Tipos, eTipoColuna.Linha, btnLinha, btnLinha2)
         PreparaBotao(Tipos, eTipoColuna.Grupo, btnGrupo, btnGrupo2)
         PreparaBotao(Tipos, eTipoColuna.Subgrupo, btnSubgrupo, btnSubgrupo2)
+        PreparaBotao(Tipos, eTipoColuna.Produto, btnProduto, btnProduto2)
+        PreparaBotao(Tipos, eTipoColuna.Cliente, btnCliente, btnCliente2)
         PreparaBotao(Tipos, eTipoColuna.Coringa, btnCoringa, btnCoringa2)
     End Sub
 
