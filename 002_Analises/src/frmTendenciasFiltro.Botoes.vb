@@ -412,6 +412,8 @@ Partial Friend Class frmTendenciasFiltro
         Cyreren.Analises.Utils.PreparaBotao(Tipos, eTipoColuna.Linha, btnLinha, btnLinha2)
         Cyreren.Analises.Utils.PreparaBotao(Tipos, eTipoColuna.Grupo, btnGrupo, btnGrupo2)
         Cyreren.Analises.Utils.PreparaBotao(Tipos, eTipoColuna.Subgrupo, btnSubgrupo, btnSubgrupo2)
+        Cyreren.Analises.Utils.PreparaBotao(Tipos, eTipoColuna.Produto, btnProduto, btnProduto2)
+        Cyreren.Analises.Utils.PreparaBotao(Tipos, eTipoColuna.Cliente, btnCliente, btnCliente2)
         Cyreren.Analises.Utils.PreparaBotao(Tipos, eTipoColuna.Coringa, btnCoringa, btnCoringa2)
     End Sub
 End Class
