@@ -24,6 +24,8 @@ Partial Friend Class frmMovimentosFiltro
         Utils.PreparaBotao(Tipos, eTipoColuna.Linha, btnLinha, btnLinha2)
         Utils.PreparaBotao(Tipos, eTipoColuna.Grupo, btnGrupo, btnGrupo2)
         Utils.PreparaBotao(Tipos, eTipoColuna.Subgrupo, btnSubgrupo, btnSubgrupo2)
+        Utils.PreparaBotao(Tipos, eTipoColuna.Produto, btnProduto, btnProduto2)
+        Utils.PreparaBotao(Tipos, eTipoColuna.Cliente, btnCliente, btnCliente2)
         Utils.PreparaBotao(Tipos, eTipoColuna.Coringa, btnCoringa, btnCoringa2)
 
     End Sub
