@@ -59,6 +59,7 @@ Partial Friend Class frmMovimentosResultado
                     If Not IsNumeric(cmbInativos.Text) Then
                         cmbInativos.Text = "1"
                     Else
+                        ' Se divisor for = 0 (zero), define em 1.
                         If CDbl(cmbInativos.Text) = 0 Then cmbInativos.Text = "1"
                         yConquista_Inativos = cmbInativos.Text
                         GeraGrafico(Chart1.Width, Chart1.Height,
@@ -66,9 +67,6 @@ Partial Friend Class frmMovimentosResultado
                               comboFocoMes.SelectedIndex + 1,
                               Convert.ToInt32(cmbFocoAno1.Text))
                     End If
-
-                    ' Se divisor for = 0 (zero), define em 1.
-                    If CDbl(cmbInativos.Text) = 0 Then cmbInativos.Text = "1"
 
                 End If
 
