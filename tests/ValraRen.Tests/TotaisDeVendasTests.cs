@@ -43,6 +43,15 @@ public class TotaisDeVendasTests
     }
 
     [Fact]
+    public async Task ValorMedioPorDiaDivideOValorPelosDiasEntreOPrimeiroEOUltimoPedido()
+    {
+        var db = await Carrega();
+
+        // 1860 sold from 2024-01-05 to 2024-12-20, 350 days apart.
+        Assert.Equal(1860m / 350, RelatorioVendasDetalheList.Lista(db, eTipo.Representante, new Progress<double>()).Single().ValorMedioPorDia);
+    }
+
+    [Fact]
     public async Task BuscaFiltraAsLinhasPelosCamposPesquisaveis()
     {
         var db = await Carrega();
@@ -133,4 +142,5 @@ public class TotaisDeVendasTests
         // NF1 sold 100 of 1860, two units of 32.
         Assert.Equal((100f / 1860 * 100, 6.25f, 0.25f, 50m), (nota.ValorPercentual, nota.QuantidadePercentual, nota.Margem, nota.PrecoMedioProduto));
     }
+
 }

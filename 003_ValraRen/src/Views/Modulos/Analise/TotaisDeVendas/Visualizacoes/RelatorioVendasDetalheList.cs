@@ -148,7 +148,7 @@ namespace ValraRen.Views.Modulos.Analise.TotaisDeVendas.Visualizacoes
                 let valorUltimaVenda = CalculaValorUltimaVenda(vendasDoGrupo, vendasProdutoDoGrupo, dataUltimoPedido)
                 let diasUltimaVenda = (dataFinalFiltro.DayNumber - dataUltimoPedido.DayNumber)
                 let diasEntrePedidos = (dataUltimoPedido.DayNumber - dataPrimeiroPedido.DayNumber) / (1d * vendasDoGrupo.Count() - 1d)
-                let valorMedioPorDia = vendasDoGrupo.Count() == 1 || diasEntrePedidos == 0d ? valor : valor / (decimal)diasEntrePedidos
+                let valorMedioPorDia = vendasDoGrupo.Count() == 1 || diasEntrePedidos == 0d ? valor : valor / (dataUltimoPedido.DayNumber - dataPrimeiroPedido.DayNumber)
                 orderby g.Key.Nome
 
                 select new RelatorioVendasDetalheList
