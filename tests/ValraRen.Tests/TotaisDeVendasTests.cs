@@ -143,4 +143,14 @@ public class TotaisDeVendasTests
         Assert.Equal((100f / 1860 * 100, 6.25f, 0.25f, 50m), (nota.ValorPercentual, nota.QuantidadePercentual, nota.Margem, nota.PrecoMedioProduto));
     }
 
+    [Fact]
+    public async Task PorProdutoUmPedidoComDoisItensContaUmaVez()
+    {
+        // The last sale (NF8, 100) gets a second item of the product, worth 50.
+        var db = await CarregaComCampos("INSERT INTO VendaProduto VALUES (17, 8, 1, 2, 0, 0, 0, 50, 12.5, 0, 0, 0, 0, 0);");
+
+        var produto = RelatorioVendasProdutoList.Lista(db, new Progress<double>()).Single();
+
+        Assert.Equal((16, 150m), (produto.Pedidos, produto.ValorUltimaVenda));
+    }
 }

@@ -177,8 +177,8 @@ namespace ValraRen.Views.Modulos.Analise.TotaisDeVendas.Visualizacoes
             } into g
             select new
             {
-                // The item and sale lists stay aligned row for row, each holding one entry per
-                // joined sale item. They are kept for the helper calculations at the end.
+                // The item list holds one entry per joined sale item, the sale list each sale
+                // once. They are kept for the helper calculations at the end.
                 ProdutoId       = g.Key.ID,
                 ProdutoNome     = g.Key.Nome,
                 GrupoNome       = g.Key.GrupoNome,
@@ -191,7 +191,7 @@ namespace ValraRen.Views.Modulos.Analise.TotaisDeVendas.Visualizacoes
                 Campo4Nome      = g.Key.Campo4Nome,
                 Campo5Nome      = g.Key.Campo5Nome,
                 vendasProduto   = g.Select(v => v.vendasProduto).ToList(),
-                vendas          = g.Select(v => v.vendas).ToList(),
+                vendas          = g.Select(v => v.vendas).Distinct().ToList(),
                 Valor           = virtualDatabase.PossuiValor      ? g.Sum(v => v.vendasProduto.Valor)           : decimal.Zero,
                 Rentabilidade   = virtualDatabase.PossuiRentabilidade ? g.Sum(v => v.vendasProduto.Rentabilidade)     : decimal.Zero,
                 Quantidade      = Convert.ToDouble( g.Sum(v => v.vendasProduto.Quantidade) ),
@@ -207,7 +207,7 @@ namespace ValraRen.Views.Modulos.Analise.TotaisDeVendas.Visualizacoes
                 UltimaVenda     = g.Max(v => v.vendas.Emissao),
                 DiasDeVenda     = Cyreren.Helpers.Extensions.DateOnlyExtensions.Subtract(g.Max(v => v.vendas.Emissao), g.Min(v => v.vendas.Emissao)).Days,
                 DiasUteisDeVenda= g.Min(v => v.vendas.Emissao).DiasUteisAte(g.Max(v => v.vendas.Emissao)),
-                Pedidos         = g.Count(),
+                Pedidos         = g.Select(v => v.vendas.ID).Distinct().Count(),
             }
             into a
             orderby
