@@ -243,13 +243,21 @@ namespace ValraRen.Views.Pagina
         private void ConfiguraMenuFixado()
         {
             // This sets MenuFixado while _carregando is true, so OnMenuFixadoChanged returns
-            // early. Later changes raised by App update this page through the handler below.
+            // early. Later changes raised by App update this page through the handler below,
+            // until the page unloads (UserControl_Unloaded); each load joins it again.
             MenuFixado = Preferencias.GetPreferencias().MenuFixado;
-            (System.Windows.Application.Current as App).MenuFixadoChanged += (s, e) =>
-            {
-                MenuFixado = e.MenuFixado;
-            };
+            (System.Windows.Application.Current as App).MenuFixadoChanged += App_MenuFixadoChanged;
 
+        }
+
+        private void App_MenuFixadoChanged(object? s, MenuFixadoAlteradoEventArgs e)
+        {
+            MenuFixado = e.MenuFixado;
+        }
+
+        private void UserControl_Unloaded(object sender, RoutedEventArgs e)
+        {
+            (System.Windows.Application.Current as App).MenuFixadoChanged -= App_MenuFixadoChanged;
         }
 
         /// <summary>
