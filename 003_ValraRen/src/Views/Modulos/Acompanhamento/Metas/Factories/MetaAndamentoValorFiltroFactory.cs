@@ -128,12 +128,13 @@ namespace ValraRen.Views.Modulos.Acompanhamento.Metas.Factories
 
                 // Totals are keyed by entity name and matched to the configured filter text, so a
                 // filter only picks up sales when its text equals an entity name exactly.
-                // ToDictionary throws if two entities share a name.
+                // Entities that share a name add up under it, as the wizard lists each name once.
                 IElementoFiltro elementoFiltro = ElementoFactory.GetElementoFiltro(SelecaoHelpers.GetTipoRelatorioFromTipoColuna(tipoColuna), virtualDatabase);
 
                 // Cálculo do total das vendas dos elementos fornecidos.
                 return valorElemento.GetTotalPorEntidade(elementoFiltro, dataInicial, dataFinal, true)
-                    .ToDictionary(x => x.Key.Nome, x => Convert.ToDecimal(x.Value));
+                    .GroupBy(x => x.Key.Nome)
+                    .ToDictionary(g => g.Key, g => g.Sum(x => Convert.ToDecimal(x.Value)));
 
             } 
             
