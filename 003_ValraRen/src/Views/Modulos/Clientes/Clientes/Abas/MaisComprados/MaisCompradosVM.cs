@@ -129,7 +129,7 @@ public class MaisCompradosVM : INotifyPropertyChanged
             TipoSelecionado =
                 ListaTipo.Any(x => x.Tipo == tipoInicial)
                     ? ListaTipo.FirstOrDefault(x => x.Tipo == tipoInicial)
-                    : ListaTipo.First();
+                    : ListaTipo.Cast<ListaTipoItem?>().FirstOrDefault();
 
             CarregaTabela();
         }
