@@ -80,13 +80,13 @@ Partial Class frmMovimentosFiltro
     Public Sub IniciaTela(mesFoco As Integer, anoFoco As Integer)
 
         Filtros = New List(Of Filtro)()
-        Help_Movimentos(Filtros, Nothing, dtPeriodoInicial.Value, dtPeriodoFinal.Value)
 
         LimpaLista()
 
         MovimentosUltimoFiltro = 0
         MovimentosTipo = 0
         yConquista_xUltimo = ""
+        Help_Movimentos(Filtros, Nothing, dtPeriodoInicial.Value, dtPeriodoFinal.Value)
 
         imgSetaEsquerda1.Visible = True
         imgSetaAbaixo1.Visible = False
