@@ -139,13 +139,13 @@ namespace SQLiteWrapper
                 comando.CommandText = strComando;
                 comando.CommandType = CommandType.Text;
 
-                comando.Prepare();
                 foreach (var item in parametros)
                 {
                     comando.Parameters.Add(item);
                 }
                 if (this._conexao.State != ConnectionState.Open)
                     this._conexao.Open();
+                comando.Prepare();
                 comando.ExecuteNonQuery();
             }
         }
@@ -162,7 +162,6 @@ namespace SQLiteWrapper
                 comando.CommandText = strComando;
                 comando.CommandType = CommandType.Text;
 
-                comando.Prepare();
                 var parametrosPrimeiraLinha = parametros[0];
                 foreach (var item in parametrosPrimeiraLinha)
                 {
@@ -172,6 +171,7 @@ namespace SQLiteWrapper
                 }
                 if (this._conexao.State != ConnectionState.Open)
                     this._conexao.Open();
+                comando.Prepare();
                 // All rows run in one transaction and are committed together; if any row fails,
                 // disposing the transaction rolls the earlier rows back.
                 using (var transacao = this._conexao.BeginTransaction())

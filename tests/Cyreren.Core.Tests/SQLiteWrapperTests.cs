@@ -1,3 +1,4 @@
+using System.Data;
 using System.Data.SQLite;
 using SQLiteWrapper.Helpers;
 using Xunit;
@@ -27,5 +28,15 @@ public class SQLiteWrapperTests
         }
         // The hashed password does not open this plain file; the plain string is taken.
         Assert.DoesNotContain("Password", DatabaseHelpers.GetConnectionString(path, "CHAVE-TESTE"));
+    }
+
+    [Fact]
+    public void ParameterizedAndBatchCommandsOpenAClosedConnection()
+    {
+        using var connection = new SQLiteConnection("Data Source=" + Path.Combine(Path.GetTempPath(), Guid.NewGuid() + ".db"));
+        connection.ExecutarComando("CREATE TABLE T AS SELECT @a AS A;", new IDbDataParameter[] { new SQLiteParameter("@a", 1) });
+        connection.Close();
+        connection.ExecutarComandoLote("INSERT INTO T VALUES (@a);", new List<IDbDataParameter[]> { new IDbDataParameter[] { new SQLiteParameter("@a", 2) } });
+        Assert.Equal(3L, connection.RetornarValor("SELECT SUM(A) FROM T"));
     }
 }

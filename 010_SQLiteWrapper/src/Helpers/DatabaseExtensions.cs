@@ -38,13 +38,13 @@ namespace SQLiteWrapper.Helpers
                 comando.CommandText = strComando;
                 comando.CommandType = CommandType.Text;
 
-                comando.Prepare();
                 foreach (var item in parametros)
                 {
                     comando.Parameters.Add(item);
                 }
                 if (conexao.State != ConnectionState.Open)
                     conexao.Open();
+                comando.Prepare();
                 comando.ExecuteNonQuery();
             }
         }
@@ -60,7 +60,6 @@ namespace SQLiteWrapper.Helpers
                 comando.CommandText = strComando;
                 comando.CommandType = CommandType.Text;
 
-                comando.Prepare();
                 var parametrosPrimeiraLinha = parametros[0];
                 foreach (var item in parametrosPrimeiraLinha)
                 {
@@ -70,6 +69,7 @@ namespace SQLiteWrapper.Helpers
                 }
                 if (conexao.State != ConnectionState.Open)
                     conexao.Open();
+                comando.Prepare();
                 // One transaction for every row; a failure before Commit rolls back all earlier
                 // rows when the transaction is disposed.
                 using (var transacao = conexao.BeginTransaction())
