@@ -133,9 +133,9 @@ namespace Cyreren.Integrador.Helpers.Extensions
             void RemoveInvisibleColumns(DataTable table)
             {
 
-                // Keeps only table columns whose name equals some grid column's SortMemberPath;
-                // the grid's Visibility is not checked here.
-                var sortMemberPaths = dataGrid.Columns.Select(x => x.SortMemberPath);
+                // Keeps only table columns whose name equals some visible grid column's
+                // SortMemberPath.
+                var sortMemberPaths = dataGrid.Columns.Where(x => x.Visibility == Visibility.Visible).Select(x => x.SortMemberPath);
 
                 List<DataColumn> colsToDelete = new List<DataColumn>();
                 foreach (DataColumn column in table.Columns)
