@@ -32,6 +32,18 @@ public class ConexaoSQLiteTests
     }
 
     [Fact]
+    public void ParameterizedAndBatchCommandsOpenTheDiskCopy()
+    {
+        Ambiente.Preparar();
+        var banco = new ConexaoSQLite(Ambiente.Banco(Versao5 + "CREATE TABLE VENDA (NOTA TEXT);"), "CHAVE", eTipoAcesso.Disco);
+        banco.ExecutarComando("INSERT INTO VENDA VALUES (@n);", new[] { new System.Data.SQLite.SQLiteParameter("@n", "N1") });
+        banco.FecharConexao();
+        banco.ExecutarComandoLote("INSERT INTO VENDA VALUES (@n);", new List<System.Data.SQLite.SQLiteParameter[]> { new[] { new System.Data.SQLite.SQLiteParameter("@n", "N2") } });
+        Assert.Equal(2L, banco.RetornarValor("SELECT COUNT(*) FROM VENDA;"));
+        banco.FecharConexao();
+    }
+
+    [Fact]
     public void ValidaBancoTellsDemonstrationAndCompleteStatuses()
     {
         Ambiente.Preparar();

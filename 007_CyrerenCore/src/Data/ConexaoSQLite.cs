@@ -123,9 +123,9 @@ namespace Cyreren.Core.Data
             using (SQLiteCommand sqlCom = new SQLiteCommand(strComando, SqlConexao))
             {
                 sqlCom.CommandType = CommandType.Text;
-                sqlCom.Prepare();
                 sqlCom.Parameters.AddRange(parametros);
                 if (SqlConexao.State != ConnectionState.Open) SqlConexao.Open();
+                sqlCom.Prepare();
                 sqlCom.ExecuteNonQuery();
             }
         }
@@ -135,12 +135,12 @@ namespace Cyreren.Core.Data
             using (SQLiteCommand sqlCom = new SQLiteCommand(strComando, SqlConexao))
             {
                 sqlCom.CommandType = CommandType.Text;
-                sqlCom.Prepare();
                 //Parâmetros de apoio
                 foreach (var item in parametros[0])
                     sqlCom.Parameters.Add(item.ParameterName, item.DbType);
 
                 if (SqlConexao.State != ConnectionState.Open) SqlConexao.Open();
+                sqlCom.Prepare();
                 using (var tr = SqlConexao.BeginTransaction())
                 {
                     foreach (var lote in parametros)
