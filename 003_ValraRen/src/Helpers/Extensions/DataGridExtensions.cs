@@ -133,8 +133,8 @@ namespace ValraRen.Helpers.Extensions
                     throw new ArgumentNullException(nameof(table));
                 }
 
-                // This walks every grid column, hidden ones included, so hidden columns still
-                // present in the table also get a caption.
+                // This walks every grid column, hidden ones included; a hidden column's title
+                // finds no table column unless a visible one shares its path.
                 foreach (DataGridColumn column in dataGrid.Columns)
                 {
                     string titulo = GetTitulo(column);
@@ -169,9 +169,9 @@ namespace ValraRen.Helpers.Extensions
 
             void RemoveInvisibleColumns(DataTable table)
             {
-                // A table column is kept only when some grid column has it as SortMemberPath,
-                // regardless of that column's visibility.
-                IEnumerable<string> colunasNomes = dataGrid.Columns.Select(x => x.SortMemberPath);
+                // A table column is kept only when some visible grid column has it as
+                // SortMemberPath.
+                IEnumerable<string> colunasNomes = dataGrid.Columns.Where(x => x.Visibility == Visibility.Visible).Select(x => x.SortMemberPath);
 
                 List<DataColumn> removeColumns = new();
 
